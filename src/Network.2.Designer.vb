@@ -1,0 +1,53 @@
+Partial Class Network
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents mnuMultiplyArrowWidths As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuKey As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuNodeInfo As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem7 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuArrows As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem17 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem44 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem45 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem37 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem33 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem2 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuFruchtermanReingoldLayoutMoveParentsOnly As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectNoNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectAllParentNodesAndRandomNodeFromNodePairs As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectUnselectedNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuArrangeChildNodesEquallyAroundParentNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuStarGraph As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuFRVerbose As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuLoadStarGraphExtra As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectNodesConnectedToOneOther As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem1 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuHideSelectedNodeNames As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuShowSelectedNodeNames As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuHideSelectedNodeURLs As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuShowSelectedNodeURLs As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuHideChildNodeNameAndInfo As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectChildNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectParentNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem11 As System.Windows.Forms.MenuItem
+    Friend WithEvents txtNodeInfoBox As System.Windows.Forms.TextBox
+    Friend WithEvents mnuCalculateNetworkStatsForAllNetworksInFolder As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem26 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem31 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuCalculateNetworkModularity As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuColourNodesToOptimiseModularityOfNetwork As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuShowAllNodeNamesAndInfo As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuFRShowEachIteration As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem46 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuListNodesConnectedToOneNodeInFile As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuHideNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuHideArrows As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectAllReachableNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectAllNodesLinkingToOrFromSelectedNode As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuDeleteUnselectedNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem48 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuDeleteSelectedNodes2 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuDeleteUnselectedNodes2 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem47 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem49 As System.Windows.Forms.MenuItem
+End Class

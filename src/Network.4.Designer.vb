@@ -1,0 +1,54 @@
+Partial Class Network
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents mnuChangeSizesOfSelectedNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuRemoveArrow As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem19 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuHelp As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuHelpAbout As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuHelpQuick As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuChangeBorderColours As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuChangeBorderWidthOfSelectedNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuColourConnectedNodesUndirected As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuColourDirectedComponents As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuColourBowTieModel As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuColourAllNodesMatchingText As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem20 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem21 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuColourBordersOfAllNodesMatchingText As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuResizeBorderOfAllNodesMatchingText As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectNodesMatchingText As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem22 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectAllNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem23 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuDownloadSelectedNode As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuDownloadSelectedNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectAllNodesOfAColour As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSelectAllNodesWithSameColourAsSelectedNode As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuArrowsHaveDifferentWidths As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuChangeArrowColour As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSetXCoord As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuDeleteWholeNetwork As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem25 As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem8 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuOnlineHelpManual As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuMoveAllSelectedNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuStretchSelectedNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents MenuItem28 As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuSetNewYCoordSelectedNodes As System.Windows.Forms.MenuItem
+    Friend WithEvents stbStatusBar As System.Windows.Forms.StatusBar
+    Friend WithEvents sbpPanelMouseXY As System.Windows.Forms.StatusBarPanel
+    Friend WithEvents sbpPrintDimensions As System.Windows.Forms.StatusBarPanel
+    Friend WithEvents mnuShowScreenAndNetworkDimensions2 As System.Windows.Forms.MenuItem
+    Friend WithEvents sbpInfo As System.Windows.Forms.StatusBarPanel
+    Friend WithEvents chkUseArrowWidthsInFR As System.Windows.Forms.CheckBox
+    Friend WithEvents mnuLoadPajekPartition As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuStats As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuCountArrowsWithinAndBetweenGroups As System.Windows.Forms.MenuItem
+    Friend WithEvents mnuNodesCanHaveDifferentSizes As System.Windows.Forms.MenuItem
+    Friend WithEvents txtNodeURL As System.Windows.Forms.TextBox
+    Friend WithEvents cmdChangeNodeProperties As System.Windows.Forms.Button
+    Friend WithEvents txtNodeName As System.Windows.Forms.TextBox
+    Friend WithEvents lblNodeID As System.Windows.Forms.Label
+    Friend WithEvents mnuDrawNodeNames As System.Windows.Forms.MenuItem
+End Class
