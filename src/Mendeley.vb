@@ -66,7 +66,7 @@ Module Mendeley
         Loop
     End Sub
     Private Sub GetMendeleyCredentials(ByRef sAuthorisationGrant As String, ByRef sAccess_token As String, ByRef sToken_type As String, ByRef sExpires_in As String, ByRef sRefresh_token As String)
-        Dim wrRequest As Net.HttpWebRequest
+        Dim wrRequest As System.Net.HttpWebRequest
         wrRequest = System.Net.WebRequest.Create("https://api-oauth2.mendeley.com/oauth/token")
         wrRequest.Method = "POST"
         wrRequest.ContentType = "application/x-www-form-urlencoded"
@@ -160,7 +160,7 @@ Module Mendeley
         End If
     End Sub
     Private Sub RefreshMendeleyCredentials(ByRef sPreviousRefreshToken As String, ByRef sAccess_token As String, ByRef sToken_type As String, ByRef sExpires_in As String, ByRef sRefresh_token As String)
-        Dim wrRequest As Net.HttpWebRequest
+        Dim wrRequest As System.Net.HttpWebRequest
         wrRequest = System.Net.WebRequest.Create("https://api-oauth2.mendeley.com/oauth/token")
         wrRequest.Method = "POST"
         wrRequest.ContentType = "application/x-www-form-urlencoded"

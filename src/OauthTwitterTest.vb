@@ -88,7 +88,7 @@ Public Class OauthTwitterTest
         Debug.Print("Post body with actual text in it " & PostString)
 
         'Create the web request for Twitter
-        Dim request As Net.HttpWebRequest
+        Dim request As System.Net.HttpWebRequest
         ' Without this, HttpWebRequest sends Expect: 100-continue and holds the body until the
         ' server answers. Turning it off sends the headers and body together.
         ServicePointManager.Expect100Continue = False
@@ -103,7 +103,7 @@ Public Class OauthTwitterTest
         Dim content As Byte() = ASCIIEncoding.ASCII.GetBytes(PostString)
         stream2.Write(content, 0, content.Length)
 
-        Dim response As System.Net.HttpWebResponse = CType(request.GetResponse, Net.HttpWebResponse)
+        Dim response As System.Net.HttpWebResponse = CType(request.GetResponse, System.Net.HttpWebResponse)
 
     End Sub
 

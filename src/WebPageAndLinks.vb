@@ -101,7 +101,7 @@ Public Class WebPageAndLinks
         Try
             ' A malformed URI, or a scheme whose request is not an HttpWebRequest, fails inside
             ' this Try and is flagged permanent.
-            hrqRequest = Net.HttpWebRequest.Create(sURL)
+            hrqRequest = System.Net.HttpWebRequest.Create(sURL)
         Catch Ex As Exception
             sgHTML = ""
             igHttpResponseType = HttpPermanentDownloadError

@@ -68,7 +68,7 @@ Partial Module WoSandScopus
             ' loop therefore applies only after a page was read.
             bProcessing25 = False
             Dim streamIn As IO.Stream, stream As IO.StreamReader
-            Dim wcDownload As Net.WebClient = New Net.WebClient
+            Dim wcDownload As System.Net.WebClient = New System.Net.WebClient
 
             streamIn = wcDownload.OpenRead(sURL)
             stream = New IO.StreamReader(streamIn)
@@ -342,7 +342,7 @@ Partial Module WoSandScopus
                iResultsReturned += 1
 
                Dim streamIn As IO.Stream, stream As IO.StreamReader
-               Dim wcDownload As Net.WebClient = New Net.WebClient
+               Dim wcDownload As System.Net.WebClient = New System.Net.WebClient
 
                streamIn = wcDownload.OpenRead(sURL)
                stream = New IO.StreamReader(streamIn)

@@ -5,13 +5,6 @@ Imports System.IO
 
 Module WoSandScopus
 
-    ''' <summary>
-    ''' Column indices into the tab-split Scopus API rows read by ListScopusAffiliationIDs. Being
-    ''' ReadOnly, they can only be set at initialisation.
-    ''' </summary>
-    Public ReadOnly igScopusApiAffiliationIdsCol As Integer 'For Scopus API Calling Program
-    Public ReadOnly igScopusApiAffiliationNamesCol As Integer 'For Scopus API Calling Program
-    Public ReadOnly igScopusApiCountryCol As Integer 'For Scopus API Calling Program
 
     ''' <summary>
     ''' Takes a pipe-delimited list of names for one country and returns the unique originals plus

@@ -1,0 +1,16 @@
+Imports System.Reflection
+Imports PelneRel
+
+Public Class StartTests
+
+    <Fact>
+    Public Sub TheStartMakesTheClassicInterface()
+        Dim appStart As New PelneRel.My.MyApplication
+        GetType(PelneRel.My.MyApplication).GetMethod("OnCreateMainForm", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(appStart, Nothing)
+        Dim frmSearch As Search = Assert.IsType(Of Search)(GetType(PelneRel.My.MyApplication).GetProperty("MainForm", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(appStart))
+        frmSearch.Show()
+        Assert.Equal("Ready", frmSearch.sbrStatusBar.Text)
+        frmSearch.Close()
+    End Sub
+
+End Class
