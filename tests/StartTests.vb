@@ -1,6 +1,8 @@
 Imports System.Reflection
 Imports PelneRel
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class StartTests
 
     <Fact>
