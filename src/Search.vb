@@ -7,6 +7,17 @@ Public Class Search
 
     Public Sub New()
         InitializeComponent()
+        AddDownloadMenu()
+        AddNetworkMenu()
+        AddWoSandScopusAMenu()
+        AddWoSandScopusBMenu()
+        AddTextProcessingMenu()
+        AddPageScrapingMenu()
+        AddFilesAndResultsMenu()
+        AddStatsAndMatricesMenu()
+        AddYouTubeMenu()
+        AddSocialMediaMenu()
+        AddSearchToolsMenu()
     End Sub
 
     Private Sub mnuExit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuExit.Click

@@ -1,0 +1,9 @@
+Partial Public Class Search
+
+    ''' <summary>
+    ''' Builds the menu of this part's jobs and adds it to the main menu.
+    ''' </summary>
+    Private Sub AddStatsAndMatricesMenu()
+    End Sub
+
+End Class
