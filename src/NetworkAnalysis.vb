@@ -370,7 +370,7 @@ Module NetworkAnalysis
 
     End Sub
 
-    Private Sub LoadPajekFileIntoMatrix(ByRef sFileName As String, ByRef fMatrix(,) As Single, ByRef sNodeLabels() As String, ByRef fNodeSize() As Single, ByRef sNodeInfo() As String, ByRef iNodeCount As Integer, ByRef sNetworkName As String)
+    Friend Sub LoadPajekFileIntoMatrix(ByRef sFileName As String, ByRef fMatrix(,) As Single, ByRef sNodeLabels() As String, ByRef fNodeSize() As Single, ByRef sNodeInfo() As String, ByRef iNodeCount As Integer, ByRef sNetworkName As String)
         ' NEW VERSION CAPABILITIES
         ' EXTRACTS NODE#, LABEL, INFO FIELD, AND SIZE (X_FACT)
         ' Reads the file in stages:
@@ -503,7 +503,7 @@ Module NetworkAnalysis
             If (InStr(data1, "*Arcs") > 0) OrElse (InStr(data1, "*Edges") > 0) Then
                 data1 = rsMatrix.ReadLine  'Read the  next line
                 While data1 IsNot Nothing
-                    Data = Split(data1, " ")
+                    Data = Split(Trim(data1), " ")
                     ' Lines with fewer than three space-separated fields are skipped.
                     If UBound(Data) > 1 Then
                         If Data(0) <> "" Then
