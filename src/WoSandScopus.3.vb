@@ -122,7 +122,7 @@ Partial Module WoSandScopus
             ' runs to the closing tag and keeps any nested markup.
             sAbstract = s_TextInMiddle(sXml, ">", "</abstract>", iab)
             StripLfCrTab(sAbstract)
-            Call StripDuplicateSpaces(sAbstract)
+            Call StripMultipleSpaces(sAbstract)
         End If
 
         ikw = sXml.IndexOf("<kwd-group")

@@ -116,7 +116,7 @@ Partial Module WoSandScopus
         End If
         sAbstract = s_ConvertWhiteSpaceToSpace(sAbstract)
         StripOutTagsFromHTML(sAbstract)
-        StripDuplicateSpaces(sAbstract)
+        StripMultipleSpaces(sAbstract)
 
         sReferences = s_ExtractTextBetweenTags(sHTML, "<h2 id=""references"">Works Cited</h2>", "</div>")
         ' The fallback reference layouts are tried only when a title was found.
@@ -127,7 +127,7 @@ Partial Module WoSandScopus
             End If
         End If
         sReferences = s_ConvertWhiteSpaceToSpace(sReferences)
-        StripDuplicateSpaces(sReferences)
+        StripMultipleSpaces(sReferences)
 
         ' The References HTML column keeps the markup. This column turns each paragraph or
         ' list-item end into "|" before tags are removed, so every reference ends with "|".
@@ -166,7 +166,7 @@ Partial Module WoSandScopus
         Do Until iStart < 0
             sAuthor = s_ExtractTextBetweenTags(sHTML, "<div class=""author"">", "</a>", iStart)
             sAuthors = s_ConvertWhiteSpaceToSpace(sAuthors)
-            StripDuplicateSpaces(sAuthors)
+            StripMultipleSpaces(sAuthors)
             StripOutTagsFromHTML(sAuthors)
             If sAuthor <> "" Then sAuthors &= sAuthor & "; "
         Loop
@@ -218,11 +218,11 @@ Partial Module WoSandScopus
         sAbstract = s_ExtractTextBetweenTags(sHTML, "<h2>Abstract</h2>", "</div>")
         sAbstract = s_ConvertWhiteSpaceToSpace(sAbstract)
         StripOutTagsFromHTML(sAbstract)
-        StripDuplicateSpaces(sAbstract)
+        StripMultipleSpaces(sAbstract)
 
         sReferences = s_ExtractTextBetweenTags(sHTML, "<h2>Works Cited</h2>", "<div class=""toolbar"">")
         sReferences = s_ConvertWhiteSpaceToSpace(sReferences)
-        StripDuplicateSpaces(sReferences)
+        StripMultipleSpaces(sReferences)
         ' Here "|" replaces the opening bibl div, so the separator comes before each reference,
         ' not after it.
         sOutput = sReferences.Replace("<div class=""bibl"">", "|")
