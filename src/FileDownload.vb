@@ -986,12 +986,12 @@ Partial Module FileDownload
                                 swWriter = New StreamWriter(sSaveFile)
                                 swWriter.Write(sgHTML)
                                 swWriter.Close()
-                                swDLLog.WriteLine(iLine & Chr(9) & sSplitLine(0) & Chr(9) & sRedirectedURL & s_StripLfCrTab(s_PageTitle(300)))
+                                swDLLog.WriteLine(iLine & Chr(9) & sSplitLine(0) & Chr(9) & sRedirectedURL & s_StripLfCrTab(WebDownload.s_PageTitle(300)))
                                 If bCreateFrameHTMLPages Then
                                     swFramesHtml.WriteLine("<a href=" & Chr(34) & iLine & ".htm" & Chr(34) & " target=" & Chr(34) & "results" & Chr(34) & ">" & iLine & "</a><br>")
                                 End If
                                 If bCreateFrameHTMLPages Then
-                                    swListHTML.WriteLine("<a href=" & Chr(34) & iLine & ".htm" & Chr(34) & ">" & iLine & " " & sSplitLine(0) & "</a> " & s_StripLfCrTab(s_PageTitle(300)) & "<br>")
+                                    swListHTML.WriteLine("<a href=" & Chr(34) & iLine & ".htm" & Chr(34) & ">" & iLine & " " & sSplitLine(0) & "</a> " & s_StripLfCrTab(WebDownload.s_PageTitle(300)) & "<br>")
                                 End If
                             Catch
                                 ' No ends the whole application.

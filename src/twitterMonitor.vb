@@ -651,7 +651,7 @@ Module twitterMonitor
                                     ' If HTML stripping throws, the text is blanked, and the row
                                     ' is then dropped by the empty-text check.
                                     Try
-                                        If bFilterOutHTMLFromText Then sData(iTextCol) = s_HTMLWithoutTags(sData(iTextCol)).Trim
+                                        If bFilterOutHTMLFromText Then sData(iTextCol) = WebDownload.s_HTMLWithoutTags(sData(iTextCol)).Trim
                                     Catch exp As Exception
                                         sData(iTextCol) = ""
                                     End Try
@@ -977,7 +977,7 @@ Module twitterMonitor
                             sAuthor(iURLPos) = sData(iAuthorCol)
                         End If
                         Try
-                            If bFilterOutHTMLFromText Then sData(iTextCol) = s_HTMLWithoutTags(sData(iTextCol)).Trim
+                            If bFilterOutHTMLFromText Then sData(iTextCol) = WebDownload.s_HTMLWithoutTags(sData(iTextCol)).Trim
                         Catch exp As Exception
                             sData(iTextCol) = ""
                         End Try
