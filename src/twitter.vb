@@ -21,5 +21,15 @@ Partial Module twitter
     ' Statistics
     '========================================================================
 
+    ''' <summary>
+    ''' Pearson's chi-square of the 2x2 table (a b / c d), such as term in the group, rest of the
+    ''' group / term outside the group, neither: n(ad - bc)² / ((a + b)(c + d)(a + c)(b + d)).
+    ''' A table with an empty row or column shows no association and gives 0.
+    ''' </summary>
+    Public Function f_ChiSq2By2(ByVal iA As Integer, ByVal iB As Integer, ByVal iC As Integer, ByVal iD As Integer) As Double
+        Dim fDenominator As Double = CDbl(iA + iB) * (iC + iD) * (iA + iC) * (iB + iD)
+        If fDenominator = 0 Then Return 0
+        Return CDbl(iA + iB + iC + iD) * (CDbl(iA) * iD - CDbl(iB) * iC) ^ 2 / fDenominator
+    End Function
 
 End Module
