@@ -16,13 +16,13 @@ Public Class WebPageAndLinks
     Private sgMIME_Type As String
     Private sgETag As String
     Private igPageSize As Integer
-    Private igHttpResponseType As Integer
-    Private sgURL As String
-    Private sgChangedURL As String
+    Friend igHttpResponseType As Integer
+    Friend sgURL As String
+    Friend sgChangedURL As String
     Private sgContentType As String
     Private sgGet As String
     Private sgBaseURL As String
-    Private sgResponseHeader As String
+    Friend sgResponseHeader As String
     Public bgCheckHeaderBeforeDownloading As Boolean = True
     Public bgOnlyDownloadText As Boolean = True
     Public bgAugmentedCrawl As Boolean = False
@@ -52,7 +52,7 @@ Public Class WebPageAndLinks
     ''' <summary>
     ''' Every text body is decoded as UTF-8, whatever charset the server names.
     ''' </summary>
-    Private egDownloadTextEncoding As System.Text.Encoding = System.Text.Encoding.UTF8
+    Friend egDownloadTextEncoding As System.Text.Encoding = System.Text.Encoding.UTF8
     Private igCharPos As Integer
     Private bgPageUsesHTMLBaseCommand As Boolean
 
@@ -72,7 +72,7 @@ Public Class WebPageAndLinks
     End Sub
 
 
-    Private Sub GetURLHTTPWebResponse(ByVal sURL As String, Optional ByVal sMethod As String = "")
+    Friend Sub GetURLHTTPWebResponse(ByVal sURL As String, Optional ByVal sMethod As String = "")
         sgURL = sURL
         ' A HEAD response carries no body, so this call only sets sgContentType and the status
         ' tested below.
@@ -93,7 +93,7 @@ Public Class WebPageAndLinks
     ''' Sends one request without following redirects and sets sgHTML, sgContentType,
     ''' sgResponseHeader and the status. An empty sMethod keeps the default GET.
     ''' </summary>
-    Private Sub GetHTTPWebResponse(ByVal sURL As String, Optional ByVal sMethod As String = "")
+    Friend Sub GetHTTPWebResponse(ByVal sURL As String, Optional ByVal sMethod As String = "")
         Dim swrResponse As System.Net.HttpWebResponse
         Dim whcHeader As System.Net.WebHeaderCollection
         Dim srsStream As StreamReader
