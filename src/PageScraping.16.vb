@@ -106,7 +106,7 @@ Partial Module PageScraping
             ' ends.
             If iEnd < iStart Then iEnd = sHTML.Length
             sComment = sHTML.Substring(iStart, iEnd - iStart)
-            sCommentOnlyText = BlogProcessing.s_GetTextOfWebPage(sComment)
+            sCommentOnlyText = WebDownload.s_HTMLWithoutTags(sComment)
             swOut.WriteLine(sCommentInfo & vbTab & sCommentOnlyText)
             iStart = iEnd
             ' The label found by the lookahead belongs to the next block, so it is carried forward
