@@ -193,11 +193,9 @@ Partial Public Class Search
             FrFinished("Copies saved in " & sTarget)
         Else
             Dim sCols() As String = InputBox("Columns to log transform, separated by commas (1 = first)", , "2").Split(","c)
-            Dim iCols(UBound(sCols)) As Integer, sHeads(UBound(sCols)) As String
-            For i As Integer = 0 To UBound(sCols)
-                iCols(i) = CInt(Val(sCols(i))) - 1
-                sHeads(i) = "Log column " & sCols(i).Trim
-            Next
+            Dim sHeads() As String = InputBox("Their headings, separated by commas (checked against each file)").Split(","c)
+            Dim iCols(UBound(sCols)) As Integer
+            For i As Integer = 0 To UBound(sCols) : iCols(i) = CInt(Val(sCols(i))) - 1 : Next
             modBasicFileOperations.ColumnLogTransformFolderAndSubfolders(sFolder, InputBox("File name pattern", , "*.txt"), iCols, sHeads, b_FrYes("Delete the backups?"), Me)
             FrFinished("Log columns added to the files of " & sFolder)
         End If
@@ -383,9 +381,9 @@ Partial Public Class Search
 
     Private Sub mnuFrSortMergeQueries_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrSortMergeQueries.Click
         Dim sIn As String = s_FrOpen("Rankings-queries file") : If sIn = "" Then Exit Sub
-        Dim bSort As Boolean = b_FrYes("Sort it by query (Yes) or merge queries matching a text (No)?")
+        Dim bSort As Boolean = b_FrYes("Sort it by query (Yes) or merge all its queries into one (No)?")
         Dim sOut As String = s_FrSave("Save as", sIn & If(bSort, ".sorted.txt", ".merged.txt")) : If sOut = "" Then Exit Sub
-        If bSort Then modBasicFileOperations.SortLongFile(sIn, sOut) Else modBasicFileOperations.MergeQueriesInLongFile(sIn, InputBox("Text of the queries to merge"), sOut)
+        If bSort Then modBasicFileOperations.SortLongFile(sIn, sOut) Else modBasicFileOperations.MergeQueriesInLongFile(sIn, InputBox("Query to give every line"), sOut)
         FrFinished("Saved " & sOut)
     End Sub
 
@@ -414,12 +412,11 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuFrCocitation_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrCocitation.Click
-        Dim sIn As String = s_FrOpen("User and resource file") : If sIn = "" Then Exit Sub
+        Dim sIn As String = s_FrOpen("User and resource file (one user<tab>resource a line, grouped by user)") : If sIn = "" Then Exit Sub
         Dim iUser As Integer = i_FrCol("User column")
         Dim iCited As Integer = i_FrCol("Resource column", "2")
-        Dim sSep As String = InputBox("Separator of several resources in a cell", , ";")
         Dim sOut As String = s_FrSave("Save the co-citation counts as", sIn & ".cocitation.txt") : If sOut = "" Then Exit Sub
-        modBasicFileOperations.MakeCocitationCountFromUsersAndResources(sIn, iUser, iCited, sSep, sOut, Me)
+        modBasicFileOperations.MakeCocitationCountFromUsersAndResources(sIn, iUser, iCited, vbTab, sOut, Me)
         FrFinished("Co-citation counts saved in " & sOut)
     End Sub
 

@@ -1,0 +1,414 @@
+Imports PelneRel
+
+''' <summary>
+''' The jobs of modBasicFileOperations and ResultsFilesProcessing, each run through its own Sub with
+''' a real Search form on small files written here; then the rules and error paths they rest on.
+''' </summary>
+Public Class FilesAndResultsTests
+    Implements IDisposable
+
+    Private ReadOnly sDir As String = Path.Combine(Path.GetTempPath(), "fr" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly dlg As New DialogAnswers
+    Private ReadOnly frm As New Search
+
+    Public Sub New()
+        Directory.CreateDirectory(sDir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        dlg.Dispose()
+        frm.Dispose()
+    End Sub
+
+    ''' <summary>Writes a file of lines (tabs as "|" when bTabs) in the test folder.</summary>
+    Private Function W(ByVal sName As String, ByVal ParamArray sLines() As String) As String
+        Dim sPath As String = P(sName)
+        Directory.CreateDirectory(Path.GetDirectoryName(sPath))
+        File.WriteAllLines(sPath, sLines.Select(Function(s) s.Replace("|", vbTab)))
+        Return sPath
+    End Function
+
+    ''' <summary>A path as the program's Windows-style code builds and parses it (backslashes).</summary>
+    Private Function PW(ByVal sName As String) As String
+        Return sDir & "\" & sName.Replace("/", "\")
+    End Function
+
+    Private Function P(ByVal sName As String) As String
+        Return Path.Combine(sDir, sName)
+    End Function
+
+    ''' <summary>The lines of a written file, tabs shown as "|".</summary>
+    Private Function R(ByVal sPath As String) As String()
+        Return File.ReadAllLines(sPath).Select(Function(s) s.Replace(vbTab, "|")).ToArray()
+    End Function
+
+    ' ---- modBasicFileOperations ----
+
+    <Fact>
+    Public Sub SaveFileCopyPutsLinesWithControlCharactersAside()
+        modBasicFileOperations.SaveFileCopy(W("in.txt", "good line", "bad" & Chr(1) & "line"), P("out.txt"))
+        Assert.Equal({"good line"}, R(P("out.txt")))
+        Assert.Equal({"bad" & Chr(1) & "line"}, R(P("out.bad.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub FindTextInFileCopiesMatchAndFollowingLinesUntilEnd()
+        modBasicFileOperations.FindTextInFile(W("in.txt", "a", "find me", "b", "stop", "c"), "find", 5, "stop", P("out.txt"), frm)
+        Dim sOut() As String = R(P("out.txt"))
+        Assert.Contains("Found match at line 2", sOut)
+        Assert.Equal({"find me", "b", "stop"}, sOut.Skip(3).Take(3).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub KeepOrDropLinesContainingText()
+        Dim sIn As String = W("in.txt", "head", "apple pie", "Apple tart", "pear")
+        Assert.Equal(2, modBasicFileOperations.i_MakeNewFileFromAllLinesMatching({sIn}, "apple", True, True, True, P("keep.txt"), frm))
+        Assert.Equal({"head", "apple pie", "Apple tart"}, R(P("keep.txt")))
+        modBasicFileOperations.RemoveLinesMatchingTextFromFile(sIn, "apple", P("drop.txt"))
+        Assert.Equal({"head", "Apple tart", "pear"}, R(P("drop.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SplitTextFileInTwoByTextByStartsAndAlternately()
+        Dim sIn As String = W("in.txt", "ab", "cd", "ae", "xa")
+        modBasicFileOperations.SplitTextFileInTwo(sIn, "a", P("m.txt"), P("n.txt"))
+        Assert.Equal({"ab", "ae", "xa"}, R(P("m.txt")))
+        modBasicFileOperations.SplitTextFileInTwo(sIn, {"", "b", "c"}, 2, P("m2.txt"), P("n2.txt"))
+        Assert.Equal({"ae", "xa"}, R(P("n2.txt")))
+        modBasicFileOperations.s_SplitFileIntoTwoAlternateLines(sIn, P("odd.txt"), P("even.txt"))
+        Assert.Equal({"ab", "ae"}, R(P("odd.txt")))
+        Assert.Equal({"cd", "xa"}, R(P("even.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub AddTextToLineEndsAndChopAtText()
+        Dim sIn As String = W("in.txt", "one=1", "two")
+        modBasicFileOperations.FileAddTextToLineEnds(sIn, "!", P("add.txt"))
+        Assert.Equal({"one=1!", "two!"}, R(P("add.txt")))
+        modBasicFileOperations.ChopTextFileLines(sIn, "=", P("chop.txt"))
+        Assert.Equal({"one", "two"}, R(P("chop.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub KeepRowsWithValues()
+        Dim sIn As String = W("in.txt", "h|n", "a|0", "b|2", "c|", "b|5")
+        modBasicFileOperations.RemoveRowsWithZeroEntriesInColZ(sIn, 1, True, P("nz.txt"))
+        Assert.Equal({"h|n", "b|2", "b|5"}, R(P("nz.txt")))
+        Directory.CreateDirectory(P("new"))
+        modBasicFileOperations.CopyLinesWithColnValueNewAllFilesToNewFolder(sDir & "\", "in.txt", 0, P("new"))
+        Assert.Equal({"h|n", "a|0", "b|2", "c|"}, R(P("new/in.txt")))
+        Dim bKeep() As Boolean = {True, False, True}
+        modBasicFileOperations.CopySpecifiedRowsOfFile(sIn, bKeep, P("rows.txt"))
+        Assert.Equal({"h|n", "b|2"}, R(P("rows.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub WoSHeaderOneTabShortIsExtended()
+        Dim sIn As String = W("wos/a.txt", "PT|AU", "J|Smith|")
+        modBasicFileOperations.HeaderLineWoSExtendToMatchFirstDataLineIfOneTabShorter_AllFiles(P("wos"))
+        Assert.Equal("PT|AU|Blank", R(sIn)(0))
+    End Sub
+
+    <Fact>
+    Public Sub TransposeFileSwapsRowsAndColumns()
+        modBasicFileOperations.TransposeFile(W("in.txt", "a|b|c", "1|2|3"), P("out.txt"), frm)
+        Assert.Equal({"a|1", "b|2", "c|3"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub MergeConsecutiveColumnsJoinsTwoColumns()
+        modBasicFileOperations.MergeConsecutiveColumns(W("in.txt", "x|John|Smith|y"), 1, " ", P("out.txt"))
+        Assert.Equal({"x|John Smith|y"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ReplaceTabSeparatedListItemsAddsIDs()
+        modBasicFileOperations.ReplaceTabSeparatedListItems(W("ids.txt", "Smith|Smith[17]"), W("in.txt", "Smith|Jones"), False, P("out.txt"), P("log.txt"))
+        Assert.Equal({"Smith[17]|Jones"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub MergeFolderStackedByKeyAndSideBySide()
+        W("f/a.txt", "key|va", "k1|x", "k2|y")
+        W("f/b.txt", "key|vb", "k2|z")
+        modBasicFileOperations.MergeFolderAddingFilenameToCol1(P("f"), P("stack.txt"))
+        Assert.Contains("a.txt|k2|y", String.Join(vbLf, R(P("stack.txt"))))
+        Assert.Contains("b.txt|k2|z", String.Join(vbLf, R(P("stack.txt"))))
+        modBasicFileOperations.MergeAllFilesInFolderByCol(P("f"), "*.txt", 0, "", False, P("bycol.txt"))
+        Assert.Contains(R(P("bycol.txt")), Function(s) s.StartsWith("k2|") AndAlso s.Contains("y") AndAlso s.Contains("z"))
+        modBasicFileOperations.MergeAllFilesInFolderLineByLine(P("f"), P("side.txt"))
+        Assert.True(R(P("side.txt"))(1).Contains("k1|x") AndAlso R(P("side.txt"))(1).Contains("k2|z"))
+    End Sub
+
+    <Fact>
+    Public Sub MergeFilesIgnoringDuplicatesAndHtmlBodies()
+        Dim sFiles() As String = {W("a.txt", "h", "x", "y"), W("b.txt", "h", "y", "z")}
+        modBasicFileOperations.i_MergeTextFilesIgnoringDuplicates(sFiles, 0, 1, True, P("m.txt"), frm)
+        Assert.Equal({"h", "x", "y", "z"}, R(P("m.txt")))
+        Dim sHtml() As String = {W("a.htm", "<html><body>", "one", "</body></html>"), W("b.htm", "<html><body>", "two", "</body></html>")}
+        modBasicFileOperations.i_MergeHTMLFiles(sHtml, 0, 1, P("m.htm"), frm)
+        Assert.Equal({"<html><body>", "one", "two", "</body></html>"}, R(P("m.htm")))
+    End Sub
+
+    <Fact>
+    Public Sub MakeOneFileFromMultipleTextFilesOneRowEach()
+        W("t/first.txt", "hello", "world")
+        modBasicFileOperations.MakeOneFileFromMultipleTextFiles(P("t"), P("out.txt"))
+        Assert.Contains(R(P("out.txt")), Function(s) s.EndsWith("first|hello world"))
+    End Sub
+
+    <Fact>
+    Public Sub UniqueValuesOfAColumn()
+        Dim sIn As String = W("in.txt", "a|1", "b|2", "a|3")
+        modBasicFileOperations.s_ExtractColOfTextWithoutDuplicates(sIn, 0, P("u.txt"), frm)
+        Assert.Equal({"a", "b"}, R(P("u.txt")).Where(Function(s) s <> "").ToArray())
+        modBasicFileOperations.ExtractUniqueColNWithColMFromAllFiles({sIn}, 0, 1, P("u2.txt"), frm)
+        Assert.Equal(2, R(P("u2.txt")).Count(Function(s) s.StartsWith("a") Or s.StartsWith("b")))
+    End Sub
+
+    <Fact>
+    Public Sub RepairCharacters()
+        Dim sIn As String = W("in.txt", "caf" & ChrW(&HC3) & ChrW(&HA9) & " ""two" , "lines"" x")
+        modBasicFileOperations.FixFunnyCharactersInUtf8SavedAsAscii(sIn, P("fix.txt"))
+        Assert.StartsWith("caf" & ChrW(&HE9), R(P("fix.txt"))(0))
+        modBasicFileOperations.FilterNonAsciiOutOfFile(sIn, P("ascii.txt"), False)
+        Assert.StartsWith("caf ", R(P("ascii.txt"))(0))
+        modBasicFileOperations.ReplaceCrLfWithSpaceInsideDoubleQuotes(sIn, P("q.txt"))
+        Assert.Single(R(P("q.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub RefEcrStatusColumnAddedToScopusFiles()
+        Dim sKey As String = W("key.txt", "ref|ecr", "r1|Yes", "r2|No")
+        Dim sData As String = W("s/a.txt", "id|title", "r2|t2", "r1|t1")
+        modBasicFileOperations.RutraAddEcrStatusToScopusRutraFiles(sKey, 0, 1, P("s"), "*.txt", 0, True, frm)
+        Dim sOut() As String = R(sData)
+        Assert.Contains("r2|t2|No", sOut)
+        Assert.Contains("r1|t1|Yes", sOut)
+    End Sub
+
+    <Fact>
+    Public Sub ColumnTransformsMedianForZerosAndLogColumns()
+        W("c/a.txt", "h|v", "a|0", "b|4", "c|6")
+        Directory.CreateDirectory(P("m"))
+        modBasicFileOperations.CopyFilesFromFolder1To2ReplacingZerosWithMedianInCol(PW("c\"), 1, PW("m"), frm)
+        Assert.Contains("a|5", R(P("m/a.txt")))
+        modBasicFileOperations.ColumnLogTransformFolderAndSubfolders(P("c"), "*.txt", {1}, {"v"}, True, frm)
+        Assert.Contains("b|1.6094379124341", R(P("c/a.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ExtractColumnsFromFolderTree()
+        W("t/sub/a.txt", "A|B|C", "a|b|c")
+        modBasicFileOperations.i_ExtractColumnsFomFileAllFilesInFolderAndSubfolders(P("t"), "*.txt", "_x", {2, 0})
+        Assert.Equal({"C|A", "c|a"}, R(Directory.GetFiles(P("t/sub"), "*_x*")(0)))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteFilesByPatternAndShiftDates()
+        W("d/a.bak", "x")
+        Dim sKeep As String = W("d/b.txt", "y")
+        File.SetCreationTime(sKeep, New Date(2020, 1, 15))
+        modBasicFileOperations.DeleteFilesMatchingPattern(P("d"), "*.bak", frm)
+        Assert.False(File.Exists(P("d/a.bak")))
+        modBasicFileOperations.FileChangeDates(P("d"), 2)
+        Assert.True(File.GetLastWriteTime(sKeep) > Now.AddDays(50))
+    End Sub
+
+    <Fact>
+    Public Sub RenameFilesNumberedNumberFirstAndFindReplace()
+        W("r/a.txt", "x")
+        modBasicFileOperations.RenameFilesByNumberingThem({PW("r\a.txt")}, 7)
+        Assert.True(File.Exists(P("r/7 a.txt")))
+        W("r/b12c.txt", "x")
+        modBasicFileOperations.RenameFilesByMovingNumberToFilenameStart({PW("r\b12c.txt")})
+        Assert.True(File.Exists(P("r/12 bc.txt")))
+        W("r/s/old_name.txt", "x")
+        modBasicFileOperations.RenameAllFilesInFolderAndSubfolders(PW("r"), "old", "new", False, frm)
+        Assert.True(File.Exists(P("r/s/new_name.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub MoveOrCopyFilesToAnotherFolder()
+        W("from/a.txt", "x")
+        Directory.CreateDirectory(P("to"))
+        Dim iMoved As Integer = modBasicFileOperations.i_MoveFilesInFolderToNewFolder(PW("from\"), "*.txt", PW("to"), False, True, frm)
+        Assert.True(iMoved = 1, String.Join(";", dlg.Messages))
+        Assert.True(File.Exists(P("to/a.txt")) AndAlso File.Exists(P("from/a.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub FindFilesContainingTexts()
+        W("f/a.txt", "nothing")
+        W("f/b.txt", "has needle")
+        dlg.Replies.Enqueue("No")
+        Assert.Contains("b.txt", modBasicFileOperations.s_FindFileInFolderContainingText(P("f"), "*.txt", "needle"))
+        modBasicFileOperations.FindFileMatchingText(P("f"), "*.txt", "needle|pin", False)
+        Assert.Contains(dlg.Messages, Function(s) s.Contains("b.txt") AndAlso s.Contains("contains text"))
+    End Sub
+
+    <Fact>
+    Public Sub MergeCopyFolderSkipsKeyRepeats()
+        W("src/a.txt", "k|v", "1|new", "2|new")
+        W("dst/a.txt", "k|v", "1|old")
+        modBasicFileOperations.MergeCopyFilesFromFolder1IntoFolder1IgnoringColNDuplicates(PW("src\"), 0, PW("dst"), frm)
+        Assert.Equal({"k|v", "1|old", "2|new"}, R(P("dst/a.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub RandomRowsOfValuesLinesAndOnePerValue()
+        Dim sIn As String = W("in.txt", "a|1", "a|2", "b|3", "c|4")
+        modBasicFileOperations.RandomlySelectNofColMEntriesAndCopyLines(sIn, 0, 1, P("v.txt"))
+        Dim sOut() As String = R(P("v.txt"))
+        Assert.True(sOut.Length > 0 AndAlso sOut.All(Function(s) R(sIn).Contains(s)))
+        modBasicFileOperations.ExtractRandomLinesOfFile(sIn, 2, False, P("n.txt"))
+        Assert.Equal(2, R(P("n.txt")).Length)
+        modBasicFileOperations.s_CopyLinesWithColnValueRandomSelectLine(sIn, 0, P("one.txt"))
+        Assert.Equal({"a", "b", "c"}, R(P("one.txt")).Select(Function(s) s.Substring(0, 1)).OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub LineDiagnostics()
+        Dim sIn As String = P("in.txt")
+        File.WriteAllText(sIn, "ab" & vbCrLf & "cde|f".Replace("|", vbTab) & vbCrLf)
+        modBasicFileOperations.i_ListCRInFile(sIn, P("cr.txt"), frm)
+        Assert.Equal({"Pos|Len", "3|3", "10|7"}, R(P("cr.txt")).Take(3).ToArray())
+        modBasicFileOperations.CountTabsPerLine(sIn)
+        Assert.Contains(dlg.Messages, Function(s) s.Contains("0 1") AndAlso s.Contains("1 1"))
+        Dim iTotal As Integer
+        Using swOut As New StreamWriter(P("lines.log"))
+            modBasicFileOperations.CountLinesInTextFilesInFolder(sDir, "*.txt", False, P("lines.log"), iTotal, swOut, frm)
+        End Using
+        Assert.Contains(R(P("lines.log")), Function(s) s.StartsWith("2|"))
+    End Sub
+
+    <Fact>
+    Public Sub CopyColumnOfFile1IntoFile2()
+        Dim sOut As String = W("b.txt", "x|y", "p|q")
+        modBasicFileOperations.CopyFile1ColumnToFile2(W("a.txt", "1|A", "2|B"), 2, False, sOut, 1, False)
+        Assert.Equal({"A|y", "B|q"}, R(sOut))
+    End Sub
+
+    <Fact>
+    Public Sub ListFilesOfAFolder()
+        W("l/a.txt", "x")
+        W("l/s/b.txt", "y")
+        Dim iFiles, iFolders As Integer
+        modBasicFileOperations.ListFilesInFolder(P("l"), "*.txt", P("list.txt"), True, iFiles, iFolders)
+        Assert.Equal(2, iFiles)
+        modBasicFileOperations.ListFilesInFolderAndSubfolder1(P("l"), P("list1.txt"))
+        Assert.Single(R(P("list1.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub AddColumnCountingAText()
+        modBasicFileOperations.AddColumnCountingCharsInColN(W("in.txt", "h|t", "x|a-b-c"), 1, "-", False, False, P("out.txt"))
+        Assert.Equal("x|a-b-c|3", R(P("out.txt"))(1))
+    End Sub
+
+    <Fact>
+    Public Sub CrossTabAndConsecutiveRepeats()
+        Dim sIn As String = W("in.txt", "g1|x", "g1|x", "g2|y", "g2|x")
+        modBasicFileOperations.CountFrequencyOfTextsInColumnNbyColM(sIn, 1, 2, "", P("ct.txt"))
+        Assert.NotEmpty(R(P("ct.txt")))
+        modBasicFileOperations.CountFrequencyOfTextsInColumnNWhere2ConsecutiveTextsTheSame(sIn, 2, P("rep.txt"))
+        Assert.Contains(R(P("rep.txt")), Function(s) s.Contains("x"))
+    End Sub
+
+    <Fact>
+    Public Sub RemoveStopwordsFromAColumn()
+        modBasicFileOperations.RemoveStopwordsFromCol(W("in.txt", "1|The cat and the hat"), 2, True, W("stop.txt", "the", "and"), P("out.txt"))
+        Assert.Equal({"1| cat hat"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub FindReplaceInAllFilesOfAFolder()
+        W("fr/a.txt", "red apple")
+        modBasicFileOperations.FindReplaceAllTextInAllFiles(P("fr"), "red", "green", "_new")
+        Assert.Equal({"green apple"}, R(P("fr/a_new.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SortAndMergeQueriesOfALongFile()
+        Dim sIn As String = W("in.txt", "u1|t|zeta", "u2|t|alpha|s")
+        modBasicFileOperations.SortLongFile(sIn, P("sorted.txt"))
+        Assert.Equal({"u2|t|alpha|s", "u1|t|zeta"}, R(P("sorted.txt")))
+        modBasicFileOperations.MergeQueriesInLongFile(sIn, "all", P("merged.txt"))
+        Assert.Equal({"u1|t|all", "u2|t|all|s"}, R(P("merged.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub JoinOneFileWithSeveralOnAKey()
+        Dim sOther As String = W("b.txt", "k2|bee", "k1|ay")
+        modBasicFileOperations.i_Match2FilesByColsAllFiles(W("a.txt", "k1|one", "k2|two"), {sOther}, 0, 0, False, False, frm)
+        Dim sOut() As String = R(Directory.GetFiles(sDir, "b*merged*")(0))
+        Assert.Contains(sOut, Function(s) s.Contains("k1") AndAlso s.Contains("one") AndAlso s.Contains("ay"))
+    End Sub
+
+    <Fact>
+    Public Sub File1RowsWhoseColumnHoldsFile2ValuesAndCounts()
+        Dim sIn1 As String = W("a.txt", "h|x", "1|apple", "2|pear")
+        Dim sIn2 As String = W("b.txt", "h|x", "9|apple")
+        modBasicFileOperations.i_MatchFile1WithFile2Col(sIn1, sIn2, 1, 1, True, 1, P("m.txt"))
+        Assert.Contains("1|apple|9|apple", R(P("m.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CocitationCountsFromUsersAndResources()
+        modBasicFileOperations.MakeCocitationCountFromUsersAndResources(W("in.txt", "u|r", "u1|A", "u1|B", "u2|A", "u2|B", "u2|C"), 1, 2, vbTab, P("out.txt"), frm)
+        Assert.Contains(R(P("out.txt")), Function(s) s.StartsWith("A|B|2"))
+    End Sub
+
+    <Fact>
+    Public Sub FirstLinesAndLastLineAppended()
+        Dim sIn As String = W("in.txt", "l1", "l2", "l3")
+        modBasicFileOperations.ExtractFirstLinesOfFile(sIn, 2, 1, P("out.txt"))
+        modBasicFileOperations.ExtractLastLineOfFile(sIn, P("out.txt"))
+        Assert.Equal("l2", R(P("out.txt")).First())
+        Assert.Equal("l3", R(P("out.txt")).Last())
+    End Sub
+
+    <Fact>
+    Public Sub MaxRowPerNameAndIDDomainMatch()
+        modBasicFileOperations.ExtractRowsWithMaxCol2ForEachSameCol1(W("in.txt", "n|v", "a|3", "a|9", "b|1"), 1, 2, P("max.txt"))
+        Assert.Contains("a|9", R(P("max.txt")))
+        modBasicFileOperations.DetroitIDMatch(W("ids.txt", "id|name|domain", "7|Acme|acme.example"), W("dom.txt", "acme.example Acme Inc"), P("match.txt"))
+        Assert.Contains(R(P("match.txt")), Function(s) s.Contains("7"))
+    End Sub
+
+    <Fact>
+    Public Sub DoiColumnCleanedAndFirstOccurrencesSplit()
+        Dim sIn As String = W("in.txt", "id|doi", "1|https://doi.org/10.1/ABC", "2|10.1/abc")
+        modBasicFileOperations.s_DOIColumnClean(sIn, 1, True, P("doi.txt"))
+        Assert.Equal("1|10.1/ABC", R(P("doi.txt"))(1))
+        modBasicFileOperations.s_SplitLinesWithColnValueNew(W("k.txt", "h", "a", "b", "a"), 0, True, P("first.txt"), P("later.txt"))
+        Assert.Equal({"a"}, R(P("later.txt")).Where(Function(s) s <> "h").ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub WordAndNgramFrequenciesAndLongestNgrams()
+        Dim sIn As String = W("in.txt", "t", "big red dog", "big red cat", "big red dog")
+        modBasicFileOperations.CountFreqOfWordsInColN(sIn, 0, True, True, P("w.txt"), frm)
+        Assert.Contains(R(P("w.txt")), Function(s) s.StartsWith("big|3") OrElse s.StartsWith("3|big"))
+        modBasicFileOperations.CountFreqOfNgramsInColN(sIn, 0, 2, True, True, P("n.txt"), frm)
+        Assert.Contains(R(P("n.txt")), Function(s) s.Contains("big red") AndAlso s.Contains("3"))
+        modBasicFileOperations.FindLongestNGramsInColN(sIn, 0, 2, 2, True, True, P("l.txt"), frm)
+        Assert.Contains(R(P("l2grams.txt")), Function(s) s.StartsWith("big red|"))
+        Assert.Equal("Ngram|Freq|N", R(P("lLongestNgrams.txt"))(0))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusRecordsMatchingNgrams()
+        modBasicFileOperations.CopyScopusApiRecordsMatchingNgrams({W("s.txt", "id|title", "1|Deep learning now", "2|Other")}, {"deep learning"}, 1, True, True, P("out.txt"), frm)
+        Assert.Equal({"id|title|Ngram", "1|Deep learning now|deep learning"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub DoisOrderedToSpreadPublishers()
+        modBasicFileOperations.i_OrderDoisToWidelySpacePublishers(W("in.txt", "10.1/a", "10.1/b", "10.2/c", "10.2/d"), P("out.txt"))
+        Dim sOut() As String = R(P("out.txt")).Where(Function(s) s.StartsWith("10.")).ToArray()
+        Assert.Equal(4, sOut.Length)
+        Assert.NotEqual(sOut(0).Substring(0, 4), sOut(1).Substring(0, 4))
+    End Sub
+
+End Class
