@@ -5,9 +5,9 @@
 ''' </summary>
 Partial Public Class Search
 
-    ''' <summary>Type of search in a long results file: 0 any words, 1 phrase, 2 all words.</summary>
+    ''' <summary>How the queries of a long results file are read (s_ExtractCoreQueryFromString).</summary>
     Private Function i_FrSearchType() As Integer
-        Return CInt(Val(InputBox("Type of searches in the file: 0 = any words, 1 = phrase, 2 = all words", , "0")))
+        Return CInt(Val(InputBox("Queries of the file: 1 = as they are, 2 = the whole file as one search, 3 = up to the end of the last restriction (site: etc.), 4 = first term only, 5 = without the [date] part", , "1")))
     End Function
 
     Private Sub mnuFrSummarise_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrSummarise.Click

@@ -411,4 +411,139 @@ Public Class FilesAndResultsTests
         Assert.NotEqual(sOut(0).Substring(0, 4), sOut(1).Substring(0, 4))
     End Sub
 
+    ' ---- ResultsFilesProcessing ----
+
+    ''' <summary>A long results file as GenericSearch writes it: URL, title, query, snippet.</summary>
+    Private Function LR(ByVal sName As String) As String
+        Return W(sName, "http://www.a.example/p1|Page one|cats|Snippet one", "http://www.b.example/p2|Page two|cats|Snippet two",
+                 "http://www.a.example/p1|Page one|dogs|Snippet one", "http://c.example/p3|Page three|dogs|Snippet three")
+    End Function
+
+    <Fact>
+    Public Sub SummariseLongResultsSearchesCountsAndUrls()
+        ResultsFilesProcessing.SummariseLongResultsSearches(LR("lr.txt"), 1, P("counts.txt"), P("urls.txt"), True, False)
+        Assert.Equal({"2|cats", "2|dogs"}, R(P("counts.txt")))
+        Assert.Equal(4, R(P("urls.txt")).Count(Function(s) s.StartsWith("http://")))
+    End Sub
+
+    <Fact>
+    Public Sub MergeTwoLongResultsFilesKeepsQueriesTogether()
+        ResultsFilesProcessing.MergeTwoLongResultsFiles(LR("a.txt"), W("b.txt", "http://d.example/|D|cats|s"), 1, P("m.txt"))
+        Dim sOut() As String = R(P("m.txt"))
+        Assert.Equal(5, sOut.Length)
+        Assert.Equal("cats", sOut(2).Split("|"c)(2))
+    End Sub
+
+    <Fact>
+    Public Sub MergeMultipleQueriesIntoOne()
+        ResultsFilesProcessing.MergeMultipleQueriesInLongFile(LR("lr.txt"), {"", "cats", "dogs"}, 2, P("m.txt"))
+        Assert.Contains(R(P("m.txt")), Function(s) s.Contains("Merged queries matching: cats"))
+    End Sub
+
+    <Fact>
+    Public Sub HtmlReportOfDomainsAndUrls()
+        LR("rep/lr.txt")
+        ResultsFilesProcessing.PrintADMSummaryOfURLList(PW("rep/lr.txt"), 1, True, True, True, False, 6, frm)
+        Assert.True(File.Exists(P("rep/index.html")), String.Join(",", Directory.GetFiles(P("rep"))))
+        Assert.Contains("overview", File.ReadAllText(P("rep/index.html")))
+    End Sub
+
+    <Fact>
+    Public Sub RandomUrlPerDomainWebPage()
+        ResultsFilesProcessing.SelectRandomURLsFromFileByDomain(LR("lr.txt"), 2, 1, P("r.htm"), True, True)
+        Dim sPage As String = File.ReadAllText(P("r.htm"))
+        Assert.Equal(2, Text.RegularExpressions.Regex.Matches(sPage, "<td><a href=").Count)
+    End Sub
+
+    <Fact>
+    Public Sub QueriesForEachDomain()
+        Dim sIn As String = W("d.txt", "a.example", "b.example")
+        ResultsFilesProcessing.MakeSearchesForEachDomainName(sIn, "jobs", P("s.txt"))
+        Assert.Equal({"jobs site:a.example", "jobs site:b.example"}, R(P("s.txt")))
+        ResultsFilesProcessing.MakeDomainOutlinkSearches(sIn, P("o.txt"))
+        Assert.Equal("linkfromdomain:a.example -site:a.example", R(P("o.txt"))(0))
+    End Sub
+
+    <Fact>
+    Public Sub CompareTwoSortedUrlLists()
+        Dim i1, i2, iBoth As Integer
+        ResultsFilesProcessing.CompareOverlapsInTwoFiles(W("1.txt", "http://a/", "http://b/"), W("2.txt", "http://b/", "http://c/"), P("u1.txt"), P("u2.txt"), P("both.txt"), P("all.txt"), i1, i2, iBoth)
+        Assert.Equal({1, 1, 1}, {i1, i2, iBoth})
+        Assert.Equal({"http://b/"}, R(P("both.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub PajekMatrixFromLinkSearches()
+        Dim sInitial As String = W("init.txt", "linkdomain:a.example", "linkdomain:b.example")
+        Dim sIn As String = W("links.txt", "http://www.a.example/x|T|linkdomain:b.example -site:b.example|s", "http://b.example/y|T|linkdomain:a.example|s")
+        ResultsFilesProcessing.MakePajekMatrixFromLongResultsFile(sIn, sInitial, P("m.net"))
+        Dim sNet As String = File.ReadAllText(P("m.net"))
+        Assert.True(sNet.StartsWith("*Vertices 2") AndAlso sNet.Contains("*Arcs"), sNet)
+        Assert.Equal(2, R(P("links.used.txt")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub SplitLongResultsByUrlClassAndPattern()
+        Dim sIn As String = W("lr.txt", "http://www.un.org/x|T|q|s", "http://www.ox.ac.uk/y|T|q|s", "http://shop.example/z|T|q|s")
+        ResultsFilesProcessing.SplitLongResultsFileIntoUNAndOtherURLs(sIn, P("un.txt"), P("notun.txt"))
+        Assert.Equal({"http://www.un.org/x|T|q|s"}, R(P("un.txt")))
+        ResultsFilesProcessing.SplitLongResultsFileIntoAcademicAndOtherURLs(sIn, P("ac.txt"), P("notac.txt"))
+        Assert.Equal({"http://www.ox.ac.uk/y|T|q|s"}, R(P("ac.txt")))
+        ResultsFilesProcessing.FilterLongResultsFileByStringMatchOfURLs(sIn, P("m.txt"), P("n.txt"), {"shop."})
+        Assert.Equal({"http://shop.example/z|T|q|s"}, R(P("m.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SplitLinkStructureFileByTargetPattern()
+        ResultsFilesProcessing.SplitLinkStructureFileByURLTargetPattern(W("lsf.txt", "|http://b.example/pdf", "http://a.example/|1", "|http://c.example/", "http://d.example/|1"), "B.example", P("m.txt"), P("n.txt"))
+        Assert.Equal({"|http://b.example/pdf", "http://a.example/|1"}, R(P("m.txt")))
+        Assert.Equal({"|http://c.example/", "http://d.example/|1"}, R(P("n.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub WebListFromTabSeparatedFile()
+        ResultsFilesProcessing.CreateWebListFromCSV(W("in.txt", "http://a.example/|Site A"), P("out.htm"))
+        Assert.Contains("href=""http://a.example/""", File.ReadAllText(P("out.htm")))
+    End Sub
+
+    <Fact>
+    Public Sub UniqueUrlsAndDomainsOfALongResultsFile()
+        Dim sIn As String = LR("lr.txt")
+        Assert.Equal(3, ResultsFilesProcessing.i_ListUniqueURLsinLongResultsFile(sIn, P("u.txt"), frm))
+        ResultsFilesProcessing.i_ConsolidateURLsInLongResultsFile(sIn, P("c.txt"))
+        Assert.Contains(R(P("c.txt")), Function(s) s.StartsWith("http://www.a.example/p1"))
+        ResultsFilesProcessing.i_ExtractUniqueDomainNamesFromLongResultsFile(sIn, P("d.txt"), False, True)
+        Assert.Contains("2|www.a.example", R(P("d.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub DuplicateResultsRemoved()
+        Dim sIn As String = W("lr.txt", "http://a.example/1|Same|q1|Same text", "http://a.example/2|Same|q1|Same text", "http://a.example/1|Other|q1 more|x")
+        ResultsFilesProcessing.FilterOutDuplicateURLsInLongResults(W("d.txt", "http://a.example/1|T|q|s", "http://a.example/1|T|q|s", "http://a.example/2|T|q|s"), P("u.txt"))
+        Assert.Equal({"http://a.example/1|T|q|s", "http://a.example/2|T|q|s"}, R(P("u.txt")))
+        ResultsFilesProcessing.FilterOutDuplicateTitlesAndDescriptionsInLongResults(sIn, P("t.txt"), P("tr.txt"))
+        Assert.Single(R(P("tr.txt")))
+        ResultsFilesProcessing.AssignDuplicateLongResultsToLongestMatchingQuery(sIn, P("q.txt"), P("qr.txt"))
+        Assert.Equal({"http://a.example/2|Same|q1|Same text|q1", "http://a.example/1|Other|q1 more|x|q1 more"}, R(P("q.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CopyOfFile2IgnoringFile1Lines()
+        ResultsFilesProcessing.MakeCopyOfFile2IgnoringFile1(W("1.txt", "a", "b"), W("2.txt", "b", "c"), P("out.txt"))
+        Assert.Equal({"c"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub BatchFileForAllFilesOfAFolder()
+        W("b/x.txt", "1")
+        ResultsFilesProcessing.MakeBatchFileToProcessAllFilesInFolder(P("b"), "*.txt", "sort", "C:\out", ".s.txt", P("run.bat"))
+        Assert.Contains(R(P("run.bat")), Function(s) s.StartsWith("sort") AndAlso s.Contains("x.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TableOfSearchesForEachUrl()
+        ResultsFilesProcessing.MakeTableOfSearchesForEachURL({Nothing, LR("lr.txt")}, 1, P("t.txt"))
+        Assert.Contains(R(P("t.txt")), Function(s) s.StartsWith("http://www.a.example/p1|") AndAlso s.Contains("1|1"))
+    End Sub
+
 End Class
