@@ -196,9 +196,9 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuFrEngineOverlap_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrEngineOverlap.Click
-        Dim sFolder As String = s_FrFolder("Folder of two or more '* long results.txt' files") : If sFolder = "" Then Exit Sub
-        ResultsFilesProcessing.LongResultsCompareOverlapsAndOrder(sFolder, sFolder & "\Overlaps.txt", sFolder & "\Top10Urls.txt", sFolder & "\AllUrls.txt")
-        FrFinished("Overlaps saved in " & sFolder & " (Overlaps.txt, Top10Urls.txt, AllUrls.txt)")
+        Dim sFolder As String = s_FrFolder("Folder of two or more '<name>. Bing long results.txt' files") : If sFolder = "" Then Exit Sub
+        ResultsFilesProcessing.LongResultsCompareOverlapsAndOrder(sFolder, sFolder & "\Overlaps.txt", sFolder & "\OverlapsTop10.txt", sFolder & "\OverlapsAll.txt")
+        FrFinished("Overlaps saved in " & sFolder & " (OverlapsAll.txt, OverlapsTop10.txt, OverlapsAllUrls.txt, OverlapsTop10Urls.txt)")
     End Sub
 
     Private Sub mnuFrSyllabusFilter_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrSyllabusFilter.Click
@@ -231,11 +231,11 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuFrLinesMatching_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrLinesMatching.Click
-        Dim sIn As String = s_FrOpen("File to search (matches go to <file>.matching.txt)") : If sIn = "" Then Exit Sub
+        Dim sIn As String = s_FrOpen("File to search (matching lines go to <file without extension>.matching.txt)") : If sIn = "" Then Exit Sub
         Dim sTexts() As String = ("|" & InputBox("Texts, separated by |")).Split("|"c)
         If UBound(sTexts) < 1 Then Exit Sub
         ResultsFilesProcessing.MakeNewFileFromAllLinesMatchingSearch(sTexts, UBound(sTexts), b_FrYes("Only at line starts?"), b_FrYes("Add the matching text to each line?"), sIn)
-        FrFinished("Matching lines saved in " & sIn & ".matching.txt")
+        FrFinished("Matching lines saved in " & System.IO.Path.ChangeExtension(sIn, Nothing) & ".matching.txt")
     End Sub
 
     Private Sub mnuFrWebIndicators_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrWebIndicators.Click

@@ -18,6 +18,10 @@ Public Class FilesAndResultsTests
     Public Sub Dispose() Implements IDisposable.Dispose
         dlg.Dispose()
         frm.Dispose()
+        Try
+            Directory.Delete(sDir, True)
+        Catch ex As IOException
+        End Try
     End Sub
 
     ''' <summary>Writes a file of lines (tabs as "|" when bTabs) in the test folder.</summary>
@@ -544,6 +548,67 @@ Public Class FilesAndResultsTests
     Public Sub TableOfSearchesForEachUrl()
         ResultsFilesProcessing.MakeTableOfSearchesForEachURL({Nothing, LR("lr.txt")}, 1, P("t.txt"))
         Assert.Contains(R(P("t.txt")), Function(s) s.StartsWith("http://www.a.example/p1|") AndAlso s.Contains("1|1"))
+    End Sub
+
+    <Fact>
+    Public Sub OverviewTableBySite()
+        ResultsFilesProcessing.SummariseOverviewTableBySite(W("overview.html", "<tr><td>-</td><td>cats site:a.example</td><td>3</td><td>5</td><td>x</td></tr>"), P("out.txt"))
+        Assert.Equal({"Site|cats", "a.example|3", "", "Site|cats", "a.example|5"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ShortResultsCountsAddedUpByDomain()
+        ResultsFilesProcessing.ConsolidateShortResultsWithMultipleSearches(W("sr.txt", "2|a.example|10", "3|a.example|20", "1|b.example|5"), P("out.txt"))
+        Assert.Contains(R(P("out.txt")), Function(s) s.Contains("a.example") AndAlso s.Contains("5") AndAlso s.Contains("30"))
+    End Sub
+
+    <Fact>
+    Public Sub LinkTargetsMatchingTextsAndExtensions()
+        Dim sIn As String = W("lsf.txt", "|http://b.example/a.pdf", "http://a.example/|1", "|http://c.example/x.htm", "http://d.example/|1")
+        ResultsFilesProcessing.CountLinkTargetsMatchingStrings(sIn, {"*b.example*"}, {"pdf"}, P("c.txt"))
+        Assert.NotEmpty(R(P("c.txt")))
+        ResultsFilesProcessing.SummariseLSFTargetFileExtensions(sIn, P("e.txt"))
+        Assert.Contains(R(P("e.txt")), Function(s) s.Contains("pdf") AndAlso s.Contains("1"))
+    End Sub
+
+    <Fact>
+    Public Sub SearchEngineOverlapsAndOrders()
+        W("e/one. Bing long results.txt", "http://a.example/|A|cats|s", "http://b.example/|B|cats|s")
+        W("e/two. Bing long results.txt", "http://b.example/|B|cats|s", "http://c.example/|C|cats|s")
+        ResultsFilesProcessing.LongResultsCompareOverlapsAndOrder(P("e"), P("main.txt"), P("top10.txt"), P("all.txt"))
+        Assert.Contains(R(P("mainAllUrls.txt")), Function(s) s.StartsWith("cats|http://b.example/"))
+        Assert.Contains(R(P("all.txt")), Function(s) s.StartsWith("cats|"))
+    End Sub
+
+    <Fact>
+    Public Sub SyllabusFilterKeepsAndRemoves()
+        Dim sIn As String = W("lr.txt", "http://u.example/c1|Course syllabus|q|The syllabus for", "http://shop.example/|Buy|q|cheap syllabus", "http://n.example/|News|q|nothing")
+        ResultsFilesProcessing.CheckSearchResultsForSyllabusMentions(sIn, "syllabus", "course", "buy", "u.example", "shop", P("k.txt"), P("r.txt"), frm)
+        Assert.Equal({"http://u.example/c1|Course syllabus|q|The syllabus for"}, R(P("k.txt")))
+        Assert.Equal(2, R(P("r.txt")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub ShortResultsFromLongResultsAndQueries()
+        ResultsFilesProcessing.MakeShortResultsFromLongResultsAndQueries(LR("lr.txt"), W("q.txt", "cats", "birds", "dogs"), P("sr.txt"))
+        Assert.Equal({"|cats|2", "|birds|0", "|dogs|2"}, R(P("sr.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CompareTwoResultsReports()
+        W("r1/lr.txt", "http://a.example/1|A|q|s", "http://b.example/2|B|q|s")
+        W("r2/lr.txt", "http://b.example/2|B|q|s")
+        ResultsFilesProcessing.PrintADMSummaryOfURLList(PW("r1/lr.txt"), 1, True, False, False, False, 6, frm)
+        ResultsFilesProcessing.PrintADMSummaryOfURLList(PW("r2/lr.txt"), 1, True, False, False, False, 6, frm)
+        ResultsFilesProcessing.CompareAndContrastTwoResultsPages(PW("r1/urls1.htm"), PW("r2/urls1.htm"), P("c.htm"))
+        Assert.Contains("There were 1 elements in both reports, 1 just in the first and 0", File.ReadAllText(P("c.htm")))
+    End Sub
+
+    <Fact>
+    Public Sub LinesMatchingAnyOfSeveralTexts()
+        Dim sIn As String = W("in.txt", "head", "red fox", "blue jay", "green frog")
+        ResultsFilesProcessing.MakeNewFileFromAllLinesMatchingSearch({"", "fox", "frog"}, 2, False, True, sIn)
+        Assert.Equal({"head|Matching text", "red fox|fox", "green frog|frog"}, R(P("in.matching.txt")))
     End Sub
 
 End Class
