@@ -306,7 +306,7 @@ Partial Public Class Search
 
     Private Sub mnuFrLinkTypes_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrLinkTypes.Click
         Dim sIn As String = s_FrOpen("Link structure file") : If sIn = "" Then Exit Sub
-        Dim sPattern As String = InputBox("Texts of the link types, separated by |") : If sPattern = "" Then Exit Sub
+        Dim sPattern As String = InputBox("Three texts separated by | (targets containing the first two are marked as files, .pdf)", , "twitter.com|status|") : If sPattern = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save as", sIn & ".types.txt") : If sOut = "" Then Exit Sub
         ResultsFilesProcessing.ModifyLSFToHelpIdentifyLinkTypes(sIn, sPattern, sOut)
         FrFinished("Saved " & sOut)

@@ -611,4 +611,76 @@ Public Class FilesAndResultsTests
         Assert.Equal({"head|Matching text", "red fox|fox", "green frog|frog"}, R(P("in.matching.txt")))
     End Sub
 
+    <Fact>
+    Public Sub WebSearchIndicatorsForAFileAFolderAndStructuredNames()
+        Dim sQueries As String = W("w/set-world.txt", "cats", "dogs")
+        W("w/set-world. Bing long results.txt", "http://www.a.example/p1|A|cats|s", "http://b.example/p2|B|cats|s", "http://c.example/|C|dogs|s")
+        W("w/set-g1.txt", "cats")
+        W("w/set-g1. Bing long results.txt", "http://www.a.example/p9|A|cats|s")
+        ResultsFilesProcessing.CalculategMNCSForWebSearchesInFile(sQueries, P("w/set-world. Bing long results.txt"), P("d1.txt"), P("r1.txt"))
+        Assert.Contains(R(P("d1.txt")), Function(s) s.Contains("set|world|cats|2|2|2|"))
+        ResultsFilesProcessing.CalculategMNCSForWebSearchesInFolder(P("w"), P("d2.txt"), P("r2.txt"))
+        Assert.Contains("Total number of world files (e.g., one per field and year): 2", R(P("r2.txt")))
+        ResultsFilesProcessing.CalculategMnlcsNpcForWebSearchesInStructuredFilenames(P("w"), P("d3.txt"), P("r3.txt"))
+        Assert.Contains(R(P("r3.txt")), Function(s) s.StartsWith("Group file: g1. In set: "))
+        Assert.Contains(R(P("d3.txt")), Function(s) s.Contains("set|g1|cats|1|"))
+    End Sub
+
+    <Fact>
+    Public Sub FieldNormalisedIndicatorOfAColumn()
+        ResultsFilesProcessing.CalculategMNCSForColumnInFile(W("c/f-world.txt", "id|cites", "a|0", "b|3", "c|8"), 2, P("d1.txt"), P("r1.txt"), frm)
+        Assert.Contains(R(P("d1.txt")), Function(s) s.Contains("f|world|8|"))
+    End Sub
+
+    <Fact>
+    Public Sub WikipediaMobileUrlsMadeStandard()
+        Dim sIn As String = W("wiki.txt", "http://en.m.wikipedia.org/wiki/A|T|q|s", "http://en.wikipedia.org/wiki/B|T|q|s")
+        ResultsFilesProcessing.WikipediaCitationFiltering({sIn}, True, False)
+        Assert.Equal({"http://en.wikipedia.org/wiki/A|T|q|s", "http://en.wikipedia.org/wiki/B|T|q|s"}, R(sIn))
+        Assert.True(File.Exists(P("wikioriginalwiki.log")))
+    End Sub
+
+    <Fact>
+    Public Sub PassageQueriesMatchedToShortestUrl()
+        ResultsFilesProcessing.MatchQueryFileWithLongResultsSaveShortestURL(W("q.txt", "a passage"), W("lr.txt", "http://a.example/long/path|T|a passage|s", "http://a.example/|T|a passage|s"), P("m.txt"))
+        Assert.Contains(R(P("m.txt")), Function(s) s.Contains("a passage") AndAlso s.Contains("http://a.example/") AndAlso Not s.Contains("long/path"))
+    End Sub
+
+    <Fact>
+    Public Sub TedCitationYearShares()
+        ResultsFilesProcessing.AnalyseTEDCitationsTimeSeries(W("ted.txt", "id|label|year|total|1980", "t1|Talk|1980|4|2"), P("out.txt"))
+        Dim sRow() As String = R(P("out.txt"))(1).Split("|"c)
+        Assert.Equal("0.500", sRow(4 + 40))
+    End Sub
+
+    <Fact>
+    Public Sub LinkTypesMarkedInALinkStructureFile()
+        ResultsFilesProcessing.ModifyLSFToHelpIdentifyLinkTypes(W("lsf.txt", "|http://twitter.com/a/status/1", "|http://twitter.com/b", "http://a.example/|1"), "twitter.com|status|x", P("out.txt"))
+        Assert.Equal({"|http://twitter.com/a/status/1.pdf", "|http://twitter.com/b", "http://a.example/|1"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub AllUrlsInAllColumns()
+        ResultsFilesProcessing.ExtractAllUrlsFromAllColsOfFile(W("in.txt", "see http://a.example/x now|and https://b.example/"), 1, P("out.txt"))
+        Dim sOut As String = String.Join(vbLf, R(P("out.txt")))
+        Assert.True(sOut.Contains("http://a.example/x") AndAlso sOut.Contains("https://b.example/"), sOut)
+    End Sub
+
+    <Fact>
+    Public Sub NumberedSentimentRecordsRejoined()
+        ResultsFilesProcessing.VelbenoProcessSentimentFormat(W("s.txt", "1 first part", "more text", "2 second"))
+        Assert.NotEmpty(R(P("sOut.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ShortResultsToPajekDialogWritesTheNetwork()
+        Dim sIn As String = W("links short results.txt", "3|linkdomain:b.example site:a.example|2", "1|linkdomain:a.example site:b.example|1")
+        dlg.Replies.Enqueue("No")
+        Using frmToPajek As New frmShortResultsToPajek
+            frmToPajek.ConvertLinkORColinkShortResultsFileIntoPajekMatrix(sIn, False, True, False, , True, False)
+        End Using
+        Dim sNet As String = File.ReadAllText(Directory.GetFiles(sDir, "*.net")(0))
+        Assert.True(sNet.StartsWith("*Vertices 2") AndAlso sNet.Contains("a.example") AndAlso sNet.Contains("b.example"), sNet)
+    End Sub
+
 End Class
