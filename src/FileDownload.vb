@@ -1085,7 +1085,7 @@ Partial Module FileDownload
             sSearchURL = sURL & "&page=" & iPage
             Download(sSearchURL)
             ' Half-second pause after each page request.
-            ResponsiveSleep2(500)
+            ResponsiveSleep(500)
             If sgHTML = "" Then Exit Sub
             iNextResultCount = i_GovUkExtractRecords(sgHTML, sLabel, swOut)
             frmSearch.Text = "Page " & iPage & "- records extracted so far: " & iAllResultCount & "from: " & sLabel
@@ -1214,7 +1214,7 @@ Partial Module FileDownload
                         Case MsgBoxResult.Cancel : Return ""
                     End Select
                 Else
-                    ResponsiveSleep2(10000)
+                    ResponsiveSleep(10000)
                     iAttempts += 1
                 End If
             End Try
@@ -1244,7 +1244,7 @@ Partial Module FileDownload
                         Case MsgBoxResult.Cancel : Return ""
                     End Select
                 Else
-                    ResponsiveSleep2(10000)
+                    ResponsiveSleep(10000)
                     iAttempts += 1
                 End If
             End Try
@@ -1557,16 +1557,16 @@ Partial Module FileDownload
             sSaveFileName = sSaveFolder & sFilename & ".pdf"
             DownloadOneFile(sURLPdf, sSaveFileName)
             iPause = 15000
-            ResponsiveSleep2(iPause)
+            ResponsiveSleep(iPause)
             sSaveFileName = sSaveFolder & sFilename & ".tar.gz"
             DownloadOneFile(sURLTex, sSaveFileName)
             iPause = 15000
-            ResponsiveSleep2(iPause)
+            ResponsiveSleep(iPause)
         Else
             sSaveFileName = sSaveFolder & sFilename & ".pdf"
             DownloadOneFile(sURL, sSaveFileName)
             iPause = 10000
-            ResponsiveSleep2(iPause)
+            ResponsiveSleep(iPause)
         End If
 
     End Sub

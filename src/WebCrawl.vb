@@ -50,7 +50,7 @@ Private Sub CrawlSiteAndExtractHyperlinks()
     ' entries remain. A start page with no matching links ends the crawl after one page.
     Do While igLastURLCrawled < igWebCrawlListCount
         'If not the first page crawled, then wait 1 second before going to next page
-        If igLastURLCrawled > 0 Then twitterMonitor.ResponsiveSleep2(1000)
+        If igLastURLCrawled > 0 Then ResponsiveSleep(1000)
 
         CrawlPageAndExtractHyperlinks()
     Loop
@@ -79,7 +79,7 @@ Private Sub AddHyperlinksToStack(ByRef sHTML As String)
     Dim p As Integer = sHTML.IndexOf(" href=""")
     Dim sFoundLink As String
 	while p > 0
-        sFoundLink = s_TextInMiddle(" href=""", """", p - 1)
+        sFoundLink = s_TextInMiddle(sHTML, " href=""", """", p - 1)
         ' An empty sgWebCrawlPath matches every link, since IndexOf of an empty string returns 0.
         If sFoundLink <> "" AndAlso sFoundLink.IndexOf(sgWebCrawlPath) >= 0 Then
             'Add link to sgWebCrawlList (if not already added)
