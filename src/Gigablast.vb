@@ -106,7 +106,7 @@ Module Gigablast
       If igGigablastQueriesSubmittedThis24Hours = 1024 Then
         Dim iWait As Integer
         iWait = CInt(Math.Max(0, 24 * 60 * 60 * 1000 - Now().Subtract(dgGigablastStartOf24Hours).TotalMilliseconds + 1000))
-        If iWait > 0 Then ResponsiveSleep2(iWait)
+        If iWait > 0 Then ResponsiveSleep(iWait)
         igGigablastQueriesSubmittedThis24Hours = 0
         dgGigablastStartOf24Hours = Now()
       Else
