@@ -112,6 +112,140 @@ Partial Module Stats
         Next i
         Return f_PearsonCorrelation(fX, 1, n, fY, 1, n)
     End Function
+    ''' <summary>
+    ''' Spearman correlation of fX(1..iCount) and fY(1..iCount): the Pearson correlation of their
+    ''' ranks, tied values taking the average of their ranks. Pairs where either value is
+    ''' fMissing are left out (a NaN marker matches NaN values).
+    ''' </summary>
+    Public Function f_SpearmanCorrelation(ByRef fX() As Double, ByRef fY() As Double, iCount As Integer, Optional ByVal fMissing As Double = Double.NaN) As Double
+        Return f_CorrelationOfPairs(fX, fY, 1, iCount, fMissing, True)
+    End Function
+    Public Function f_SpearmanCorrelation(ByRef iX() As Integer, ByRef iY() As Integer, iCount As Integer) As Double
+        Return f_SpearmanCorrelation(f_ToDoubles(iX), f_ToDoubles(iY), iCount)
+    End Function
+    ''' <summary>
+    ''' Spearman correlation of column iCol1 of fArr1 with column iCol2 of fArr2, where the first
+    ''' index is the column: fArr1(iCol1, 1..iCount).
+    ''' </summary>
+    Public Function f_SpearmanCorrelation(ByRef fArr1(,) As Double, iCol1 As Integer, ByRef fArr2(,) As Double, iCol2 As Integer, iCount As Integer, fMissing As Double) As Double
+        Return f_SpearmanCorrelation(f_Column(fArr1, iCol1, 1, iCount, False), f_Column(fArr2, iCol2, 1, iCount, False), iCount, fMissing)
+    End Function
+    ''' <summary>
+    ''' As f_SpearmanCorrelation for tables whose second index is the column: fArr1(1..iCount, iCol1).
+    ''' </summary>
+    Public Function f_SpearmanCorrelationDoubleExtractCol(ByRef fArr1(,) As Double, iCol1 As Integer, ByRef fArr2(,) As Double, iCol2 As Integer, iCount As Integer, fMissing As Double) As Double
+        Return f_SpearmanCorrelation(f_Column(fArr1, iCol1, 1, iCount, True), f_Column(fArr2, iCol2, 1, iCount, True), iCount, fMissing)
+    End Function
+    ''' <summary>
+    ''' Spearman (bSpearman) or Pearson correlation of columns iCol1 and iCol2 of fData(row, col)
+    ''' over rows iFirstRow to iLastRow, leaving out rows where either value is fMissing.
+    ''' </summary>
+    Public Function f_Correlation(ByRef fData(,) As Double, iCol1 As Integer, iCol2 As Integer, iFirstRow As Integer, iLastRow As Integer, fMissing As Double, bSpearman As Boolean) As Double
+        Return f_CorrelationOfPairs(f_Column(fData, iCol1, iFirstRow, iLastRow, True), f_Column(fData, iCol2, iFirstRow, iLastRow, True), iFirstRow, iLastRow, fMissing, bSpearman)
+    End Function
+    ''' <summary>
+    ''' Spearman correlation of column iCol with column iOtherCol of fScore(row, col).
+    ''' </summary>
+    Public Function f_SpearmanCorrelationMatrix(ByRef fScore(,) As Double, iFirstRow As Integer, iLastRow As Integer, iCol As Integer, iOtherCol As Integer, fMissing As Double) As Double
+        Return f_Correlation(fScore, iCol, iOtherCol, iFirstRow, iLastRow, fMissing, True)
+    End Function
+    ''' <summary>
+    ''' Spearman correlation of each row's average over the columns in iCols with column iOtherCol
+    ''' of fScore(row, col). Missing values are left out of a row's average; a row with all of
+    ''' them missing is left out of the correlation.
+    ''' </summary>
+    Public Function f_SpearmanCorrelationMatrixAverage(ByRef fScore(,) As Double, iFirstRow As Integer, iLastRow As Integer, ByRef iCols() As Integer, iOtherCol As Integer, fMissing As Double) As Double
+        Dim fAverage(iLastRow) As Double
+        For i As Integer = iFirstRow To iLastRow
+            Dim fSum As Double = 0
+            Dim iValues As Integer = 0
+            For Each iCol As Integer In iCols
+                If Not b_IsMissing(fScore(i, iCol), fMissing) Then
+                    fSum += fScore(i, iCol)
+                    iValues += 1
+                End If
+            Next iCol
+            fAverage(i) = If(iValues > 0, fSum / iValues, fMissing)
+        Next i
+        Return f_CorrelationOfPairs(fAverage, f_Column(fScore, iOtherCol, iFirstRow, iLastRow, True), iFirstRow, iLastRow, fMissing, True)
+    End Function
+    ''' <summary>
+    ''' Correlation r with its 95% confidence limits from Fisher's z = atanh(r), whose standard
+    ''' error is 1/√(n - 3).
+    ''' </summary>
+    Public Sub PearsonCorrelationCI(ByRef fX() As Double, ByRef fY() As Double, iCount As Integer, ByRef fCorrelation As Double, ByRef fLower95 As Double, ByRef fUpper95 As Double)
+        fCorrelation = f_PearsonCorrelation(fX, 1, iCount, fY, 1, iCount)
+        FisherZConfidenceInterval(fCorrelation, iCount, 1.0, fLower95, fUpper95)
+    End Sub
+    ''' <summary>
+    ''' Spearman's rho with 95% limits from Fisher's z, with the variance 1.06/(n - 3) of Fieller,
+    ''' Hartley and Pearson for rank correlations.
+    ''' </summary>
+    Public Sub SpearmanCorrelationCI(ByRef fX() As Double, ByRef fY() As Double, iCount As Integer, ByRef fCorrelation As Double, ByRef fLower95 As Double, ByRef fUpper95 As Double)
+        fCorrelation = f_SpearmanCorrelation(fX, fY, iCount)
+        FisherZConfidenceInterval(fCorrelation, iCount, 1.06, fLower95, fUpper95)
+    End Sub
+    Private Sub FisherZConfidenceInterval(ByVal fR As Double, ByVal iCount As Integer, ByVal fVarianceFactor As Double, ByRef fLower95 As Double, ByRef fUpper95 As Double)
+        Dim fZ As Double = 0.5 * Math.Log((1 + fR) / (1 - fR))
+        ' 1.959964 is the two-tailed 5% normal value (f_NormalTabulatedCritcalValue(0.05)). Three
+        ' pairs or fewer leave no degrees of freedom, so the limits are -1 and 1.
+        Dim fHalfWidth As Double = Double.PositiveInfinity
+        If iCount > 3 Then fHalfWidth = 1.959964 * Math.Sqrt(fVarianceFactor / (iCount - 3))
+        fLower95 = Math.Tanh(fZ - fHalfWidth)
+        fUpper95 = Math.Tanh(fZ + fHalfWidth)
+    End Sub
+    Private Function f_CorrelationOfPairs(ByRef fX() As Double, ByRef fY() As Double, iFirst As Integer, iLast As Integer, fMissing As Double, bSpearman As Boolean) As Double
+        Dim fXKept(iLast - iFirst + 1), fYKept(iLast - iFirst + 1) As Double
+        Dim n As Integer
+        For i As Integer = iFirst To iLast
+            If Not b_IsMissing(fX(i), fMissing) AndAlso Not b_IsMissing(fY(i), fMissing) Then
+                n += 1
+                fXKept(n) = fX(i)
+                fYKept(n) = fY(i)
+            End If
+        Next i
+        If bSpearman AndAlso n > 0 Then
+            Dim fXRanks(), fYRanks() As Double
+            RankWithTies(fXKept, n, fXRanks)
+            RankWithTies(fYKept, n, fYRanks)
+            Return f_PearsonCorrelation(fXRanks, 1, n, fYRanks, 1, n)
+        End If
+        Return f_PearsonCorrelation(fXKept, 1, n, fYKept, 1, n)
+    End Function
+    ''' <summary>
+    ''' Ranks fNumber(1..n) into fRanks(1..n) from the lowest, tied values taking the average of
+    ''' their ranks, as RankDouble does.
+    ''' </summary>
+    Private Sub RankWithTies(ByRef fNumber() As Double, ByVal n As Integer, ByRef fRanks() As Double)
+        Dim iIndex(n - 1) As Integer, fSorted(n - 1) As Double
+        Dim i, k, iFirst As Integer
+        For i = 0 To n - 1
+            iIndex(i) = i + 1
+            fSorted(i) = fNumber(i + 1)
+        Next i
+        Array.Sort(fSorted, iIndex)
+        ReDim fRanks(n)
+        For i = 1 To n
+            ' Sorted positions iFirst to i - 1 hold one value; their ranks iFirst + 1 to i average
+            ' to (iFirst + 1 + i) / 2.
+            If i = n OrElse fSorted(i) <> fSorted(iFirst) Then
+                For k = iFirst To i - 1
+                    fRanks(iIndex(k)) = (iFirst + 1 + i) / 2
+                Next k
+                iFirst = i
+            End If
+        Next i
+    End Sub
+    Private Function b_IsMissing(ByVal f As Double, ByVal fMissing As Double) As Boolean
+        Return f = fMissing OrElse (Double.IsNaN(f) AndAlso Double.IsNaN(fMissing))
+    End Function
+    Private Function f_Column(ByRef fArr(,) As Double, iCol As Integer, iFirstRow As Integer, iLastRow As Integer, bColIsSecondIndex As Boolean) As Double()
+        Dim fCol(iLastRow) As Double
+        For i As Integer = iFirstRow To iLastRow
+            fCol(i) = If(bColIsSecondIndex, fArr(i, iCol), fArr(iCol, i))
+        Next i
+        Return fCol
+    End Function
     Private Function f_ToDoubles(ByRef iArr() As Integer) As Double()
         Return Array.ConvertAll(iArr, Function(i) CDbl(i))
     End Function
