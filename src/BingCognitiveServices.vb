@@ -252,7 +252,7 @@ Module BingCognitiveServices
                     sJson = s_ContentsOfFile("E:\CognitiveServicesJson\SaveSearch26 page2.json")
                 Else
                     'Main job
-                    ResponsiveSleep2(CInt(1000 / igBingCognitiveServicesMaxQueriesPerSecond))
+                    ResponsiveSleep(CInt(1000 / igBingCognitiveServicesMaxQueriesPerSecond))
                     Using Client As New System.Net.WebClient()
                         'headers{Ocp-Apim-Subscription-Key:<subkey>}
                         Client.Headers("Ocp-Apim-Subscription-Key") = sgWindowsCognitiveServicesServiceAccountKey
@@ -1393,7 +1393,7 @@ TryDownload:
                 'Throttled - blocked calls per second quota.
                 i += 1
                 If i < 10 Then
-                    ResponsiveSleep2(1000)      'Sleep for one second to see if this is a normal but large hit
+                    ResponsiveSleep(1000)      'Sleep for one second to see if this is a normal but large hit
                 Else
                     Select Case MsgBox(ex.Message & vbNewLine & " Query: " & sQueryURL & vbNewLine & sQueryURL & vbNewLine & vbNewLine & "Rate limit exceeded." & vbNewLine & vbNewLine &
                     "If this is the first time you have used your key, it does not seem to be working. You may need to create a new key with a different account and try again." & vbNewLine & vbNewLine &

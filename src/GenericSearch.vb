@@ -1800,6 +1800,23 @@ Partial Module GenericSearch
         Return s_MakeSiteExclusionSearches(sWebSiteDomains, iWebSiteDomains, iWebSite, bExcludeEntireSites).Replace("-site:", "site:").Trim.Replace(" ", "|")
     End Function
 
+    ''' <summary>
+    ''' The -site: terms that keep a site's own pages out of a search: one for each of its domains,
+    ''' or with bExcludeEntireSites one for the whole site that each domain belongs to, each named
+    ''' once. For example, www.example.ac.uk and lib.example.ac.uk give "-site:example.ac.uk" for
+    ''' entire sites and "-site:www.example.ac.uk -site:lib.example.ac.uk" otherwise.
+    ''' </summary>
+    Public Function s_MakeSiteExclusionSearches(ByRef sWebSiteDomains(,) As String, ByRef iWebSiteDomains() As Integer, ByRef iWebSite As Integer, ByVal bExcludeEntireSites As Boolean) As String
+        Dim sExcluded As String
+        Dim sExclusions As String = ""
+        For iDomain As Integer = 1 To iWebSiteDomains(iWebSite)
+            sExcluded = s_DomainNameOfURL(sWebSiteDomains(iWebSite, iDomain), False, False)
+            If bExcludeEntireSites Then sExcluded = s_GetSiteNameFromDomainName(sExcluded, False)
+            If sExcluded <> "" AndAlso (sExclusions & " ").IndexOf(" -site:" & sExcluded & " ") < 0 Then sExclusions &= " -site:" & sExcluded
+        Next
+        Return sExclusions.Trim
+    End Function
+
     'This will read in the web site data as sorted by the Lookup utility and then produce a shortened list of new web sites
     Public Sub ReadNamesAndSites(ByRef sInputWebSiteFile As String, ByVal bAddQuotes As Boolean, ByVal iLevelOfURLToWorkWith As Integer,
                                 ByRef sWebSiteNames(,) As String, ByRef sWebSiteURLs(,) As String, ByRef sOriginalURLList() As String,
