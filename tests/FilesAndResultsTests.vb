@@ -683,4 +683,61 @@ Public Class FilesAndResultsTests
         Assert.True(sNet.StartsWith("*Vertices 2") AndAlso sNet.Contains("a.example") AndAlso sNet.Contains("b.example"), sNet)
     End Sub
 
+    ' ---- rules and error paths the jobs rest on ----
+
+    <Fact>
+    Public Sub IndicatorJobsStopWithAMessageWhenTheirFilesAreMissing()
+        W("n/set-g1.txt", "cats")
+        W("n/set-g1. Bing long results.txt", "http://a.example/|A|cats|s")
+        W("n/lonely. Bing long results.txt", "http://a.example/|A|cats|s")
+        ResultsFilesProcessing.CalculategMnlcsNpcForWebSearchesInStructuredFilenames(P("n"), P("d.txt"), P("r.txt"))
+        Assert.Contains(dlg.Messages, Function(s) s.StartsWith("Error! No world query file"))
+        ResultsFilesProcessing.CalculategMNCSForWebSearchesInFolder(P("n"), P("d.txt"), P("r.txt"))
+        Assert.Contains(dlg.Messages, Function(s) s.StartsWith("Error! Can't find query file"))
+        Assert.False(File.Exists(P("d.txt")) OrElse File.Exists(P("r.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub LongResultsQueriesMissingFromTheQueryFileAreReportedAndSkipped()
+        dlg.Replies.Enqueue("No")
+        ResultsFilesProcessing.CalculategMNCSForWebSearchesInFile(W("q.txt", "cats"), W("lr.txt", "http://a.example/|A|cats [x]|s", "http://b.example/|B|birds|s", "http://c.example/|C|birds|s"), P("d.txt"), P("r.txt"))
+        Assert.Single(dlg.Messages, Function(s) s.Contains("could not be found"))
+        Assert.Contains(R(P("d.txt")), Function(s) s.EndsWith("cats|1|1|1|1|1|0.000000|0.000000|0.000000|0.000000|0.000000") OrElse s.Contains("|cats|1|1|1|1|1|"))
+    End Sub
+
+    <Fact>
+    Public Sub RawDataHeaderIsSkippedAndNegativeValuesCountAsZero()
+        ResultsFilesProcessing.CalculategMNCSForColumnInFile(W("f-world.txt", "5", "-1", "x|", "7"), 1, P("d.txt"), P("r.txt"), frm)
+        Dim sRaw() As String = R(P("d.txt")).Skip(1).Select(Function(s) s.Split("|"c)(2)).ToArray()
+        Assert.Equal({"5", "0", "0", "7"}, sRaw)
+    End Sub
+
+    <Fact>
+    Public Sub ResultsFileNamesDeriveFromTheLastDot()
+        Assert.Equal("a.b.txt", ResultsFilesProcessing.s_QueryFilename("a.b. Bing long results.txt"))
+        Assert.Equal("a.b. Bing short results.txt", ResultsFilesProcessing.s_ShortResultsFilename("a.b. Bing long results.txt"))
+        Assert.Equal("", ResultsFilesProcessing.s_QueryFilename("nodots long results.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub JobsThatNeedMoreInputSayWhyAndWriteNothing()
+        ResultsFilesProcessing.ModifyLSFToHelpIdentifyLinkTypes(W("lsf.txt", "|http://a/"), "only|one", P("out.txt"))
+        Assert.Contains(dlg.Messages, Function(s) s.StartsWith("Fatal error! 2 pipes expected"))
+        Assert.False(File.Exists(P("out.txt")))
+        W("one/a. Bing long results.txt", "http://a/|A|q|s")
+        ResultsFilesProcessing.LongResultsCompareOverlapsAndOrder(P("one"), P("m.txt"), P("t.txt"), P("a.txt"))
+        Assert.Contains(dlg.Messages, Function(s) s.StartsWith("At least 2 long results files are needed but only 1 found"))
+    End Sub
+
+    <Fact>
+    Public Sub LineFiltersFollowTheirCaseRules()
+        Dim sIn As String = W("in.txt", "Head", "Apple", "apple", "pear")
+        Assert.Equal(1, modBasicFileOperations.i_MakeNewFileFromAllLinesMatching({sIn}, "apple", False, False, True, P("cs.txt"), frm))
+        Assert.Equal({"apple"}, R(P("cs.txt")))
+        modBasicFileOperations.i_MakeNewFileFromAllLinesMatching({sIn}, "apple", True, True, False, P("not.txt"), frm)
+        Assert.Equal({"Head", "pear"}, R(P("not.txt")))
+        modBasicFileOperations.SplitTextFileInTwo(sIn, {"", "APPLE"}, 1, P("m.txt"), P("n.txt"))
+        Assert.Empty(R(P("m.txt")))
+    End Sub
+
 End Class
