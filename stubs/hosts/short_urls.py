@@ -10,11 +10,14 @@ Data store: for each short-URL host, DIR/<host>/urls.txt holds lines "path<TAB>l
 - api.longurl.org/v2/expand?url=U answers XML with <long-url><![CDATA[end]]></long-url>;
 - api.unshort.tk/index.php?u=U answers JSON {"resolvedURL":"end"}.
 A URL that is not in the store has no expansion (empty end_url / long-url / resolvedURL).
+The JSON goes out as text/javascript: the program's download layer (WebPageAndLinks) keeps only bodies
+whose Content-Type is a text type or application/xml.
 """
 import json, os, urllib.parse
 
 SHORT_HOSTS = ["t.co", "bit.ly", "goo.gl", "ow.ly", "tinyurl.com", "buff.ly", "dlvr.it", "fb.me", "is.gd"]
 HOSTS = SHORT_HOSTS + ["expandurl.appspot.com", "api.longurl.org", "api.unshort.tk"]
+JS = "text/javascript; charset=utf-8"
 
 
 def _target(root, url):
@@ -57,7 +60,7 @@ def handle(req):
         return 200, {"Content-Type": "text/xml; charset=utf-8"}, \
             '<?xml version="1.0"?>\n<response>\n<long-url><![CDATA[%s]]></long-url>\n</response>' % end
     if req.host == "api.unshort.tk":
-        return 200, {"Content-Type": "application/json"}, json.dumps({"resolvedURL": end}, separators=(",", ":"))
+        return 200, {"Content-Type": JS}, json.dumps({"resolvedURL": end}, separators=(",", ":"))
     body = {"status": "OK" if end else "InvalidURL", "start_url": url, "end_url": end,
             "redirects": len(chain) - 1, "urls": chain}
-    return 200, {"Content-Type": "application/json"}, json.dumps(body)
+    return 200, {"Content-Type": JS}, json.dumps(body)
