@@ -326,9 +326,4 @@ Partial Public Class Search
         FrFinished("Records rejoined in " & System.IO.Path.ChangeExtension(sIn, Nothing) & "Out.txt")
     End Sub
 
-    Private Sub mnuFrShortToPajek_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrShortToPajek.Click
-        Dim frmToPajek As New frmShortResultsToPajek
-        frmToPajek.ShowDialog(Me)
-    End Sub
-
 End Class

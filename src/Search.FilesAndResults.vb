@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The classic interface's menu of file and folder utilities (modBasicFileOperations) and of the
 ''' post-processing of search results files (ResultsFilesProcessing); the handlers are in
-''' Search.FilesAndResults.Files.vb and Search.FilesAndResults.Results.vb.
+''' Search.FilesAndResults.Files.vb, .Results.vb and .Pajek.vb.
 ''' </summary>
 Partial Public Class Search
 
