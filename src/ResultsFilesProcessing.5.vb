@@ -890,11 +890,11 @@ Partial Module ResultsFilesProcessing
                 Application.DoEvents()   'CHANGED 10/12/04
 
                 'code for download and processing goes here 
-                Call WebDownload.Download(sSearchTitle)
+                Call Download(sSearchTitle)
 
                 'parse HTML
                 'parse links in HTML into link array
-                Call WebDownload.ListLinks(httpClass.sgHTML, sSearchTitle)
+                Call ListLinks(httpClass.sgHTML, sSearchTitle)
 
                 'save the links to the link structure file
                 For iLink = 1 To WebDownload.LinkCount
