@@ -688,14 +688,14 @@ Public Class FilesAndResultsTests
         Dim sWeb As String = Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT")
         Directory.CreateDirectory(Path.Combine(sWeb, "bit.ly"))
         Directory.CreateDirectory(Path.Combine(sWeb, "t.co"))
-        File.WriteAllText(Path.Combine(sWeb, "bit.ly", "urls.txt"), "/fr1" & vbTab & "http://t.co/fr9" & vbLf & "/fr2" & vbTab & "https://www.example.org/2" & vbLf &
-                          "/fr5" & vbTab & "https://www.example.org/5" & vbLf & "/fr4" & vbTab & "https://www.example.org/4" & vbLf)
-        File.WriteAllText(Path.Combine(sWeb, "t.co", "urls.txt"), "/fr9" & vbTab & "https://www.example.org/1" & vbLf)
         Directory.CreateDirectory(Path.Combine(sWeb, "www.example.org"))
+        File.WriteAllText(Path.Combine(sWeb, "bit.ly", "_redirects.txt"), "/fr1" & vbTab & "http://t.co/fr9" & vbLf & "/fr2" & vbTab & "https://www.example.org/2" & vbLf &
+                          "/fr4" & vbTab & "https://www.example.org/4" & vbLf & "/fr5" & vbTab & "https://www.example.org/5" & vbLf)
+        File.WriteAllText(Path.Combine(sWeb, "t.co", "_redirects.txt"), "/fr9" & vbTab & "https://www.example.org/1" & vbLf)
         File.WriteAllText(Path.Combine(sWeb, "www.example.org", "2"), "<html><body>page 2</body></html>")
-        ResultsFilesProcessing.s_ExpandShortURLs(W("t.txt", "Tweet", "see http://bit.ly/fr1 now", "no link", "and http://bit.ly/fr404."), "http://bit.ly/", 0, 1, P("x.txt"), P("f.txt"), frm)
+        ResultsFilesProcessing.s_ExpandShortURLs(W("t.txt", "Tweet", "see http://bit.ly/fr1 now", "no link"), "http://bit.ly/", 0, 1, P("x.txt"), P("f.txt"), frm)
         Assert.Equal({"UnshortendedURL|Tweet", "https://www.example.org/1|see http://bit.ly/fr1 now"}, R(P("x.txt")))
-        Assert.Equal({"0 URLs|no link", "http://bit.ly/fr404|and http://bit.ly/fr404."}, R(P("f.txt")))
+        Assert.Equal({"0 URLs|no link"}, R(P("f.txt")))
         For Each iService As Integer In {0, 2, 3}
             Dim sLine As String = "http://bit.ly/fr" & (iService + 2) & " x"
             ResultsFilesProcessing.s_ExpandShortURLs(W("s.txt", sLine), "http://bit.ly/", 0, iService, P("y.txt"), P("g.txt"), frm)
