@@ -6,7 +6,9 @@ A local proxy on 127.0.0.1 that the program reaches through http_proxy/https_pro
     python3 stubs/standin_web.py --root DIR --port-file F --ca-dir D
 It writes its free port to F. Plain proxy requests (GET http://host/path ...) are answered directly;
 CONNECT host:443 is answered with TLS, using a certificate for that host signed by a CA that it creates
-in D (D/ca.crt, D/ca.key) when absent; Mono trusts it after `cert-sync --user D/ca.crt`.
+in D (D/ca.crt, D/ca.key) when absent; Mono trusts it after `cert-sync --user D/ca.crt`. Each CA's
+name ends in a random tag: Mono's store files CAs by the hash of their name, so CAs of runs side by side
+must not share one.
 
 Each request goes to the handler of its host: stubs/hosts/<name>.py holds HOSTS = ["host", ...] and
 def handle(req) returning (status, headers_dict, body). req has method, url, scheme, host, path, query
@@ -94,7 +96,7 @@ class Web:
         self.ca_crt, self.ca_key = os.path.join(self.ca_dir, "ca.crt"), os.path.join(self.ca_dir, "ca.key")
         if not (os.path.isfile(self.ca_crt) and os.path.isfile(self.ca_key)):
             self.openssl("req", "-x509", "-newkey", "rsa:2048", "-nodes", "-keyout", self.ca_key, "-out",
-                         self.ca_crt, "-days", "3650", "-subj", "/CN=PelneRel stand-in web CA",
+                         self.ca_crt, "-days", "3650", "-subj", "/CN=PelneRel stand-in web CA " + os.urandom(4).hex(),
                          "-addext", "basicConstraints=critical,CA:TRUE",
                          "-addext", "keyUsage=critical,keyCertSign,cRLSign")
         self.leaf_key = os.path.join(self.ca_dir, "hosts", "leaf.key")
