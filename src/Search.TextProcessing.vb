@@ -183,7 +183,7 @@ Partial Public Class Search
         Select Case i_TpAsk("Count the values of a column in:" & vbCrLf & "1 = a file, cells may hold several values" & vbCrLf & "2 = all files in a folder" & vbCrLf & "3 = a file, adding up a frequency column", 1)
             Case 1
                 Dim sFile As String = s_TpOpen("Tab-separated file") : If sFile = "" Then Exit Sub
-                Dim iCol As Integer = i_TpAsk("Column to count (first column is 0)", 0)
+                Dim iCol As Integer = i_TpAsk("Column to count (first column is 1)", 1)
                 Dim sSep As String = InputBox("Separator between values in a cell", , ";")
                 Dim bOnce As Boolean = b_TpYes("Count each value only once per cell?")
                 Dim sSave As String = s_TpSave("Frequency table", s_TpStem(sFile) & "_freq.txt") : If sSave = "" Then Exit Sub
@@ -191,7 +191,7 @@ Partial Public Class Search
                 TpFinished(sSave)
             Case 2
                 Dim sFolder As String = s_TpFolder("Folder of tab-separated files") : If sFolder = "" Then Exit Sub
-                Dim iCol As Integer = i_TpAsk("Column to count (first column is 0)", 0)
+                Dim iCol As Integer = i_TpAsk("Column to count (first column is 1)", 1)
                 Dim sEnding As String = InputBox("Ending of the file names to read", , ".txt")
                 Dim sSave As String = s_TpSave("Frequency table", sFolder & "\frequencies.txt") : If sSave = "" Then Exit Sub
                 TextProcessing.CountFrequencyOfTextsInColumnNForAllFilesInFolder(sFolder, iCol, sEnding, sSave, Me)
@@ -224,7 +224,7 @@ Partial Public Class Search
         Dim sFile As String = s_TpOpen("Tab-separated file") : If sFile = "" Then Exit Sub
         Select Case iChoice
             Case 1
-                Dim iCol As Integer = i_TpAsk("Column to add up (first column is 0)", 0)
+                Dim iCol As Integer = i_TpAsk("Column to add up (first column is 1)", 1)
                 Dim bHeader As Boolean = b_TpYes("Skip the first (header) line?")
                 Dim fTotal As Double, iValid, iNonNull, iLines As Integer
                 TextProcessing.SumDoubleColumnOfFile(sFile, iCol, bHeader, fTotal, iValid, iNonNull, iLines)
@@ -238,14 +238,14 @@ Partial Public Class Search
                 swOut.Close()
                 TpFinished(sSave)
             Case 3
-                Dim sCols As String = InputBox("Columns to add up, separated by commas (first column is 0)", , "1,2")
+                Dim sCols As String = InputBox("Columns to add up, separated by spaces (first column is 1)", , "1 2")
                 Dim bPositive As Boolean = b_TpYes("Only add positive values?")
                 Dim sSave As String = s_TpSave("File with row sums", s_TpStem(sFile) & "_sums.txt") : If sSave = "" Then Exit Sub
                 TpFinished(TextProcessing.s_SumSpecifiedColsInFile(sFile, sCols, bPositive, sSave))
             Case 4
-                Dim iMain As Integer = i_TpAsk("Column to subtract from (first column is 0)", 0)
-                Dim iSubtract() As Integer = i_TpCols("Columns to subtract, separated by commas", "1")
-                Dim iPeriod As Integer = i_TpAsk("Repeat every how many columns (0 for no repeat)", 0)
+                Dim iMain As Integer = i_TpAsk("Column to subtract from (first column is 1)", 1)
+                Dim iSubtract() As Integer = i_TpCols("The two columns to subtract, separated by commas", "2,3")
+                Dim iPeriod As Integer = i_TpAsk("Columns in each repeating block of columns", s_FirstLineOfFile(sFile).Split(CChar(vbTab)).Length)
                 Dim sSave As String = s_TpSave("File with differences", s_TpStem(sFile) & "_diff.txt") : If sSave = "" Then Exit Sub
                 TextProcessing.SubtractCols(sFile, iMain, iSubtract, iPeriod, sSave)
                 TpFinished(sSave)
@@ -502,7 +502,7 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuTpFilterRows_Click(sender As Object, e As EventArgs) Handles mnuTpFilterRows.Click
-        Dim iChoice As Integer = i_TpAsk("Keep the rows whose column..." & vbCrLf & "1 = lies between two numbers" & vbCrLf & "2 = (several columns) add up to at least a number" & vbCrLf & "3 = has at least or at most N characters" & vbCrLf & "4 = is not empty (or not a given value)" & vbCrLf & "5 = is not empty, the rest to a second file" & vbCrLf & "6 = does not repeat in N or more consecutive rows" & vbCrLf & "7 = (the row) has between N and M columns" & vbCrLf & "8 = lies between a start text and a stop text" & vbCrLf & "9 = (in several files) matches a text with a high enough frequency", 1)
+        Dim iChoice As Integer = i_TpAsk("Keep the rows whose column..." & vbCrLf & "1 = lies between two numbers" & vbCrLf & "2 = (several columns) add up to at least a number" & vbCrLf & "3 = has at least or at most N characters" & vbCrLf & "4 = is not empty (or not a given value)" & vbCrLf & "5 = is not empty, the rest to a second file" & vbCrLf & "6 = does not repeat in more than N consecutive rows" & vbCrLf & "7 = (the row) has between N and M columns" & vbCrLf & "8 = lies between a start text and a stop text" & vbCrLf & "9 = (in several files) matches a text with a high enough frequency", 1)
         If iChoice = 9 Then
             Dim sFiles() As String = s_TpOpenMany("Tab-separated files") : If sFiles.Length = 0 Then Exit Sub
             Dim iTextCol As Integer = i_TpAsk("Text column (first column is 0)", 0)
@@ -520,7 +520,7 @@ Partial Public Class Search
         Dim sResult As String = sSave2
         Select Case iChoice
             Case 1
-                Dim iCol As Integer = i_TpAsk("Column (first column is 0)", 0)
+                Dim iCol As Integer = i_TpAsk("Column (first column is 1)", 1)
                 TextProcessing.CopyLinesWithColBetweenXandY(sFile, iCol, i_TpAsk("Lowest value", 0), i_TpAsk("Highest value", 100), sSave2)
             Case 2
                 Dim iFirst As Integer = i_TpAsk("First column to add (first column is 0)", 1)
@@ -533,16 +533,16 @@ Partial Public Class Search
                 Dim iCol As Integer = i_TpAsk("Column (first column is 0)", 0)
                 sResult = TextProcessing.s_CopyLinesWhenColNotNull(sFile, iCol, InputBox("Value that counts as empty", , ""), sSave2)
             Case 5
-                Dim iCol As Integer = i_TpAsk("Column (first column is 0)", 0)
+                Dim iCol As Integer = i_TpAsk("Column (first column is 1)", 1)
                 sResult = TextProcessing.s_SplitLinesWhenColNotNull(sFile, iCol, b_TpYes("Copy the first line to both files?"), sSave2, s_TpStem(sFile) & "_empty.txt")
             Case 6
                 Dim iCol As Integer = i_TpAsk("Column (first column is 1)", 1)
-                sResult = TextProcessing.s_CopyFileIgnoringLinesWithNConsecutiveColumnK(sFile, iCol, i_TpAsk("Drop runs of at least this many rows with the same value", 2), sSave2)
+                sResult = TextProcessing.s_CopyFileIgnoringLinesWithNConsecutiveColumnK(sFile, iCol, i_TpAsk("Rows of a run of the same value to keep after its first row", 1), sSave2)
             Case 7
                 Dim iMin As Integer = i_TpAsk("Fewest columns", 1)
                 TextProcessing.SaveLinesWithAtLeastNCols(sFile, iMin, i_TpAsk("Most columns", 100), sSave2)
             Case 8
-                Dim iCol As Integer = i_TpAsk("Column (first column is 0)", 0)
+                Dim iCol As Integer = i_TpAsk("Column (first column is 1)", 1)
                 Dim sStart As String = InputBox("Text in the column to start at", , "")
                 Dim sStop As String = InputBox("Text in the column to stop at", , "")
                 sResult = TextProcessing.i_CopyLinesOfFileUntilTextInColN(sFile, iCol, sStart, sStop, b_TpYes("Copy the first line as a header?"), sSave2) & " lines copied to " & sSave2
@@ -601,12 +601,12 @@ Partial Public Class Search
             TpFinished(sSave)
         Else
             Dim sFiles() As String = s_TpOpenMany("Files to merge") : If sFiles.Length = 0 Then Exit Sub
-            Dim iMatchCol As Integer = i_TpAsk("Key column (first column is 0)", 0)
+            Dim iMatchCol As Integer = i_TpAsk(If(iChoice = 3, "Key column (first column is 0)", "Key column (first column is 1)"), If(iChoice = 3, 0, 1))
             Dim sSave As String = s_TpSave("Merged file", s_TpStem(sFiles(0)) & "_merged.txt") : If sSave = "" Then Exit Sub
             If iChoice = 3 Then
                 TextProcessing.MergeTextFileMatchColSaveAllCols(sFiles, iMatchCol, sSave)
             Else
-                Dim iSaveCol As Integer = i_TpAsk("Column to take from each file (first column is 0)", 1)
+                Dim iSaveCol As Integer = i_TpAsk("Column to take from each file (first column is 1)", 2)
                 Dim bFullLine As Boolean = b_TpYes("Save the whole line of the last file too?")
                 TextProcessing.MergeTextFileColumns(sFiles, iMatchCol, iSaveCol, bFullLine, b_TpYes("Smooth the values?"), sSave)
             End If
@@ -657,7 +657,7 @@ Partial Public Class Search
         Dim sSave As String = s_TpSave("Edited file", s_TpStem(sFile) & "_edited.txt") : If sSave = "" Then Exit Sub
         Select Case iChoice
             Case 1
-                Dim iCol As Integer = i_TpAsk("Column (first column is 0)", 0)
+                Dim iCol As Integer = i_TpAsk("Column (first column is 1)", 1)
                 TextProcessing.ConvertColumnCase(sFile, iCol, b_TpYes("Lower case (Yes) or upper case (No)?"), sSave)
             Case 2
                 TextProcessing.DeleteColumn(sFile, i_TpAsk("Column (first column is 0)", 0), sSave)
@@ -719,7 +719,7 @@ Partial Public Class Search
                 TpFinished(iChanges & " changes in " & iChecks & " cells")
                 Exit Sub
             Case 3
-                Dim sRange As String = InputBox("Range of numbers to keep, as lowest-highest", , "0-100")
+                Dim sRange As String = InputBox("Range of numbers to keep, as lowest|highest", , "0|100")
                 TextProcessing.ReplaceNumbersInColOutisideRangeWithNumber(sFile, bAll, iCol, sRange, InputBox("Replace with", , ""), sTarget)
         End Select
         TpFinished(sTarget)
@@ -758,7 +758,7 @@ Partial Public Class Search
 
     Private Sub mnuTpSortInGroups_Click(sender As Object, e As EventArgs) Handles mnuTpSortInGroups.Click
         Dim sFile As String = s_TpOpen("Tab-separated file") : If sFile = "" Then Exit Sub
-        Dim iCols() As Integer = i_TpCols("Column to sort on and column whose groups stay together, separated by commas (first column is 0)", "1,0")
+        Dim iCols() As Integer = i_TpCols("Column to sort on and column whose groups stay together, separated by commas (first column is 1)", "2,1")
         Dim bHeader As Boolean = b_TpYes("Does the file start with a header line?")
         Dim bAscending As Boolean = b_TpYes("Sort ascending (Yes) or descending (No)?")
         Dim sSave As String = s_TpSave("Sorted file", s_TpStem(sFile) & "_sorted.txt") : If sSave = "" Then Exit Sub

@@ -398,9 +398,9 @@ Partial Module TextProcessing
                 'non-blank value already assigned
                 fWriteCompleteChannelInf.WriteLine(sInputLine)
             Else
-                ' A negative position is treated as "video ID not found".
+                ' The lookup gives 0 when the video ID is not found.
                 iVideoIdPosn = i_GetTriePositionForString(sChannelIdLine(iCommentVideoIdCol), sVideoId, iVideoIdLessPtr, iVideoIdMorePtr, iVideoIdCount, True)
-                If iVideoIdPosn < 0 Then
+                If iVideoIdPosn <= 0 Then
                     fWriteIncompleteChannelInf.WriteLine(sInputLine)
                     iNotUpdatedCount = iNotUpdatedCount + 1
                 Else
@@ -438,7 +438,7 @@ Partial Module TextProcessing
             Else
                 ' Channel ID and title are stored at the trie position of the ID, which keeps the
                 ' three arrays parallel.
-                i = i_GetTriePositionForString(sCurrentVideoLine(1), sYouTubeId, iYouTubeIdLessPtr, iYouTubeIdMorePtr, iYouTubeIdCount, False)
+                i = i_GetTriePositionForString(sCurrentVideoLine(iVideoIdCol), sYouTubeId, iYouTubeIdLessPtr, iYouTubeIdMorePtr, iYouTubeIdCount, False)
                 sVideoChannelId(i) = sCurrentVideoLine(iChannelIdCol)
                 sVideoTitle(i) = sCurrentVideoLine(iVideoTitleCol)
             End If

@@ -65,7 +65,7 @@ Partial Module TextProcessing
         Dim sLine As String
         Dim i As Integer, iLineCountFile1 As Integer, iLineCountFile2 As Integer
         Dim iLineCount As Integer = i_CountLinesInFile(sSourceFile, True)
-        If bIgnoreHeader = False Then iLineCount = iLineCount + 1
+        If bIgnoreHeader Then iLineCount = iLineCount - 1
         ' An explicit line count of 0 means use the proportion instead; the Integer assignment
         ' rounds half to even, so 0.3 * 15 = 4.5 gives 4 lines.
         If iLinesInFile1 = 0 Then iLinesInFile1 = fProportionInFile1 * iLineCount
