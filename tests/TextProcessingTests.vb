@@ -431,4 +431,63 @@ Public Class TextProcessingTests
         Assert.Equal({"1|ann", "2|bob"}, R("k.txt"))
     End Sub
 
+    <Fact>
+    Public Sub AColumnIsLowerCasedKeepingBlankLinesAndShortRows()
+        W("a.txt", "a|B", "", "C")
+        TextProcessing.ConvertColumnCase(P("a.txt"), 2, True, P("b.txt"))
+        Assert.Equal({"a|b", "", "C"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ACellOfSeveralValuesBecomesARowForEachValue()
+        W("a.txt", "h|k", "a|x;y|b", "c|z")
+        TextProcessing.SplitColNIntoRowsBySeparator(P("a.txt"), "1", ";", "t:", P("b.txt"))
+        Assert.Equal({"h|k", "a|t:x|b", "a|t:y|b", "c|t:z"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TextIsReplacedInAColumnIgnoringCase()
+        W("a.txt", "h|t", "1|Big cat", "2|dog", "3")
+        Directory.CreateDirectory(P("out"))
+        TextProcessing.ReplaceTextInColNAllFiles(P("a.txt"), False, 1, "CAT|dog", "|", False, "feline|canine", True, P("out"), frmSearch)
+        Assert.Equal({"h|t", "1|feline", "2|canine", "3"}, R("out\a.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnsWithGivenHeadersAreTakenFromManyFiles()
+        W("a.txt", "x|y", "1|2", "3|4")
+        W("b.txt", "y", "5")
+        TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFile({P("a.txt"), P("b.txt")}, "y", ".txt", P("c.txt"), frmSearch)
+        Assert.Equal({"a_y|b_y|", "2|5|", "4||"}, R("c.txt").Take(3))
+    End Sub
+
+    <Fact>
+    Public Sub RowsAreSortedWithinGroupsOfAConstantColumn()
+        W("a.txt", "g|v", "1|5", "1|2", "2|9", "2|1", "x")
+        TextProcessing.SortFileOnColumnKeepingColConstant(P("a.txt"), 2, 1, True, True, P("b.txt"))
+        Assert.Equal({"g|v", "1|2", "1|5", "2|1", "2|9"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub QueriesAreCopiedForEachNumberOfARange()
+        W("a.txt", "site:X a", "", "b X")
+        TextProcessing.DuplicateQueriesInRange(P("a.txt"), "X", "p£", 1, 2, P("b.txt"))
+        Assert.Equal({"site:p1 a", "b p1", "site:p2 a", "b p2"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TheFirstWordsOfEachFileAreListedAsPhrases()
+        W("w\a.txt", "One, two.", "three (four)")
+        W("w\b.txt", "too short")
+        TextProcessing.SaveFirstNWordsOfEachFileInFolder(P("w"), 3, P("f.txt"))
+        Assert.Equal({"""One two three"""}, R("f.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TagsBecomeCountsInAnIdByTagTable()
+        W("a.txt", "id|tags", "p1|red|blue|red ", "p2|blue", "")
+        Assert.Equal("2 lines containing 2 different names/tags", TextProcessing.s_MakeVariableNameFromTags(P("a.txt"), P("b.txt")))
+        Assert.Equal({"ID|red|blue", "p1|2|1", "p2|0|1"}, R("b.txt"))
+    End Sub
+
 End Class
