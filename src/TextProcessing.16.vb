@@ -473,7 +473,7 @@ Partial Module TextProcessing
                     ' i - iBlockStart is the number of identical lines in the run that ends at i -
                     ' 1.
                     If i - iBlockStart >= iMinIdenticalLines Then
-                        RemoveDuplicateLinesIfNecessary(sAllLines, iSortIndex, iBlockStart, i - 1, sToFile)
+                        RemoveDuplicateLinesIfNecessary(sAllLines, iSortIndex, iBlockStart, i, sToFile)
                     End If
                 End If
                 iBlockStart = i
@@ -483,7 +483,7 @@ Partial Module TextProcessing
         ' count, hence the + 1.
         If sAllLines(iSortIndex(iBlockStart)).Length >= iMinLineLength AndAlso
             iLastNonEmptyLine - iBlockStart + 1 >= iMinIdenticalLines Then
-            RemoveDuplicateLinesIfNecessary(sAllLines, iSortIndex, iBlockStart, iLastNonEmptyLine, sToFile)
+            RemoveDuplicateLinesIfNecessary(sAllLines, iSortIndex, iBlockStart, iLastNonEmptyLine + 1, sToFile)
         End If
         ' Empty lines after the last non-empty line are not written.
         SaveArrayAsFile(sAllLines, 0, iLastNonEmptyLine, False, False, sToFile)

@@ -490,4 +490,67 @@ Public Class TextProcessingTests
         Assert.Equal({"ID|red|blue", "p1|2|1", "p2|0|1"}, R("b.txt"))
     End Sub
 
+    <Fact>
+    Public Sub AColumnIsEscapedForJson()
+        W("a.txt", "1|say ""hi"" \n now|x", "2")
+        TextProcessing.ConvertColToJsonCompatibleText(P("a.txt"), 1, P("b.txt"))
+        Assert.Equal({"1|say 'hi' \n now|x"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub LinesRepeatedThroughAPdfTextAreRemovedInPlace()
+        W("p\a.txt", "Journal header", "first text", "Journal header", "second text", "Journal header", "x")
+        dlg.Replies.Enqueue("Yes")
+        TextProcessing.CleanConvertedPdfTextFilesFromHeaders(P("p"), 3, 5, frmSearch)
+        Assert.Equal({"first text", "second text", "x"}, R("p\a.txt").Where(Function(s) s <> ""))
+    End Sub
+
+    <Fact>
+    Public Sub GenderIsInferredFromFirstNamesFetchedWhenMissing()
+        Dim sStore As String = Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT") & "/firstnames.example"
+        Directory.CreateDirectory(sStore)
+        File.WriteAllLines(sStore & "/names.tsv", {"John" & vbTab & "M", "Mary" & vbTab & "F"})
+        W("g\a.txt", "name", "John Smith", "Mary Jones", "Xyz Abc", "J Bloggs")
+        dlg.Replies.Enqueue("Yes")
+        TextProcessing.InferGenderFromNamesAllFiles(P("g"), "*.txt", 0, False, P("male.lst"), P("female.lst"), True)
+        Assert.Equal({"Gender|name", "M|John Smith", "F|Mary Jones", "U|Xyz Abc", "U|J Bloggs"}, R("g\a_genders.txt"))
+        Assert.Equal({"John"}, R("male.lst"))
+    End Sub
+
+    <Fact>
+    Public Sub LlmReportsWithNoScoreAreConfirmedInTheWideInputBox()
+        W("REF run\b_record.txt", "p1|The paper has no clear score at all.")
+        dlg.Texts.Enqueue("2")
+        TextProcessing.ChatGPTExtractRefScoresFromAllReports(P("REF run"), TextProcessing.i_ChatGptReportFormat(P("REF run")), False, frmSearch)
+        Assert.Equal("p1|2.000", R("REF run\b_record_scores.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub LlmReportsAreListedByArticle()
+        W("r\b_record.txt", "{""id"": ""x"", ""custom_id"": ""A1"", ""body"": {""choices"": [{""message"": {""role"": ""assistant"", ""content"": ""Great paper"", ""refusal"": null}}]}}")
+        TextProcessing.ChatGPTListReportsByArticle(P("r"), frmSearch)
+        Assert.Equal({"Great paper"}, R("r\A1.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ReviewJsonIsSummarisedInAReviewRecord()
+        W("v\x\reviews_raw\12.json", "{""id"": ""12"", ""pad"": 0, ""abstract"": ""We show x"", ""title"": ""a study of x"", ""reviews"": [{""RECOMMENDATION"": ""4"", ""comments"": ""ok""}, {""RECOMMENDATION"": ""2"", ""comments"": ""no""}], ""SCORE"": 3, ""end"": 1}")
+        TextProcessing.ConvertJsonArticlesToPlainTextAndSubfolders(P("v"), frmSearch)
+        Assert.Equal("ArticleFileNumber|Score|Recommendations|Title|Abstract", R("v\Review record.txt")(0))
+        Assert.EndsWith("|3|4,2|A Study Of X|We show x", R("v\Review record.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub DataIsAddedToTheGivenLinesOfFiles()
+        Dim sTarget As String = W("t.txt", "head", "one", "two")
+        W("d.txt", "info|x|file|line", "A|B|" & sTarget & "|3")
+        Dim sDataLine(3), sFileName(3), sDummy As String, sHeader As String = ""
+        Dim iFileLine(3), iCount As Integer
+        Dim bUsed(3) As Boolean
+        modBasicFileOperations.ReadFileWithDataFilenamesAndLines(P("d.txt"), sDataLine, sFileName, iFileLine, iCount, sDummy, sHeader)
+        TextProcessing.AnnotateSpecifiedLinesOfFilesWithData(sTarget, sDummy, sHeader, sDataLine, sFileName, iFileLine, iCount, bUsed, P("o.txt"))
+        Assert.Equal({"info|x|file|line|head", "||||one", "A|B|" & sTarget & "|3|two"}, R("o.txt"))
+        Assert.True(bUsed(1))
+    End Sub
+
 End Class
