@@ -553,4 +553,39 @@ Public Class TextProcessingTests
         Assert.True(bUsed(1))
     End Sub
 
+    <Fact>
+    Public Sub ApaReferencesAreConvertedLineByLineDroppingBlankLines()
+        W("a.txt", "Smith, J. (2020). A title. Journal of Things, 12(3), 45-67.", "", "Jones, K. (2019). Another. Review, 1, 2-3.")
+        TextProcessing.ApaToOtherFormat(P("a.txt"), P("b.txt"), "Emerald")
+        Assert.Equal(2, R("b.txt").Length)
+        Assert.Contains("Smith", R("b.txt")(0))
+        TextProcessing.ApaToOtherFormat(P("a.txt"), P("c.txt"), "unknown style")
+        Assert.Empty(R("c.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusJournalNamesGetTheJournalListInformation()
+        W("list.txt", "Journal|Rank", """Nature""|A", "Cell|B")
+        Dim sScopus As String = W("s.txt", "title|source", "t1|nature ", "t2|Unknown", "t3")
+        TextProcessing.MatchJournalNmesInScopusListsWithJournalLists(P("list.txt"), {sScopus}, 1)
+        Assert.Equal({"title|source|Rank", "t1|nature |A", "t2|Unknown|"}, R("s_jInfo.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub JsonlRecordsWhoseIdsAreListedAreCopied()
+        W("j.txt", "12 abstract|{""a"": 1}", "13|{""a"": 2}", "no tab", "14|{""a"": 3}")
+        W("ids.txt", "id", "12", "14")
+        Assert.Equal(2, TextProcessing.i_ExtractSampleOfRecordsFromJsonFileByFilenumber(P("j.txt"), P("ids.txt"), P("s.txt")))
+        Assert.Equal({"12 abstract|{""a"": 1}", "14|{""a"": 3}"}, R("s.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CitationImpactOfPhrasesIsWrittenForEachFileAndPhrase()
+        W("c.txt", "title|cites", "Deep learning now|9", "Deep learning again|3", "Other work|0")
+        TextProcessing.CalculateAverageCitationImpactOfPhrases({P("c.txt")}, {"learning"}, {0}, {""}, 1, P("i.txt"))
+        Assert.Equal("File|Phrase|Articles|MeanLogTransformedNormalised|SDLogTransformedNormalised|Lower95|Upper95|ErrorBar95", R("i.txt")(0))
+        Assert.StartsWith(P("c.txt") & "|learning|2|", R("i.txt")(1))
+        Assert.Equal({"File|Articles|Logmean", P("c.txt") & "|3|" & Format((Math.Log(10) + Math.Log(4)) / 3, "0.000")}, R("i_info.txt"))
+    End Sub
+
 End Class
