@@ -15,7 +15,8 @@ def handle(req) returning (status, headers_dict, body). req has method, url, sch
 (urllib.parse.parse_qs), headers (dict), body (bytes) and store (the folder DIR/<host>/).
 
 A host with no handler gets the pages handler, which serves the files of DIR/<host>/:
-- DIR/<host>/<path> is sent with a Content-Type from its extension (html as text/html; charset=utf-8,
+- DIR/<host>/<path>?<query> (a file named with the request's query) is sent when it exists, else
+  DIR/<host>/<path>, with a Content-Type from its extension (html as text/html; charset=utf-8,
   other types by mimetypes, so binary files such as .pdf or .zip arrive as they are);
 - a path naming a folder (or ending in /) sends its index.html (or index.htm);
 - a path with no file is answered 404 Not Found;
@@ -53,6 +54,9 @@ def pages(req):
                 return status, {"Location": target[0], "Content-Type": "text/html; charset=utf-8"}, body
     rel = urllib.parse.unquote(req.path).lstrip("/")
     full = os.path.normpath(os.path.join(folder, rel))
+    ext = os.path.splitext(full)[1].lower()
+    if qs and os.path.isfile(full + "?" + qs):
+        full += "?" + qs
     if not (full + os.sep).startswith(os.path.normpath(folder) + os.sep) and full != os.path.normpath(folder):
         full = ""
     if full and os.path.isdir(full):
@@ -63,11 +67,10 @@ def pages(req):
     if not full or not os.path.isfile(full) or os.path.basename(full) == "_redirects.txt":
         return 404, {"Content-Type": "text/html; charset=utf-8"}, \
             "<html><head><title>404 Not Found</title></head><body>Not Found: %s</body></html>" % req.path
-    ext = os.path.splitext(full)[1].lower()
     if ext in (".html", ".htm", ""):
         ctype = "text/html; charset=utf-8"
     else:
-        ctype = mimetypes.guess_type(full)[0] or "application/octet-stream"
+        ctype = mimetypes.guess_type("file" + ext)[0] or "application/octet-stream"
         if ctype.startswith("text/") or ctype in ("application/json", "application/xml"):
             ctype += "; charset=utf-8"
     with open(full, "rb") as f:
