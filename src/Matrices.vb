@@ -2196,7 +2196,7 @@ Module Matrices
         sLine = srIn.ReadLine()
         ' "*Vertices " is 10 characters, so the count starts at character 10. Example: "*Vertices
         ' 12" gives 12 and arrays of 13, indices 0 to 12.
-        Dim iNodes As Integer = CInt(Val(sLine.Substring(10)) + 1)
+        Dim iNodes As Integer = CInt(Val(sLine.Substring(10)))
         Dim iNode As Integer, iSpacePos As Integer, iSpacePos2 As Integer, iLink As Integer, iOldNode As Integer
         Dim sNodeLabel(iNodes) As String
         Dim iNodeDegree(iNodes) As Integer
