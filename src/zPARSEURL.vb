@@ -132,6 +132,28 @@ Module zPARSEURL
     End Function
 
     ''' <summary>
+    ''' Removes the protocol: "http://www.a.com/x" gives "www.a.com/x". A URL without "://" is
+    ''' returned as it is. (modSiteNameExtractionAndSiteADMs.s_StripHTTPIfExists does the same
+    ''' for http, https and ftp.)
+    ''' </summary>
+    Public Function s_PartialURL(ByVal sURL As String) As String
+        If sURL = "" Then Return ""
+        Dim iPos As Integer = sURL.IndexOf("://")
+        If iPos < 0 Then Return sURL
+        Return sURL.Substring(iPos + 3)
+    End Function
+
+    ''' <summary>
+    ''' Makes a partial URL full: "www.a.com/x" gives "http://www.a.com/x", and a name starting
+    ''' with a dot, such as ".a.com", gives "http://www.a.com", as
+    ''' modSiteNameExtractionAndSiteADMs.s_GetFullURLFromShortURL does.
+    ''' </summary>
+    Public Function s_GetFullURL(ByVal sURL As String) As String
+        If Left(sURL, 1) = "." Then Return "http://www" & sURL
+        Return "http://" & sURL
+    End Function
+
+    ''' <summary>
     ''' The file name at the end of a URL's path, without query or fragment. For example,
     ''' "http://a.com/news/1234567.stm?x=1" gives "1234567.stm"; a URL ending in "/" or with no
     ''' path gives "".
@@ -260,6 +282,73 @@ Module zPARSEURL
         TidyCharactersInHTML(sHTML)
         TidySpacesInHTML(sHTML)
         Return sHTML
+    End Function
+#End Region
+
+#Region "Text between tags"
+    ''' <summary>
+    ''' The text between the first sStart at or after iStartPos and the next sEnd, which must
+    ''' start by iEndPos; otherwise "" (as modBasicFileOperations.s_TextInMiddle with these
+    ''' arguments).
+    ''' </summary>
+    Public Function s_TagMiddle(ByRef sText As String, ByVal sStart As String, ByVal sEnd As String, ByVal iStartPos As Integer, ByVal iEndPos As Integer) As String
+        Dim iStart, iEnd As Integer
+        iStart = sText.IndexOf(sStart, iStartPos)
+        If iStart < 0 Then Return ""
+        iStart += sStart.Length
+        iEnd = sText.IndexOf(sEnd, iStart)
+        If iEnd < 0 OrElse iEnd > iEndPos Then Return ""
+        Return sText.Substring(iStart, iEnd - iStart)
+    End Function
+
+    ''' <summary>
+    ''' Every text between an sStart at or after iStartPos and the next sEnd starting by iEndPos,
+    ''' in order, joined by sSeparator. For example, "&lt;kwd&gt;a&lt;/kwd&gt;&lt;kwd&gt;b&lt;/kwd&gt;"
+    ''' with "|" gives "a|b".
+    ''' </summary>
+    Public Function s_TagMiddleAll(ByRef sText As String, ByVal sStart As String, ByVal sEnd As String, ByVal iStartPos As Integer, ByVal iEndPos As Integer, ByVal sSeparator As String) As String
+        Dim sAll As New List(Of String)
+        Dim iStart, iEnd As Integer
+        iStart = sText.IndexOf(sStart, iStartPos)
+        Do While iStart >= 0
+            iStart += sStart.Length
+            iEnd = sText.IndexOf(sEnd, iStart)
+            If iEnd < 0 OrElse iEnd > iEndPos Then Exit Do
+            sAll.Add(sText.Substring(iStart, iEnd - iStart))
+            iStart = sText.IndexOf(sStart, iEnd)
+        Loop
+        Return String.Join(sSeparator, sAll.ToArray)
+    End Function
+
+    ''' <summary>
+    ''' The text between sInnerStart and sInnerEnd inside the first sOuterStart ... sOuterEnd
+    ''' section found between iStartPos and iEndPos, e.g. the year inside a publication date.
+    ''' </summary>
+    Public Function s_TagMiddleMiddle(ByRef sText As String, ByVal sOuterStart As String, ByVal sOuterEnd As String, ByVal sInnerStart As String, ByVal sInnerEnd As String, ByVal iStartPos As Integer, ByVal iEndPos As Integer) As String
+        Dim sSection As String = s_TagMiddle(sText, sOuterStart, sOuterEnd, iStartPos, iEndPos)
+        Return s_TagMiddle(sSection, sInnerStart, sInnerEnd, 0, sSection.Length)
+    End Function
+
+    ''' <summary>
+    ''' For each sOuterStart ... sOuterEnd section between iStartPos and iEndPos, the text between
+    ''' sInnerStart and sInnerEnd inside it ("" when it has none, so that lists made from the
+    ''' same sections stay aligned), joined by sSeparator. For example, the given names of each
+    ''' author of an article.
+    ''' </summary>
+    Public Function s_TagMiddleMiddleAll(ByRef sText As String, ByVal sOuterStart As String, ByVal sOuterEnd As String, ByVal sInnerStart As String, ByVal sInnerEnd As String, ByVal iStartPos As Integer, ByVal iEndPos As Integer, ByVal sSeparator As String) As String
+        Dim sSection As String
+        Dim sAll As New List(Of String)
+        Dim iStart, iEnd As Integer
+        iStart = sText.IndexOf(sOuterStart, iStartPos)
+        Do While iStart >= 0
+            iStart += sOuterStart.Length
+            iEnd = sText.IndexOf(sOuterEnd, iStart)
+            If iEnd < 0 OrElse iEnd > iEndPos Then Exit Do
+            sSection = sText.Substring(iStart, iEnd - iStart)
+            sAll.Add(s_TagMiddle(sSection, sInnerStart, sInnerEnd, 0, sSection.Length))
+            iStart = sText.IndexOf(sOuterStart, iEnd)
+        Loop
+        Return String.Join(sSeparator, sAll.ToArray)
     End Function
 #End Region
 
