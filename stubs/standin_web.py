@@ -6,14 +6,17 @@ A local proxy on 127.0.0.1 that the program reaches through http_proxy/https_pro
     python3 stubs/standin_web.py --root DIR --port-file F --ca-dir D
 It writes its free port to F. Plain proxy requests (GET http://host/path ...) are answered directly;
 CONNECT host:443 is answered with TLS, using a certificate for that host signed by a CA that it creates
-in D (D/ca.crt, D/ca.key) when absent; Mono trusts it after `cert-sync --user D/ca.crt`.
+in D (D/ca.crt, D/ca.key) when absent; Mono trusts it after `cert-sync --user D/ca.crt`. Each CA's
+name ends in a random tag: Mono's store files CAs by the hash of their name, so CAs of runs side by side
+must not share one.
 
 Each request goes to the handler of its host: stubs/hosts/<name>.py holds HOSTS = ["host", ...] and
 def handle(req) returning (status, headers_dict, body). req has method, url, scheme, host, path, query
 (urllib.parse.parse_qs), headers (dict), body (bytes) and store (the folder DIR/<host>/).
 
 A host with no handler gets the pages handler, which serves the files of DIR/<host>/:
-- DIR/<host>/<path> is sent with a Content-Type from its extension (html as text/html; charset=utf-8,
+- DIR/<host>/<path>?<query> (a file named with the request's query) is sent when it exists, else
+  DIR/<host>/<path>, with a Content-Type from its extension (html as text/html; charset=utf-8,
   other types by mimetypes, so binary files such as .pdf or .zip arrive as they are);
 - a path naming a folder (or ending in /) sends its index.html (or index.htm);
 - a path with no file is answered 404 Not Found;
@@ -51,6 +54,9 @@ def pages(req):
                 return status, {"Location": target[0], "Content-Type": "text/html; charset=utf-8"}, body
     rel = urllib.parse.unquote(req.path).lstrip("/")
     full = os.path.normpath(os.path.join(folder, rel))
+    ext = os.path.splitext(full)[1].lower()
+    if qs and os.path.isfile(full + "?" + qs):
+        full += "?" + qs
     if not (full + os.sep).startswith(os.path.normpath(folder) + os.sep) and full != os.path.normpath(folder):
         full = ""
     if full and os.path.isdir(full):
@@ -61,11 +67,10 @@ def pages(req):
     if not full or not os.path.isfile(full) or os.path.basename(full) == "_redirects.txt":
         return 404, {"Content-Type": "text/html; charset=utf-8"}, \
             "<html><head><title>404 Not Found</title></head><body>Not Found: %s</body></html>" % req.path
-    ext = os.path.splitext(full)[1].lower()
     if ext in (".html", ".htm", ""):
         ctype = "text/html; charset=utf-8"
     else:
-        ctype = mimetypes.guess_type(full)[0] or "application/octet-stream"
+        ctype = mimetypes.guess_type("file" + ext)[0] or "application/octet-stream"
         if ctype.startswith("text/") or ctype in ("application/json", "application/xml"):
             ctype += "; charset=utf-8"
     with open(full, "rb") as f:
@@ -94,7 +99,7 @@ class Web:
         self.ca_crt, self.ca_key = os.path.join(self.ca_dir, "ca.crt"), os.path.join(self.ca_dir, "ca.key")
         if not (os.path.isfile(self.ca_crt) and os.path.isfile(self.ca_key)):
             self.openssl("req", "-x509", "-newkey", "rsa:2048", "-nodes", "-keyout", self.ca_key, "-out",
-                         self.ca_crt, "-days", "3650", "-subj", "/CN=PelneRel stand-in web CA",
+                         self.ca_crt, "-days", "3650", "-subj", "/CN=PelneRel stand-in web CA " + os.urandom(4).hex(),
                          "-addext", "basicConstraints=critical,CA:TRUE",
                          "-addext", "keyUsage=critical,keyCertSign,cRLSign")
         self.leaf_key = os.path.join(self.ca_dir, "hosts", "leaf.key")
