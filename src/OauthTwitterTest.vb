@@ -364,7 +364,7 @@ Public Class OauthTwitterTest
     ''' <summary>
     ''' Column order must match PrintTwitterResults.
     ''' </summary>
-    Private Sub PrintTwitterResultsHeading(ByRef swOut As StreamWriter)
+    Friend Sub PrintTwitterResultsHeading(ByRef swOut As StreamWriter)
         swOut.WriteLine("Label" & vbTab & "EntryID" & vbTab & "Published" & vbTab & "Title" & vbTab & "Content" & vbTab & "Geo" & vbTab & "Source" & vbTab & "AuthorName" & vbTab & "AuthorURL" & vbTab & "Language")
     End Sub
 
@@ -373,7 +373,7 @@ Public Class OauthTwitterTest
     ''' Only a success copies the rate-limit headers into iQueriesLeft and iRateLimitResetSecs;
     ''' otherwise they keep their previous values.
     ''' </summary>
-    Private Function s_RunTwitterQueryWithUserAccessToken(ByRef sFullURL As String, ByRef oauth_token As String, ByRef oauth_token_secret As String, ByRef oauth_consumer_key As String, ByRef oauth_consumer_secret As String, ByRef iQueriesLeft As Integer, ByRef iRateLimitResetSecs As Integer, ByRef bRateLimitError As Boolean) As String
+    Friend Function s_RunTwitterQueryWithUserAccessToken(ByRef sFullURL As String, ByRef oauth_token As String, ByRef oauth_token_secret As String, ByRef oauth_consumer_key As String, ByRef oauth_consumer_secret As String, ByRef iQueriesLeft As Integer, ByRef iRateLimitResetSecs As Integer, ByRef bRateLimitError As Boolean) As String
 
         Const versionNumber As String = "1.0"
         Const signMethod As String = "HMAC-SHA1"
@@ -512,7 +512,7 @@ Public Class OauthTwitterTest
     ''' start of the next. Text without the marker, such as "" or a "FAIL - " message, adds nothing.
     ''' Always returns True.
     ''' </summary>
-    Private Function b_ExtractTweetsFromTwitterSearchJSON(ByRef sJson As String) As Boolean
+    Friend Function b_ExtractTweetsFromTwitterSearchJSON(ByRef sJson As String) As Boolean
         ' fills the global tweet arrays
         'get Posted = created_at
         'get EntryID = id_str
@@ -1311,7 +1311,7 @@ Public Class OauthTwitterTest
     ''' Runs the PIN flow and returns the consumer key and secret along with the user's access
     ''' token, secret, ID and screen name. The token outputs stay as passed in when a step fails.
     ''' </summary>
-    Private Sub AuthorizeUser(ByRef oauth_consumer_key As String, ByRef oauth_consumer_secret As String, ByRef oauth_token As String, ByRef oauth_token_secret As String, ByRef user_id As String, ByRef screen_name As String)
+    Friend Sub AuthorizeUser(ByRef oauth_consumer_key As String, ByRef oauth_consumer_secret As String, ByRef oauth_token As String, ByRef oauth_token_secret As String, ByRef user_id As String, ByRef screen_name As String)
         'takes blank strings and fills them in
 
         oauth_consumer_key = "YOUR_CONSUMER_KEY"
