@@ -304,10 +304,10 @@ Partial Module JSON
                 Debug.WriteLine(sFormText & vbTab & iTries & vbTab & sURL & vbTab & ex.Message)
                 If ex.Message.IndexOf("(400)") >= 0 OrElse ex.Message.IndexOf("(404)") >= 0 OrElse ex.Message.IndexOf("(414)") >= 0 Then Return ""
                 If bPause24On403 AndAlso ex.Message.IndexOf("(403)") >= 0 Then
-                    PauseWithoutFreezing(86400001)
+                    ResponsiveSleep(86400001)
                 Else
                     If iTries = 3 Then Return ""
-                    PauseWithoutFreezing(10000 * iTries)
+                    ResponsiveSleep(10000 * iTries)
                     iTries += 1
                 End If
             End Try
@@ -323,14 +323,6 @@ Partial Module JSON
             wcClient.Dispose()
         End Try
     End Function
-
-    Private Sub PauseWithoutFreezing(ByVal iMilliSeconds As Integer)
-        Dim dEnd As Date = Now.AddMilliseconds(iMilliSeconds)
-        Do While Now < dEnd
-            System.Windows.Forms.Application.DoEvents()
-            System.Threading.Thread.Sleep(100)
-        Loop
-    End Sub
 
 
 End Module
