@@ -187,10 +187,9 @@ Partial Module Stats
     End Sub
     Private Sub FisherZConfidenceInterval(ByVal fR As Double, ByVal iCount As Integer, ByVal fVarianceFactor As Double, ByRef fLower95 As Double, ByRef fUpper95 As Double)
         Dim fZ As Double = 0.5 * Math.Log((1 + fR) / (1 - fR))
-        ' 1.959964 is the two-tailed 5% normal value (f_NormalTabulatedCritcalValue(0.05)). Three
-        ' pairs or fewer leave no degrees of freedom, so the limits are -1 and 1.
+        ' Three pairs or fewer leave no degrees of freedom, so the limits are -1 and 1.
         Dim fHalfWidth As Double = Double.PositiveInfinity
-        If iCount > 3 Then fHalfWidth = 1.959964 * Math.Sqrt(fVarianceFactor / (iCount - 3))
+        If iCount > 3 Then fHalfWidth = f_NormalTabulatedCritcalValue(0.05) * Math.Sqrt(fVarianceFactor / (iCount - 3))
         fLower95 = Math.Tanh(fZ - fHalfWidth)
         fUpper95 = Math.Tanh(fZ + fHalfWidth)
     End Sub
@@ -205,37 +204,13 @@ Partial Module Stats
             End If
         Next i
         If bSpearman AndAlso n > 0 Then
-            Dim fXRanks(), fYRanks() As Double
-            RankWithTies(fXKept, n, fXRanks)
-            RankWithTies(fYKept, n, fYRanks)
+            Dim fXRanks(n), fYRanks(n) As Double
+            RankDouble(fXKept, n, fXRanks)
+            RankDouble(fYKept, n, fYRanks)
             Return f_PearsonCorrelation(fXRanks, 1, n, fYRanks, 1, n)
         End If
         Return f_PearsonCorrelation(fXKept, 1, n, fYKept, 1, n)
     End Function
-    ''' <summary>
-    ''' Ranks fNumber(1..n) into fRanks(1..n) from the lowest, tied values taking the average of
-    ''' their ranks, as RankDouble does.
-    ''' </summary>
-    Private Sub RankWithTies(ByRef fNumber() As Double, ByVal n As Integer, ByRef fRanks() As Double)
-        Dim iIndex(n - 1) As Integer, fSorted(n - 1) As Double
-        Dim i, k, iFirst As Integer
-        For i = 0 To n - 1
-            iIndex(i) = i + 1
-            fSorted(i) = fNumber(i + 1)
-        Next i
-        Array.Sort(fSorted, iIndex)
-        ReDim fRanks(n)
-        For i = 1 To n
-            ' Sorted positions iFirst to i - 1 hold one value; their ranks iFirst + 1 to i average
-            ' to (iFirst + 1 + i) / 2.
-            If i = n OrElse fSorted(i) <> fSorted(iFirst) Then
-                For k = iFirst To i - 1
-                    fRanks(iIndex(k)) = (iFirst + 1 + i) / 2
-                Next k
-                iFirst = i
-            End If
-        Next i
-    End Sub
     Private Function b_IsMissing(ByVal f As Double, ByVal fMissing As Double) As Boolean
         Return f = fMissing OrElse (Double.IsNaN(f) AndAlso Double.IsNaN(fMissing))
     End Function

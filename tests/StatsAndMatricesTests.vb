@@ -1,0 +1,160 @@
+Imports System.IO
+Imports PelneRel
+
+''' <summary>
+''' The statistics and matrices jobs through their module Subs, with a real Search form where the
+''' job takes one, on small files written to a temporary folder.
+''' </summary>
+Public Class StatsAndMatricesTests
+    Implements IDisposable
+
+    Private ReadOnly sDir As String = Path.Combine(Path.GetTempPath(), "stats" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly frm As New Search
+    Private ReadOnly dlg As New DialogAnswers
+
+    Public Sub New()
+        Directory.CreateDirectory(sDir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        dlg.Dispose()
+        frm.Dispose()
+        Directory.Delete(sDir, True)
+    End Sub
+
+    ''' <summary>Writes a file of lines, "|" standing for a tab.</summary>
+    Private Function W(ByVal sName As String, ByVal ParamArray sLines() As String) As String
+        Dim sPath As String = P(sName)
+        Directory.CreateDirectory(Path.GetDirectoryName(sPath))
+        File.WriteAllLines(sPath, sLines.Select(Function(s) s.Replace("|", vbTab)))
+        Return sPath
+    End Function
+
+    Private Function P(ByVal sName As String) As String
+        Return Path.Combine(sDir, sName)
+    End Function
+
+    ''' <summary>The lines of a written file, tabs shown as "|".</summary>
+    Private Function R(ByVal sPath As String) As String()
+        Return File.ReadAllLines(sPath).Select(Function(s) s.Replace(vbTab, "|")).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub FrequencyTableCountsEachNumberInFirstSeenOrder()
+        Stats.MakeFrequencyTableOfListOfNumbers(W("in.txt", "3", "1", "3", "", "2.4"), P("out.txt"))
+        Assert.Equal({"3|2", "1|1", "2|1"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CorrelationsPerTextGroupAverageTiedRanks()
+        Stats.CorrelateByText(W("in.txt", "group|x|y", "a|1|2", "a|2|2", "a|3|5", "a|4|4", "b|1|1", "b|2|3"), 1, 2, 0, False, P("out.txt"))
+        ' Group a: Pearson 4.5 / √33.75; Spearman of the ranks 1..4 with 1.5, 1.5, 4, 3 is 3.5 / √22.5.
+        Assert.Equal({"Group|SampleSize|mean1|mean2|Pearson|Spearman", "a|4|2.5000|3.2500|0.7746|0.7379", "b|2|1.5000|2.0000|1.0000|1.0000"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CorrelationsBetweenColumnsOfEveryFileInAFolder()
+        W("folder/a.txt", "id|year|x|y", "1|2019|1|2", "2|2019|2|2", "3|2020|3|5", "4|2020|4|4")
+        Assert.Equal(1, Stats.i_CorrelateFileColumnsAllFiles(P("folder"), "*.txt", 1, 0, 0, "3,4", 0, 0, False, P("out.txt"), frm))
+        Assert.Equal({"File|Rows|x y Spearman|x y Pearson", P("folder/a.txt") & "|4|0.737865|0.774597"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub AveragedRaterColumnsCorrelateWithTheLastColumnLeavingOutMissingScores()
+        Stats.RandomlyAverageColumnsAndCorrelate(W("in.txt", "id|r1|r2|r3|target", "a|1|2|1|1", "b|2|1|3|2", "c|3|3|-1|3", "d|4|4|2|3"), 1, -1, P("out.txt"), frm)
+        Dim sOut() As String = R(P("out.txt"))
+        ' Ties in the target share rank 3.5: 4.5 / √22.5 for the first column; the third column's
+        ' missing score leaves rows a, b and d.
+        Assert.Equal({"Columns|List|Spearman", "1|1|0.948683", "1|2|0.737865", "1|3|0.500000", "2|1,2|0.888889"}, sOut.Take(5).ToArray())
+        Assert.Contains("2|1,3|1.000000", sOut)
+        Assert.Equal("3|All:1,2,3|0.948683", sOut.Last())
+    End Sub
+
+    <Fact>
+    Public Sub CrossTabulationPutsEachValueAtItsRowAndColumn()
+        Stats.CrossTabulateThreeCols(W("in.txt", "r|c|d", "r1|c1|5", "r1|c2|6", "r2|c1|7"), 0, 1, 2, P("out.txt"))
+        Assert.Equal({"|c1|c2", "r1|5|6", "r2|7|"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SummaryByGroupIgnoresMinusOne()
+        Stats.SummariseColsByCol(W("in.txt", "g|x", "a|1", "a|3", "b|2", "a|-1"), 1, 1, 0, 1, P("out.txt"))
+        Dim sOut() As String = R(P("out.txt"))
+        Assert.StartsWith("All|3|2.0000|2.0000|1.0000|", sOut(1))
+        Assert.StartsWith("a|2|2.0000|2.0000|1.4142|", sOut(2))
+        Assert.StartsWith("b|1|2.0000|", sOut(3))
+    End Sub
+
+    <Fact>
+    Public Sub CountsOfEmptyZeroAndPositiveCells()
+        Dim iEmpty, iNotEmpty, iValid, iLines, iZeros, iPositive, iNotNull As Integer
+        Stats.CountEmptyColumnsInFile(W("in.txt", "h|v", "a|0", "b|", "c|2", "d"), 2, True, iEmpty, iNotEmpty, iValid, iLines)
+        Assert.Equal({1, 2, 3, 4}, {iEmpty, iNotEmpty, iValid, iLines})
+        Stats.CountZerosInFile(P("in.txt"), 2, True, iZeros, iPositive, iValid, iNotNull, iLines)
+        Assert.Equal({1, 1, 2}, {iZeros, iPositive, iNotNull})
+    End Sub
+
+    <Fact>
+    Public Sub SortOnAWholeNumberColumnKeepsTheHeader()
+        Stats.SortFileOnColumnIntegers(W("in.txt", "h|n", "a|10", "b|2", "c|33"), 2, True, False, P("out.txt"))
+        Assert.Equal({"h|n", "c|33", "a|10", "b|2"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub LinkListToPajekWithActualCounts()
+        Matrices.ConvertColumnsToPajek(W("in.txt", "a|b|2", "b|c|1", "a|c|4"), 3, P("out.net"), False)
+        Assert.Equal({"*Vertices 3", " 1 ""b""", " 2 ""a""", " 3 ""c""", "*Arcs", " 1 3 1 ic Black", " 2 1 2 ic Black", " 2 3 4 ic Black"}, R(P("out_actualnumbers.net")))
+        Assert.Contains(" 2 3 10.0 ic Black", R(P("out.net")))
+    End Sub
+
+    <Fact>
+    Public Sub UnconnectedNodesAreRemovedAndListed()
+        Matrices.RemoveUnconnectedNodesFromPajek(W("in.net", "*Vertices 3", "1 ""a""", "2 ""b""", "3 ""c""", "*Arcs", "1 3 1"), P("out.net"), P("removed.txt"))
+        Assert.Equal({"*Vertices 2", "1 ""a""", "2 ""c""", "*Arcs", "1 2  1"}, R(P("out.net")))
+        Assert.Equal({"""b"""}, R(P("removed.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SiteLinksWithoutSelfLinksFromALinkStructureFile()
+        modSiteNameExtractionAndSiteADMs.LoadAndSaveLinkStructureFileExcludingSiteSelfLinksSiteADM(W("in.txt", "|http://www.b.com/y", "|http://www.a.com/z", "|http://www.b.com/q", "http://www.a.com/x.html|1", "|http://www.c.org/", "|http://b.com/r", "http://www.b.com/y|1"), P("out.txt"))
+        Assert.Equal({"|b.com", "|b.com", "a.com|1", "|c.org", "b.com|1"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub TopLevelDomainsOfUrlsAndDomains()
+        modSiteNameExtractionAndSiteADMs.ExtractTLDsAndSTLDsFromURLsOrDomains(W("in.txt", "http://www.a.co.uk/x", "b.com"), P("out.txt"))
+        Assert.Equal({"http://www.a.co.uk/x|uk|co.uk", "b.com|com|com"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub LinesWhoseFirstFieldEndsWithTheText()
+        modSiteNameExtractionAndSiteADMs.CopyLinesInFileContainingText(W("in.txt", "apple|1", "pear|2", "pineapple|3", "apples|4"), P("out.txt"), "apple", 1)
+        Assert.Equal({"apple|1", "pineapple|3"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub RecordsSplitByLanguageWordListsPerID()
+        LanguageClassification.LanguageID(W("in.txt", "id|text", "1|the cat and dog", "2|el gato y la casa", "1|is here"), 1, 0, "the,and,is", "el,la,y", P("en.txt"), P("other.txt"))
+        Assert.Equal({"1|the cat and dog", "1|is here"}, R(P("en.txt")))
+        Assert.Equal({"id|text", "2|el gato y la casa"}, R(P("other.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub AverageImageOfAFolder()
+        Directory.CreateDirectory(P("images"))
+        Dim cColours() As System.Drawing.Color = {System.Drawing.Color.FromArgb(100, 0, 200), System.Drawing.Color.FromArgb(200, 50, 0)}
+        For i As Integer = 0 To 1
+            Using bmImage As New System.Drawing.Bitmap(2, 2)
+                For iPixel As Integer = 0 To 3
+                    bmImage.SetPixel(iPixel Mod 2, iPixel \ 2, cColours(i))
+                Next
+                bmImage.Save(P("images/" & i & ".png"), System.Drawing.Imaging.ImageFormat.Png)
+            End Using
+        Next i
+        Images.AverageImagesInFolder(P("images"), 2, 2, P("average.png"))
+        Using bmAverage As New System.Drawing.Bitmap(P("average.png"))
+            Assert.Equal(System.Drawing.Color.FromArgb(150, 25, 100).ToArgb(), bmAverage.GetPixel(1, 1).ToArgb())
+        End Using
+    End Sub
+
+End Class
