@@ -157,4 +157,69 @@ Public Class StatsAndMatricesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SpssDescriptivesToMeanAndLimits()
+        Stats.ExtractSPSSDescriptives(W("in.txt", "Descriptives", "Gender|Score|Mean||12.5", "||95% Confidence Interval for Mean|Lower Bound|10.1", "|||Upper Bound|14.9", "||Median||12"), P("out.txt"))
+        Assert.Equal({"FirstVar|SecondVar|Mean|Lower95|Upper95|All", "Gender|Score|12.5|10.1|14.9|12.5 (10.1, 14.9)"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub GeometricMeansOfAColumnInEachFile()
+        Stats.GeometricMeanAllFiles({W("a.txt", "id|n", "a|0", "b|3"), W("b.txt", "id|n", "a|1", "b|-1")}, "2", P("out.txt"))
+        ' exp(mean ln(1 + x)) - 1: (ln 1 + ln 4) / 2 = ln 2; a negative counts as zero.
+        Assert.Equal({"File|Records|n", P("a.txt") & "|2|1.000", P("b.txt") & "|2|0.414"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ShareOfNonzeroRowsPerGroup()
+        Stats.ProportionNonzeroColsNMbyA(W("in.txt", "g|n1|n2", "a|0|1", "a|2|0", "b|0|0"), 0, 1, 2, P("out.txt"))
+        Assert.Equal({"g|TextCount|n1|n2|n1_p|n2_p|AnyNonZero|AnyNonZero_p", "a|2|1|1|0.5000|0.5000|2|1.0000", "b|1|0|0|0.0000|0.0000|0|0.0000"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub WeightedTallyOfSecondaryItemsInEachMainGroup()
+        Stats.CountWeightedEntriesByCol(W("in.txt", "m|s|w", "a|x|1", "a|y|0.5", "a|x|2", "b|x|1"), 0, 1, 2, P("out.txt"))
+        Assert.Equal({"Item|Fields|Weighted sum|Field|Sum", "a|2|3.500|x|3.000|y|0.500", "b|1|1.000|x|1.000"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CoOccurrenceNetworkCountsPairsOnTheSameLine()
+        Dim sMsg As String = ""
+        Matrices.ConvertSourceTargetListColsToPajek(W("in.txt", "a|b|c", "a|b"), "", P("out.net"), sMsg)
+        Assert.Equal("3 nodes and 4 links (including duplicate links)", sMsg)
+        Assert.Equal({"*Vertices 3", " 1 ""a""", " 2 ""b""", " 3 ""c""", "*Edges", " 1 2 2 ic Black", " 1 3 1 ic Black", " 2 3 1 ic Black"}, R(P("out.net")))
+    End Sub
+
+    <Fact>
+    Public Sub SquareMatrixToPajekWithRawCounts()
+        Matrices.ConvertMatrixToPajekNetwork(W("in.txt", "|x|y", "x|5|2", "y|2|3"), P("scaled.net"), P("raw.net"))
+        Assert.Equal({"*Vertices 2", " 1 ""x""", " 2 ""y""", "*Arcs", " 1 1 5 ic Black", " 1 2 2 ic Black", " 2 1 2 ic Black", " 2 2 3 ic Black"}, R(P("raw.net")))
+    End Sub
+
+    <Fact>
+    Public Sub SourcesAndTargetsOfTheLinksCounted()
+        modSiteNameExtractionAndSiteADMs.CountSourcesAndTargetsOfLinksFromLinkStructureFile(W("in.txt", "|http://b.com/1", "|http://c.com/", "http://a.com/|1", "|http://c.com/", "http://b.com/1|1"), P("sources.txt"), P("targets.txt"))
+        Assert.Equal({"Freq|Link Source", "1|http://b.com/1", "1|http://a.com/"}, R(P("sources.txt")))
+        Assert.Equal({"Freq|Link target", "1|http://b.com/1", "2|http://c.com/"}, R(P("targets.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ColinkSearchesForEachPairOfDomains()
+        modSiteNameExtractionAndSiteADMs.MakeColinkSearchFileFromLinkList(W("in.txt", "a.com", "b.com", "c.com"), P("out.txt"))
+        Assert.Equal({"linkdomain:a.com linkdomain:b.com -site:a.com -site:b.com", "linkdomain:a.com linkdomain:c.com -site:a.com -site:c.com",
+                      "linkdomain:b.com linkdomain:c.com -site:b.com -site:c.com", "site:a.com", "site:b.com", "site:c.com"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub DocumentSearchesForEachFileType()
+        modSiteNameExtractionAndSiteADMs.ConvertSearchesToDocumentSearches(W("in.txt", "cats", "dogs|x"), "pdf|doc", P("out.txt"))
+        Assert.Equal({"cats filetype:pdf|cats filetype:doc", "dogs filetype:pdf|dogs filetype:doc"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub UrlCitationSearchesLeaveOutTheSiteItself()
+        ADM_Processing.MakeURLCitationSearches(W("in.txt", "http://www.a.com/p"), True, P("out.txt"))
+        Assert.Equal({"""www.a.com/p"" -site:a.com"}, R(P("out.txt")))
+    End Sub
+
 End Class
