@@ -132,25 +132,18 @@ Module zPARSEURL
     End Function
 
     ''' <summary>
-    ''' Removes the protocol: "http://www.a.com/x" gives "www.a.com/x". A URL without "://" is
-    ''' returned as it is. (modSiteNameExtractionAndSiteADMs.s_StripHTTPIfExists does the same
-    ''' for http, https and ftp.)
+    ''' Removes the protocol: "http://www.a.com/x" gives "www.a.com/x" (see s_StripHTTPIfExists).
     ''' </summary>
     Public Function s_PartialURL(ByVal sURL As String) As String
-        If sURL = "" Then Return ""
-        Dim iPos As Integer = sURL.IndexOf("://")
-        If iPos < 0 Then Return sURL
-        Return sURL.Substring(iPos + 3)
+        Return s_StripHTTPIfExists(sURL)
     End Function
 
     ''' <summary>
-    ''' Makes a partial URL full: "www.a.com/x" gives "http://www.a.com/x", and a name starting
-    ''' with a dot, such as ".a.com", gives "http://www.a.com", as
-    ''' modSiteNameExtractionAndSiteADMs.s_GetFullURLFromShortURL does.
+    ''' Makes a partial URL full: "www.a.com/x" gives "http://www.a.com/x" (see
+    ''' s_GetFullURLFromShortURL).
     ''' </summary>
     Public Function s_GetFullURL(ByVal sURL As String) As String
-        If Left(sURL, 1) = "." Then Return "http://www" & sURL
-        Return "http://" & sURL
+        Return s_GetFullURLFromShortURL(sURL)
     End Function
 
     ''' <summary>
@@ -288,17 +281,10 @@ Module zPARSEURL
 #Region "Text between tags"
     ''' <summary>
     ''' The text between the first sStart at or after iStartPos and the next sEnd, which must
-    ''' start by iEndPos; otherwise "" (as modBasicFileOperations.s_TextInMiddle with these
-    ''' arguments).
+    ''' start by iEndPos; otherwise "" (see s_TextInMiddle).
     ''' </summary>
     Public Function s_TagMiddle(ByRef sText As String, ByVal sStart As String, ByVal sEnd As String, ByVal iStartPos As Integer, ByVal iEndPos As Integer) As String
-        Dim iStart, iEnd As Integer
-        iStart = sText.IndexOf(sStart, iStartPos)
-        If iStart < 0 Then Return ""
-        iStart += sStart.Length
-        iEnd = sText.IndexOf(sEnd, iStart)
-        If iEnd < 0 OrElse iEnd > iEndPos Then Return ""
-        Return sText.Substring(iStart, iEnd - iStart)
+        Return s_TextInMiddle(sText, sStart, sEnd, iStartPos, iEndPos)
     End Function
 
     ''' <summary>
@@ -325,8 +311,7 @@ Module zPARSEURL
     ''' section found between iStartPos and iEndPos, e.g. the year inside a publication date.
     ''' </summary>
     Public Function s_TagMiddleMiddle(ByRef sText As String, ByVal sOuterStart As String, ByVal sOuterEnd As String, ByVal sInnerStart As String, ByVal sInnerEnd As String, ByVal iStartPos As Integer, ByVal iEndPos As Integer) As String
-        Dim sSection As String = s_TagMiddle(sText, sOuterStart, sOuterEnd, iStartPos, iEndPos)
-        Return s_TagMiddle(sSection, sInnerStart, sInnerEnd, 0, sSection.Length)
+        Return s_TextInMiddle(s_TagMiddle(sText, sOuterStart, sOuterEnd, iStartPos, iEndPos), sInnerStart, sInnerEnd)
     End Function
 
     ''' <summary>
@@ -345,7 +330,7 @@ Module zPARSEURL
             iEnd = sText.IndexOf(sOuterEnd, iStart)
             If iEnd < 0 OrElse iEnd > iEndPos Then Exit Do
             sSection = sText.Substring(iStart, iEnd - iStart)
-            sAll.Add(s_TagMiddle(sSection, sInnerStart, sInnerEnd, 0, sSection.Length))
+            sAll.Add(s_TextInMiddle(sSection, sInnerStart, sInnerEnd))
             iStart = sText.IndexOf(sOuterStart, iEnd)
         Loop
         Return String.Join(sSeparator, sAll.ToArray)
