@@ -96,9 +96,11 @@ Partial Module Stats
         ' A bin size of 1 or less selects the per-label report. Larger sizes select binned rows.
         If iBinSize <= 1 Then
             FileOut.WriteLine("Label" & vbTab & "Min" & vbTab & "Max" & vbTab & "Average" & vbTab & "N")
+            For iData2 = 0 To iArraySize
             If iCounts(iData2) > 0 Then
                 FileOut.WriteLine(iData2 & vbTab & Format(fMinima(iData2), "0.000") & vbTab & Format(fMaxima(iData2), "0.000") & vbTab & Format((fSumOfValues(iData2)) / (iCounts(iData2)), "0.000") & vbTab & iCounts(iData2))
             End If
+            Next iData2
         Else
 
 

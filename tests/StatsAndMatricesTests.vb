@@ -222,4 +222,13 @@ Public Class StatsAndMatricesTests
         Assert.Equal({"""www.a.com/p"" -site:a.com"}, R(P("out.txt")))
     End Sub
 
+    <Fact>
+    Public Sub AverageMinimumAndMaximumPerLabelAndPerBin()
+        Dim sIn As String = W("in.txt", "1|2000", "3|2000", "5|2001", "7|2003")
+        Stats.CalculateDataAveragePerLabelAnd95Limits(sIn, 0, 1, 1, P("labels.txt"))
+        Assert.Equal({"Label|Min|Max|Average|N", "2000|1.000|3.000|2.000|2", "2001|5.000|5.000|5.000|1", "2003|7.000|7.000|7.000|1"}, R(P("labels.txt")))
+        Stats.CalculateDataAveragePerLabelAnd95Limits(sIn, 0, 1, 2, P("bins.txt"))
+        Assert.Equal({"2000|2000|2000.0|1.00|3.00|2.00|2.00|1.00|3.00|2", "2001|2003|2002.0|5.00|7.00|6.00|6.00|5.00|7.00|2"}, R(P("bins.txt")).Skip(1).ToArray())
+    End Sub
+
 End Class
