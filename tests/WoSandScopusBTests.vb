@@ -1,0 +1,103 @@
+Imports PelneRel
+
+''' <summary>
+''' The Scopus, PubMed, CrossRef and WorldCat jobs of WoSandScopus.45 to .88, CrossRef and WorldCat:
+''' each test writes its input in a temp folder (and the web jobs' data stores under
+''' PELNEREL_WEB_ROOT/&lt;host&gt;/) and runs the job's Sub with a real Search form.
+''' </summary>
+Public Class WoSandScopusBTests
+    Implements IDisposable
+
+    Private ReadOnly sFolder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "wb" & Guid.NewGuid.ToString("N"))).FullName
+    Private ReadOnly dlg As New DialogAnswers
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        dlg.Dispose()
+    End Sub
+
+    Private Function s_In(ByVal sName As String, ByVal ParamArray sLines() As String) As String
+        Dim sFile As String = Path.Combine(sFolder, sName)
+        File.WriteAllLines(sFile, sLines)
+        Return sFile
+    End Function
+
+    Private Shared Sub WriteStore(ByVal sHostAndFile As String, ByVal ParamArray sLines() As String)
+        Dim sFile As String = Path.Combine(Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT"), sHostAndFile)
+        Directory.CreateDirectory(Path.GetDirectoryName(sFile))
+        File.WriteAllLines(sFile, sLines)
+    End Sub
+
+    <Fact>
+    Public Sub ClassesForIsbnsComeFromOclcAndUnknownIsbnsGetEmptyClasses()
+        WriteStore("classify.oclc.org/books.tsv", "123456789" & vbTab & "025.04" & vbTab & "025.04" & vbTab & "Z699" & vbTab & "Z699.5")
+        Dim sIn As String = s_In("isbn.txt", "Title" & vbTab & "ISBN", "Book A" & vbTab & "0123456789", "Book B" & vbTab & "222222222", "No ISBN" & vbTab & "")
+        Dim sOut As String = Path.Combine(sFolder, "classes.txt")
+        WoSandScopus.GetCategoriesForISBNFromOCLC(sIn, 2, sOut, New Search)
+        Dim sLines() As String = File.ReadAllLines(sOut)
+        Assert.Equal(3, sLines.Length)
+        Assert.StartsWith("Title" & vbTab & "ISBN" & vbTab & "DDC_MostPopular_a", sLines(0))
+        Assert.Equal("Book A" & vbTab & "0123456789" & vbTab & "025.04" & vbTab & "025.04" & vbTab & "Z699" & vbTab & "Z699.5", sLines(1))
+        Assert.Equal("Book B" & vbTab & "222222222" & vbTab & vbTab & vbTab & vbTab, sLines(2))
+    End Sub
+
+    <Fact>
+    Public Sub WorldCatBookInfoWritesTheMetadataOfEachIsbnAndEmptyFieldsWhenUnknown()
+        WriteStore("xisbn.worldcat.org/books.tsv", "9780000000001" & vbTab & "123" & vbTab & "lc1" & vbTab & "BA" & vbTab & "2001" & vbTab & "eng" & vbTab & "2nd" & vbTab & "It's a Book" & vbTab & "Smith, J." & vbTab & "Pub Co" & vbTab & "Leeds" & vbTab & "http://www.worldcat.org/oclc/123")
+        Dim sIn As String = s_In("isbns.txt", "ISBN", "978-0000000001", "", "9789999999999")
+        Dim sOut As String = Path.Combine(sFolder, "info.txt")
+        WorldCat.WorldCatBookInfoFromISBN(sIn, True, "user", sOut, New Search)
+        Dim sLines() As String = File.ReadAllLines(sOut)
+        Assert.Equal(3, sLines.Length)
+        Assert.Equal("978-0000000001" & vbTab & "123" & vbTab & "lc1" & vbTab & "BA" & vbTab & "2001" & vbTab & "eng" & vbTab & "2nd" & vbTab & "It's a Book" & vbTab & "Smith, J." & vbTab & "Pub Co" & vbTab & "Leeds" & vbTab & "http://www.worldcat.org/oclc/123" & vbTab & "9780000000001", sLines(1))
+        Assert.Equal("9789999999999" & New String(ChrW(9), 12), sLines(2))
+        Assert.True(File.Exists(Path.Combine(sFolder, "info_log.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub WorldCatHoldingsCountsLibrariesOverPagesOfAHundred()
+        Dim sLibs As New List(Of String)
+        For i As Integer = 1 To 150 : sLibs.Add("9780000000002" & vbTab & "Library " & i) : Next
+        sLibs.Add("9780000000003" & vbTab & "Only library")
+        WriteStore("www.worldcat.org/holdings.tsv", sLibs.ToArray)
+        Dim sIn As String = s_In("isbns.txt", "978-0000000002", "9780000000003", "9780000000004")
+        Dim sOut As String = Path.Combine(sFolder, "holdings.txt")
+        WorldCat.WorldCatBookHoldingsFromISBN(sIn, "key", sOut, New Search)
+        Assert.Equal(New String() {"InputISBN" & vbTab & "Holdings", "9780000000002" & vbTab & "150", "9780000000003" & vbTab & "1", "9780000000004" & vbTab & "0"}, File.ReadAllLines(sOut))
+    End Sub
+
+    <Fact>
+    Public Sub FieldCodesAreReplacedByNamesOnlyForWholeFourDigitCodes()
+        Dim sIn As String = s_In("codes.txt", "Code" & vbTab & "1000", "1000" & vbTab & "12.5" & vbTab & "4000" & vbTab & "1102")
+        Dim sOut As String = Path.Combine(sFolder, "names.txt")
+        WoSandScopus.ScopusReplaceFieldCodesWithNamesInTabFile(sIn, sOut)
+        Assert.Equal(New String() {"Code" & vbTab & "1000", "Multidisciplinary" & vbTab & "12.5" & vbTab & "4000" & vbTab & "Agronomy and Crop Science"}, File.ReadAllLines(sOut))
+    End Sub
+
+    <Fact>
+    Public Sub DoisBecomeDimensionsQueriesAndArePooledByPublisherPrefix()
+        Dim sIn As String = s_In("dois.txt", "DOI", " 10.1000/abc ", "10.1000/def", "10.2000/x", "10.")
+        Dim sQueries As String = Path.Combine(sFolder, "queries.txt")
+        WoSandScopus.MakeDimensionsDoiQueries(sIn, sQueries)
+        Dim sLines() As String = File.ReadAllLines(sQueries)
+        Assert.Equal("DOI queries", sLines(0))
+        Assert.Equal("search publications where doi = [""10.1000/abc""] return publications[basics+extras+categories]", sLines(1))
+        Dim sTally As String = Path.Combine(sFolder, "tally.txt")
+        WoSandScopus.DoiTallyArticlesByPublisher(sIn, sTally)
+        Dim sCounts() As String = File.ReadAllLines(sTally)
+        Assert.Contains("10.2000" & vbTab & "1", sCounts)
+        Assert.Equal(2, sCounts.Where(Function(s) s.Contains("10.1000")).Select(Function(s) CInt(s.Split(vbTab)(1))).Sum)
+    End Sub
+
+    <Fact>
+    Public Sub PubMedRecordsBecomeOneRowEachWithContinuationLinesJoined()
+        Dim sIn As String = s_In("pubmed.nbib", "PMID- 111", "TI  - A first", "      title.", "DP  - 2020 Jan", "", "", "PMID- 222", "TI  - Second.", "")
+        Dim sOut As String = Path.Combine(sFolder, "pubmed.txt")
+        WoSandScopus.ConvertPubMedMetadataToTabDelimited(sIn, sOut, New Search)
+        Dim sLines() As String = File.ReadAllLines(sOut)
+        Assert.Equal(3, sLines.Length)
+        Assert.Equal("A first title.", sLines(1).Split(vbTab)(1))
+        Assert.Equal("2020 Jan", sLines(1).Split(vbTab)(10))
+        Assert.Equal("222", sLines(2).Split(vbTab)(21))
+    End Sub
+
+End Class
