@@ -1,0 +1,591 @@
+Imports PelneRel
+
+''' <summary>
+''' The TextProcessing jobs, each run through its module Sub with a real Search form on small files
+''' written to a temporary folder, then the rules, branches and error paths that the jobs rest on.
+''' Paths are handed over with backslashes, as the menu handlers hand them over.
+''' </summary>
+Public Class TextProcessingTests
+    Implements IDisposable
+
+    Private ReadOnly sDir As String = (Path.GetTempPath() & "tp" & Guid.NewGuid.ToString("N")).Replace("/", "\")
+    Private ReadOnly frmSearch As New Search
+    Private ReadOnly dlg As New DialogAnswers
+
+    Public Sub New()
+        Directory.CreateDirectory(sDir)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        dlg.Dispose()
+        frmSearch.Dispose()
+        Directory.Delete(sDir, True)
+    End Sub
+
+    ''' <summary>The path of a file in the test folder.</summary>
+    Private Function P(ByVal sName As String) As String
+        Return sDir & "\" & sName
+    End Function
+
+    ''' <summary>Writes a file of the test folder; "|" in a line stands for a tab.</summary>
+    Private Function W(ByVal sName As String, ParamArray sLines() As String) As String
+        Directory.CreateDirectory(Path.GetDirectoryName(P(sName).Replace("\", "/")))
+        File.WriteAllLines(P(sName), sLines.Select(Function(s) s.Replace("\|", ChrW(1)).Replace("|", vbTab).Replace(ChrW(1), "|")))
+        Return P(sName)
+    End Function
+
+    ''' <summary>The lines of a file of the test folder, tabs shown as "|".</summary>
+    Private Function R(ByVal sName As String) As String()
+        Return File.ReadAllLines(P(sName)).Select(Function(s) s.Replace(vbTab, "|")).ToArray
+    End Function
+
+    <Fact>
+    Public Sub ValueFrequenciesCountEachValueOfACellOnce()
+        W("a.txt", "1|x;y", "2|y", "3|y;y", "4")
+        TextProcessing.CountFrequencyOfTextsInColumnNVariableSeparator(P("a.txt"), 2, P("f.txt"), ";", True)
+        Assert.Equal({"Text|Frequency|Fractional frequency", "y|3|2.500", "x|1|0.500"}, R("f.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ValueFrequenciesAddUpTheFrequencyColumn()
+        W("a.txt", "x;Y|2", "y|3", "|9")
+        TextProcessing.CountFrequencyOfTextsInColumnNVariableSeparatorAndFreq(P("a.txt"), 1, 2, True, P("f.txt"), ";")
+        Assert.Equal({"Text|Lines|FrequencyTotal", "x|1|2", "y|2|5"}, R("f.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub WordCountStatisticsSkipTheHeaderAndShortRows()
+        W("a.txt", "id|text", "1|a b c", "2|d  e", "3")
+        Using swOut As New StreamWriter(P("s.txt"))
+            TextProcessing.CountWordsInColumnN(P("a.txt"), 1, True, swOut)
+        End Using
+        Assert.Equal(P("a.txt") & "|2|5|2.500|2.464|0.707", R("s.txt")(0))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnTotalsCountEmptyCellsAndShortRowsApart()
+        W("a.txt", "n|v", "a|1.5", "b|", "c", "d|2")
+        Dim fTotal As Double, iValid, iNonNull, iLines As Integer
+        TextProcessing.SumDoubleColumnOfFile(P("a.txt"), 2, True, fTotal, iValid, iNonNull, iLines)
+        Assert.Equal({3.5, 3, 2, 4}, {fTotal, iValid, iNonNull, iLines})
+    End Sub
+
+    <Fact>
+    Public Sub CellLengthsOfManyFilesAreCountedByLength()
+        W("a.txt", "head", "ab", "cd", "e")
+        TextProcessing.CountLengthOfColNAllfiles({P("a.txt")}, 0, frmSearch)
+        Assert.Equal({"head|CharLenFreq", "2|2", "1|1"}, R("aCharLen.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnSetRecordsBecomeOneTable()
+        W("t\s.txt", "SetA|||SetB", "Row|v|n|Row|v|n", "r1|5||r1|6", "r2|7||r3|8")
+        TextProcessing.ConsolidateFileColumnSetsAllFiles(P("t"))
+        Assert.Equal({"Row|SetA|SetB", "r1|5|6", "r2|7|", "r3||8"}, R("t\s_Table.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub QuotedTabDelimitedFilesAreUnquotedInPlaceWithABackup()
+        W("q\a.txt", "x|""b|c""|d")
+        TextProcessing.ConvertTabDelimitedQuotedToStandardTabDelimitedAllFiles(P("q"))
+        Assert.Equal({"x| b c |d"}, R("q\a.txt"))
+        Assert.True(File.Exists(P("q\a.bak")))
+    End Sub
+
+    <Fact>
+    Public Sub LiteralBackslashNBecomesALineBreak()
+        W("n\a.txt", "one\ntwo")
+        TextProcessing.ReplaceNWithNewline(P("n"))
+        Assert.Equal({"one", "two"}, R("n\a.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub MarkupIsRemovedAndEmptiedLinesDropped()
+        W("a.txt", "a<b>c</b>", "<i></i>", "d")
+        TextProcessing.RemoveMarkupFromTextFile(P("a.txt"), P("b.txt"))
+        Assert.Equal({"ac", "d"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RunsOfLinesAreJoinedAtBlankLines()
+        W("a.txt", "a", "b", "", "c")
+        TextProcessing.ReplaceConsecutiveLineBreaksWithSingle(P("a.txt"), P("b.txt"))
+        Assert.Equal({" a b", " c"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub QueryMatchesAreCountedOncePerLineWithSnippets()
+        W("q.txt", "id|queries", "1|cat\|dog", "2|emu")
+        W("s.txt", "id|text", "a|a cat and a dog", "b|no match", "c|one dog")
+        Assert.Equal(2, TextProcessing.i_CountQueryMatchesInFile2(P("q.txt"), 1, 1, 1, P("s.txt"), P("m.txt"), frmSearch))
+        Assert.True(File.Exists(P("m.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub AColumnIsAnnotatedWithSnippetsAroundTheTerms()
+        W("a.txt", "id|text", "1|The Cat sat", "2|nothing here", "3")
+        Assert.Equal(1, TextProcessing.i_AnnotateColumnWithExtractsMatchingTerms(P("a.txt"), "cat | dog", 1, P("b.txt"), frmSearch))
+        Assert.Equal(3, R("b.txt").Length)
+        Assert.Equal("Annotation", R("bOnly.txt")(0))
+        Assert.Contains("Cat", R("bOnly.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub TextBetweenMarkersIsExtractedPerLine()
+        W("a.txt", "x<b>hi</b>y", "no marker", "<b>rest")
+        TextProcessing.s_ExtractTextFromPatternsInFiles(P("a.txt"), "<b>", "</b>", P("b.txt"))
+        Assert.Equal("hi", R("b.txt")(0))
+    End Sub
+
+    <Fact>
+    Public Sub TextBetweenMarkersIsCopiedUnlessAtTheLineStart()
+        W("a.txt", "x START one END y START two END", "START at the line start END", "x START no end")
+        TextProcessing.CopyTextBetweenStartAndEndStrings(P("a.txt"), "START", "END", P("b.txt"), frmSearch)
+        Assert.Equal({"START one ", "START two "}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnsAreCorrelatedPairwiseUnderTheirHeaders()
+        W("a.txt", "x|y|z", "1|2|3", "2|4|1", "3|6|2", "4|8|")
+        Using swOut As New StreamWriter(P("c.txt"))
+            TextProcessing.CorrelateSetOfColumnsInFile_headers(P("a.txt"), {0, 1, 2}, swOut)
+            TextProcessing.CorrelateSetOfColumnsInFile(P("a.txt"), {0, 1, 2}, False, False, swOut)
+        End Using
+        Assert.Equal("File|x - y|x - z|y - z|Articles", R("c.txt")(0))
+        Assert.StartsWith(P("a.txt") & "|1", R("c.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub ANumberIsCorrelatedWithTheLengthOfAText()
+        W("a.txt", "n|text", "1|a", "2|abc", "3|abcdef")
+        TextProcessing.CorrelateColNwithLengthM(P("a.txt"), 0, 1, False, P("c.txt"))
+        Assert.NotEmpty(R("c.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ApaReferencesAreConvertedToEmerald()
+        W("a.txt", "Smith, J., & Jones, K. (2020). A title. Journal of Things, 12(3), 45-67.", "")
+        TextProcessing.ApaToOtherFormat(P("a.txt"), P("b.txt"), "Emerald")
+        Assert.Single(R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub BlankCommentChannelsAndTitlesAreFilledFromTheVideoFile()
+        W("v.txt", "video|channel|title", "v1|c1|T1", "v2|c2")
+        W("c.txt", "channel|title|video", "||v1", "cx|tx|v2", "||v9")
+        Dim iUpdated As Integer
+        TextProcessing.FillBlanksInCommentFileFromVidInfoFile(P("v.txt"), 0, 1, 2, P("c.txt"), 2, 0, 1, P("ok.txt"), P("no.txt"), iUpdated, 0)
+        Assert.Equal(1, iUpdated)
+        Assert.Equal({"channel|title|video", "c1|T1|v1", "cx|tx|v2"}, R("ok.txt"))
+        Assert.Equal({"channel|title|video", "||v9"}, R("no.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CommentsAreKeptOncePerCommenterPerVideo()
+        W("c.txt", "q|video|who", "s|v1|a", "s|v1|a", "s|v1|b", "|v2|a")
+        TextProcessing.YouTubeFilterCommentsToOnePerCommenterPerVideo(P("c.txt"), 0, 1, 2, P("f.txt"), frmSearch)
+        Assert.Equal({"q|video|who", "s|v1|s\|a", "s|v1|s\|b", "|v2|a"}.Select(Function(s) s.Replace("\|", "|")), R("f.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CommentFrequencyTablesAreWrittenForSearchesAndVideos()
+        W("c.txt", "q|video", "s1|v1", "s1|v2", "s2|v2")
+        TextProcessing.DescribeYouTubeCommentFile(P("c.txt"), 0, 1, P("q.txt"), P("v.txt"), frmSearch)
+        Assert.Contains("s1|2", R("q.txt"))
+        Assert.Contains("v2|2", R("v.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RandomLinesAreTakenFromEachFileOfAFolder()
+        W("r\a.txt", "h", "1", "2", "3")
+        W("r\b.txt", "h", "4")
+        TextProcessing.RandomSelectLinesFromFilesInFolder(P("r"), "*.txt", 2, True, P("s.txt"), frmSearch)
+        Dim sAll() As String = R("s 1.txt").Concat(R("s 2.txt")).ToArray
+        Assert.Equal(2, sAll.Count(Function(s) s = "Filename|h"))
+        Assert.Equal(2, sAll.Count(Function(s) s.Contains("a.txt|")))
+        Assert.Single(sAll, Function(s) s.EndsWith("b.txt|4"))
+        Assert.Single(sAll, Function(s) s.EndsWith("b.txt|"))
+    End Sub
+
+    <Fact>
+    Public Sub RandomLinesAreTakenForChosenValuesOfAColumn()
+        W("a.txt", "k|n", "x|1", "x|2", "x|3", "y|4", "z|5")
+        TextProcessing.CopyRandomLinesForEachColValue(P("a.txt"), {"x", "2", "z", "5"}, 0, P("s.txt"), frmSearch)
+        Assert.Equal("k|n", R("s.txt")(0))
+        Assert.Equal(2, R("s.txt").Count(Function(s) s.StartsWith("x|")))
+        Assert.Contains("z|5", R("s.txt"))
+        Assert.Equal(4, R("s.txt").Length)
+    End Sub
+
+    <Fact>
+    Public Sub ShuffledLinesKeepTheHeaderAndEveryLine()
+        W("a.txt", "h", "1", "2", "3", "4")
+        TextProcessing.CopyFileWithLinesInRandomOrder(P("a.txt"), True, P("s.txt"))
+        Assert.Equal("h", R("s.txt")(0))
+        Assert.Equal({"1", "2", "3", "4"}, R("s.txt").Skip(1).OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub AFileIsSplitInTwoRandomlyByCount()
+        W("a.txt", "h", "1", "2", "3", "4", "5")
+        TextProcessing.s_SplitFileInTwoRandomlyByProportionOfCount(P("a.txt"), 0, 2, True, P("x.txt"), P("y.txt"))
+        Assert.Equal(2, R("x.txt").Length)
+        Assert.Equal({"1", "2", "3", "4", "5"}, R("x.txt").Concat(R("y.txt")).OrderBy(Function(s) s))
+        TextProcessing.s_SplitFileInTwoRandomlyByProportionOfCount(P("a.txt"), 1, 0, True, P("x.txt"), P("y.txt"))
+        Assert.Equal({"1", "2", "3", "4", "5"}, R("x.txt").OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub AFileIsSplitIntoPartsInOrderWithTheHeader()
+        W("a.txt", "h", "1", "2", "3", "4", "5")
+        TextProcessing.SplitFileIntoNFiles(P("a.txt"), True, "2")
+        Assert.Equal({"h", "1", "2"}, R("a_1.txt"))
+        Assert.Equal({"h", "3", "4", "5"}, R("a_2.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub EachLineOfEachFileInAFolderBecomesAFile()
+        W("l\a.txt", "one", "", "two")
+        TextProcessing.SplitAllFilesInFolderIntoSeparateFilePerLine(P("l\a.txt"))
+        Assert.Equal({"one"}, R("l\a1.txt"))
+        Assert.Equal({"two"}, R("l\a2.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub EachCellIsWrittenOnItsOwnLine()
+        W("a.txt", "a|b", "", "|c")
+        Assert.Equal(3, TextProcessing.i_WriteOneColPerLine(P("a.txt"), P("b.txt")))
+        Assert.Equal({"a", "b", "c"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AFileIsSplitByTheYearOfADateColumn()
+        W("a.txt", "id|date", "1|2019", "2|2020", "3|2019", "4|1800", "5")
+        Dim sMsg As String = ""
+        TextProcessing.SplitFileByDate(P("a.txt"), 1, sMsg, frmSearch)
+        Assert.Equal("2 splits created", sMsg)
+        Assert.Equal({"id|date", "1|2019", "3|2019"}, R("a-2019.txt"))
+        Assert.Equal({"id|date", "2|2020"}, R("a-2020.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub LinesWithTheMostCommonColumnCountAreSplitFromTheRest()
+        W("a.txt", "h", "a|b", "c|d", "e|f", "g", "", "i|j|k")
+        TextProcessing.SplitFileBasedOnColumnCount(P("a.txt"), True, P("m.txt"), P("o.txt"))
+        Assert.Equal({"h", "a|b", "c|d", "e|f"}, R("m.txt"))
+        Assert.Equal({"h", "g", "i|j|k"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsAreSplitByTheTextInAColumn()
+        W("a.txt", "h|t", "1|red car", "2|blue", "3|green", "4")
+        dlg.Texts.Enqueue("2") : dlg.Texts.Enqueue("red|green")
+        For Each sReply As String In {"No", "No", "Yes", "Yes"} : dlg.Replies.Enqueue(sReply) : Next
+        Dim iCol As Integer, sMatch As String = "", bUTF8, bHeader, bLower, bWhole As Boolean
+        TextProcessing.SetSplitFileBasedOnColNOptions(P("a.txt"), iCol, sMatch, bUTF8, bHeader, bLower, bWhole)
+        TextProcessing.SplitFileBasedOnColSearch(P("a.txt"), sMatch, iCol, bUTF8, bHeader, bLower, bWhole, P("m.txt"), P("n.txt"), frmSearch)
+        Assert.Equal({"h|t", "1|red car", "3|green"}, R("m.txt"))
+        Assert.Equal({"h|t", "2|blue", "4"}, R("n.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsMatchingASetOfTextsInSeveralColumnsAreCopied()
+        W("a.txt", "h|x|y", "1|Ann|b", "2|c|ANN", "3|d|e")
+        TextProcessing.CopyFileWhenColMatchesSetOfTexts(P("a.txt"), "ann|zed", {1, 2}, False, True, True, P("m.txt"))
+        Assert.Equal("2 found out of 3 lines, which is 66.666667%", dlg.Messages.Single)
+        Assert.Equal({"h|x|y", "1|ann|b", "2|c|ann"}, R("m.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsAreKeptWhenAColumnLiesInARange()
+        W("a.txt", "h|n", "a|5", "b|50", "c", "d|x")
+        TextProcessing.CopyLinesWithColBetweenXandY(P("a.txt"), 2, 0, 10, P("b.txt"))
+        Assert.Equal({"h|n", "a|5", "d|x"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsAreSplitByWhetherAColumnIsEmpty()
+        W("a.txt", "h|v", "a|1", "b|", "c", "", "d|2")
+        Assert.Equal("1 null lines And " & vbCrLf & "2 non-null lines saved (excluding header line) out Of 4", TextProcessing.s_SplitLinesWhenColNotNull(P("a.txt"), 2, True, P("y.txt"), P("n.txt")))
+        Assert.Equal({"h|v", "a|1", "d|2"}, R("y.txt"))
+        Assert.Equal({"h|v", "b|"}, R("n.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub LongRunsOfARepeatedValueAreCut()
+        W("a.txt", "x|1", "x|2", "x|3", "y|4", "x|5")
+        Assert.Equal("4 lines saved out of 5", TextProcessing.s_CopyFileIgnoringLinesWithNConsecutiveColumnK(P("a.txt"), 1, 1, P("b.txt")))
+        Assert.Equal({"x|1", "x|2", "y|4", "x|5"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsAreCopiedFromAStartTextUntilAStopText()
+        W("a.txt", "h|t", "1|a", "2|begin", "3|b", "4|end", "5|c")
+        Assert.Equal(2, TextProcessing.i_CopyLinesOfFileUntilTextInColN(P("a.txt"), 2, "begin", "end", True, P("b.txt")))
+        Assert.Equal({"h|t", "2|begin", "3|b"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsAreKeptByTheirNumberOfColumns()
+        W("a.txt", "a", "b|c", "", "d|e|f")
+        TextProcessing.SaveLinesWithAtLeastNCols(P("a.txt"), 1, 1, P("b.txt"))
+        Assert.Equal({"b|c"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TheHighestValueRowOfEachIdIsKeptInDescendingOrder()
+        W("a.txt", "id|v", "a|1", "b|5", "a|3", "c")
+        TextProcessing.CopyHighestValueByID(P("a.txt"), 0, 1, True, P("b.txt"))
+        Assert.Equal({"id|v", "b|5", "a|3"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub EachRunOfADuplicateKeyKeepsTheLargestValues()
+        W("a.txt", "k1|1|9|x", "k1|4|2|y", "k2|3|3|z")
+        TextProcessing.MaxColsInDuplicateRows(P("a.txt"), 0, 1, 2, P("b.txt"))
+        Assert.Equal({"k1|4|9|x", "k2|3|3|z"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsOfFile1AreKeptWhenTheirKeyIsInFile2()
+        W("a.txt", "k|v", "x|1", "y|2", "z")
+        W("b.txt", "key", "y", "k")
+        TextProcessing.CopyFileWhenColsMatch(P("a.txt"), P("b.txt"), 0, 0, P("m.txt"))
+        Assert.Equal({"k|v", "y|2"}, R("m.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsOfFile1ContainingAFile2KeyAreKeptAndTheRestSaved()
+        W("a.txt", "k|v", "xyz|1", "abc|2", "y|3")
+        W("b.txt", "y")
+        TextProcessing.CopyFile1WhenColsContainFile2(P("a.txt"), P("b.txt"), 0, 0, True, False, P("m.txt"), P("n.txt"))
+        Assert.Equal({"k|v", "xyz|1", "y|3"}, R("m.txt"))
+        Assert.Equal({"abc|2"}, R("n.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsOfFile1AreKeptWhenTheirKeyIsNotInFile2IgnoringCase()
+        W("a.txt", "k|v", "X|1", "y|2")
+        W("b.txt", "x")
+        TextProcessing.CopyFileWhenColDoesntMatchFile2(P("a.txt"), P("b.txt"), 0, 0, True, P("m.txt"))
+        Assert.Equal({"k|v", "y|2"}, R("m.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TwoFilesAreJoinedOnTheirFirstColumnAndUnmatchedLinesListed()
+        W("a.txt", "x|1", "y|2")
+        W("b.txt", "y|b", "z|c")
+        TextProcessing.Merge2TabSeparatedFiles(P("a.txt"), P("b.txt"), P("m.txt"))
+        Assert.Equal({"x|1", "y|2|y|b", "", "", "|z|c"}, R("m.txt").Where(Function(s) s <> "|").ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub TwoFilesAreJoinedLineByLineAskingWhenKeysDiffer()
+        W("a.txt", "h1", "a", "b", "c")
+        W("b.txt", "h2", "a", "x", "c")
+        dlg.Texts.Enqueue("2") : dlg.Texts.Enqueue("1")
+        TextProcessing.Match2FilesByColsWarn(P("a.txt"), 0, P("b.txt"), 0, P("m.txt"), frmSearch)
+        Assert.Equal({"h1|h2", "a|a", "c|c"}, R("m.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub FilesAreMergedKeepingTheLargestValueOfEachKey()
+        W("a.txt", "k|v", "x|1", "y|5")
+        W("b.txt", "k|v", "x|3", "y|2")
+        TextProcessing.MergeTextFilesExceptColumnDuplicateSaveMaxM({P("a.txt"), P("b.txt")}, 0, 1, P("m.txt"), frmSearch)
+        Assert.Equal({"k|v", "x|3", "y|5"}, R("m.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub FilesAreMergedDroppingRowsWhoseTwoColumnsRepeat()
+        W("a.txt", "k|v", "x|1", "y|5")
+        W("b.txt", "k|v", "x|1", "x|2")
+        TextProcessing.MergeTextFilesExceptTwoColumnsBothDuplicate({"", P("a.txt"), P("b.txt")}, 2, 0, 1, P("m.txt"), frmSearch)
+        Assert.Equal({"k|v", "x|1", "x|2", "y|5"}, R("m.txt").OrderBy(Function(s) s <> "k|v").ThenBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub TheFilesOfAFolderBecomeColumnsOfOneFile()
+        W("c\a.txt", "1", "2")
+        W("c\b.txt", "3")
+        TextProcessing.ConvertFilesIntoSingleFileOfColumns(P("c"), P("m.txt"))
+        If R("m.txt")(0).EndsWith("b") Then
+            Assert.Equal({"1|3", "2|"}, R("m.txt").Skip(1))
+        Else
+            Assert.Equal({"3|1"}, R("m.txt").Skip(1))
+        End If
+    End Sub
+
+    <Fact>
+    Public Sub AColumnIsDeleted()
+        W("a.txt", "a|b|c", "d", "e|f|g")
+        TextProcessing.DeleteColumn(P("a.txt"), 1, P("b.txt"))
+        Assert.Equal({"a|c", "e|g"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub IdentifiersAreReplacedByNumbersWithAKey()
+        W("a.txt", "h|id", "1|ann", "2|bob", "3|ann", "4")
+        TextProcessing.AnonymiseIdentifiersInColumn(P("a.txt"), 1, True, P("b.txt"), P("k.txt"))
+        Assert.Equal({"h|id", "1|1", "2|2", "3|1"}, R("b.txt"))
+        Assert.Equal({"1|ann", "2|bob"}, R("k.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AColumnIsLowerCasedKeepingBlankLinesAndShortRows()
+        W("a.txt", "a|B", "", "C")
+        TextProcessing.ConvertColumnCase(P("a.txt"), 2, True, P("b.txt"))
+        Assert.Equal({"a|b", "", "C"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ACellOfSeveralValuesBecomesARowForEachValue()
+        W("a.txt", "h|k", "a|x;y|b", "c|z")
+        TextProcessing.SplitColNIntoRowsBySeparator(P("a.txt"), "1", ";", "t:", P("b.txt"))
+        Assert.Equal({"h|k", "a|t:x|b", "a|t:y|b", "c|t:z"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TextIsReplacedInAColumnIgnoringCase()
+        W("a.txt", "h|t", "1|Big cat", "2|dog", "3")
+        Directory.CreateDirectory(P("out"))
+        TextProcessing.ReplaceTextInColNAllFiles(P("a.txt"), False, 1, "CAT|dog", "|", False, "feline|canine", True, P("out"), frmSearch)
+        Assert.Equal({"h|t", "1|feline", "2|canine", "3"}, R("out\a.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnsWithGivenHeadersAreTakenFromManyFiles()
+        W("a.txt", "x|y", "1|2", "3|4")
+        W("b.txt", "y", "5")
+        TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFile({P("a.txt"), P("b.txt")}, "y", ".txt", P("c.txt"), frmSearch)
+        Assert.Equal({"a_y|b_y|", "2|5|", "4||"}, R("c.txt").Take(3))
+    End Sub
+
+    <Fact>
+    Public Sub RowsAreSortedWithinGroupsOfAConstantColumn()
+        W("a.txt", "g|v", "1|5", "1|2", "2|9", "2|1", "x")
+        TextProcessing.SortFileOnColumnKeepingColConstant(P("a.txt"), 2, 1, True, True, P("b.txt"))
+        Assert.Equal({"g|v", "1|2", "1|5", "2|1", "2|9"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub QueriesAreCopiedForEachNumberOfARange()
+        W("a.txt", "site:X a", "", "b X")
+        TextProcessing.DuplicateQueriesInRange(P("a.txt"), "X", "p£", 1, 2, P("b.txt"))
+        Assert.Equal({"site:p1 a", "b p1", "site:p2 a", "b p2"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TheFirstWordsOfEachFileAreListedAsPhrases()
+        W("w\a.txt", "One, two.", "three (four)")
+        W("w\b.txt", "too short")
+        TextProcessing.SaveFirstNWordsOfEachFileInFolder(P("w"), 3, P("f.txt"))
+        Assert.Equal({"""One two three"""}, R("f.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TagsBecomeCountsInAnIdByTagTable()
+        W("a.txt", "id|tags", "p1|red|blue|red ", "p2|blue", "")
+        Assert.Equal("2 lines containing 2 different names/tags", TextProcessing.s_MakeVariableNameFromTags(P("a.txt"), P("b.txt")))
+        Assert.Equal({"ID|red|blue", "p1|2|1", "p2|0|1"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AColumnIsEscapedForJson()
+        W("a.txt", "1|say ""hi"" \n now|x", "2")
+        TextProcessing.ConvertColToJsonCompatibleText(P("a.txt"), 1, P("b.txt"))
+        Assert.Equal({"1|say 'hi' \n now|x"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub LinesRepeatedThroughAPdfTextAreRemovedInPlace()
+        W("p\a.txt", "Journal header", "first text", "Journal header", "second text", "Journal header", "x")
+        dlg.Replies.Enqueue("Yes")
+        TextProcessing.CleanConvertedPdfTextFilesFromHeaders(P("p"), 3, 5, frmSearch)
+        Assert.Equal({"first text", "second text", "x"}, R("p\a.txt").Where(Function(s) s <> ""))
+    End Sub
+
+    <Fact>
+    Public Sub GenderIsInferredFromFirstNamesFetchedWhenMissing()
+        Dim sStore As String = Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT") & "/firstnames.example"
+        Directory.CreateDirectory(sStore)
+        File.WriteAllLines(sStore & "/names.tsv", {"John" & vbTab & "M", "Mary" & vbTab & "F"})
+        W("g\a.txt", "name", "John Smith", "Mary Jones", "Xyz Abc", "J Bloggs")
+        dlg.Replies.Enqueue("Yes")
+        TextProcessing.InferGenderFromNamesAllFiles(P("g"), "*.txt", 0, False, P("male.lst"), P("female.lst"), True)
+        Assert.Equal({"Gender|name", "M|John Smith", "F|Mary Jones", "U|Xyz Abc", "U|J Bloggs"}, R("g\a_genders.txt"))
+        Assert.Equal({"John"}, R("male.lst"))
+    End Sub
+
+    <Fact>
+    Public Sub LlmReportsWithNoScoreAreConfirmedInTheWideInputBox()
+        W("REF run\b_record.txt", "p1|The paper has no clear score at all.")
+        dlg.Texts.Enqueue("2")
+        TextProcessing.ChatGPTExtractRefScoresFromAllReports(P("REF run"), TextProcessing.i_ChatGptReportFormat(P("REF run")), False, frmSearch)
+        Assert.Equal("p1|2.000", R("REF run\b_record_scores.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub LlmReportsAreListedByArticle()
+        W("r\b_record.txt", "{""id"": ""x"", ""custom_id"": ""A1"", ""body"": {""choices"": [{""message"": {""role"": ""assistant"", ""content"": ""Great paper"", ""refusal"": null}}]}}")
+        TextProcessing.ChatGPTListReportsByArticle(P("r"), frmSearch)
+        Assert.Equal({"Great paper"}, R("r\A1.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ReviewJsonIsSummarisedInAReviewRecord()
+        W("v\x\reviews_raw\12.json", "{""id"": ""12"", ""pad"": 0, ""abstract"": ""We show x"", ""title"": ""a study of x"", ""reviews"": [{""RECOMMENDATION"": ""4"", ""comments"": ""ok""}, {""RECOMMENDATION"": ""2"", ""comments"": ""no""}], ""SCORE"": 3, ""end"": 1}")
+        TextProcessing.ConvertJsonArticlesToPlainTextAndSubfolders(P("v"), frmSearch)
+        Assert.Equal("ArticleFileNumber|Score|Recommendations|Title|Abstract", R("v\Review record.txt")(0))
+        Assert.EndsWith("|3|4,2|A Study Of X|We show x", R("v\Review record.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub DataIsAddedToTheGivenLinesOfFiles()
+        Dim sTarget As String = W("t.txt", "head", "one", "two")
+        W("d.txt", "info|x|file|line", "A|B|" & sTarget & "|3")
+        Dim sDataLine(3), sFileName(3), sDummy As String, sHeader As String = ""
+        Dim iFileLine(3), iCount As Integer
+        Dim bUsed(3) As Boolean
+        modBasicFileOperations.ReadFileWithDataFilenamesAndLines(P("d.txt"), sDataLine, sFileName, iFileLine, iCount, sDummy, sHeader)
+        TextProcessing.AnnotateSpecifiedLinesOfFilesWithData(sTarget, sDummy, sHeader, sDataLine, sFileName, iFileLine, iCount, bUsed, P("o.txt"))
+        Assert.Equal({"info|x|file|line|head", "||||one", "A|B|" & sTarget & "|3|two"}, R("o.txt"))
+        Assert.True(bUsed(1))
+    End Sub
+
+    <Fact>
+    Public Sub ApaReferencesAreConvertedLineByLineDroppingBlankLines()
+        W("a.txt", "Smith, J. (2020). A title. Journal of Things, 12(3), 45-67.", "", "Jones, K. (2019). Another. Review, 1, 2-3.")
+        TextProcessing.ApaToOtherFormat(P("a.txt"), P("b.txt"), "Emerald")
+        Assert.Equal(2, R("b.txt").Length)
+        Assert.Contains("Smith", R("b.txt")(0))
+        TextProcessing.ApaToOtherFormat(P("a.txt"), P("c.txt"), "unknown style")
+        Assert.Empty(R("c.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusJournalNamesGetTheJournalListInformation()
+        W("list.txt", "Journal|Rank", """Nature""|A", "Cell|B")
+        Dim sScopus As String = W("s.txt", "title|source", "t1|nature ", "t2|Unknown", "t3")
+        TextProcessing.MatchJournalNmesInScopusListsWithJournalLists(P("list.txt"), {sScopus}, 1)
+        Assert.Equal({"title|source|Rank", "t1|nature |A", "t2|Unknown|"}, R("s_jInfo.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub JsonlRecordsWhoseIdsAreListedAreCopied()
+        W("j.txt", "12 abstract|{""a"": 1}", "13|{""a"": 2}", "no tab", "14|{""a"": 3}")
+        W("ids.txt", "id", "12", "14")
+        Assert.Equal(2, TextProcessing.i_ExtractSampleOfRecordsFromJsonFileByFilenumber(P("j.txt"), P("ids.txt"), P("s.txt")))
+        Assert.Equal({"12 abstract|{""a"": 1}", "14|{""a"": 3}"}, R("s.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CitationImpactOfPhrasesIsWrittenForEachFileAndPhrase()
+        W("c.txt", "title|cites", "Deep learning now|9", "Deep learning again|3", "Other work|0")
+        TextProcessing.CalculateAverageCitationImpactOfPhrases({P("c.txt")}, {"learning"}, {0}, {""}, 1, P("i.txt"))
+        Assert.Equal("File|Phrase|Articles|MeanLogTransformedNormalised|SDLogTransformedNormalised|Lower95|Upper95|ErrorBar95", R("i.txt")(0))
+        Assert.StartsWith(P("c.txt") & "|learning|2|", R("i.txt")(1))
+        Assert.Equal({"File|Articles|Logmean", P("c.txt") & "|3|" & Format((Math.Log(10) + Math.Log(4)) / 3, "0.000")}, R("i_info.txt"))
+    End Sub
+
+End Class
