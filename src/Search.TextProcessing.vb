@@ -192,7 +192,7 @@ Partial Public Class Search
             Case 2
                 Dim sFolder As String = s_TpFolder("Folder of tab-separated files") : If sFolder = "" Then Exit Sub
                 Dim iCol As Integer = i_TpAsk("Column to count (first column is 1)", 1)
-                Dim sEnding As String = InputBox("Ending of the file names to read", , ".txt")
+                Dim sEnding As String = InputBox("Files to read", , "*.txt")
                 Dim sSave As String = s_TpSave("Frequency table", sFolder & "\frequencies.txt") : If sSave = "" Then Exit Sub
                 TextProcessing.CountFrequencyOfTextsInColumnNForAllFilesInFolder(sFolder, iCol, sEnding, sSave, Me)
                 TpFinished(sSave)
