@@ -588,4 +588,28 @@ Public Class TextProcessingTests
         Assert.Equal({"File|Articles|Logmean", P("c.txt") & "|3|" & Format((Math.Log(10) + Math.Log(4)) / 3, "0.000")}, R("i_info.txt"))
     End Sub
 
+    '''<summary>A REF results row: UoA in column 30, institution in column 33, score in column 76.</summary>
+    Private Shared Function RefRow(ByVal sUoa As String, ByVal sInstitution As String, ByVal sScore As String) As String
+        Dim sCells(76) As String
+        sCells(30) = sUoa : sCells(33) = sInstitution : sCells(76) = sScore
+        Return String.Join("|", sCells)
+    End Function
+
+    <Fact>
+    Public Sub InstitutionMeanScoresAreCorrelatedPerUoA()
+        W("r.txt", "header", RefRow("1", "A", "4"), RefRow("1", "A", "2"), RefRow("1", "B", "1"), RefRow("2", "A", "3"), "short|row")
+        TextProcessing.CalculateInstitutionalAverageScoresByUoA(P("r.txt"), P("c.txt"))
+        Assert.StartsWith("1|2|3|", R("c.txt")(1))
+        Assert.Equal({"Institution|Articles|Average Score", "A|2|3.000000", "B|1|1.000000"}, R("c_UoA_1.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub WordsWithRepeatedLettersAreGroupedUnderTheirShortForm()
+        W("w.txt", "word|freq", "cool|5", "coool|2", "cooool|1", "dog|3")
+        W("spell.txt", "cool", "dog")
+        TextProcessing.AnalyseLetterRepetitionInWords(P("w.txt"), True, 0, 1, P("spell.txt"), P("s.txt"))
+        Assert.Equal(2, R("s.txt").Length)
+        Assert.StartsWith("cool|cool|", R("s.txt")(1))
+    End Sub
+
 End Class
