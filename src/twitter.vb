@@ -1,6 +1,8 @@
 Option Strict Off
 Option Explicit On
 
+Imports System.IO
+
 ''' <summary>
 ''' Twitter: reading the values of tweets from the API's JSON, cleaning their texts, the searches,
 ''' timelines and samples of the API, and the statistics of their comparisons.
