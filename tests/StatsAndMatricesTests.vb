@@ -231,4 +231,37 @@ Public Class StatsAndMatricesTests
         Assert.Equal({"2000|2000|2000.0|1.00|3.00|2.00|2.00|1.00|3.00|2", "2001|2003|2002.0|5.00|7.00|6.00|6.00|5.00|7.00|2"}, R(P("bins.txt")).Skip(1).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub ScopusAndMendeleyCountsOfAnIssueCorrelatedPerDate()
+        Dim sHead As String = "id|a|b|journal|year|vol|issue|Jan-16|Feb-16"
+        Dim sMendeley As String = W("mendeley.txt", sHead, "1|||J|2015|1|1|1|5", "2|||J|2015|1|1|2|3", "3|||J|2015|1|1|3|3", "4|||J|2015|1|1|4|9")
+        W("scopus.txt", sHead, "1|||J|2015|1|1|10|1", "2|||J|2015|1|1|20|2", "3|||J|2015|1|1|40|2", "4|||J|2015|1|1|30|4")
+        Stats.CorrelateJournalIssuesByDate(sMendeley, P("scopus.txt"))
+        ' Feb-16 has ties on both sides: ranks 1, 2.5, 2.5, 4 against 3, 1.5, 1.5, 4 give 1.5 / 4.5.
+        Assert.StartsWith("j|2015|1|1|4|0.800|0.333", R(P("mendeleyScopusCor.txt"))(1))
+    End Sub
+
+    <Fact>
+    Public Sub MeansAndConfidenceIntervalsOfAColumnSplitByAnother()
+        Stats.CalculateMeanAnd95CIForColsInAllFiles({W("in.txt", "g|x", "a|1", "a|2", "b|4", "b|6")}, {2}, 1, "", 0)
+        Dim sOut() As String = R(P("in_CIs.txt"))
+        ' The limits are written as bar lengths: t(1) = 12.71 times the SD over √2.
+        Assert.Contains(sOut, Function(s) s.StartsWith("a|2|1.500000|6.355000|6.355000|0.707107|"))
+        Assert.Contains(sOut, Function(s) s.StartsWith("b|2|5.000000|12.710000|12.710000|1.414214|"))
+    End Sub
+
+    <Fact>
+    Public Sub InvertedImage()
+        Using bmImage As New System.Drawing.Bitmap(2, 1)
+            bmImage.SetPixel(0, 0, System.Drawing.Color.FromArgb(10, 20, 30))
+            bmImage.SetPixel(1, 0, System.Drawing.Color.White)
+            bmImage.Save(P("in.png"), System.Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Images.InvertImage(P("in.png"), P("out.png"))
+        Using bmInverted As New System.Drawing.Bitmap(P("out.png"))
+            Assert.Equal(System.Drawing.Color.FromArgb(245, 235, 225).ToArgb(), bmInverted.GetPixel(0, 0).ToArgb())
+            Assert.Equal(System.Drawing.Color.Black.ToArgb(), bmInverted.GetPixel(1, 0).ToArgb())
+        End Using
+    End Sub
+
 End Class
