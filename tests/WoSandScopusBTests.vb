@@ -100,4 +100,17 @@ Public Class WoSandScopusBTests
         Assert.Equal("222", sLines(2).Split(vbTab)(21))
     End Sub
 
+    <Fact>
+    Public Sub MendeleyReaderDataForDoisAfterSigningInWithTheTypedCode()
+        WriteStore("api-oauth2.mendeley.com/documents.tsv", "m1" & vbTab & "10.1000/a.b" & vbTab & "11" & vbTab & "12" & vbTab & "Biology" & vbTab & "UK" & vbTab & "Student" & vbTab & "" & vbTab & "PMC1")
+        dlg.Texts.Enqueue("http://redirect.example/?code=typed") : dlg.Texts.Enqueue("http://redirect.example/?code=typed")
+        Dim sIn As String = s_In("dois.txt", "10.1000/a.b", "", "10.1000/none")
+        Dim sOut As String = Path.Combine(sFolder, "readers.txt")
+        Mendeley.GetPaperInfo(sIn, sOut, New Search, 1)
+        Dim sLines() As String = File.ReadAllLines(sOut)
+        Assert.Equal("ID" & vbTab & "Status" & vbTab & "Country" & vbTab & "Discipline" & vbTab & "Readers" & vbTab & "nihms_id" & vbTab & "pmid" & vbTab & "pmc_id" & vbTab & "doi", sLines(0))
+        Assert.Equal("10.1000/a.b" & vbTab & "Student" & vbTab & "UK" & vbTab & "Biology" & vbTab & "12" & vbTab & vbTab & "11" & vbTab & "PMC1" & vbTab & "10.1000/a.b", sLines(1))
+        Assert.Equal("10.1000/none" & vbTab & vbTab & vbTab & vbTab & "0" & vbTab & vbTab & vbTab & vbTab, sLines(2))
+    End Sub
+
 End Class
