@@ -12,6 +12,12 @@ Public Class StartTests
         Dim frmSearch As Search = Assert.IsType(Of Search)(GetType(PelneRel.My.MyApplication).GetProperty("MainForm", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(appStart))
         frmSearch.Show()
         Assert.Equal("Ready", frmSearch.sbrStatusBar.Text)
+        Dim frmStart As frmWizard = System.Windows.Forms.Application.OpenForms.OfType(Of frmWizard)().Single(Function(f) f.fgClassicInterfaceForm Is frmSearch)
+        Assert.Same(frmSearch, frmStart.fgClassicInterfaceForm)
+        Using dlg As New DialogAnswers
+            frmStart.Close()
+        End Using
+        Assert.True(frmSearch.Visible)
         frmSearch.Close()
     End Sub
 
