@@ -960,7 +960,7 @@ Partial Public Class Search
     Private Sub mnuTpAnnotateLines_Click(sender As Object, e As EventArgs) Handles mnuTpAnnotateLines.Click
         Dim sData As String = s_TpOpen("Data file: a header, then data, file name and line number in the last columns") : If sData = "" Then Exit Sub
         Dim iLines As Integer = File.ReadAllLines(sData).Length + 1
-        Dim sDataLine(iLines), sFileName(iLines), sDummy As String, sHeader As String = ""
+        Dim sDataLine(iLines), sFileName(iLines) As String, sDummy As String = "", sHeader As String = ""
         Dim iFileLine(iLines), iCount As Integer
         Dim bUsed(iLines) As Boolean
         modBasicFileOperations.ReadFileWithDataFilenamesAndLines(sData, sDataLine, sFileName, iFileLine, iCount, sDummy, sHeader)

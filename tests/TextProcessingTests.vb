@@ -544,7 +544,7 @@ Public Class TextProcessingTests
     Public Sub DataIsAddedToTheGivenLinesOfFiles()
         Dim sTarget As String = W("t.txt", "head", "one", "two")
         W("d.txt", "info|x|file|line", "A|B|" & sTarget & "|3")
-        Dim sDataLine(3), sFileName(3), sDummy As String, sHeader As String = ""
+        Dim sDataLine(3), sFileName(3) As String, sDummy As String = "", sHeader As String = ""
         Dim iFileLine(3), iCount As Integer
         Dim bUsed(3) As Boolean
         modBasicFileOperations.ReadFileWithDataFilenamesAndLines(P("d.txt"), sDataLine, sFileName, iFileLine, iCount, sDummy, sHeader)
