@@ -83,4 +83,20 @@ Public Class SocialMediaTests
         Assert.True(File.Exists(sSummary))
     End Sub
 
+    <Fact>
+    Public Sub SavesTheTumblrPostsOfEachTag()
+        WriteStore("api.tumblr.com/posts.json", "[{'blog_name':'b1','id':1,'post_url':'http://b1.example/post/1','type':'text','date':'2014-01-02 10:00:00 GMT','timestamp':1388656800,'format':'html','tags':['cats'],'note_count':2,'title':'Old','body':'first'}," &
+            "{'blog_name':'b2','id':2,'post_url':'http://b2.example/post/2','type':'quote','date':'2014-01-03 10:00:00 GMT','timestamp':1388743200,'format':'html','tags':['Cats','pets'],'note_count':0,'text':'Said','source':'me'}," &
+            "{'blog_name':'b3','id':3,'post_url':'http://b3.example/post/3','type':'text','date':'2014-01-04 10:00:00 GMT','timestamp':1388829600,'format':'html','tags':['dogs'],'note_count':0,'title':'Dog','body':'woof'}]")
+        Dim sSave As String = Path.Combine(sFolder, "tumblr.txt")
+        Tumblr.SearchTumblrTags(s_InputFile("tags.txt", "cats"), 2, sSave, New Search)
+        Dim sLines() As String = File.ReadAllLines(sSave)
+        Assert.Equal(3, sLines.Length)
+        Assert.StartsWith("tag" & vbTab & "blog_name", sLines(0))
+        Assert.StartsWith("cats" & vbTab & "b2" & vbTab & "2" & vbTab & "http://b2.example/post/2" & vbTab & "quote", sLines(1))
+        Assert.EndsWith(vbTab & "Said" & vbTab & "me", sLines(1))
+        Assert.StartsWith("cats" & vbTab & "b1" & vbTab & "1" & vbTab, sLines(2))
+        Assert.EndsWith(vbTab & "Old" & vbTab & "first" & vbTab, sLines(2))
+    End Sub
+
 End Class
