@@ -99,4 +99,98 @@ Public Class SocialMediaTests
         Assert.EndsWith(vbTab & "Old" & vbTab & "first" & vbTab, sLines(2))
     End Sub
 
+    Private Const Tweets As String = "[{'id':101,'created_at':'Mon Jan 06 10:00:00 +0000 2014','text':'cats are great','lang':'en','screen_name':'ann','name':'Ann'}," &
+        "{'id':102,'created_at':'Tue Jan 07 10:00:00 +0000 2014','text':'les chats','lang':'fr','screen_name':'bob','name':'Bob'}," &
+        "{'id':103,'created_at':'Wed Jan 08 10:00:00 +0000 2014','text':'dogs and cats','lang':'en','screen_name':'bob','name':'Bob'}]"
+
+    <Fact>
+    Public Sub SavesRandomTweetsInALanguageAfterSigningIn()
+        WriteStore("api.twitter.com/tweets.json", Tweets)
+        Dim sSave As String = Path.Combine(sFolder, "random.txt")
+        dlg.Texts.Enqueue("1234567")
+        twitterMonitor.DownloadRandomTweets(sSave, "fr", New Search)
+        Dim sLines() As String = File.ReadAllLines(sSave)
+        Assert.Equal(2, sLines.Length)
+        Assert.Equal("fr" & vbTab & "102" & vbTab & "Tue Jan 07 10:00:00 +0000 2014" & vbTab & "les chats" & vbTab & "les chats" & vbTab & "null" & vbTab & "web" & vbTab & "Bob" & vbTab & "bob" & vbTab & "fr", sLines(1))
+    End Sub
+
+    <Fact>
+    Public Sub SavesTweetsByIdOrStatusUrl()
+        WriteStore("api.twitter.com/tweets.json", Tweets)
+        Dim sOut As String = Path.Combine(sFolder, "byid.txt")
+        dlg.Texts.Enqueue("1234567")
+        twitterMonitor.GetTweet2UrlsById(s_InputFile("ids.txt", "https://twitter.com/ann/status/101", "999"), sOut)
+        Dim sLines() As String = File.ReadAllLines(Path.Combine(sFolder, "byidJson.txt"))
+        Assert.Equal("https://api.twitter.com/2/tweets/101?media.fields=media_key,preview_image_url,type,url", sLines(0))
+        Assert.Contains("""text"":""cats are great""", sLines(1))
+        Assert.Equal("", sLines(2))
+        Assert.Contains("Not Found Error", sLines(4))
+    End Sub
+
+    <Fact>
+    Public Sub MonitorsATwitterSearchOnce()
+        WriteStore("api.twitter.com/tweets.json", Tweets)
+        Dim sSave As String = Path.Combine(sFolder, "monitor.txt")
+        For i As Integer = 1 To 3 : dlg.Texts.Enqueue("en") : Next
+        twitterMonitor.MonitorURLsUTF8(s_InputFile("queries.txt", "cats", "@@bob"), sSave, True, 2, False, New Search)
+        ' Lists loaded earlier in the same run stay monitored, so only this query's rows are checked.
+        Dim sLines() As String = File.ReadAllLines(sSave).Where(Function(s) s.StartsWith("cats")).ToArray
+        Assert.Equal(2, sLines.Length)
+        Assert.StartsWith("cats&lang=en&result_type=recent" & vbTab & "103" & vbTab & "Wed Jan 08 10:00:00 +0000 2014" & vbTab & "dogs and cats", sLines(0))
+        Assert.Contains(vbTab & "101" & vbTab, sLines(1))
+        ' @@name searches that user's tweets, in the language asked for.
+        Dim sFromBob() As String = File.ReadAllLines(sSave).Where(Function(s) s.StartsWith("from")).ToArray
+        Assert.Single(sFromBob)
+        Assert.Contains(vbTab & "103" & vbTab, sFromBob(0))
+    End Sub
+
+    <Fact>
+    Public Sub SavesTheTimelinesOfUsersFromADate()
+        WriteStore("api.twitter.com/tweets.json", Tweets)
+        Dim sSave As String = Path.Combine(sFolder, "timelines.txt")
+        For i As Integer = 1 To 3 : dlg.Texts.Enqueue("en") : Next
+        twitterMonitor.DownloadTimelinesUTF8(s_InputFile("users.txt", "@bob"), New Date(2014, 1, 7, 12, 0, 0), sSave, False, New Search)
+        Dim sLines() As String = File.ReadAllLines(sSave)
+        Assert.Equal(2, sLines.Length)
+        Assert.Contains(vbTab & "103" & vbTab & "Wed Jan 08 10:00:00 +0000 2014" & vbTab & "dogs and cats", sLines(1))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertsBibliometricFilesToMallet()
+        Dim sIn As String = Directory.CreateDirectory(Path.Combine(sFolder, "in")).FullName
+        Dim sRow As String = "{0}" & vbTab & "{1}" & vbTab & "{2}" & vbTab & "{3}" & vbTab & "a" & vbTab & "b" & vbTab & "c" & vbTab & "d" & vbTab & "e" & vbTab & "f"
+        File.WriteAllLines(Path.Combine(sIn, "wos.txt"), {String.Format(sRow, "ID", "Label", "Title", "Abstract"), String.Format(sRow, "w1", "bio", "Cells", "We  study cells."),
+            String.Format(sRow, "w2", "bio", "Genes", "Too short"), "w3" & vbTab & "short row"})
+        Dim sOut As String = Path.Combine(sFolder, "mallet.txt")
+        twitterMonitor.ConvertBibliometricDataToMallet(sIn, 1, 2, "3,4", "4", 0, 3, sOut, New Search)
+        Assert.Equal({"w1" & vbTab & "bio" & vbTab & "Cells. We study cells."}, File.ReadAllLines(sOut))
+    End Sub
+
+    <Fact>
+    Public Sub SavesThePicturesOfTumblrPhotoPosts()
+        WriteStore("b1.example/post/1", "<html><head><title>A photo post on a Tumblr blog</title></head><body><div class='photo'><img src='http://media.example/pic1.png' alt='pic'></div></body></html>")
+        WriteStore("media.example/pic1.png", "PNGDATA")
+        Dim sPosts As String = s_InputFile("posts.txt", "tag" & vbTab & "post_url" & vbTab & "type", "cats" & vbTab & "http://b1.example/post/1" & vbTab & "photo", "cats" & vbTab & "http://b2.example/post/2" & vbTab & "text")
+        Dim sSave As String = Path.Combine(sFolder, "pics.txt")
+        Assert.Equal(1, Tumblr.i_DownloadTumblrPics(sPosts, 2, 3, sSave, New Search))
+        Dim sLines() As String = File.ReadAllLines(sSave)
+        Assert.Equal("1" & vbTab & "http://media.example/pic1.png" & vbTab & "cats" & vbTab & "http://b1.example/post/1" & vbTab & "photo", sLines(1))
+        Assert.Equal("PNGDATA", File.ReadAllText(Path.Combine(sFolder, "pics_pics", "1.png")))
+        Assert.Contains("A photo post", File.ReadAllText(Path.Combine(sFolder, "pics_html", "1.html")))
+    End Sub
+
+    <Fact>
+    Public Sub FetchesEveryPageOfLongDailyMotionAndFlickrListings()
+        WriteStore("api.dailymotion.com/videos.json", "[" & String.Join(",", Enumerable.Range(1, 101).Select(Function(i) "{'id':'v" & i & "','channel':'big'}")) & "]")
+        Dim sOut As String = Path.Combine(sFolder, "big.txt")
+        DailyMotion.ListVideosInDailyMotionChannelsOrGroups(s_InputFile("names.txt", "big"), 1, sOut, New Search)
+        Dim sVideos() As String = File.ReadAllLines(sOut)
+        Assert.Equal(101, sVideos.Length)
+        Assert.Equal("v101" & vbTab & "big", sVideos(100))
+        WriteStore("api.flickr.com/photos.json", "[" & String.Join(",", Enumerable.Range(1, 501).Select(Function(i) "{'id':'" & i & "','owner':{'nsid':'u'},'title':'tree " & i & "'}")) & "]")
+        Flickr.SearchForFlickrPhotos(s_InputFile("trees.txt", "tree"), False, New Search)
+        Assert.Equal(501, File.ReadAllLines(Path.Combine(sFolder, "trees_photoList.txt")).Length - 1)
+        Assert.StartsWith("tree" & vbTab & "1000" & vbTab & "501" & vbTab, File.ReadAllLines(Path.Combine(sFolder, "trees_searchInfo.txt"))(1))
+    End Sub
+
 End Class

@@ -1,7 +1,9 @@
 """Stand-in for the Twitter API (there is no internet here), api.twitter.com:
 - sign-in (a plain stand-in that accepts whatever the user enters): POST /oauth/request_token,
-  GET /oauth/authenticate (a page showing a PIN), POST /oauth/access_token (any PIN);
-  a request without an OAuth Authorization header is answered 401;
+  GET /oauth/authenticate (a page showing a PIN), POST /oauth/access_token (any PIN), POST
+  /oauth2/token (Basic credentials -> an app-only bearer token); a request without an OAuth or Bearer
+  Authorization header is answered 401;
+- POST /1/statuses/update.json (status=...) answers the new tweet;
 - GET /1.1/search/tweets.json: q (words that must all be in the text, from:NAME for a user; empty for
   all), lang, count, since_id, max_id -> {"statuses":[...],"search_metadata":{...}}, newest first;
 - GET /1.1/statuses/user_timeline.json: screen_name, count, since_id, max_id -> [tweets], newest first;
@@ -10,7 +12,7 @@ Tweets are computed from the data store DIR/api.twitter.com/tweets.json: a list 
 (a number), "created_at", "text", "lang", "screen_name", "name" and optionally "source" and
 "coordinates". Each tweet is written as the API lays it out, starting with its "metadata".
 """
-import json, os, random
+import json, os, random, urllib.parse
 
 HOSTS = ["api.twitter.com"]
 JS = {"Content-Type": "application/json; charset=utf-8", "X-Rate-Limit-Remaining": "179", "X-Rate-Limit-Reset": "900"}
@@ -24,7 +26,7 @@ def dump(o):
 def tweet(t):
     return {"metadata": {"iso_language_code": t.get("lang", "en"), "result_type": "recent"},
             "created_at": t["created_at"], "id": t["id"], "id_str": str(t["id"]), "text": t["text"],
-            "source": t.get("source", "web"), "user": {"id": 1, "name": t["name"], "screen_name": t["screen_name"]},
+            "source": t.get("source", "web"), "user": {"id": 1, "id_str": "1", "name": t["name"], "screen_name": t["screen_name"], "location": "", "description": ""},
             "geo": None, "coordinates": t.get("coordinates"), "lang": t.get("lang", "en")}
 
 
@@ -38,8 +40,14 @@ def handle(req):
     q = {k: v[0] for k, v in req.query.items()}
     if req.path == "/oauth/authenticate":
         return 200, FORM, "<html><body><p>Twitter sign-in stand-in. Your PIN: <code>%07d</code></p></body></html>" % random.randint(0, 9999999)
-    if not req.headers.get("Authorization", req.headers.get("authorization", "")).startswith("OAuth"):
+    auth = req.headers.get("Authorization", req.headers.get("authorization", ""))
+    if req.path == "/oauth2/token" and auth.startswith("Basic "):
+        return 200, JS, dump({"token_type": "bearer", "access_token": "AAAA%d" % random.randint(1, 10 ** 9)})
+    if not auth.startswith(("OAuth", "Bearer ")):
         return 401, JS, dump({"errors": [{"code": 215, "message": "Bad Authentication data."}]})
+    if req.path in ("/1/statuses/update.json", "/1.1/statuses/update.json") and req.method == "POST":
+        text = urllib.parse.parse_qs(req.body.decode("utf-8")).get("status", [""])[0]
+        return 200, JS, dump(tweet({"id": random.randint(10 ** 6, 10 ** 9), "created_at": "", "text": text, "screen_name": "standin", "name": "Stand-in"}))
     if req.path == "/oauth/request_token":
         return 200, FORM, "oauth_token=req%d&oauth_token_secret=reqsecret&oauth_callback_confirmed=true" % random.randint(1, 10 ** 9)
     if req.path == "/oauth/access_token":
