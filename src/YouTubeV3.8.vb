@@ -6,7 +6,7 @@ Partial Module YouTubeV3
     ''' line) into sgYouTubeTopicID and sgYouTubeTopicName, from index 1, and sets igYouTubeTopicCount.
     ''' </summary>
     Public Sub LoadYouTubeTopicIDLists()
-        Dim sLines() As String = File.ReadAllLines(Path.Combine(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "YouTubeTopicIDs.txt"))
+        Dim sLines() As String = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "YouTubeTopicIDs.txt"))
         Dim sParts() As String
         ReDim sgYouTubeTopicID(sLines.Length)
         ReDim sgYouTubeTopicName(sLines.Length)
@@ -22,13 +22,14 @@ Partial Module YouTubeV3
     End Sub
 
     ''' <summary>
-    ''' Replaces each ID of a comma-separated topic ID list by its name; an unknown ID stays.
+    ''' Replaces each ID of a comma-separated topic ID list by its name, spaces trimmed; an unknown ID stays.
     ''' </summary>
     Public Sub YouTubeReplaceTopicIDsWithNames(ByRef sTopicIDList As String)
         Dim iTopic As Integer
         If igYouTubeTopicCount = 0 Then LoadYouTubeTopicIDLists()
         Dim sIDs() As String = sTopicIDList.Split(","c)
         For iID As Integer = 0 To UBound(sIDs)
+            sIDs(iID) = sIDs(iID).Trim
             For iTopic = 1 To igYouTubeTopicCount
                 If sIDs(iID) = sgYouTubeTopicID(iTopic) Then
                     sIDs(iID) = sgYouTubeTopicName(iTopic)
