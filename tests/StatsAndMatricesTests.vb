@@ -264,4 +264,12 @@ Public Class StatsAndMatricesTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LanguageOfEachLongResultsLineGuessedFromItsDescription()
+        LanguageClassification.ClassifyLongResultsFileLanguage(W("in.txt", "http://a|t|q|the cat and the dog", "http://b|t|q|le chat et le chien", "http://c|t|q|123"), P("out.txt"), frm)
+        Dim sOut() As String = R(P("out.txt"))
+        Assert.Equal("URL|Title|Query|Description|English|French|German|Spanish|Italian|Dutch|Portuguese|LanguageGuess", sOut(0))
+        Assert.Equal({"1", "2", "0"}, sOut.Skip(1).Select(Function(s) s.Substring(s.LastIndexOf("|") + 1)).ToArray())
+    End Sub
+
 End Class
