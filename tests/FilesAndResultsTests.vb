@@ -674,6 +674,17 @@ Public Class FilesAndResultsTests
 
 
     <Fact>
+    Public Sub ShortResultsToPajekDialogWritesTheNetwork()
+        Dim sIn As String = W("links short results.txt", "3|linkdomain:b.example site:a.example|2", "1|linkdomain:a.example site:b.example|1")
+        dlg.Replies.Enqueue("No")
+        Using frmToPajek As New frmShortResultsToPajek
+            frmToPajek.ConvertLinkORColinkShortResultsFileIntoPajekMatrix(sIn, False, True, False, , True, False)
+        End Using
+        Dim sNet As String = File.ReadAllText(Directory.GetFiles(sDir, "*.net")(0))
+        Assert.True(sNet.StartsWith("*Vertices 2") AndAlso sNet.Contains("a.example") AndAlso sNet.Contains("b.example"), sNet)
+    End Sub
+
+    <Fact>
     Public Sub ShortUrlsExpandedByEachServiceFromTheStandInWeb()
         Dim sWeb As String = Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT")
         Directory.CreateDirectory(Path.Combine(sWeb, "bit.ly"))
