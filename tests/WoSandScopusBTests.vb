@@ -113,4 +113,37 @@ Public Class WoSandScopusBTests
         Assert.Equal("10.1000/none" & vbTab & vbTab & vbTab & vbTab & "0" & vbTab & vbTab & vbTab & vbTab, sLines(2))
     End Sub
 
+    <Fact>
+    Public Sub NamesOfACountryAreRankedByTheirShareAndAMissingCountryIsReported()
+        Dim sIn As String = s_In("names.txt", "Name" & vbTab & "UK" & vbTab & "FR", "Ann" & vbTab & "1" & vbTab & "3", "Bob" & vbTab & "6" & vbTab & "2", "Cyd" & vbTab & "0" & vbTab & "5")
+        Dim sOut As String = Path.Combine(sFolder, "uk.txt")
+        WoSandScopus.ListNamesAssociatingWithCountry(sIn, "UK", sOut)
+        Assert.Equal(New String() {"UK" & vbTab & "Authors in UK" & vbTab & "Proportion in UK" & vbTab & "Authors total", "Bob" & vbTab & "6" & vbTab & "0.750" & vbTab & "8", "Ann" & vbTab & "1" & vbTab & "0.250" & vbTab & "4"}, File.ReadAllLines(sOut))
+        WoSandScopus.ListNamesAssociatingWithCountry(sIn, "DE", Path.Combine(sFolder, "de.txt"))
+        Assert.Contains("DE not found in " & sIn, dlg.Messages)
+        Assert.False(File.Exists(Path.Combine(sFolder, "de.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ArticlesAreCountedByQueryAndYearFrom2010()
+        Dim sIn As String = s_In("scopus.txt", "Date" & vbTab & "Query", "2011-05-01" & vbTab & "q1", "2012-01-01" & vbTab & "q1", "2009-01-01" & vbTab & "q2", "2011-02-02" & vbTab & "q1", "short")
+        Dim sOut As String = Path.Combine(sFolder, "years.txt")
+        WoSandScopus.CountScopusArticlesByQueryAndYear(sIn, 0, 1, sOut)
+        Dim sLines() As String = File.ReadAllLines(sOut)
+        Assert.Equal("Query\Year" & vbTab & "2010" & vbTab & "2011" & vbTab & "2012", sLines(0))
+        Assert.Contains("q1" & vbTab & "0" & vbTab & "2" & vbTab & "1", sLines)
+        Assert.Contains("q2" & vbTab & "0" & vbTab & "0" & vbTab & "0", sLines)
+        Assert.Equal(3, sLines.Length)
+    End Sub
+
+    <Fact>
+    Public Sub CitedReferencesContainingATextAreCopiedOneLineEach()
+        Dim sIn As String = s_In("refs.txt", "Smith J, ""Web"" Metrics, 2001; Jones K, Biology, 2002", "", "Brown A, WEBOMETRICS, 2003")
+        Dim sOut As String = Path.Combine(sFolder, "matches.txt")
+        WoSandScopus.ExtractMatchingReferencesFromScopus(sIn, 0, "web", True, sOut)
+        Dim sLines() As String = File.ReadAllLines(sOut)
+        Assert.Equal("Smith J, 'Web' Metrics, 2001" & vbTab, sLines(0))
+        Assert.Equal("Brown A, WEBOMETRICS, 2003" & vbTab, sLines(sLines.Length - 1))
+    End Sub
+
 End Class
