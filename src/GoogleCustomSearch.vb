@@ -46,8 +46,6 @@ Module GoogleCustomSearch
         Dim iItemsThisPage As Integer
         Dim sJson As String
         Dim hsURLs As New HashSet(Of String)
-        ' All pages are fetched when all matches are asked for, as the search menu says.
-        Dim bGetAllMatches As Boolean = frmSearch Is Nothing OrElse frmSearch.mnuGetAllSearchMatches.Checked
         Dim serJson As New System.Web.Script.Serialization.JavaScriptSerializer()
 
         iResultURLsTotal = 0
@@ -90,7 +88,7 @@ Module GoogleCustomSearch
                 Next
             End If
             iStart += igGoogleResultsPerPage
-        Loop While bGetAllMatches AndAlso iItemsThisPage = igGoogleResultsPerPage AndAlso iStart <= igGoogleMaxStart _
+        Loop While bgGetAllSearchEngineMatches AndAlso iItemsThisPage = igGoogleResultsPerPage AndAlso iStart <= igGoogleMaxStart _
             AndAlso iTotalSearchesMadeByPelneRel < iMaxWebSearchesForPelneRel AndAlso iWebResultsPagesCount < UBound(iWebResultsPagesHitCounts)
     End Sub
 
