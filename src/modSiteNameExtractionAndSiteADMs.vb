@@ -1882,7 +1882,7 @@ L0:     MsgBox("File not found! " & sFileName)
         'Therefore both c:\windows\system and c:\windows\system\ return system.
         Dim i As Integer
         If sFilenameAndPath Is Nothing OrElse sFilenameAndPath.Length < 4 Then Return ""
-        sFilenameAndPath = sFilenameAndPath.Trim(CChar("\"))
+        sFilenameAndPath = sFilenameAndPath.Replace("/", "\").Trim(CChar("\"))
 
         i = sFilenameAndPath.LastIndexOf("\")
         If i < 0 Then
@@ -1896,7 +1896,7 @@ L0:     MsgBox("File not found! " & sFileName)
         'Therefore c:\windows\system\ would return windows.
         Dim i As Integer, j As Integer
         If sFilenameAndPath Is Nothing OrElse sFilenameAndPath.Length < 4 Then Return ""
-        sFilenameAndPath = sFilenameAndPath.Trim(CChar("\"))
+        sFilenameAndPath = sFilenameAndPath.Replace("/", "\").Trim(CChar("\"))
 
         ' After the trim no backslash is at index 0, so i - 1 below is never negative. c:\windows
         ' gives "" because no folder comes before windows.

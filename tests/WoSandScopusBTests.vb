@@ -146,4 +146,28 @@ Public Class WoSandScopusBTests
         Assert.Equal("Brown A, WEBOMETRICS, 2003" & vbTab, sLines(sLines.Length - 1))
     End Sub
 
+    Private Shared Function s_ScopusApiLine(ByVal ParamArray sPairs() As String) As String
+        Dim sCols(21) As String
+        For i As Integer = 0 To sCols.Length - 1 : sCols(i) = "" : Next
+        For i As Integer = 0 To sPairs.Length - 1 Step 2 : sCols(CInt(sPairs(i))) = sPairs(i + 1) : Next
+        Return String.Join(vbTab, sCols)
+    End Function
+
+    <Fact>
+    Public Sub ScopusApiTreeBecomesTablesAndAScriptThatSqliteLoads()
+        Dim sScopus As String = Directory.CreateDirectory(Path.Combine(sFolder, "api", "2020", "Scopus")).FullName
+        Dim sSave As String = Directory.CreateDirectory(Path.Combine(sFolder, "sql")).FullName & "/"
+        File.WriteAllLines(Path.Combine(sScopus, "q_ScopusResults.txt"), New String() {s_ScopusApiLine("0", "ID", "1", "Title"), _
+            s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "Paper one", "2", "J Tests", "3", "12345678", "9", "10.1/a", "10", "2020-01-02", "11", "Abstract one", "12", "web|metrics", "13", "3", "14", "Smith A.|Jones B.", "15", "Ann|Bob", "16", "11|12", "17", "21", "19", "Uni A", "20", "UK"), _
+            s_ScopusApiLine("0", "SCOPUS_ID:2", "1", "Paper two", "2", "J Tests", "3", "12345678", "9", "10.1/b", "10", "2020-03-04", "11", "Abstract two", "13", "0", "14", "Smith A.", "15", "Ann", "16", "11", "17", "22", "19", "Uni B", "20", "FR")})
+        Dim oConvert As New ConvertToMySql
+        oConvert.ConvertScopusApiFolderStructureToSQL(Path.Combine(sFolder, "api"), 0, False, False, 2024, 2, "scopus", sSave, sSave, New Search)
+        Dim psi As New ProcessStartInfo("sqlite3", "-bail """ & sFolder & "/db.sqlite"" "".read '" & sSave & "LOAD INFILE.sql'"" ""SELECT COUNT(*) FROM articles;""") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Dim p As Process = Process.Start(psi)
+        Dim sOut As String = p.StandardOutput.ReadToEnd & p.StandardError.ReadToEnd
+        p.WaitForExit()
+        Assert.True(p.ExitCode = 0, sOut & File.ReadAllText(sSave & "LOAD INFILE.sql") & String.Join("|", Directory.GetFiles(sSave)))
+        Assert.True(sOut.Trim.EndsWith("2"), sOut & File.ReadAllText(sSave & "LOAD INFILE.sql") & String.Join("|", Directory.GetFiles(sSave)))
+    End Sub
+
 End Class
