@@ -77,4 +77,30 @@ Public Class YouTubeTests
         Assert.Equal({"*Vertices 2", "1 ""Ann""", "2 ""Bob""", "*Arcs", "2 1 1"}, File.ReadAllLines(sNet))
     End Sub
 
+    <Fact>
+    Public Sub SubscriptionsOfChannels()
+        Dim sIn As String = s_In("subs.txt", "ChannelID", "UCaaaaaaaaaaaaaaaaaaaaaa")
+        Dim sOut As String = Path.Combine(sFolder, "subscriptions.txt")
+        YouTubeV3.GetYouTubeChannelSubcriptionsForAllIdsInFile(sIn, 0, False, 0, sOut, New Search)
+        Assert.Contains("UCbbbbbbbbbbbbbbbbbbbbbb" & vbTab & "Dogs", File.ReadAllText(sOut))
+    End Sub
+
+    <Fact>
+    Public Sub ClosedCaptionsJoinTheTimedTexts()
+        Dim sIn As String = s_In("cc.txt", "aaaaaaaaaaa")
+        Dim sOut As String = Path.Combine(sFolder, "captions.txt")
+        YouTubeV3.GetYouTubeClosedCaptionsAllIDsInFile(sIn, 0, False, False, 0, sOut, New Search)
+        Assert.Contains("Hello cats", File.ReadAllText(sOut))
+    End Sub
+
+    <Fact>
+    Public Sub OnlyCommentsOfListedVideosAreKept()
+        Dim sIDs As String = s_In("keep.txt", "aaaaaaaaaaa")
+        Dim sIn As String = s_In("all.txt", "aaaaaaaaaaa" & vbTab & "c1", "bbbbbbbbbbb" & vbTab & "c9")
+        Dim sOut As String = Path.Combine(sFolder, "valid.txt")
+        YouTubeV3.SelectOnlyValidComments(sIDs, sIn, sOut)
+        Assert.Equal({"aaaaaaaaaaa" & vbTab & "c1"}, File.ReadAllLines(sOut))
+        Assert.Equal({"bbbbbbbbbbb" & vbTab & "c9"}, File.ReadAllLines(sOut & "_bad.txt"))
+    End Sub
+
 End Class
