@@ -7,6 +7,8 @@ Public Class StartTests
 
     <Fact>
     Public Sub TheStartMakesTheClassicInterface()
+        ' Other tests may have used the form's default instance: the start makes a new one.
+        PelneRel.My.MyProject.Forms.Search = Nothing
         Dim appStart As New PelneRel.My.MyApplication
         GetType(PelneRel.My.MyApplication).GetMethod("OnCreateMainForm", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(appStart, Nothing)
         Dim frmSearch As Search = Assert.IsType(Of Search)(GetType(PelneRel.My.MyApplication).GetProperty("MainForm", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(appStart))
