@@ -122,4 +122,74 @@ Public Class WoSandScopusATests
         Assert.Equal(3, R("o.txt").Length)
     End Sub
 
+    <Fact>
+    Public Sub DistinctEmailsWithTheirFirstRow()
+        WoSandScopus.ExtractEmailsFromFile(W("w.txt", "TI" & T & "EM", "P1" & T & "a@x.ac.uk; b@y.edu", "P2" & T & "a@x.ac.uk"), 2, P("o.txt"))
+        Assert.Equal({"a@x.ac.uk" & T & "P1" & T & "a@x.ac.uk; b@y.edu", "b@y.edu" & T & "P1" & T & "a@x.ac.uk; b@y.edu"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub GroupSizesFromEmailDomains()
+        WoSandScopus.AnalyseAuthorshipInWosData(W("w.txt", "TI" & T & "EM", "P1" & T & "a@x.ac.uk; b@x.ac.uk", "P2" & T & "c@y.edu"), 2, 1, P("o.txt"))
+        Assert.Equal({"x.ac.uk" & T & "1" & T & "1" & T & "0" & T & "0" & T & "0" & T & "0" & T & "1.000" & T & "2", "y.edu" & T & "1" & T & "0" & T & "0" & T & "0" & T & "0" & T & "0" & T & "1.000" & T & "1"}, R("o.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub VosViewerCsvFromAScopusApiTable()
+        WoSandScopus.ConvertScopusAPItoVoSViewer(W("s.txt", "Query" & T & "Title" & T & "Authors", "q" & T & "A, title" & T & "X|Y"), P("o.csv"))
+        Assert.Equal({"Query,Title,Authors", "q,""A, title"",""X|Y"""}, R("o.csv"))
+    End Sub
+
+    <Fact>
+    Public Sub AltmetricAgainstCitationsOneRowAJournal()
+        WoSandScopus.SummariseAltmetricVsCitations(W("a.txt", "J" & T & "Alt" & T & "Cit", "J1" & T & "1" & T & "2", "J1" & T & "3" & T & "4", "J2" & T & "0" & T & "5"), 1, 2, 3, True, P("o.txt"))
+        Assert.Equal("J1" & T & "2" & T & "0" & T & "0" & T & "0" & T & "0", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub AltmetricExportJoinedByDoi()
+        WoSandScopus.AddAltmetricToScopus(W("s.txt", "Title" & T & "DOI", "A" & T & "10.1000/abc", "B" & T & "10.1000/none"), W("a.txt", "DOI" & T & "Score", "10.1000/abc" & T & "7"), 1, 2, P("o.txt"), New Search)
+        Assert.Equal({"Title" & T & "DOI" & T & "DOI" & T & "Score", "A" & T & "10.1000/abc" & T & "10.1000/abc" & T & "7", "B" & T & "10.1000/none" & T & "0" & T & "0"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ProquestThesesBecomeTabRows()
+        WoSandScopus.ProquestThesesToTabDelimited(W("p.txt", "Title: A thesis", "Author: Smith, Jo", "Publication year: 2010", "____________________________________________________________", "Title: Another", "____________________________________________________________"), False, P("o.txt"), New Search)
+        Assert.Equal({T & "Smith, Jo" & T & "A thesis" & T & "2010" & New String(ChrW(9), 8), T & T & "Another" & New String(ChrW(9), 9)}, R("o.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub JournalClassColumnAdded()
+        WoSandScopus.ScienceMetrixAddColumn(W("d.txt", "T" & T & "Journal", "a" & T & "Nature", "b" & T & "Unknown"), 1, W("c.txt", "Journal" & T & "Class", "Nature" & T & "General"), 0, 1, P("o.txt"))
+        Assert.Equal({"T" & T & "Journal" & T & "SM", "a" & T & "Nature" & T & "General", "b" & T & "Unknown" & T & "NA"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ReferenceFrequencyList()
+        WoSandScopus.i_ConvertScopusReferenceListToCitationIndex(W("s.txt", "T" & T & "Refs", "a" & T & "R1; R2", "b" & T & "R1"), False, 1, P("o.txt"), New Search)
+        Assert.Equal({"Count" & T & "References", "2" & T & "R1", "1" & T & "R2"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub NamedColumnFromAllFiles()
+        W("c/f1.txt", "Title" & T & "Cited by", "a" & T & "3")
+        W("c/f2.txt", "Cited by" & T & "Title", "5" & T & "b", "6" & T & "c")
+        WoSandScopus.ExtractCitationsFromAllFilesInFolder(P("c"), "*.txt", "Cited by", P("o.log"), New Search)
+        Assert.Equal({"3" & T & "5", T & "6"}, R("o.log").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub DownloadSummariesSummarised()
+        W("l/aLogSummary.txt", "Query" & T & "Available" & T & "Got", "q" & T & "10" & T & "8")
+        WoSandScopus.SummariseScopusSummaryFiles(P("l"), P("o.log"))
+        Assert.Equal("Query" & T & "Available" & T & "Got" & T & "Available-gotFile", R("o.log")(0))
+    End Sub
+
+    <Fact>
+    Public Sub PublicationsPerYearFromSavedPages()
+        W("y/a.txt", "x ""title"":""2010"",""count"":5 y ""title"":""2011"",""count"":7")
+        WoSandScopus.ExtractYearsAndPublicationCountsFromScopusHTML(P("y"), P("o.log"))
+        Assert.Equal("2010" & T & "5", R("o.log")(1))
+    End Sub
+
 End Class
