@@ -189,39 +189,24 @@ Partial Public Class Search
         mnuMainMenu.MenuItems.Add(mnuFilesAndResults)
     End Sub
 
-    ''' <summary>Asks for a file to read; "" when cancelled.</summary>
+    ''' <summary>Asks for a file to read; "" when cancelled. These ask as the text-processing menu does: paths come back with backslashes, at which the file-name helpers split.</summary>
     Private Function s_FrOpen(ByVal sTitle As String) As String
-        ofdOpenFileDialog.Title = sTitle
-        ofdOpenFileDialog.Multiselect = False
-        ofdOpenFileDialog.FileName = ""
-        If ofdOpenFileDialog.ShowDialog() <> DialogResult.OK Then Return ""
-        Return ofdOpenFileDialog.FileName
+        Return s_TpOpen(sTitle)
     End Function
 
     ''' <summary>Asks for one or more files to read; an empty array when cancelled.</summary>
     Private Function s_FrOpenMany(ByVal sTitle As String) As String()
-        ofdOpenFileDialog.Title = sTitle
-        ofdOpenFileDialog.Multiselect = True
-        ofdOpenFileDialog.FileName = ""
-        Dim dlgResult As DialogResult = ofdOpenFileDialog.ShowDialog()
-        ofdOpenFileDialog.Multiselect = False
-        If dlgResult <> DialogResult.OK Then Return New String() {}
-        Return ofdOpenFileDialog.FileNames
+        Return s_TpOpenMany(sTitle)
     End Function
 
     ''' <summary>Asks for a folder by a file chosen in it; "" when cancelled.</summary>
     Private Function s_FrFolder(ByVal sTitle As String) As String
-        Dim sFile As String = s_FrOpen(sTitle & " (choose any file in the folder)")
-        If sFile = "" Then Return ""
-        Return System.IO.Path.GetDirectoryName(sFile)
+        Return s_TpFolder(sTitle)
     End Function
 
     ''' <summary>Asks for a file to write, offering sDefault; "" when cancelled.</summary>
     Private Function s_FrSave(ByVal sTitle As String, Optional ByVal sDefault As String = "") As String
-        sfdSaveFileDialog.Title = sTitle
-        sfdSaveFileDialog.FileName = sDefault
-        If sfdSaveFileDialog.ShowDialog() <> DialogResult.OK Then Return ""
-        Return sfdSaveFileDialog.FileName
+        Return s_TpSave(sTitle, sDefault)
     End Function
 
     ''' <summary>Asks for a column, 1 for the first.</summary>
@@ -230,7 +215,7 @@ Partial Public Class Search
     End Function
 
     Private Function b_FrYes(ByVal sQuestion As String) As Boolean
-        Return MsgBox(sQuestion, MsgBoxStyle.YesNo) = MsgBoxResult.Yes
+        Return b_TpYes(sQuestion)
     End Function
 
     Private Sub FrFinished(ByVal sMessage As String)
