@@ -192,7 +192,7 @@ Partial Public Class Search
 
     Private Sub mnuYtOnePostPerUser_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuYtOnePostPerUser.Click
         Dim sFolder As String = s_FrFolder("Folder of comment files") : If sFolder = "" Then Exit Sub
-        Dim sEnding As String = InputBox("Ending of the file names", , ".txt")
+        Dim sEnding As String = InputBox("Pattern of the file names", , "*.txt")
         YouTubeV3.AllowOnlyOnePostFromEachUser(sFolder, sEnding, i_FrCol("Author column", "6") - 1)
         FrFinished("One comment per commenter kept in the files of " & sFolder)
     End Sub

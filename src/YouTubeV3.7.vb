@@ -291,7 +291,7 @@ SkipNext:
         frmSearch.Text = "4) Summarise selected commenters"
         Application.DoEvents()
         sCommSelectSummaSaveFile = s_ChopFileNameExtension(sBaseSaveFile) & "SelectedCommentersSummary.txt"
-        SummariseCommenters(sCommSelectSortedSaveFile, iAuthorURLCol, 4, 0, 4, 7, sCommSelectSummaSaveFile)
+        SummariseCommenters(sCommSelectSortedSaveFile, iAuthorURLCol, 4, 0, 2, 7, sCommSelectSummaSaveFile)
 
     End Sub
     Sub SummariseCommenters(ByRef sSortedSelectedCommentersFile As String, ByVal iAuthorURLCol As Integer, ByVal iCommentPublishedCol As Integer, ByVal iChannelOrSearchCol As Integer, ByVal iVideoCol As Integer, ByVal iCommentAuthorNameCol As Integer, ByRef sSelectedCommentersSummaryFile As String)

@@ -28,9 +28,14 @@ Public Class YouTubeTests
         dlg.Dispose()
     End Sub
 
+    ''' <summary>A comments file line as GetCommentThreads writes it (two leading columns, 15 in all).</summary>
+    Private Shared Function s_Com(ByVal sVideo As String, ByVal sName As String, ByVal sDate As String, Optional ByVal sText As String = "nice one") As String
+        Return "|q|" & sVideo & "|id|" & sDate & "||" & sText & "|" & sName & "|http://www.youtube.com/channel/UC" & sName & "|true|0|true|0|none|0"
+    End Function
+
     Private Function s_In(ByVal sName As String, ByVal ParamArray sLines() As String) As String
         Dim sFile As String = Path.Combine(sFolder, sName)
-        File.WriteAllLines(sFile, sLines)
+        File.WriteAllLines(sFile, sLines.Select(Function(l) l.Replace("|", vbTab)))
         Return sFile
     End Function
 
@@ -101,6 +106,124 @@ Public Class YouTubeTests
         YouTubeV3.SelectOnlyValidComments(sIDs, sIn, sOut)
         Assert.Equal({"aaaaaaaaaaa" & vbTab & "c1"}, File.ReadAllLines(sOut))
         Assert.Equal({"bbbbbbbbbbb" & vbTab & "c9"}, File.ReadAllLines(sOut & "_bad.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CommentersReplacedByTheirVideosQuery()
+        Dim sIn As String = s_In("q.comments.txt", "VideoID|Author", "aaaaaaaaaaa|UCann", "zzzzzzzzzzz|UCbob")
+        Dim sVid As String = s_In("qvideos.txt", "Search|VideoID", """cats""|aaaaaaaaaaa")
+        YouTubeV3.YouTubeConvertCommentIDsToQueryNames({sIn}, 1, 2, sVid, 1, 2)
+        Assert.Equal({"VideoID" & vbTab & "Author", "aaaaaaaaaaa" & vbTab & "cats", "zzzzzzzzzzz" & vbTab & "UCbob"}, File.ReadAllLines(sIn))
+        Assert.True(File.Exists(Path.Combine(sFolder, "q.comments.bak")))
+    End Sub
+
+    <Fact>
+    Public Sub CommentsGetTheChannelOfTheirVideo()
+        Dim sIn As String = s_In("ch.txt", "A|B|VideoID", "x|y|aaaaaaaaaaa", "x|y|zzzzzzzzzzz")
+        Dim sVid As String = s_In("chv.txt", "VideoID|Date|ChannelId|Cat|Title|Descr|ChannelTitle", "aaaaaaaaaaa|2020|UCa|15|t|d|Cat TV")
+        Dim sOut As String = Path.Combine(sFolder, "chout.txt")
+        YouTubeV3.YouTubeMatchVideoIDsWithChannelNames(sIn, 2, sVid, 0, 2, 6, sOut, New Search)
+        Assert.Equal({"ChannelId|ChannelName|VideoID", "UCa|Cat TV|aaaaaaaaaaa", "x|y|zzzzzzzzzzz"}, File.ReadAllLines(sOut).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub CommentLinesNumberedByTheirVideo()
+        Dim sIn As String = s_In("num.txt", "x|aaaaaaaaaaa", "aaaaaaaaaaa|first", "y|bbbbbbbbbbb")
+        Dim sNum As String = s_In("nums.txt", "7|aaaaaaaaaaa")
+        Dim sOut As String = Path.Combine(sFolder, "numout.txt")
+        YouTubeV3.NumberLinesInFileBasedOnVideoIDInLine(sIn, sNum, sOut)
+        Assert.Equal({"7" & vbTab & "x" & vbTab & "aaaaaaaaaaa"}, File.ReadAllLines(sOut))
+        Assert.Equal(2, File.ReadAllLines(sOut & "_bad.txt").Length)
+    End Sub
+
+    <Fact>
+    Public Sub OneCommentKeptPerCommenter()
+        Dim sSub As String = Directory.CreateDirectory(Path.Combine(sFolder, "one")).FullName
+        File.WriteAllLines(Path.Combine(sSub, "c.txt"), {"v1" & vbTab & "Ann", "v2" & vbTab & "Ann", "v3" & vbTab & "Bob"})
+        YouTubeV3.AllowOnlyOnePostFromEachUser(sSub, "*.txt", 1)
+        Assert.Equal({"v1" & vbTab & "Ann", "v3" & vbTab & "Bob"}, File.ReadAllLines(Path.Combine(sSub, "c.txt")))
+        Assert.Equal(3, File.ReadAllLines(Path.Combine(sSub, "c_original.txt")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub VideoStatisticsByCategoryTopicAndGender()
+        Dim sIn As String = s_In("gt.txt", "ID|Gender|Cat|x|Title|Descr|Views|Likes|Dislikes|Comments|Topics|Related",
+                                 "a|F|15|x|t|d|100|10|1|5|Pets|", "b|M|15|x|t|d|400|20|2|4||Pets", "c|F|10|x|t|d|0|0|0|0|Music|")
+        Dim sOut As String = Path.Combine(sFolder, "gtout.txt")
+        YouTubeV3.YouTubeVideoInfoGenderByChannelTopicAnalysis(sIn, 1, 6, 10, 2, sOut, New Search)
+        Dim sLines() As String = File.ReadAllLines(sOut)
+        Assert.StartsWith("15" & vbTab & vbTab & "200.25" & vbTab, sLines(1))
+        Assert.StartsWith("15" & vbTab & "F" & vbTab & "100.00", sLines(2))
+        Assert.StartsWith("Pets" & vbTab & "M" & vbTab & "400.00", sLines.First(Function(l) l.StartsWith("Pets" & vbTab & "M")))
+        Assert.DoesNotContain(sLines, Function(l) l.StartsWith("10" & vbTab))
+    End Sub
+
+    <Fact>
+    Public Sub CommenterGendersByVideo()
+        Dim sIn As String = s_In("gc.txt", "Video|Name", "aaaaaaaaaaa|Ann Smith", "aaaaaaaaaaa|John X", "aaaaaaaaaaa|Zork", "bbbbbbbbbbb|Mary")
+        Dim sOut As String = Path.Combine(sFolder, "gcout.txt")
+        YouTubeV3.GenderVideosByCommenters(sIn, 1, 0, s_In("male.txt", "john"), s_In("female.txt", "ann", "mary"), False, sOut, New Search)
+        Assert.Equal({"aaaaaaaaaaa|1|1|1|2|0.5000", "bbbbbbbbbbb|1|0|0|1|1.0000"}, File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub PronounsByVideoThenTimeSeries()
+        Dim sVid As String = s_In("pv.txt", "Search|VideoID|PublishedAt|ChannelId|ChannelTitle|Title|Description",
+                                  "q|aaaaaaaaaaa|2020-01-02T00:00:00Z|UCa|Cat TV|t|d", "q|bbbbbbbbbbb|2020-02-02T00:00:00Z|UCa|Cat TV|t|d", "q|ccccccccccc|2020-03-02T00:00:00Z|UCa|Cat TV|t|d")
+        Dim sCom As String = s_In("pc.txt", "h", s_Com("aaaaaaaaaaa", "Ann", "2020", "I like it"), s_Com("aaaaaaaaaaa", "Bob", "2020", "they are cats"),
+                                  s_Com("bbbbbbbbbbb", "Ann", "2020", "I am here"), s_Com("ccccccccccc", "Ann", "2020", "we are cats"), s_Com("ccccccccccc", "Bob", "2020", "ok"))
+        Dim sBase As String = Path.Combine(sFolder, "pron")
+        YouTubeV3.YouTubePronounAnalysis({sCom}, sVid, 1, sBase, New Search)
+        Dim sByVideo() As String = File.ReadAllLines(sBase & "ByVideo.txt")
+        Assert.Equal(4, sByVideo.Length)
+        Assert.Equal({"aaaaaaaaaaa", "Cat TV", "2", "1", "0.50000", "0.50000"}, {0, 5, 6, 7, 16, 23}.Select(Function(i) sByVideo(1).Split(vbTab)(i)))
+        Assert.StartsWith("UCa" & vbTab & "Cat TV" & vbTab & "3" & vbTab, File.ReadAllLines(sBase & "ByChannel.txt")(1))
+        YouTubeV3.YouTubePronounsTimeSeriesAnalysis(sBase & "ByVideo.txt", 1, sBase & "Series.txt")
+        Assert.Equal("UCa" & vbTab & "Cat TV" & vbTab & "3" & vbTab & "-0.500000", File.ReadAllLines(sBase & "Series.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub FrequentCommentersSummarised()
+        Dim sSub As String = Directory.CreateDirectory(Path.Combine(sFolder, "cs")).FullName
+        File.WriteAllLines(Path.Combine(sSub, "a.comments.txt"), {"h", s_Com("aaaaaaaaaaa", "Ann", "2020-01-03"), s_Com("aaaaaaaaaaa", "Ann", "2020-01-04"),
+                                                                  s_Com("bbbbbbbbbbb", "Ann", "2020-01-05"), s_Com("bbbbbbbbbbb", "Bob", "2020-01-05")}.Select(Function(l) l.Replace("|", vbTab)))
+        YouTubeV3.YouTubeCommenterStats(sSub, 2, Path.Combine(sSub, "Top.txt"), New Search)
+        Assert.Equal("http://www.youtube.com/channel/UCAnn" & vbTab & "3", File.ReadAllLines(Path.Combine(sSub, "TopCommenterFreq.txt"))(1))
+        Assert.Equal({"http://www.youtube.com/channel/UCAnn|Ann|3|2|1|2020-01-03|2020-01-05"}, File.ReadAllLines(Path.Combine(sSub, "TopSelectedCommentersSummary.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub LongTermCommenterStatisticsLeaveOutOwnChannel()
+        Dim sIn As String = s_In("lt.txt", "h", s_Com("aaaaaaaaaaa", "Ann", "2020-01-03") & "|2020-01-01|t|d|UCa|Cat TV", s_Com("bbbbbbbbbbb", "Ann", "2020-01-13") & "|2020-01-03|t|d|UCb|Dogs",
+                                 s_Com("ccccccccccc", "Ann", "2020-02-13") & "|2020-01-03|t|d|UCAnn|Ann's", s_Com("aaaaaaaaaaa", "Bob", "2020-01-02") & "|2020-01-01|t|d|UCa|Cat TV")
+        Dim sOut As String = Path.Combine(sFolder, "ltout.txt")
+        YouTubeV3.YouTubeCommenterLongTermStats(sIn, sOut, New Search)
+        Assert.Equal({"Ann|UCAnn|Cat TV|2|2|2|10|6.00", "Bob|UCBob|Cat TV|1|1|1|0|1.00"}, File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub SummaryGetsVideoDateAndTitle()
+        Dim sSub As String = Directory.CreateDirectory(Path.Combine(sFolder, "mv")).FullName
+        File.WriteAllLines(Path.Combine(sSub, "catvideos.txt"), {"Search" & vbTab & "VideoID", "q|aaaaaaaaaaa|2020-01-02|UCa|Cat TV|Black cats|night".Replace("|", vbTab)})
+        Dim sIn As String = s_In("sum.txt", "A|B|VideoID", "x|y|aaaaaaaaaaa", "x|y|bbbbbbbbbbb", "x|y|short")
+        Dim sOut As String = Path.Combine(sFolder, "sumout.txt")
+        YouTubeV3.YouTubeMergeSummaryVideoDateTitle(sIn, sSub, sOut, New Search)
+        Assert.Equal({"A|B|VideoID|VidDate|Title|Descr|ChannelId|ChannelName", "x|y|aaaaaaaaaaa|2020-01-02|Black cats|night|UCa|Cat TV", "x|y|bbbbbbbbbbb"}, File.ReadAllLines(sOut).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub CommenterReportsLeaveOutSelfComments()
+        Dim sCom As String = Directory.CreateDirectory(Path.Combine(sFolder, "rc")).FullName
+        Dim sVid As String = Directory.CreateDirectory(Path.Combine(sFolder, "rv")).FullName
+        File.WriteAllLines(Path.Combine(sCom, "a.comments.txt"), {"h", s_Com("aaaaaaaaaaa", "Ann", "2020-01-03"), s_Com("aaaaaaaaaaa", "Ann", "2020-01-04"),
+                                                                  s_Com("ccccccccccc", "Ann", "2020-01-05"), s_Com("aaaaaaaaaaa", "Cat", "2020-01-05")}.Select(Function(l) l.Replace("|", vbTab)))
+        File.WriteAllLines(Path.Combine(sVid, "catVideos.txt"), {"h", "q|aaaaaaaaaaa|2020-01-01T00:00:00|UCCat|Cat TV|Cats|d", "q|ccccccccccc|2020-01-02T00:00:00|UCDog|Dogs|Dogs|d"}.Select(Function(l) l.Replace("|", vbTab)))
+        Dim clsComments As New YouTubeComments
+        clsComments.Initialise(sCom, sVid, New Search)
+        clsComments.ReportChannelsAndVideosPerUser(Path.Combine(sFolder, "users.txt"))
+        Assert.Equal({"UCAnn|Ann|2|2|2", "UCCat|Cat|0|0|0", "UCDog|Dogs|0|0|0"}, File.ReadAllLines(Path.Combine(sFolder, "users.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+        clsComments.SaveGapFrequencyList(Path.Combine(sFolder, "gaps.txt"))
+        Assert.Equal({"2|1", "3|2"}, File.ReadAllLines(Path.Combine(sFolder, "gaps.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
     End Sub
 
 End Class
