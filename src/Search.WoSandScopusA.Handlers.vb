@@ -4,7 +4,7 @@
 ''' </summary>
 Partial Public Class Search
 
-    Private Sub WaMatchRecords_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaMatchRecords_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaMatchRecords.Click
         Dim sFile1 As String = s_FrOpen("First tab-separated file") : If sFile1 = "" Then Exit Sub
         Dim sFile2 As String = s_FrOpen("Second tab-separated file") : If sFile2 = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the matches as", sFile1 & ".matches.txt") : If sOut = "" Then Exit Sub
@@ -14,7 +14,7 @@ Partial Public Class Search
         FrFinished(iRecords & " records, " & iDoi & " DOI matches, " & iTitle & " title matches, " & iUnmatched & " unmatched; saved in " & sOut)
     End Sub
 
-    Private Sub WaCitedRefDois_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCitedRefDois_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCitedRefDois.Click
         Dim sCited As String = s_FrOpen("Tab-separated file of the cited papers") : If sCited = "" Then Exit Sub
         Dim iCitedCol As Integer = i_FrCol("DOI column of the cited papers") - 1
         Dim sRefs As String = s_FrOpen("Web of Science tab-separated export of the citing papers") : If sRefs = "" Then Exit Sub
@@ -25,7 +25,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut & "; " & iMissing & " cited references without a matching paper")
     End Sub
 
-    Private Sub WaEmails_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaEmails_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaEmails.Click
         Dim sIn As String = s_FrOpen("Web of Science tab-separated export") : If sIn = "" Then Exit Sub
         Dim iCol As Integer = i_FrCol("E-mail column")
         Dim bDistinct As Boolean = b_FrYes("List each distinct e-mail with its first row (Yes), or cut the e-mail column to after ""email: "" (No)?")
@@ -34,7 +34,7 @@ Partial Public Class Search
         FrFinished("E-mails saved in " & sOut)
     End Sub
 
-    Private Sub WaEmailDomains_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaEmailDomains_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaEmailDomains.Click
         Dim sIn As String = s_FrOpen("Web of Science tab-separated export") : If sIn = "" Then Exit Sub
         Dim iCol As Integer = i_FrCol("E-mail column")
         Dim iLevel As Integer = CInt(Val(InputBox("Group by 1 = e-mail domain, 2 = top level domain", , "1")))
@@ -43,7 +43,7 @@ Partial Public Class Search
         FrFinished("Group sizes saved in " & sOut)
     End Sub
 
-    Private Sub WaDoiPmidDuplicates_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaDoiPmidDuplicates_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaDoiPmidDuplicates.Click
         Dim sIn As String = s_FrOpen("Scopus or Embase tab-separated file") : If sIn = "" Then Exit Sub
         Dim iDoi As Integer = i_FrCol("DOI column"), iPmid As Integer = i_FrCol("PubMed ID column")
         Dim sOut As String = s_FrSave("Save the records without duplicates as", sIn & ".nodup.txt") : If sOut = "" Then Exit Sub
@@ -51,7 +51,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut & " (records without a DOI or PubMed ID in " & sOut & "_noInfo.txt)")
     End Sub
 
-    Private Sub WaFilterCitations_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaFilterCitations_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaFilterCitations.Click
         Dim sIn As String = s_FrOpen("Scopus tab-separated file") : If sIn = "" Then Exit Sub
         Dim bArticles As Boolean = b_FrYes("Remove articles with few citations (Yes) or journals with a low share of cited articles (No)?")
         Dim iCite As Integer = i_FrCol("Citations column")
@@ -69,7 +69,7 @@ Partial Public Class Search
         End If
     End Sub
 
-    Private Sub WaAuthorMatches_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaAuthorMatches_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaAuthorMatches.Click
         Dim sIn As String = s_FrOpen("Scopus tab-separated file with the queries") : If sIn = "" Then Exit Sub
         Dim iQuery As Integer = i_FrCol("Query column") - 1, iAuthor As Integer = i_FrCol("Authors column") - 1
         Dim iId As Integer = i_FrCol("Author IDs column") - 1, iAffil As Integer = i_FrCol("Affiliations column") - 1
@@ -78,7 +78,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sMatch & ", " & sNomatch & ", " & sUnknown & " and " & sProb)
     End Sub
 
-    Private Sub WaPubMed_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaPubMed_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaPubMed.Click
         Dim sIn As String = s_FrOpen("Tab-separated list of articles") : If sIn = "" Then Exit Sub
         Dim iDoi As Integer = i_FrCol("DOI column (0 if none)", "0") - 1
         Dim iId As Integer = i_FrCol("PubMed or PMC ID column (0 if none)", "0") - 1
@@ -95,7 +95,13 @@ Partial Public Class Search
         End If
     End Sub
 
-    Private Sub WaArXiv_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaArXiv_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaArXiv.Click
+        If Not b_FrYes("Harvest from an OAI-PMH endpoint (Yes) or read one saved response XML file (No)?") Then
+            Dim sXml As String = s_FrOpen("Saved OAI-PMH response XML file") : If sXml = "" Then Exit Sub
+            Dim sSave As String = s_FrSave("Save the records table as", sXml & ".txt") : If sSave = "" Then Exit Sub
+            WoSandScopus.TestArXivExtract(sXml, sSave)
+            FrFinished("Records saved in " & sSave) : Exit Sub
+        End If
         Dim sUrl As String = InputBox("OAI-PMH ListRecords start URL", , "http://export.arxiv.org/oai2?verb=ListRecords&metadataPrefix=arXiv") : If sUrl = "" Then Exit Sub
         Dim sToken As String = InputBox("Resumption token to continue from (blank to start)")
         Dim sOut As String = s_FrSave("Save the records table as", "arXiv.txt") : If sOut = "" Then Exit Sub
@@ -104,14 +110,14 @@ Partial Public Class Search
         FrFinished("Records saved in " & sOut)
     End Sub
 
-    Private Sub WaSavedJournal_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaSavedJournal_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaSavedJournal.Click
         Dim sFolder As String = s_FrFolder("Root folder of the saved journal pages") : If sFolder = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the citations and references as", sFolder & "\references.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.ExtractCitationAndReferencesFromSocSciBotSavedOnlineJournal(sFolder, sOut)
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaCorrespondingAuthors_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCorrespondingAuthors_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCorrespondingAuthors.Click
         Dim sIn As String = s_FrOpen("Web of Science tab-separated export") : If sIn = "" Then Exit Sub
         Dim bAll As Boolean = b_FrYes("Process all files in its folder?")
         Dim iAuthor As Integer = i_FrCol("Authors column") - 1, iReprint As Integer = i_FrCol("Reprint address column") - 1
@@ -121,7 +127,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaAlphabetical_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaAlphabetical_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaAlphabetical.Click
         Dim sFolder As String = s_FrFolder("Folder of Scopus tab-separated files") : If sFolder = "" Then Exit Sub
         Dim iAuthor As Integer = i_FrCol("Authors column") - 1
         Dim sOut As String = s_FrSave("Save the alphabetical order statistics as", sFolder & "\alphabetical.log") : If sOut = "" Then Exit Sub
@@ -134,7 +140,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaReferenceIndex_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaReferenceIndex_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaReferenceIndex.Click
         Dim sIn As String = s_FrOpen("Scopus tab-separated file") : If sIn = "" Then Exit Sub
         Dim bAll As Boolean = b_FrYes("Process all files in its folder?")
         Dim iRefs As Integer = i_FrCol("References column") - 1
@@ -143,7 +149,7 @@ Partial Public Class Search
         FrFinished(iCount & " saved in " & sOut)
     End Sub
 
-    Private Sub WaMakeScopusQueries_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaMakeScopusQueries_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaMakeScopusQueries.Click
         Dim sQuery As String = InputBox("Query to add to each field", , "DOCTYPE(ar)")
         Dim bExclude As Boolean = b_FrYes("Exclude the generic (miscellaneous) fields?")
         Dim sWay As String = InputBox("1 = one file per field for a range of codes, 2 = one file per field for all codes, 3 = all fields in one file", , "2")
@@ -163,7 +169,7 @@ Partial Public Class Search
         FrFinished("Query files saved in " & sFolder)
     End Sub
 
-    Private Sub WaRunScopusQueries_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaRunScopusQueries_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaRunScopusQueries.Click
         Dim sIn As String = s_FrOpen("Scopus query file") : If sIn = "" Then Exit Sub
         Dim sKey As String = "", bForget As Boolean
         If Not WoSandScopus.b_ScopusParametersGet(sKey, bForget, False) Then Exit Sub
@@ -176,7 +182,7 @@ Partial Public Class Search
         FrFinished(iCount & " results saved in " & sOut & " " & sMessage)
     End Sub
 
-    Private Sub WaWholeIssues_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaWholeIssues_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaWholeIssues.Click
         Dim sFiles() As String = s_FrOpenMany("Scopus results file(s) to check") : If sFiles.Length = 0 Then Exit Sub
         Dim iSource As Integer = i_FrCol("Source column") - 1, iVol As Integer = i_FrCol("Volume column") - 1, iIssue As Integer = i_FrCol("Issue column") - 1
         Dim iDate As Integer = i_FrCol("Date column") - 1, iCited As Integer = i_FrCol("Cited-by column") - 1, iAuthors As Integer = i_FrCol("Authors column") - 1, iTitle As Integer = i_FrCol("Title column") - 1
@@ -187,28 +193,28 @@ Partial Public Class Search
         FrFinished(iCount & " checked; statistics saved beside the results files")
     End Sub
 
-    Private Sub WaSummariseLogs_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaSummariseLogs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaSummariseLogs.Click
         Dim sFolder As String = s_FrFolder("Folder of Scopus download summaries") : If sFolder = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the summary as", sFolder & "\AllLogSummaries.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.SummariseScopusSummaryFiles(sFolder, sOut)
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaYearCounts_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaYearCounts_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaYearCounts.Click
         Dim sFolder As String = s_FrFolder("Folder of saved Scopus pages") : If sFolder = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the year table as", sFolder & "\years.tab") : If sOut = "" Then Exit Sub
         WoSandScopus.ExtractYearsAndPublicationCountsFromScopusHTML(sFolder, sOut)
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaMergeNarrowFields_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaMergeNarrowFields_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaMergeNarrowFields.Click
         Dim sFolder As String = s_FrFolder("Folder of narrow field files") : If sFolder = "" Then Exit Sub
         Dim sTarget As String = InputBox("Folder for the broad field files", , sFolder & "\broad") : If sTarget = "" Then Exit Sub
         WoSandScopus.MergeScopusNarrowFields(sFolder, sTarget, Me)
         FrFinished("Broad field files saved in " & sTarget)
     End Sub
 
-    Private Sub WaCopyByCode_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCopyByCode_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCopyByCode.Click
         Dim sArchive As String = InputBox("Scopus API archive folder") : If sArchive = "" Then Exit Sub
         Dim sCodes() As String = InputBox("Field code starts, separated by |", , "12|33").Split("|"c)
         Dim iFirst As Integer = CInt(Val(InputBox("First year", , "2015"))), iLast As Integer = CInt(Val(InputBox("Last year", , "2015")))
@@ -217,14 +223,14 @@ Partial Public Class Search
         FrFinished("Copied to " & sTarget)
     End Sub
 
-    Private Sub WaVosViewer_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaVosViewer_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaVosViewer.Click
         Dim sIn As String = s_FrOpen("Scopus API table") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the VOSviewer CSV as", sIn & ".csv") : If sOut = "" Then Exit Sub
         WoSandScopus.ConvertScopusAPItoVoSViewer(sIn, sOut)
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaDropUncitedJournals_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaDropUncitedJournals_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaDropUncitedJournals.Click
         Dim sArchive As String = InputBox("Scopus API archive root folder") : If sArchive = "" Then Exit Sub
         Dim iMin As Integer = CInt(Val(InputBox("Minimum articles in a journal to consider excluding it", , "50")))
         Dim fShare As Double = Val(InputBox("Share of uncited articles that excludes a journal", , "0.5"))
@@ -233,13 +239,13 @@ Partial Public Class Search
         FrFinished("New archive saved in " & sTarget)
     End Sub
 
-    Private Sub WaNlcsFiles_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaNlcsFiles_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaNlcsFiles.Click
         Dim sArchive As String = InputBox("Scopus API archive root folder") : If sArchive = "" Then Exit Sub
         WoSandScopus.ScopusApiMakeArticleIdTabNlcsFiles(sArchive, Me)
         FrFinished("NLCS files saved in " & sArchive)
     End Sub
 
-    Private Sub WaMatchArchive_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaMatchArchive_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaMatchArchive.Click
         Dim sWay As String = InputBox("1 = match titles (add fields and NLCS), 2 = save each matching record, 3 = save matching records for several files by Scopus ID", , "1")
         Dim sArchive As String = InputBox("Scopus API archive root folder") : If sArchive = "" Then Exit Sub
         Dim iFirst As Integer = CInt(Val(InputBox("First year", , "2015"))), iLast As Integer = CInt(Val(InputBox("Last year", , "2015")))
@@ -260,7 +266,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaCovariates_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCovariates_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCovariates.Click
         Dim sFiles() As String = s_FrOpenMany("Files with a Scopus ID column") : If sFiles.Length = 0 Then Exit Sub
         Dim iId As Integer = i_FrCol("Scopus ID column") - 1
         Dim sArchive As String = InputBox("Scopus API archive root folder") : If sArchive = "" Then Exit Sub
@@ -271,7 +277,7 @@ Partial Public Class Search
         FrFinished("Covariates saved beside the input files (_cov.txt)")
     End Sub
 
-    Private Sub WaFindByGender_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaFindByGender_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaFindByGender.Click
         Dim sCountry As String = InputBox("Country", , "United Kingdom")
         Dim sGender As String = InputBox("Gender: F or M", , "F")
         Dim sF As String = s_FrOpen("Female first names list") : If sF = "" Then Exit Sub
@@ -285,7 +291,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaCountsByField_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCountsByField_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCountsByField.Click
         Dim iMinAbstract As Integer = CInt(Val(InputBox("Minimum characters in the abstract", , "0")))
         Dim sCountry As String = InputBox("Country (blank for all)")
         Dim bAllSame As Boolean = b_FrYes("Must all authors be from that country?")
@@ -303,7 +309,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut & "Narrow.txt and " & sOut & "Broad.txt")
     End Sub
 
-    Private Sub WaCountryMnlcs_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCountryMnlcs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCountryMnlcs.Click
         Dim sArchive As String = InputBox("Scopus API archive root folder") : If sArchive = "" Then Exit Sub
         Dim iFirst As Integer = CInt(Val(InputBox("First year", , "2015"))), iLast As Integer = CInt(Val(InputBox("Last year", , "2015")))
         Dim sOut As String = s_FrSave("Save the country MNLCS table as", "CountryMnlcs.txt") : If sOut = "" Then Exit Sub
@@ -311,7 +317,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaDuplicateTitles_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaDuplicateTitles_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaDuplicateTitles.Click
         Dim sArchive As String = InputBox("Scopus API archive root folder") : If sArchive = "" Then Exit Sub
         Dim iFirst As Integer = CInt(Val(InputBox("First year", , "2015"))), iLast As Integer = CInt(Val(InputBox("Last year", , "2015")))
         Dim iWords As Integer = CInt(Val(InputBox("Minimum words in a title", , "3")))
@@ -320,7 +326,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaNamesByCountry_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaNamesByCountry_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaNamesByCountry.Click
         Dim sCountries As String = InputBox("Countries and their match texts, separated by |", , "United Kingdom|Germany")
         Dim bFirst As Boolean = b_FrYes("First authors only?"), bLast As Boolean = b_FrYes("Last names only?"), bMulti As Boolean = b_FrYes("Count an author ID more than once?")
         Dim sMatch As String = InputBox("Text that the records must contain (blank for all)")
@@ -332,20 +338,20 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut1 & " and " & sOut2)
     End Sub
 
-    Private Sub WaRInput_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaRInput_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaRInput.Click
         Dim sFolder As String = s_FrFolder("Folder of _ScopusResults.txt files") : If sFolder = "" Then Exit Sub
         WoSandScopus.ScopusApiConvertToRInputAllFiles(sFolder, Val(InputBox("Minimum fractional count", , "0")), Me)
         FrFinished("R files saved in " & sFolder)
     End Sub
 
-    Private Sub WaSplitByCountry_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaSplitByCountry_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaSplitByCountry.Click
         Dim sFolder As String = s_FrFolder("Folder of Scopus API tables") : If sFolder = "" Then Exit Sub
         Dim bSeparate As Boolean = b_FrYes("Put each country in its own folder?")
         WoSandScopus.SplitScopusRecordsByFirstAuthorCountry(sFolder, bSeparate, Me)
         FrFinished("Country files saved in " & sFolder)
     End Sub
 
-    Private Sub WaCopyRecords_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCopyRecords_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCopyRecords.Click
         Dim sFolder As String = s_FrFolder("Folder of Scopus files") : If sFolder = "" Then Exit Sub
         Dim sWay As String = InputBox("Copy records: 1 = with N authors, 2 = with authors from a country, 3 = from a country with allowed first names", , "2")
         If sWay = "1" Then
@@ -365,13 +371,13 @@ Partial Public Class Search
         FrFinished("Copies saved in " & sFolder)
     End Sub
 
-    Private Sub WaFractionalCountries_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaFractionalCountries_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaFractionalCountries.Click
         Dim sFolder As String = s_FrFolder("Folder of Scopus files") : If sFolder = "" Then Exit Sub
         WoSandScopus.CountFractionalAffiliationsAllFilesInFolder(sFolder, i_FrCol("Countries column") - 1, Me)
         FrFinished("Country counts saved in " & sFolder)
     End Sub
 
-    Private Sub WaMatchesByCountry_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaMatchesByCountry_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaMatchesByCountry.Click
         Dim sFolder As String = s_FrFolder("Folder of match files") : If sFolder = "" Then Exit Sub
         Dim sPattern As String = InputBox("File name pattern", , "*.txt")
         Dim iAffil As Integer = i_FrCol("Affiliation column"), iMatch As Integer = i_FrCol("Match column")
@@ -380,7 +386,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaCoAffiliations_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCoAffiliations_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCoAffiliations.Click
         Dim sIn As String = s_FrOpen("Scopus file") : If sIn = "" Then Exit Sub
         Dim bAll As Boolean = b_FrYes("Process all files in its folder?")
         Dim iCountry As Integer = i_FrCol("Countries column") - 1
@@ -389,7 +395,7 @@ Partial Public Class Search
         FrFinished(iCount & " records in the matrix")
     End Sub
 
-    Private Sub WaCountryMoves_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCountryMoves_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCountryMoves.Click
         Dim sFrom As String = s_FrOpen("Authors at the start") : If sFrom = "" Then Exit Sub
         Dim sTo As String = s_FrOpen("Authors at the end") : If sTo = "" Then Exit Sub
         Dim iId As Integer = i_FrCol("Author ID column") - 1, iCountry As Integer = i_FrCol("Country column") - 1
@@ -398,7 +404,7 @@ Partial Public Class Search
         FrFinished(iCount & " authors; saved in " & sOut)
     End Sub
 
-    Private Sub WaAuthorIdsToPapers_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaAuthorIdsToPapers_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaAuthorIdsToPapers.Click
         Dim sIds As String = s_FrOpen("Author ID file") : If sIds = "" Then Exit Sub
         Dim iIdCol As Integer = i_FrCol("Author ID column") - 1
         Dim sIn As String = s_FrOpen("Scopus file") : If sIn = "" Then Exit Sub
@@ -410,7 +416,7 @@ Partial Public Class Search
         FrFinished(iCount & " links saved in " & sOut)
     End Sub
 
-    Private Sub WaAuthorList_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaAuthorList_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaAuthorList.Click
         Dim sIn As String = s_FrOpen("Scopus file") : If sIn = "" Then Exit Sub
         Dim bAll As Boolean = b_FrYes("Process all files in its folder?")
         Dim sOut As String = s_FrSave("Save the author list as", sIn & ".authors.txt") : If sOut = "" Then Exit Sub
@@ -419,7 +425,7 @@ Partial Public Class Search
         FrFinished(iCount & " authors saved in " & sOut)
     End Sub
 
-    Private Sub WaFractionalAuthors_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaFractionalAuthors_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaFractionalAuthors.Click
         If b_FrYes("Average the *Stats.txt files of a folder (Yes) or list authors and fractional contributions (No)?") Then
             Dim sFolder As String = s_FrFolder("Folder of author Stats files") : If sFolder = "" Then Exit Sub
             WoSandScopus.ListAuthorsAndFractionalContributionsByAuthorIdAverages(sFolder, Me)
@@ -433,7 +439,7 @@ Partial Public Class Search
         FrFinished(iCount & " authors; saved beside the input (AuthorStats.txt)")
     End Sub
 
-    Private Sub WaFirstNames_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaFirstNames_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaFirstNames.Click
         Dim sFiles() As String = s_FrOpenMany("Scopus or Mendeley files") : If sFiles.Length = 0 Then Exit Sub
         Dim iName As Integer = i_FrCol("First names column") - 1, iAffil As Integer = i_FrCol("Affiliations column") - 1
         Dim sCountry As String = InputBox("Country", , "United Kingdom")
@@ -442,7 +448,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaGenderColumn_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaGenderColumn_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaGenderColumn.Click
         Dim sNames As String = s_FrFolder("Folder of the Female/Male names files") : If sNames = "" Then Exit Sub
         Dim sIn As String = s_FrOpen("Author file") : If sIn = "" Then Exit Sub
         Dim iName As Integer = i_FrCol("First name column") - 1
@@ -451,7 +457,7 @@ Partial Public Class Search
         FrFinished("Gender column added to " & sIn)
     End Sub
 
-    Private Sub WaGenderPositions_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaGenderPositions_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaGenderPositions.Click
         Dim sIn As String = s_FrOpen("Scopus file") : If sIn = "" Then Exit Sub
         Dim bAll As Boolean = b_FrYes("Process all files in its folder?")
         Dim iName As Integer = i_FrCol("First names column") - 1
@@ -467,7 +473,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaCareerLinks_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCareerLinks_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCareerLinks.Click
         Dim sIn As String = s_FrOpen("_ScopusResults.txt file") : If sIn = "" Then Exit Sub
         Dim bSummary As Boolean = b_FrYes("Make a career summary (Yes) or the author-paper link files (No)?")
         Dim bFirst As Boolean = b_FrYes("First authors only?"), bAll As Boolean = b_FrYes("Process all files in its folder?"), bTree As Boolean = bAll AndAlso b_FrYes("And its subfolders?")
@@ -484,14 +490,14 @@ Partial Public Class Search
         FrFinished(iCount & " records; saved in " & sOut)
     End Sub
 
-    Private Sub WaCareerPatterns_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCareerPatterns_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCareerPatterns.Click
         Dim sFolder As String = s_FrFolder("Folder of AuthPaperDetails files") : If sFolder = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the patterns as (years and countries are added)", sFolder & "\careers") : If sOut = "" Then Exit Sub
         WoSandScopus.AnalyseCareers(sFolder, sOut, Me)
         FrFinished("Saved beside " & sOut)
     End Sub
 
-    Private Sub WaTrajectories_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaTrajectories_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaTrajectories.Click
         If b_FrYes("Average saved trajectories by gender (Yes) or select authors and calculate trajectories (No)?") Then
             Dim sTraj As String = s_FrOpen("Career trajectory file") : If sTraj = "" Then Exit Sub
             Dim sM As String = s_FrOpen("Male first names list") : If sM = "" Then Exit Sub
@@ -512,7 +518,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaCareerFields_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCareerFields_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCareerFields.Click
         Dim sArchive As String = InputBox("Scopus API archive root folder") : If sArchive = "" Then Exit Sub
         Dim bFields As Boolean = b_FrYes("List fields (Yes) or affiliations (No)?")
         Dim sOut As String = s_FrSave("Save the list as", If(bFields, "AuthorFields.txt", "AuthorAffiliations.txt")) : If sOut = "" Then Exit Sub

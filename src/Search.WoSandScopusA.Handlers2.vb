@@ -3,7 +3,7 @@
 ''' </summary>
 Partial Public Class Search
 
-    Private Sub WaJifs_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaJifs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaJifs.Click
         Dim sIn As String = s_FrOpen("Web of Science, Scopus or Mendeley tab-separated export") : If sIn = "" Then Exit Sub
         Dim iCite, iYear, iJournal, iType As Integer, sType As String = ""
         WoSandScopus.ChooseCalculateJIFColumns(sIn, iCite, iYear, iJournal, iType, sType)
@@ -12,7 +12,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaCorrelations_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCorrelations_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCorrelations.Click
         Dim sIn As String = s_FrOpen("Tab-separated file") : If sIn = "" Then Exit Sub
         Dim iCite As Integer = i_FrCol("Citations column"), iAlt As Integer = i_FrCol("Altmetric column"), iJournal As Integer = i_FrCol("Journal column")
         Dim iYear As Integer = i_FrCol("Year column"), iType As Integer = i_FrCol("Document type column")
@@ -25,7 +25,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaGeomeanSeries_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaGeomeanSeries_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaGeomeanSeries.Click
         Dim sIn As String = s_FrOpen("Tab-separated file with full dates") : If sIn = "" Then Exit Sub
         Dim sCols() As String = InputBox("Count column(s), separated by | (1 = first column)", , "1").Split("|"c)
         Dim iJournal As Integer = i_FrCol("Journal column"), iYear As Integer = i_FrCol("Date column"), iType As Integer = i_FrCol("Document type column")
@@ -42,7 +42,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaGmncs_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaGmncs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaGmncs.Click
         Dim sIn As String = s_FrOpen("Scopus tab-separated file") : If sIn = "" Then Exit Sub
         Dim iDate As Integer = i_FrCol("Date column"), iCited As Integer = i_FrCol("Cited-by column"), iSel As Integer = i_FrCol("Selected (1/0) column")
         Dim sOut As String = s_FrSave("Save the gMNCS as", sIn & ".gmncs.txt") : If sOut = "" Then Exit Sub
@@ -50,7 +50,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaMncs_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaMncs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaMncs.Click
         If b_FrYes("Add MNCS values to one AllData file (Yes) or bootstrap the AllData files of a folder (No)?") Then
             Dim sIn As String = s_FrOpen("AllData file") : If sIn = "" Then Exit Sub
             Dim sOut As String = s_FrSave("Save as", sIn & ".mncs.txt") : If sOut = "" Then Exit Sub
@@ -64,7 +64,7 @@ Partial Public Class Search
         End If
     End Sub
 
-    Private Sub WaSeriesStability_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaSeriesStability_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaSeriesStability.Click
         If b_FrYes("Test the AllData files of a folder (Yes) or the journal-year rows of one results table (No)?") Then
             Dim sFolder As String = s_FrFolder("Folder of AllData files") : If sFolder = "" Then Exit Sub
             Dim bZero As Boolean = b_FrYes("Test when the first share is zero?"), bPred As Boolean = b_FrYes("Use prediction intervals?")
@@ -82,7 +82,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut2)
     End Sub
 
-    Private Sub WaSplitHalf_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaSplitHalf_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaSplitHalf.Click
         Dim sFolder As String = s_FrFolder("Folder of AllData files") : If sFolder = "" Then Exit Sub
         Dim fShare As Double = Val(InputBox("Share of the articles in the first split", , "0.5"))
         Dim sOut As String = s_FrSave("Save the checks as", sFolder & "\splits.log") : If sOut = "" Then Exit Sub
@@ -90,7 +90,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaColumnFromFiles_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaColumnFromFiles_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaColumnFromFiles.Click
         Dim sFolder As String = s_FrFolder("Folder of tab-separated files") : If sFolder = "" Then Exit Sub
         Dim sPattern As String = InputBox("File name pattern", , "*.txt"), sHeading As String = InputBox("Column heading", , "Cited by")
         Dim sOut As String = s_FrSave("Save the table as", sFolder & "\columns.log") : If sOut = "" Then Exit Sub
@@ -98,7 +98,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaAltmetricVsCitations_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaAltmetricVsCitations_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaAltmetricVsCitations.Click
         Dim sIn As String = s_FrOpen("Tab-separated file sorted by journal") : If sIn = "" Then Exit Sub
         Dim iJournal As Integer = i_FrCol("Journal column"), iAlt As Integer = i_FrCol("Altmetric column"), iCite As Integer = i_FrCol("Citations column")
         Dim bHeader As Boolean = b_FrYes("Does the file start with a header line?")
@@ -107,7 +107,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaAltmetricJoin_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaAltmetricJoin_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaAltmetricJoin.Click
         Dim sScopus As String = s_FrOpen("Scopus file") : If sScopus = "" Then Exit Sub
         Dim sAlt As String = s_FrOpen("Altmetric export") : If sAlt = "" Then Exit Sub
         Dim iAltDoi As Integer = i_FrCol("DOI column of the Altmetric export"), iDoi As Integer = i_FrCol("DOI column of the Scopus file")
@@ -116,7 +116,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaAltmetricApi_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaAltmetricApi_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaAltmetricApi.Click
         Dim sIn As String = s_FrOpen("Tab-separated file of IDs") : If sIn = "" Then Exit Sub
         Dim iType As Integer = CInt(Val(InputBox("ID type: 1 = DOI, 2 = PubMed ID, 3 = arXiv ID, 4 = Altmetric ID", , "1")))
         Dim sKey As String = InputBox("Altmetric API key") : If sKey = "" Then Exit Sub
@@ -127,7 +127,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaMendeleyCountries_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaMendeleyCountries_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaMendeleyCountries.Click
         Dim sFiles() As String = s_FrOpenMany("Tab-separated files with Mendeley reader country columns") : If sFiles.Length = 0 Then Exit Sub
         Dim sWay As String = InputBox("1 = total readers by country, 2 = self-readership rates, 3 = author country by reader country matrix", , "1")
         Dim iCite As Integer = i_FrCol("Citations column") - 1, iAlt As Integer = i_FrCol("First Mendeley reader country column") - 1, iYear As Integer = i_FrCol("Year column") - 1
@@ -143,7 +143,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaCountryShares_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCountryShares_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCountryShares.Click
         Dim sFiles() As String = s_FrOpenMany("Tab-separated files") : If sFiles.Length = 0 Then Exit Sub
         Dim bShares As Boolean = b_FrYes("Authorship shares (Yes) or normalised impact (No)?")
         Dim iId As Integer = If(bShares, i_FrCol("ID column") - 1, 0)
@@ -160,7 +160,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaDoiLookup_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaDoiLookup_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaDoiLookup.Click
         Dim sWay As String = InputBox("1 = make DOI queries from references, 2 = look up DOIs for queries, 3 = mark incorrect matches", , "1")
         Dim sIn As String = s_FrOpen(If(sWay = "1", "Author-per-row reference table", If(sWay = "2", "Query file", "DOI look-up results"))) : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save as", sIn & ".doi.txt") : If sOut = "" Then Exit Sub
@@ -175,7 +175,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaCrossrefDates_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCrossrefDates_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCrossrefDates.Click
         Dim sIn As String = s_FrOpen("DOI list or tab-separated file") : If sIn = "" Then Exit Sub
         Dim iCol As Integer = i_FrCol("DOI column") - 1
         Dim sOut As String = s_FrSave("Save the dates as", sIn & ".dates.txt") : If sOut = "" Then Exit Sub
@@ -183,13 +183,13 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaDoiYear_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaDoiYear_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaDoiYear.Click
         Dim sIn As String = s_FrOpen("File with DOIs in the first column") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save as", sIn & ".years.txt") : If sOut = "" Then Exit Sub
         FrFinished(WoSandScopus.s_ExtractDOIYear(sIn, sOut) & " Saved in " & sOut)
     End Sub
 
-    Private Sub WaDimensionsSearches_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaDimensionsSearches_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaDimensionsSearches.Click
         Dim sBase As String = InputBox("Dimensions API base URL", , "https://app.dimensions.ai/") : If sBase = "" Then Exit Sub
         Dim sUser As String = InputBox("Dimensions user name"), sPassword As String = InputBox("Dimensions password")
         Dim sQueries As String = s_FrOpen("Query file") : If sQueries = "" Then Exit Sub
@@ -202,7 +202,7 @@ Partial Public Class Search
         FrFinished("Saved beside " & sOut)
     End Sub
 
-    Private Sub WaDimensionsJson_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaDimensionsJson_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaDimensionsJson.Click
         Dim sWay As String = InputBox("1 = search results JSON, 2 = one bulk file, 3 = all bulk files of a folder and its subfolders", , "1")
         Dim sIn As String = If(sWay = "3", s_FrFolder("Folder of bulk files"), s_FrOpen("Dimensions JSON file")) : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the table as", sIn & ".txt") : If sOut = "" Then Exit Sub
@@ -214,14 +214,14 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaRis_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaRis_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaRis.Click
         Dim sIn As String = s_FrOpen("RIS file") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the table as", sIn & ".txt") : If sOut = "" Then Exit Sub
         WoSandScopus.ConvertRisToTabDelimited(sIn, sOut)
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaProquest_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaProquest_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaProquest.Click
         Dim sIn As String = s_FrOpen("ProQuest theses text export") : If sIn = "" Then Exit Sub
         Dim bAll As Boolean = b_FrYes("Process all .txt files in its folder?")
         Dim sOut As String = s_FrSave("Save the table as", sIn & ".tab.txt") : If sOut = "" Then Exit Sub
@@ -229,14 +229,14 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaJournalCategory_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaJournalCategory_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaJournalCategory.Click
         Dim sIn As String = s_FrOpen("List of journal and category names") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save as", sIn & ".split.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.SplitJournalAndCategory(sIn, sOut)
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaJournalClasses_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaJournalClasses_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaJournalClasses.Click
         Dim sClasses As String = s_FrOpen("Journal classification file") : If sClasses = "" Then Exit Sub
         Dim iJ As Integer = i_FrCol("Journal column of the classification") - 1, iC As Integer = i_FrCol("Class column of the classification") - 1
         If b_FrYes("Add a class column to a data file (Yes) or split data files by class (No)?") Then
@@ -254,7 +254,7 @@ Partial Public Class Search
         End If
     End Sub
 
-    Private Sub WaRepec_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaRepec_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaRepec.Click
         Dim sCited As String = s_FrOpen("RePEc iscited file") : If sCited = "" Then Exit Sub
         Dim sFolder As String = s_FrFolder("Folder of RePEc .rdf files") : If sFolder = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the table as", sCited & ".pubs.txt") : If sOut = "" Then Exit Sub
@@ -262,7 +262,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaMallet_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaMallet_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaMallet.Click
         Dim sIn As String = s_FrOpen("Document ID and date file") : If sIn = "" Then Exit Sub
         Dim iId As Integer = i_FrCol("Document ID column"), iDate As Integer = i_FrCol("Date column")
         Dim sTopics As String = s_FrOpen("Mallet document topics file") : If sTopics = "" Then Exit Sub
@@ -271,14 +271,14 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaNamesBySubject_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaNamesBySubject_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaNamesBySubject.Click
         Dim sList As String = s_FrOpen("ID and subject list") : If sList = "" Then Exit Sub
         Dim sTable As String = s_FrOpen("Tab-separated table of names") : If sTable = "" Then Exit Sub
         WoSandScopus.ReadNameSubjectPairsSplitFileBySubject(sList, sTable)
         FrFinished("Subject files saved beside " & sTable)
     End Sub
 
-    Private Sub WaPmcExtract_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaPmcExtract_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaPmcExtract.Click
         Dim sFolder As String = s_FrFolder("PMC folder tree") : If sFolder = "" Then Exit Sub
         Dim sTypes As String = WoSandScopus.s_PmcChooseTypes() : If sTypes = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the results as", sFolder & "\pmc.log") : If sOut = "" Then Exit Sub
@@ -293,7 +293,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaPmcRecords_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaPmcRecords_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaPmcRecords.Click
         Dim sIn As String = s_FrOpen("PubMed or PMC .nxml file") : If sIn = "" Then Exit Sub
         Dim bAll As Boolean = b_FrYes("Process all files in its folder and direct subfolders?"), bRefs As Boolean = b_FrYes("Include reference DOIs?")
         Dim sTypes As String = WoSandScopus.s_PmcChooseTypes() : If sTypes = "" Then Exit Sub
@@ -302,7 +302,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaCitationContexts_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaCitationContexts_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCitationContexts.Click
         Dim sIn As String = s_FrOpen("Full text file (.nxml or text)") : If sIn = "" Then Exit Sub
         Dim bAll As Boolean = b_FrYes("Process all files in its folder?"), bName As Boolean = b_FrYes("Include the file name?"), bMeta As Boolean = b_FrYes("Include the metadata?")
         Dim bXml As Boolean = b_FrYes("Are the files PMC XML?")
@@ -313,7 +313,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaPmcSections_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaPmcSections_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaPmcSections.Click
         Dim sWay As String = InputBox("1 = section headings by journal, 2 = section headings by category, 3 = article types by journal (PMC tree)", , "1")
         Dim sIn As String = If(sWay = "3", s_FrFolder("PMC folder tree"), s_FrOpen("Section summary file")) : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save as", sIn & ".sections.txt") : If sOut = "" Then Exit Sub
@@ -325,7 +325,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaPmcSectionCitations_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaPmcSectionCitations_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaPmcSectionCitations.Click
         Dim sWay As String = InputBox("1 = average by section, 2 = correlations by section, 3 = distribution by section, 4 = average from section summaries, 5 = count DOI citations by section", , "1")
         Dim bFile As Boolean = sWay = "1" Or sWay = "5"
         Dim sIn As String = If(bFile, s_FrOpen(If(sWay = "1", "References by section file", "Reference DOI list")), s_FrFolder("Folder of extended files")) : If sIn = "" Then Exit Sub
@@ -347,7 +347,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaPmcPositions_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaPmcPositions_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaPmcPositions.Click
         Dim sRefs As String = s_FrOpen("References by section file") : If sRefs = "" Then Exit Sub
         Dim sSections As String = InputBox("Sections, separated by |", , "Introduction")
         Dim sWay As String = InputBox("Citation counts from 1 = one extended file, 2 = a folder of extended files, 3 = the citation index", , "1")
@@ -360,7 +360,7 @@ Partial Public Class Search
         FrFinished("Saved in " & sOut)
     End Sub
 
-    Private Sub WaPmcTextMatches_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaPmcTextMatches_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaPmcTextMatches.Click
         If b_FrYes("Summarise a folder of text match files by year (Yes) or copy the rows with hits of one file (No)?") Then
             Dim sFolder As String = s_FrFolder("Folder of text match files") : If sFolder = "" Then Exit Sub
             Dim iFirst As Integer = i_FrCol("First text column") - 1, iLast As Integer = i_FrCol("Last text column") - 1
@@ -375,7 +375,7 @@ Partial Public Class Search
         End If
     End Sub
 
-    Private Sub WaPmcIndexYears_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaPmcIndexYears_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaPmcIndexYears.Click
         Dim sIndex As String = s_FrOpen("CitationIndex.txt") : If sIndex = "" Then Exit Sub
         Dim sRefs As String = s_FrOpen("References by section file") : If sRefs = "" Then Exit Sub
         Dim bAll As Boolean = b_FrYes("Process all files in its folder?")
@@ -384,7 +384,7 @@ Partial Public Class Search
         FrFinished("Years saved")
     End Sub
 
-    Private Sub WaPmcAbbreviations_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWaPmcAbbreviations_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaPmcAbbreviations.Click
         Dim sIn As String = s_FrOpen("NLM journal list") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the abbreviation table as", sIn & ".abbreviations.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.PmcMakeJournalAbbreviationLookupTable(sIn, sOut)

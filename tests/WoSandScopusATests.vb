@@ -20,11 +20,12 @@ Public Class WoSandScopusATests
         Dim sFile As String = Path.Combine(sFolder, sName)
         Directory.CreateDirectory(Path.GetDirectoryName(sFile))
         File.WriteAllLines(sFile, sLines)
-        Return sFile
+        Return P(sName)
     End Function
 
+    ''' <summary>The path as the menu's dialogs hand it on: with backslashes (MONO_IOMAP maps them).</summary>
     Private Function P(ByVal sName As String) As String
-        Return Path.Combine(sFolder, sName)
+        Return Path.Combine(sFolder, sName).Replace("/", "\")
     End Function
 
     Private Function R(ByVal sName As String) As String()
@@ -190,6 +191,60 @@ Public Class WoSandScopusATests
         W("y/a.txt", "x ""title"":""2010"",""count"":5 y ""title"":""2011"",""count"":7")
         WoSandScopus.ExtractYearsAndPublicationCountsFromScopusHTML(P("y"), P("o.log"))
         Assert.Equal("2010" & T & "5", R("o.log")(1))
+    End Sub
+
+    <Fact>
+    Public Sub CitationsFromCitedReferenceDois()
+        Dim iMissing As Integer
+        WoSandScopus.MatchDOIsOfPapersWithDOIsOfReferences(W("c.txt", "DOI" & T & "Title", "10.1000/abc" & T & "A", "" & T & "B"), 0, W("r.txt", "DI" & T & "CR", "10.5/c" & T & "Smith, 2010, J, V1, P2, DOI 10.1000/ABC; Jones, DOI 10.9/x"), 1, P("o.txt"), iMissing)
+        Assert.Equal({"DOI" & T & "Title" & T & "CitedRefs" & T & "CitedRefDoiList", "10.1000/abc" & T & "A" & T & "1" & T & "10.5/c;"}, R("o.txt"))
+        Assert.Equal(1, iMissing)
+    End Sub
+
+    <Fact>
+    Public Sub AuthorQueryHitsClassified()
+        Dim sQ As String = "AUTHOR-NAME(Smith, J.) AND AFFIL(Oxford)"
+        WoSandScopus.ScopusRemoveNonmatchingAuthors(W("s.txt", "Q" & T & "Au" & T & "Id" & T & "Af", sQ & T & "Smith J.|Brown B." & T & "1|2" & T & "University of Oxford|Leeds", sQ & T & "Brown B.|Smith J." & T & "1|2" & T & "University of Oxford|Leeds", sQ & T & "Jones K." & T & "3" & T & "Leeds"), 0, 1, 2, 3, P("m.txt"), P("n.txt"), P("u.txt"), P("p.txt"))
+        Assert.StartsWith(sQ & T & "Smith J.", R("m.txt")(1))
+        Assert.StartsWith(sQ & T & "Brown B.", R("n.txt")(1))
+        Assert.StartsWith(sQ & T & "Jones K.", R("u.txt")(1))
+        Assert.Equal(4, R("p.txt").Length)
+    End Sub
+
+    <Fact>
+    Public Sub NarrowFieldsMergedWithoutDuplicates()
+        W("n/1101 Agri.txt", "ID" & T & "T", "1" & T & "a", "2" & T & "b")
+        W("n/1102 Food.txt", "ID" & T & "T", "2" & T & "b", "3" & T & "c")
+        WoSandScopus.MergeScopusNarrowFields(P("n"), P("b"), New Search)
+        Assert.Equal({"1", "2", "3"}, R("b/11.txt").Select(Function(s) s.Split(ChrW(9))(0)).Where(Function(s) s <> "ID").OrderBy(Function(s) s).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FilesSplitByFirstAuthorCountryWithFiftyRecords()
+        Dim sRows As New List(Of String) From {String.Join(T, Enumerable.Range(0, 21).Select(Function(i) "H" & i))}
+        For i As Integer = 1 To 52
+            sRows.Add(String.Join(T, Enumerable.Range(0, 20).Select(Function(j) "x" & i)) & T & If(i <= 50, "Spain|France", "Peru"))
+        Next
+        W("c/s.txt", sRows.ToArray())
+        WoSandScopus.SplitScopusRecordsByFirstAuthorCountry(P("c"), False, New Search)
+        Assert.Equal(51, R("c/sFirstAuthSpain.txt").Length)
+        Assert.False(File.Exists(P("c/sFirstAuthPeru.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub FractionalCountryCountsOfEachFile()
+        W("f/s.txt", "T" & T & "C", "a" & T & "UK", "b" & T & "UK|France", "c" & T & "")
+        WoSandScopus.CountFractionalAffiliationsAllFilesInFolder(P("f"), 1, New Search)
+        Dim sOut As String = File.ReadAllText(P("f/s_CountryCount.txt"))
+        Assert.Contains("UK", sOut)
+        Assert.Contains("1.5", sOut)
+    End Sub
+
+    <Fact>
+    Public Sub CountryCoAffiliationMatrixOfAFile()
+        Dim iCount As Integer = WoSandScopus.i_MakeMatrixOfCountryCoAffiliations(W("m/s.txt", "T" & T & "C", "a" & T & "UK", "b" & T & "UK|France", "c" & T & "UK|France|Peru"), False, 1, P("o.txt"), New Search)
+        Assert.Equal(2, iCount)
+        Assert.Equal("UK" & T & "1" & T & "1" & T & "0", R("o.txt")(1))
     End Sub
 
 End Class
