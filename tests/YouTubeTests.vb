@@ -1,8 +1,8 @@
 Imports PelneRel
 
 ''' <summary>
-''' The YouTube jobs (YouTubeV3): each test writes its input in a temp folder and the YouTube
-''' stand-in's data store under PELNEREL_WEB_ROOT/www.googleapis.com/youtube.json, and runs the
+''' The YouTube jobs (YouTubeV3, YouTubeComments, SearchYouTube's v2 feeds): each test writes its input
+''' in a temp folder and the YouTube stand-in's data store under PELNEREL_WEB_ROOT/www.googleapis.com/youtube.json, and runs the
 ''' job's Sub with a real Search form.
 ''' </summary>
 Public Class YouTubeTests
@@ -17,11 +17,15 @@ Public Class YouTubeTests
         File.WriteAllText(sFile, ("{'videos': [" &
             "{'id': 'aaaaaaaaaaa', 'channelId': 'UCaaaaaaaaaaaaaaaaaaaaaa', 'channelTitle': 'Cat TV', 'title': 'Black cats', 'description': 'cats at night', 'publishedAt': '2020-01-02T00:00:00Z', 'categoryId': '15', 'viewCount': 10, 'likeCount': 1, 'commentCount': 3, 'topicIds': ['/m/068hy', '/m/0zzz'], 'captions': ['Hello cats', 'bye']}," &
             "{'id': 'bbbbbbbbbbb', 'channelId': 'UCaaaaaaaaaaaaaaaaaaaaaa', 'channelTitle': 'Cat TV', 'title': 'More cats', 'description': '', 'publishedAt': '2021-01-02T00:00:00Z', 'categoryId': '15', 'viewCount': 99, 'likeCount': 5, 'commentCount': 0}," &
-            "{'id': 'ccccccccccc', 'channelId': 'UCbbbbbbbbbbbbbbbbbbbbbb', 'channelTitle': 'Dogs', 'title': 'Dogs', 'description': 'no felines', 'publishedAt': '2022-01-02T00:00:00Z', 'categoryId': '15', 'viewCount': 500}]," &
-            "'channels': [{'id': 'UCaaaaaaaaaaaaaaaaaaaaaa', 'username': 'cattv', 'viewCount': 109, 'subscriberCount': 7, 'videoCount': 2, 'subscriptions': [{'channelId': 'UCbbbbbbbbbbbbbbbbbbbbbb', 'title': 'Dogs', 'description': 'dog channel', 'publishedAt': '2019-05-05T00:00:00Z'}]}]," &
+            "{'id': 'ccccccccccc', 'channelId': 'UCbbbbbbbbbbbbbbbbbbbbbb', 'channelTitle': 'Dogs', 'title': 'Dogs', 'description': 'no felines', 'publishedAt': '2022-01-02T00:00:00Z', 'categoryId': '15', 'viewCount': 500}," &
+            "{'id': 'ddddddddddd', 'channelId': 'UCbbbbbbbbbbbbbbbbbbbbbb', 'title': 'Dogs running', 'description': 'a dog', 'publishedAt': '2022-02-02T00:00:00Z', 'likeCount': 1}]," &
+            "'channels': [{'id': 'UCaaaaaaaaaaaaaaaaaaaaaa', 'username': 'cattv', 'viewCount': 109, 'subscriberCount': 7, 'videoCount': 2, 'subscriptions': [{'channelId': 'UCbbbbbbbbbbbbbbbbbbbbbb', 'title': 'Dogs', 'description': 'dog channel', 'publishedAt': '2019-05-05T00:00:00Z'}]}," &
+            "{'id': 'UCbbbbbbbbbbbbbbbbbbbbbb', 'username': 'dogs'}, {'id': 'UCbob', 'username': 'Bob', 'location': 'US', 'subscriptions': [{'channelId': 'UCaaaaaaaaaaaaaaaaaaaaaa', 'title': 'Cat TV'}]}," &
+            "{'id': 'UCann', 'username': 'Ann', 'firstName': 'Ann', 'lastName': 'Lee', 'location': 'GB', 'publishedAt': '2010-01-01T00:00:00Z', 'subscriberCount': 3, 'subscriptions': [{'channelId': 'UCaaaaaaaaaaaaaaaaaaaaaa', 'title': 'Cat TV', 'publishedAt': '2012-01-01T00:00:00Z'}]}]," &
             "'comments': [{'id': 'c1', 'videoId': 'aaaaaaaaaaa', 'authorDisplayName': 'Ann', 'authorChannelUrl': 'http://www.youtube.com/channel/UCann', 'textDisplay': 'Nice', 'publishedAt': '2020-01-03T00:00:00Z', 'likeCount': 2}," &
             "{'id': 'c1.r1', 'parentId': 'c1', 'videoId': 'aaaaaaaaaaa', 'authorDisplayName': 'Bob', 'authorChannelUrl': 'http://www.youtube.com/channel/UCbob', 'textDisplay': 'Agreed', 'publishedAt': '2020-01-04T00:00:00Z'}," &
-            "{'id': 'c2', 'videoId': 'aaaaaaaaaaa', 'authorDisplayName': 'Bob', 'authorChannelUrl': 'http://www.youtube.com/channel/UCbob', 'textDisplay': 'Meow', 'publishedAt': '2020-01-05T00:00:00Z'}]}").Replace("'", """"))
+            "{'id': 'c2', 'videoId': 'aaaaaaaaaaa', 'authorDisplayName': 'Bob', 'authorChannelUrl': 'http://www.youtube.com/channel/UCbob', 'textDisplay': 'Meow', 'publishedAt': '2020-01-05T00:00:00Z'}," &
+            "{'id': 'd1', 'videoId': 'ddddddddddd', 'authorDisplayName': 'Ann', 'textDisplay': 'Woof', 'publishedAt': '2022-02-03T00:00:00Z'}]}").Replace("'", """"))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -224,6 +228,76 @@ Public Class YouTubeTests
         Assert.Equal({"UCAnn|Ann|2|2|2", "UCCat|Cat|0|0|0", "UCDog|Dogs|0|0|0"}, File.ReadAllLines(Path.Combine(sFolder, "users.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
         clsComments.SaveGapFrequencyList(Path.Combine(sFolder, "gaps.txt"))
         Assert.Equal({"2|1", "3|2"}, File.ReadAllLines(Path.Combine(sFolder, "gaps.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub V2CommentsOldestFirstWithCommenterProfiles()
+        Dim sIn As String = s_In("v2ids.txt", "https://www.youtube.com/watch?v=aaaaaaaaaaa")
+        Dim sOut As String = Path.Combine(sFolder, "v2comments.txt")
+        SearchYouTube.GetYouTubeComments(sIn, True, False, True, False, 0, sOut, sOut & ".info.txt", New Search)
+        Dim sLines() As String = File.ReadAllLines(sOut)
+        Assert.Equal(4, sLines.Length)
+        Assert.StartsWith("aaaaaaaaaaa" & vbTab & "http://gdata.youtube.com/feeds/api/videos/aaaaaaaaaaa/comments/c1" & vbTab & "2020-01-03", sLines(1))
+        Assert.EndsWith("Nice" & vbTab & "Ann" & vbTab & "http://gdata.youtube.com/feeds/api/users/Ann" & vbTab & "Ann" & vbTab & "Ann" & vbTab & "Lee" & vbTab & "2010-01-01T00:00:00Z", String.Join(vbTab, sLines(1).Split(vbTab).Take(12)))
+        Assert.Equal("aaaaaaaaaaa" & vbTab & "Comments on 'Black cats'", String.Join(vbTab, File.ReadAllLines(sOut & ".info.txt")(1).Split(vbTab).Take(2)))
+        Assert.EndsWith(vbTab & "3", File.ReadAllLines(sOut & ".info.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub V2SearchesSaveMatchingVideos()
+        Dim sIn As String = s_In("v2q.txt", "cats", "", "nothing matches this")
+        Dim sOut As String = Path.Combine(sFolder, "v2videos.txt")
+        SearchYouTube.GetYouTubeVideosForAllSearchesInFile(sIn, False, False, False, False, 0, sOut & ".ids.txt", sOut, New Search)
+        Assert.Equal({"aaaaaaaaaaa", "bbbbbbbbbbb"}, File.ReadAllLines(sOut & ".ids.txt"))
+        Assert.Equal("cats|aaaaaaaaaaa|2020-01-02T00:00:00Z|2020-01-02T00:00:00Z|Black cats|http://www.youtube.com/watch?v=aaaaaaaaaaa|cattv|http://gdata.youtube.com/feeds/api/users/cattv|0|1|1|1|0|10|3|0|",
+                     File.ReadAllLines(sOut)(1).Replace(vbTab, "|"))
+    End Sub
+
+    <Fact>
+    Public Sub V2UserProfilesAndAnUnknownUser()
+        Dim sIn As String = s_In("v2users.txt", "Ann", "nobody")
+        Dim sOut As String = Path.Combine(sFolder, "v2users.out.txt")
+        SearchYouTube.PrintAllYouTubeUsersInfo(sIn, -1, False, False, 0, sOut, New Search)
+        Assert.Equal({"Ann|Ann|Lee|2010-01-01T00:00:00Z|2010-01-01T00:00:00Z|Ann|GB|0|0|3||http://gdata.youtube.com/feeds/api/users/Ann", ""}, File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub V2SubscriptionsOfUsers()
+        Dim sIn As String = s_In("v2subs.txt", "Ann" & vbTab & "x", "cattv")
+        Dim sOut As String = Path.Combine(sFolder, "v2subs.out.txt")
+        SearchYouTube.GetSubscriptionsForYouTubeUsers(sIn, sOut, New Search, 0)
+        Assert.Equal({"Ann|cattv|2012-01-01T00:00:00Z|2012-01-01T00:00:00Z|Activity of: Cat TV", "cattv|dogs|2019-05-05T00:00:00Z|2019-05-05T00:00:00Z|Activity of: Dogs"}, File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub V2VideoDetailsAndABadVideoID()
+        Dim sIn As String = s_In("v2vid.txt", "aaaaaaaaaaa", "zzzzzzzzzzz")
+        Dim sOut As String = Path.Combine(sFolder, "v2vid.out.txt")
+        SearchYouTube.GetYouTubeVideoInfoForAllIDsInFile(sIn, False, 0, sOut, New Search)
+        Assert.Equal({"aaaaaaaaaaa|10|3|1|2|3|5|Black cats|cats at night|15|cattv|1|0|0|2020-01-02T00:00:00Z|0", "zzzzzzzzzzz|-1|-1|0|0|0|0|||||-1|-1|-1||-1"},
+                     File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub V2RandomCommentVideoAndCommentedVideoPerQuery()
+        Dim sIn As String = s_In("v2rq.txt", "Black")
+        Dim sOut As String = Path.Combine(sFolder, "v2rq.out.txt")
+        SearchYouTube.GetRandomCommentPerQuery(sIn, False, False, False, 0, sOut, sOut & ".comments.txt", sOut & ".ids.txt", sOut & ".urls.txt", New Search)
+        Assert.StartsWith("Black|1|1|aaaaaaaaaaa|2020-01-02T00:00:00Z|3|3|1|1|", File.ReadAllLines(sOut)(1).Replace(vbTab, "|"))
+        SearchYouTube.GetYouVideoAndUserInfoForOneMatchToAllSearchesInFile(sIn, False, False, False, 0, sOut & ".2.txt", sOut & ".ids2.txt", sOut & ".urls2.txt", New Search)
+        Assert.StartsWith("Black|1|1|aaaaaaaaaaa|", File.ReadAllLines(sOut & ".2.txt")(1).Replace(vbTab, "|"))
+        SearchYouTube.FindVideosWithOneCommentAndOneRating(s_In("v2dogs.txt", "Dogs"), 0, sOut & ".3.txt", New Search)
+        Assert.StartsWith("Dogs|2|2|Woof|ddddddddddd|", File.ReadAllLines(sOut & ".3.txt")(1).Replace(vbTab, "|"))
+    End Sub
+
+    <Fact>
+    Public Sub V2CommenterNetworksPerVideo()
+        Dim sIn As String = s_In("v2net.txt", "aaaaaaaaaaa")
+        Dim sBase As String = Path.Combine(sFolder, "v2net")
+        SearchYouTube.GetAllCommenterNetworks(sIn, 0, sBase, New Search)
+        Assert.Equal("aaaaaaaaaaa|" & sBase & "|1|2", File.ReadAllLines(sBase & "UserCountAndLog.txt").Last().Replace(vbTab, "|"))
+        Assert.Equal({"Bob|cattv", "Ann|cattv"}, File.ReadAllLines(sBase & "1Subscriptions.txt").Skip(1).Select(Function(l) String.Join("|", l.Split(vbTab).Take(2))))
+        Assert.Contains(" 1 2 10.0 ic Black", File.ReadAllLines(sBase & "1SubscriptionsInCommon.net"))
     End Sub
 
 End Class
