@@ -98,8 +98,8 @@ Partial Public Class Search
         Dim bHTML As Boolean = b_FrYes("Remove HTML from the texts?")
         With frmOptions
             twitterMonitor.ConvertTwitterOrTumblrOrYouTubeFilesToMozdehFormatUTF8(sFolder, sPattern, .txtLabelsToExtract.Text, .txtTweetersToExtract.Text,
-                CInt(Val(.txtTweetNameCol.Text)), CInt(Val(.txtTweetLabelCol.Text)), CInt(Val(.txtAuthorCol.Text)), CInt(Val(.txtTweetTextCol.Text)),
-                CInt(Val(.txtTweetDateCol.Text)), CInt(Val(.txtTweetRetweetCol.Text)), CInt(Val(.txtExtraInfoCol1.Text)), CInt(Val(.txtExtraInfoCol2.Text)),
+                CInt(Val(.txtTweetNameCol.Text)) - 1, CInt(Val(.txtTweetLabelCol.Text)) - 1, CInt(Val(.txtAuthorCol.Text)) - 1, CInt(Val(.txtTweetTextCol.Text)) - 1,
+                CInt(Val(.txtTweetDateCol.Text)) - 1, CInt(Val(.txtTweetRetweetCol.Text)) - 1, CInt(Val(.txtExtraInfoCol1.Text)) - 1, CInt(Val(.txtExtraInfoCol2.Text)) - 1,
                 sTarget, .optFilterIdenticalTweetsFromSameTweeter.Checked, .optFilterIdenticalTweets.Checked, .chkTruncateQueriesAtFirstAmpersand.Checked,
                 .chkRemoveHashtags.Checked, .chkRemoveAtNames.Checked, .chkRemoveLinks.Checked, .chkIgnoreTweetsWithDifferentLabel.Checked,
                 CInt(Val(.txtFirstYear.Text)), CInt(Val(.txtLastYear.Text)), bHTML, Me)
@@ -135,7 +135,7 @@ Partial Public Class Search
             Dim bSameAuthor As Boolean = b_FrYes("Remove duplicate texts from the same author?")
             Dim bAll As Boolean = b_FrYes("Remove all duplicate texts?")
             Dim bHTML As Boolean = b_FrYes("Remove HTML from the texts?")
-            twitterMonitor.ConvertBibliometricFilesToMozdehFormatUTF8(sFolder, sLabel, iURLCol, iLabelCol, iAuthorCol, sTextCols, sNonEmpty, iDateCol, iCitedByCol, iLevel,
+            twitterMonitor.ConvertBibliometricFilesToMozdehFormatUTF8(sFolder, sLabel, iURLCol - 1, iLabelCol - 1, iAuthorCol - 1, sTextCols, sNonEmpty, iDateCol - 1, iCitedByCol - 1, iLevel,
                 sTarget, bSameAuthor, bAll, False, False, False, False, iCopyrightCol, bHTML, Me)
             FrFinished("Converted files saved in " & sTarget)
         End If

@@ -193,4 +193,78 @@ Public Class SocialMediaTests
         Assert.StartsWith("tree" & vbTab & "1000" & vbTab & "501" & vbTab, File.ReadAllLines(Path.Combine(sFolder, "trees_searchInfo.txt"))(1))
     End Sub
 
+    <Fact>
+    Public Sub ConvertsTwitterFilesToTheCowordFormatByDay()
+        Dim sIn As String = Directory.CreateDirectory(Path.Combine(sFolder, "in")).FullName
+        File.WriteAllLines(Path.Combine(sIn, "tw.txt"), {"Query" & vbTab & "Author" & vbTab & "Text" & vbTab & "Date",
+            "cats" & vbTab & "alice" & vbTab & "I like cats" & vbTab & "Wed Jan 08 10:00:00 +0000 2014",
+            "cats" & vbTab & "bob" & vbTab & "<b>Cats</b> rule" & vbTab & "Thu Jan 09 11:00:00 +0000 2014",
+            "dogs" & vbTab & "carol" & vbTab & "Dogs" & vbTab & "Thu Jan 09 12:00:00 +0000 2014",
+            "cats" & vbTab & "alice" & vbTab & "More cats" & vbTab & "Wed Jan 08 12:00:00 +0000 2014"})
+        Dim sOut As String = Directory.CreateDirectory(Path.Combine(sFolder, "out")).FullName
+        twitterMonitor.ConvertTwitterOrTumblrOrYouTubeFilesToMozdehFormatUTF8(sIn, "*.txt", "cats", "", 1, 0, 1, 2, 3, -1, -1, -1, sOut,
+            False, False, False, False, False, False, False, 0, 0, True, New Search)
+        Dim sDay8 As String = File.ReadAllText(Path.Combine(sOut, "time series", "2014.1.8.xml"))
+        Assert.Contains("I like cats", sDay8)
+        Assert.Contains("More cats", sDay8)
+        Assert.Contains("Cats rule", File.ReadAllText(Path.Combine(sOut, "time series", "2014.1.9.xml")))
+        Assert.DoesNotContain("Dogs", File.ReadAllText(Path.Combine(sOut, "time series", "2014.1.9.xml")))
+        Assert.Equal({"1" & vbTab & "alice" & vbTab & "60" & vbTab & "cats" & vbTab & "alice", "2" & vbTab & "bob" & vbTab & "60" & vbTab & "cats" & vbTab & "bob"},
+            File.ReadAllLines(Path.Combine(sOut, "rssindex.txt")))
+        Assert.True(File.Exists(Path.Combine(sOut, "raw data", "tw.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertsBibliometricFilesToTheCowordFormatByYear()
+        Dim sIn As String = Directory.CreateDirectory(Path.Combine(sFolder, "bib")).FullName
+        File.WriteAllLines(Path.Combine(sIn, "wos.txt"), {"ID" & vbTab & "Label" & vbTab & "Title" & vbTab & "Year" & vbTab & "Cites" & vbTab & "x",
+            "w1" & vbTab & "bio" & vbTab & "Cells divide" & vbTab & "2012" & vbTab & "4" & vbTab & "x", "w2" & vbTab & "bio" & vbTab & "" & vbTab & "2013" & vbTab & "1" & vbTab & "x"})
+        Dim sOut As String = Directory.CreateDirectory(Path.Combine(sFolder, "bibout")).FullName
+        twitterMonitor.ConvertBibliometricFilesToMozdehFormatUTF8(sIn, "", 0, 1, 0, "3", "3", 3, 4, 0, sOut, False, False, False, False, False, False, 0, False, New Search)
+        Assert.Equal({"<!--itemstart 1 1 " & twitterMonitor.s_MozdehDateTime(New DateTime(2012, 1, 1)) & "--><--Cites 4-->", "Cells divide"}, File.ReadAllLines(Path.Combine(sOut, "time series", "2012.1.1.xml")))
+        Assert.False(File.Exists(Path.Combine(sOut, "time series", "2013.1.1.xml")))
+        Assert.Equal("1" & vbTab & "w1#1" & vbTab & "60" & vbTab & "bio" & vbTab & "w1#1", File.ReadAllLines(Path.Combine(sOut, "rssindex.txt"))(0))
+    End Sub
+
+    <Fact>
+    Public Sub MergesCowordFilesOfTheSameNameKeepingTheSmallerValue()
+        Dim sA As String = Directory.CreateDirectory(Path.Combine(sFolder, "a")).FullName
+        Dim sB As String = Directory.CreateDirectory(Path.Combine(sFolder, "b")).FullName
+        File.WriteAllLines(Path.Combine(sA, "w.txt"), {"Word" & vbTab & "Z", "cat" & vbTab & "0.4", "dog" & vbTab & "0.5", "eel" & vbTab & "-0.5"})
+        File.WriteAllLines(Path.Combine(sB, "w.txt"), {"Word" & vbTab & "Z", "cat" & vbTab & "0.3", "dog" & vbTab & "-0.2", "eel" & vbTab & "-0.2", "fox" & vbTab & "1"})
+        twitterMonitor.MergePairsOfFilesMozdehCowords(sA, 1, 2, sB, 1, 2, True, New Search)
+        Assert.Equal({"Word" & vbTab & "Z" & vbTab & "Word" & vbTab & "Z" & vbTab & "Min of 2 values", "cat" & vbTab & "0.4" & vbTab & "cat" & vbTab & "0.3" & vbTab & "0.30",
+            "eel" & vbTab & "-0.5" & vbTab & "eel" & vbTab & "-0.2" & vbTab & "-0.20"}, File.ReadAllLines(Path.Combine(sA, "w_merged.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub TheTwitterWindowSavesTheTweetsOfItsDemonstrationSearch()
+        WriteStore("api.twitter.com/tweets.json", "[{'id':7,'created_at':'Mon Jan 06 10:00:00 +0000 2014','text':'dalrito news','screen_name':'ann','name':'Ann'},{'id':8,'text':'other'}]")
+        Dim sFolderBefore As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Directory.CreateDirectory(Path.Combine(sFolder, "F:")).Parent.FullName
+        Using frmTwitter As New OauthTwitterTest
+            frmTwitter.Show()
+            frmTwitter.Button4.PerformClick()
+        End Using
+        Environment.CurrentDirectory = sFolderBefore
+        Assert.Equal("Saved 1 records", dlg.Messages.Last)
+        Dim sLines() As String = File.ReadAllLines(Path.Combine(sFolder, "F:", "twittersearchbearerdemo.txt"))
+        Assert.Equal(2, sLines.Length)
+        Assert.Contains("dalrito news", sLines(1))
+    End Sub
+
+    <Fact>
+    Public Sub TheConversionOptionsGiveTheColumnsOfTheDataTypeAndDropTheYearsWhenNotFiltering()
+        Using frmOptions As New frmMozdehConversionOptions
+            frmOptions.Show()
+            frmOptions.cboDataType.SelectedIndex = 1
+            frmOptions.txtTweetersToExtract.Text = "ann, bob"
+            frmOptions.chkFilterByYear.Checked = False
+            frmOptions.txtFirstYear.Text = "2010"
+            frmOptions.cmdOK.PerformClick()
+            Assert.Equal({"4", "1", "3", "2", "4", "7", "ann,bob", "0", "0"}, {frmOptions.txtTweetLabelCol.Text, frmOptions.txtAuthorCol.Text, frmOptions.txtTweetDateCol.Text,
+                frmOptions.txtTweetTextCol.Text, frmOptions.txtTweetNameCol.Text, frmOptions.txtTweetRetweetCol.Text, frmOptions.txtTweetersToExtract.Text, frmOptions.txtFirstYear.Text, frmOptions.txtLastYear.Text})
+        End Using
+    End Sub
+
 End Class
