@@ -732,6 +732,7 @@ Public Class ConvertToMySql
 
         ' The tab flag is tested last, so it wins: with both flags True the files still get .txt.
         ' The default settings also give .txt.
+        If iDatabaseType = igDatabaseTypeMySql Then bgTabDelimited = False 'the MySQL script loads ','-separated, '-quoted files
         If bgSaveAsSQL = True Then sFileExtension = ".sql"
         If bgTabDelimited = True Then sFileExtension = ".txt"
 
@@ -861,10 +862,10 @@ Public Class ConvertToMySql
                                    ByVal iDatabaseType As Int32,
                                    ByRef swLoadSql As System.IO.StreamWriter)
 
-        ' WriteLine on Windows ends lines with CR LF, matching LINES TERMINATED BY '\r\n'. IGNORE
+        ' MySQL reads the comma files, whose lines end as WriteLine ends them (CR LF on Windows). IGNORE
         ' 1 LINES and --skip 1 drop the column header line that every table file starts with.
         If iDatabaseType = igDatabaseTypeMySql Then
-            swLoadSql.WriteLine("LOAD DATA INFILE '" & sImportFile & "' INTO TABLE " & sImportTable & " FIELDS TERMINATED BY ',' ENCLOSED BY '\'' LINES TERMINATED BY '\r\n' IGNORE 1 LINES;")
+            swLoadSql.WriteLine("LOAD DATA INFILE '" & sImportFile & "' INTO TABLE " & sImportTable & " FIELDS TERMINATED BY ',' ENCLOSED BY '\'' LINES TERMINATED BY '" & If(Environment.NewLine = vbCrLf, "\r\n", "\n") & "' IGNORE 1 LINES;")
         ElseIf iDatabaseType = igDatabaseTypeSQLite Then
             swLoadSql.WriteLine(".import --skip 1 '" & sImportFile & "' " & sImportTable)
         End If

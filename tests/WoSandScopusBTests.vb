@@ -153,21 +153,35 @@ Public Class WoSandScopusBTests
         Return String.Join(vbTab, sCols)
     End Function
 
-    <Fact>
-    Public Sub ScopusApiTreeBecomesTablesAndAScriptThatSqliteLoads()
-        Dim sScopus As String = Directory.CreateDirectory(Path.Combine(sFolder, "api", "2020", "Scopus")).FullName
-        Dim sSave As String = Directory.CreateDirectory(Path.Combine(sFolder, "sql")).FullName & "/"
-        File.WriteAllLines(Path.Combine(sScopus, "q_ScopusResults.txt"), New String() {s_ScopusApiLine("0", "ID", "1", "Title"), _
-            s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "Paper one", "2", "J Tests", "3", "12345678", "9", "10.1/a", "10", "2020-01-02", "11", "Abstract one", "12", "web|metrics", "13", "3", "14", "Smith A.|Jones B.", "15", "Ann|Bob", "16", "11|12", "17", "21", "19", "Uni A", "20", "UK"), _
-            s_ScopusApiLine("0", "SCOPUS_ID:2", "1", "Paper two", "2", "J Tests", "3", "12345678", "9", "10.1/b", "10", "2020-03-04", "11", "Abstract two", "13", "0", "14", "Smith A.", "15", "Ann", "16", "11", "17", "22", "19", "Uni B", "20", "FR")})
-        Dim oConvert As New ConvertToMySql
-        oConvert.ConvertScopusApiFolderStructureToSQL(Path.Combine(sFolder, "api"), 0, False, False, 2024, 2, "scopus", sSave, sSave, New Search)
-        Dim psi As New ProcessStartInfo("sqlite3", "-bail """ & sFolder & "/db.sqlite"" "".read '" & sSave & "LOAD INFILE.sql'"" ""SELECT COUNT(*) FROM articles;""") With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+    Private Shared Function s_Run(ByVal sProgram As String, ByVal sArgs As String) As String
+        Dim psi As New ProcessStartInfo(sProgram, sArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         Dim p As Process = Process.Start(psi)
         Dim sOut As String = p.StandardOutput.ReadToEnd & p.StandardError.ReadToEnd
         p.WaitForExit()
-        Assert.True(p.ExitCode = 0, sOut & File.ReadAllText(sSave & "LOAD INFILE.sql") & String.Join("|", Directory.GetFiles(sSave)))
-        Assert.True(sOut.Trim.EndsWith("2"), sOut & File.ReadAllText(sSave & "LOAD INFILE.sql") & String.Join("|", Directory.GetFiles(sSave)))
+        Assert.True(p.ExitCode = 0, sProgram & ": " & sOut)
+        Return sOut.Trim
+    End Function
+
+    <Fact>
+    Public Sub ScopusApiTreeBecomesTablesAndScriptsThatSqliteAndMariaDbLoad()
+        Dim sScopus As String = Directory.CreateDirectory(Path.Combine(sFolder, "api", "2020", "Scopus")).FullName
+        File.WriteAllLines(Path.Combine(sScopus, "q_ScopusResults.txt"), New String() {s_ScopusApiLine("0", "ID", "1", "Title"), _
+            s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "Paper one", "2", "J Tests", "3", "12345678", "9", "10.1/a", "10", "2020-01-02", "11", "Abstract one", "12", "web|metrics", "13", "3", "14", "Smith A.|Jones B.", "15", "Ann|Bob", "16", "11|12", "17", "21", "19", "Uni A", "20", "UK"), _
+            s_ScopusApiLine("0", "SCOPUS_ID:2", "1", "Paper two", "2", "J Tests", "3", "12345678", "9", "10.1/b", "10", "2020-03-04", "11", "Abstract two", "13", "0", "14", "Smith A.", "15", "Ann", "16", "11", "17", "22", "19", "Uni B", "20", "FR")})
+        For iType As Integer = 1 To 2
+            Dim sSave As String = Directory.CreateDirectory(Path.Combine(sFolder, "sql" & iType)).FullName & "/"
+            Call New ConvertToMySql().ConvertScopusApiFolderStructureToSQL(Path.Combine(sFolder, "api"), 0, False, False, 2024, iType, "wb" & Guid.NewGuid.ToString("N"), sSave, sSave, New Search)
+            Dim sScript As String = sSave & "LOAD INFILE.sql"
+            If iType = 2 Then
+                Assert.EndsWith("2" & vbTab & "Paper one" & vbTab & "j tests" & vbTab & "3", s_Run("sqlite3", "-bail """ & sFolder & "/db.sqlite"" "".read '" & sScript & "'"" ""SELECT COUNT(*), MIN(title), journal_name, (SELECT COUNT(*) FROM author_article) FROM articles JOIN journals USING (journal_id);"""))
+            ElseIf Environment.GetEnvironmentVariable("PELNEREL_MARIADB_PORT") IsNot Nothing Then
+                Dim sDb As String = File.ReadAllLines(sScript)(1).Substring(4).TrimEnd(";"c)
+                Dim sMy As String = "--local-infile=1 -h 127.0.0.1 -P " & Environment.GetEnvironmentVariable("PELNEREL_MARIADB_PORT") & " -u root "
+                s_Run("sh", "-c ""mysql " & sMy & "< '" & sScript & "'""")
+                Assert.Equal("2" & vbTab & "Paper one" & vbTab & "j tests" & vbTab & "3", s_Run("mysql", sMy & "-N -e ""SELECT COUNT(*), MIN(title), journal_name, (SELECT COUNT(*) FROM author_article) FROM articles JOIN journals USING (journal_id)"" " & sDb))
+                s_Run("mysql", sMy & "-e ""DROP DATABASE " & sDb & """")
+            End If
+        Next
     End Sub
 
 End Class
