@@ -177,7 +177,9 @@ Public Class WoSandScopusBTests
             ElseIf Environment.GetEnvironmentVariable("PELNEREL_MARIADB_PORT") IsNot Nothing Then
                 Dim sDb As String = File.ReadAllLines(sScript)(1).Substring(4).TrimEnd(";"c)
                 Dim sMy As String = "--local-infile=1 -h 127.0.0.1 -P " & Environment.GetEnvironmentVariable("PELNEREL_MARIADB_PORT") & " -u root "
-                s_Run("sh", "-c ""mysql " & sMy & "< '" & sScript & "'""")
+                ' MariaDB 10.11 lacks MySQL 8's default collation that the script's tables name: the copy names MariaDB's.
+                File.WriteAllText(sScript & ".maria", File.ReadAllText(sScript).Replace("utf8mb4_0900_ai_ci", "utf8mb4_unicode_ci"))
+                s_Run("sh", "-c ""mysql " & sMy & "< '" & sScript & ".maria'""")
                 Assert.Equal("2" & vbTab & "Paper one" & vbTab & "j tests" & vbTab & "3", s_Run("mysql", sMy & "-N -e ""SELECT COUNT(*), MIN(title), journal_name, (SELECT COUNT(*) FROM author_article) FROM articles JOIN journals USING (journal_id)"" " & sDb))
                 s_Run("mysql", sMy & "-e ""DROP DATABASE " & sDb & """")
             End If
