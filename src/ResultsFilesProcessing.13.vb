@@ -443,7 +443,7 @@ Partial Module ResultsFilesProcessing
         For i_FileAndYear = 0 To UBound(sFieldAndYearWorldRawDataFiles)
 
             'strip off the required world file ending and find the root filename
-            sFieldAndYearRootFileName(i_FileAndYear) = sFieldAndYearWorldRawDataFiles(i_FileAndYear).Substring(0, sFieldAndYearWorldRawDataFiles(i_FileAndYear).Length - sValidWorldFileNameEndings(iEnding).Length + 1).Substring(sFieldAndYearWorldRawDataFiles(i_FileAndYear).LastIndexOf("\") + 1)
+            sFieldAndYearRootFileName(i_FileAndYear) = sFieldAndYearWorldRawDataFiles(i_FileAndYear).Substring(0, sFieldAndYearWorldRawDataFiles(i_FileAndYear).Length - sValidWorldFileNameEndings(iEnding).Length + 1).Substring(sFieldAndYearWorldRawDataFiles(i_FileAndYear).LastIndexOfAny({"\"c, "/"c}) + 1)
             'stripped off the actual string for the Label_Year which was originally at the end of the filename and the .txt extension
 
             'now get any possible matching group files, and make sure that this group filename does not also match any of the world file endings

@@ -260,7 +260,7 @@ Partial Public Class Search
             Dim sTarget As String = InputBox("Folder to put them in", , sFolder & "\moved") : If sTarget = "" Then Exit Sub
             iFiles = modBasicFileOperations.i_MoveFilesInFolderToNewFolder(sFolder, sPattern, sTarget, b_FrYes("Include subfolders?"), b_FrYes("Copy instead of move?"), Me)
         Else
-            iFiles = modBasicFileOperations.i_ExtractFilesFromSubfoldersAndDeleteSubfolders(sFolder, sPattern, CInt(Val(InputBox("Most files to take (0 for all)", , "0"))))
+            iFiles = modBasicFileOperations.i_ExtractFilesFromSubfoldersAndDeleteSubfolders(sFolder, sPattern, CInt(Val(InputBox("Empty the subfolders that hold exactly this many matching files", , "1"))))
         End If
         FrFinished(iFiles & " files handled")
     End Sub
@@ -406,7 +406,7 @@ Partial Public Class Search
             FrFinished(modBasicFileOperations.i_MatchFile1WithFile2Col(sIn1, sIn2, iCol1 - 1, i_FrCol("Column of file 2") - 1, b_FrYes("Do the files have header lines?"), CInt(Val(InputBox("Fewest terms to match", , "1"))), sOut) & " rows saved in " & sOut)
         Else
             Dim sStrip As String = InputBox("Characters to remove before matching (blank for none)")
-            modBasicFileOperations.CountContentOfColInFile1With2ColsInFile2(sIn1, iCol1, sIn2, i_FrCol("First column of file 2"), sStrip, i_FrCol("Second column of file 2", "2"), sStrip, i_FrCol("Third column of file 2", "3"), sStrip, b_FrYes("Ignore case?"), b_FrYes("Match any of the columns?"), sOut)
+            modBasicFileOperations.CountContentOfColInFile1With2ColsInFile2(sIn1, iCol1, sIn2, i_FrCol("First column of file 2"), sStrip, i_FrCol("Second column of file 2 (0 for none)", "0"), sStrip, i_FrCol("Third column of file 2 (0 for none)", "0") - 1, sStrip, b_FrYes("Ignore case?"), b_FrYes("Match any of the columns?"), sOut)
             FrFinished("Counts saved in " & sOut)
         End If
     End Sub

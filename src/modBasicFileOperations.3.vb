@@ -107,8 +107,8 @@ Partial Module modBasicFileOperations
 
 #Region "Path and file name extraction"
     Public Function s_PathOfFile(ByRef sFileNameAndPath As String) As String
-        Dim iBackslash As Integer = sFileNameAndPath.LastIndexOf("\")
-        ' Only backslashes count as separators. With none after the first character, the whole
+        Dim iBackslash As Integer = sFileNameAndPath.LastIndexOfAny({"\"c, "/"c})
+        ' Backslashes and slashes count as separators. With none after the first character, the whole
         ' input is returned.
         If iBackslash > 0 Then
             Return sFileNameAndPath.Substring(0, iBackslash)
@@ -118,8 +118,8 @@ Partial Module modBasicFileOperations
     End Function
 
     Public Function s_FileNameOfFile(ByRef sFileNameAndPath As String) As String
-        Dim iBackslash As Integer = sFileNameAndPath.LastIndexOf("\")
-        ' Only backslashes count as separators. With none after the first character, the whole
+        Dim iBackslash As Integer = sFileNameAndPath.LastIndexOfAny({"\"c, "/"c})
+        ' Backslashes and slashes count as separators. With none after the first character, the whole
         ' input is returned as the name.
         If iBackslash > 0 Then
             Return sFileNameAndPath.Substring(iBackslash + 1)

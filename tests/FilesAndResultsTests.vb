@@ -220,6 +220,22 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub NewDownloadsCopiedToAnotherFolder()
+        W("dl/old.txt", "x")
+        Directory.CreateDirectory(P("cp"))
+        Dim tWatch As New Threading.Thread(Sub() modBasicFileOperations.CopyNewFilesWhenDownloadComplete(PW("dl"), "*.txt", PW("cp"), frm))
+        tWatch.IsBackground = True
+        tWatch.Start()
+        Threading.Thread.Sleep(2000)
+        W("dl/new.txt", "y")
+        Dim dStop As Date = Now.AddSeconds(15)
+        Do Until File.Exists(P("cp/new.txt")) OrElse Now > dStop : Threading.Thread.Sleep(200) : Loop
+        tWatch.Abort()
+        tWatch.Join()
+        Assert.Equal({"new.txt"}, Directory.GetFiles(P("cp")).Select(Function(s) Path.GetFileName(s)).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub RenameFilesNumberedNumberFirstAndFindReplace()
         W("r/a.txt", "x")
         modBasicFileOperations.RenameFilesByNumberingThem({PW("r\a.txt")}, 7)
@@ -230,6 +246,8 @@ Public Class FilesAndResultsTests
         W("r/s/old_name.txt", "x")
         modBasicFileOperations.RenameAllFilesInFolderAndSubfolders(PW("r"), "old", "new", False, frm)
         Assert.True(File.Exists(P("r/s/new_name.txt")))
+        modBasicFileOperations.RenameAllSubfoldersInFolderAndSubfolders(PW("r"), "s", "t", False, frm)
+        Assert.True(File.Exists(P("r/t/new_name.txt")))
     End Sub
 
     <Fact>
@@ -239,6 +257,12 @@ Public Class FilesAndResultsTests
         Dim iMoved As Integer = modBasicFileOperations.i_MoveFilesInFolderToNewFolder(PW("from\"), "*.txt", PW("to"), False, True, frm)
         Assert.True(iMoved = 1, String.Join(";", dlg.Messages))
         Assert.True(File.Exists(P("to/a.txt")) AndAlso File.Exists(P("from/a.txt")))
+        W("fl/s1/b.txt", "x")
+        W("fl/s2/c.txt", "y")
+        W("fl/s2/d.txt", "z")
+        Dim iFl As Integer = modBasicFileOperations.i_ExtractFilesFromSubfoldersAndDeleteSubfolders(PW("fl"), "*.txt", 1)
+        Assert.True(iFl = 1, String.Join(";", dlg.Messages))
+        Assert.True(File.Exists(P("fl/b.txt")) AndAlso Not Directory.Exists(P("fl/s1")) AndAlso File.Exists(P("fl/s2/d.txt")))
     End Sub
 
     <Fact>
@@ -355,6 +379,9 @@ Public Class FilesAndResultsTests
         Dim sIn2 As String = W("b.txt", "h|x", "9|apple")
         modBasicFileOperations.i_MatchFile1WithFile2Col(sIn1, sIn2, 1, 1, True, 1, P("m.txt"))
         Assert.Contains("1|apple|9|apple", R(P("m.txt")))
+        Dim sTerms As String = W("t.txt", "term|kind", "app-le|fruit", "pear|fruit")
+        modBasicFileOperations.CountContentOfColInFile1With2ColsInFile2(W("c.txt", "Apple pie", "pear tart", "apple jam"), 1, sTerms, 1, "-", 0, "", -1, "", True, False, P("n.txt"))
+        Assert.Equal({"term|kind|Matches", "app-le|fruit|2", "pear|fruit|1"}, R(P("n.txt")))
     End Sub
 
     <Fact>
@@ -399,6 +426,12 @@ Public Class FilesAndResultsTests
         modBasicFileOperations.FindLongestNGramsInColN(sIn, 0, 2, 2, True, True, P("l.txt"), frm)
         Assert.Contains(R(P("l2grams.txt")), Function(s) s.StartsWith("big red|"))
         Assert.Equal("Ngram|Freq|N", R(P("lLongestNgrams.txt"))(0))
+        W("ng/a.txt", "t", "big red dog")
+        W("ng/b.txt", "t", "big red cat")
+        modBasicFileOperations.CountFreqOfNgramsInColNFolder(PW("ng"), 0, 2, True, True, 2, P("nf.txt"), frm)
+        Assert.Equal({"Term|Freq", "big red|2"}, R(P("nf.txt")))
+        modBasicFileOperations.FindLongestNGramsInColNAllFiles(PW("ng"), 0, 2, 2, True, True, P("lf.txt"), frm)
+        Assert.Contains(R(P("lf2grams.txt")), Function(s) s.StartsWith("big red|2"))
     End Sub
 
     <Fact>
@@ -630,6 +663,11 @@ Public Class FilesAndResultsTests
     Public Sub FieldNormalisedIndicatorOfAColumn()
         ResultsFilesProcessing.CalculategMNCSForColumnInFile(W("c/f-world.txt", "id|cites", "a|0", "b|3", "c|8"), 2, P("d1.txt"), P("r1.txt"), frm)
         Assert.Contains(R(P("d1.txt")), Function(s) s.Contains("f|world|8|"))
+        W("g/f-world.txt", "id|cites", "a|0", "b|3", "c|8")
+        W("g/f-g1.txt", "id|cites", "b|3")
+        ResultsFilesProcessing.CalculategMNCSForColumnInFilesInFolderStructuredFilenames(PW("g"), 2, "*-world.txt", "*.txt", P("d2.txt"), P("r2.txt"), frm)
+        Assert.True(File.Exists(P("d2.txt")), String.Join(";", dlg.Messages))
+        Assert.Contains(R(P("d2.txt")), Function(s) s.Contains("f|g1|3|"))
     End Sub
 
     <Fact>
