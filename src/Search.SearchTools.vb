@@ -57,11 +57,20 @@ Partial Public Class Search
         Return CInt(Val(InputBox(sPrompt & " (0 = first column)", "Column", sDefault)))
     End Function
 
+    ''' <summary>Asks for the Azure key of the Bing jobs when none is registered; False when none is given.</summary>
+    Private Function b_StAzureKey() As Boolean
+        If sgWindowsAzureAccountKey = "" Then b_RegisterBingAzureKey(InputBox("Windows Azure account key for Bing"))
+        Return sgWindowsAzureAccountKey <> ""
+    End Function
+
     Private Sub mnuStTestKey_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuStTestKey.Click
+        Dim bV7 As Boolean = b_FrYes("Test a Bing Web Search v7 key (Yes) or an Azure key (No)?")
+        Dim sKey As String = InputBox("Key to test")
+        If Not If(bV7, b_RegisterCognitiveServicesKey(sKey), b_RegisterBingAzureKey(sKey)) Then Exit Sub
         Dim sQuery As String = InputBox("Query to test the key with", , "test") : If sQuery = "" Then Exit Sub
         Dim sOutput As String = ""
         Dim bOK As Boolean
-        If b_FrYes("Test the Bing Web Search v7 key (Yes) or the Azure key (No)?") Then
+        If bV7 Then
             bOK = BingCognitiveServices.b_QuickTestBingV7(sQuery, sOutput)
         Else
             bOK = BingSearch.b_QuickTestBingAzure(sQuery, sOutput)
@@ -70,6 +79,7 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuStNews_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuStNews.Click
+        If Not b_StAzureKey() Then Exit Sub
         Dim sQuery As String = InputBox("News query") : If sQuery = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the news results as", "news.txt") : If sOut = "" Then Exit Sub
         Const iMax As Integer = 1000
@@ -88,6 +98,7 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuStSubdomains_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuStSubdomains.Click
+        If Not b_StAzureKey() Then Exit Sub
         Dim sSite As String = InputBox("Web site (e.g. example.com)") : If sSite = "" Then Exit Sub
         Dim sBase As String = InputBox("Base query (blank for none)")
         Dim sOut As String = s_FrSave("Save the subdomains as", sSite & " subdomains.txt") : If sOut = "" Then Exit Sub
@@ -96,14 +107,15 @@ Partial Public Class Search
         GenericSearch.GetAllSubdomainsOfWebSite(sSite, sBase, sList, iLess, iMore, iTotal, "", 0, _
             CInt(Val(InputBox("Most searches to make", , "100"))), Me)
         Using sw As New IO.StreamWriter(sOut)
-            For i As Integer = 1 To iTotal
+            For i As Integer = 2 To iTotal ' entry 1 is the base query
                 sw.WriteLine(sList(i))
             Next
         End Using
-        FrFinished(iTotal & " subdomains saved in " & sOut)
+        FrFinished(iTotal - 1 & " subdomains saved in " & sOut)
     End Sub
 
     Private Sub mnuStPublications_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuStPublications.Click
+        If Not b_StAzureKey() Then Exit Sub
         Dim sIn As String = s_FrOpen("Tab-separated publications file (header AU TI SO J9 JI PY VL IS BP EP)") : If sIn = "" Then Exit Sub
         Dim sBase() As String = ("|" & InputBox("Base queries, separated by | (blank for one empty)")).Split("|"c)
         Dim iMade As Integer = 0, iMax As Integer = CInt(Val(InputBox("Most searches to make", , "1000")))
@@ -121,7 +133,7 @@ Partial Public Class Search
         Dim iArticles As Integer = BingCognitiveServices.i_MicrosoftAcademicQueries(sIn, sKey, frmOptions.chkFirstLineIsHeader.Checked, _
             frmOptions.chkSaveMatchEvenIfFoundInPreviousQuery.Checked, frmOptions.chkGetAllPagesOfResults.Checked, _
             frmOptions.chkSaveJson.Checked, CInt(Val(frmOptions.txtMaxResultsPerPage.Text)), _
-            CInt(Val(frmOptions.txtMaxPagesPerQuery.Text)), CInt(Val(frmOptions.txtQueryCol.Text)), -1, -1, -1, -1, sOut, Me)
+            CInt(Val(frmOptions.txtMaxPagesPerQuery.Text)), CInt(Val(frmOptions.txtQueryCol.Text)) - 1, -1, -1, -1, -1, sOut, Me)
         FrFinished(iArticles & " articles saved in " & sOut)
     End Sub
 
@@ -151,7 +163,7 @@ Partial Public Class Search
                 BingCognitiveServices.MicrosoftAcademicQueriesMake(sIn, i_StCol("Title column"), i_StCol("Author column", "1"), _
                     i_StCol("Year column", "2"), i_StCol("Journal column", "3"), bHeader, _
                     CInt(Val(InputBox("Author list type (1 = Scopus, 2 = WoS)", , "1"))), _
-                    CInt(Val(InputBox("Most authors in a query", , "3"))), b_FrYes("Also make Scopus queries?"), sOut)
+                    CInt(Val(InputBox("Most authors in a query", , "3"))), False, sOut)
         End Select
         FrFinished("Saved in " & sOut)
     End Sub
@@ -219,7 +231,7 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuStCleanResults_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuStCleanResults.Click
-        Dim sWay As String = InputBox("1 = drop searches with too many results, 2 = list duplicate URLs, 3 = remove too frequent URLs", , "1")
+        Dim sWay As String = InputBox("1 = drop searches with too few results, 2 = list duplicate URLs, 3 = remove too frequent URLs", , "1")
         Dim sIn As String = s_FrOpen("Results file") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save as", sIn & ".clean.txt") : If sOut = "" Then Exit Sub
         Select Case sWay
@@ -228,7 +240,7 @@ Partial Public Class Search
             Case "3"
                 GenericSearch.RemoveTooFrequentURLsFromLongResultsFile(sIn, CInt(Val(InputBox("Remove URLs found at least this often", , "2"))), sOut)
             Case Else
-                GenericSearch.FilterOutSearchesWithTooManyResults(sIn, CInt(Val(InputBox("Results limit", , "1000"))), sOut)
+                GenericSearch.FilterOutSearchesWithTooManyResults(sIn, CInt(Val(InputBox("Least results to keep a search", , "1"))), sOut)
         End Select
         FrFinished("Saved in " & sOut)
     End Sub
@@ -239,10 +251,11 @@ Partial Public Class Search
         Dim sOut As String = s_FrSave("Save the counts as", sLong & " counts.txt") : If sOut = "" Then Exit Sub
         Dim oData As New BingQueriesAndResults
         If Not oData.b_Initialise(sQueries, sLong) Then FrFinished("The files could not be read") : Exit Sub
-        oData.CalculateNormalisedScores(CInt(Val(InputBox("Count URLs (0), domains (1), sites (2)...", , "0"))), _
+        oData.CalculateNormalisedScores(CInt(Val(InputBox("Normalise 1 = URLs, 2 = domains, 3 = sites, 4 = SLDs, 5 = TLDs", , "1"))), _
             Val(InputBox("World mean of the logs to divide by", , "1")), Val(InputBox("World SD of the logs", , "1")), _
             CInt(Val(InputBox("World number of non-zero values", , "1"))), CInt(Val(InputBox("World sample size", , "1"))))
         Using sw As New IO.StreamWriter(sOut)
+            oData.PrintDataHeader(sw)
             oData.PrintAllData(sw)
         End Using
         FrFinished("Saved in " & sOut)
@@ -296,7 +309,7 @@ Partial Public Class Search
         Dim sMessage As String = "Saved in " & sOut
         Select Case sWay
             Case "2"
-                WebCitationSearch.ExtractInfoFromScopus(sIn, i_StCol("Correspondence column"), sOut)
+                WebCitationSearch.ExtractInfoFromScopus(sIn, i_StCol("Correspondence column", "1") + 1, sOut)
             Case "3"
                 Dim sCountries() As String = Nothing
                 Dim iAddress As Integer = i_StCol("Address column", "1")
@@ -310,7 +323,7 @@ Partial Public Class Search
             Case "6"
                 WebCitationSearch.SummariseScopusLogFile(sIn, sOut, sMessage)
             Case Else
-                WebCitationSearch.ExtractInstitutionsCountriesFromScopus(sIn, i_StCol("Institutions column"), i_StCol("Countries column", "1"), sOut)
+                WebCitationSearch.ExtractInstitutionsCountriesFromScopus(sIn, i_StCol("Institutions column") + 1, i_StCol("Countries column", "1") + 1, sOut)
         End Select
         FrFinished(sMessage)
     End Sub
