@@ -300,4 +300,48 @@ Public Class YouTubeTests
         Assert.Contains(" 1 2 10.0 ic Black", File.ReadAllLines(sBase & "1SubscriptionsInCommon.net"))
     End Sub
 
+    <Fact>
+    Public Sub V2VideoAndPublisherSummary()
+        Dim sCells() As String = Enumerable.Repeat("", 42).ToArray()
+        sCells(0) = "aaaaaaaaaaa" : sCells(1) = "2020-01-01" : sCells(24) = "30" : sCells(27) = "f" : sCells(31) = "Leeds, UK" : sCells(34) = "single" : sCells(38) = "100" : sCells(40) = "7"
+        Dim sIn As String = s_In("v2sum.txt", "header", String.Join("|", sCells))
+        Dim sOut As String = Path.Combine(sFolder, "v2sum.out.txt")
+        SearchYouTube.SummariseYouTubeInfo(sIn, New Date(2021, 1, 1), sOut, New Search)
+        Dim sAll As String = File.ReadAllText(sOut).Replace(vbTab, "|")
+        For Each sPart As String In {"Male|0|Female|1|Unknown|0", "UK|1", "single|1", "Publisher age at publication|Count" & vbCrLf & "29|1", "366|1", "ViewCount Mean|100|Median|100"}
+            Assert.Contains(sPart.Replace(vbCrLf, Environment.NewLine), sAll)
+        Next
+        Assert.Equal({"7"}, File.ReadAllLines(Path.Combine(sFolder, "v2sum.out_SubscriberCount.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub V2CommentersListedAndNetworked()
+        Dim sIn As String = s_In("v2c.txt", "h", "v1|c|p|u|t|x|A|uA", "v1|c|p|u|t|y|A|uA", "v1|c|p|u|t|z|B|uB", "v2|c|p|u|t|w|A|uA", "v2|c|p|u|t|w|C|uC")
+        Dim sOut As String = Path.Combine(sFolder, "v2c.out.txt")
+        SearchYouTube.ListCommenterInfo(sIn, 2, sOut & ".byvideo.txt", sOut, sOut & ".net")
+        Assert.Equal(5, File.ReadAllLines(sOut & ".byvideo.txt").Length)
+        Assert.Equal({"2|v1|c|p|u|t|x|A|uA", "1|v1|c|p|u|t|z|B|uB", "1|v2|c|p|u|t|w|C|uC"}, File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+        SearchYouTube.MakeVideoNetworkFromComments(sIn, sOut & ".pervideo.txt", sOut & ".videos.net")
+        Assert.Equal({"uA|v1", "uA|v2"}, File.ReadAllLines(sOut & ".pervideo.txt").Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub V2RandomCommentsSummarised()
+        Dim sIn As String = s_In("v2rs.txt", "h", "cats|2|5|vid|pub|4|10|2|1|text", "dogs|1|1|vid|pub|0|0|0|0|")
+        Dim sOut As String = Path.Combine(sFolder, "v2rs.out.txt")
+        SearchYouTube.GetRandomCommentPerQuerySummarise(sIn, sOut, sOut & ".commenters.txt")
+        Assert.Equal({"cats|2|5|4|10|2|1|0.2500", "dogs|1|1|0|0|0|0|-1"}, File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub V2LastLinesOfCommenterFiles()
+        Dim sSub As String = Directory.CreateDirectory(Path.Combine(sFolder, "last")).FullName
+        File.WriteAllLines(Path.Combine(sSub, "net1Comments.txt"), Enumerable.Range(1, 17).Select(Function(i) "line" & i))
+        File.WriteAllLines(Path.Combine(sSub, "net1CommentsAndReplies.txt"), {"other"})
+        SearchYouTube.ExtractLastNLinesInEachYouTubeCommenterFile(sSub, Path.Combine(sFolder, "last.txt"))
+        Dim sLines() As String = File.ReadAllLines(Path.Combine(sFolder, "last.txt"))
+        Assert.Equal(15, sLines.Length)
+        Assert.Equal("net1Comments" & vbTab & "line3", sLines(0))
+    End Sub
+
 End Class
