@@ -379,7 +379,7 @@ Partial Public Class Search
 
     Private Sub mnuWbMendeleyQueries_Click(ByVal sender As Object, ByVal e As EventArgs)
         Dim sFolder As String = s_FrFolder("Folder of Web of Science files") : If sFolder = "" Then Exit Sub
-        Dim iAuthors As Integer = i_WbCol("Authors column", "1"), iYear As Integer = i_WbCol("Year column", "44"), iTitle As Integer = i_WbCol("Title column", "8")
+        Dim iAuthors As Integer = i_FrCol("Authors column", "2"), iYear As Integer = i_FrCol("Year column", "45"), iTitle As Integer = i_FrCol("Title column", "9")
         Dim sOut As String = s_FrSave("Save the queries as", sFolder & "\mendeley queries.txt") : If sOut = "" Then Exit Sub
         Mendeley.ConvertWoSToMendeleyQueriesAllFiles(sFolder, iAuthors, iYear, iTitle, sOut)
         FrFinished("Saved " & sOut)

@@ -200,7 +200,7 @@ Partial Module WoSandScopus
         sw.Close()
     End Sub
 
-    Private Sub SaveClusterInfo(ByVal iCluster As Integer, ByRef iAuthors() As Integer, ByRef sTitle() As String, ByRef sAuthorNames() As String, ByRef sJournal() As String, ByRef iYear() As Integer, ByVal iArticleCount As Integer, ByRef swOut As StreamWriter)
+    Private Sub SaveClusterInfo(ByVal iCluster As Integer, ByRef iAuthors() As Integer, ByRef sJournal() As String, ByRef sAuthorNames() As String, ByRef sTitle() As String, ByRef iYear() As Integer, ByVal iArticleCount As Integer, ByRef swOut As StreamWriter)
         Dim pc As Integer
         Dim iIndexNumber() As Integer
         Dim iMinAuth As Integer

@@ -186,4 +186,154 @@ Public Class WoSandScopusBTests
         Next
     End Sub
 
+    Private Function s_Out(ByVal sName As String) As String
+        Return Path.Combine(sFolder, sName)
+    End Function
+
+    Private Shared Function s_Row(ByVal ParamArray sCols() As String) As String
+        Return String.Join(vbTab, sCols)
+    End Function
+
+    <Fact>
+    Public Sub ColumnsAreAveragedByTypeSubtypeAndYearSkippingValueErrors()
+        Dim sIn As String = s_In("types.txt", s_Row("Type", "Sub", "Year", "W", "A", "B"), s_Row("a", "x", "2020", "1", "2", "4"), s_Row("a", "x", "2020", "0.5", "4", "#VALUE!"), s_Row("b", "y", "2021", "1", "3", "3"))
+        WoSandScopus.AverageColumnsByTypeAndYear(sIn, s_Out("av.txt"))
+        Dim sLines() As String = File.ReadAllLines(s_Out("av.txt"))
+        Assert.Equal(3, sLines.Length)
+        Assert.StartsWith(s_Row("a", "x", "2020", "1.500", "6.000", "4.000", "0.000", "2", "1", "0", "1.500", "1.000"), sLines(1))
+    End Sub
+
+    <Fact>
+    Public Sub AlphabeticalAuthorOrderIsTheShareOfAscendingPairsInEachPaper()
+        Dim sIn As String = s_In("papers.txt", s_Row("ID", "Authors"), s_Row("p1", "Adams|Brown|Brown|Clark"), s_Row("p2", "Clark|Baker"), s_Row("p3", "Solo"))
+        WoSandScopus.AlphabeticalOrderOfAuthorPairsByPaper(New String() {sIn}, 1, s_Out("alpha.txt"), New Search)
+        Assert.Equal(s_Row(sIn, "2", "0.000", "1.000", "0.500"), File.ReadAllLines(s_Out("alpha.txt"))(1))
+    End Sub
+
+    <Fact>
+    Public Sub DataAvailabilityStatementsGetScopeSourceAndReason()
+        Dim sIn As String = s_In("das.txt", s_Row("ID", "Statement"), s_Row("1", "All relevant data are within the paper and its Supporting Information files."), s_Row("2", "Not applicable."), "3")
+        WoSandScopus.DataAvailabilityStatementClassification(sIn, 1, s_Out("das out.txt"))
+        Dim sLines() As String = File.ReadAllLines(s_Out("das out.txt"))
+        Assert.Equal(3, sLines.Length)
+        Assert.Equal(s_Row("1", "All relevant data are within the paper and its Supporting Information files.", "All", "Suppl", "None"), sLines(1))
+        Assert.Equal(s_Row("2", "Not applicable.", "None", "Unspec", "None"), sLines(2))
+    End Sub
+
+    Private Shared Function s_ClusterRow(ByVal sCluster As String, ByVal sAuthors As String, ByVal sJournal As String, ByVal sTitle As String, ByVal sDate As String, ByVal sNames As String) As String
+        Dim sCols(23) As String
+        For i As Integer = 0 To 23 : sCols(i) = "" : Next
+        sCols(1) = sAuthors : sCols(2) = sCluster : sCols(4) = sJournal : sCols(5) = sTitle : sCols(13) = sDate : sCols(17) = sNames
+        Return String.Join(vbTab, sCols)
+    End Function
+
+    <Fact>
+    Public Sub ConsortiumClustersAreSummarisedWithTheirJournalsTitlesAndYears()
+        Dim sIn As String = s_In("clusters.txt", "header", s_ClusterRow("1", "10", "J A", "Early", "2010-01-01", "Ann"), s_ClusterRow("1", "20", "J A", "Late", "2012-01-01", "Bob"), s_ClusterRow("1", "30", "J B", "Middle", "2011-01-01", "Cyd"), s_ClusterRow("2", "5", "J C", "Only", "2015-01-01", "Dee"))
+        WoSandScopus.ConsortiaSummariseJournalsAndYears(sIn, s_Out("sum.txt"))
+        Dim sLines() As String = File.ReadAllLines(s_Out("sum.txt"))
+        Assert.Equal(3, sLines.Length)
+        Assert.StartsWith(s_Row("1", "3", "Ann", "Bob", "20.00", "10", "30", "2011.00", "2010", "2012", "Early", "Late", "J A", "66.7%", "J B", "33.3%"), sLines(1))
+    End Sub
+
+    <Fact>
+    Public Sub FirstEmailOfEachWosRecordIsAppendedFromEveryFileOfTheFolder()
+        Dim sWos As String = Directory.CreateDirectory(s_Out("wos")).FullName
+        File.WriteAllLines(Path.Combine(sWos, "a.txt"), {s_Row("PT", "EM"), s_Row("J", " a@x.org; b@y.org"), s_Row("J", ""), "J"})
+        File.WriteAllLines(Path.Combine(sWos, "b.txt"), {s_Row("PT", "EM"), s_Row("J", "c@z.org")})
+        File.WriteAllLines(s_Out("emails.txt"), {"old"})
+        WoSandScopus.EmailWosExtract(sWos, 1, s_Out("emails.txt"))
+        Dim sLines() As String = File.ReadAllLines(s_Out("emails.txt"))
+        Assert.Equal(New String() {"old", "Email"}, sLines.Take(2))
+        Assert.Equal(New String() {"a@x.org", "c@z.org"}, sLines.Skip(2).OrderBy(Function(x) x))
+    End Sub
+
+    <Fact>
+    Public Sub GoogleBooksMatchesAreCountedPerResultAndUnmatchedOnesSetAside()
+        Dim sRes As String = s_In("res.txt", s_Row("Name", "X"), s_Row("""Book A""", "1"), s_Row("Book B", "2"))
+        Dim sMatches As String = s_In("matches.txt", "Name", s_Row("Book A ", "m1"), s_Row("Book A", "m2"), s_Row("Book C", "m3"))
+        Dim sMsg As String = WoSandScopus.s_AddGBSFilteredMatchesToOriginalResults1(sRes, sMatches, True, s_Out("ext.txt"))
+        Assert.Equal("2 matched lines saved out of 3", sMsg)
+        Assert.Equal(New String() {s_Row("Name", "X", "Filtered matches"), s_Row("""Book A""", "1", "2"), s_Row("Book B", "2", "0")}, File.ReadAllLines(s_Out("ext.txt")))
+        Assert.Equal(New String() {s_Row("Book C", "m3")}, File.ReadAllLines(s_Out("ext_bad.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorshipIncreaseRunsFromTheFirstToTheFinalNonzeroYear()
+        Dim sIn As String = s_In("authors.txt", s_Row("Year", "Bio", "Chem"), s_Row("2000", "0", "1.5"), s_Row("2001", "2.1", "0"), s_Row("2002", "3.4", "2.5"), s_Row("2003", "0", "0"))
+        WoSandScopus.AuthorshipIncreaseCalculations(sIn, s_Out("inc.txt"))
+        Dim sLines() As String = File.ReadAllLines(s_Out("inc.txt"))
+        Assert.Equal(s_Row("Bio", "2001", "2002", "2.100000", "3.400000", "1.300000"), sLines(1))
+        Assert.Equal(s_Row("Chem", "2000", "2002", "1.500000", "2.500000", "1.000000"), sLines(2))
+    End Sub
+
+    <Fact>
+    Public Sub WosRecordsOfAFolderBecomeMendeleyQueriesOfTitleAuthorsAndYear()
+        Dim sWos As String = Directory.CreateDirectory(s_Out("wosq")).FullName
+        File.WriteAllLines(Path.Combine(sWos, "a.txt"), {s_Row("PT", "AU", "TI", "PY"), s_Row("J", "Smith, A", "A title", "2001"), s_Row("J", "Jones, B", "", ""), "", "J"})
+        Mendeley.ConvertWoSToMendeleyQueriesAllFiles(sWos, 2, 4, 3, s_Out("mq.txt"))
+        Assert.Equal(New String() {s_Row("", "A title", "Smith, A", "2001"), s_Row("", "", "Jones, B", "")}, File.ReadAllLines(s_Out("mq.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusRecordsAreCopiedByWomenMenAndPeopleWordsInTitleOrAbstract()
+        Dim sIn As String = s_In("scop.txt", "header", s_ScopusApiLine("0", "1", "1", "Women in science", "11", "x"), s_ScopusApiLine("0", "2", "1", "Title", "11", "The men and women."), s_ScopusApiLine("0", "3", "1", "Cells", "11", "Some people."), "short")
+        WoSandScopus.CopyScopusFileByMetadataTermMatch(sIn, New Search)
+        Dim f As Func(Of String, String()) = Function(sEnd) File.ReadAllLines(s_Out("scop_" & sEnd & ".txt")).Skip(1).Select(Function(x) x.Split(vbTab)(0)).ToArray
+        Assert.Equal(New String() {"1", "2"}, f("womenTA"))
+        Assert.Equal(New String() {"2"}, f("menTA"))
+        Assert.Equal(New String() {"1"}, f("womenNotMenTA"))
+        Assert.Equal(New String() {"3"}, f("peopleTA"))
+        Assert.Equal(New String() {"1", "2", "3"}, f("womenOrNoMenTA"))
+        Assert.Empty(f("noneTA"))
+    End Sub
+
+    <Fact>
+    Public Sub CrossRefJsonRecordsBecomeTableRows()
+        Dim sJson As String = Directory.CreateDirectory(s_Out("cr")).FullName
+        File.WriteAllLines(Path.Combine(sJson, "q1.json"), {"{""indexed"":{""date-time"":""2020-01-01T00:00:00Z""},""title"":[""A Title""],""DOI"":""10.1/x"",""type"":""journal-article"",""container-title"":[""J X""],""ISSN"":[""1234-5678""],""volume"":""3"",""issue"":""2"",""page"":""1-10"",""author"":[{""given"":""Ann"",""family"":""Smith"",""sequence"":""first"",""affiliation"":[{""name"":""Uni A""}]}],""is-referenced-by-count"":5,""source"":""Crossref"",""published-print"":{""date-parts"":[[2019,3,15]]}}", "", "{""title"":[""Second""],""DOI"":""10.1/y"",""author"":[]}"})
+        Assert.Equal(2, CrossRef.i_CrossRefJsonConvertFolderToText(sJson, "*.json", "q", s_Out("cr.txt"), New Search))
+        Dim sLines() As String = File.ReadAllLines(s_Out("cr.txt"))
+        Assert.Equal(3, sLines.Length)
+        Assert.Equal(s_Row("", "A Title", "J X", "1234-5678", "3", "2", "1-10", "journal-article", "1", "10.1/x", "2019-3-15", "", "", "5", "Smith, Ann", "Uni A", "", "2020-01-01T00:00:00Z", "", ""), sLines(1))
+        Assert.Equal("10.1/y", sLines(2).Split(vbTab)(9))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusResultsAreCountedByTheGaleStatusOfTheirInstitutions()
+        Dim sSubs As String = s_In("subs.txt", s_Row("ID", "Subscriber"), s_Row("60001|60003", "1"), s_Row("60002", ""))
+        Dim sIn As String = s_In("res.txt", "header", s_ScopusApiLine("10", "2005-01-01", "17", "60001", "21", "q1"), s_ScopusApiLine("10", "2006-01-01", "17", "60001|60009", "21", "q1"), _
+            s_ScopusApiLine("10", "1990-01-01", "17", "60001", "21", "q1"), s_ScopusApiLine("10", "2007-01-01", "17", "60002", "21", "q2"))
+        WoSandScopus.CountScopusResultsByGaleStatus(sIn, 2000, sSubs, 0, 1, s_Out("gale.txt"))
+        Assert.Equal(New String() {s_Row("Citations", "Subscribers(any, with all known)", "Subscribers(all, with all known)", "Unknown(any)", "Query"), s_Row("2", "1", "1", "1", "q1"), s_Row("1", "0", "0", "0", "q2")}, File.ReadAllLines(s_Out("gale.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub MostAccurateLargestTrainingSetIsReportedForEachUnitOfAssessment()
+        Dim sIn As String = s_In("acc.txt", s_Row("UoA", "Size", "Method", "Accuracy"), s_Row("3", "100", "rf", "0.5"), s_Row("3", "200", "rf", "0.4"), s_Row("3", "200", "svm", "0.6"), s_Row("7", "50", "nb", "0.3"))
+        WoSandScopus.ReportMostAccurateLargestInputSetPerUoA(sIn, s_Out("best.txt"))
+        Assert.Equal(New String() {s_Row("UoA", "Size", "Method", "Accuracy"), s_Row("3", "200", "svm", "0.6"), s_Row("7", "50", "nb", "0.3")}, File.ReadAllLines(s_Out("best.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub OutputsAreTabulatedByUnitOfAssessmentPagesAndScore()
+        Dim sIn As String = s_In("ref.txt", s_Row("UoA", "Score", "Pages"), s_Row("2", "4", "10"), s_Row("2", "4", "30"), s_Row("2", "3", "10"), s_Row("5", "1", "0"))
+        WoSandScopus.RutraUoAByPagesByScore(sIn, 1, 2, 0, s_Out("pages.txt"), New Search)
+        Dim sLines As List(Of String) = File.ReadAllLines(s_Out("pages.txt")).ToList
+        Dim iUoA2 As Integer = sLines.IndexOf("UoA 2")
+        Assert.Equal(s_Row("10", "0", "0", "0", "1", "1"), sLines(iUoA2 + 12))
+        Assert.Equal(s_Row("21", "0", "0", "0", "0", "1"), sLines(iUoA2 + 23))
+    End Sub
+
+    <Fact>
+    Public Sub PrincipalInvestigatorsAreMatchedWithTheirScopusAuthorIdAndEmail()
+        Dim sIn As String = s_In("pi.txt", s_Row("First", "Last", "Orcid", "Authors", "Info", "Address"), s_Row("Ann", "Smith", "", "Smith A.; Jones B.", "Smith, Ann (111); Jones, Bob (222)", "Smith A., Uni; email: ann.smith@uni.ac.uk"), _
+            s_Row("Bob", "Smith", "", "", "Smith, Ann (111); Smith, Bob (333)", "Uni"), s_Row("Cy", "Smith", "", "", "Smith, Ann (111); Smith, Bob (333)", "Uni"))
+        WoSandScopus.MatchPiNameWithScopusAuthorInCombinedFile(sIn, 0, 1, 2, 3, 4, 5, s_Out("pi out.txt"))
+        Dim sLines() As String = File.ReadAllLines(s_Out("pi out.txt"))
+        Assert.EndsWith(s_Row("Smith, Ann", "111", "ann.smith@uni.ac.uk"), sLines(1))
+        Assert.EndsWith(s_Row("Uni", "Smith, Bob", "333", ""), sLines(2))
+        Assert.EndsWith(s_Row("Uni", "", "", ""), sLines(3))
+    End Sub
+
 End Class
