@@ -102,7 +102,7 @@ Partial Public Class Search
             WoSandScopus.TestArXivExtract(sXml, sSave)
             FrFinished("Records saved in " & sSave) : Exit Sub
         End If
-        Dim sUrl As String = InputBox("OAI-PMH ListRecords start URL", , "http://export.arxiv.org/oai2?verb=ListRecords&metadataPrefix=arXiv") : If sUrl = "" Then Exit Sub
+        Dim sUrl As String = InputBox("OAI-PMH ListRecords start URL", , "http://export.arxiv.org/oai2?verb=ListRecords&metadataPrefix=arXivRaw") : If sUrl = "" Then Exit Sub
         Dim sToken As String = InputBox("Resumption token to continue from (blank to start)")
         Dim sOut As String = s_FrSave("Save the records table as", "arXiv.txt") : If sOut = "" Then Exit Sub
         Dim sFolder As String = System.IO.Path.GetDirectoryName(sOut)

@@ -44,7 +44,7 @@ Partial Public Class Search
 
     Private Sub mnuWaGmncs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaGmncs.Click
         Dim sIn As String = s_FrOpen("Scopus tab-separated file") : If sIn = "" Then Exit Sub
-        Dim iDate As Integer = i_FrCol("Date column"), iCited As Integer = i_FrCol("Cited-by column"), iSel As Integer = i_FrCol("Selected (1/0) column")
+        Dim iDate As Integer = i_FrCol("Date column"), iCited As Integer = i_FrCol("Cited-by column"), iSel As Integer = i_FrCol("Selected column (not empty = selected)")
         Dim sOut As String = s_FrSave("Save the gMNCS as", sIn & ".gmncs.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.CalculateMeanNormalisedCitationArticles(sIn, iDate, iCited, iSel, sOut, Me)
         FrFinished("Saved in " & sOut)
@@ -118,7 +118,7 @@ Partial Public Class Search
 
     Private Sub mnuWaAltmetricApi_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaAltmetricApi.Click
         Dim sIn As String = s_FrOpen("Tab-separated file of IDs") : If sIn = "" Then Exit Sub
-        Dim iType As Integer = CInt(Val(InputBox("ID type: 1 = DOI, 2 = PubMed ID, 3 = arXiv ID, 4 = Altmetric ID", , "1")))
+        Dim iType As Integer = CInt(Val(InputBox("ID type: 1 = arXiv ID, 2 = DOI, 3 = PubMed ID, 4 = Altmetric ID", , "2")))
         Dim sKey As String = InputBox("Altmetric API key") : If sKey = "" Then Exit Sub
         Dim iCol As Integer = i_FrCol("ID column") - 1
         Dim bHeader As Boolean = b_FrYes("Does the file start with a header line?")

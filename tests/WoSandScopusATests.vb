@@ -223,7 +223,7 @@ Public Class WoSandScopusATests
     Public Sub FilesSplitByFirstAuthorCountryWithFiftyRecords()
         Dim sRows As New List(Of String) From {String.Join(T, Enumerable.Range(0, 21).Select(Function(i) "H" & i))}
         For i As Integer = 1 To 52
-            sRows.Add(String.Join(T, Enumerable.Range(0, 20).Select(Function(j) "x" & i)) & T & If(i <= 50, "Spain|France", "Peru"))
+            sRows.Add(String.Join(T, Enumerable.Repeat("x" & i, 20)) & T & If(i <= 50, "Spain|France", "Peru"))
         Next
         W("c/s.txt", sRows.ToArray())
         WoSandScopus.SplitScopusRecordsByFirstAuthorCountry(P("c"), False, New Search)
@@ -245,6 +245,145 @@ Public Class WoSandScopusATests
         Dim iCount As Integer = WoSandScopus.i_MakeMatrixOfCountryCoAffiliations(W("m/s.txt", "T" & T & "C", "a" & T & "UK", "b" & T & "UK|France", "c" & T & "UK|France|Peru"), False, 1, P("o.txt"), New Search)
         Assert.Equal(2, iCount)
         Assert.Equal("UK" & T & "1" & T & "1" & T & "0", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub CorrespondingAuthorPositionsOfAFile()
+        WoSandScopus.CountCorrespondingAuthorsByAuthorshipPosition(W("w/s.txt", "AU" & T & "RP", "Smith, J, Oxford, England; Brown, B, Leeds, England" & T & "Brown, B; Leeds", "Smith, J, Oxford, England" & T & "Smith, J; Oxford"), False, 0, 1, "England", P("o.txt"), New Search)
+        Assert.Equal(P("w/s.txt") & T & "2" & T & "1" & T & "1" & New String(ChrW(9), 18).Replace(T, T & "0") & T & "1" & T & "1" & T & "2" & T & "0.500", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub CountryMovesBetweenTwoAuthorFiles()
+        Dim iCount As Integer = WoSandScopus.i_MakeMatrixOfCountryMoves(W("f.txt", "ID" & T & "C", "1" & T & "UK", "2" & T & "UK"), W("t.txt", "ID" & T & "C", "1" & T & "France", "2" & T & "UK"), 0, 1, P("m.txt"), P("moved.txt"), P("stayed.txt"), New Search)
+        Assert.Equal(2, iCount)
+        Assert.Equal({"ID" & T & "C" & T & "FromCountry" & T & "ToCountry", "1" & T & "France" & T & "UK" & T & "France"}, R("moved.txt"))
+        Assert.Equal("2" & T & "UK" & T & "UK", R("stayed.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorIdsLinkedToTheirPapers()
+        Dim iCount As Integer = WoSandScopus.i_MatchScopusAuthorIDsToPapers(W("a.txt", "AuID" & T & "Name", "7" & T & "Smith"), 0, W("p/s.txt", "Title" & T & "AuIDs", "T1" & T & "7|8", "T2" & T & "9", "T3" & T & "7"), 1, "|", False, P("o.txt"), New Search)
+        Assert.Equal(2, iCount)
+        Assert.Equal({"AuID" & T & "Name" & T & "Title" & T & "AuIDs", "7" & T & "Smith" & T & "T1" & T & "7|8", "7" & T & "Smith" & T & "T3" & T & "7"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorListWithCounts()
+        WoSandScopus.i_ListAuthorInformation(W("p/s.txt", "T" & T & "IDs" & T & "Names", "a" & T & "1|2" & T & "Smith|Jones", "b" & T & "1" & T & "Smith"), False, 1, 2, -1, -1, -1, -1, P("o.txt"), New Search)
+        Assert.Equal("AuthorID" & T & "Count" & T & "Fractional" & T & "LastName", R("o.txt")(0))
+        Assert.Contains("1" & T & "2" & T & "1.500" & T & "Smith", R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub FirstAuthorFirstNamesOfACountry()
+        WoSandScopus.ExtractFirstAuthorFirstNamesFromAllScopusOrMendeleyFilesInfolder({W("s.txt", "FN" & T & "Aff", "Maria J.|Ann" & T & "Spain|UK", "Jo" & T & "Spain", "Pedro" & T & "UK|Spain")}, 0, 1, "Spain", P("o.txt"))
+        Assert.Equal({"FirstName", "Maria"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub GenderColumnAddedFromCountryNameLists()
+        W("g/Female names UK.txt", "Name", "mary", "anne")
+        W("g/Male names UK.txt", "Name", "john", "peter")
+        WoSandScopus.AddAuthorGenderColToEndOfFileByCountryAndFirstName(P("g"), W("a.txt", "First" & T & "Country", "Mary" & T & "United Kingdom", "John Paul" & T & "United Kingdom", "Zed" & T & "United Kingdom"), 0, False, 1, New Search)
+        Assert.Equal({"First" & T & "Country" & T & "Gender", "Mary" & T & "United Kingdom" & T & "F", "John Paul" & T & "United Kingdom" & T & "M", "Zed" & T & "United Kingdom" & T & "U"}, R("a.txt"))
+        Assert.True(File.Exists(P("a.txt.bak")))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorGendersByPositionAndUngenderedNames()
+        W("f.lst", "Name", "mary", "anne")
+        W("m.lst", "Name", "john", "peter")
+        W("p/s.txt", "FN" & T & "C", "Mary|John" & T & "UK|UK", "Zed|J." & T & "UK|UK")
+        WoSandScopus.CountAuthorGendersByAuthorshipPosition(P("p/s.txt"), False, 0, P("f.lst"), P("m.lst"), 1, "UK", P("o.txt"), New Search)
+        Assert.StartsWith(P("p/s.txt") & T & "2" & T & "1" & T & "0" & T & "1" & T & "0" & T & "1" & T & "1", R("o.txt")(1))
+        WoSandScopus.CountAuthorsWithInitialsAndListUngenderedAuthors(P("p/s.txt"), False, 0, P("f.lst"), P("m.lst"), P("o2.txt"), P("u.txt"), New Search)
+        Assert.Contains("zed", File.ReadAllText(P("u.txt")).ToLower)
+    End Sub
+
+    <Fact>
+    Public Sub JournalImpactFactorsByYear()
+        WoSandScopus.CalculateJIFs(W("w.txt", "TC" & T & "SO" & T & "PY" & T & "DT", "3" & T & "J1" & T & "2010" & T & "Article", "1" & T & "J1" & T & "2010" & T & "Article", "9" & T & "J1" & T & "2010" & T & "Review"), 1, 2, 3, 4, "Article", P("o.txt"), New Search)
+        Assert.Equal("J1" & T & "0" & T & "0" & T & "0" & T & "2" & T & "-1" & T & "-1" & T & "-1" & T & "2.000" & T & "-1" & T & "-1" & T & "-1" & T & "1.828", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub GmncsOfSelectedAndUnselectedArticles()
+        WoSandScopus.CalculateMeanNormalisedCitationArticles(W("s.txt", "Date" & T & "Cited" & T & "Sel", "2010" & T & "3" & T & "x", "2010" & T & "0" & T & "", "2011" & T & "5" & T & "x", "2011" & T & "1" & T & ""), 1, 2, 3, P("o.txt"), New Search)
+        Assert.Equal({"2010" & T & "3" & T & "3.000" & T & "1", "2010" & T & "0" & T & "0.000" & T & "0", "2011" & T & "5" & T & "2.029" & T & "1", "2011" & T & "1" & T & "0.406" & T & "0"}, R("o.txt").Skip(R("o.txt").Length - 4).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub MncsOfAnAllDataFile()
+        WoSandScopus.AddMNCSValuesToAllDataFile(W("a.txt", "Set" & T & "Group" & T & "Value", "S1" & T & "world" & T & "2", "S1" & T & "world" & T & "4", "S1" & T & "UK" & T & "6"), P("o.txt"))
+        Assert.Equal({"S1" & T & "world" & T & "2" & T & "0.666667", "S1" & T & "world" & T & "4" & T & "1.333333", "S1" & T & "UK" & T & "6" & T & "2.000000"}, R("o.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub MalletTopicsByYear()
+        WoSandScopus.ConvertMalletTopicModelIntoTimeSeries(W("d.txt", "doc1" & T & "2010" & T & "x", "doc2" & T & "2011" & T & "y"), 1, 2, W("m.txt", "0" & T & "doc1" & T & "0" & T & "0.7" & T & "1" & T & "0.3"), P("o.txt"))
+        Assert.Equal({"Year" & T & "DocsInYear" & T & "0" & T & "1", "2010" & T & "1" & T & "0.700" & T & "0.300", "2011" & T & "0" & T & "0.000" & T & "0.000", "AllYears" & T & "1" & T & "0.700" & T & "0.300"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub NameTableSplitBySubject()
+        WoSandScopus.ReadNameSubjectPairsSplitFileBySubject(W("l.txt", "Alice" & T & "Physics", "Bob" & T & "Chemistry"), W("t.txt", "alice" & T & "Carl", "Bob"))
+        Assert.Equal({"Alice"}, R("t-physics.txt"))
+        Assert.Equal({"Carl"}, R("t- none.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusQueriesRunAgainstTheStandIn()
+        WriteStore("api.elsevier.com/scopus.tsv", "dc:identifier" & T & "dc:title" & T & "prism:publicationName" & T & "prism:coverDate" & T & "citedby-count" & T & "authors" & T & "affiliations", "SCOPUS_ID:1" & T & "Citation analysis" & T & "J Inf" & T & "2010-01-01" & T & "5" & T & "7,Smith,John,60" & T & "60,Oxford Univ,United Kingdom", "SCOPUS_ID:2" & T & "Other topic" & T & "J Inf" & T & "2011-01-01" & T & "1" & T & "" & T & "")
+        Dim sMessage As String = ""
+        Dim iCount As Integer = WoSandScopus.i_RunScopusQueriesAndSaveResults(W("q.txt", "TITLE-ABS-KEY(citation)"), "key", False, False, P("r.json"), P("r.txt"), False, True, New Search, sMessage)
+        Assert.Equal(1, iCount)
+        Dim sRow() As String = R("r.txt")(1).Split(ChrW(9))
+        Assert.Equal({"SCOPUS_ID:1", "Citation analysis", "J Inf"}, sRow.Take(3).ToArray())
+        Assert.Equal({"5", "Smith J.", "John", "7"}, sRow.Skip(13).Take(4).ToArray())
+        Assert.Equal("United Kingdom", sRow(20))
+    End Sub
+
+    <Fact>
+    Public Sub AltmetricDataForEachIdFromTheStandIn()
+        WriteStore("api.altmetric.com/articles.tsv", "altmetric_id" & T & "doi" & T & "title" & T & "score", "12" & T & "10.1000/ABC" & T & "A paper" & T & "7.5")
+        WoSandScopus.GetAltmetricInfoForFileOfIDs(W("i.txt", "T" & T & "DOI", "a" & T & "10.1000/abc", "b" & T & "10.1000/none"), 2, "key", 1, True, P("o.txt"), New Search)
+        Dim sOut() As String = R("o.txt")
+        Assert.StartsWith("T" & T & "DOI" & T & "ID" & T & "title" & T & "doi", sOut(0))
+        Assert.StartsWith("a" & T & "10.1000/abc" & T & "10.1000/abc" & T & "A paper" & T & "10.1000/ABC", sOut(1))
+        Assert.Contains(T & "7.5" & T, sOut(1))
+        Assert.Equal("b" & T & "10.1000/none" & T & "10.1000/none" & New String(ChrW(9), 57), sOut(2))
+    End Sub
+
+    <Fact>
+    Public Sub DoiLookedUpForEachQuery()
+        WriteStore("search.labs.crossref.org/works.tsv", "10.1000/a1" & T & "2010" & T & "Citation analysis of the web" & T & "Smith, J. (2010) Citation analysis of the web", "10.1000/b2" & T & "2011" & T & "Other" & T & "X")
+        WoSandScopus.DoiLookup(W("q.txt", "Query", "Smith citation web", "nothing here"), P("o.txt"), New Search)
+        Assert.Equal({"http://dx.doi.org/10.1000/a1" & T & "2010" & T & "Citation analysis of the web" & T & "Smith, J. (2010) Citation analysis of the web" & T & "3.0" & T & "100" & T & "Smith citation web", New String(ChrW(9), 6) & "nothing here"}, R("o.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ArXivRecordsHarvestedFromTheStandIn()
+        WriteStore("export.arxiv.org/records.tsv", "id" & T & "datestamp" & T & "setSpec" & T & "submitter" & T & "title" & T & "authors", "0704.0001" & T & "2008-11-13" & T & "physics" & T & "Pavel" & T & "Prompt diphoton" & T & "C. Balazs")
+        WoSandScopus.DownloadArXiV("http://export.arxiv.org/oai2?verb=ListRecords&metadataPrefix=arXivRaw", "", P("a.txt"), P("x"), New Search)
+        Assert.StartsWith("oai:arXiv.org:0704.0001" & T & "2008-11-13" & T & "physics" & T & "0704.0001" & T & "Pavel" & T & "Prompt diphoton" & T & "C. Balazs", R("a.txt")(1))
+        Assert.True(File.Exists(P("x/1.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub ArchiveFilesOfAFieldCopied()
+        W("a/2010 in 2019/Scopus/1101 Agri ScopusResults.txt", "x")
+        W("a/2010 in 2019/Scopus/1201 Arts ScopusResults.txt", "y")
+        Directory.CreateDirectory(P("t"))
+        WoSandScopus.ScopusApiCopyFilesMatchingCodesToNewFolder(P("a"), {"11"}, 2010, 2010, P("t"), New Search)
+        Assert.Equal({"1101 Agri ScopusResults.txt"}, Directory.GetFiles(P("t")).Select(Function(s) Path.GetFileName(s)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub DuplicateTitlesInTheArchive()
+        W("a/2010 in 2019/Scopus/1101 Agri ScopusResults.txt", "ID" & T & "Title", "SCOPUS_ID:1" & T & "A long title here", "SCOPUS_ID:2" & T & "A Long Title here", "SCOPUS_ID:3" & T & "Short")
+        WoSandScopus.ScopusApiListDuplicateTitles(P("a"), 2010, 2010, 3, P("o.txt"), New Search)
+        Assert.Equal({"Freq" & T & "ScopusIDList" & T & "Title", "2" & T & "1|2" & T & "a long title here"}, R("o.txt"))
     End Sub
 
 End Class

@@ -4,13 +4,38 @@ internet here): GET https://api.crossref.org/works/<DOI> answers {"status":"ok",
 a date that is blank, or 404 for an unknown DOI. Computed from the data store
 DIR/api.crossref.org/works.tsv (lines "doi<TAB>online date<TAB>print date", dates as y-m-d). DOIs are
 compared case-insensitively.
-"""
-import json, os, urllib.parse
 
-HOSTS = ["api.crossref.org"]
+It also stands in for Crossref's search service that the DOI look-up job calls: GET
+http://search.labs.crossref.org/dois?q=<words>&page=P&rows=N answers a JSON list of the best N works,
+each {"doi", "score", "normalizedScore", "title", "fullCitation", "year"}: the score is the number of the
+query's words found in the work's title and citation, works without any left out, the best first. From
+DIR/search.labs.crossref.org/works.tsv (lines "doi<TAB>year<TAB>title<TAB>full citation").
+"""
+import json, os, re, urllib.parse
+
+HOSTS = ["api.crossref.org", "search.labs.crossref.org"]
+
+
+def search(req):
+    words = set(re.findall(r"\w+", req.query.get("q", [""])[0].lower()))
+    rows, page = int(req.query.get("rows", ["20"])[0]), int(req.query.get("page", ["1"])[0])
+    path = os.path.join(req.store, "works.tsv")
+    found = []
+    for row in (open(path, encoding="utf-8").read().splitlines() if os.path.isfile(path) else []):
+        f = (row.split("\t") + ["", "", ""])[:4]
+        score = len(words & set(re.findall(r"\w+", (f[2] + " " + f[3]).lower())))
+        if score:
+            found.append((score, f))
+    found.sort(key=lambda x: -x[0])
+    best = found[0][0] if found else 1
+    hits = [{"doi": "http://dx.doi.org/" + f[0], "score": float(score), "normalizedScore": int(100 * score / best),
+             "title": f[2], "fullCitation": f[3], "year": f[1]} for score, f in found[(page - 1) * rows:page * rows]]
+    return 200, {"Content-Type": "application/json"}, json.dumps(hits)
 
 
 def handle(req):
+    if req.host == "search.labs.crossref.org":
+        return search(req)
     if not req.path.startswith("/works/"):
         return 404, {}, "Not found"
     doi = urllib.parse.unquote(req.path[len("/works/"):]).strip().lower()
