@@ -241,8 +241,9 @@ Partial Module WoSandScopus
                             ReDim Preserve sTitle(iTitleMax), iTitleLessPtr(iTitleMax), iTitleMorePtr(iTitleMax), sScopusIDList(iTitleMax), iTitleIdCount(iTitleMax)
                         End If
                         iTitlePtr = Trie.i_GetTriePositionForString(sRecordFields(iTitleCol), sTitle, iTitleLessPtr, iTitleMorePtr, iTitleCount, False)
-                        ' The trie returns the new count as the position when it adds a title.
-                        If iTitlePtr = iTitleCount Then 'New one
+                        ' A title met for the first time has no IDs counted yet (the last title
+                        ' added also sits at the count's position, so the position can't tell).
+                        If iTitleIdCount(iTitlePtr) = 0 Then 'New one
                             sScopusIDList(iTitlePtr) = sRecordFields(iIDCol)
                             iTitleIdCount(iTitlePtr) = 1
                         Else
