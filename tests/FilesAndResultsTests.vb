@@ -598,8 +598,8 @@ Public Class FilesAndResultsTests
     <Fact>
     Public Sub LinkTargetsMatchingTextsAndExtensions()
         Dim sIn As String = W("lsf.txt", "|http://b.example/a.pdf", "http://a.example/|1", "|http://c.example/x.htm", "http://d.example/|1")
-        ResultsFilesProcessing.CountLinkTargetsMatchingStrings(sIn, {"*b.example*"}, {"pdf"}, P("c.txt"))
-        Assert.NotEmpty(R(P("c.txt")))
+        ResultsFilesProcessing.CountLinkTargetsMatchingStrings(W("t.txt", "|b.example/a.pdf", "|c.example/x.htm", "http://a.example/|1"), {"*b.example*"}, {"pdf"}, P("c.txt"))
+        Assert.Equal({"Page URL|*b.example*|pdf", "http://a.example/|1|1"}, R(P("c.txt")))
         ResultsFilesProcessing.SummariseLSFTargetFileExtensions(sIn, P("e.txt"))
         Assert.Contains(R(P("e.txt")), Function(s) s.Contains("pdf") AndAlso s.Contains("1"))
     End Sub
@@ -706,8 +706,8 @@ Public Class FilesAndResultsTests
 
     <Fact>
     Public Sub NumberedSentimentRecordsRejoined()
-        ResultsFilesProcessing.VelbenoProcessSentimentFormat(W("s.txt", "1 first part", "more text", "2 second"))
-        Assert.NotEmpty(R(P("sOut.txt")))
+        ResultsFilesProcessing.VelbenoProcessSentimentFormat(W("s.txt", "id|text", "1|first part", "more text", "2|second"))
+        Assert.Equal({"id|text", "", "1|first part more text", "2|second"}, R(P("sOut.txt")))
     End Sub
 
 
@@ -797,6 +797,64 @@ Public Class FilesAndResultsTests
         Assert.Equal({"Head", "pear"}, R(P("not.txt")))
         modBasicFileOperations.SplitTextFileInTwo(sIn, {"", "APPLE"}, 1, P("m.txt"), P("n.txt"))
         Assert.Empty(R(P("m.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub NgramsStopAtPunctuationAndUnderscoresJoinWords()
+        modBasicFileOperations.CountFreqOfNgramsInColN(W("in.txt", "t", "big. red dog", "big_red; dog"), 0, 2, True, True, P("n.txt"), frm)
+        Assert.Equal({"Term|Freq", "big red|1", "red dog|1"}, R(P("n.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CountsOfFile2LinesMatchAnyOrAllColumns()
+        Dim sIn1 As String = W("c.txt", "apple fruit salad", "apple pie")
+        Dim sIn2 As String = W("t.txt", "term|kind", "apple|fruit")
+        modBasicFileOperations.CountContentOfColInFile1With2ColsInFile2(sIn1, 1, sIn2, 1, "", 2, "", -1, "", False, True, P("any.txt"))
+        modBasicFileOperations.CountContentOfColInFile1With2ColsInFile2(sIn1, 1, sIn2, 1, "", 2, "", -1, "", False, False, P("all.txt"))
+        Assert.Equal("apple|fruit|2", R(P("any.txt"))(1))
+        Assert.Equal("apple|fruit|1", R(P("all.txt"))(1))
+    End Sub
+
+    <Fact>
+    Public Sub StructuredIndicatorNeedsTxtFilesAndAGroupFileForEachWorldFile()
+        Directory.CreateDirectory(P("e"))
+        ResultsFilesProcessing.CalculategMNCSForColumnInFilesInFolderStructuredFilenames(PW("e"), 2, "*-world.txt", "*.txt", P("d.txt"), P("r.txt"), frm)
+        W("e/f-world.txt", "id|cites", "a|1")
+        ResultsFilesProcessing.CalculategMNCSForColumnInFilesInFolderStructuredFilenames(PW("e"), 2, "*-world.txt", "*.txt", P("d.txt"), P("r.txt"), frm)
+        Assert.Equal(2, dlg.Messages.Count)
+        Assert.StartsWith("Error! No files ending in .txt", dlg.Messages(0))
+        Assert.StartsWith("No group files error!", dlg.Messages(1))
+        Assert.False(File.Exists(P("d.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub LinkTargetQueriesMatchByTheirStars()
+        ResultsFilesProcessing.CountLinkTargetsMatchingStrings(W("t.txt", "|b.example/a.pdf", "|www.b.example/x", "|b.example.org/y", "http://p.example/|1"),
+            {"b.example", "*b.example", "b.example*", "*example*", "b.example/a*"}, {"pdf"}, P("c.txt"))
+        Assert.Equal("http://p.example/|1|2|2|3|1|1", R(P("c.txt"))(1))
+    End Sub
+
+    <Fact>
+    Public Sub LongResultsQueriesReducedToTheirCore()
+        Dim sIn As String = W("lr.txt", "http://a.example/|A|cats site:ac.uk dogs [2020]|s", "http://b.example/|B|cats site:ac.uk birds [2021]|s")
+        For Each iType As Integer In {3, 4, 5}
+            ResultsFilesProcessing.SummariseLongResultsSearches(sIn, iType, P(iType & ".txt"), P("u.txt"), False, False)
+        Next
+        Assert.Equal({"2|cats site:ac.uk", "2|cats", "1|cats site:ac.uk dogs", "1|cats site:ac.uk birds"}, R(P("3.txt")).Concat(R(P("4.txt"))).Concat(R(P("5.txt"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FolderJobsWithTooFewFilesWriteNothingAndFlatteningGoesOnPastAFolderItCannotDelete()
+        W("one/a.txt", "x")
+        modBasicFileOperations.MergeFolderAddingFilenameToCol1(P("one"), P("m.txt"))
+        modBasicFileOperations.CountFreqOfNgramsInColNFolder(Directory.CreateDirectory(P("none")).FullName, 0, 2, True, False, 1, P("n.txt"), frm)
+        Assert.False(File.Exists(P("m.txt")) OrElse File.Exists(P("n.txt")))
+        W("fl/s1/b.txt", "x")
+        W("fl/s1/deeper/c.txt", "y")
+        W("fl/s2/d.txt", "z")
+        Assert.Equal(2, modBasicFileOperations.i_ExtractFilesFromSubfoldersAndDeleteSubfolders(PW("fl"), "*.txt", 1))
+        Assert.True(File.Exists(P("fl/b.txt")) AndAlso File.Exists(P("fl/d.txt")) AndAlso Directory.Exists(P("fl/s1/deeper")))
+        Assert.Single(dlg.Messages, Function(s) s.StartsWith("Error "))
     End Sub
 
 End Class
