@@ -336,4 +336,72 @@ Public Class WoSandScopusBTests
         Assert.EndsWith(s_Row("Uni", "", "", ""), sLines(3))
     End Sub
 
+    <Fact>
+    Public Sub AffiliationIdsAreListedWithTheirNamesAndCountries()
+        Dim sIn As String = s_In("aff_ScopusResults.txt", "header", s_ScopusApiLine("17", "60001|60002", "19", "Uni A|Uni B", "20", "UK|FR"), s_ScopusApiLine("17", "60001", "19", "Uni A", "20", "UK"), s_ScopusApiLine("17", "", "20", "UK"))
+        Assert.Equal("2 institutions found", WoSandScopus.s_ListScopusAffiliationIDs(sIn, s_Out("inst.txt")))
+        Assert.Equal(New String() {s_Row("Institution", "Country", "ID"), s_Row("Uni A", "UK", "60001"), s_Row("Uni B", "FR", "60002")}, File.ReadAllLines(s_Out("inst.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub QueryMatchesAreCountedByAffiliationWithFractionalArticles()
+        Dim sIn As String = s_In("q_ScopusResults.txt", "header", s_ScopusApiLine("17", "60001|60002", "19", "Uni A|Uni B", "20", "UK|FR", "21", "q1"), s_ScopusApiLine("17", "60001", "19", "Uni A", "20", "UK", "21", "q1"), s_ScopusApiLine("17", "60003", "19", "Uni C", "20", "DE", "21", "q2"))
+        Assert.Equal("2 matching records saved from 3 matches", WoSandScopus.s_ScopusApiCountQueryMatchesByAffiliation(sIn, s_Out("qa.txt")))
+        Assert.Equal(New String() {s_Row("q1", "2", "60001|Uni A|UK|2|1.50#60002|Uni B|FR|1|0.50"), s_Row("q2", "1", "60003|Uni C|DE|1|1.00")}, File.ReadAllLines(s_Out("qa.txt")).Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub UniversityNamesAreMatchedWithTheAffiliationIdsOfTheirCountry()
+        Dim sNames As String = s_In("unis.txt", s_Row("Name", "Country"), s_Row("University of Leeds", "UK"), s_Row("Universit" & ChrW(233) & " de Lyon", "France"), s_Row("Nowhere", ""))
+        Dim sIds As String = s_In("ids.txt", s_Row("ID", "Name", "Country"), s_Row("60001", "University of Leeds", "UK"), s_Row("60002", "Leeds Beckett University", "UK"), s_Row("60003", "Universite de Lyon", "France"))
+        WoSandScopus.s_ScopusApiMatchUniversityNamesWithScopusIDs(sNames, 0, 1, sIds, 0, 1, 2, s_Out("unis ids.txt"), New Search)
+        Dim sLines() As String = File.ReadAllLines(s_Out("unis ids.txt"))
+        Assert.Equal(3, sLines.Length)
+        Assert.StartsWith("60001#University of Leeds" & vbTab, sLines(1))
+        Assert.StartsWith("60003#Universite de Lyon" & vbTab, sLines(2))
+    End Sub
+
+    <Fact>
+    Public Sub GaleBooksBecomeScopusReferenceQueriesOrGetTheReasonWhyNot()
+        Dim sIn As String = s_In("gale.tsv", s_Row("Author", "Title", "Volume"), s_Row("Smith, John", "A History of Leeds", "1"), s_Row("Smith, J.", "A history of Leeds", "0"), s_Row("Jones", "Short", "1"), s_Row("Brown", "Collected Works", "2"), s_Row("", "A Book of Days", "1"))
+        Dim sMsg As String = WoSandScopus.s_MakeScopusQueriesForGale(sIn, 0, 1, 2, 10, 100, s_Out("galeq.txt"))
+        Dim sLines() As String = File.ReadAllLines(s_Out("galeq.txt"))
+        Assert.Equal("2/5 valid queries built: 40.0%", sMsg)
+        Assert.Equal(New String() {"REF(Smith AND ""A History of Leeds"")" & vbTab, vbTab & "Duplicate query", vbTab & "Title too short", vbTab & "Volume other than 1 or 0", "REF(""A Book of Days"")" & vbTab}, sLines.Skip(1).Select(Function(x) x.Substring(0, x.IndexOf(vbTab, 1) + If(x.StartsWith(vbTab), 0, 1))))
+    End Sub
+
+    ''' <summary>Writes root\&lt;year&gt; in 2024\Scopus\&lt;file&gt; with a header line and the rows; returns the root.</summary>
+    Private Function s_Tree(ByVal sRoot As String, ByVal iYear As Integer, ByVal sFile As String, ByVal ParamArray sRows() As String) As String
+        Dim sScopus As String = Directory.CreateDirectory(Path.Combine(sFolder, sRoot, iYear & " in 2024", "Scopus")).FullName
+        File.WriteAllLines(Path.Combine(sScopus, sFile), {"header"}.Concat(sRows))
+        Return Path.Combine(sFolder, sRoot)
+    End Function
+
+    <Fact>
+    Public Sub ArticlesAreCountedByFirstAuthorCountryAndYearOncePerScopusId()
+        Dim sRoot As String = s_Tree("c", 2015, "a_ScopusResults.txt", s_ScopusApiLine("0", "1", "20", "UK|FR"), s_ScopusApiLine("0", "2", "20", "UK"), s_ScopusApiLine("0", "1", "20", "UK|FR"), s_ScopusApiLine("0", "3"))
+        WoSandScopus.ScopusApiCountArticlesByFirstAuthorCountryByYear(sRoot, True, 0, s_Out("ctry.txt"), New Search)
+        Dim sLines() As String = File.ReadAllLines(s_Out("ctry.txt"))
+        Assert.Equal(s_Row("Year", "None", "UK", "FR", "UK", "FR"), sLines(0))
+        Assert.Equal(s_Row("2015", "1", "2", "0", "1.5", "0.5"), sLines(116))
+    End Sub
+
+    <Fact>
+    Public Sub JournalsAreCountedOncePerYearIgnoringCaseAndShortAbstracts()
+        Dim sRoot As String = s_Tree("j", 2016, "a_ScopusResults.txt", s_ScopusApiLine("2", "J A", "11", "long abstract"), s_ScopusApiLine("2", "j a ", "11", "long abstract"), s_ScopusApiLine("2", "J B", "11", "long abstract"), s_ScopusApiLine("2", "J C", "11", "short"))
+        WoSandScopus.ScopusApiCountUniqueJournalsByYear(sRoot, 10, s_Out("journals.txt"), New Search)
+        Assert.Equal(New String() {s_Row("Year", "Journals"), s_Row("2016", "2")}, File.ReadAllLines(s_Out("journals.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub UniqueArticlesPerYearAreTheLinesOfEachYearsAllDataFile()
+        Dim sYear As String = Directory.CreateDirectory(Path.Combine(sFolder, "u", "2017 in 2024")).FullName
+        File.WriteAllLines(Path.Combine(sYear, "AllData.txt"), {"header", "a", "b"})
+        Directory.CreateDirectory(Path.Combine(sFolder, "u", "2018 in 2024"))
+        WoSandScopus.ScopusApiCountUniqueArticlesPerYear(Path.Combine(sFolder, "u"), s_Out("years.txt"), New Search)
+        Dim sLines() As String = File.ReadAllLines(s_Out("years.txt"))
+        Assert.Equal(2, sLines.Length)
+        Assert.EndsWith("AllData.txt" & vbTab & "2017" & vbTab & "2", sLines(1))
+    End Sub
+
 End Class
