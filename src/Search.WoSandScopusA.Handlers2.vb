@@ -30,7 +30,7 @@ Partial Public Class Search
         Dim sCols() As String = InputBox("Count column(s), separated by | (1 = first column)", , "1").Split("|"c)
         Dim iJournal As Integer = i_FrCol("Journal column"), iYear As Integer = i_FrCol("Date column"), iType As Integer = i_FrCol("Document type column")
         Dim sType As String = InputBox("Document types, separated by |", , "Article")
-        Dim iPeriod As Integer = CInt(Val(InputBox("Per 1 = day, 2 = month, 3 = year", , "3")))
+        Dim iPeriod As Integer = CInt(Val(InputBox("Per 0 = day, 1 = month, 2 = year", , "2")))
         Dim sOut As String = s_FrSave("Save the time series as", sIn & ".geomean.txt") : If sOut = "" Then Exit Sub
         If sCols.Length = 1 Then
             WoSandScopus.CalculateGeometricMeanTimeSeries(sIn, CInt(Val(sCols(0))), iJournal, iYear, iType, sType, sOut, iPeriod, Me)
@@ -130,9 +130,9 @@ Partial Public Class Search
     Private Sub mnuWaMendeleyCountries_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaMendeleyCountries.Click
         Dim sFiles() As String = s_FrOpenMany("Tab-separated files with Mendeley reader country columns") : If sFiles.Length = 0 Then Exit Sub
         Dim sWay As String = InputBox("1 = total readers by country, 2 = self-readership rates, 3 = author country by reader country matrix", , "1")
-        Dim iCite As Integer = i_FrCol("Citations column") - 1, iAlt As Integer = i_FrCol("First Mendeley reader country column") - 1, iYear As Integer = i_FrCol("Year column") - 1
+        Dim iCite As Integer = i_FrCol("Citations column"), iAlt As Integer = i_FrCol("Mendeley readers column"), iYear As Integer = i_FrCol("Year column")
         Dim sYear As String = InputBox("Year", , "2014")
-        Dim iAuthor As Integer = i_FrCol("Authors column") - 1, iCountry As Integer = i_FrCol("Author countries column") - 1, iType As Integer = i_FrCol("Document type column") - 1
+        Dim iAuthor As Integer = i_FrCol("Authors column"), iCountry As Integer = i_FrCol("Author countries column"), iType As Integer = i_FrCol("Document type column")
         Dim sType As String = InputBox("Document type", , "Article")
         Dim sOut As String = s_FrSave("Save as", sFiles(0) & ".readers.txt") : If sOut = "" Then Exit Sub
         Select Case sWay
@@ -146,10 +146,10 @@ Partial Public Class Search
     Private Sub mnuWaCountryShares_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCountryShares.Click
         Dim sFiles() As String = s_FrOpenMany("Tab-separated files") : If sFiles.Length = 0 Then Exit Sub
         Dim bShares As Boolean = b_FrYes("Authorship shares (Yes) or normalised impact (No)?")
-        Dim iId As Integer = If(bShares, i_FrCol("ID column") - 1, 0)
-        Dim iCite As Integer = i_FrCol("Citations column") - 1, iAlt As Integer = i_FrCol("Altmetric column") - 1, iYear As Integer = i_FrCol("Year column") - 1
+        Dim iId As Integer = If(bShares, i_FrCol("ID column"), 0)
+        Dim iCite As Integer = i_FrCol("Citations column"), iAlt As Integer = i_FrCol("Mendeley readers column"), iYear As Integer = i_FrCol("Year column")
         Dim sYear As String = InputBox("Year", , "2014")
-        Dim iAuthor As Integer = i_FrCol("Authors column") - 1, iCountry As Integer = i_FrCol("Author countries column") - 1, iType As Integer = i_FrCol("Document type column") - 1
+        Dim iAuthor As Integer = i_FrCol("Authors column"), iCountry As Integer = i_FrCol("Author countries column"), iType As Integer = i_FrCol("Document type column")
         Dim sType As String = InputBox("Document type", , "Article")
         Dim sOut As String = s_FrSave("Save as", sFiles(0) & ".countries.txt") : If sOut = "" Then Exit Sub
         If bShares Then
@@ -285,9 +285,9 @@ Partial Public Class Search
         If b_FrYes("Extract data sharing statements (Yes) or choose what to extract (No)?") Then
             WoSandScopus.PmcDataSharingStatementsExtractFromAllXmlFilesInFolderAndSubfolders(sFolder, sTypes, sOut, Me)
         Else
-            Dim iMode As Integer = CInt(Val(InputBox("What to extract (1-10, as the PMC engine numbers them)", , "1")))
+            Dim iMode As Integer = CInt(Val(InputBox("What to extract: 0 = e-mails, 1 = references, 2 = references by section, 3 = section summaries, 4 = which texts each article holds, 5 = citation index, 6 = citation index and references by section, 7 = data sharing statements, 8 = contexts of the texts, 9 = publication dates", , "1")))
             Dim sSearch As String = InputBox("Texts to search for, separated by | (blank for none)")
-            Dim iWhere As Integer = CInt(Val(InputBox("Where to search (as the PMC engine numbers it)", , "1")))
+            Dim iWhere As Integer = CInt(Val(InputBox("Where to search for the texts: 0 = the body, 1 = the whole file, 2 = the reference list, 3 = the body without tags, 4 = the same in lower case", , "4")))
             WoSandScopus.PmcExtractSpecifiedInfoFromAllXmlFilesInFolderAndSubfolders(sFolder, iMode, sOut, sOut & ".jinfo.txt", sSearch, sTypes, iWhere, Me)
         End If
         FrFinished("Saved in " & sOut)

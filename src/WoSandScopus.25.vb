@@ -158,7 +158,7 @@ Partial Module WoSandScopus
             Next
         Else
             'CODE: acta200201_259
-            ExtractPubMedXMLFileRecord(sFiles(i), bIncludeReferenceDOIs, sTypeList, swOut)
+            ExtractPubMedXMLFileRecord(sInputFullTextFile, bIncludeReferenceDOIs, sTypeList, swOut)
         End If
         swOut.Close()
     End Sub
@@ -208,7 +208,7 @@ Partial Module WoSandScopus
                 Next
             Next
         Else
-            ExtractCitationContextsXMLFile(sFiles(i), bIncludeFilename, sTypeList, swOut)
+            ExtractCitationContextsXMLFile(sInputFullTextFile, bIncludeFilename, sTypeList, swOut)
         End If
         swOut.Close()
     End Sub

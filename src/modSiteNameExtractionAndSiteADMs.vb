@@ -1870,7 +1870,7 @@ L0:     MsgBox("File not found! " & sFileName)
         If sFilename Is Nothing OrElse sFilename.Length < 4 Then Return ""
 
         ' c:\data\f.txt gives c:\data, and c:\f.txt gives c:.
-        i = sFilename.LastIndexOf("\")
+        i = sFilename.LastIndexOfAny({"\"c, "/"c})
         If i < 0 Then
             Return ""
         Else
@@ -1918,13 +1918,13 @@ L0:     MsgBox("File not found! " & sFileName)
         Dim i As Integer, sDirectory As String
         If sFilename Is Nothing OrElse sFilename.Length < 4 Then Return ""
 
-        i = sFilename.LastIndexOf("\")
+        i = sFilename.LastIndexOfAny({"\"c, "/"c})
         If i < 0 Then
             Return ""
         Else
             ' c:\data\f.txt gives data, and c:\f.txt gives c:.
             sDirectory = sFilename.Substring(0, i)
-            i = sDirectory.LastIndexOf("\")
+            i = sDirectory.LastIndexOfAny({"\"c, "/"c})
             If i < 0 Then
                 Return sDirectory
             Else

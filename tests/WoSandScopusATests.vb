@@ -386,4 +386,128 @@ Public Class WoSandScopusATests
         Assert.Equal({"Freq" & T & "ScopusIDList" & T & "Title", "2" & T & "1|2" & T & "a long title here"}, R("o.txt"))
     End Sub
 
+    ''' <summary>A row of the 25-column Scopus API table (IDs, names and countries separated by "|").</summary>
+    Private Function Sapi(ByVal sId As String, ByVal sTitle As String, ByVal sSource As String, ByVal sDate As String, ByVal sCites As String, ByVal sAuthors As String, ByVal sFirst As String, ByVal sAuthorIds As String, ByVal sCountries As String, Optional ByVal sAffilNames As String = "") As String
+        Dim sCols(24) As String
+        sCols(0) = sId : sCols(1) = sTitle : sCols(2) = sSource : sCols(10) = sDate : sCols(13) = sCites
+        sCols(14) = sAuthors : sCols(15) = sFirst : sCols(16) = sAuthorIds : sCols(19) = sAffilNames : sCols(20) = sCountries : sCols(21) = "q"
+        Return String.Join(T, sCols)
+    End Function
+
+    Private ReadOnly sSapiHeader As String = String.Join(ChrW(9), Enumerable.Range(0, 25).Select(Function(i) "c" & i))
+
+    <Fact>
+    Public Sub RecordsWithTwoAuthorsCopied()
+        W("c/s.txt", "T" & T & "IDs" & T & "Names", "a" & T & "1|2" & T & "X", "b" & T & "1" & T & "Y", "c" & T & "" & T & "Smith J.|Jones K.")
+        WoSandScopus.CopyFilesWithMatchingAuthorCounts(P("c"), 1, 2, 2, New Search)
+        Assert.Equal({"T" & T & "IDs" & T & "Names", "a" & T & "1|2" & T & "X", "c" & T & "" & T & "Smith J.|Jones K."}, R("c/s2.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub MatchesByFirstAuthorCountry()
+        W("m/s.txt", "Aff" & T & "M", "UK|France" & T & "x", "UK" & T & "", "Peru" & T & "x")
+        WoSandScopus.SummariseMatchesByFirstAuthorCountry(P("m"), "*.txt", 1, 2, P("o.log"))
+        Assert.Equal({"File" & T & "UK_total" & T & "UK_matches" & T & "Peru_total" & T & "Peru_matches", "s.txt" & T & "2" & T & "1" & T & "1" & T & "1"}, R("o.log"))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorPaperLinkFiles()
+        W("k/a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Brown B.", "John|Bo", "7|8", "UK|France"), Sapi("SCOPUS_ID:2", "T2", "J", "2012-01-01", "1", "Smith J.", "John", "7", "Spain"))
+        WoSandScopus.i_CareersListPapersByAuthors(P("k/a_ScopusResults.txt"), False, False, 0, 16, 15, 20, 10, 21, P("o"), New Search, False)
+        Assert.Equal({"AuthorID" & T & "Articles" & T & "FirstName" & T & "Country", "7" & T & "2" & T & "John" & T & "Spain", "8" & T & "1" & T & "Bo" & T & "France"}, R("o_authors.txt"))
+        Assert.Equal({"AuthorId" & T & "ScopusId", "7" & T & "2", "7" & T & "1", "8" & T & "1"}, R("o_AuthIdScopusId.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub GeometricMeanSeriesByYear()
+        WoSandScopus.CalculateGeometricMeanTimeSeries(W("g.txt", "Cites" & T & "Journal" & T & "Date" & T & "Type", "3" & T & "J" & T & "2010-05-12" & T & "Article", "1" & T & "J" & T & "2010-03-01" & T & "Article", "7" & T & "J" & T & "2011-01-01" & T & "Article", "9" & T & "J" & T & "2011-01-01" & T & "Review"), 1, 2, 3, 4, "Article", P("o.txt"), 2, New Search)
+        Dim sOut() As String = R("o.txt")
+        Assert.Equal(3, sOut.Length)
+        Assert.StartsWith("1.828" & T, sOut(1).Split({ChrW(9)}, 2)(1))
+        Assert.EndsWith(T & "2", sOut(1))
+        Assert.EndsWith(T & "7" & T & "NA" & T & "NA" & T & "1", sOut(2))
+    End Sub
+
+    <Fact>
+    Public Sub PmcXmlOfTheChosenFileToARecord()
+        W("n/a.nxml", "<article article-type=""research-article"">", "<front><journal-title>J Test</journal-title><article-id pub-id-type=""pmid"">111</article-id><article-title>First</article-title></front>", "</article>")
+        W("n/b.nxml", "<article article-type=""research-article"">", "<front><journal-title>J Test</journal-title><article-id pub-id-type=""pmid"">222</article-id><article-title>Second</article-title></front>", "</article>")
+        WoSandScopus.PublicationRecordsFromPubMed(P("n/b.nxml"), False, False, "research-article", P("o.txt"), New Search)
+        Assert.Equal(2, R("o.txt").Length)
+        Assert.StartsWith("222" & T & "Second" & T & "J Test", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub CitationContextsOfTheChosenPmcFile()
+        W("c/a.nxml", "<?xml version=""1.0""?>", "<article article-type=""research-article"">", "<body><p>No citation here.</p></body>", "</article>")
+        W("c/b.nxml", "<?xml version=""1.0""?>", "<article article-type=""research-article"">", "<body><p>Plain sentence here. Cited work shows this <xref ref-type=""bibr"">1</xref> clearly. End of the text here.</p></body>", "</article>")
+        WoSandScopus.ExtractCitationContexts(P("c/b.nxml"), False, False, False, True, "research-article", "", P("o.txt"), New Search)
+        Assert.Equal({"CitationContext" & T & "Reference", "Cited work shows this 1 clearly"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TextMatchRowsWithHitsCopied()
+        Assert.Equal(1, WoSandScopus.i_PmcCopySearchMatchHits(W("h.txt", "F" & T & "Y" & T & "t1" & T & "t2", "a" & T & "2010" & T & "0" & T & "0", "b" & T & "2011" & T & "0" & T & "3"), 2, P("o.txt"), New Search))
+        Assert.Equal({"F" & T & "Y" & T & "t1" & T & "t2", "b" & T & "2011" & T & "0" & T & "3"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AffiliationsOfEachAuthorInTheArchive()
+        W("r/2010 in 2019/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Brown B.", "John|Bo", "7|8", "UK|UK", "Oxford|Leeds"), Sapi("SCOPUS_ID:2", "T2", "J", "2010-02-01", "1", "Smith J.", "John", "7", "UK", "Leeds"))
+        WoSandScopus.CareersListAffiliations(P("r"), P("o.txt"), New Search)
+        Assert.Equal({"AuthorId" & T & "Affiliations", "7" & T & "Oxford|Leeds", "8" & T & "Leeds"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CitationAltmetricCorrelationsByJournalAndYear()
+        Dim sRows As New List(Of String) From {"Cites" & T & "Alt" & T & "J" & T & "Y" & T & "Type"}
+        For i As Integer = 1 To 5
+            sRows.Add(i & T & (i * 2) & T & "J1" & T & "2010" & T & "Article")
+        Next
+        Dim swLog As New StreamWriter(P("o.log"))
+        WoSandScopus.CalculateMultiYearCorrelations(W("c.txt", sRows.ToArray()), 1, 2, 3, 4, 5, "Article", True, P("o.txt"), swLog, New Search)
+        swLog.Close()
+        Assert.StartsWith("J1" & T & "0" & T & "0" & T & "0" & T & "5" & T & "-9" & T & "-9" & T & "-9" & T & "1.000" & T, R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub SavedJournalPagesToReferenceTable()
+        W("j/v1/a.htm", "<html><head><meta name=""x"" content=""http://www.digitalstudies.org/a""></head><body>", "<h2>Abstract</h2><p>An abstract text</p></div>", "<h2 id=""references"">Works Cited</h2><p>Ref one.</p><p>Ref two.</p></div></body></html>")
+        WoSandScopus.ExtractCitationAndReferencesFromSocSciBotSavedOnlineJournal(P("j"), P("o.txt"))
+        Dim sRow() As String = R("o.txt")(1).Split(ChrW(9))
+        Assert.Equal("An abstract text", sRow(7).Trim)
+        Assert.Equal("Ref one.|Ref two.|", sRow(9).Trim)
+    End Sub
+
+    <Fact>
+    Public Sub PmcTreeTextCounts()
+        W("p/x/a.nxml", "<article article-type=""research-article""><front><article-title>A study</article-title></front>", "<body><p>We used Open Data in this study.</p></body></article>")
+        WoSandScopus.PmcExtractSpecifiedInfoFromAllXmlFilesInFolderAndSubfolders(P("p"), 4, P("o.txt"), P("o.jinfo.txt"), "open data|closed", "research-article", 4, New Search)
+        Assert.Equal("File" & T & "Folder" & T & "JournalTitle" & T & "ArticleTitle" & T & "PubYear" & T & "PmID" & T & "Doi" & T & "Type" & T & "open data" & T & "closed", R("o.txt")(0))
+        Assert.StartsWith("a" & T & "x" & T, R("o.txt")(1))
+        Assert.EndsWith(T & "1" & T & "0", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub ResultsCheckedAgainstTheirWholeIssue()
+        ' IDs other than the Scopus download test's: a run skips the records that it has already got.
+        WriteStore("api.elsevier.com/scopus.tsv", "dc:identifier" & T & "dc:title" & T & "prism:publicationName" & T & "prism:volume" & T & "prism:issueIdentifier" & T & "prism:coverDate" & T & "citedby-count", "SCOPUS_ID:11" & T & "T1" & T & "J Inf" & T & "4" & T & "2" & T & "2010-01-01" & T & "5", "SCOPUS_ID:12" & T & "T2" & T & "J Inf" & T & "4" & T & "2" & T & "2010-01-01" & T & "1", "SCOPUS_ID:13" & T & "T3" & T & "J Inf" & T & "4" & T & "2" & T & "2010-01-01" & T & "0", "SCOPUS_ID:14" & T & "T4" & T & "J Inf" & T & "5" & T & "1" & T & "2011-01-01" & T & "9")
+        Dim sRow(24) As String
+        sRow(0) = "SCOPUS_ID:11" : sRow(1) = "T1" : sRow(2) = "J Inf" : sRow(4) = "4" : sRow(5) = "2" : sRow(10) = "2010-01-01" : sRow(13) = "5" : sRow(14) = "Smith J."
+        W("s/r.txt", sSapiHeader, String.Join(T, sRow))
+        Directory.CreateDirectory(P("issues"))
+        WoSandScopus.i_CompareScopusResultsWithWholeIssue({P("s/r.txt")}, 2, 4, 5, 10, 13, 14, 1, "key", P("issues"), {}, New Search)
+        Assert.Contains(T & "6" & T & "3" & T & "1" & T & "1.0" & T & "1" & T, R("s/r_stats.txt")(1))
+        Assert.Equal(4, File.ReadAllLines(Directory.GetFiles(P("issues"), "Issues *.txt")(0)).Length)
+    End Sub
+
+    <Fact>
+    Public Sub ArticleTypesByJournalOfAPmcTree()
+        For Each sName As String In {"a", "b", "c"}
+            W("t/J1/" & sName & ".nxml", "<article article-type=""" & If(sName = "b", "review-article", "research-article") & """><front><journal-title>J One</journal-title><article-title>Article " & sName & "</article-title></front><body><p>x</p></body></article>")
+        Next
+        WoSandScopus.PmcSummariseTypesByJournal(P("t"), P("o.txt"), New Search)
+        Assert.EndsWith(T & "J One" & T & "3" & T & T & "research-article" & T & "2" & T & "review-article" & T & "1", R("o.txt")(1))
+    End Sub
+
 End Class
