@@ -338,9 +338,9 @@ Public Class FilesAndResultsTests
     Public Sub CrossTabAndConsecutiveRepeats()
         Dim sIn As String = W("in.txt", "g1|x", "g1|x", "g2|y", "g2|x")
         modBasicFileOperations.CountFrequencyOfTextsInColumnNbyColM(sIn, 1, 2, "", P("ct.txt"))
-        Assert.NotEmpty(R(P("ct.txt")))
+        Assert.Equal({"Text|g1|g2", "x|1|1", "y|0|1"}, R(P("ct.txt")))
         modBasicFileOperations.CountFrequencyOfTextsInColumnNWhere2ConsecutiveTextsTheSame(sIn, 2, P("rep.txt"))
-        Assert.Contains(R(P("rep.txt")), Function(s) s.Contains("x"))
+        Assert.Equal({"Text|Frequency", "x|1"}, R(P("rep.txt")))
     End Sub
 
     <Fact>
@@ -855,6 +855,19 @@ Public Class FilesAndResultsTests
         Assert.Equal(2, modBasicFileOperations.i_ExtractFilesFromSubfoldersAndDeleteSubfolders(PW("fl"), "*.txt", 1))
         Assert.True(File.Exists(P("fl/b.txt")) AndAlso File.Exists(P("fl/d.txt")) AndAlso Directory.Exists(P("fl/s1/deeper")))
         Assert.Single(dlg.Messages, Function(s) s.StartsWith("Error "))
+    End Sub
+
+    <Fact>
+    Public Sub EachShortUrlOfALineIsExpandedAndOneLeadingNowhereKeepsItsStatus()
+        Dim sWeb As String = Path.Combine(Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT"), "bit.ly")
+        Directory.CreateDirectory(sWeb)
+        File.AppendAllText(Path.Combine(sWeb, "_redirects.txt"), "/frm1" & vbTab & "http://www.example.org/m1" & vbLf)
+        Directory.CreateDirectory(Path.Combine(sWeb, "..", "www.example.org"))
+        File.WriteAllText(Path.Combine(sWeb, "..", "www.example.org", "m1"), "<html></html>")
+        Const sLine As String = "http://bit.ly/frm1 and http://bit.ly/frgone"
+        ResultsFilesProcessing.s_ExpandShortURLs(W("t.txt", sLine), "http://bit.ly/", 0, 0, P("x.txt"), P("f.txt"), frm)
+        Assert.Equal({"http://www.example.org/m1|" & sLine, "404 http://bit.ly/frgone|" & sLine}, R(P("x.txt")))
+        Assert.Empty(R(P("f.txt")))
     End Sub
 
 End Class
