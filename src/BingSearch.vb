@@ -559,6 +559,7 @@ Module BingSearch
                                              "http://schemas.microsoft.com/ado/2007/08/dataservices/metadata")
                 namespaceManger.AddNamespace("d", _
                                              "http://schemas.microsoft.com/ado/2007/08/dataservices")
+                namespaceManger.AddNamespace("news", "http://schemas.microsoft.com/ado/2007/08/dataservices")
 
 
                 ' get the List of A Feed('s) from response 

@@ -187,4 +187,38 @@ Public Class SearchToolsTests
         Assert.Equal(4, iMade) ' each test search is counted by the job and by the engine call
     End Sub
 
+    <Fact>
+    Public Sub NewsSearchKeepsUrlTitleSnippetSourceAndDate()
+        Web("zqnews.example/n.html", "<html><head><title>Zqblizzard warning</title></head><body>A zqblizzard is coming.</body></html>")
+        File.SetLastWriteTimeUtc(Path.Combine(Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT"), "zqnews.example/n.html"), New Date(2020, 5, 1, 8, 30, 0))
+        BingSearch.sgWindowsAzureAccountKey = "k"
+        Dim iHits(100) As Integer, iPages As Integer, iTotal As Integer, iMade As Integer, sID As String = ""
+        Dim sURLs(20) As String, iLeft(20) As Integer, iRight(20) As Integer
+        Dim sTitles(20) As String, sSnippets(20) As String, sDates(20) As String, sSources(20) As String
+        BingSearch.GetMatchesForAzureBingNewsQuery("zqblizzard", iHits, iPages, 10, sID, sURLs, iLeft, iRight, iTotal, sTitles, sSnippets, sDates, sSources, iMade)
+        Assert.Equal(1, iTotal)
+        Assert.Equal({"http://zqnews.example/n.html", "Zqblizzard warning", "A zqblizzard is coming.", "2020-05-01T08:30:00Z", "zqnews.example"},
+                     {sURLs(1), sTitles(1), sSnippets(1), sDates(1), sSources(1)})
+    End Sub
+
+    <Fact>
+    Public Sub MicrosoftAcademicQueriesSaveEachMatchingPaperAfterTheQueryLine()
+        Web("api.labs.cognitive.microsoft.com/papers.json", "[{""Id"":11,""Ti"":""web links"",""Y"":2015,""CC"":4,""AA"":[{""AuN"":""j smith"",""AuId"":21,""AfN"":""wolv uni"",""AfId"":31}]," &
+            """F"":[{""FN"":""webometrics"",""FId"":41}],""J"":{""JN"":""scientometrics"",""JId"":51},""E"":{""ANF"":[{""FN"":""John"",""LN"":""Smith""}]," &
+            """DN"":""Web Links"",""VFN"":""Scientometrics"",""DOI"":""10.1/wl""}},{""Id"":12,""Ti"":""web links"",""Y"":2009,""CC"":1,""C"":{""CN"":""issi"",""CId"":61}}]")
+        Dim iArticles As Integer = BingCognitiveServices.i_MicrosoftAcademicQueries(W("q.txt", "And(Ti='web links',Y>2010)"), "k", False, True, False, False,
+            1000, 1, 0, -1, -1, -1, -1, P("ma.txt"), frm)
+        Assert.Equal(1, iArticles)
+        Assert.Equal({"And(Ti='web links',Y>2010)^11^j smith^21^wolv uni^31^web links^2015^scientometrics^51^webometrics^41^10.1/wl^Scientometrics^Web Links^Smith, John;^4^-14.839"}, R(P("ma.txt")))
+        Assert.Equal({"And(Ti='web%20links',Y%3E2010)^1"}, R(P("ma_pages.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub MdpiCrawlSavesTheJournalsVolumeIssueAndArticlePages()
+        Web("www.mdpi.com/articles.tsv", ("Zqmachines^2072-0000^1^1^1^Article^Tiny gears^Ann Lee;Bo Chan^2019" & vbLf & "Zqmachines^2072-0000^1^1^2^Review^All gears^Cy Dee^2019").Replace("^", vbTab))
+        WebCitationSearch.MdpiCrawlJournalWebsites(W("journals.txt", "https://www.mdpi.com/journal/zqmachines"), sDir.Replace("/", "\"), frm)
+        Assert.Equal({"1.1.1.htm", "Vol1Issue1.htm", "Volume1.htm", "home.htm"}, Directory.GetFiles(P("zqmachines")).Select(Function(s) Path.GetFileName(s)).OrderBy(Function(s) s, StringComparer.Ordinal))
+        Assert.Contains("<meta property=""og:title"" content=""Tiny gears"" />", File.ReadAllText(P("zqmachines/1.1.1.htm")))
+    End Sub
+
 End Class

@@ -1,7 +1,9 @@
 """Stand-in for the web search APIs that the search runs call (there is no internet here): the Bing Web
 Search API v7 (api.cognitive.microsoft.com, Cognitive Services key), the Azure Datamarket Bing API
 (api.datamarket.azure.com, Atom feed, Basic authentication after a 401 challenge), the Google Custom Search
-JSON API (www.googleapis.com/customsearch/v1) and Gigablast (www.gigablast.com/search, JSON).
+JSON API (www.googleapis.com/customsearch/v1) and Gigablast (www.gigablast.com/search, JSON). An Azure
+request with News.Count is a news search: its entries hold Url, Title, Snippet, Source (the page's host)
+and Date (the page file's time), News.Count to a page.
 
 All four answer from one small search index over the stand-in web's pages: the files that the pages
 handler serves, DIR/<host>/<path> (.html, .htm, .txt), each page known as http://<host>/<path>. A query's
@@ -172,16 +174,26 @@ def azure_bing(req):
     if not auth.startswith("Basic ") or not auth[6:].strip():
         return 401, {"WWW-Authenticate": 'Basic realm=""', "Content-Type": "text/plain"}, "The authorization type you provided is not supported."
     q = req.query.get("Query", [""])[0].strip("'")
-    skip, top = _int(req.query, "$skip", 0), _int(req.query, "$top", 50)
+    news = "News.Count" in req.query
+    skip, top = _int(req.query, "$skip", 0), _int(req.query, "News.Count" if news else "$top", 15 if news else 50)
     hits = search(req, q)
     esc = html.escape
-    entries = "".join(
-        '<entry><id>%s</id><title type="text">WebResult</title><content type="application/xml"><m:properties>'
-        '<d:ID m:type="Edm.Guid">%08d-0000-0000-0000-000000000000</d:ID><d:Title m:type="Edm.String">%s</d:Title>'
-        '<d:Description m:type="Edm.String">%s</d:Description><d:DisplayUrl m:type="Edm.String">%s</d:DisplayUrl>'
-        '<d:Url m:type="Edm.String">%s</d:Url></m:properties></content></entry>'
-        % (esc(req.url), skip + i, esc(t), esc(s), esc(u.split("://", 1)[1]), esc(u))
-        for i, (u, t, s) in enumerate(hits[skip:skip + top]))
+    if news:
+        root = os.path.dirname(req.store)
+        entries = "".join(
+            '<entry><content type="application/xml"><m:properties><d:Title m:type="Edm.String">%s</d:Title>'
+            '<d:Url m:type="Edm.String">%s</d:Url><d:Source m:type="Edm.String">%s</d:Source><d:Snippet m:type="Edm.String">%s</d:Snippet>'
+            '<d:Date m:type="Edm.DateTime">%s</d:Date></m:properties></content></entry>'
+            % (esc(t), esc(u), esc(u.split("/")[2]), esc(s), _file_date(root, u))
+            for u, t, s in hits[skip:skip + top])
+    else:
+        entries = "".join(
+            '<entry><id>%s</id><title type="text">WebResult</title><content type="application/xml"><m:properties>'
+            '<d:ID m:type="Edm.Guid">%08d-0000-0000-0000-000000000000</d:ID><d:Title m:type="Edm.String">%s</d:Title>'
+            '<d:Description m:type="Edm.String">%s</d:Description><d:DisplayUrl m:type="Edm.String">%s</d:DisplayUrl>'
+            '<d:Url m:type="Edm.String">%s</d:Url></m:properties></content></entry>'
+            % (esc(req.url), skip + i, esc(t), esc(s), esc(u.split("://", 1)[1]), esc(u))
+            for i, (u, t, s) in enumerate(hits[skip:skip + top]))
     nxt = ""
     if skip + top < len(hits):
         parts = urllib.parse.urlsplit(req.url)
@@ -193,6 +205,16 @@ def azure_bing(req):
             'xmlns:m="http://schemas.microsoft.com/ado/2007/08/dataservices/metadata" xmlns="http://www.w3.org/2005/Atom">'
             '<title type="text">Web</title><id>%s</id>%s%s</feed>') % (esc(req.url), esc(req.url), entries, nxt)
     return 200, {"Content-Type": "application/atom+xml; charset=utf-8"}, body
+
+
+def _file_date(root, url):
+    """The time of the page file of a stand-in web URL, as the news search's Date."""
+    host, _, path = url.split("://", 1)[1].partition("/")
+    full = os.path.join(root, host, path)
+    if os.path.isdir(full):
+        full = os.path.join(full, "index.html" if os.path.isfile(os.path.join(full, "index.html")) else "index.htm")
+    import datetime
+    return datetime.datetime.utcfromtimestamp(os.path.getmtime(full)).strftime("%Y-%m-%dT%H:%M:%SZ")
 
 
 def handle(req):
