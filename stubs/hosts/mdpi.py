@@ -6,7 +6,7 @@ journal-name<TAB>ISSN<TAB>volume<TAB>issue<TAB>number<TAB>type<TAB>title<TAB>aut
 /<ISSN>/<volume>             volume page: an issue-cover block linking each issue
 /<ISSN>/<volume>/<issue>     issue page: each item's type label and title link
 /<ISSN>/<volume>/<issue>/<n> article page: citation meta tags (journal, title, authors, date, DOI, URL)
-Anything else is answered 404.
+Other paths are the pages handler's: files under the store, as for any host.
 """
 import html, os
 
@@ -66,4 +66,5 @@ def handle(req):
                     '<meta name="citation_abstract_html_url" content="%s">' % url]
             meta += ['<meta name="citation_author" content="%s">' % html.escape(a.strip()) for a in r[7].split(";") if a.strip()]
             return _page(r[6], "\n".join(meta) + "\n<h1>%s</h1>" % html.escape(r[6]))
-    return 404, {"Content-Type": "text/html; charset=utf-8"}, "<html><body>Not Found: %s</body></html>" % html.escape(req.path)
+    import __main__
+    return __main__.pages(req)
