@@ -94,7 +94,7 @@ Partial Public Class Search
         If bOne Then
             YouTubeV3.SearchForYouTubeVideosQuery(sQuery, sLanguage, sOrder, b_FrYes("Save the JSON too?"), iMax, sMode = "2", sMode = "3", sMode = "4", sOut, iGot, Me)
         Else
-            YouTubeV3.SearchForYouTubeVideosFile(sQuery, sLanguage, sOrder, b_FrYes("Save the JSON too?"), iMax, sMode = "2", sMode = "3", sMode = "4", b_FrYes("Leave out videos found by earlier queries?"), sOut, iGot, Me)
+            YouTubeV3.SearchForYouTubeVideosFile(sQuery, sLanguage, sOrder, b_FrYes("Save the JSON too?"), iMax, sMode = "2", sMode = "3", sMode = "4", b_FrYes("Search each query afresh, keeping videos that earlier queries found (Yes), or leave those out (No)?"), sOut, iGot, Me)
         End If
         FrFinished(iGot & " videos saved in " & sOut)
     End Sub

@@ -106,7 +106,7 @@ Partial Module YouTubeV3
     If iIndex < 0 Then Exit Sub 'no subscriptions
 
     'Clean the token out of nextPageToken": "CDIQAA
-    sNextPageToken = s_GetValueForQuotedNameQuotedValuePair(sJson, "nextPageToken", iIndex, -1)
+    sNextPageToken = s_GetValueForQuotedNameQuotedValuePair(sJson, "nextPageToken", 1, -1)
 
     Dim sPublished As String
     Dim sSubscribedToID As String
@@ -119,7 +119,7 @@ Partial Module YouTubeV3
 
       ' Val gives 0 for text that is not a number, e.g. Val("55") = 55 and Val("") = 0. Any
       ' exception from the lookup also leaves 0.
-      iTotalResults = Val(s_GetValueForQuotedNameQuotedValuePair(sJson, "totalResults", iIndex, -1))
+      iTotalResults = Val(s_GetValueForQuotedNameQuotedValuePair(sJson, "totalResults", 1, -1))
 
     Catch ex As Exception
 

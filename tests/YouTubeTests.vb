@@ -75,7 +75,7 @@ Public Class YouTubeTests
 
     <Fact>
     Public Sub CommentsWithRepliesThenReplyNetwork()
-        Dim sIn As String = s_In("vids.txt", "aaaaaaaaaaa", "bbbbbbbbbbb")
+        Dim sIn As String = s_In("vids.txt", "aaaaaaaaaaa", "zzzzzzzzzzz", "bbbbbbbbbbb")
         Dim sOut As String = Path.Combine(sFolder, "comments.txt")
         YouTubeV3.GetCommentThreads(sIn, 0, 100, False, 0, sOut, New Search)
         Dim sLines() As String = File.ReadAllLines(sOut)
@@ -96,10 +96,10 @@ Public Class YouTubeTests
 
     <Fact>
     Public Sub ClosedCaptionsJoinTheTimedTexts()
-        Dim sIn As String = s_In("cc.txt", "aaaaaaaaaaa")
+        Dim sIn As String = s_In("cc.txt", "aaaaaaaaaaa", "bbbbbbbbbbb")
         Dim sOut As String = Path.Combine(sFolder, "captions.txt")
         YouTubeV3.GetYouTubeClosedCaptionsAllIDsInFile(sIn, 0, False, False, 0, sOut, New Search)
-        Assert.Contains("Hello cats", File.ReadAllText(sOut))
+        Assert.Equal({"VideoID|Closed captions", "aaaaaaaaaaa|Hello cats bye", "bbbbbbbbbbb|"}, File.ReadAllLines(sOut).Select(Function(l) l.Replace(vbTab, "|")))
     End Sub
 
     <Fact>
@@ -228,6 +228,10 @@ Public Class YouTubeTests
         Assert.Equal({"UCAnn|Ann|2|2|2", "UCCat|Cat|0|0|0", "UCDog|Dogs|0|0|0"}, File.ReadAllLines(Path.Combine(sFolder, "users.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
         clsComments.SaveGapFrequencyList(Path.Combine(sFolder, "gaps.txt"))
         Assert.Equal({"2|1", "3|2"}, File.ReadAllLines(Path.Combine(sFolder, "gaps.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+        clsComments.SaveChannelCountFrequencyList(Path.Combine(sFolder, "chans.txt"))
+        Assert.Equal({"0|2", "2|1"}, File.ReadAllLines(Path.Combine(sFolder, "chans.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+        clsComments.SaveCommentListPlusInfo(Path.Combine(sFolder, "list.txt"))
+        Assert.Equal("nice one|UCAnn|Ann|aaaaaaaaaaa|UCCat|Cat", File.ReadAllLines(Path.Combine(sFolder, "list.txt"))(1).Replace(vbTab, "|"))
     End Sub
 
     <Fact>
@@ -342,6 +346,57 @@ Public Class YouTubeTests
         Dim sLines() As String = File.ReadAllLines(Path.Combine(sFolder, "last.txt"))
         Assert.Equal(15, sLines.Length)
         Assert.Equal("net1Comments" & vbTab & "line3", sLines(0))
+    End Sub
+
+    <Fact>
+    Public Sub PagesAreFollowedToTheLastPage()
+        Dim sIds() As String = Enumerable.Range(1, 101).Select(Function(i) "p" & i.ToString("D10")).ToArray()
+        File.WriteAllText(Path.Combine(Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT"), "www.googleapis.com", "youtube.json"), ("{'videos': [" &
+            String.Join(",", sIds.Take(51).Select(Function(s) "{'id': '" & s & "', 'channelId': 'UCpppppppppppppppppppppp', 'title': 'cat " & s & "', 'publishedAt': '2020-01-02T00:00:00Z'}")) &
+            "], 'channels': [{'id': 'UCpppppppppppppppppppppp', 'username': 'pager', 'subscriptions': [" & String.Join(",", sIds.Take(51).Select(Function(s) "{'channelId': 'UC" & s & "'}")) & "]}]," &
+            "'comments': [" & String.Join(",", sIds.Select(Function(s) "{'id': '" & s & "', 'videoId': '" & sIds(0) & "', 'authorDisplayName': 'Ann', 'textDisplay': 'hi', 'publishedAt': '2020-01-03T00:00:00Z'}")) & "]}").Replace("'", """"))
+        Dim sOut As String = Path.Combine(sFolder, "pages")
+        Dim iGot As Integer
+        YouTubeV3.SearchForYouTubeVideosQuery("cat", "", "date", False, 500, False, False, False, sOut & ".search.txt", iGot, New Search)
+        YouTubeV3.GetYouTubeChannelSubcriptionsForAllIdsInFile(s_In("pch.txt", "ChannelID", "UCpppppppppppppppppppppp"), 0, False, 0, sOut & ".subs.txt", New Search)
+        YouTubeV3.GetCommentThreads(s_In("pv.txt", sIds(0)), 0, 1000, False, 0, sOut & ".comments.txt", New Search)
+        SearchYouTube.GetSubscriptionsForYouTubeUsers(s_In("pu.txt", "pager"), sOut & ".v2subs.txt", New Search, 0)
+        SearchYouTube.GetYouTubeComments(s_In("pv.txt", sIds(0)), False, False, False, False, 0, sOut & ".v2comments.txt", sOut & ".v2info.txt", New Search)
+        Assert.Equal({52, 52, 102, 52, 102}, {".search.txt", ".subs.txt", ".comments.txt", ".v2subs.txt", ".v2comments.txt"}.Select(Function(s) File.ReadAllLines(sOut & s).Length))
+    End Sub
+
+    <Fact>
+    Public Sub QueryFileSplitsAlternativesAndSkipsVideosFoundBefore()
+        Dim sIn As String = Path.Combine(sFolder, "qf.txt")
+        File.WriteAllLines(sIn, {"cats|Dogs" & vbTab & "note", "cats"})
+        Dim sOut As String = Path.Combine(sFolder, "qf.out.txt")
+        Dim iGot As Integer
+        YouTubeV3.SearchForYouTubeVideosFile(sIn, "", "date", False, 50, False, False, False, False, sOut, iGot, New Search)
+        Assert.Equal({"bbbbbbbbbbb", "aaaaaaaaaaa", "ddddddddddd", "ccccccccccc"}, File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Split(vbTab)(1)))
+        Assert.StartsWith("cats|Dogs" & vbTab, File.ReadAllLines(sOut)(1))
+        YouTubeV3.SearchForYouTubeVideosFile(sIn, "", "date", False, 50, False, False, False, True, sOut & "2", iGot, New Search)
+        Assert.Equal(7, File.ReadAllLines(sOut & "2").Length)
+    End Sub
+
+    <Fact>
+    Public Sub ChannelValuesShorterThanAnIDAreQueriedFirst()
+        Dim sIn As String = s_In("chv.txt", "Channel ID", "cattv", "UCaaaaaaaaaaaaaaaaaaaaaa")
+        Dim sOut As String = Path.Combine(sFolder, "chv.out.txt")
+        dlg.Replies.Enqueue("No")
+        YouTubeV3.GetYouTubeChannelInfoForAllUsernamesInFile(sIn, 1, True, False, 0, "statistics", sOut, New Search)
+        Assert.Contains(dlg.Messages, Function(m) m.Contains("Expecting 24 character channel IDs") AndAlso m.Contains("cattv"))
+        Assert.Equal(2, File.ReadAllLines(sOut).Length)
+    End Sub
+
+    <Fact>
+    Public Sub CommentsOfSearchResultsKeepTheQueryAndTitle()
+        Dim sIn As String = s_In("sr.txt", "Search|VideoID|PublishedAt|ChannelId|ChannelTitle|Title|Description", "cats|aaaaaaaaaaa|2020|UCa|Cat TV|Black cats|d", "cats|short|2020|UCa|Cat TV|Odd|d")
+        Dim sOut As String = Path.Combine(sFolder, "sr.out.txt")
+        YouTubeV3.GetCommentThreads(sIn, 2, 100, False, 0, sOut, New Search)
+        Dim sLines() As String = File.ReadAllLines(sOut)
+        Assert.StartsWith("Search" & vbTab & "Title" & vbTab & "VideoID", sLines(0))
+        Assert.Equal(4, sLines.Length)
+        Assert.True(sLines.Skip(1).All(Function(l) l.StartsWith("cats" & vbTab & "Black cats" & vbTab & "aaaaaaaaaaa")))
     End Sub
 
 End Class
