@@ -226,6 +226,13 @@ Partial Public Class Search
         If sInFile = "" Then Exit Sub
         Dim iCols() As Integer = i_StatsAskNumbers("Sort on: 0 for whole lines alphabetically, one column number (counting from 1) for whole numbers, or two column numbers for text then text", "1")
         If iCols Is Nothing Then Exit Sub
+        If iCols.Length = 1 AndAlso iCols(0) > 0 AndAlso MsgBox("Sort the file itself, largest number first (No: save a sorted copy)?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+            Dim iHeaderRows() As Integer = i_StatsAskNumbers("Number of header rows to keep at the top", "1")
+            If iHeaderRows Is Nothing Then Exit Sub
+            modSiteNameExtractionAndSiteADMs.ReorderFileByColumnNumber(sInFile, iHeaderRows(0), iCols(0))
+            StatsJobFinished(sInFile)
+            Exit Sub
+        End If
         Dim sSaveFile As String = s_StatsAskSaveFile("Save the sorted file as", sInFile, "_sorted.txt")
         If sSaveFile = "" Then Exit Sub
         If iCols(0) = 0 Then
@@ -460,9 +467,9 @@ Partial Public Class Search
         If sInFile = "" Then Exit Sub
         Dim sListFile As String = s_StatsAskOpenFile("Select the list of sites, one a line (sites to ignore, or the only sites to keep)")
         If sListFile = "" Then Exit Sub
-        Dim sList() As String = Nothing
         Dim iListCount As Integer = IO.File.ReadAllLines(sListFile).Length
-        modSiteNameExtractionAndSiteADMs.LoadFileIntoArray(sListFile, sList, iListCount, 0)
+        Dim sList(iListCount) As String
+        modSiteNameExtractionAndSiteADMs.LoadFileIntoArray(sListFile, sList, iListCount, 1)
         If MsgBox("Keep only the listed sites (No: drop duplicate links and links to the listed sites)?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
             Dim sLinksFile As String = s_StatsAskSaveFile("Save the links among the listed sites as", sInFile, "_listed.txt")
             If sLinksFile = "" Then Exit Sub
@@ -484,7 +491,7 @@ Partial Public Class Search
         Dim sTargetsFile As String = s_StatsAskSaveFile("Save the link targets and their counts as", sInFile, "_targets.txt")
         If sTargetsFile = "" Then Exit Sub
         modSiteNameExtractionAndSiteADMs.CountSourcesAndTargetsOfLinksFromLinkStructureFile(sInFile, sSourcesFile, sTargetsFile)
-        StatsJobFinished(sSourcesFile)
+        StatsJobFinished(sSourcesFile & " (" & modSiteNameExtractionAndSiteADMs.i_CountSourcePagesInLinkStructureFile(sInFile) & " pages)")
     End Sub
 
     Private Sub mnuSitesLinkStructureToSourceTargetList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuSitesLinkStructureToSourceTargetList.Click
@@ -527,9 +534,9 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuSitesCompareFrequencySummaries_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuSitesCompareFrequencySummaries.Click
-        Dim sFile1 As String = s_StatsAskOpenFile("Select the first frequency summary")
+        Dim sFile1 As String = s_StatsAskOpenFile("Select the first frequency summary (a header, then count, weight and name)")
         If sFile1 = "" Then Exit Sub
-        Dim sFile2 As String = s_StatsAskOpenFile("Select the second frequency summary")
+        Dim sFile2 As String = s_StatsAskOpenFile("Select the second frequency summary (a header, then count and name)")
         If sFile2 = "" Then Exit Sub
         Dim iMin() As Integer = i_StatsAskNumbers("Smallest frequency to report", "0")
         If iMin Is Nothing Then Exit Sub
@@ -589,10 +596,16 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuSitesDomainInlinkSearches_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuSitesDomainInlinkSearches.Click
-        Dim sInFile As String = s_StatsAskOpenFile("Select one of the long results files (all the .txt files of its folder are used)")
+        Dim sInFile As String = s_StatsAskOpenFile("Select a long results file")
         If sInFile = "" Then Exit Sub
-        modSiteNameExtractionAndSiteADMs.SelectDomainAtRandomForEachSearchAndMakeDomainInlinkSearchAllFiles(sInFile)
-        StatsJobFinished(IO.Path.Combine(IO.Path.GetDirectoryName(sInFile), "searches.txt"))
+        If MsgBox("Use all the .txt files of its folder (No: this file only)?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
+            ' The job finds the folder at the last backslash.
+            modSiteNameExtractionAndSiteADMs.SelectDomainAtRandomForEachSearchAndMakeDomainInlinkSearchAllFiles(sInFile.Replace("/", "\"))
+            StatsJobFinished(IO.Path.Combine(IO.Path.GetDirectoryName(sInFile), "searches.txt"))
+        Else
+            modSiteNameExtractionAndSiteADMs.SelectDomainAtRandomForEachSearchAndMakeDomainInlinkSearch(sInFile)
+            StatsJobFinished(s_ChopFileNameExtension(sInFile) & " searches.txt")
+        End If
     End Sub
 
     Private Sub mnuSitesUrlCitationSearches_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuSitesUrlCitationSearches.Click
@@ -721,7 +734,9 @@ Partial Public Class Search
         Select Case sVariant
             Case "1" : Images.ResizeImage(sInFile, CSng(Val(InputBox("Scale (such as 0.5)", "Statistics and matrices", "0.5"))), sSaveFile)
             Case "2"
-                Dim iSize() As Integer = i_StatsAskNumbers("Width and height in pixels", "100,100")
+                Dim iWidth, iHeight As Integer
+                Images.GetImageDimentions(sInFile, iWidth, iHeight)
+                Dim iSize() As Integer = i_StatsAskNumbers("Width and height in pixels", iWidth & "," & iHeight)
                 If iSize Is Nothing OrElse iSize.Length < 2 Then Exit Sub
                 Images.ResizeImage(sInFile, iSize(0), iSize(1), sSaveFile)
             Case "3" : Images.InvertImage(sInFile, sSaveFile)

@@ -264,7 +264,9 @@ ProcError:
     End Sub
     Sub CopyLastSavedVocabularyToNewLocation(ByRef sNewFileNameAndPath As String)
         On Error GoTo ProcError
-        FileCopy(sgVocabSaveFileName, sNewFileNameAndPath)
+        For Each sEnding As String In {".txt", ".left.dat", ".right.dat"}
+            FileCopy(sgVocabSaveFileName & sEnding, sNewFileNameAndPath & sEnding)
+        Next
         Exit Sub
 ProcError:
         MsgBox("System error trying to copy vocabulary to " & sNewFileNameAndPath & "." & vbCrLf & Err.Description)

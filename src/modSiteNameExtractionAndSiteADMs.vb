@@ -1067,7 +1067,7 @@ L0:     MsgBox("[LoadLinkStructureFileAndSaveOnlyListedSitesAndListedLinks] Erro
         ReDim iF1IndexX(iF1DataRows)
         ReDim iF2IndexX(iF2DataRows)
         ' iF2StringIndex is sorted by label so that each first-file label can be looked up in the
-        ' second file. A lookup result of 0 is treated below as no match.
+        ' second file. A lookup result of -1 is no match.
         ReDim iF2StringIndex(iF2DataRows)
         For iF1Ptr = 1 To iF1DataRows
             iF1IndexX(iF1Ptr) = iF1Ptr
@@ -1114,7 +1114,7 @@ L0:     MsgBox("[LoadLinkStructureFileAndSaveOnlyListedSitesAndListedLinks] Erro
                 Print(2, Format(iF1WeightRankX(iF1IndexX(iF1Ptr)), "#.000") & vbTab & iF1LabelsX(iF1IndexX(iF1Ptr)) & vbTab & Format(iF1FrequencyX(iF1IndexX(iF1Ptr)), "") & vbTab & Format(iF1FrequencyX(iF1IndexX(iF1Ptr)) / iF1Total, "0.000000") & vbTab)
                 If iF1(3) <> "" Then Print(2, Format(iF1WeightX(iF1IndexX(iF1Ptr)), "#.0") & vbTab)
 
-                If iF2Ptr = 0 Then
+                If iF2Ptr < 1 Then
                     If iF2(3) <> "" Then
                         PrintLine(2, vbTab & vbTab & vbTab)
                     Else
@@ -1870,7 +1870,7 @@ L0:     MsgBox("File not found! " & sFileName)
         If sFilename Is Nothing OrElse sFilename.Length < 4 Then Return ""
 
         ' c:\data\f.txt gives c:\data, and c:\f.txt gives c:.
-        i = sFilename.LastIndexOf("\")
+        i = sFilename.LastIndexOfAny({"\"c, "/"c})
         If i < 0 Then
             Return ""
         Else
@@ -2305,6 +2305,7 @@ L0:     MsgBox("File not found! " & sFileName)
                         iPage = 1 + Int(Rnd() * iRawPages)
                         swOutputSearchFile.WriteLine(BingSearch.s_MSNDomainInlinkSearch(sRawPageList(iPage), False) & vbTab & sSearch)
                         sSearch = sSearchInformation(2)
+                        iRawPages = 0
                     End If
                     'Add the page to the array that will be searched for links - one for each search line
                     iRawPages = iRawPages + 1
@@ -2412,7 +2413,7 @@ L0:     MsgBox("File not found! " & sFileName)
                         iMatch = iMatch + 1
                         If iNew > 0 Then
                             'The URL is in the list of sites
-                            If sDmozTopic.IndexOf("/World/") >= 0 Then
+                            If ("/" & sDmozTopic).IndexOf("/World/") >= 0 Then
                                 sSiteCategoryWorld(iNew) = sDmozTopic
                             Else
                                 sSiteCategory(iNew) = sDmozTopic

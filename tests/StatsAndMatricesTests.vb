@@ -14,6 +14,9 @@ Public Class StatsAndMatricesTests
 
     Public Sub New()
         Directory.CreateDirectory(sDir)
+        ' Mono's file dialogs stop answering when the folder they showed last is gone.
+        frm.ofdOpenFileDialog.InitialDirectory = sDir
+        frm.sfdSaveFileDialog.InitialDirectory = sDir
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -270,6 +273,158 @@ Public Class StatsAndMatricesTests
         Dim sOut() As String = R(P("out.txt"))
         Assert.Equal("URL|Title|Query|Description|English|French|German|Spanish|Italian|Dutch|Portuguese|LanguageGuess", sOut(0))
         Assert.Equal({"1", "2", "0"}, sOut.Skip(1).Select(Function(s) s.Substring(s.LastIndexOf("|") + 1)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub BootstrapAndFormulaIntervalsOfEachGroupsMean()
+        Stats.BootstrapConfidenceIntervalsForGroupsAllFiles({W("in.txt", "g|x", "a|2", "a|2", "a|2", "b|1", "b|3")}, 1, 0, -1, False, P("out.txt"), frm)
+        Dim sOut() As String = R(P("out.txt"))
+        ' A constant group has no spread; a resample of b's two values has the mean 1 or 3 a quarter
+        ' of the time each, so the 25th and 975th of the 1000 resample means are 1 and 3.
+        Assert.Equal(P("in.txt") & "|a|3|2.000000|0.000000|", sOut(1).Substring(0, sOut(1).IndexOf("|0.000000|") + 10))
+        Assert.EndsWith("|2.000000|2.000000|2.000000|2.000000", sOut(1))
+        Assert.EndsWith("|1.000000|3.000000", sOut(2))
+    End Sub
+
+    <Fact>
+    Public Sub FemaleMaleEffectSizesByFieldAndYear()
+        W("SummaryByDtAM12_x.txt", "Date|N|Mean|Median|SD|Skew|Kurtosis", "01/01/2005|10|5|5|1|0|0")
+        W("SummaryByDtAF12_x.txt", "Date|N|Mean|Median|SD|Skew|Kurtosis", "01/01/2005|10|6|6|1|0|0")
+        Stats.SummariseByDateWithEffectSizes({P("SummaryByDtAM12_x.txt"), P("SummaryByDtAF12_x.txt")}, P("effects.txt"))
+        Dim sOut() As String = R(P("effectsA.txt"))
+        ' d = (6 - 5) / 1, t = 2.24 > 2.10 (df 18): significant in field 12, 2005; every other cell is empty.
+        Assert.EndsWith("|0.052632|1|18|0", sOut(3))
+        Assert.Contains("2005|0.037037|1|26|0", sOut)
+    End Sub
+
+    <Fact>
+    Public Sub IndicatorRankedAcrossFilesForEachYear()
+        Dim sFiles() As String = {W("a.txt", "id|score|year", "x|3|2019", "y|1|2019"), W("b.txt", "id|score|year", "z|3|2019", "w|2|2019")}
+        Stats.RankIndicatorInMultipleFilesAndReportPercentilesByYear(sFiles, 1, 2, P("ranks.txt"), frm)
+        Assert.Equal({"1|1|2|0.500000|0.500000|0.500000|3.000000", "1|2|3|0.750000|0.333333|0.666667|2.000000", "2|2|4|1.000000|0.500000|0.500000|1.000000"},
+                     R(P("ranksYr-2019.txt")).Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub LinkStructureFileWithoutRepeatedOrIgnoredLinksFromTheMenu()
+        dlg.FileNames.Enqueue(W("in.txt", "|http://a.com/1", "|http://a.com/1", "|http://spam.com/", "http://x.com/|1", "|http://a.com/1", "http://y.com/|1"))
+        dlg.FileNames.Enqueue(W("ignore.txt", "spam.com"))
+        dlg.Replies.Enqueue("No")
+        dlg.FileNames.Enqueue(P("out.txt"))
+        frm.mnuSitesFilterLinkStructure.PerformClick()
+        Assert.Equal({"|http://a.com/1", "http://x.com/|1", "|http://a.com/1", "http://y.com/|1"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SourceTargetListOfTheLinksMatchingAPattern()
+        ADM_Processing.LSFMakeSourceTabTargetList(W("in.txt", "|.a.com/x", "|.b.com/y", "http://s.com/|1", "|.b.com/z", "http://t.com/|1"), "a.com", P("out.txt"))
+        Assert.Equal({"http://s.com/|http://www.a.com/x"}, R(P("out.txt")))
+        Assert.Equal("1 links saved from a file of 5 lines.", dlg.Messages.Single())
+    End Sub
+
+    <Fact>
+    Public Sub UrlListRankedBySiteAndTopLevelDomain()
+        modSiteNameExtractionAndSiteADMs.SummariseSitesAndTLDFrequenciesFromURLList(W("urls.txt", "http://www.a.com/1", "http://www.a.com/1", "http://b.a.com/2", "http://c.org/"), P("urls"))
+        Assert.Equal({"3|2|2|a.com", "1|1|1|c.org"}, R(P("urls.sites.txt")).Skip(2).ToArray())
+        Assert.Equal({"3|2|2|1|com", "1|1|1|1|org"}, R(P("urls.TLDs.txt")).Skip(2).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub TwoFrequencySummariesSideBySide()
+        modSiteNameExtractionAndSiteADMs.MakeComparativeFrequencySummaryFile(W("f1.txt", "Freq|Weight|Name", "5|2.5|x", "3|1|y"), W("f2.txt", "Freq|Name", "2|y", "4|z"), P("out.txt"), 0)
+        Dim sOut() As String = R(P("out.txt"))
+        ' Reordered by the sum of the two shares: y (0.375 + 0.333), z (0.667), x (0.625).
+        Assert.Equal({"Rank1|Name|Freq|%|Weight|Rank2|Freq|%", "2.000|y|3|0.375000|1.0|2.000|2|0.333333", ".000|z|0|0.000000|.0|1.000|4|0.666667", "1.000|x|5|0.625000|2.5|.000|0|0.000000"}, sOut)
+    End Sub
+
+    <Fact>
+    Public Sub DomainInlinkSearchForARandomPageOfEachSearch()
+        W("res/a.txt", "http://a1.com/p|t|cats", "http://a2.com/p|t|cats", "http://a3.com/p|t|cats", "http://a4.com/p|t|cats", "http://b.com/q|t|dogs")
+        modSiteNameExtractionAndSiteADMs.SelectDomainAtRandomForEachSearchAndMakeDomainInlinkSearch(P("res/a.txt"))
+        Dim sOut() As String = R(P("res/a searches.txt"))
+        Assert.Equal(2, sOut.Length)
+        Assert.EndsWith("|cats", sOut(0))
+        Assert.Equal("linkdomain:b.com -site:b.com|dogs", sOut(1))
+    End Sub
+
+    <Fact>
+    Public Sub DomainInlinkSearchesForAllTheFilesOfAFolderFromTheMenu()
+        W("res/b.txt", "http://b.com/q|t|dogs")
+        dlg.FileNames.Enqueue(W("res/a.txt", "http://a.com/p|t|cats"))
+        frm.mnuSitesDomainInlinkSearches.PerformClick()
+        Assert.Equal({"linkdomain:a.com -site:a.com|cats", "linkdomain:b.com -site:b.com|dogs"}, R(P("res/searches.txt")).OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub DmozCategoriesOfTheSitesInAList()
+        W("rdf.txt", "<ExternalPage about=""http://www.a.com/"">", "  <topic>Top/Arts/Music</topic>", "</ExternalPage>",
+          "<ExternalPage about=""http://b.org"">", "  <topic>Top/World/Deutsch/Kunst</topic>", "</ExternalPage>")
+        modSiteNameExtractionAndSiteADMs.DmozMatchUrlsWithCategories(W("urls.txt", "http://www.a.com/", "b.org", "c.net"), P("rdf.txt"), "", P("out.txt"), frm)
+        Assert.Equal({"Site|A Category|A World Category", "a.com|Arts/Music|", "b.org||World/Deutsch/Kunst", "c.net||"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub LongResultsLabelledWithTheMatchingDomainLine()
+        W("domains.txt", "bbc.co.uk|BBC", "*.ac.*|Academic")
+        modSiteNameExtractionAndSiteADMs.CopyLongResultsWhenMatchDomainNames(W("res.txt", "http://bbc.co.uk/x|t", "http://news.bbc.co.uk/y|t", "http://www.ox.ac.uk/|t", "http://z.com/|t"),
+            P("domains.txt"), 0, 0, "False", P("match.txt"), P("nomatch.txt"), frm)
+        Assert.Equal({"http://bbc.co.uk/x|t|bbc.co.uk|BBC", "http://news.bbc.co.uk/y|t|bbc.co.uk|BBC", "http://www.ox.ac.uk/|t|*.ac.*|Academic"}, R(P("match.txt")))
+        Assert.Equal({"http://z.com/|t"}, R(P("nomatch.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SpamDomainsSplitOutOfALongResultsFile()
+        Dim sIn As String = W("res.txt", "http://pipl.com/a|x", "http://good.com/|y")
+        modSiteNameExtractionAndSiteADMs.RemoveSpamFromLongResultsFile(P("nolist"), sIn)
+        Assert.Equal({"http://good.com/|y"}, R(sIn))
+        Assert.Equal({"http://pipl.com/a|x"}, R(P("res_spam.log")))
+        Assert.Equal(2, R(P("res_raw.log")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub IdenticalImagesInAFolder()
+        Directory.CreateDirectory(P("images"))
+        For i As Integer = 0 To 2
+            Using bmImage As New System.Drawing.Bitmap(2, 2)
+                bmImage.SetPixel(0, 0, If(i = 1, System.Drawing.Color.Red, System.Drawing.Color.Blue))
+                bmImage.Save(P("images/" & i & ".bmp"), System.Drawing.Imaging.ImageFormat.Bmp)
+            End Using
+        Next i
+        Images.IdentifyDuplicateSavedPictures(P("images"), P("dups.txt"), frm)
+        Dim sRows()() As String = File.ReadAllLines(P("dups.txt")).Skip(1).Select(Function(s) s.Split(CChar(vbTab))).ToArray()
+        Assert.Equal("", sRows.Single(Function(s) s(1).EndsWith("1.bmp"))(3))
+        Dim sBlue()() As String = sRows.Where(Function(s) Not s(1).EndsWith("1.bmp")).ToArray()
+        Assert.Equal(sBlue(0)(3), sBlue(1)(3))
+        Assert.Equal({sBlue(0)(0), sBlue(1)(0)}.OrderBy(Function(s) s), sBlue(0)(3).Split("|"c).OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub SavedVocabularyCopiedToANewPlace()
+        modDynamicVocabulary.InitialiseVocabulary(P("v"), 10, -1)
+        modDynamicVocabulary.i_FindWordInVocabularyOrAddIt("cat", 2)
+        modDynamicVocabulary.SaveVocabulary()
+        modDynamicVocabulary.CopyLastSavedVocabularyToNewLocation(P("copy"))
+        Assert.Equal({"cat|2"}, R(P("copy.txt")))
+        Assert.Equal(File.ReadAllBytes(P("v.left.dat")), File.ReadAllBytes(P("copy.left.dat")))
+    End Sub
+
+    <Fact>
+    Public Sub WebPageOfTheMostTweetedPicture()
+        W("t_piclog.txt", "No|URL|Tweets", "1|http://p/1|3", "2|http://p/2|5")
+        W("tweets.txt", "No|Tweet|Date|Author URL|Author", "2|hi & bye|2020-01-01|http://tw/u|User|||||||||", "1|other|2020-01-02|http://tw/v|V|||||||||")
+        Images.MakeTopNPicsWebpage(P("t_piclog.txt"), P("tweets.txt"), 1, 2, 3, 4, 5, frm)
+        Dim sOut() As String = R(P("t_piclog top1alltweets.html"))
+        Dim iStart As Integer = Array.IndexOf(sOut, "<h2>Image number 2, ranked 1</h2>")
+        Assert.Equal({"<p>5 tweets of pic. URL <a href=""http://p/2"">http://p/2</a></p>"}, sOut.Skip(iStart + 1).Take(1).ToArray())
+        Assert.Equal({"<ul>", "<li>hi &amp; bye [2020-01-01] <a href=""http://tw/u"">User</a></li>"}, sOut.Skip(iStart + 3).Take(2).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub PicturesListedFromAPictureWebPage()
+        Dim sHtml As String = W("top.html", "<html><title>Top</title><body>", "<h2>Image number 4 (full list: 4 or 7), ranked 1</h2>", "<p>5 tweets of pic. URL <a href=""u"">u</a></p>", "<p><img src=""t_pics\4.jpg""></p>",
+                                "<ul>", "<li>hi [2020] <a href=""a"">A</a></li>", "<li>yo [2021] <a href=""b"">B</a></li>", "</ul>", "<h2>Image number 9, ranked 2</h2>", "<p>1 tweets</p>", "<ul>", "</ul>")
+        Assert.Equal(2, Images.i_MakeListOfImagesInTextFileForClassifications(sHtml, P("out.txt")))
+        Assert.Equal({"Picture", "Image number 4 (full list: 4 or 7), ranked 1|hi [2020]|<a href=""a"">A</a>|yo [2021]|<a href=""b"">B</a>", "Image number 9, ranked 2"}, R(P("out.txt")))
     End Sub
 
 End Class
