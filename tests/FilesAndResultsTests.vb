@@ -676,6 +676,12 @@ Public Class FilesAndResultsTests
         ResultsFilesProcessing.WikipediaCitationFiltering({sIn}, True, False)
         Assert.Equal({"http://en.wikipedia.org/wiki/A|T|q|s", "http://en.wikipedia.org/wiki/B|T|q|s"}, R(sIn))
         Assert.True(File.Exists(P("wikioriginalwiki.log")))
+        W("wk/q.txt", "cats")
+        W("wk/a. Bing long results.txt", "http://en.wikipedia.org/wiki/A|T|cats|s", "http://de.wikipedia.org/wiki/B|T|cats|s", "http://en.wikipedia.org/wiki/C|T|cats|s")
+        ResultsFilesProcessing.WikipediaCitationFiltering({PW("wk/a. Bing long results.txt")}, False, True)
+        Assert.Equal({"http://en.wikipedia.org/wiki/A|T|cats|s", "http://en.wikipedia.org/wiki/C|T|cats|s"}, R(P("wk/en/a. Bing long results.txt")))
+        Assert.Equal({"cats"}, R(P("wk/de/q.txt")))
+        Assert.Equal("|2|1", R(P("wk/domainsummary.log"))(1).Substring(R(P("wk/domainsummary.log"))(1).IndexOf("|")))
     End Sub
 
     <Fact>
