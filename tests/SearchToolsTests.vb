@@ -221,4 +221,97 @@ Public Class SearchToolsTests
         Assert.Contains("<meta property=""og:title"" content=""Tiny gears"" />", File.ReadAllText(P("zqmachines/1.1.1.htm")))
     End Sub
 
+    ' ---- rules, branches and error paths ----
+
+    <Fact>
+    Public Sub CleaningDropsAlternativesWithTooFewResultsAndListsUrlsByQueryCount()
+        GenericSearch.FilterOutSearchesWithTooManyResults(W("short.txt", "5^a|b^5", "0^a|b^0", "3^c^3"), 1, P("kept.txt"))
+        Assert.Equal({"a", "c"}, R(P("kept.txt")))
+        Assert.Equal({"b^a|b"}, R(P("kept_rejected.txt")))
+        Assert.Equal({"1 queries rejected for too few matches"}, dlg.Messages)
+        GenericSearch.ListDuplicateURLsInLongResultsFile(W("long.txt", "http://u1/^t^q1", "http://u2/^t^q1", "http://u1/^t^q1", "http://u1/^t^q2"), P("dup.txt"))
+        Assert.Equal({"http://u1/^2", "http://u2/^1"}, R(P("dup.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CoMentionSiteInlinkAndCoTitleQueryFiles()
+        Dim sSites As String = W("sites.txt", "Alpha^alpha.org", "Beta^beta.org", "Gamma^gamma.org")
+        GenericSearch.MakeMultipleCoWebNetworkSearches(sSites, "x", False, True, False, P("cotitle.txt"), P("courl.txt"))
+        Assert.Equal({"Alpha x^[Dummy search]", "Beta x^[Dummy search]", "Gamma x^[Dummy search]", "Alpha Beta -site:alpha.org -site:beta.org x^alpha.org^beta.org",
+                      "Alpha Gamma -site:alpha.org -site:gamma.org x^alpha.org^gamma.org", "Beta Gamma -site:beta.org -site:gamma.org x^beta.org^gamma.org"}, R(P("cotitle.txt")))
+        Assert.Equal("""alpha.org"" ""beta.org"" -site:alpha.org -site:beta.org x", R(P("courl.txt"))(0))
+        GenericSearch.MakeTitleAndURLCitationSiteInlinkSearches(sSites, "", False, True, False, True, P("t.txt"), P("u.txt"))
+        Assert.Equal({"Alpha -site:alpha.org^alpha.org", "Beta -site:beta.org^beta.org", "Gamma -site:gamma.org^gamma.org"}, R(P("t.txt")))
+        Assert.Equal({"""alpha.org"" -site:alpha.org", """beta.org"" -site:beta.org", """gamma.org"" -site:gamma.org"}, R(P("u.txt")))
+        GenericSearch.MakeCoTitleWebNetworkSearches(W("names.txt", "Alpha", "Beta|Bet"), "", True, P("ct.txt"))
+        Assert.Equal({"""Alpha""^[Dummy search]", """Beta""|""Bet""^[Dummy search]", """Alpha"" ""Beta""|""Alpha"" ""Bet"""}, R(P("ct.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SiteInlinkAndCoMentionResultsBecomePajekNetworks()
+        GenericSearch.ConvertTitleInlinkSearchesToPajek(W("sites.txt", "Alpha^alpha.org", "Beta^beta.org"), False,
+            W("in.txt", "http://www.alpha.org/p^A^Beta -site:beta.org", "http://x.beta.org/q^B^Alpha -site:alpha.org", "http://other.net/^O^Alpha -site:alpha.org"), True, False, "", 0, P("in.net"), P("co.net"))
+        ' A result counts for the listed site whose domain (or www. variant) starts its URL: x.beta.org is no one's.
+        Assert.Equal({"*Arcs", " 1 2 10.0 ic Black"}, R(P("in.net")).Skip(3))
+        Assert.Equal({"http://www.alpha.org/p^A^Beta -site:beta.org^Alpha^alpha.org^Beta^beta.org"}, R(P("in_used.txt")))
+        GenericSearch.ConvertComentionToPajek(W("q.txt", "Alpha", "Beta"), W("short.txt", "4^Alpha Beta^3", "9^Alpha^9", "5^Beta^5"), "", P("cm"))
+        Assert.Equal({"*Edges", " 1 2 3 ic Black", " 2 1 3 ic Black"}, R(P("cm_URLCounts_exactFigs.net")).Skip(3))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusQueriesJoinCleanedTitlesAndQueryFilesAreNamedWithTheBingOptions()
+        BingCognitiveServices.ScopusQueryMake(W("t.txt", "Title", "Web links: a study", "Cats & dogs"), 0, True, 2, True, True, P("scopus.txt"))
+        Assert.Equal({"REFTITLE(""web links a study"") OR REFTITLE(""cats dogs"")"}, R(P("scopus.txt")))
+        BingSearch.sgBingMarket = "en-GB"
+        Try
+            Dim sQueries As String = W("q.txt", "a query")
+            BingCognitiveServices.CopyInputFileToReflectBingSearchOptions(sQueries)
+            Assert.Equal(P("q en-GB Moderate dqa.txt"), sQueries)
+            Assert.Equal({"a query"}, R(sQueries))
+        Finally
+            BingSearch.sgBingMarket = ""
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AcademicMatchCheckKeepsTheBestCandidateAndCutsUnmatchedRows()
+        Dim sIn As String = W("ma.txt", "Query^Title^Authors^Year^Source^DOI^ArticleID",
+            "q1^Web links^Smith J.^2015^Scientometrics^10.1/wl^11^j smith^21^wu^31^web links^2015^scientometrics^51^wm^41^10.1/other^Scientometrics^Web Links^Smith, John;^4^-15",
+            "q1^Web links^Smith J.^2015^Scientometrics^10.1/wl^12^j smith^22^wu^31^web links^2015^scientometrics^51^wm^41^10.1/WL.^Scientometrics^Web Links^Smith, John;^4^-16",
+            "q2^Cats^Lee A.^2010^Nature^")
+        Using swLog As New StreamWriter(P("log.txt"))
+            BingCognitiveServices.MicrosoftAcademicQueriesCheck(sIn.Replace("/", "\"), 1, 2, 3, 4, 5, True, 1, 6, 0.5, P("checked.txt"), swLog)
+        End Using
+        ' The first candidate's DOI differs (0), the second's is the same but for case and a dot (1); q2 has no candidate.
+        Assert.Equal({"Query^Title^Authors^Year^Source^DOI^ArticleID^MatchProb", File.ReadAllLines(sIn)(2).Replace(vbTab, "^") & "^1.000", "q2^Cats^Lee A.^2010^Nature^"}, R(P("checked.txt")))
+        Assert.Equal({"ma^3^2^2^1^1"}, R(P("log.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ManualSearchesUrlListHasTheUrlAndTheLineOfEachQuery()
+        Using frmManual As New ManualSearches
+            frmManual.txtSource.Text = W("q.txt", "red cats|blue dogs^label", "green")
+            frmManual.txtTargetText.Text = P("urls.txt")
+            frmManual.cboSearchEngine.Text = "Google Scholar"
+            frmManual.Show()
+            frmManual.cmdMakeSearchURLList.PerformClick()
+        End Using
+        Assert.Equal({"http://scholar.google.co.uk/scholar?q=red%20cats&hl=en&btnG=Search&as_sdt=1%2C5&as_sdtp=on^red cats|blue dogs",
+                      "http://scholar.google.co.uk/scholar?q=blue%20dogs&hl=en&btnG=Search&as_sdt=1%2C5&as_sdtp=on^red cats|blue dogs",
+                      "http://scholar.google.co.uk/scholar?q=green&hl=en&btnG=Search&as_sdt=1%2C5&as_sdtp=on^green"}, R(P("urls.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub KeyTestsGiveTheAzureResultsOrTheReplyWithoutResults()
+        Web("www.zqkeyaz.example/a.html", "<html><head><title>Vexmoor</title></head><body>vexmoor news</body></html>")
+        BingSearch.sgWindowsAzureAccountKey = "k"
+        Dim sOutput As String = ""
+        Assert.True(BingSearch.b_QuickTestBingAzure("vexmoor", sOutput))
+        Assert.Equal("http://www.zqkeyaz.example/a.html|Vexmoor|vexmoor news" & Environment.NewLine, sOutput)
+        BingCognitiveServices.sgWindowsCognitiveServicesServiceAccountKey = "k"
+        sOutput = ""
+        Assert.False(BingCognitiveServices.b_QuickTestBingV7("zqnothingmatchesthis", sOutput))
+        Assert.Equal("{""_type"":""SearchResponse"",""queryContext"":{""originalQuery"":""zqnothingmatchesthis""}}", sOutput)
+    End Sub
+
 End Class
