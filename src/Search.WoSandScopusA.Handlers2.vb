@@ -151,12 +151,12 @@ Partial Public Class Search
         Dim sYear As String = InputBox("Year", , "2014")
         Dim iAuthor As Integer = i_FrCol("Authors column"), iCountry As Integer = i_FrCol("Author countries column"), iType As Integer = i_FrCol("Document type column")
         Dim sType As String = InputBox("Document type", , "Article")
-        Dim sOut As String = s_FrSave("Save as", sFiles(0) & ".countries.txt") : If sOut = "" Then Exit Sub
         If bShares Then
-            WoSandScopus.CalculateAuthorshipSharesForCountries(sFiles, iId, iCite, iAlt, iYear, sYear, iAuthor, iCountry, iType, sType, sOut, Me)
-        Else
-            WoSandScopus.CalculateNormalisedImpactForCountries(sFiles, iCite, iAlt, iYear, sYear, iAuthor, iCountry, iType, sType, sOut, Me)
+            WoSandScopus.CalculateAuthorshipSharesForCountries(sFiles, iId, iCite, iAlt, iYear, sYear, iAuthor, iCountry, iType, sType, "", Me)
+            FrFinished("Shares saved beside each file, its name ending _NatShar.txt") : Exit Sub
         End If
+        Dim sOut As String = s_FrSave("Save as", sFiles(0) & ".countries.txt") : If sOut = "" Then Exit Sub
+        WoSandScopus.CalculateNormalisedImpactForCountries(sFiles, iCite, iAlt, iYear, sYear, iAuthor, iCountry, iType, sType, sOut, Me)
         FrFinished("Saved in " & sOut)
     End Sub
 
@@ -331,7 +331,7 @@ Partial Public Class Search
         Dim sIn As String = If(bFile, s_FrOpen(If(sWay = "1", "References by section file", "Reference DOI list")), s_FrFolder("Folder of extended files")) : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save as", sIn & ".bysection.txt") : If sOut = "" Then Exit Sub
         Select Case sWay
-            Case "1" : WoSandScopus.PmcAverageCitationCountBySection(sIn, InputBox("Sections, separated by |", , "Introduction|Methods|Results|Discussion"), sOut, Me)
+            Case "1" : WoSandScopus.PmcAverageCitationCountBySection(sIn, InputBox("Names of the six sections, in this order, separated by |", , "Introduction|Background|Methods|Results|Discussion|Conclusion"), sOut, Me)
             Case "5" : WoSandScopus.PmcCountDoiCitationsBySection(sIn, sOut, Me)
             Case Else
                 Dim bMax As Boolean = b_FrYes("Must the section have the most citations?")

@@ -502,12 +502,48 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub MendeleyReadersByReaderCountry()
+        Dim sIn As String = W("m.txt", "Authors" & T & "Countries" & T & "Cites" & T & "Readers" & T & "Year" & T & "Type" & T & "UnitedStates" & T & "Canada", "A" & T & "USA" & T & "3" & T & "10" & T & "2014" & T & "Article" & T & "4" & T & "2", "B" & T & "USA" & T & "1" & T & "5" & T & "2013" & T & "Article" & T & "5" & T & "0")
+        WoSandScopus.CalculateTotalMendeleyReadersFromCountries({sIn}, 3, 4, 5, "2014", 1, 2, 6, "Article", P("o.txt"), New Search)
+        Assert.StartsWith(sIn & T & "6" & T & "10" & T, R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub FractionalAuthorContributions()
+        W("f/s.txt", sSapiHeader & T & "Score", Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Brown B.", "John|Bo", "7|8", "UK|France", "Oxford|Paris") & T & "4", Sapi("SCOPUS_ID:2", "T2", "J", "2012-01-01", "1", "Smith J.", "John", "7", "UK", "Oxford") & T & "2")
+        WoSandScopus.i_ListAuthorsAndFractionalContributionsByAuthorIdFolder(P("f/s.txt"), False, False, 0, 16, 15, 14, 19, 20, 25, -1, 21, New Search)
+        Assert.Equal({"7" & T & "Smith" & T & "John" & T & "Oxford" & T & "UK" & T & "3" & T & "2" & T & "2.66666666666667" & T & "1.5" & T & "4/2/1|2/1/2", "8" & T & "Brown" & T & "Bo" & T & "Paris" & T & "France" & T & "4" & T & "1" & T & "4" & T & "0.5" & T & "4/2/1"}, R("f/sAuthorStats.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ArticleTypesByJournalOfAPmcTree()
         For Each sName As String In {"a", "b", "c"}
             W("t/J1/" & sName & ".nxml", "<article article-type=""" & If(sName = "b", "review-article", "research-article") & """><front><journal-title>J One</journal-title><article-title>Article " & sName & "</article-title></front><body><p>x</p></body></article>")
         Next
         WoSandScopus.PmcSummariseTypesByJournal(P("t"), P("o.txt"), New Search)
         Assert.EndsWith(T & "J One" & T & "3" & T & T & "research-article" & T & "2" & T & "review-article" & T & "1", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub ReferencesCountedBySection()
+        WoSandScopus.PmcAverageCitationCountBySection(W("r.txt", "SourcePmcID" & T & "SourceDoi" & T & "Section" & T & "RefDoiList", "P1" & T & "10.1/a" & T & "Introduction" & T & "10.9/x 10.9/y", "P1" & T & "10.1/a" & T & "Methods" & T & "10.9/z", "P2" & T & "10.1/b" & T & "Discussion" & T & "10.9/x"), "Introduction|Background|Methods|Results|Discussion|Conclusion", P("o.txt"), New Search)
+        Assert.Equal({"P1" & T & "10.1/a" & T & "0" & T & "2" & T & "0" & T & "1" & T & "0" & T & "0" & T & "0", "P2" & T & "10.1/b" & T & "0" & T & "0" & T & "0" & T & "0" & T & "0" & T & "1" & T & "0"}, R("o.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub AuthorNamesByCountryInTheArchive()
+        W("r/2010 in 2019/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Brown B.", "John|Bo", "7|8", "United Kingdom|France"), Sapi("SCOPUS_ID:2", "T2", "J", "2010-02-01", "1", "Smith J.", "John", "7", "United Kingdom"))
+        WoSandScopus.CountAuthorNamesByCountry("United Kingdom|France", False, False, False, "", P("r"), 2010, 2010, P("f.txt"), P("l.txt"), New Search)
+        Assert.Equal({"Name\Country" & T & "United Kingdom" & T & "France", "John" & T & "1" & T & "0"}, R("f.txt"))
+        Assert.Equal({"Smith" & T & "1" & T & "0", "Brown" & T & "0" & T & "1"}, R("l.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub CountryAuthorshipShares()
+        Dim sIn As String = W("a.txt", "ID" & T & "Authors" & T & "Countries" & T & "Cites" & T & "Readers" & T & "Year" & T & "Type", "1" & T & "Smith|Jones" & T & "United Kingdom|United States" & T & "4" & T & "10" & T & "2014" & T & "Article", "2" & T & "Brown" & T & "United Kingdom" & T & "2" & T & "5" & T & "2014" & T & "Article")
+        WoSandScopus.CalculateAuthorshipSharesForCountries({sIn}, 1, 4, 5, 6, "2014", 2, 3, 7, "Article", "", New Search)
+        Assert.StartsWith("1" & T & "4" & T & "10" & T & "10" & T & "1.6094" & T & "2.3979" & T & "0.5" & T & "0" & T & "0" & T & "0" & T & "0.5" & T, R("a_NatShar.txt")(1))
+        Assert.StartsWith("2" & T & "2" & T & "5" & T & "5" & T & "1.0986" & T & "1.7918" & T & "1" & T, R("a_NatShar.txt")(2))
     End Sub
 
 End Class
