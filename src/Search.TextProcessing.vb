@@ -226,8 +226,13 @@ Partial Public Class Search
             Case 1
                 Dim iCol As Integer = i_TpAsk("Column to add up (first column is 1)", 1)
                 Dim bHeader As Boolean = b_TpYes("Skip the first (header) line?")
-                Dim fTotal As Double, iValid, iNonNull, iLines As Integer
-                TextProcessing.SumDoubleColumnOfFile(sFile, iCol, bHeader, fTotal, iValid, iNonNull, iLines)
+                Dim fTotal As Double, iTotal, iValid, iNonNull, iLines As Integer
+                If b_TpYes("Add up whole numbers (Yes), or numbers with decimals (No)?") Then
+                    TextProcessing.SumIntegerColumnOfFile(sFile, iCol, bHeader, iTotal, iValid, iNonNull, iLines)
+                    fTotal = iTotal
+                Else
+                    TextProcessing.SumDoubleColumnOfFile(sFile, iCol, bHeader, fTotal, iValid, iNonNull, iLines)
+                End If
                 TpFinished("Total " & fTotal & " from " & iNonNull & " non-empty cells of " & iLines & " lines")
             Case 2
                 Dim sCols As String = InputBox("Columns to add up, separated by tabs or commas (first column is 1)", , "1").Replace(",", vbTab)

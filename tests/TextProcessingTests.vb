@@ -612,4 +612,56 @@ Public Class TextProcessingTests
         Assert.StartsWith("cool|cool|", R("s.txt")(1))
     End Sub
 
+    '''<summary>A rutra row: ID from the eleventh character of column 0, title 1, abstract 11, score 76.</summary>
+    Private Shared Function RutraRow(ByVal sID As String, ByVal sTitle As String, ByVal sAbstract As String, ByVal sScore As String) As String
+        Dim sCells(76) As String
+        sCells(0) = "2-s2.0-000" & sID : sCells(1) = sTitle : sCells(11) = sAbstract : sCells(76) = sScore
+        Return String.Join("|", sCells)
+    End Function
+
+    <Fact>
+    Public Sub ScopusResultsOfAUoAYearBecomeTitleAndAbstractTexts()
+        W("s\r-12-2017-x_ScopusResults.txt", "header", RutraRow("85001", "A title", "An abstract.", "3"), RutraRow("85002", "", "No title", "2"), "short|row")
+        W("s\r-12-2013-x_ScopusResults.txt", "header", RutraRow("85003", "Old", "Too early", "1"))
+        TextProcessing.ConvertRutraToTitleAbstractInputs(P("s"), P("t"), frmSearch)
+        Assert.Equal({"A title", "Abstract", "An abstract."}, R("t\12\85001.txt"))
+        Assert.Equal({"Scopus_ID|Filename|Score", "85001|" & P("t\12\85001.txt") & "|3", "85002||2"}, R("s\ai index.txt"))
+        Assert.Equal(34, Directory.GetDirectories(P("t")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub PaperTextsGetTitleOnlyAndAbstractOnlyVersions()
+        W("p\a.txt", "A  title", "Abstract", "First.Second 2.5 at www.x.org", "", "Body")
+        TextProcessing.MakeTitleOnlyAndAbstractOnlyVersionsOfPapers(P("p"), True, frmSearch)
+        Assert.Equal({"A title"}, R("p\title\a.txt"))
+        Assert.Equal({"A title", "Abstract", "First. Second 2.5 at www.x.org"}, R("p\abstract\a.txt"))
+        Assert.Equal({"A title", "Abstract", "First. Second 2.5 at www.x.org", "Body"}, R("p\truncatedCleaned\a.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TheTextProcessorPutsEachSentenceOnItsOwnLine()
+        Using frmProcessor As New frmTextProcessor
+            frmProcessor.Show()
+            frmProcessor.txtIn.Text = "See Fig. 2 here. Why? Because e.g. this."
+            frmProcessor.cmdConvert.PerformClick()
+            Assert.Equal("See Figure 2 here." & vbCrLf & "Why?" & vbCrLf & "Because e.g., this.", frmProcessor.txtOut.Text)
+            Assert.Equal("Copied to clipboard", frmProcessor.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ColumnTextBecomesANetworkFromTheDialog()
+        W("n.txt", "from|to", "a|b", "a|c", "b|c", "c|x")
+        Using frmConvert As New ConvertTextToNetwork
+            frmConvert.Show()
+            ' Mono's file dialogs stop answering when the folder they showed last is gone.
+            frmConvert.ofdOpenFileDialog.InitialDirectory = sDir.Replace("\", "/")
+            frmConvert.sfdSaveFileDialog.InitialDirectory = sDir.Replace("\", "/")
+            dlg.FileNames.Enqueue(P("n.txt").Replace("\", "/")) : dlg.FileNames.Enqueue(P("n.net").Replace("\", "/"))
+            frmConvert.cmdMakeNetwork.PerformClick()
+        End Using
+        Assert.Equal("Finished!", dlg.Messages.Last)
+        Assert.Equal({"*Vertices 4", " 1 ""a"" ellipse ic red", " 2 ""b"" ellipse ic red", " 3 ""c"" ellipse ic red", " 4 ""x"" ellipse ic red", "*Arcs"}, R("n.net").Take(6))
+    End Sub
+
 End Class
