@@ -220,6 +220,22 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub NewDownloadsCopiedToAnotherFolder()
+        W("dl/old.txt", "x")
+        Directory.CreateDirectory(P("cp"))
+        Dim tWatch As New Threading.Thread(Sub() modBasicFileOperations.CopyNewFilesWhenDownloadComplete(PW("dl"), "*.txt", PW("cp"), frm))
+        tWatch.IsBackground = True
+        tWatch.Start()
+        Threading.Thread.Sleep(2000)
+        W("dl/new.txt", "y")
+        Dim dStop As Date = Now.AddSeconds(15)
+        Do Until File.Exists(P("cp/new.txt")) OrElse Now > dStop : Threading.Thread.Sleep(200) : Loop
+        tWatch.Abort()
+        tWatch.Join()
+        Assert.Equal({"new.txt"}, Directory.GetFiles(P("cp")).Select(Function(s) Path.GetFileName(s)).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub RenameFilesNumberedNumberFirstAndFindReplace()
         W("r/a.txt", "x")
         modBasicFileOperations.RenameFilesByNumberingThem({PW("r\a.txt")}, 7)
@@ -230,6 +246,8 @@ Public Class FilesAndResultsTests
         W("r/s/old_name.txt", "x")
         modBasicFileOperations.RenameAllFilesInFolderAndSubfolders(PW("r"), "old", "new", False, frm)
         Assert.True(File.Exists(P("r/s/new_name.txt")))
+        modBasicFileOperations.RenameAllSubfoldersInFolderAndSubfolders(PW("r"), "s", "t", False, frm)
+        Assert.True(File.Exists(P("r/t/new_name.txt")))
     End Sub
 
     <Fact>
@@ -239,6 +257,12 @@ Public Class FilesAndResultsTests
         Dim iMoved As Integer = modBasicFileOperations.i_MoveFilesInFolderToNewFolder(PW("from\"), "*.txt", PW("to"), False, True, frm)
         Assert.True(iMoved = 1, String.Join(";", dlg.Messages))
         Assert.True(File.Exists(P("to/a.txt")) AndAlso File.Exists(P("from/a.txt")))
+        W("fl/s1/b.txt", "x")
+        W("fl/s2/c.txt", "y")
+        W("fl/s2/d.txt", "z")
+        Dim iFl As Integer = modBasicFileOperations.i_ExtractFilesFromSubfoldersAndDeleteSubfolders(PW("fl"), "*.txt", 1)
+        Assert.True(iFl = 1, String.Join(";", dlg.Messages))
+        Assert.True(File.Exists(P("fl/b.txt")) AndAlso Not Directory.Exists(P("fl/s1")) AndAlso File.Exists(P("fl/s2/d.txt")))
     End Sub
 
     <Fact>
@@ -314,9 +338,9 @@ Public Class FilesAndResultsTests
     Public Sub CrossTabAndConsecutiveRepeats()
         Dim sIn As String = W("in.txt", "g1|x", "g1|x", "g2|y", "g2|x")
         modBasicFileOperations.CountFrequencyOfTextsInColumnNbyColM(sIn, 1, 2, "", P("ct.txt"))
-        Assert.NotEmpty(R(P("ct.txt")))
+        Assert.Equal({"Text|g1|g2", "x|1|1", "y|0|1"}, R(P("ct.txt")))
         modBasicFileOperations.CountFrequencyOfTextsInColumnNWhere2ConsecutiveTextsTheSame(sIn, 2, P("rep.txt"))
-        Assert.Contains(R(P("rep.txt")), Function(s) s.Contains("x"))
+        Assert.Equal({"Text|Frequency", "x|1"}, R(P("rep.txt")))
     End Sub
 
     <Fact>
@@ -355,6 +379,9 @@ Public Class FilesAndResultsTests
         Dim sIn2 As String = W("b.txt", "h|x", "9|apple")
         modBasicFileOperations.i_MatchFile1WithFile2Col(sIn1, sIn2, 1, 1, True, 1, P("m.txt"))
         Assert.Contains("1|apple|9|apple", R(P("m.txt")))
+        Dim sTerms As String = W("t.txt", "term|kind", "app-le|fruit", "pear|fruit")
+        modBasicFileOperations.CountContentOfColInFile1With2ColsInFile2(W("c.txt", "Apple pie", "pear tart", "apple jam"), 1, sTerms, 1, "-", 0, "", -1, "", True, False, P("n.txt"))
+        Assert.Equal({"term|kind|Matches", "app-le|fruit|2", "pear|fruit|1"}, R(P("n.txt")))
     End Sub
 
     <Fact>
@@ -399,6 +426,12 @@ Public Class FilesAndResultsTests
         modBasicFileOperations.FindLongestNGramsInColN(sIn, 0, 2, 2, True, True, P("l.txt"), frm)
         Assert.Contains(R(P("l2grams.txt")), Function(s) s.StartsWith("big red|"))
         Assert.Equal("Ngram|Freq|N", R(P("lLongestNgrams.txt"))(0))
+        W("ng/a.txt", "t", "big red dog")
+        W("ng/b.txt", "t", "big red cat")
+        modBasicFileOperations.CountFreqOfNgramsInColNFolder(PW("ng"), 0, 2, True, True, 2, P("nf.txt"), frm)
+        Assert.Equal({"Term|Freq", "big red|2"}, R(P("nf.txt")))
+        modBasicFileOperations.FindLongestNGramsInColNAllFiles(PW("ng"), 0, 2, 2, True, True, P("lf.txt"), frm)
+        Assert.Contains(R(P("lf2grams.txt")), Function(s) s.StartsWith("big red|2"))
     End Sub
 
     <Fact>
@@ -565,8 +598,8 @@ Public Class FilesAndResultsTests
     <Fact>
     Public Sub LinkTargetsMatchingTextsAndExtensions()
         Dim sIn As String = W("lsf.txt", "|http://b.example/a.pdf", "http://a.example/|1", "|http://c.example/x.htm", "http://d.example/|1")
-        ResultsFilesProcessing.CountLinkTargetsMatchingStrings(sIn, {"*b.example*"}, {"pdf"}, P("c.txt"))
-        Assert.NotEmpty(R(P("c.txt")))
+        ResultsFilesProcessing.CountLinkTargetsMatchingStrings(W("t.txt", "|b.example/a.pdf", "|c.example/x.htm", "http://a.example/|1"), {"*b.example*"}, {"pdf"}, P("c.txt"))
+        Assert.Equal({"Page URL|*b.example*|pdf", "http://a.example/|1|1"}, R(P("c.txt")))
         ResultsFilesProcessing.SummariseLSFTargetFileExtensions(sIn, P("e.txt"))
         Assert.Contains(R(P("e.txt")), Function(s) s.Contains("pdf") AndAlso s.Contains("1"))
     End Sub
@@ -630,6 +663,11 @@ Public Class FilesAndResultsTests
     Public Sub FieldNormalisedIndicatorOfAColumn()
         ResultsFilesProcessing.CalculategMNCSForColumnInFile(W("c/f-world.txt", "id|cites", "a|0", "b|3", "c|8"), 2, P("d1.txt"), P("r1.txt"), frm)
         Assert.Contains(R(P("d1.txt")), Function(s) s.Contains("f|world|8|"))
+        W("g/f-world.txt", "id|cites", "a|0", "b|3", "c|8")
+        W("g/f-g1.txt", "id|cites", "b|3")
+        ResultsFilesProcessing.CalculategMNCSForColumnInFilesInFolderStructuredFilenames(PW("g"), 2, "*-world.txt", "*.txt", P("d2.txt"), P("r2.txt"), frm)
+        Assert.True(File.Exists(P("d2.txt")), String.Join(";", dlg.Messages))
+        Assert.Contains(R(P("d2.txt")), Function(s) s.Contains("f|g1|3|"))
     End Sub
 
     <Fact>
@@ -668,8 +706,8 @@ Public Class FilesAndResultsTests
 
     <Fact>
     Public Sub NumberedSentimentRecordsRejoined()
-        ResultsFilesProcessing.VelbenoProcessSentimentFormat(W("s.txt", "1 first part", "more text", "2 second"))
-        Assert.NotEmpty(R(P("sOut.txt")))
+        ResultsFilesProcessing.VelbenoProcessSentimentFormat(W("s.txt", "id|text", "1|first part", "more text", "2|second"))
+        Assert.Equal({"id|text", "", "1|first part more text", "2|second"}, R(P("sOut.txt")))
     End Sub
 
 
@@ -759,6 +797,77 @@ Public Class FilesAndResultsTests
         Assert.Equal({"Head", "pear"}, R(P("not.txt")))
         modBasicFileOperations.SplitTextFileInTwo(sIn, {"", "APPLE"}, 1, P("m.txt"), P("n.txt"))
         Assert.Empty(R(P("m.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub NgramsStopAtPunctuationAndUnderscoresJoinWords()
+        modBasicFileOperations.CountFreqOfNgramsInColN(W("in.txt", "t", "big. red dog", "big_red; dog"), 0, 2, True, True, P("n.txt"), frm)
+        Assert.Equal({"Term|Freq", "big red|1", "red dog|1"}, R(P("n.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CountsOfFile2LinesMatchAnyOrAllColumns()
+        Dim sIn1 As String = W("c.txt", "apple fruit salad", "apple pie")
+        Dim sIn2 As String = W("t.txt", "term|kind", "apple|fruit")
+        modBasicFileOperations.CountContentOfColInFile1With2ColsInFile2(sIn1, 1, sIn2, 1, "", 2, "", -1, "", False, True, P("any.txt"))
+        modBasicFileOperations.CountContentOfColInFile1With2ColsInFile2(sIn1, 1, sIn2, 1, "", 2, "", -1, "", False, False, P("all.txt"))
+        Assert.Equal("apple|fruit|2", R(P("any.txt"))(1))
+        Assert.Equal("apple|fruit|1", R(P("all.txt"))(1))
+    End Sub
+
+    <Fact>
+    Public Sub StructuredIndicatorNeedsTxtFilesAndAGroupFileForEachWorldFile()
+        Directory.CreateDirectory(P("e"))
+        ResultsFilesProcessing.CalculategMNCSForColumnInFilesInFolderStructuredFilenames(PW("e"), 2, "*-world.txt", "*.txt", P("d.txt"), P("r.txt"), frm)
+        W("e/f-world.txt", "id|cites", "a|1")
+        ResultsFilesProcessing.CalculategMNCSForColumnInFilesInFolderStructuredFilenames(PW("e"), 2, "*-world.txt", "*.txt", P("d.txt"), P("r.txt"), frm)
+        Assert.Equal(2, dlg.Messages.Count)
+        Assert.StartsWith("Error! No files ending in .txt", dlg.Messages(0))
+        Assert.StartsWith("No group files error!", dlg.Messages(1))
+        Assert.False(File.Exists(P("d.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub LinkTargetQueriesMatchByTheirStars()
+        ResultsFilesProcessing.CountLinkTargetsMatchingStrings(W("t.txt", "|b.example/a.pdf", "|www.b.example/x", "|b.example.org/y", "http://p.example/|1"),
+            {"b.example", "*b.example", "b.example*", "*example*", "b.example/a*"}, {"pdf"}, P("c.txt"))
+        Assert.Equal("http://p.example/|1|2|2|3|1|1", R(P("c.txt"))(1))
+    End Sub
+
+    <Fact>
+    Public Sub LongResultsQueriesReducedToTheirCore()
+        Dim sIn As String = W("lr.txt", "http://a.example/|A|cats site:ac.uk dogs [2020]|s", "http://b.example/|B|cats site:ac.uk birds [2021]|s")
+        For Each iType As Integer In {3, 4, 5}
+            ResultsFilesProcessing.SummariseLongResultsSearches(sIn, iType, P(iType & ".txt"), P("u.txt"), False, False)
+        Next
+        Assert.Equal({"2|cats site:ac.uk", "2|cats", "1|cats site:ac.uk dogs", "1|cats site:ac.uk birds"}, R(P("3.txt")).Concat(R(P("4.txt"))).Concat(R(P("5.txt"))).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub FolderJobsWithTooFewFilesWriteNothingAndFlatteningGoesOnPastAFolderItCannotDelete()
+        W("one/a.txt", "x")
+        modBasicFileOperations.MergeFolderAddingFilenameToCol1(P("one"), P("m.txt"))
+        modBasicFileOperations.CountFreqOfNgramsInColNFolder(Directory.CreateDirectory(P("none")).FullName, 0, 2, True, False, 1, P("n.txt"), frm)
+        Assert.False(File.Exists(P("m.txt")) OrElse File.Exists(P("n.txt")))
+        W("fl/s1/b.txt", "x")
+        W("fl/s1/deeper/c.txt", "y")
+        W("fl/s2/d.txt", "z")
+        Assert.Equal(2, modBasicFileOperations.i_ExtractFilesFromSubfoldersAndDeleteSubfolders(PW("fl"), "*.txt", 1))
+        Assert.True(File.Exists(P("fl/b.txt")) AndAlso File.Exists(P("fl/d.txt")) AndAlso Directory.Exists(P("fl/s1/deeper")))
+        Assert.Single(dlg.Messages, Function(s) s.StartsWith("Error "))
+    End Sub
+
+    <Fact>
+    Public Sub EachShortUrlOfALineIsExpandedAndOneLeadingNowhereKeepsItsStatus()
+        Dim sWeb As String = Path.Combine(Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT"), "bit.ly")
+        Directory.CreateDirectory(sWeb)
+        File.AppendAllText(Path.Combine(sWeb, "_redirects.txt"), "/frm1" & vbTab & "http://www.example.org/m1" & vbLf)
+        Directory.CreateDirectory(Path.Combine(sWeb, "..", "www.example.org"))
+        File.WriteAllText(Path.Combine(sWeb, "..", "www.example.org", "m1"), "<html></html>")
+        Const sLine As String = "http://bit.ly/frm1 and http://bit.ly/frgone"
+        ResultsFilesProcessing.s_ExpandShortURLs(W("t.txt", sLine), "http://bit.ly/", 0, 0, P("x.txt"), P("f.txt"), frm)
+        Assert.Equal({"http://www.example.org/m1|" & sLine, "404 http://bit.ly/frgone|" & sLine}, R(P("x.txt")))
+        Assert.Empty(R(P("f.txt")))
     End Sub
 
 End Class

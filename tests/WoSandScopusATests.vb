@@ -223,7 +223,7 @@ Public Class WoSandScopusATests
     Public Sub FilesSplitByFirstAuthorCountryWithFiftyRecords()
         Dim sRows As New List(Of String) From {String.Join(T, Enumerable.Range(0, 21).Select(Function(i) "H" & i))}
         For i As Integer = 1 To 52
-            sRows.Add(String.Join(T, Enumerable.Range(0, 20).Select(Function(j) "x" & i)) & T & If(i <= 50, "Spain|France", "Peru"))
+            sRows.Add(String.Join(T, Enumerable.Repeat("x" & i, 20)) & T & If(i <= 50, "Spain|France", "Peru"))
         Next
         W("c/s.txt", sRows.ToArray())
         WoSandScopus.SplitScopusRecordsByFirstAuthorCountry(P("c"), False, New Search)
@@ -245,6 +245,269 @@ Public Class WoSandScopusATests
         Dim iCount As Integer = WoSandScopus.i_MakeMatrixOfCountryCoAffiliations(W("m/s.txt", "T" & T & "C", "a" & T & "UK", "b" & T & "UK|France", "c" & T & "UK|France|Peru"), False, 1, P("o.txt"), New Search)
         Assert.Equal(2, iCount)
         Assert.Equal("UK" & T & "1" & T & "1" & T & "0", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub CorrespondingAuthorPositionsOfAFile()
+        WoSandScopus.CountCorrespondingAuthorsByAuthorshipPosition(W("w/s.txt", "AU" & T & "RP", "Smith, J, Oxford, England; Brown, B, Leeds, England" & T & "Brown, B; Leeds", "Smith, J, Oxford, England" & T & "Smith, J; Oxford"), False, 0, 1, "England", P("o.txt"), New Search)
+        Assert.Equal(P("w/s.txt") & T & "2" & T & "1" & T & "1" & New String(ChrW(9), 18).Replace(T, T & "0") & T & "1" & T & "1" & T & "2" & T & "0.500", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub CountryMovesBetweenTwoAuthorFiles()
+        Dim iCount As Integer = WoSandScopus.i_MakeMatrixOfCountryMoves(W("f.txt", "ID" & T & "C", "1" & T & "UK", "2" & T & "UK"), W("t.txt", "ID" & T & "C", "1" & T & "France", "2" & T & "UK"), 0, 1, P("m.txt"), P("moved.txt"), P("stayed.txt"), New Search)
+        Assert.Equal(2, iCount)
+        Assert.Equal({"ID" & T & "C" & T & "FromCountry" & T & "ToCountry", "1" & T & "France" & T & "UK" & T & "France"}, R("moved.txt"))
+        Assert.Equal("2" & T & "UK" & T & "UK", R("stayed.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorIdsLinkedToTheirPapers()
+        Dim iCount As Integer = WoSandScopus.i_MatchScopusAuthorIDsToPapers(W("a.txt", "AuID" & T & "Name", "7" & T & "Smith"), 0, W("p/s.txt", "Title" & T & "AuIDs", "T1" & T & "7|8", "T2" & T & "9", "T3" & T & "7"), 1, "|", False, P("o.txt"), New Search)
+        Assert.Equal(2, iCount)
+        Assert.Equal({"AuID" & T & "Name" & T & "Title" & T & "AuIDs", "7" & T & "Smith" & T & "T1" & T & "7|8", "7" & T & "Smith" & T & "T3" & T & "7"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorListWithCounts()
+        WoSandScopus.i_ListAuthorInformation(W("p/s.txt", "T" & T & "IDs" & T & "Names", "a" & T & "1|2" & T & "Smith|Jones", "b" & T & "1" & T & "Smith"), False, 1, 2, -1, -1, -1, -1, P("o.txt"), New Search)
+        Assert.Equal("AuthorID" & T & "Count" & T & "Fractional" & T & "LastName", R("o.txt")(0))
+        Assert.Contains("1" & T & "2" & T & "1.500" & T & "Smith", R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub FirstAuthorFirstNamesOfACountry()
+        WoSandScopus.ExtractFirstAuthorFirstNamesFromAllScopusOrMendeleyFilesInfolder({W("s.txt", "FN" & T & "Aff", "Maria J.|Ann" & T & "Spain|UK", "Jo" & T & "Spain", "Pedro" & T & "UK|Spain")}, 0, 1, "Spain", P("o.txt"))
+        Assert.Equal({"FirstName", "Maria"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub GenderColumnAddedFromCountryNameLists()
+        W("g/Female names UK.txt", "Name", "mary", "anne")
+        W("g/Male names UK.txt", "Name", "john", "peter")
+        WoSandScopus.AddAuthorGenderColToEndOfFileByCountryAndFirstName(P("g"), W("a.txt", "First" & T & "Country", "Mary" & T & "United Kingdom", "John Paul" & T & "United Kingdom", "Zed" & T & "United Kingdom"), 0, False, 1, New Search)
+        Assert.Equal({"First" & T & "Country" & T & "Gender", "Mary" & T & "United Kingdom" & T & "F", "John Paul" & T & "United Kingdom" & T & "M", "Zed" & T & "United Kingdom" & T & "U"}, R("a.txt"))
+        Assert.True(File.Exists(P("a.txt.bak")))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorGendersByPositionAndUngenderedNames()
+        W("f.lst", "Name", "mary", "anne")
+        W("m.lst", "Name", "john", "peter")
+        W("p/s.txt", "FN" & T & "C", "Mary|John" & T & "UK|UK", "Zed|J." & T & "UK|UK")
+        WoSandScopus.CountAuthorGendersByAuthorshipPosition(P("p/s.txt"), False, 0, P("f.lst"), P("m.lst"), 1, "UK", P("o.txt"), New Search)
+        Assert.StartsWith(P("p/s.txt") & T & "2" & T & "1" & T & "0" & T & "1" & T & "0" & T & "1" & T & "1", R("o.txt")(1))
+        WoSandScopus.CountAuthorsWithInitialsAndListUngenderedAuthors(P("p/s.txt"), False, 0, P("f.lst"), P("m.lst"), P("o2.txt"), P("u.txt"), New Search)
+        Assert.Contains("zed", File.ReadAllText(P("u.txt")).ToLower)
+    End Sub
+
+    <Fact>
+    Public Sub JournalImpactFactorsByYear()
+        WoSandScopus.CalculateJIFs(W("w.txt", "TC" & T & "SO" & T & "PY" & T & "DT", "3" & T & "J1" & T & "2010" & T & "Article", "1" & T & "J1" & T & "2010" & T & "Article", "9" & T & "J1" & T & "2010" & T & "Review"), 1, 2, 3, 4, "Article", P("o.txt"), New Search)
+        Assert.Equal("J1" & T & "0" & T & "0" & T & "0" & T & "2" & T & "-1" & T & "-1" & T & "-1" & T & "2.000" & T & "-1" & T & "-1" & T & "-1" & T & "1.828", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub GmncsOfSelectedAndUnselectedArticles()
+        WoSandScopus.CalculateMeanNormalisedCitationArticles(W("s.txt", "Date" & T & "Cited" & T & "Sel", "2010" & T & "3" & T & "x", "2010" & T & "0" & T & "", "2011" & T & "5" & T & "x", "2011" & T & "1" & T & ""), 1, 2, 3, P("o.txt"), New Search)
+        Assert.Equal({"2010" & T & "3" & T & "3.000" & T & "1", "2010" & T & "0" & T & "0.000" & T & "0", "2011" & T & "5" & T & "2.029" & T & "1", "2011" & T & "1" & T & "0.406" & T & "0"}, R("o.txt").Skip(R("o.txt").Length - 4).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub MncsOfAnAllDataFile()
+        WoSandScopus.AddMNCSValuesToAllDataFile(W("a.txt", "Set" & T & "Group" & T & "Value", "S1" & T & "world" & T & "2", "S1" & T & "world" & T & "4", "S1" & T & "UK" & T & "6"), P("o.txt"))
+        Assert.Equal({"S1" & T & "world" & T & "2" & T & "0.666667", "S1" & T & "world" & T & "4" & T & "1.333333", "S1" & T & "UK" & T & "6" & T & "2.000000"}, R("o.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub MalletTopicsByYear()
+        WoSandScopus.ConvertMalletTopicModelIntoTimeSeries(W("d.txt", "doc1" & T & "2010" & T & "x", "doc2" & T & "2011" & T & "y"), 1, 2, W("m.txt", "0" & T & "doc1" & T & "0" & T & "0.7" & T & "1" & T & "0.3"), P("o.txt"))
+        Assert.Equal({"Year" & T & "DocsInYear" & T & "0" & T & "1", "2010" & T & "1" & T & "0.700" & T & "0.300", "2011" & T & "0" & T & "0.000" & T & "0.000", "AllYears" & T & "1" & T & "0.700" & T & "0.300"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub NameTableSplitBySubject()
+        WoSandScopus.ReadNameSubjectPairsSplitFileBySubject(W("l.txt", "Alice" & T & "Physics", "Bob" & T & "Chemistry"), W("t.txt", "alice" & T & "Carl", "Bob"))
+        Assert.Equal({"Alice"}, R("t-physics.txt"))
+        Assert.Equal({"Carl"}, R("t- none.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusQueriesRunAgainstTheStandIn()
+        WriteStore("api.elsevier.com/scopus.tsv", "dc:identifier" & T & "dc:title" & T & "prism:publicationName" & T & "prism:coverDate" & T & "citedby-count" & T & "authors" & T & "affiliations", "SCOPUS_ID:1" & T & "Citation analysis" & T & "J Inf" & T & "2010-01-01" & T & "5" & T & "7,Smith,John,60" & T & "60,Oxford Univ,United Kingdom", "SCOPUS_ID:2" & T & "Other topic" & T & "J Inf" & T & "2011-01-01" & T & "1" & T & "" & T & "")
+        Dim sMessage As String = ""
+        Dim iCount As Integer = WoSandScopus.i_RunScopusQueriesAndSaveResults(W("q.txt", "TITLE-ABS-KEY(citation)"), "key", False, False, P("r.json"), P("r.txt"), False, True, New Search, sMessage)
+        Assert.Equal(1, iCount)
+        Dim sRow() As String = R("r.txt")(1).Split(ChrW(9))
+        Assert.Equal({"SCOPUS_ID:1", "Citation analysis", "J Inf"}, sRow.Take(3).ToArray())
+        Assert.Equal({"5", "Smith J.", "John", "7"}, sRow.Skip(13).Take(4).ToArray())
+        Assert.Equal("United Kingdom", sRow(20))
+    End Sub
+
+    <Fact>
+    Public Sub AltmetricDataForEachIdFromTheStandIn()
+        WriteStore("api.altmetric.com/articles.tsv", "altmetric_id" & T & "doi" & T & "title" & T & "score", "12" & T & "10.1000/ABC" & T & "A paper" & T & "7.5")
+        WoSandScopus.GetAltmetricInfoForFileOfIDs(W("i.txt", "T" & T & "DOI", "a" & T & "10.1000/abc", "b" & T & "10.1000/none"), 2, "key", 1, True, P("o.txt"), New Search)
+        Dim sOut() As String = R("o.txt")
+        Assert.StartsWith("T" & T & "DOI" & T & "ID" & T & "title" & T & "doi", sOut(0))
+        Assert.StartsWith("a" & T & "10.1000/abc" & T & "10.1000/abc" & T & "A paper" & T & "10.1000/ABC", sOut(1))
+        Assert.Contains(T & "7.5" & T, sOut(1))
+        Assert.Equal("b" & T & "10.1000/none" & T & "10.1000/none" & New String(ChrW(9), 57), sOut(2))
+    End Sub
+
+    <Fact>
+    Public Sub DoiLookedUpForEachQuery()
+        WriteStore("search.labs.crossref.org/works.tsv", "10.1000/a1" & T & "2010" & T & "Citation analysis of the web" & T & "Smith, J. (2010) Citation analysis of the web", "10.1000/b2" & T & "2011" & T & "Other" & T & "X")
+        WoSandScopus.DoiLookup(W("q.txt", "Query", "Smith citation web", "nothing here"), P("o.txt"), New Search)
+        Assert.Equal({"http://dx.doi.org/10.1000/a1" & T & "2010" & T & "Citation analysis of the web" & T & "Smith, J. (2010) Citation analysis of the web" & T & "3.0" & T & "100" & T & "Smith citation web", New String(ChrW(9), 6) & "nothing here"}, R("o.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ArXivRecordsHarvestedFromTheStandIn()
+        WriteStore("export.arxiv.org/records.tsv", "id" & T & "datestamp" & T & "setSpec" & T & "submitter" & T & "title" & T & "authors", "0704.0001" & T & "2008-11-13" & T & "physics" & T & "Pavel" & T & "Prompt diphoton" & T & "C. Balazs")
+        WoSandScopus.DownloadArXiV("http://export.arxiv.org/oai2?verb=ListRecords&metadataPrefix=arXivRaw", "", P("a.txt"), P("x"), New Search)
+        Assert.StartsWith("oai:arXiv.org:0704.0001" & T & "2008-11-13" & T & "physics" & T & "0704.0001" & T & "Pavel" & T & "Prompt diphoton" & T & "C. Balazs", R("a.txt")(1))
+        Assert.True(File.Exists(P("x/1.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub ArchiveFilesOfAFieldCopied()
+        W("a/2010 in 2019/Scopus/1101 Agri ScopusResults.txt", "x")
+        W("a/2010 in 2019/Scopus/1201 Arts ScopusResults.txt", "y")
+        Directory.CreateDirectory(P("t"))
+        WoSandScopus.ScopusApiCopyFilesMatchingCodesToNewFolder(P("a"), {"11"}, 2010, 2010, P("t"), New Search)
+        Assert.Equal({"1101 Agri ScopusResults.txt"}, Directory.GetFiles(P("t")).Select(Function(s) Path.GetFileName(s)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub DuplicateTitlesInTheArchive()
+        W("a/2010 in 2019/Scopus/1101 Agri ScopusResults.txt", "ID" & T & "Title", "SCOPUS_ID:1" & T & "A long title here", "SCOPUS_ID:2" & T & "A Long Title here", "SCOPUS_ID:3" & T & "Short")
+        WoSandScopus.ScopusApiListDuplicateTitles(P("a"), 2010, 2010, 3, P("o.txt"), New Search)
+        Assert.Equal({"Freq" & T & "ScopusIDList" & T & "Title", "2" & T & "1|2" & T & "a long title here"}, R("o.txt"))
+    End Sub
+
+    ''' <summary>A row of the 25-column Scopus API table (IDs, names and countries separated by "|").</summary>
+    Private Function Sapi(ByVal sId As String, ByVal sTitle As String, ByVal sSource As String, ByVal sDate As String, ByVal sCites As String, ByVal sAuthors As String, ByVal sFirst As String, ByVal sAuthorIds As String, ByVal sCountries As String, Optional ByVal sAffilNames As String = "") As String
+        Dim sCols(24) As String
+        sCols(0) = sId : sCols(1) = sTitle : sCols(2) = sSource : sCols(10) = sDate : sCols(13) = sCites
+        sCols(14) = sAuthors : sCols(15) = sFirst : sCols(16) = sAuthorIds : sCols(19) = sAffilNames : sCols(20) = sCountries : sCols(21) = "q"
+        Return String.Join(T, sCols)
+    End Function
+
+    Private ReadOnly sSapiHeader As String = String.Join(ChrW(9), Enumerable.Range(0, 25).Select(Function(i) "c" & i))
+
+    <Fact>
+    Public Sub RecordsWithTwoAuthorsCopied()
+        W("c/s.txt", "T" & T & "IDs" & T & "Names", "a" & T & "1|2" & T & "X", "b" & T & "1" & T & "Y", "c" & T & "" & T & "Smith J.|Jones K.")
+        WoSandScopus.CopyFilesWithMatchingAuthorCounts(P("c"), 1, 2, 2, New Search)
+        Assert.Equal({"T" & T & "IDs" & T & "Names", "a" & T & "1|2" & T & "X", "c" & T & "" & T & "Smith J.|Jones K."}, R("c/s2.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub MatchesByFirstAuthorCountry()
+        W("m/s.txt", "Aff" & T & "M", "UK|France" & T & "x", "UK" & T & "", "Peru" & T & "x")
+        WoSandScopus.SummariseMatchesByFirstAuthorCountry(P("m"), "*.txt", 1, 2, P("o.log"))
+        Assert.Equal({"File" & T & "UK_total" & T & "UK_matches" & T & "Peru_total" & T & "Peru_matches", "s.txt" & T & "2" & T & "1" & T & "1" & T & "1"}, R("o.log"))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorPaperLinkFiles()
+        W("k/a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Brown B.", "John|Bo", "7|8", "UK|France"), Sapi("SCOPUS_ID:2", "T2", "J", "2012-01-01", "1", "Smith J.", "John", "7", "Spain"))
+        WoSandScopus.i_CareersListPapersByAuthors(P("k/a_ScopusResults.txt"), False, False, 0, 16, 15, 20, 10, 21, P("o"), New Search, False)
+        Assert.Equal({"AuthorID" & T & "Articles" & T & "FirstName" & T & "Country", "7" & T & "2" & T & "John" & T & "Spain", "8" & T & "1" & T & "Bo" & T & "France"}, R("o_authors.txt"))
+        Assert.Equal({"AuthorId" & T & "ScopusId", "7" & T & "2", "7" & T & "1", "8" & T & "1"}, R("o_AuthIdScopusId.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub GeometricMeanSeriesByYear()
+        WoSandScopus.CalculateGeometricMeanTimeSeries(W("g.txt", "Cites" & T & "Journal" & T & "Date" & T & "Type", "3" & T & "J" & T & "2010-05-12" & T & "Article", "1" & T & "J" & T & "2010-03-01" & T & "Article", "7" & T & "J" & T & "2011-01-01" & T & "Article", "9" & T & "J" & T & "2011-01-01" & T & "Review"), 1, 2, 3, 4, "Article", P("o.txt"), 2, New Search)
+        Dim sOut() As String = R("o.txt")
+        Assert.Equal(3, sOut.Length)
+        Assert.StartsWith("1.828" & T, sOut(1).Split({ChrW(9)}, 2)(1))
+        Assert.EndsWith(T & "2", sOut(1))
+        Assert.EndsWith(T & "7" & T & "NA" & T & "NA" & T & "1", sOut(2))
+    End Sub
+
+    <Fact>
+    Public Sub PmcXmlOfTheChosenFileToARecord()
+        W("n/a.nxml", "<article article-type=""research-article"">", "<front><journal-title>J Test</journal-title><article-id pub-id-type=""pmid"">111</article-id><article-title>First</article-title></front>", "</article>")
+        W("n/b.nxml", "<article article-type=""research-article"">", "<front><journal-title>J Test</journal-title><article-id pub-id-type=""pmid"">222</article-id><article-title>Second</article-title></front>", "</article>")
+        WoSandScopus.PublicationRecordsFromPubMed(P("n/b.nxml"), False, False, "research-article", P("o.txt"), New Search)
+        Assert.Equal(2, R("o.txt").Length)
+        Assert.StartsWith("222" & T & "Second" & T & "J Test", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub CitationContextsOfTheChosenPmcFile()
+        W("c/a.nxml", "<?xml version=""1.0""?>", "<article article-type=""research-article"">", "<body><p>No citation here.</p></body>", "</article>")
+        W("c/b.nxml", "<?xml version=""1.0""?>", "<article article-type=""research-article"">", "<body><p>Plain sentence here. Cited work shows this <xref ref-type=""bibr"">1</xref> clearly. End of the text here.</p></body>", "</article>")
+        WoSandScopus.ExtractCitationContexts(P("c/b.nxml"), False, False, False, True, "research-article", "", P("o.txt"), New Search)
+        Assert.Equal({"CitationContext" & T & "Reference", "Cited work shows this 1 clearly"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TextMatchRowsWithHitsCopied()
+        Assert.Equal(1, WoSandScopus.i_PmcCopySearchMatchHits(W("h.txt", "F" & T & "Y" & T & "t1" & T & "t2", "a" & T & "2010" & T & "0" & T & "0", "b" & T & "2011" & T & "0" & T & "3"), 2, P("o.txt"), New Search))
+        Assert.Equal({"F" & T & "Y" & T & "t1" & T & "t2", "b" & T & "2011" & T & "0" & T & "3"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AffiliationsOfEachAuthorInTheArchive()
+        W("r/2010 in 2019/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Brown B.", "John|Bo", "7|8", "UK|UK", "Oxford|Leeds"), Sapi("SCOPUS_ID:2", "T2", "J", "2010-02-01", "1", "Smith J.", "John", "7", "UK", "Leeds"))
+        WoSandScopus.CareersListAffiliations(P("r"), P("o.txt"), New Search)
+        Assert.Equal({"AuthorId" & T & "Affiliations", "7" & T & "Oxford|Leeds", "8" & T & "Leeds"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CitationAltmetricCorrelationsByJournalAndYear()
+        Dim sRows As New List(Of String) From {"Cites" & T & "Alt" & T & "J" & T & "Y" & T & "Type"}
+        For i As Integer = 1 To 5
+            sRows.Add(i & T & (i * 2) & T & "J1" & T & "2010" & T & "Article")
+        Next
+        Dim swLog As New StreamWriter(P("o.log"))
+        WoSandScopus.CalculateMultiYearCorrelations(W("c.txt", sRows.ToArray()), 1, 2, 3, 4, 5, "Article", True, P("o.txt"), swLog, New Search)
+        swLog.Close()
+        Assert.StartsWith("J1" & T & "0" & T & "0" & T & "0" & T & "5" & T & "-9" & T & "-9" & T & "-9" & T & "1.000" & T, R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub SavedJournalPagesToReferenceTable()
+        W("j/v1/a.htm", "<html><head><meta name=""x"" content=""http://www.digitalstudies.org/a""></head><body>", "<h2>Abstract</h2><p>An abstract text</p></div>", "<h2 id=""references"">Works Cited</h2><p>Ref one.</p><p>Ref two.</p></div></body></html>")
+        WoSandScopus.ExtractCitationAndReferencesFromSocSciBotSavedOnlineJournal(P("j"), P("o.txt"))
+        Dim sRow() As String = R("o.txt")(1).Split(ChrW(9))
+        Assert.Equal("An abstract text", sRow(7).Trim)
+        Assert.Equal("Ref one.|Ref two.|", sRow(9).Trim)
+    End Sub
+
+    <Fact>
+    Public Sub PmcTreeTextCounts()
+        W("p/x/a.nxml", "<article article-type=""research-article""><front><article-title>A study</article-title></front>", "<body><p>We used Open Data in this study.</p></body></article>")
+        WoSandScopus.PmcExtractSpecifiedInfoFromAllXmlFilesInFolderAndSubfolders(P("p"), 4, P("o.txt"), P("o.jinfo.txt"), "open data|closed", "research-article", 4, New Search)
+        Assert.Equal("File" & T & "Folder" & T & "JournalTitle" & T & "ArticleTitle" & T & "PubYear" & T & "PmID" & T & "Doi" & T & "Type" & T & "open data" & T & "closed", R("o.txt")(0))
+        Assert.StartsWith("a" & T & "x" & T, R("o.txt")(1))
+        Assert.EndsWith(T & "1" & T & "0", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub ResultsCheckedAgainstTheirWholeIssue()
+        ' IDs other than the Scopus download test's: a run skips the records that it has already got.
+        WriteStore("api.elsevier.com/scopus.tsv", "dc:identifier" & T & "dc:title" & T & "prism:publicationName" & T & "prism:volume" & T & "prism:issueIdentifier" & T & "prism:coverDate" & T & "citedby-count", "SCOPUS_ID:11" & T & "T1" & T & "J Inf" & T & "4" & T & "2" & T & "2010-01-01" & T & "5", "SCOPUS_ID:12" & T & "T2" & T & "J Inf" & T & "4" & T & "2" & T & "2010-01-01" & T & "1", "SCOPUS_ID:13" & T & "T3" & T & "J Inf" & T & "4" & T & "2" & T & "2010-01-01" & T & "0", "SCOPUS_ID:14" & T & "T4" & T & "J Inf" & T & "5" & T & "1" & T & "2011-01-01" & T & "9")
+        Dim sRow(24) As String
+        sRow(0) = "SCOPUS_ID:11" : sRow(1) = "T1" : sRow(2) = "J Inf" : sRow(4) = "4" : sRow(5) = "2" : sRow(10) = "2010-01-01" : sRow(13) = "5" : sRow(14) = "Smith J."
+        W("s/r.txt", sSapiHeader, String.Join(T, sRow))
+        Directory.CreateDirectory(P("issues"))
+        WoSandScopus.i_CompareScopusResultsWithWholeIssue({P("s/r.txt")}, 2, 4, 5, 10, 13, 14, 1, "key", P("issues"), {}, New Search)
+        Assert.Contains(T & "6" & T & "3" & T & "1" & T & "1.0" & T & "1" & T, R("s/r_stats.txt")(1))
+        Assert.Equal(4, File.ReadAllLines(Directory.GetFiles(P("issues"), "Issues *.txt")(0)).Length)
+    End Sub
+
+    <Fact>
+    Public Sub ArticleTypesByJournalOfAPmcTree()
+        For Each sName As String In {"a", "b", "c"}
+            W("t/J1/" & sName & ".nxml", "<article article-type=""" & If(sName = "b", "review-article", "research-article") & """><front><journal-title>J One</journal-title><article-title>Article " & sName & "</article-title></front><body><p>x</p></body></article>")
+        Next
+        WoSandScopus.PmcSummariseTypesByJournal(P("t"), P("o.txt"), New Search)
+        Assert.EndsWith(T & "J One" & T & "3" & T & T & "research-article" & T & "2" & T & "review-article" & T & "1", R("o.txt")(1))
     End Sub
 
 End Class
