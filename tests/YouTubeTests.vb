@@ -236,7 +236,7 @@ Public Class YouTubeTests
 
     <Fact>
     Public Sub V2CommentsOldestFirstWithCommenterProfiles()
-        Dim sIn As String = s_In("v2ids.txt", "https://www.youtube.com/watch?v=aaaaaaaaaaa")
+        Dim sIn As String = s_In("v2ids.txt", "https://www.youtube.com/watch?v=aaaaaaaaaaa", "zzzzzzzzzzz")
         Dim sOut As String = Path.Combine(sFolder, "v2comments.txt")
         SearchYouTube.GetYouTubeComments(sIn, True, False, True, False, 0, sOut, sOut & ".info.txt", New Search)
         Dim sLines() As String = File.ReadAllLines(sOut)
@@ -245,6 +245,7 @@ Public Class YouTubeTests
         Assert.EndsWith("Nice" & vbTab & "Ann" & vbTab & "http://gdata.youtube.com/feeds/api/users/Ann" & vbTab & "Ann" & vbTab & "Ann" & vbTab & "Lee" & vbTab & "2010-01-01T00:00:00Z", String.Join(vbTab, sLines(1).Split(vbTab).Take(12)))
         Assert.Equal("aaaaaaaaaaa" & vbTab & "Comments on 'Black cats'", String.Join(vbTab, File.ReadAllLines(sOut & ".info.txt")(1).Split(vbTab).Take(2)))
         Assert.EndsWith(vbTab & "3", File.ReadAllLines(sOut & ".info.txt")(1))
+        Assert.Equal(2, File.ReadAllLines(sOut & ".info.txt").Length)
     End Sub
 
     <Fact>
@@ -397,6 +398,17 @@ Public Class YouTubeTests
         Assert.StartsWith("Search" & vbTab & "Title" & vbTab & "VideoID", sLines(0))
         Assert.Equal(4, sLines.Length)
         Assert.True(sLines.Skip(1).All(Function(l) l.StartsWith("cats" & vbTab & "Black cats" & vbTab & "aaaaaaaaaaa")))
+    End Sub
+
+    <Fact>
+    Public Sub CommenterGendersForEachFileOfAFolder()
+        Dim sSub As String = Directory.CreateDirectory(Path.Combine(sFolder, "gf")).FullName
+        File.WriteAllLines(Path.Combine(sSub, "a.txt"), {"Video" & vbTab & "Name", "aaaaaaaaaaa" & vbTab & "Ann"})
+        File.WriteAllLines(Path.Combine(sSub, "b.txt"), {"Video" & vbTab & "Name", "bbbbbbbbbbb" & vbTab & "John"})
+        YouTubeV3.GenderVideosByCommenters(Path.Combine(sSub, "a.txt"), 1, 0, s_In("m.txt", "john"), s_In("f.txt", "ann"), True, Path.Combine(sFolder, "unused.txt"), New Search)
+        Assert.Equal("aaaaaaaaaaa|1|0|0|1|1.0000", File.ReadAllLines(Path.Combine(sSub, "a.GenVids.txt"))(1).Replace(vbTab, "|"))
+        Assert.Equal("bbbbbbbbbbb|0|1|0|1|0.0000", File.ReadAllLines(Path.Combine(sSub, "b.GenVids.txt"))(1).Replace(vbTab, "|"))
+        Assert.False(File.Exists(Path.Combine(sFolder, "unused.txt")))
     End Sub
 
 End Class
