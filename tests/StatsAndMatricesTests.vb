@@ -427,4 +427,72 @@ Public Class StatsAndMatricesTests
         Assert.Equal({"Picture", "Image number 4 (full list: 4 or 7), ranked 1|hi [2020]|<a href=""a"">A</a>|yo [2021]|<a href=""b"">B</a>", "Image number 9, ranked 2"}, R(P("out.txt")))
     End Sub
 
+    ' ---- The other forms of the jobs, and the rules they rest on ----
+
+    <Fact>
+    Public Sub SummariesAndCorrelationsPerYearAndByTwoGroupColumns()
+        Dim sIn As String = W("in.txt", "year|g|x|y", "2019|a|1|2", "2019|b|3|3", "2020|a|5|9", "2020|a|7|8", "2019|a|2|1")
+        Stats.SummariseByDate(sIn, 2, 0, 1, False, True, False, P("date.txt"))
+        Assert.StartsWith("01/01/2019 00:00:00|3|2.0000|2.0000|1.0000|", R(P("date.txt"))(1))
+        Stats.SummariseByColsAB(sIn, 2, 0, 1, 1, P("ab.txt"))
+        Assert.Equal({"2019|a|2|1.5000|1.5000|0.7071", "2019|b|1|3.0000|3.0000|0.0000", "2020|a|2|6.0000|6.0000|1.4142"}, R(P("ab.txt")).Skip(1).Select(Function(s) String.Join("|", s.Split("|"c).Take(6))).ToArray())
+        Stats.CorrelateByDate(sIn, 2, 3, 0, 1, False, P("cor.txt"))
+        Assert.Equal({"01/01/2019 00:00:00|3|2.0000|2.0000|0.5000|0.5000", "01/01/2020 00:00:00|2|6.0000|8.5000|-1.0000|-1.0000"}, R(P("cor.txt")).Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub SortsOnTwoTextColumnsOnWholeLinesAndInPlaceFromTheMenu()
+        Dim sIn As String = W("in.txt", "h|n|t", "b|10|x", "a|2|y", "b|33|a", "c|1|q")
+        Sort.SortFileOnColumnsTextText(sIn, 1, 3, True, True, P("tt.txt"))
+        Assert.Equal({"h|n|t", "a|2|y", "b|33|a", "b|10|x", "c|1|q"}, R(P("tt.txt")))
+        Sort.ReadFileSortFileSaveFile(sIn, P("lines.txt"))
+        Assert.Equal({"a|2|y", "b|10|x", "b|33|a", "c|1|q", "h|n|t"}, R(P("lines.txt")))
+        dlg.FileNames.Enqueue(sIn)
+        dlg.Texts.Enqueue("2")
+        dlg.Texts.Enqueue("1")
+        frm.mnuStatsSortFile.PerformClick()
+        Assert.Equal({"h|n|t", "b|33|a", "b|10|x", "a|2|y", "c|1|q"}, R(sIn))
+    End Sub
+
+    <Fact>
+    Public Sub UrlFrequenciesSummedBySiteAndUrlsCountedInText()
+        modSiteNameExtractionAndSiteADMs.ConvertURLFrequenciesIntoADMFrequencies(W("f.txt", "URL|Freq", "http://www.a.com/1|3", "http://b.a.com/2|2", "http://c.org/|1"), 2, P("adm.txt"))
+        Assert.Equal({"URL|Freq", "a.com|5", "c.org|1"}, R(P("adm.txt")))
+        ADM_Processing.MakeFrequencyTableFromURLs(W("t.txt", "see http://a.com/x and http://b.org/y", "http://a.com/x?q|z"), "http://", " |?", 0, False, P("u.txt"))
+        Assert.Equal({"URL|Frequency", "http://a.com/x|2", "http://b.org/y|1"}, R(P("u.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SiteAndPageLinksWithDuplicatesAndTheLinksOfListedPages()
+        Dim sIn As String = W("in.txt", "|http://www.b.com/y", "|http://www.a.com/z", "|http://www.b.com/y", "http://www.a.com/x.html|1", "|http://www.c.org/", "http://www.b.com/y|1")
+        modSiteNameExtractionAndSiteADMs.LoadAndSaveLinkStructureFileSiteSiteADMandSitePageADMWithDuplicates(sIn, P("ss.txt"), P("sp.txt"))
+        Assert.Equal({"|b.com", "|a.com", "|b.com", "a.com|1", "|c.org", "b.com|1"}, R(P("ss.txt")))
+        Assert.Equal({"|http://www.b.com/y", "|http://www.a.com/z", "|http://www.b.com/y", "a.com|1", "|http://www.c.org/", "b.com|1"}, R(P("sp.txt")))
+        modSiteNameExtractionAndSiteADMs.LoadLinkStructureFileAndSaveOnlyListedSitesAndListedLinks(sIn, P("l.txt"), P("o.txt"), P("i.txt"), {"", "http://www.a.com/x.html", "http://www.b.com/y"}, 2)
+        Assert.Equal({"|http://www.b.com/y", "|http://www.b.com/y", "http://www.a.com/x.html|1", "http://www.b.com/y|1"}, R(P("l.txt")))
+        Assert.Equal(R(sIn), R(P("o.txt")))
+        Assert.Equal({"|http://www.b.com/y", "|http://www.b.com/y", "http://www.a.com/x.html|1"}, R(P("i.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub PathLengthsOfUrlsAndTextAddedToSearches()
+        modSiteNameExtractionAndSiteADMs.RecordURLStatsFromList(W("u.txt", "http://a.com/x/yz|1", "b.com", "http://c.com/"), P("st.txt"))
+        Assert.Equal({"http://a.com/x/yz|1|4", "b.com|0", "http://c.com/|0"}, R(P("st.txt")))
+        modSiteNameExtractionAndSiteADMs.AddTextToEndOfEverySearchInFile(W("s.txt", "cats", "dogs"), "  site:uk ", P("add.txt"))
+        Assert.Equal({"cats site:uk", "dogs site:uk"}, R(P("add.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ColinkMatrixOnlyFromCompleteResultsInTheOrderOfTheSearches()
+        Dim sDomains As String = W("d.txt", "a.com", "b.com", "c.com")
+        modSiteNameExtractionAndSiteADMs.CalculateColinkResults(sDomains, W("r.txt", "5|linkdomain:a.com linkdomain:b.com", "0|linkdomain:a.com linkdomain:c.com", "2|linkdomain:b.com linkdomain:c.com"))
+        Assert.Equal({"0|5|0", "5|0|2", "0|2|0"}, R(sDomains & ".colinkmatrix.txt"))
+        File.Delete(sDomains & ".colinkmatrix.txt")
+        modSiteNameExtractionAndSiteADMs.CalculateColinkResults(sDomains, W("r2.txt", "5|linkdomain:a.com linkdomain:b.com", "2|linkdomain:b.com linkdomain:c.com"))
+        modSiteNameExtractionAndSiteADMs.CalculateColinkResults(sDomains, W("r3.txt", "5|linkdomain:a.com linkdomain:b.com"))
+        Assert.False(File.Exists(sDomains & ".colinkmatrix.txt"))
+        Assert.StartsWith("Colink matrices not calculated - unexpected data", dlg.Messages(0))
+        Assert.Equal("Colink matrices not calculated - search results incomplete", dlg.Messages(1))
+    End Sub
+
 End Class
