@@ -117,7 +117,7 @@ Partial Public Class Search
     Private Sub mnuStPublications_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuStPublications.Click
         If Not b_StAzureKey() Then Exit Sub
         Dim sIn As String = s_FrOpen("Tab-separated publications file (header AU TI SO J9 JI PY VL IS BP EP)") : If sIn = "" Then Exit Sub
-        Dim sBase() As String = ("|" & InputBox("Base queries, separated by | (blank for one empty)")).Split("|"c)
+        Dim sBase() As String = InputBox("Base queries (e.g. review), separated by |").Split("|"c) ' the job skips empty ones
         Dim iMade As Integer = 0, iMax As Integer = CInt(Val(InputBox("Most searches to make", , "1000")))
         Dim iChars As Integer = CInt(Val(InputBox("Longest query (characters)", , "2000")))
         WebCitationSearch.ProcessAllPublicationSearches(Me, sIn, sBase, "Bing", 1, "", iMade, iMax, iChars)
@@ -128,6 +128,7 @@ Partial Public Class Search
         Dim sIn As String = s_FrOpen("Queries file (one query or record a line)") : If sIn = "" Then Exit Sub
         Dim sKey As String = InputBox("Microsoft Academic key") : If sKey = "" Then Exit Sub
         Dim frmOptions As New frmMicrosoftAcademicOptions
+        frmOptions.lblFileColumnsInfo.Text = IO.File.ReadLines(sIn).FirstOrDefault()
         frmOptions.ShowDialog()
         Dim sOut As String = s_FrSave("Save the matches as", sIn & " MA.txt") : If sOut = "" Then Exit Sub
         Dim iArticles As Integer = BingCognitiveServices.i_MicrosoftAcademicQueries(sIn, sKey, frmOptions.chkFirstLineIsHeader.Checked, _
@@ -311,12 +312,10 @@ Partial Public Class Search
             Case "2"
                 WebCitationSearch.ExtractInfoFromScopus(sIn, i_StCol("Correspondence column", "1") + 1, sOut)
             Case "3"
-                Dim sCountries() As String = Nothing
-                Dim iAddress As Integer = i_StCol("Address column", "1")
-                WebCitationSearch.MakeCountryListFromWoSAuthors(sIn, iAddress, sCountries, 50)
-                WebCitationSearch.ExtractAuthorInfoFromWoS(sIn, i_StCol("Author column"), iAddress, i_StCol("Reprint address column", "2"), sCountries, 50, sOut)
+                ' The job lists the 50 commonest countries of the address column itself.
+                WebCitationSearch.ExtractAuthorInfoFromWoS(sIn, i_StCol("Author column") + 1, i_StCol("Address column", "1") + 1, i_StCol("Reprint address column", "2") + 1, Nothing, 50, sOut)
             Case "4"
-                WebCitationSearch.ExtractAuthorInfoFromWoS_US_UK_Only(sIn, i_StCol("Author column"), i_StCol("Address column", "1"), i_StCol("Reprint address column", "2"), sOut)
+                WebCitationSearch.ExtractAuthorInfoFromWoS_US_UK_Only(sIn, i_StCol("Author column") + 1, i_StCol("Address column", "1") + 1, i_StCol("Reprint address column", "2") + 1, sOut)
             Case "5"
                 Dim sHtml As String = s_FrOpen("HTML file") : If sHtml = "" Then Exit Sub
                 WebCitationSearch.MergeHTMLAndISIFiles(sIn, sHtml, sOut)

@@ -314,4 +314,118 @@ Public Class SearchToolsTests
         Assert.Equal("{""_type"":""SearchResponse"",""queryContext"":{""originalQuery"":""zqnothingmatchesthis""}}", sOutput)
     End Sub
 
+    <Fact>
+    Public Sub SitemapsGiveEveryLocOrOnlyTheArticleLocs()
+        W("maps/a.xml", "<urlset><url><loc>https://www.mdpi.com/2076-2607/5/2/21/htm</loc></url><url><loc>https://www.mdpi.com/journal/micro</loc></url><url><loc>https://www.mdpi.com/about</loc></url></urlset>")
+        WebCitationSearch.s_ExtractArticleURLsFromMdpiSiteMapXML(P("maps"), P("articles.txt"), frm)
+        Assert.Equal({"https://www.mdpi.com/2076-2607/5/2/21/htm"}, R(P("articles.txt")))
+        WebCitationSearch.s_ExtractURLsFromSiteMapXML(P("maps"), P("all.txt"), frm)
+        Assert.Equal({"https://www.mdpi.com/2076-2607/5/2/21/htm", "https://www.mdpi.com/journal/micro", "https://www.mdpi.com/about"}, R(P("all.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ReviewReportsGiveEachRoundsReviewsRepliesAndAttachments()
+        W("rev/1.htm", "<html><head><meta name=""citation_doi"" content=""10.3390/x1""><meta name=""citation_journal_title"" content=""Zqj"">",
+          "<meta name=""citation_publication_date"" content=""2019/05/01""></head><body>",
+          "<h2>Round 1</h2><p>Reviewer 1 Report</p><p>Good paper overall</p><p>Author Response</p><p>Thanks a lot</p>",
+          "<p>Reviewer 2 Report</p><p>See <a href=""/r/notes.pdf"">notes</a></p>",
+          "<h2>Round 2</h2><p>Reviewer 1 Report</p><p>Fine now</p></body></html>")
+        WebCitationSearch.s_ExtractMdpiArticleReviewInfoFromHtml(P("rev").Replace("/", "\"), P("reviews.txt"), frm)
+        Dim sInfo() As String = R(P("reviews.txt"))(1).Split("^"c)
+        Assert.Equal({"1.htm", "", "10.3390/x1", "Zqj", "2019", "Reviewer 1|Reviewer 2", "Reviewer 1 ReportGood paper overall", "Author ResponseThanks a lot",
+                      "Reviewer 2 ReportSee notes", "", "", ""}, sInfo.Take(12))
+        Assert.Equal("Reviewer 1 ReportFine now", sInfo(18)) ' round 2, reviewer 1
+        Assert.Equal({"5", "False", "4", "False", "4", "True", "0", "False"}, R(P("reviewsstats.txt"))(1).Split("^"c).Skip(6).Take(8))
+    End Sub
+
+    <Fact>
+    Public Sub ReviewDecisionsAreSummarisedPerReviewerAndAnalysedByYear()
+        Dim sFields(138) As String
+        For i As Integer = 0 To 138
+            sFields(i) = "0"
+        Next
+        sFields(4) = "2019" : sFields(5) = "Anonymous|Jo Ray" : sFields(6) = "350" : sFields(7) = "1" : sFields(30) = "1"
+        sFields(10) = "200" : sFields(11) = "0" : sFields(128) = "10.3390/x" : sFields(130) = "2019-01-01" : sFields(132) = "2019-02-15" : sFields(138) = "zqj"
+        WebCitationSearch.MdpiSummariseReviewDecisions(W("dec.txt", "header", String.Join("^", sFields)), P("round1.txt"), frm)
+        Assert.Equal({"Doi^Journal^PubYear^Decision^ReviewDays^Anon^ReviewChars^LinksToPdf", "10.3390/x^zqj^2019^Major^45^1^350^1", "10.3390/x^zqj^2019^Minor^45^0^200^0"}, R(P("round1.txt")))
+        WebCitationSearch.MdpiAnalyseReviewDecisions(P("round1.txt"), P("analysis.txt"), frm)
+        Dim sAnalysis() As String = R(P("analysis.txt"))
+        Assert.Contains("2019^1^1^50.00%^2", sAnalysis) ' anonymous and signed reviews by year
+        Assert.Contains("zqj^1^1^1^2^0.500^0.500^0.500", sAnalysis) ' signed, with attachments and major by journal
+    End Sub
+
+    <Fact>
+    Public Sub ScopusCorrespondenceGivesAuthorEmailCountryInstitutionAndPosition()
+        WebCitationSearch.ExtractInfoFromScopus(W("s.txt", "Authors^Correspondence Address^c^d^e^f^g^h^i^j^Cited by",
+            "Smith J., Lee A.^Lee A.; School of Maths, University of Wolverhampton, Wolverhampton, United Kingdom; email: a.lee@wlv.ac.uk^^^^^^^^^7"), 2, P("out.txt"))
+        Assert.Equal({"Lee A.^a.lee@wlv.ac.uk^uk^wlv.ac.uk^United Kingdom^University of Wolverhampton^Smith J., Lee A.^2^7"}, R(P("out.txt")).Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub WosAddressesGiveCountriesAndAuthorInformation()
+        Dim sIn As String = W("wos.txt", "AU^C1^RP", "Smith, J; Lee, A; Chan, B^[Smith, J; Lee, A] Univ Wolverhampton, Sch Math, Wolverhampton, England; [Chan, B] Peking Univ, Beijing, Peoples R China^Smith, J (reprint author), Univ Wolverhampton, Wolverhampton, England.")
+        WebCitationSearch.ExtractAuthorInfoFromWoS(sIn, 1, 2, 3, Nothing, 50, P("au.txt"))
+        ' Two of the three authors are in the UK, the first author too; the countries are the address column's commonest.
+        Assert.Equal({"3", "2", "2", "2", "1", "1", "0.67", "0.33", "1", "0", "0", "3", "0", "0"}, R(P("au.txt"))(1).Split("^"c).Skip(3).Take(14))
+        Assert.Contains("UKIncluded^PeoplesRChinaIncluded", R(P("au.txt"))(0))
+        WebCitationSearch.ExtractAuthorInfoFromWoS_US_UK_Only(sIn, 1, 2, 3, P("ukus.txt"))
+        Assert.Equal({"0", "1", "0", "1", "0", "1"}, R(P("ukus.txt"))(1).Split("^"c).Skip(7).Take(6)) ' USA and UK: included, first author, reprint author
+    End Sub
+
+    <Fact>
+    Public Sub HtmlRecordsAreMergedOntoTheWosRecordsTheyNumber()
+        WebCitationSearch.MergeHTMLAndISIFiles(W("isi.txt", "No^TI", "1^First", "2^Second", "3^Third"), W("h.txt", "Html", "page b [2]", "page a [1]"), P("merged.txt"))
+        Assert.Equal({"No^TI^Html", "1^First^page a [1]", "2^Second^page b [2]", "3^Third^"}, R(P("merged.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusLogIsSummarisedPerQuery()
+        Dim sMessage As String = ""
+        WebCitationSearch.SummariseScopusLogFile(W("log.txt", "URL^Got^Total^Max^x",
+            "https://api.elsevier.com/search?query=a%20b&apikey=k^25^25^40^x", "https://api.elsevier.com/search?query=a%20b&apikey=k&start=25^15^40^40^x",
+            "https://api.elsevier.com/search?query=c&apikey=k^0^0^0^x"), P("sum.txt"), sMessage)
+        Assert.Equal({"TotalResultsGot^MaxResultsInScopus^ZeroPages^NonZeroPages^Query", "40^40^0^2^a b", "0^0^1^0^c"}, R(P("sum.txt")))
+        Assert.Equal("2 queries found with a total of 40 records.No results for some of the queries, e.g., c", sMessage)
+    End Sub
+
+    <Fact>
+    Public Sub LinkedMentionsCanSearchThePageTextInstead()
+        Web("zqlinkt-a.example/p.html", "<html><body>Visit www.zqtargett.example for more.</body></html>")
+        Web("zqlinkt-b.example/p.html", "<html><body>Nothing here.</body></html>")
+        LinkedTitleMentions.CheckSearchResultsForLinkedMentionsThreaded(W("long.txt", "http://zqlinkt-a.example/p.html^A^zqt", "http://zqlinkt-b.example/p.html^B^zqt", "http://zqlinkt-c.example/gone.html^C^zqt"),
+            W("q.txt", "zqt^www.zqtargett.example"), 1, False, P("yes.txt"), P("no.txt"), frm)
+        Assert.Equal({"http://zqlinkt-a.example/p.html^A^zqt"}, R(P("yes.txt")))
+        Assert.Equal({"http://zqlinkt-b.example/p.html^B^zqt", "http://zqlinkt-c.example/gone.html^C^zqt"}, R(P("no.txt"))) ' no page, no mention
+    End Sub
+
+    <Fact>
+    Public Sub AcademicQueriesFromRecordColumnsAndACancelledKeyPrompt()
+        Web("api.labs.cognitive.microsoft.com/papers.json", "[{""Id"":31,""Ti"":""zq gears"",""Y"":2016,""CC"":2,""AA"":[{""AuN"":""a lee""}]}]")
+        dlg.Replies.Enqueue("Cancel")
+        BingCognitiveServices.i_MicrosoftAcademicQueries(W("rec.txt", "Authors^Title^Year", "Lee A.^Zq gears^2016"), "", True, True, False, False,
+            10, 1, -1, 0, -1, 1, 2, P("nokey.txt"), frm)
+        Assert.Single(R(P("nokey.txt"))) ' the header: cancelling the refused key's prompt skips the query
+        Assert.Contains("Subscription key invalid.", dlg.Messages.Single())
+        Dim iArticles As Integer = BingCognitiveServices.i_MicrosoftAcademicQueries(P("rec.txt"), "k", True, True, False, True,
+            10, 1, -1, 0, -1, 1, 2, P("rec MA.txt"), frm)
+        ' The query is made from the author, title and year columns: And(Composite(AA.AuN='a lee'),Ti='zq gears', Y=2016).
+        Assert.Equal(1, iArticles)
+        Assert.Equal("Lee A.^Zq gears^2016^31^a lee^^^^zq gears^2016^^^^^^^^^2^-14.89", R(P("rec MA.txt"))(1))
+        Assert.Single(Directory.GetFiles(P("json")))
+    End Sub
+
+    <Fact>
+    Public Sub AcademicMenuItemRunsTheQueriesWithTheOptionsDialogsSettings()
+        Web("api.labs.cognitive.microsoft.com/papers.json", "[{""Id"":41,""Ti"":""zq menu gears"",""Y"":2017,""CC"":0}]")
+        dlg.FileNames.Enqueue(W("menu.txt", "Query^Note", "Ti='zq menu gears'^mine"))
+        dlg.Texts.Enqueue("k")
+        dlg.FileNames.Enqueue(P("menu MA.txt"))
+        frm.ofdOpenFileDialog.InitialDirectory = sDir ' Mono's file dialogs start on the desktop folder, which may not exist
+        frm.sfdSaveFileDialog.InitialDirectory = sDir
+        frm.mnuStAcademic.PerformClick()
+        ' The dialog's defaults: a header line, the query in column 1, 1000 a page.
+        Assert.Equal("Ti='zq menu gears'^mine^41^^^^^zq menu gears^2017^^^^^^^^^0^-15.0", R(P("menu MA.txt"))(1))
+        Assert.StartsWith("1 articles saved in", dlg.Messages.Last())
+    End Sub
+
 End Class
