@@ -189,6 +189,7 @@ Partial Public Class Search
         If b_FrYes("Replace zeros with the column median in copies (Yes) or add log columns in place, subfolders too (No)?") Then
             Dim iCol As Integer = i_FrCol("Column")
             Dim sTarget As String = InputBox("Folder to save the copies in", , sFolder & "\median") : If sTarget = "" Then Exit Sub
+            System.IO.Directory.CreateDirectory(sTarget)
             modBasicFileOperations.CopyFilesFromFolder1To2ReplacingZerosWithMedianInCol(sFolder, iCol - 1, sTarget, Me)
             FrFinished("Copies saved in " & sTarget)
         Else
@@ -226,6 +227,7 @@ Partial Public Class Search
         Dim sFolder As String = s_FrFolder("Download folder to watch") : If sFolder = "" Then Exit Sub
         Dim sPattern As String = InputBox("Pattern of the files to copy", , "*.*")
         Dim sTarget As String = InputBox("Folder to copy them to", , sFolder & "\copies") : If sTarget = "" Then Exit Sub
+        System.IO.Directory.CreateDirectory(sTarget)
         modBasicFileOperations.CopyNewFilesWhenDownloadComplete(sFolder, sPattern, sTarget, Me)
         FrFinished("Stopped watching " & sFolder)
     End Sub
@@ -257,7 +259,8 @@ Partial Public Class Search
         Dim sPattern As String = InputBox("Pattern of the files", , "*.*")
         Dim iFiles As Integer
         If b_FrYes("Move or copy the files to another folder (Yes) or take the files out of the subfolders and delete the subfolders (No)?") Then
-            Dim sTarget As String = InputBox("Folder to put them in", , sFolder & "\moved") : If sTarget = "" Then Exit Sub
+            Dim sTarget As String = InputBox("Folder to put them in", , sFolder & "_moved") : If sTarget = "" Then Exit Sub
+            System.IO.Directory.CreateDirectory(sTarget)
             iFiles = modBasicFileOperations.i_MoveFilesInFolderToNewFolder(sFolder, sPattern, sTarget, b_FrYes("Include subfolders?"), b_FrYes("Copy instead of move?"), Me)
         Else
             iFiles = modBasicFileOperations.i_ExtractFilesFromSubfoldersAndDeleteSubfolders(sFolder, sPattern, CInt(Val(InputBox("Empty the subfolders that hold exactly this many matching files", , "1"))))
