@@ -1024,17 +1024,10 @@ Partial Module GenericSearch
                     '06.11.11 7. Filtering ensures that only matches with both coinlinks or cotitles that match the search queries are used: useful if multiple files merged 
                     'and for ADMs so only direct results matrix matters.
                     If iSource <> iPreviousSource Or iTarget <> iPreviousTarget Then
-                        If iSource >= 0 And iTarget >= 0 Then
-                            iCountMatrix(iSource, iTarget) += iResultFrequency
-                            If bCoSearch Then iCountMatrix(iTarget, iSource) += iResultFrequency 'I'm fairly sure that colink is symmetrical so reports 2x in both directions.
-                        ElseIf iSource > 0 Then
-                            If iSiteSize(iSource) = -1 Then
-                                iSiteSize(iSource) = iResultFrequency
-                            Else
-                                iSiteSize(iSource) += iResultFrequency
-                            End If
-                        End If
+                        AddResultFrequencyToMatrix(iPreviousSource, iPreviousTarget, iResultFrequency, bCoSearch, iCountMatrix, iSiteSize)
                         iResultFrequency = 0
+                        iPreviousSource = iSource
+                        iPreviousTarget = iTarget
                     End If
                     If iAdmLevel = 0 Then
                         i_GetTriePositionForString(sSearchResultParts(0), sLinksList, iLinksListLessPtr, iLinksListMorePtr, iResultFrequency, False)
@@ -1046,6 +1039,24 @@ Partial Module GenericSearch
             sSearchResult = srInputFile.ReadLine
         Loop
         srInputFile.Close()
+        AddResultFrequencyToMatrix(iPreviousSource, iPreviousTarget, iResultFrequency, bCoSearch, iCountMatrix, iSiteSize)
+    End Sub
+
+    ''' <summary>
+    ''' Adds the distinct URLs counted for one run of lines with the same query to the pair of sites
+    ''' that the query names, or to the site's size when it names one site only.
+    ''' </summary>
+    Private Sub AddResultFrequencyToMatrix(ByVal iSource As Integer, ByVal iTarget As Integer, ByVal iResultFrequency As Integer, ByVal bCoSearch As Boolean, ByRef iCountMatrix(,) As Integer, ByRef iSiteSize() As Integer)
+        If iSource >= 0 And iTarget >= 0 Then
+            iCountMatrix(iSource, iTarget) += iResultFrequency
+            If bCoSearch Then iCountMatrix(iTarget, iSource) += iResultFrequency 'I'm fairly sure that colink is symmetrical so reports 2x in both directions.
+        ElseIf iSource > 0 Then
+            If iSiteSize(iSource) = -1 Then
+                iSiteSize(iSource) = iResultFrequency
+            Else
+                iSiteSize(iSource) += iResultFrequency
+            End If
+        End If
     End Sub
 
     ''' <summary>

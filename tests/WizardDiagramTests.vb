@@ -45,6 +45,8 @@ Public Class WizardDiagramTests
         Dim sNet As String = File.ReadAllText(Path.Combine(sTemp, "sites directTitleSch.net"))
         Assert.Contains("*Vertices 2", sNet)
         Assert.Contains("Zorvelquist", sNet)
+        Dim sArcs() As String = File.ReadAllLines(Path.Combine(sTemp, "sites directTitleSch exact.net")).SkipWhile(Function(s) s <> "*Arcs").Skip(1).ToArray()
+        Assert.Equal({" 1 2 1 ic Black", " 2 1 1 ic Black"}, sArcs.Where(Function(s) s <> "").OrderBy(Function(s) s).ToArray())
     End Sub
 
     <Fact>
