@@ -546,4 +546,112 @@ Public Class WoSandScopusATests
         Assert.StartsWith("2" & T & "2" & T & "5" & T & "5" & T & "1.0986" & T & "1.7918" & T & "1" & T, R("a_NatShar.txt")(2))
     End Sub
 
+    <Fact>
+    Public Sub DoiInOtherCaseIsADuplicateAndAShortDoiIsNoDoi()
+        WoSandScopus.FilterOutDOIandPubmedDuplicatesFromScopus(W("s.txt", "T" & T & "DOI" & T & "PMID", "a" & T & "10.1000/xyz123" & T & "", "b" & T & "10.1000/XYZ123" & T & "", "c" & T & "10.1000/xyz456" & T & "", "d" & T & "10.1000/xy" & T & ""), 2, 3, P("o.txt"))
+        Assert.Equal({"a", "c"}, R("o.txt").Select(Function(s) s.Split(ChrW(9))(0)).ToArray())
+        Assert.Equal({"T", "d"}, R("o_noInfo.txt").Select(Function(s) s.Split(ChrW(9))(0)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub DimensionsJsonToTabRows()
+        W("d.json", "search publications for ""citation"" return publications limit 49", "{""_stats"": {""total_count"": 1, ""limit"": 49, ""offset"": 0}, ""publications"": [{""id"": ""pub.1000001"", ""title"": ""Citation analysis"", ""journal"": {""id"": ""jour.1"", ""title"": ""J Inf""}, ""year"": 2010, ""volume"": ""4"", ""issue"": ""2"", ""pages"": ""1-10"", ""doi"": ""10.1000/abc"", ""type"": ""article"", ""times_cited"": 5, ""author_affiliations"": [[{""first_name"": ""John"", ""last_name"": ""Smith"", ""researcher_id"": ""ur.1"", ""affiliations"": []}]]}]}")
+        WoSandScopus.DimensionsConvertJsonToTabDelimited(P("d.json"), "citation", P("o.txt"), False, New Search)
+        Assert.Equal(String.Join(T, "pub.1000001", "Citation analysis", "J Inf", "jour.1", "4", "2", "1-10", "article", "", "10.1000/abc", "2010", "", "", "5", "John Smith", "John", "ur.1") & New String(ChrW(9), 11) & "citation", R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub DimensionsSearchesRunAgainstTheStandIn()
+        WriteStore("app.dimensions.ai/publications.jsonl", "{""id"": ""pub.1"", ""title"": ""Open data in science"", ""journal"": {""id"": ""jour.1"", ""title"": ""J Inf""}, ""year"": 2019, ""doi"": ""10.1000/od1"", ""times_cited"": 3}", "{""id"": ""pub.2"", ""title"": ""Closed doors"", ""year"": 2018}")
+        WoSandScopus.DimensionsRunSearches("https://app.dimensions.ai/", "user", "secret", W("q.txt", "Queries", "search publications for ""open data"" return publications"), False, P("dim.txt"), New Search)
+        Assert.Equal(2, R("dim.txt").Length)
+        Assert.StartsWith("pub.1" & T & "Open data in science" & T & "J Inf" & T & "jour.1", R("dim.txt")(1))
+        Assert.EndsWith(T & "1" & T & "1", R("dim.log").Last())
+    End Sub
+
+    <Fact>
+    Public Sub RePEcPublicationsWithCitations()
+        W("iscited.txt", "repec:abc:wpaper:1 repec:x:y:2#repec:x:y:3", "repec:abc:wpaper:2")
+        W("rdf/s/a.rdf", "Template-Type: ReDIF-Paper 1.0", "Title: A working paper", "Year: 2010", "Handle: RePEc:abc:wpaper:1", "", "Template-Type: ReDIF-Paper 1.0", "Title: Uncited paper", "Handle: RePEc:abc:wpaper:9", "")
+        WoSandScopus.RePEcMatchPubAndCitationInformation(P("iscited.txt"), P("rdf"), P("o.txt"), New Search)
+        Dim sOut() As String = R("o.txt")
+        Assert.Equal(3, sOut.Length)
+        Assert.StartsWith("abc:wpaper:1" & T & T & "A working paper" & T & T & "2010" & T & T & T & T & "ReDIF-Paper 1.0" & T & "2" & T, sOut(1))
+        Assert.StartsWith("abc:wpaper:9" & T & T & "Uncited paper" & T, sOut(2))
+        Assert.Contains(T & "ReDIF-Paper 1.0" & T & "0" & T, sOut(2))
+    End Sub
+
+    <Fact>
+    Public Sub CitationIndexDocumentsToYears()
+        W("ci/CitationIndex.txt", "ID" & T & "Doi" & T & "Title" & T & "Year", "1" & T & "10.1/a" & T & "A" & T & "2001" & New String(ChrW(9), 9) & "k1" & T & "1" & T & "1", "2" & T & "10.1/b" & T & "B" & T & "2005" & New String(ChrW(9), 9) & "k2" & T & "1" & T & "2")
+        WoSandScopus.PmcCitationIndexConvertDocumentsToYears(P("ci/CitationIndex.txt"), W("r.txt", "P" & T & "D" & T & "S" & T & "X" & T & "IDs", "P1" & T & "D1" & T & "Intro" & T & "x" & T & "1 2 9"), False, P("o.txt"), New Search)
+        Assert.Equal({"P" & T & "D" & T & "S" & T & "X" & T & "IDs", "P1" & T & "D1" & T & "Intro" & T & "x" & T & "2001 2005 -1"}, R("o.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CareerPatternsFromAuthorPaperFiles()
+        W("k/a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Brown B.", "John|Bo", "7|8", "United Kingdom|France"), Sapi("SCOPUS_ID:2", "T2", "J", "2012-01-01", "1", "Smith J.", "John", "7", "Spain"))
+        Directory.CreateDirectory(P("c"))
+        WoSandScopus.i_CareersListPapersByAuthors(P("k/a_ScopusResults.txt"), False, False, 0, 16, 15, 20, 10, 21, P("c/AuthPaperDetails"), New Search, False)
+        WoSandScopus.AnalyseCareers(P("c"), P("c/careers"), New Search)
+        Assert.Equal(5 * 4 * 6, Directory.GetFiles(P("c"), "careers art*.txt").Length)
+        Assert.StartsWith("For each field, the number is United Kingdom authors (all positions), first publishing since 2001", R("c/careers art1 y2001United Kingdom.txt")(0))
+        Assert.Equal("Leave Male" & String.Concat(Enumerable.Repeat(T & "0", 27)), R("c/careers art1 y2001United Kingdom.txt")(3))
+    End Sub
+
+    <Fact>
+    Public Sub CareerTrajectoriesAveragedByGender()
+        W("m.lst", "john")
+        W("f.lst", "mary")
+        W("tr.txt", "ID" & T & "FirstName" & T & "LastName" & T & "Country" & T & "2010AuthsGeomean" & T & "2011AuthsGeomean" & T & "2010MNLCS" & T & "2011MNLCS" & T & "2010Pubs" & T & "2011Pubs", "1" & T & "John" & T & "Smith" & T & "UK" & T & "2" & T & "3" & T & "1" & T & "1.5" & T & "2" & T & "1", "2" & T & "Mary" & T & "Jones" & T & "UK" & T & "4" & T & "5" & T & "0.5" & T & "2.5" & T & "1" & T & "1", "3" & T & "Al" & T & "X" & T & "UK" & T & "1" & T & "1" & T & "1" & T & "1" & T & "0" & T & "1")
+        WoSandScopus.CareersAverageTrajectoriesSelectAndStats(P("tr.txt"), 2, 100, P("m.lst"), P("f.lst"), P("st.txt"))
+        Assert.StartsWith("2010" & T & "1.5000" & T & "3.0000" & T, R("st.txt")(1))
+        Assert.EndsWith(T & "0.7500" & T & "-2.4275" & T & "3.9275" & T & "2" & T & "0.0000" & T & "1.0000", R("st.txt")(1))
+        Assert.StartsWith("2011" & T & "1.0000" & T & "3.0000" & T & "3.0000" & T & "3.0000" & T & "1.5000", R("stMale.txt")(2))
+        Assert.StartsWith("2010" & T & "1.0000" & T & "4.0000", R("stFemale.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusResultsPastOnePageAreFetchedByCursorOrByStart()
+        Dim sRows As New List(Of String) From {"dc:identifier" & T & "dc:title" & T & "prism:coverDate"}
+        For i As Integer = 1 To 27
+            sRows.Add("SCOPUS_ID:" & (500 + i) & T & "Paging study " & i & T & "2015-01-01")
+        Next
+        WriteStore("api.elsevier.com/scopus.tsv", sRows.ToArray())
+        Dim sMessage As String = ""
+        WoSandScopus.i_RunScopusQueriesAndSaveResults(W("q.txt", "TITLE(paging)"), "key", True, False, P("c.json"), P("c.txt"), False, True, New Search, sMessage)
+        Assert.Equal(28, R("c.txt").Length)
+        WoSandScopus.i_RunScopusQueriesAndSaveResults(W("q2.txt", "TITLE(paging)"), "key", True, False, P("s.json"), P("s.txt"), False, False, New Search, sMessage)
+        Assert.Equal(28, R("s.txt").Length)
+    End Sub
+
+    <Fact>
+    Public Sub ArticlesMatchedToTheirArchiveRecords()
+        W("r/2010 in 2019/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.", "John", "7", "United Kingdom"), Sapi("SCOPUS_ID:2", "T2", "J", "2010-02-01", "1", "Smith J.", "John", "7", "United Kingdom"))
+        WoSandScopus.MatchArticlesWithScopusAPIFilesSaveLine(W("l.txt", "ID" & T & "Note", "2" & T & "x", "9" & T & "y"), 0, P("r"), 2010, 2010, False, P("o.txt"), New Search)
+        Assert.Equal({"2" & T & "x" & T & Sapi("SCOPUS_ID:2", "T2", "J", "2010-02-01", "1", "Smith J.", "John", "7", "United Kingdom") & T & "1101|", "9" & T & "y"}, R("o.txt").Skip(1).ToArray())
+        Assert.Equal({"ID" & T & "Note" & T & "Field(s)", "2" & T & "x" & T & "1101|", "9" & T & "y"}, R("oFields.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RegressionCovariatesForArticles()
+        ' The job looks up its IDs in lower case, as the archive's are compared.
+        W("f.lst", "Name", "mary")
+        W("m.lst", "Name", "john")
+        W("r/2010 in 2019/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Jones M.", "John|Mary", "7|9", "United Kingdom|France", "Oxford|Paris"), Sapi("SCOPUS_ID:2", "T2", "J", "2010-02-01", "1", "Smith J.", "John", "7", "United Kingdom", "Oxford"))
+        WoSandScopus.MatchArticlesWithScopusAPIFilesAddRegressionCovariates({W("l.txt", "ID" & T & "Note", "scopus_id:1" & T & "x")}, 0, P("r"), 2010, 2010, P("f.lst"), P("m.lst"), New Search)
+        Assert.StartsWith("scopus_id:1" & T & "x" & T & "2" & T & "2" & T & "2" & T, R("l_cov.txt")(1))
+        Assert.EndsWith(T & Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Jones M.", "John|Mary", "7|9", "United Kingdom|France", "Oxford|Paris"), R("l_covRec.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub ArticlesFoundByQueryCountryAndGender()
+        W("f.lst", "Name", "mary")
+        W("m.lst", "Name", "john")
+        W("r/2010 in 2019/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "Citation study", "J", "2010-01-01", "3", "Smith J.|Brown B.", "John|Bo", "7|8", "United Kingdom|France", "Oxford|Paris"), Sapi("SCOPUS_ID:2", "Citation study two", "J", "2010-02-01", "1", "Jones M.", "Mary", "9", "United Kingdom", "Oxford"), Sapi("SCOPUS_ID:3", "Other work", "J", "2010-02-01", "1", "Smith J.", "John", "7", "United Kingdom", "Oxford"))
+        WoSandScopus.FindArticlesWithinScopusAPIFilesFirstNames("United Kingdom", "M", P("f.lst"), P("m.lst"), 1101, "study", P("r"), 2010, 2010, P("o.txt"), New Search)
+        Assert.Equal({"Name", "john"}, R("o.txt"))
+        Assert.Equal({"Text" & T & "Frequency", "john" & T & "1"}, R("o_freq.txt"))
+    End Sub
+
 End Class
