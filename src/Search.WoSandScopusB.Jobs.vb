@@ -3,7 +3,7 @@
 ''' </summary>
 Partial Public Class Search
 
-    Private Sub mnuWbNamesCountry_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbNamesCountry_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbNamesCountry.Click
         Dim sIn As String = s_FrOpen("Name and country table (first names in column 1, countries in the header)") : If sIn = "" Then Exit Sub
         Dim sCountry As String = InputBox("Country for its names (blank for the share of names by percentile for all countries)")
         Dim sOut As String = s_FrSave("Save the results as", sIn & ".names.txt") : If sOut = "" Then Exit Sub
@@ -11,7 +11,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbCountryMentions_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbCountryMentions_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbCountryMentions.Click
         Dim sGeneral As String = s_FrOpen("Name and country table") : If sGeneral = "" Then Exit Sub
         Dim sMentions As String = s_FrOpen("Country mention file") : If sMentions = "" Then Exit Sub
         Dim sCountry As String = InputBox("Country") : If sCountry = "" Then Exit Sub
@@ -20,7 +20,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut & " 100f.txt and " & sOut & " 10f.txt")
     End Sub
 
-    Private Sub mnuWbIndicatorCI_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbIndicatorCI_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbIndicatorCI.Click
         Dim sRoot As String = s_FrFolder("Scopus API root folder (with year folders)") : If sRoot = "" Then Exit Sub
         Dim iCol As Integer = i_WbCol("Indicator column of the reports", "1")
         Dim iFirst As Integer = i_WbNum("First year", "2010") : Dim iLast As Integer = i_WbNum("Last year", "2020")
@@ -29,7 +29,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbMesh_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbMesh_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbMesh.Click
         Dim sWay As String = InputBox("1 = superheadings from a MeSH N-Triples (.nt) file, 2 = tree lookup from a superheadings file, 3 = annotate articles with nested headings", , "1")
         Dim sIn As String = s_FrOpen(If(sWay = "1", "MeSH N-Triples file", If(sWay = "2", "Superheadings file", "Articles file with MeSH headings"))) : If sIn = "" Then Exit Sub
         If sWay = "1" Then
@@ -51,7 +51,7 @@ Partial Public Class Search
         FrFinished("Saved " & sSave)
     End Sub
 
-    Private Sub mnuWbConsortia_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbConsortia_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbConsortia.Click
         If b_FrYes("Cluster articles by shared author IDs (Yes) or summarise a cluster file (No)?") Then
             Dim sFolder As String = s_FrFolder("Folder of Scopus results files") : If sFolder = "" Then Exit Sub
             Dim iMinAuthors As Integer = i_WbNum("Minimum authors", "10")
@@ -68,14 +68,14 @@ Partial Public Class Search
         End If
     End Sub
 
-    Private Sub mnuWbAverageByType_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbAverageByType_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbAverageByType.Click
         Dim sIn As String = s_FrOpen("Tab-separated file sorted by type, subtype and year") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the averages as", sIn & ".averages.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.AverageColumnsByTypeAndYear(sIn, sOut)
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbAlphabetical_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbAlphabetical_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbAlphabetical.Click
         Dim sFiles() As String = s_FrOpenMany("Tab-separated files of papers") : If sFiles.Length = 0 Then Exit Sub
         Dim iCol As Integer = i_WbCol("Authors column")
         Dim sOut As String = s_FrSave("Save the results as", sFiles(0) & ".alphabetical.txt") : If sOut = "" Then Exit Sub
@@ -83,7 +83,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbDataAvailability_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbDataAvailability_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbDataAvailability.Click
         Dim sIn As String = s_FrOpen("Tab-separated file with data availability statements") : If sIn = "" Then Exit Sub
         Dim iCol As Integer = i_WbCol("Statement column")
         Dim sOut As String = s_FrSave("Save the classified file as", sIn & ".classified.txt") : If sOut = "" Then Exit Sub
@@ -91,7 +91,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbCovFiles_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbCovFiles_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbCovFiles.Click
         Dim sFiles() As String = s_FrOpenMany("Regression files (*_cov.txt)") : If sFiles.Length = 0 Then Exit Sub
         Dim iFirst As Integer = i_WbNum("First year", "2010"), iLast As Integer = i_WbNum("Last year", "2020")
         Dim iCountries As Integer = i_WbNum("Maximum countries", "1"), iAuthors As Integer = i_WbNum("Maximum authors", "100")
@@ -101,13 +101,13 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbCovRepair_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbCovRepair_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbCovRepair.Click
         Dim sFiles() As String = s_FrOpenMany("Regression files (M, F and B in their names)") : If sFiles.Length = 0 Then Exit Sub
         WoSandScopus.MatchArticlesWithScopusAPIFilesAddRegressionCovariates(sFiles)
         FrFinished("Regression files joined")
     End Sub
 
-    Private Sub mnuWbEmailWos_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbEmailWos_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbEmailWos.Click
         Dim sFolder As String = s_FrFolder("Folder of Web of Science files") : If sFolder = "" Then Exit Sub
         Dim iCol As Integer = i_WbCol("E-mail column")
         Dim sOut As String = s_FrSave("Add the e-mail addresses to", sFolder & "\emails.txt") : If sOut = "" Then Exit Sub
@@ -115,7 +115,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbMatchingRefs_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbMatchingRefs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbMatchingRefs.Click
         Dim sIn As String = s_FrOpen("Scopus export") : If sIn = "" Then Exit Sub
         Dim iCol As Integer = i_WbCol("References column")
         Dim sText As String = InputBox("Text that the references contain") : If sText = "" Then Exit Sub
@@ -126,7 +126,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbOclc_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbOclc_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbOclc.Click
         Dim sIn As String = s_FrOpen("Tab-separated file with a header line and ISBNs") : If sIn = "" Then Exit Sub
         Dim iCol As Integer = i_FrCol("ISBN column")
         Dim sOut As String = s_FrSave("Save the classes as", sIn & ".classes.txt") : If sOut = "" Then Exit Sub
@@ -134,7 +134,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbGbsMatches_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbGbsMatches_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbGbsMatches.Click
         Dim sRes As String = s_FrOpen("Results file (key in column 1)") : If sRes = "" Then Exit Sub
         Dim sMatches As String = s_FrOpen("Filtered matches file") : If sMatches = "" Then Exit Sub
         Dim bAggressive As Boolean = b_FrYes("Aggressive matching?")
@@ -142,14 +142,14 @@ Partial Public Class Search
         FrFinished(WoSandScopus.s_AddGBSFilteredMatchesToOriginalResults1(sRes, sMatches, bAggressive, sOut))
     End Sub
 
-    Private Sub mnuWbFieldNames_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbFieldNames_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbFieldNames.Click
         Dim sIn As String = s_FrOpen("Tab-separated file with Scopus field codes") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save as", sIn & ".names.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.ScopusReplaceFieldCodesWithNamesInTabFile(sIn, sOut)
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbCountArticles_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbCountArticles_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbCountArticles.Click
         Dim sRoot As String = s_FrFolder("Scopus API root folder") : If sRoot = "" Then Exit Sub
         Dim sWay As String = InputBox("Count: 1 = unique articles per year, 2 = articles by field and year, 3 = articles by field and journal and year", , "1")
         Dim sOut As String = s_FrSave("Save the counts as", sRoot & "\counts.txt") : If sOut = "" Then Exit Sub
@@ -163,7 +163,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbFirstAuthorCountry_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbFirstAuthorCountry_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbFirstAuthorCountry.Click
         Dim sRoot As String = s_FrFolder("Scopus API root folder") : If sRoot = "" Then Exit Sub
         Dim bNoDup As Boolean = b_FrYes("Exclude duplicates?")
         Dim iMin As Integer = i_WbNum("Minimum abstract length (characters)", "0")
@@ -172,7 +172,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbJournalsByYear_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbJournalsByYear_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbJournalsByYear.Click
         Dim sRoot As String = s_FrFolder("Scopus API root folder") : If sRoot = "" Then Exit Sub
         Dim bCount As Boolean = b_FrYes("Count the journals of each year (Yes) or list the journals of one field by year (No)?")
         Dim sOut As String = s_FrSave("Save the journals as", sRoot & "\journals.txt") : If sOut = "" Then Exit Sub
@@ -184,7 +184,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbGeomean_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbGeomean_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbGeomean.Click
         Dim sRoot As String = s_FrFolder("Scopus API root folder") : If sRoot = "" Then Exit Sub
         WoSandScopus.ScopusApiListUniqueIdsAndCitationCountsByYear(sRoot, b_FrYes("Overwrite the lists of IDs and citations made before?"), Me)
         Dim sOut As String = s_FrSave("Save the geometric means as", sRoot & "\geomeans.txt") : If sOut = "" Then Exit Sub
@@ -192,27 +192,27 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbSplitYears_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbSplitYears_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbSplitYears.Click
         Dim sIn As String = s_FrOpen("Merged Scopus file") : If sIn = "" Then Exit Sub
         Dim sRoot As String = InputBox("Root folder for the year folders", , System.IO.Path.GetDirectoryName(sIn)) : If sRoot = "" Then Exit Sub
         WoSandScopus.ExtractMultiyearScopusFileIntoSeparateYears(sRoot, sIn, Me)
         FrFinished("Years saved under " & sRoot)
     End Sub
 
-    Private Sub mnuWbMnlcsFolders_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbMnlcsFolders_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbMnlcsFolders.Click
         Dim sRoot As String = s_FrFolder("Root folder of field folders") : If sRoot = "" Then Exit Sub
         WoSandScopus.ScopusApiFilesInfoldersCalculateMNLCS(sRoot, b_FrYes("Overwrite MNLCS reports made before?"), Me)
         FrFinished("AllData.txt and Report.txt saved in each field folder of " & sRoot)
     End Sub
 
-    Private Sub mnuWbAuthorsByJournal_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbAuthorsByJournal_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbAuthorsByJournal.Click
         Dim sIn As String = s_FrOpen("Scopus API data file (AllData.txt)") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the results as", sIn & ".authors.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.ScopusApiCountAuthorsByJournalForFile(sIn, sOut)
         FrFinished("Saved " & sOut & " and " & sOut & "Table.txt")
     End Sub
 
-    Private Sub mnuWbAuthorshipIncrease_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbAuthorshipIncrease_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbAuthorshipIncrease.Click
         Dim sIn As String = s_FrOpen("Mean authors file (fields in columns, years in rows)") : If sIn = "" Then Exit Sub
         Dim sArticles As String = If(b_FrYes("Also use a file of article counts?"), s_FrOpen("Article counts file (fields in columns, years in rows)"), "")
         Dim sOut As String = s_FrSave("Save the results as", sIn & ".increase.txt") : If sOut = "" Then Exit Sub
@@ -220,7 +220,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbAiFriendly_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbAiFriendly_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbAiFriendly.Click
         Dim sRoot As String = s_FrFolder("Scopus API root folder") : If sRoot = "" Then Exit Sub
         Dim iFirst As Integer = i_WbNum("First year", "2010"), iLast As Integer = i_WbNum("Last year", "2020")
         Dim bOverwrite As Boolean = b_FrYes("Overwrite files made before?"), bAscii As Boolean = b_FrYes("ASCII characters only?")
@@ -229,7 +229,7 @@ Partial Public Class Search
         FrFinished("Saved under " & sTarget)
     End Sub
 
-    Private Sub mnuWbNlcsCols_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbNlcsCols_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbNlcsCols.Click
         Dim sFolder As String = s_FrFolder("Folder of AI files (with subfolders)") : If sFolder = "" Then Exit Sub
         Dim sPattern As String = InputBox("File name ending", , "_ScopusResults.txt")
         Dim bAdd As Boolean = b_FrYes("Add NLCS and journal MNLCS columns (Yes) or only recalculate quantiles (No)?")
@@ -246,7 +246,7 @@ Partial Public Class Search
         FrFinished("Files of " & sFolder & " rewritten")
     End Sub
 
-    Private Sub mnuWbLibsvm_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbLibsvm_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbLibsvm.Click
         Dim sFolder As String = s_FrFolder("Folder of AI files (with subfolders)") : If sFolder = "" Then Exit Sub
         If Not b_FrYes("Make libsvm feature files (Yes) or remove negative values from libsvm files (No)?") Then
             FrFinished(WoSandScopus.i_RemoveNegativesFromLibsvmFiles(sFolder, InputBox("File name pattern", , "*Libsvm.txt"), Me) & " files fixed")
@@ -261,7 +261,7 @@ Partial Public Class Search
         FrFinished("libsvm files saved under " & sFolder)
     End Sub
 
-    Private Sub mnuWbChisq_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbChisq_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbChisq.Click
         Dim sFolder As String = s_FrFolder("Folder (with subfolders)") : If sFolder = "" Then Exit Sub
         If b_FrYes("Calculate chi-square for libsvm files (Yes) or summarise the top N terms of chi-square files (No)?") Then
             WoSandScopus.ScopusApiAiCalculateChisquareForLibsvm(sFolder, InputBox("File name pattern", , "*Libsvm.txt"), i_WbNum("Quantiles", "3"), Me)
@@ -271,7 +271,7 @@ Partial Public Class Search
         FrFinished("Chi-square files saved under " & sFolder)
     End Sub
 
-    Private Sub mnuWbAuthorMnlcs_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbAuthorMnlcs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbAuthorMnlcs.Click
         Dim sApi As String = s_FrFolder("Scopus API root folder (with publicationNlcsAll.txt)") : If sApi = "" Then Exit Sub
         If b_FrYes("Calculate author MNLCS and outputs by year (Yes) or add author statistics columns to files (No)?") Then
             WoSandScopus.ScopusApiCalculateAuthorMnlcsAndPubsByYear(sApi, Me)
@@ -283,7 +283,7 @@ Partial Public Class Search
         End If
     End Sub
 
-    Private Sub mnuWbBroadFields_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbBroadFields_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbBroadFields.Click
         If b_FrYes("From narrow field files named with their codes (Yes) or from one file by Scopus IDs (No)?") Then
             Dim sFolder As String = s_FrFolder("Folder of narrow field files") : If sFolder = "" Then Exit Sub
             FrFinished(WoSandScopus.i_MakeBroadFieldFilesFromStandardNamedNarrowFiles(sFolder, InputBox("File name pattern", , "*.txt"), InputBox("Country", , "UK"), _
@@ -295,7 +295,7 @@ Partial Public Class Search
         End If
     End Sub
 
-    Private Sub mnuWbIdLookups_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbIdLookups_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbIdLookups.Click
         Dim sWay As String = InputBox("1 = field codes of each Scopus ID, 2 = page counts of each Scopus ID, 3 = add a lookup column to a file", , "1")
         If sWay = "3" Then
             Dim sIn As String = s_FrOpen("File with Scopus IDs in column 1") : If sIn = "" Then Exit Sub
@@ -314,13 +314,13 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbYearRange_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbYearRange_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbYearRange.Click
         Dim sFolder As String = s_FrFolder("Folder of Scopus API files") : If sFolder = "" Then Exit Sub
         WoSandScopus.CopyLinesOfFilesInFolderByScopusYears(sFolder, i_WbNum("First year", "2010"), i_WbNum("Last year", "2020"), Me)
         FrFinished("Copies saved beside the files of " & sFolder)
     End Sub
 
-    Private Sub mnuWbJifs_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbJifs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbJifs.Click
         Dim sWay As String = InputBox("1 = make JIF files for Scopus API files, 2 = add a JIF column to all files, 3 = replace recent years' JIFs by one year older", , "1")
         Dim sFolder As String = s_FrFolder("Folder (with year subfolders)") : If sFolder = "" Then Exit Sub
         Select Case sWay
@@ -333,13 +333,13 @@ Partial Public Class Search
         FrFinished("JIFs done in " & sFolder)
     End Sub
 
-    Private Sub mnuWbExtraCols_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbExtraCols_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbExtraCols.Click
         Dim sFolder As String = s_FrFolder("Folder of AI files (with subfolders and <file>.extra files)") : If sFolder = "" Then Exit Sub
         WoSandScopus.ScopusApiAddExtraColumnsToScopusAiFilesInFolderAndSubfolder(sFolder, InputBox("File name pattern", , "*_ScopusResults.txt"), Me)
         FrFinished("Extra columns added in " & sFolder)
     End Sub
 
-    Private Sub mnuWbGenders_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbGenders_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbGenders.Click
         Dim sFolder As String = s_FrFolder("Folder of AI files (with subfolders)") : If sFolder = "" Then Exit Sub
         Dim sPattern As String = InputBox("File name pattern", , "*_ScopusResults.txt")
         Dim sGender As String = s_FrFolder("Folder of gender name lists") : If sGender = "" Then Exit Sub
@@ -347,7 +347,7 @@ Partial Public Class Search
         FrFinished("Genders added in " & sFolder)
     End Sub
 
-    Private Sub mnuWbSampleJournals_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbSampleJournals_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbSampleJournals.Click
         If b_FrYes("Sample journals from a Scopus API root folder (Yes) or sample articles from the selected journals (No)?") Then
             Dim sRoot As String = s_FrFolder("Scopus API root folder") : If sRoot = "" Then Exit Sub
             Dim sYears() As String = InputBox("Years, separated by commas", , "2019,2020").Split(","c)
@@ -362,7 +362,7 @@ Partial Public Class Search
         End If
     End Sub
 
-    Private Sub mnuWbIndex_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbIndex_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbIndex.Click
         Dim sWay As String = InputBox("1 = build a term index from a folder of field files, 2 = reload an index and make its field tables again, 3 = merge the indexes of a folder", , "1")
         Dim sFolder As String = s_FrFolder(If(sWay = "2", "Folder of the saved index", "Folder of files")) : If sFolder = "" Then Exit Sub
         Select Case sWay
@@ -384,7 +384,7 @@ Partial Public Class Search
         End Select
     End Sub
 
-    Private Sub mnuWbSplitChisq_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbSplitChisq_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbSplitChisq.Click
         Dim sIn As String = s_FrOpen("Field (_field_term_chisq.txt) or journal (_journal_term_chisq.txt) chi-square file") : If sIn = "" Then Exit Sub
         If b_FrYes("Is it a field chi-square file (Yes) or a journal one (No)?") Then
             ScopusApiIndex.SplitFieldChisquareFileIntoFieldFiles(sIn, Me)
@@ -394,7 +394,7 @@ Partial Public Class Search
         FrFinished("Split files saved beside " & sIn)
     End Sub
 
-    Private Sub mnuWbJournalFieldSimilarity_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbJournalFieldSimilarity_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbJournalFieldSimilarity.Click
         Dim sWay As String = InputBox("1 = journal and field similarities, 2 = report the calculations for chosen fields and journals, 3 = top fields of each journal from a similarity file, 4 = categorise the journals of each field", , "1")
         If sWay = "3" Or sWay = "4" Then
             Dim sIn As String = s_FrOpen(If(sWay = "3", "Cosine similarity file", "Journal field similarity file")) : If sIn = "" Then Exit Sub
@@ -416,14 +416,14 @@ Partial Public Class Search
         FrFinished("Saved " & sSave)
     End Sub
 
-    Private Sub mnuWbFieldSimilarity_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbFieldSimilarity_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbFieldSimilarity.Click
         Dim sFolder As String = s_FrFolder("Folder of field term frequency files") : If sFolder = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the matrix as", sFolder & "\field similarity.txt") : If sOut = "" Then Exit Sub
         ScopusApiIndex.CalculateSimilarityBetweenFields(sFolder, sOut, Me)
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbSql_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbSql_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbSql.Click
         Dim sFolder As String = s_FrFolder("Scopus API folder") : If sFolder = "" Then Exit Sub
         Dim bTree As Boolean = b_FrYes("Is it a root folder of <year>\Scopus folders (Yes) or a folder of files (No)?")
         Dim bErase As Boolean = b_FrYes("Leave the abstracts out?"), bClean As Boolean = b_FrYes("Clean the abstracts?")

@@ -4,7 +4,7 @@
 ''' </summary>
 Partial Public Class Search
 
-    Private Sub mnuWbPredictions_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbPredictions_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbPredictions.Click
         Dim sPred As String = s_FrFolder("Folder of prediction files (*_pred.txt)") : If sPred = "" Then Exit Sub
         Dim sIds As String = s_FrFolder("Folder of libsvm Scopus ID files (*_ScopusIDs.txt)") : If sIds = "" Then Exit Sub
         Dim sApi As String = s_FrFolder("Scopus API root folder (with year folders)") : If sApi = "" Then Exit Sub
@@ -13,7 +13,7 @@ Partial Public Class Search
         FrFinished("Joined files saved in " & sOut)
     End Sub
 
-    Private Sub mnuWbProbabilities_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbProbabilities_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbProbabilities.Click
         Dim sFolder As String = s_FrFolder("Folder of document probability files (with subfolders)") : If sFolder = "" Then Exit Sub
         If b_FrYes("Summarise the prediction probabilities (Yes) or accuracy against probabilities (No)?") Then
             WoSandScopus.ScopusApiSummarisePredictionProbabilitiesAllFilesAndSubfolders(sFolder, Me)
@@ -23,19 +23,19 @@ Partial Public Class Search
         FrFinished("Summaries saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbActualVsPredicted_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbActualVsPredicted_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbActualVsPredicted.Click
         Dim sFolder As String = s_FrFolder("Folder of joined prediction files") : If sFolder = "" Then Exit Sub
         WoSandScopus.ScopusAiActualVsPredicted(sFolder, InputBox("File name pattern", , "*_predIdsScop.txt"), True, Me)
         FrFinished("Comparisons saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbCountrySummaries_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbCountrySummaries_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbCountrySummaries.Click
         Dim sFolder As String = s_FrFolder("Folder of prediction files by country, institution and gender") : If sFolder = "" Then Exit Sub
         WoSandScopus.ScopusAiSummariseCountryInstitutionAllFilesAndSubfolders(sFolder, Me)
         FrFinished("Summaries saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbRefAcrossSets_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefAcrossSets_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefAcrossSets.Click
         Dim sFolder As String = s_FrFolder("Folder of REF prediction files") : If sFolder = "" Then Exit Sub
         Dim sType As String = InputBox("Type of files: Ecr, G or I (blank for all, OLD for the old layout)")
         If sType = "OLD" Then
@@ -48,7 +48,7 @@ Partial Public Class Search
         FrFinished("Summaries saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbPythonAccuracy_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbPythonAccuracy_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbPythonAccuracy.Click
         Dim sFolder As String = s_FrFolder("Folder of accuracy files (All files and methods *.txt)") : If sFolder = "" Then Exit Sub
         Dim sWay As String = InputBox("1 = summarise by features and training set size, 2 = find the top ones, 3 = compile the accuracy files", , "1")
         Dim bRef As Boolean = b_FrYes("Are they REF files?"), bSub As Boolean = b_FrYes("Also subfolders?")
@@ -60,13 +60,13 @@ Partial Public Class Search
         FrFinished("Summaries saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbRefCheck_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefCheck_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefCheck.Click
         Dim sIn As String = s_FrOpen("REF data file") : If sIn = "" Then Exit Sub
         WoSandScopus.CheckRutraDataFormat(sIn, b_FrYes("Does it include the Scopus columns?"))
         FrFinished("Checked " & sIn)
     End Sub
 
-    Private Sub mnuWbRefMerge_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefMerge_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefMerge.Click
         Dim sIn As String = s_FrOpen("REF data file") : If sIn = "" Then Exit Sub
         Dim bTitle As Boolean = b_FrYes("Match by title (Yes) or by DOI (No)?")
         Dim iCol As Integer = i_WbCol(If(bTitle, "REF title column", "REF DOI column"))
@@ -76,7 +76,7 @@ Partial Public Class Search
         FrFinished(iMatches & " matches saved beside " & sIn)
     End Sub
 
-    Private Sub mnuWbRefSplit_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefSplit_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefSplit.Click
         Dim sIn As String = s_FrOpen("REF data file") : If sIn = "" Then Exit Sub
         Dim iDup As Integer = i_WbNum("Duplicates: strategy number", "0")
         Dim iId As Integer = i_WbCol("Scopus ID column"), iYear As Integer = i_WbCol("Year column"), iUoA As Integer = i_WbCol("UoA column"), iScore As Integer = i_WbCol("Score column")
@@ -85,13 +85,13 @@ Partial Public Class Search
         FrFinished("Files saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbRefMainPanels_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefMainPanels_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefMainPanels.Click
         Dim sFolder As String = s_FrFolder("Folder of unit of assessment files") : If sFolder = "" Then Exit Sub
         WoSandScopus.RutraMergeMainPanelFiles(sFolder, Me)
         FrFinished("Main panel files saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbRefAgreement_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefAgreement_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefAgreement.Click
         Dim sIn As String = s_FrOpen("REF data file") : If sIn = "" Then Exit Sub
         Dim bZeros As Boolean = b_FrYes("Ignore zero scores?"), bMerge As Boolean = b_FrYes("Merge scores 1 and 2?")
         Dim sJournal As String = s_FrSave("Save the journal results as", sIn & ".journals.txt") : If sJournal = "" Then Exit Sub
@@ -100,27 +100,27 @@ Partial Public Class Search
         FrFinished("Saved " & sJournal & " and " & sArticle)
     End Sub
 
-    Private Sub mnuWbRefWeightedGpa_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefWeightedGpa_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefWeightedGpa.Click
         Dim sIn As String = s_FrOpen("REF data file") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the results as", sIn & ".gpa.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.TaraWeightedGpaVsGpa(sIn, sOut, Me)
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbRefPartial_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefPartial_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefPartial.Click
         Dim sIn As String = s_FrOpen("REF data file") : If sIn = "" Then Exit Sub
         WoSandScopus.RutraSimulatePartialScoring(sIn, Me)
         FrFinished("Simulations saved beside " & sIn)
     End Sub
 
-    Private Sub mnuWbRefHeiSizes_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefHeiSizes_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefHeiSizes.Click
         Dim sFreq As String = s_FrOpen("Institution frequency file") : If sFreq = "" Then Exit Sub
         Dim sFolder As String = s_FrFolder("Folder of institution prediction files") : If sFolder = "" Then Exit Sub
         WoSandScopus.ScopusAiRutraAnnotateInstitutionSizesOnInstitutionFiles(sFreq, sFolder, InputBox("File name pattern", , "*I.txt"), InputBox("Second file name pattern", , "*Hei.txt"), Me)
         FrFinished("Files saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbRefBias_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefBias_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefBias.Click
         Dim sFolder As String = s_FrFolder("Folder of Scopus API files") : If sFolder = "" Then Exit Sub
         Dim sPattern As String = InputBox("File name pattern", , "*_ScopusResults.txt")
         Dim iFirst As Integer = i_WbNum("First year", "2014"), iLast As Integer = i_WbNum("Last year", "2020")
@@ -131,7 +131,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbRefGpaByHei_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefGpaByHei_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefGpaByHei.Click
         Dim sFolder As String = s_FrFolder("Folder of prediction files") : If sFolder = "" Then Exit Sub
         Dim sProfile As String = s_FrOpen("REF2021 output profile file") : If sProfile = "" Then Exit Sub
         Dim s As String = sFolder & "\"
@@ -140,27 +140,27 @@ Partial Public Class Search
         FrFinished("Eight reports saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbMostAccurate_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbMostAccurate_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbMostAccurate.Click
         Dim sIn As String = s_FrOpen("Accuracy summary file") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the results as", sIn & ".best.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.ReportMostAccurateLargestInputSetPerUoA(sIn, sOut)
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbRefByJournal_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefByJournal_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefByJournal.Click
         Dim sFolder As String = s_FrFolder("Folder of joined prediction files") : If sFolder = "" Then Exit Sub
         WoSandScopus.RutraCompareActualAndPredictedScoreByJournalJifEtc(sFolder)
         FrFinished("Results saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbRefScoreCor_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefScoreCor_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefScoreCor.Click
         Dim sIn As String = s_FrOpen("REF data file with Scopus columns") : If sIn = "" Then Exit Sub
         Dim sLookup As String = s_FrOpen("Scopus ID to field lookup file") : If sLookup = "" Then Exit Sub
         WoSandScopus.RutraScoreCorrelations(sIn, sLookup, Me)
         FrFinished("Correlations saved beside " & sIn)
     End Sub
 
-    Private Sub mnuWbRefPages_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbRefPages_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefPages.Click
         Dim sIn As String = s_FrOpen("Tab-separated file of outputs") : If sIn = "" Then Exit Sub
         Dim iScore As Integer = i_WbCol("Score column"), iPages As Integer = i_WbCol("Pages column"), iUoA As Integer = i_WbCol("UoA column")
         Dim sOut As String = s_FrSave("Save the table as", sIn & ".pages.txt") : If sOut = "" Then Exit Sub
@@ -168,13 +168,13 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbActiveLearning_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbActiveLearning_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbActiveLearning.Click
         Dim sFolder As String = s_FrFolder("Folder of active learning files") : If sFolder = "" Then Exit Sub
         WoSandScopus.ActiveLearningResultsSummarise(sFolder, Me)
         FrFinished("Summaries saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbAuthorsVsScore_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbAuthorsVsScore_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbAuthorsVsScore.Click
         Dim sFolder As String = s_FrFolder("Folder of files") : If sFolder = "" Then Exit Sub
         Dim sPattern As String = InputBox("File name pattern", , "*.txt")
         Dim iYearCol As Integer = i_WbCol("Date or year column"), iFirst As Integer = i_WbNum("First year", "2014"), iLast As Integer = i_WbNum("Last year", "2020")
@@ -184,7 +184,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbScoreVsPrediction_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbScoreVsPrediction_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbScoreVsPrediction.Click
         Dim sFolder As String = s_FrFolder("Folder of prediction files") : If sFolder = "" Then Exit Sub
         Dim sPattern As String = InputBox("File name pattern", , "*predIdsScop.txt")
         Dim sOut As String = s_FrSave("Save the correlations as", sFolder & "\score vs prediction.txt") : If sOut = "" Then Exit Sub
@@ -192,19 +192,19 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbBiasMeans_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbBiasMeans_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbBiasMeans.Click
         Dim sFolder As String = s_FrFolder("Folder of bias results files") : If sFolder = "" Then Exit Sub
         Dim sStrings() As String = InputBox("Texts that the names of the files to process contain, separated by |", , "Predict").Split("|"c)
         WoSandScopus.RutraBiasMeansAndRanges(sFolder, sStrings, Me)
         FrFinished("Summaries saved in " & sFolder)
     End Sub
 
-    Private Sub mnuWbCovidScores_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbCovidScores_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbCovidScores.Click
         WoSandScopus.DraneliaSummariseScoresByYear()
         FrFinished("Scores by year, unit of assessment and covid marker saved")
     End Sub
 
-    Private Sub mnuWbFunding_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbFunding_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbFunding.Click
         Dim sWay As String = InputBox("1 = add a university funder column, 2 = funded share per journal (all files of a folder), 3 = funding against score", , "1")
         Select Case sWay
             Case "2"
@@ -229,34 +229,34 @@ Partial Public Class Search
         End Select
     End Sub
 
-    Private Sub mnuWbPubMed_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbPubMed_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbPubMed.Click
         Dim sIn As String = s_FrOpen("PubMed MEDLINE export (.nbib or .txt)") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the table as", sIn & ".tab.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.ConvertPubMedMetadataToTabDelimited(sIn, sOut, Me)
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbPmcPages_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbPmcPages_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbPmcPages.Click
         Dim sFolder As String = s_FrFolder("Folder of saved PMC article pages") : If sFolder = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the dates as", sFolder & "\dates.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.ExtractDatesFromHtmlJsonFolder(sFolder, sOut, Me)
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbPmcXml_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbPmcXml_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbPmcXml.Click
         Dim sIn As String = s_FrOpen("PMC XML file") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the dates as", sIn & ".dates.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.PmcExtractPublicationDatesFromXML(sIn, sOut, Me)
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbGenderWords_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbGenderWords_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbGenderWords.Click
         Dim sIn As String = s_FrOpen("Scopus export") : If sIn = "" Then Exit Sub
         WoSandScopus.CopyScopusFileByMetadataTermMatch(sIn, Me)
         FrFinished("Files saved beside " & sIn)
     End Sub
 
-    Private Sub mnuWbQueryYear_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbQueryYear_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbQueryYear.Click
         Dim sIn As String = s_FrOpen("Scopus file with a query column") : If sIn = "" Then Exit Sub
         Dim iDate As Integer = i_WbCol("Date column"), iQuery As Integer = i_WbCol("Query column")
         Dim sOut As String = s_FrSave("Save the counts as", sIn & ".years.txt") : If sOut = "" Then Exit Sub
@@ -264,7 +264,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbDois_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbDois_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbDois.Click
         If b_FrYes("List the unique DOIs of a folder (Yes) or count DOIs by publisher prefix (No)?") Then
             Dim sFolder As String = s_FrFolder("Folder (with subfolders)") : If sFolder = "" Then Exit Sub
             Dim sPattern As String = InputBox("File name pattern", , "*.txt"), iCol As Integer = i_WbCol("DOI column")
@@ -278,14 +278,14 @@ Partial Public Class Search
         End If
     End Sub
 
-    Private Sub mnuWbDimensions_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbDimensions_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbDimensions.Click
         Dim sIn As String = s_FrOpen("DOI list (header line, one DOI a line)") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the queries as", sIn & ".queries.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.MakeDimensionsDoiQueries(sIn, sOut)
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbCareers_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbCareers_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbCareers.Click
         Dim sWay As String = InputBox("1 = samples from careers, fields and affiliations files, 2 = filter a careers file by year and country, 3 = subsample of authors with their fields", , "1")
         Dim sCareers As String = s_FrOpen("Careers file") : If sCareers = "" Then Exit Sub
         Select Case sWay
@@ -312,7 +312,7 @@ Partial Public Class Search
         End Select
     End Sub
 
-    Private Sub mnuWbCareersEmails_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbCareersEmails_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbCareersEmails.Click
         Dim sIn As String = s_FrOpen("Author file") : If sIn = "" Then Exit Sub
         Dim iId As Integer = i_WbCol("Author ID column")
         Dim sFolder As String = s_FrFolder("Folder of Scopus web CSV files") : If sFolder = "" Then Exit Sub
@@ -321,7 +321,7 @@ Partial Public Class Search
         FrFinished(WoSandScopus.i_CareersAddCorrespondingEmailsFromScopusWebToAuthorFile(sIn, iId, sFolder, iCorr, iIds, sOut, Me) & " e-mails saved in " & sOut)
     End Sub
 
-    Private Sub mnuWbGaleQueries_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbGaleQueries_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbGaleQueries.Click
         Dim sIn As String = s_FrOpen("Gale book list (tab-separated)") : If sIn = "" Then Exit Sub
         Dim iAuthor As Integer = i_WbCol("Author column"), iTitle As Integer = i_WbCol("Title column"), iVolume As Integer = i_WbCol("Volume column")
         Dim iMin As Integer = i_WbNum("Minimum title characters", "10"), iMax As Integer = i_WbNum("Maximum title characters", "200")
@@ -329,14 +329,14 @@ Partial Public Class Search
         FrFinished(WoSandScopus.s_MakeScopusQueriesForGale(sIn, iAuthor, iTitle, iVolume, iMin, iMax, sOut))
     End Sub
 
-    Private Sub mnuWbAffiliationIds_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbAffiliationIds_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbAffiliationIds.Click
         Dim bFolder As Boolean = b_FrYes("All Scopus results files of a folder (Yes) or one file (No)?")
         Dim sIn As String = If(bFolder, s_FrFolder("Folder of Scopus results files"), s_FrOpen("Scopus API file")) : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the institution key file as", sIn & ".institutions.txt") : If sOut = "" Then Exit Sub
         FrFinished(If(bFolder, WoSandScopus.s_ListScopusAffiliationIDsAllFiles(sIn, sOut, Me), WoSandScopus.s_ListScopusAffiliationIDs(sIn, sOut)))
     End Sub
 
-    Private Sub mnuWbMatchUniversities_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbMatchUniversities_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbMatchUniversities.Click
         Dim sNames As String = s_FrOpen("University name and country file") : If sNames = "" Then Exit Sub
         Dim iName As Integer = i_WbCol("Name column"), iCountry As Integer = i_WbCol("Country column", "1")
         Dim sIds As String = s_FrOpen("Affiliation ID, name and country file") : If sIds = "" Then Exit Sub
@@ -345,13 +345,13 @@ Partial Public Class Search
         FrFinished(WoSandScopus.s_ScopusApiMatchUniversityNamesWithScopusIDs(sNames, iName, iCountry, sIds, iIdCol, iIdName, iIdCountry, sOut, Me))
     End Sub
 
-    Private Sub mnuWbQueryByAffiliation_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbQueryByAffiliation_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbQueryByAffiliation.Click
         Dim sIn As String = s_FrOpen("Scopus API file with a query column") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the affiliation list as", sIn & ".affiliations.txt") : If sOut = "" Then Exit Sub
         FrFinished(WoSandScopus.s_ScopusApiCountQueryMatchesByAffiliation(sIn, sOut))
     End Sub
 
-    Private Sub mnuWbGaleStatus_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbGaleStatus_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbGaleStatus.Click
         Dim sIn As String = s_FrOpen("Scopus API results file") : If sIn = "" Then Exit Sub
         Dim iYear As Integer = i_WbNum("Earliest year", "2000")
         Dim sSubs As String = s_FrOpen("Institution ID and subscriber file") : If sSubs = "" Then Exit Sub
@@ -361,7 +361,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbPiNames_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbPiNames_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbPiNames.Click
         Dim sIn As String = s_FrOpen("Combined file of principal investigators and Scopus records") : If sIn = "" Then Exit Sub
         Dim sCols() As String = InputBox("Columns (0 = first): PI first name, PI last name, PI ORCID, Scopus author names, Scopus author name information, Scopus correspondence address", , "0,1,2,3,4,5").Split(","c)
         Dim sOut As String = s_FrSave("Save the matches as", sIn & ".pi.txt") : If sOut = "" Then Exit Sub
@@ -369,7 +369,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbMendeleyReaders_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbMendeleyReaders_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbMendeleyReaders.Click
         Dim sIn As String = s_FrOpen("List of IDs, one a line") : If sIn = "" Then Exit Sub
         Dim iType As Integer = i_WbNum("IDs: 0 = Mendeley, 1 = DOI, 2 = PubMed", "1")
         Dim sOut As String = s_FrSave("Save the reader data as", sIn & ".mendeley.txt") : If sOut = "" Then Exit Sub
@@ -377,7 +377,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbMendeleyQueries_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbMendeleyQueries_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbMendeleyQueries.Click
         Dim sFolder As String = s_FrFolder("Folder of Web of Science files") : If sFolder = "" Then Exit Sub
         Dim iAuthors As Integer = i_FrCol("Authors column", "2"), iYear As Integer = i_FrCol("Year column", "45"), iTitle As Integer = i_FrCol("Title column", "9")
         Dim sOut As String = s_FrSave("Save the queries as", sFolder & "\mendeley queries.txt") : If sOut = "" Then Exit Sub
@@ -385,7 +385,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbMendeleyOverTime_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbMendeleyOverTime_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbMendeleyOverTime.Click
         Dim sFolder As String = s_FrFolder("Folder of Mendeley results files") : If sFolder = "" Then Exit Sub
         If b_FrYes("Compare readers over time (Yes) or compare query results over time (No)?") Then
             Dim iReader As Integer = i_WbCol("Readers column"), iId As Integer = i_WbCol("ID column")
@@ -402,19 +402,19 @@ Partial Public Class Search
         End If
     End Sub
 
-    Private Sub mnuWbConsolidate_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbConsolidate_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbConsolidate.Click
         Dim sWay As String = InputBox("1 = merge records with the same ID, 2 = merge in-press records with their publications, 3 = average citations by volume and issue", , "1")
         Dim sIn As String = s_FrOpen("Citations over time file") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save as", sIn & ".merged.txt") : If sOut = "" Then Exit Sub
         Select Case sWay
             Case "2" : Mendeley.ConsolidateInPressAndOtherPublications(sIn, i_WbCol("Title column"), i_WbCol("Mendeley ID column"), i_WbCol("Type column"), i_WbCol("First data column"), sOut)
             Case "3" : Mendeley.AverageCitationsByPublicationVolumeAndIssue(sIn, i_WbCol("Article type column"), InputBox("Article type", , "Article"), i_WbCol("Journal column"), i_WbCol("Volume column"), i_WbCol("Issue column"), i_WbCol("First data column"), b_FrYes("Use geometric means?"), sOut)
-            Case Else : Mendeley.ConsolidateRecordsWithTheSameID(sIn, i_WbCol("ID column"), i_WbNum("Number of information columns", "1"), i_WbNum("Missing value code", "-1"), sOut)
+            Case Else : Mendeley.ConsolidateRecordsWithTheSameID(sIn, i_FrCol("ID column"), i_WbNum("Number of information columns", "1"), i_WbNum("Missing value code", "-1"), sOut)
         End Select
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbScopusVsMendeley_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbScopusVsMendeley_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbScopusVsMendeley.Click
         Dim sFolder As String = s_FrFolder("Folder of merged Scopus and Mendeley files") : If sFolder = "" Then Exit Sub
         Dim iYear As Integer = i_WbNum("Year", "2010")
         Dim sNames() As String = InputBox("Column names: year, readers, readers to subtract, second readers to subtract, cited by", , "Year|Readers|||Cited by").Split("|"c)
@@ -424,7 +424,7 @@ Partial Public Class Search
         FrFinished("Saved " & sOut & " and " & sOut & "_table.txt")
     End Sub
 
-    Private Sub mnuWbMendeleyCrawl_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbMendeleyCrawl_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbMendeleyCrawl.Click
         Dim sWay As String = InputBox("1 = URLs from sitemap files, 2 = author information from crawled pages, 3 = publication information from crawled pages", , "1")
         Dim sFolder As String = s_FrFolder(If(sWay = "1", "Folder of sitemap XML files", "Root folder of the crawl")) : If sFolder = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the results as", sFolder & "\mendeley crawl.txt") : If sOut = "" Then Exit Sub
@@ -436,14 +436,14 @@ Partial Public Class Search
         FrFinished("Saved " & sOut)
     End Sub
 
-    Private Sub mnuWbCrossRef_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbCrossRef_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbCrossRef.Click
         Dim sFolder As String = s_FrFolder("Folder of CrossRef JSON files") : If sFolder = "" Then Exit Sub
         Dim sPattern As String = InputBox("File name pattern", , "*.json"), sQuery As String = InputBox("Query text to record")
         Dim sOut As String = s_FrSave("Save the table as", sFolder & "\crossref.txt") : If sOut = "" Then Exit Sub
         FrFinished(CrossRef.i_CrossRefJsonConvertFolderToText(sFolder, sPattern, sQuery, sOut, Me) & " records saved in " & sOut)
     End Sub
 
-    Private Sub mnuWbWorldCat_Click(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub mnuWbWorldCat_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbWorldCat.Click
         Dim sIn As String = s_FrOpen("ISBN list") : If sIn = "" Then Exit Sub
         Dim bInfo As Boolean = b_FrYes("Book information (Yes) or library holdings (No)?")
         Dim sKey As String = InputBox(If(bInfo, "xISBN user ID", "WorldCat web service key"))

@@ -604,8 +604,8 @@ Partial Module WoSandScopus
                     & "AuthorsGeomeanU95Bar")
 
         For j = 1 To iJournalCount
-            ' note: start line is 1 not zero for these calls
-            GeometricMeanCISelectedOffset0(iLineCount, iLineJournal, j, 1, _
+            ' From 0, so that iLineJournal(i) pairs with iLineCount(i); the empty line 0 is below the minimum of 1
+            GeometricMeanCISelectedOffset0(iLineCount, iLineJournal, j, 0, _
                                            iLines, 0.05, 1, fAuthorsGeometricMean, _
                                            fAuthorsGeometricMeanL95, _
                                            fAuthorsGeometricMeanU95, iAuthorsGeometricMeanN)

@@ -404,4 +404,98 @@ Public Class WoSandScopusBTests
         Assert.EndsWith("AllData.txt" & vbTab & "2017" & vbTab & "2", sLines(1))
     End Sub
 
+    <Fact>
+    Public Sub AMergedScopusFileIsSplitIntoYearFoldersAndOtherYears()
+        Dim sIn As String = s_In("merged_ScopusResults.txt", "header", s_ScopusApiLine("0", "1", "10", "2015-01-01"), s_ScopusApiLine("0", "2", "10", "2016-05-01"), s_ScopusApiLine("0", "3", "10", "2015-07-01"), s_ScopusApiLine("0", "4", "10", "1850-01-01"))
+        WoSandScopus.ExtractMultiyearScopusFileIntoSeparateYears(sFolder, sIn, New Search)
+        Dim f As Func(Of Integer, String()) = Function(iYear) File.ReadAllLines(Path.Combine(sFolder, iYear & " in " & Now.Year, "Scopus", "merged_ScopusResults.txt")).Select(Function(x) x.Split(vbTab)(0)).ToArray
+        Assert.Equal(New String() {"header", "1", "3"}, f(2015))
+        Assert.Equal(New String() {"header", "2"}, f(2016))
+        Assert.Equal("4", File.ReadAllLines(s_Out("Other.text"))(0).Split(vbTab)(0))
+    End Sub
+
+    <Fact>
+    Public Sub OnlyTheRecordsOfTheYearRangeAreCopiedBesideEachFile()
+        Dim sApi As String = Directory.CreateDirectory(s_Out("range")).FullName
+        File.WriteAllLines(Path.Combine(sApi, "q_ScopusResults.txt"), {"header", s_ScopusApiLine("0", "1", "10", "2009-12-31"), s_ScopusApiLine("0", "2", "10", "2010-01-01"), s_ScopusApiLine("0", "3", "10", "2012-06-01"), s_ScopusApiLine("0", "4", "10", "2013-01-01")})
+        WoSandScopus.CopyLinesOfFilesInFolderByScopusYears(sApi, 2010, 2012, New Search)
+        Assert.Equal(New String() {"header", "2", "3"}, File.ReadAllLines(Path.Combine(sApi, "q2010-2012_ScopusResults.txt")).Select(Function(x) x.Split(vbTab)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorsAreCountedForEachArticleAndAveragedByJournal()
+        Dim sIn As String = s_In("AllData.txt", "header", s_ScopusApiLine("2", "J A", "16", "1|2|3"), s_ScopusApiLine("2", "j a", "16", "4"), s_ScopusApiLine("2", "J B", "16", "5|6"))
+        WoSandScopus.ScopusApiCountAuthorsByJournalForFile(sIn, s_Out("authors.txt"))
+        Assert.Equal(New String() {"3", "1", "2"}, File.ReadAllLines(s_Out("authors.txt")).Skip(1).Select(Function(x) x.Split(vbTab).Last))
+        Dim sTable() As String = File.ReadAllLines(s_Out("authorsTable.txt"))
+        Assert.StartsWith(s_Row("j a", "2", "1.732051"), sTable(1))
+        Assert.StartsWith(s_Row("J B", "1", "2.000000"), sTable(2))
+    End Sub
+
+    <Fact>
+    Public Sub CountryMentionsAreSummarisedByPercentileOfNamesFromTheCountry()
+        Dim sGeneral As String = s_In("general.txt", s_Row("Name", "UK", "FR"), s_Row("Ann", "6", "4"), s_Row("Bob", "2", "1"))
+        Dim sMentions As String = s_In("mentions.txt", s_Row("Name", "UK", "FR"), s_Row("Ann", "1", "2"))
+        WoSandScopus.SummariseCountryMentionsByAuthorNationality(sGeneral, sMentions, "UK", s_Out("nat.txt"))
+        Assert.Equal(s_Row("60", "Ann", "1", "10", "4", "2", "0.500000"), File.ReadAllLines(s_Out("nat 10f.txt"))(61))
+        Assert.Equal(s_Row("60", "", "0", "0", "0", "0", "NaN"), File.ReadAllLines(s_Out("nat 100f.txt"))(61))
+    End Sub
+
+    <Fact>
+    Public Sub RecordsWithTheSameIdAreMergedAddingTheirKnownCounts()
+        Dim sIn As String = s_In("cot.txt", s_Row("ID", "Title", "2010", "2011"), s_Row("b", "T2", "5", "5"), s_Row("a", "T1", "1", "-1"), "", s_Row("a", "", "2", "3"))
+        Mendeley.ConsolidateRecordsWithTheSameID(sIn, 1, 2, -1, s_Out("merged.txt"))
+        Assert.Equal(New String() {s_Row("ID", "Title", "2010", "2011"), s_Row("a", "T1", "3", "3"), s_Row("b", "T2", "5", "5")}, File.ReadAllLines(s_Out("merged.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub SitemapUrlsOfEveryXmlFileAreListed()
+        Dim sMaps As String = Directory.CreateDirectory(s_Out("maps")).FullName
+        File.WriteAllLines(Path.Combine(sMaps, "a.xml"), {"<urlset><url><loc>http://x/1</loc></url><url><loc>http://x/2</loc></url>", "<url><loc>http://x/3</loc></url></urlset>"})
+        Mendeley.ExtractURLsFromMendeleySitemaps(sMaps, s_Out("urls.txt"), New Search)
+        Assert.Equal(New String() {"http://x/1", "http://x/2", "http://x/3"}, File.ReadAllLines(s_Out("urls.txt")))
+        Assert.Contains("3 profile URLs extracted", dlg.Messages)
+    End Sub
+
+    <Fact>
+    Public Sub UnitOfAssessmentFilesAreMergedIntoTheFourMainPanelFiles()
+        Dim sRef As String = Directory.CreateDirectory(s_Out("panels")).FullName
+        For i As Integer = 0 To 34
+            File.WriteAllLines(Path.Combine(sRef, "REF-" & If(i = 0, "all", CStr(i)) & "-2014_ScopusResults.txt"), {"header", "uoa " & i})
+        Next
+        WoSandScopus.RutraMergeMainPanelFiles(sFolder, New Search)
+        Assert.Equal(New String() {"header", "uoa 1", "uoa 2", "uoa 3", "uoa 4", "uoa 5", "uoa 6"}, File.ReadAllLines(Path.Combine(sRef, "REF-A-2014_ScopusResults.txt")))
+        Assert.Equal(11, File.ReadAllLines(Path.Combine(sRef, "REF-D-2014_ScopusResults.txt")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub PmcXmlArticlesGiveTheirIdsDatesAndCorrespondingAuthor()
+        Dim sIn As String = s_In("pmc.xml", "<articles>", "<article>", "<front>", "<journal-title>J X</journal-title>", "<article-id pub-id-type=""pmc"">123</article-id>", "<article-id pub-id-type=""doi"">10.1/x</article-id>", _
+            "<article-title>A title</article-title>", "<pub-date pub-type=""epub"">", "<year>2019</year>", "</pub-date>", "</front>", "</article>", "</articles>")
+        WoSandScopus.PmcExtractPublicationDatesFromXML(sIn, s_Out("pmc.txt"), New Search)
+        Dim sLines() As String = File.ReadAllLines(s_Out("pmc.txt"))
+        Assert.Equal(2, sLines.Length)
+        Assert.StartsWith(s_Row("123", "10.1/x", "2019", "A title", "J X"), sLines(1))
+    End Sub
+
+    Private Shared Function s_RefRow(ByVal sUoA As String, ByVal sDoi As String, ByVal sYear As String, ByVal sScore As String) As String
+        Dim sCols(47) As String
+        For i As Integer = 0 To 47 : sCols(i) = "x" : Next
+        sCols(1) = sUoA : sCols(19) = sDoi : sCols(21) = sYear : sCols(47) = sScore
+        Return String.Join(vbTab, sCols)
+    End Function
+
+    <Fact>
+    Public Sub RefDataCheckReportsEachBadScoreYearDoiAndUnitUntilTheUserQuits()
+        Dim sIn As String = s_In("ref.txt", s_RefRow("UoA", "DOI", "Year", "Score"), s_RefRow("3", "10.1/a", "2015", "4"), s_RefRow("35", "10.1/'b", "2013", "5"), "short", s_RefRow("3", "10.1/c", "2016", "2"))
+        dlg.Replies.Enqueue("No") : dlg.Replies.Enqueue("No") : dlg.Replies.Enqueue("No") : dlg.Replies.Enqueue("No") : dlg.Replies.Enqueue("Yes")
+        WoSandScopus.CheckRutraDataFormat(sIn, False)
+        Assert.Equal(5, dlg.Messages.Count)
+        Assert.StartsWith("Line 3 with 49 cols has score 5 instead of 0,1,2,3,4", dlg.Messages(0))
+        Assert.StartsWith("Line 3 with 49 cols has year 2013 instead of 2014-21", dlg.Messages(1))
+        Assert.StartsWith("Line 3 with 49 cols has illegal chars in DOI 10.1/'b", dlg.Messages(2))
+        Assert.StartsWith("Line 3 with 49 cols has illegal UoA 35", dlg.Messages(3))
+        Assert.StartsWith("Line 4 has 2 cols instead of 49", dlg.Messages(4))
+    End Sub
+
 End Class
