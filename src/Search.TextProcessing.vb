@@ -646,7 +646,7 @@ Partial Public Class Search
             Dim sFolder2 As String = s_TpFolder("Second folder") : If sFolder2 = "" Then Exit Sub
             Dim bHeader As Boolean = b_TpYes("Do the second folder's files start with a header line?")
             Dim sOut As String = s_TpFolder("Folder for the results") : If sOut = "" Then Exit Sub
-            TextProcessing.MergeAllFilesInFolder1WithFilesInFolder2LineByLine(sFolder1, iChars, sFolder2, bHeader, sOut & "", Me)
+            TextProcessing.MergeAllFilesInFolder1WithFilesInFolder2LineByLine(sFolder1, iChars, sFolder2, bHeader, sOut & "\", Me)
             TpFinished(sOut)
         Else
             Dim sFolder As String = s_TpFolder("Folder of files") : If sFolder = "" Then Exit Sub
@@ -720,7 +720,7 @@ Partial Public Class Search
                 Dim bCase As Boolean = b_TpYes("Ignore case?")
                 Dim bTags As Boolean = b_TpYes("Remove tags from the column first?")
                 Dim iChecks, iChanges As Integer
-                TextProcessing.ReplaceTextInColNAllFilesWithFileLookup(sFile, bAll, iCol, sLookup, iCols(0), iCols(1), bCase, bTags, InputBox("Character to remove from the column first (nothing for none)", , ""), iChecks, iChanges, sTarget)
+                TextProcessing.ReplaceTextInColNAllFilesWithFileLookup(sFile, bAll, iCol, sLookup, iCols(0), iCols(1), bCase, bTags, InputBox("Character to remove from the column first", , """"), iChecks, iChanges, sTarget)
                 TpFinished(iChanges & " changes in " & iChecks & " cells")
                 Exit Sub
             Case 3
@@ -775,7 +775,7 @@ Partial Public Class Search
         Dim bQueries As Boolean = b_TpYes("Replace a text in each query by a numbered pattern, with £ for the number (Yes), or copy all lines once for each number, replacing a text by the number (No)?")
         Dim sFile As String = s_TpOpen(If(bQueries, "Query file", "Text file")) : If sFile = "" Then Exit Sub
         Dim sFind As String = InputBox("Text to replace", , "")
-        Dim sPattern As String = InputBox(If(bQueries, "Replacement pattern, with £ for the number", "Text to put before the number"), , If(bQueries, "£", ""))
+        Dim sPattern As String = InputBox(If(bQueries, "Replacement pattern, with £ for the number", "Text to put after the number"), , If(bQueries, "£", ""))
         Dim iFirst As Integer = i_TpAsk("First number", 1)
         Dim iLast As Integer = i_TpAsk("Last number", 10)
         Dim sSave As String = s_TpSave("Numbered copies", s_TpStem(sFile) & "_numbered.txt") : If sSave = "" Then Exit Sub
@@ -854,7 +854,7 @@ Partial Public Class Search
         Select Case iChoice
             Case 1
                 Dim iID As Integer = i_TpAsk("ID column (first column is 0)", 0)
-                TextProcessing.ConvertColsToJsonCompatibleText(sFile, iID, InputBox("Columns to escape, separated by commas", , "1"), sSave)
+                TextProcessing.ConvertColsToJsonCompatibleText(sFile, iID, InputBox("Columns to escape, separated by commas (first column is 1)", , "2"), sSave)
             Case 2
                 TextProcessing.ConvertColToJsonCompatibleText(sFile, i_TpAsk("Column (first column is 0)", 0), sSave)
             Case 3
@@ -947,9 +947,9 @@ Partial Public Class Search
             Dim sLists() As String = New String() {""}.Concat(sFiles).ToArray
             Dim sNameCols(sFiles.Length), sIssnCols(sFiles.Length), sInfoCols(sFiles.Length) As String
             For i As Integer = 1 To sFiles.Length
-                sNameCols(i) = InputBox("Name columns of " & sLists(i) & ", separated by commas (first column is 0)", , "0")
+                sNameCols(i) = InputBox("Name columns of " & sLists(i) & ", separated by commas (first column is 1)", , "1")
                 sIssnCols(i) = InputBox("ISSN columns of " & sLists(i) & ", separated by commas (nothing for none)", , "")
-                sInfoCols(i) = InputBox("Information columns of " & sLists(i) & ", separated by commas", , "1")
+                sInfoCols(i) = InputBox("Information columns of " & sLists(i) & ", separated by commas (first column is 1)", , "2")
             Next
             Dim sSave As String = s_TpSave("Merged list", s_TpStem(sFiles(0)) & "_merged.txt") : If sSave = "" Then Exit Sub
             TextProcessing.MergeJournalLists(sLists, sNameCols, sIssnCols, sInfoCols, sFiles.Length, sSave, Me)

@@ -664,4 +664,359 @@ Public Class TextProcessingTests
         Assert.Equal({"*Vertices 4", " 1 ""a"" ellipse ic red", " 2 ""b"" ellipse ic red", " 3 ""c"" ellipse ic red", " 4 ""x"" ellipse ic red", "*Arcs"}, R("n.net").Take(6))
     End Sub
 
+    <Fact>
+    Public Sub ValueFrequenciesAreAddedUpOverTheFilesOfAFolder()
+        W("f\a.txt", "x|1", "y|2", "", "z")
+        W("f\b.txt", "x|3")
+        TextProcessing.CountFrequencyOfTextsInColumnNForAllFilesInFolder(P("f"), 1, "*.txt", P("c.txt"), frmSearch)
+        Assert.Equal({"Text|Frequency", "x|2", "y|1", "z|1"}, R("c.txt").OrderBy(Function(s) s <> "Text|Frequency").ThenBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub WholeNumberColumnTotalsRoundEachCell()
+        W("a.txt", "n|v", "a|1.6", "b|", "c", "d|2")
+        Dim iTotal, iValid, iNonNull, iLines As Integer
+        TextProcessing.SumIntegerColumnOfFile(P("a.txt"), 2, True, iTotal, iValid, iNonNull, iLines)
+        Assert.Equal({4, 3, 2, 4}, {iTotal, iValid, iNonNull, iLines})
+    End Sub
+
+    <Fact>
+    Public Sub TotalsOfSeveralColumnsAreWrittenAsARowWithGoodAndBadRows()
+        W("a.txt", "h|x|y", "a|1|2", "b|3", "", "c|x|4")
+        Using swOut As New StreamWriter(P("s.txt"))
+            TextProcessing.WriteSumColumnsOfFile(P("a.txt"), "2" & vbTab & "3", True, swOut)
+        End Using
+        Assert.Equal({P("a.txt") & "|4|6|2|1|3"}, R("s.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub EachRowGetsTheSumOfItsPositiveValues()
+        W("a.txt", "h|x|y", "a|1|-2", "", "b|3|4")
+        TextProcessing.s_SumSpecifiedColsInFile(P("a.txt"), "2 3", True, P("s.txt"))
+        Assert.Equal({"Sum Of cols: 2 3", "1", "7"}, R("s.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TwoColumnsAreSubtractedFromAMainColumnInEachBlock()
+        W("a.txt", "m|s1|s2", "10|3|x", "|1|1", "-1|0|0")
+        TextProcessing.SubtractCols(P("a.txt"), 1, {2, 3}, 3, P("d.txt"))
+        Assert.Equal({"m|s1|s2|m_sub|", "10|3|x|7|", "|1|1||", "-1|0|0||"}, R("d.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CharacterCountsOfAColumnAreTabulated()
+        W("a.txt", "url", "a.b.c", "a.b", "x.y", "z")
+        TextProcessing.CountCharsInColNAllfiles({P("a.txt")}, 0, ".", frmSearch)
+        Assert.Equal({"url|Char.Freq", "1|2"}, R("aChar.Count.txt").Take(2))
+        Assert.Equal({"0|1", "2|1"}, R("aChar.Count.txt").Skip(2).OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub ANumberIsCorrelatedWithTextLengthForEachGroup()
+        W("a.txt", "n|text|g", "1|a|x", "2|abc|x", "3|abcdef|x", "5|ab|y", "1|abcd|y")
+        TextProcessing.CorrelateColNwithLengthMbyColP(P("a.txt"), 0, 1, False, 2, P("c.txt"))
+        Assert.Equal("Text|SampleSize|mean1|mean2|Pearson|Spearman", R("c.txt")(0))
+        Assert.StartsWith("x|3|2.0000|3.3333|0.9", R("c.txt")(1))
+        Assert.StartsWith("y|2|3.0000|3.0000|-1.0000", R("c.txt")(2))
+    End Sub
+
+    <Fact>
+    Public Sub RandomLinesAreTakenForEachValueWithEnoughLines()
+        W("a.txt", "k|n", "x|1", "x|2", "x|3", "y|4", "z|5", "z|6")
+        TextProcessing.RandomlyCopyNLinesFromColumns(P("a.txt"), 0, 2, P("s.txt"), frmSearch)
+        Assert.Equal("k|n", R("s.txt")(0))
+        Assert.Equal(2, R("s.txt").Count(Function(s) s.StartsWith("x|")))
+        Assert.Equal({"z|5", "z|6"}, R("s.txt").Where(Function(s) s.StartsWith("z|")).OrderBy(Function(s) s))
+        Assert.Equal(5, R("s.txt").Length)
+    End Sub
+
+    <Fact>
+    Public Sub AFileIsSplitIntoNRandomPartsLeavingOutTheHeader()
+        W("a.txt", "h", "1", "", "2", "3")
+        TextProcessing.SplitFileInNRandomly(P("a.txt"), True, 2)
+        Assert.Equal({"1", "2", "3"}, R("a_out1.txt").Concat(R("a_out2.txt")).OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub EachFileOfAFolderIsSplitInTwoRandomly()
+        W("r\a.txt", "h", "1", "2", "3")
+        TextProcessing.SplitAllFilesInFolderInTwoRandomly(P("r\a.txt"), True, 1)
+        Assert.Equal({"1", "2", "3"}, R("r\aa.txt").Concat(R("r\ab.txt")).Where(Function(s) s <> "h").OrderBy(Function(s) s))
+        Assert.False(File.Exists(P("r\aaa.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub RowsAreKeptWhenSomeColumnsAddUpToAMinimum()
+        W("a.txt", "h|x|y", "a|1|2", "b|0|1", "c|5", "d|x|3")
+        TextProcessing.CopyLinesOfFileWhenColumnSumExceedsMinimum(P("a.txt"), 1, 2, 3, P("b.txt"))
+        Assert.Equal({"h|x|y", "a|1|2", "d|x|3"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsAreKeptByTheLengthOfAColumn()
+        W("a.txt", "h|t", "a|long text", "b|ab", "c")
+        TextProcessing.CopyLinesOfFileWhenColNHasAtLeastMChars(P("a.txt"), 1, 3, True, P("l.txt"))
+        TextProcessing.CopyLinesOfFileWhenColNHasAtLeastMChars(P("a.txt"), 1, 3, False, P("s.txt"))
+        Assert.Equal({"h|t", "a|long text"}, R("l.txt"))
+        Assert.Equal({"h|t", "b|ab"}, R("s.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsAreKeptUnlessAColumnHoldsTheEmptyValue()
+        W("a.txt", "h|v", "a|-", "b|1", "", "c")
+        Assert.Equal("2 lines saved out Of 4", TextProcessing.s_CopyLinesWhenColNotNull(P("a.txt"), 1, "-", P("b.txt")))
+        Assert.Equal({"h|v", "b|1"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RowsOfSeveralFilesAreKeptWhenFrequentAndMatching()
+        W("a.txt", "t|f", "Big cat|5", "cat|1", "dog|9")
+        W("b.txt", "t|f", "wildcat|3", "x")
+        TextProcessing.CopyFileWhenColFreqHighEnough({P("a.txt"), P("b.txt")}, 0, "cat", 1, 2, True, P("m.txt"))
+        Assert.Equal({"t|f", "Big cat|5", "wildcat|3"}, R("m.txt"))
+        Assert.Equal("2 copied out of 5 lines, which is 40.00%", dlg.Messages.Single)
+    End Sub
+
+    <Fact>
+    Public Sub File1IsSplitByWhetherAnyKeyOfACellIsInFile2()
+        W("a.txt", "k|v", "p; q|1", "r|2", " q |3", "|4")
+        W("b.txt", "key", "q", "")
+        TextProcessing.SplitFileWhenColsMatch(P("a.txt"), P("b.txt"), 0, 0, ";", True, True, P("m.txt"), P("n.txt"))
+        Assert.Equal({"k|v", "p; q|1", " q |3"}, R("m.txt"))
+        Assert.Equal({"k|v", "r|2", "|4"}, R("n.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub FilesAreMergedOnAKeyKeepingAllTheirColumns()
+        W("a.txt", "k|v", "x|1", "y|2")
+        W("b.txt", "k|w", "y|3", "z|4")
+        TextProcessing.MergeTextFileMatchColSaveAllCols({P("a.txt"), P("b.txt")}, 0, P("m.txt"))
+        Assert.Equal({"File|a|a|b|b", "Match|k|v|k|w", "x|x|1||", "y|y|2|y|3", "z|||z|4"}, R("m.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub FilesAreMergedDroppingRowsWhoseThreeColumnsRepeat()
+        W("a.txt", "a|b|c|1", "a|b|d|2")
+        W("b.txt", "a|b|c|3", "short")
+        TextProcessing.MergeTextFilesExceptThreeColumnsAllDuplicate({"", P("a.txt"), P("b.txt")}, 2, 0, 1, 2, P("m.txt"), frmSearch)
+        Assert.Equal({"a|b|c|1", "a|b|d|2"}, R("m.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub FilesOfTwoFoldersArePastedSideBySideByNameStart()
+        W("f1\ab1.txt", "h1", "x", "y")
+        W("f2\ab-other.txt", "head", "1", "2")
+        Directory.CreateDirectory(P("out"))
+        TextProcessing.MergeAllFilesInFolder1WithFilesInFolder2LineByLine(P("f1"), 2, P("f2"), True, P("out") & "\", frmSearch)
+        Assert.Equal({"h1|head", "x|1", "y|2"}, R("out\ab1_plus.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AColumnIsBlankedKeepingTheHeader()
+        W("a.txt", "h|v|w", "a|1|2", "", "b")
+        TextProcessing.BlankAllEntriesInColumn(P("a.txt"), 1, True, P("b.txt"))
+        Assert.Equal({"h|v|w", "a||2"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub OnlyTheFirstTwoColumnsAreKept()
+        W("a.txt", "a|b|c", "d", "", "e|f")
+        TextProcessing.ExtractFirst2ColsOfText(P("a.txt"), P("b.txt"))
+        Assert.Equal({"a|b", "e|f"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TextIsAddedToTheStartsAndEndsOfLines()
+        W("a.txt", "a", "", "b")
+        TextProcessing.CopyFileAddTextToLineStarts(P("a.txt"), "x:", P("s.txt"))
+        Assert.Equal({"x:a", "x:b"}, R("s.txt"))
+        Assert.Equal(3, TextProcessing.i_AddStringToLineEnds(P("a.txt"), ";", P("e.txt")))
+        Assert.Equal({"a;", ";", "b;"}, R("e.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TextsInAColumnAreReplacedFromALookupFile()
+        W("a.txt", "h|t", "1|<italic>Cat</italic>", "2|""dog""", "3|emu", "4")
+        W("l.txt", "find|replace", "cat|feline")
+        Directory.CreateDirectory(P("out"))
+        Dim iChecks, iChanges As Integer
+        TextProcessing.ReplaceTextInColNAllFilesWithFileLookup(P("a.txt"), False, 1, P("l.txt"), 0, 1, True, True, """", iChecks, iChanges, P("out"))
+        Assert.Equal({"h|t", "1|feline", "2|dog", "3|emu"}, R("out\a.txt"))
+        Assert.Equal({3, 2}, {iChecks, iChanges})
+    End Sub
+
+    <Fact>
+    Public Sub NumbersOutsideARangeAreReplacedInAllFilesOfTheFolder()
+        W("y\a.txt", "h|year", "1|1999", "2|2050", "3|x", "4")
+        W("y\b.txt", "h|year", "5|1800")
+        Directory.CreateDirectory(P("out"))
+        TextProcessing.ReplaceNumbersInColOutisideRangeWithNumber(P("y\a.txt"), True, 1, "1900|2020", "NA", P("out"))
+        Assert.Equal({"h|year", "1|1999", "2|NA", "3|NA", "4"}, R("out\a.txt"))
+        Assert.Equal({"h|year", "5|NA"}, R("out\b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ValueAIsReplacedByValueBInAFolderAndItsSubfolders()
+        W("v\a.txt", "1|A", "2|B")
+        W("v\s\b.txt", "3|A")
+        W("v\s\c.txt", "4|C")
+        Assert.Equal(2, TextProcessing.i_ReplaceValueAWithValueBFolder(P("v"), "*.txt", 1, "A", "Z", frmSearch))
+        Assert.Equal({"1|Z", "2|B"}, R("v\a.txt"))
+        Assert.Equal({"3|Z"}, R("v\s\b.txt"))
+        Assert.Equal({"4|C"}, R("v\s\c.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AColumnOfEachFileOfAFolderIsSavedBesideIt()
+        W("e\a.txt", "x|1", "y|2", "z")
+        TextProcessing.ExtractColFomAllFilesInFolder(P("e\a.txt"), 2)
+        Assert.Equal({"1", "2"}, R("e\a.col2.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnsWithGivenHeadersAreTakenFromRowsContainingAText()
+        W("a.txt", "k|y", "cat|1", "dog|2", "wildcat|3")
+        TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFileTextMatch({P("a.txt")}, "k", "cat", "y; k", ".txt", P("c.txt"), frmSearch)
+        Assert.Equal({"a_y|a_k|", "1|cat|", "3|wildcat|"}, R("c.txt").Take(3))
+    End Sub
+
+    <Fact>
+    Public Sub TheLastRowsOfColumnsWithGivenHeadersAreCopied()
+        W("a.txt", "X|Y|Z", "1|2|3", "4|5|6", "7")
+        Using swOut As New StreamWriter(P("c.txt"))
+            TextProcessing.CopyLastFewRowsOfSpecifiedColsOfAllFilesInFolder(P("a.txt"), 2, "z|w|x", swOut)
+        End Using
+        Assert.Equal({"a|z||x", "a|6||4", "a|||7"}, R("c.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AllLinesAreCopiedForEachNumberOfARange()
+        W("a.txt", "q N", "plain")
+        TextProcessing.ReplicateLinesOfFile1toN(P("a.txt"), 1, 2, "N", "x", P("b.txt"))
+        Assert.Equal({"q 1x", "plain", "q 2x", "plain"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub PlaysAreSplitIntoLongAndShortSentences()
+        W("s\play.txt", "Who goes there? A friend", "of mine; I say!", "<Exit>", "Done")
+        TextProcessing.CreateShakespeareSentencesAllFilesInFolder(P("s"))
+        Assert.Equal({"Who goes there?", "A friend of mine; I say!", "Done"}, R("s\play.txt long sentences.txt"))
+        Assert.Equal({"Who goes there?", "A friend of mine;", "I say!", "Done"}, R("s\play.txt short sentences.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AvsBColumnMeansBecomeASymmetricMatrix()
+        W("a.txt", "id|x vs. y|y vs. z", "1|2|4", "", "2|4|0")
+        TextProcessing.ConvertAvsBColumnsIntoMatrix(P("a.txt"), True, P("m.txt"))
+        Assert.Equal({"|x|y|z", "x|0.00|3.00|0.00", "y|3.00|0.00|2.00", "z|0.00|2.00|0.00"}, R("m.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub RankedWordColumnsBecomeRankLists()
+        W("a.txt", "A|B", "cat|dog", "dog|emu")
+        TextProcessing.MakeRankListsForOverlappingColumnsOfText(P("a.txt"), P("r.txt"))
+        Assert.Equal({"ID|Word|Word at Rank A|Word at Rank B|Word Rank A|Word Rank B", "1|cat|1|2|1|0", "2|dog|2|3|2|1", "3|emu|0|0|0|2"}, R("r.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CitationImpactOfEveryTermIsWrittenByTermFrequency()
+        W("c.txt", "title|cites", "Deep learning now|9", "Deep learning again|3", "Other work|0")
+        TextProcessing.CalculateAverageCitationImpactOfTerms({P("c.txt")}, {0}, {""}, 1, P("i.txt"))
+        Assert.Equal({"1|4|0.750|0.795|", "2|4|1.500|0.373|"}, R("i.txt").Skip(1).Select(Function(s) s.Substring(0, 16)))
+        Assert.Equal({"deep|2", "learning|2"}, R("i_list.txt").Skip(5).OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub SeveralColumnsAreEscapedForJsonAfterAnId()
+        W("a.txt", "1|say ""hi""|b\c|x")
+        TextProcessing.ConvertColsToJsonCompatibleText(P("a.txt"), 0, "2,3", P("b.txt"))
+        Assert.Equal({"1|say 'hi'\nb\\c"}, R("b.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub SentimentScoresBecomeFineTuningChats()
+        W("a.txt", "id|text|pos|neg", "7|Nice ""day""|4|1", "8|short")
+        TextProcessing.ReadIdTextPosNegWriteJson(P("a.txt"), "Rate.", "Text: ", P("j.txt"), P("f.jsonl"))
+        Assert.Equal({"7|Nice 'day'|strong positive sentiment; no negative sentiment"}, R("j.txt"))
+        Assert.Equal({"{""messages"": [{""role"": ""system"", ""content"": ""Rate.""}, {""role"": ""user"", ""content"": ""Text: Nice 'day'""}, {""role"": ""assistant"", ""content"": ""strong positive sentiment; no negative sentiment""}]}"}, R("f.jsonl"))
+    End Sub
+
+    <Fact>
+    Public Sub JournalListsAreMergedByNameOrIssn()
+        W("a.txt", "Name|ISSN|Rank", "Nature|1234|A", "Cell|5678|B")
+        W("b.txt", "Title|ISSN|Field", "NATURE|1234|Science", "Other|9999|Art")
+        TextProcessing.MergeJournalLists({"", P("a.txt"), P("b.txt")}, {"", "1", "1"}, {"", "2", "2"}, {"", "3", "3"}, 2, P("m.txt"), frmSearch)
+        Assert.Equal({"Journal name|Rank|Field", "nature|A|Science", "cell|B|", "other||Art"}, R("m.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub OneColumnOfDatedSnapshotsIsMergedIntoATable()
+        W("b.txt", "k|n", "y|5", "z|7")
+        W("a.txt", "k|n", "x|1", "y|2", "short")
+        File.SetLastWriteTime(P("a.txt"), Date.Now.AddDays(-1))
+        TextProcessing.MergeTextFileColumns({P("b.txt"), P("a.txt")}, 1, 2, False, False, P("m.txt"))
+        Assert.Equal({"n|a|b", "x|1|", "y|2|5", "z||7", ""}, R("m.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CommentSearchesAreReplacedByTheVideosChannelIds()
+        W("v.txt", "video|channel|name", "v1|c1|Cat TV", "v2|c1|Cats", "v3|c2|Dogs")
+        W("c.txt", "q|video|text", "s|v2|nice", "s|v9|odd", "s|v1|ok", "short")
+        Assert.Equal("2 matches and 1 non-matches. Example non-match: v9", TextProcessing.s_ReplaceSearchWithChannelIDs(P("c.txt"), 0, 1, P("v.txt"), 0, 1, 2, True, True, P("s.txt"), P("i.txt"), frmSearch))
+        ' The videos of one channel all get the same channel name, "c1|Cat TV" or "c1|Cats".
+        Assert.Equal({"q|video|text", "c1|Cat|v2|nice", "c1|Cat|v1|ok"}, R("s.txt").Select(Function(s) s.Replace("|Cat TV|", "|Cat|").Replace("|Cats|", "|Cat|")))
+        Assert.Equal(R("s.txt")(1).Split("|"c)(1), R("s.txt")(2).Split("|"c)(1))
+        Assert.Equal({"q|video|text", "s|v9|odd"}, R("i.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub HeadersRepeatedAtThePageStartsOfFitzTextAreRemoved()
+        Dim sLines As New List(Of String)
+        For i As Integer = 1 To 4
+            sLines.AddRange({"$$$pageE No:" & i, "Journal of Things", "", "Body text " & i & " is here.", ""})
+        Next
+        W("f\a.text", sLines.ToArray)
+        TextProcessing.CleanFitzConvertedPdfTextFilesFromHeaders(P("f"), 3, 3, frmSearch)
+        Assert.Equal({"Body text 1 is here.", "Body text 2 is here.", "Body text 3 is here.", "Body text 4 is here."}, R("f\a_clean.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TheTitleAndAbstractFoldersOfEachUoABecomeJsonl()
+        For i As Integer = 1 To 34
+            Directory.CreateDirectory(P("u\" & i & "\abstract").Replace("\", "/"))
+            Directory.CreateDirectory(P("u\" & i & "\title").Replace("\", "/"))
+        Next
+        W("u\1\abstract\85001.txt", "A ""title""", "Abstract", "Text")
+        W("u\1\title\85001.txt", "A title")
+        W("u\2\truncatedCleaned\85002.txt", "x")
+        dlg.Replies.Enqueue("No")
+        TextProcessing.ConvertRefFoldersToJsonl(P("u\1\abstract\85001.txt"), False, frmSearch)
+        Assert.Equal({"85001|A 'title'\nAbstract\nText"}, R("u\UoA1_abstract_jsonl.txt"))
+        Assert.Equal({"85001|A title"}, R("u\UoA1_title_jsonl.txt"))
+        Assert.Empty(R("u\UoA34_title_jsonl.txt"))
+        Assert.True(File.Exists(P("u\2\truncatedCleaned\85002.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub JsonlSamplesTakeHalfFromTheTopAndHalfFromTheBottomInstitutions()
+        For i As Integer = 1 To 34
+            W("UoA_" & i & ".txt", "id|hei|avg|score", "p1|A|3.5|4", "p2|B|1.5|1", "p3|C|2.5|3")
+            W("UoA" & i & "_abstract.txt", "p1|{1}", "p2|{2}", "p3|{3}")
+            W("UoA" & i & "_title.txt", "p1|{t1}", "p3|{t3}")
+        Next
+        TextProcessing.DraneliaCreateJsonSamples(P("UoA_1.txt"), 2, P("UoA1_abstract.txt"), frmSearch)
+        Assert.Equal({"p1|{1}", "p2|{2}"}, R("UoA7_abstract_sample3.txt").OrderBy(Function(s) s))
+        Assert.Equal({"Scopus_Id|Hei|HeiAverage|My Score", "p1|A|3.500|4.000", "p2|B|1.500|1.000"}, R("UoA7_abstract_sample_full_key3.txt").OrderBy(Function(s) s.StartsWith("p")).ThenBy(Function(s) s))
+        Assert.Equal({"p1|{t1}", "p3|{t3}"}, R("UoA34_title_sample3.txt").OrderBy(Function(s) s))
+    End Sub
+
+    <Fact>
+    Public Sub AJsonlFileIsSampledByTheIdsOfAUoAFileWithAnErrorLog()
+        W("UoA_2.txt", "id|hei|avg|score", "p1|A|3.5|4", "p2|B|1.5|1", "p4|C|2|2")
+        W("j.txt", "header", "p1|{1}", "p1|{1b}", "p3|{3}", "p2|{2}")
+        TextProcessing.DraneliaCreateJsonSample_old(P("UoA_2.txt"), P("j.txt"))
+        Assert.Equal({"header", "p1|{1}", "p2|{2}"}, R("j_sample.txt"))
+        Assert.Equal({"Missing ID", "p4", ","}, R("j_1_errorlog.txt"))
+    End Sub
+
 End Class
