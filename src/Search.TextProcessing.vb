@@ -149,6 +149,15 @@ Partial Public Class Search
     End Function
 
     ''' <summary>
+    ''' Asks for a folder to write into, which may still be empty, by a file name typed in it; "" when cancelled.
+    ''' </summary>
+    Private Function s_TpOutFolder(ByVal sTitle As String) As String
+        Dim sFile As String = s_TpSave(sTitle & " (go to the folder and type any name)", "results")
+        If sFile = "" Then Return ""
+        Return sFile.Substring(0, sFile.LastIndexOf("\"))
+    End Function
+
+    ''' <summary>
     ''' Asks for a file to save, offering sDefault; "" when cancelled.
     ''' </summary>
     Private Function s_TpSave(ByVal sTitle As String, ByVal sDefault As String) As String
@@ -645,7 +654,7 @@ Partial Public Class Search
             Dim iChars As Integer = i_TpAsk("Number of characters at the start of the names that must match", 5)
             Dim sFolder2 As String = s_TpFolder("Second folder") : If sFolder2 = "" Then Exit Sub
             Dim bHeader As Boolean = b_TpYes("Do the second folder's files start with a header line?")
-            Dim sOut As String = s_TpFolder("Folder for the results") : If sOut = "" Then Exit Sub
+            Dim sOut As String = s_TpOutFolder("Folder for the results") : If sOut = "" Then Exit Sub
             TextProcessing.MergeAllFilesInFolder1WithFilesInFolder2LineByLine(sFolder1, iChars, sFolder2, bHeader, sOut & "\", Me)
             TpFinished(sOut)
         Else
@@ -705,14 +714,14 @@ Partial Public Class Search
         End If
         Dim sFile As String = s_TpOpen("Tab-separated file") : If sFile = "" Then Exit Sub
         Dim bAll As Boolean = b_TpYes("Change all .txt files in its folder?")
-        Dim sTarget As String = s_TpFolder("Folder for the changed files") : If sTarget = "" Then Exit Sub
+        Dim sTarget As String = s_TpOutFolder("Folder for the changed files") : If sTarget = "" Then Exit Sub
         Dim iCol As Integer = i_TpAsk("Column (first column is 0)", 0)
         Select Case iChoice
             Case 1
-                Dim sFind As String = InputBox("Text to find", , "")
-                Dim sSep As String = InputBox("Separator between values in a cell (nothing for none)", , "")
-                Dim bWhole As Boolean = b_TpYes("Match a whole value only?")
-                Dim sReplace As String = InputBox("Replace with", , "")
+                Dim sSep As String = InputBox("Separator between the texts to find, and between their replacements", , "|")
+                Dim sFind As String = InputBox("Texts to find, separated by " & sSep & " (nothing to replace every cell)", , "")
+                Dim bWhole As Boolean = b_TpYes("Match a whole cell only?")
+                Dim sReplace As String = InputBox("Replacements, in the same order, separated by " & sSep, , "")
                 TextProcessing.ReplaceTextInColNAllFiles(sFile, bAll, iCol, sFind, sSep, bWhole, sReplace, b_TpYes("Ignore case?"), sTarget, Me)
             Case 2
                 Dim sLookup As String = s_TpOpen("Find/replace file") : If sLookup = "" Then Exit Sub
@@ -817,7 +826,7 @@ Partial Public Class Search
         Dim bPhrases As Boolean = b_TpYes("Citation impact of given phrases (Yes), or of every term (No)?")
         Dim sFiles() As String = s_TpOpenMany("Article files with a header line") : If sFiles.Length = 0 Then Exit Sub
         Dim iTextCols() As Integer = i_TpCols("Text columns, separated by commas (first column is 0)", "0")
-        Dim sDelimiters() As String = InputBox("For each text column, the text after which to ignore the rest, separated by commas (nothing to read it all)", , "").Split(","c)
+        Dim sDelimiters() As String = InputBox("For each text column, the text in lower case after which to ignore the rest, separated by commas (nothing to read it all)", , "").Split(","c)
         ReDim Preserve sDelimiters(iTextCols.Length - 1)
         For i As Integer = 0 To sDelimiters.Length - 1
             If sDelimiters(i) Is Nothing Then sDelimiters(i) = ""
@@ -881,7 +890,7 @@ Partial Public Class Search
     Private Sub mnuTpRefTitleAbstract_Click(sender As Object, e As EventArgs) Handles mnuTpRefTitleAbstract.Click
         If b_TpYes("Make per-UoA title and abstract inputs from Scopus results (Yes), or title-only and abstract-only versions of paper texts (No)?") Then
             Dim sSource As String = s_TpFolder("Folder of _ScopusResults.txt files") : If sSource = "" Then Exit Sub
-            Dim sTarget As String = s_TpFolder("Folder for the UoA folders") : If sTarget = "" Then Exit Sub
+            Dim sTarget As String = s_TpOutFolder("Folder for the UoA folders") : If sTarget = "" Then Exit Sub
             TextProcessing.ConvertRutraToTitleAbstractInputs(sSource, sTarget, Me)
             TpFinished(sTarget)
         Else

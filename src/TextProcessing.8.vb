@@ -390,6 +390,7 @@ Search:
                     If bOnlySumIfPositive = False OrElse iVal > 0 Then iTotal = iTotal + iVal
                 Next
                 swNonNullLines.WriteLine(iTotal)
+                iNonNullLineCount = iNonNullLineCount + 1
             End If
             sLine = srIn.ReadLine
         Loop

@@ -448,9 +448,11 @@ Public Class TextProcessingTests
     <Fact>
     Public Sub TextIsReplacedInAColumnIgnoringCase()
         W("a.txt", "h|t", "1|Big cat", "2|dog", "3")
-        Directory.CreateDirectory(P("out"))
+        Directory.CreateDirectory(P("out\x").Replace("\", "/"))
         TextProcessing.ReplaceTextInColNAllFiles(P("a.txt"), False, 1, "CAT|dog", "|", False, "feline|canine", True, P("out"), frmSearch)
         Assert.Equal({"h|t", "1|feline", "2|canine", "3"}, R("out\a.txt"))
+        TextProcessing.ReplaceTextInColNAllFiles(P("a.txt"), False, 1, "", "|", False, "none", False, P("out\x"), frmSearch)
+        Assert.Equal({"h|t", "1|none", "2|none", "3"}, R("out\x\a.txt"))
     End Sub
 
     <Fact>
@@ -692,7 +694,7 @@ Public Class TextProcessingTests
     <Fact>
     Public Sub EachRowGetsTheSumOfItsPositiveValues()
         W("a.txt", "h|x|y", "a|1|-2", "", "b|3|4")
-        TextProcessing.s_SumSpecifiedColsInFile(P("a.txt"), "2 3", True, P("s.txt"))
+        Assert.Equal("2 lines saved out of 2", TextProcessing.s_SumSpecifiedColsInFile(P("a.txt"), "2 3", True, P("s.txt")))
         Assert.Equal({"Sum Of cols: 2 3", "1", "7"}, R("s.txt"))
     End Sub
 
@@ -1017,6 +1019,79 @@ Public Class TextProcessingTests
         TextProcessing.DraneliaCreateJsonSample_old(P("UoA_2.txt"), P("j.txt"))
         Assert.Equal({"header", "p1|{1}", "p2|{2}"}, R("j_sample.txt"))
         Assert.Equal({"Missing ID", "p4", ","}, R("j_1_errorlog.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub GenderIsInferredFromListsOnDiskForNamesWrittenLastNameFirst()
+        W("male.lst", "John", " ann ")
+        W("female.lst", "Ann", "Mary")
+        W("g\b.txt", "x|Smith, John", "y|Lee, Ann", "z|Bloggs, J.", "short")
+        TextProcessing.InferGenderFromNamesAllFiles(P("g"), "*.txt", 1, True, P("male.lst"), P("female.lst"))
+        Assert.Equal({"M|x|Smith, John", "M|y|Lee, Ann", "U|z|Bloggs, J."}, R("g\b_genders.txt"))
+        Assert.Empty(dlg.Messages)
+    End Sub
+
+    <Fact>
+    Public Sub NoCorrelationFileIsWrittenForAFileWithoutData()
+        W("a.txt", "n|text|g")
+        TextProcessing.CorrelateColNwithLengthMbyColP(P("a.txt"), 0, 1, False, 2, P("c.txt"))
+        Assert.Equal("No data in " & P("a.txt"), dlg.Messages.Single)
+        Assert.False(File.Exists(P("c.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub TheJournalListMenuMergesTheChosenListsFromTheirFirstColumns()
+        W("a.txt", "Name|ISSN|Rank", "Nature|1234|A", "Cell||B")
+        AnswerFileDialogs("a.txt", "m.txt")
+        dlg.Replies.Enqueue("Yes")
+        For Each sText As String In {"1", "2", "3"} : dlg.Texts.Enqueue(sText) : Next
+        frmSearch.mnuTpJournalLists.PerformClick()
+        Assert.Equal({"Journal name|Rank", "nature|A", "cell|B"}, R("m.txt"))
+    End Sub
+
+    ''' <summary>Starts the file dialogs of the classic interface in the test folder and answers them with these files.</summary>
+    Private Sub AnswerFileDialogs(ParamArray sNames() As String)
+        frmSearch.ofdOpenFileDialog.InitialDirectory = sDir.Replace("\", "/")
+        frmSearch.sfdSaveFileDialog.InitialDirectory = sDir.Replace("\", "/")
+        For Each sName As String In sNames : dlg.FileNames.Enqueue(P(sName).Replace("\", "/")) : Next
+    End Sub
+
+    <Fact>
+    Public Sub TheMergeMenuDropsRowsWhoseTwoColumnsRepeat()
+        W("a.txt", "k|v", "x|1", "x|1", "y|2")
+        AnswerFileDialogs("a.txt", "m.txt")
+        dlg.Texts.Enqueue("2") : dlg.Texts.Enqueue("0,1")
+        frmSearch.mnuTpMergeNoDuplicates.PerformClick()
+        Assert.Equal({"k|v", "x|1", "y|2"}, R("m.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub TheAnnotateMenuAddsDataToTheLinesOfEachNamedFile()
+        W("t1.txt", "h", "a", "b")
+        W("t2.txt", "h", "c")
+        AnswerFileDialogs("d.txt")
+        W("d.txt", "info|n|file|line", "X|1|" & P("t1.txt") & "|2", "Y|2|" & P("t2.txt") & "|2", "Z|3|" & P("t1.txt") & "|9")
+        frmSearch.mnuTpAnnotateLines.PerformClick()
+        Assert.Equal({"info|n|file|line|h", "X|1|" & P("t1.txt") & "|2|a", "||||b"}, R("t1_annotated.txt"))
+        Assert.Equal({"info|n|file|line|h", "Y|2|" & P("t2.txt") & "|2|c"}, R("t2_annotated.txt"))
+        Assert.EndsWith("; 1 data lines matched no line", dlg.Messages.Last)
+    End Sub
+
+    <Fact>
+    Public Sub PhrasesAfterTheDelimiterOfATextColumnAreIgnored()
+        W("c.txt", "title|cites", "Deep learning. References: learning|9", "Intro. References: learning|3", "Other work|0")
+        TextProcessing.CalculateAverageCitationImpactOfPhrases({P("c.txt")}, {"learning"}, {0}, {"references:"}, 1, P("i.txt"))
+        Assert.StartsWith(P("c.txt") & "|learning|1|", R("i.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub TheRefMenuWritesTheUoAFoldersIntoAnEmptyFolder()
+        W("s\r-3-2019-x_ScopusResults.txt", "header", RutraRow("85001", "A title", "An abstract.", "3"))
+        Directory.CreateDirectory(P("t").Replace("\", "/"))
+        AnswerFileDialogs("s\r-3-2019-x_ScopusResults.txt", "t\results")
+        dlg.Replies.Enqueue("Yes")
+        frmSearch.mnuTpRefTitleAbstract.PerformClick()
+        Assert.Equal({"A title", "Abstract", "An abstract."}, R("t\3\85001.txt"))
     End Sub
 
 End Class
