@@ -498,4 +498,197 @@ Public Class WoSandScopusBTests
         Assert.StartsWith("Line 4 has 2 cols instead of 49", dlg.Messages(4))
     End Sub
 
+    <Fact>
+    Public Sub SavedPmcPagesGiveTheirIdsAndDates()
+        Dim sPages As String = Directory.CreateDirectory(s_Out("pages")).FullName
+        File.WriteAllText(Path.Combine(sPages, "a.htm"), "<html><head><meta name=""citation_title"" content=""A title"" /><meta name=""citation_doi"" content=""10.1/x"" /><meta name=""citation_journal_title"" content=""J X"" />" & _
+            "<meta name=""citation_pmid"" content=""999"" /><link rel=""canonical"" href=""https://www.ncbi.nlm.nih.gov/pmc/articles/PMC123/"" /></head><body>{""dates"":{""Received"":""1 May 2019"",""Accepted"":""2 June 2019"",""Publication date"":""2019""}}</body></html>")
+        WoSandScopus.ExtractDatesFromHtmlJsonFolder(sPages, s_Out("dates.txt"), New Search)
+        Dim sLines() As String = File.ReadAllLines(s_Out("dates.txt"))
+        Assert.Equal(2, sLines.Length)
+        Assert.Equal(New String() {"J X", "", "", "A title", "10.1/x", "PMC123", "999", "", "1 May 2019", "", "2 June 2019", "2019"}, sLines(1).Split(vbTab).Skip(1).Take(12))
+    End Sub
+
+    <Fact>
+    Public Sub JournalsOfOneFieldAreListedWithTheirArticlesInEachYear()
+        s_Tree("f", 2015, "1000 Multi_ScopusResults.txt", s_ScopusApiLine("2", "J A"), s_ScopusApiLine("2", "J A "))
+        Dim sRoot As String = s_Tree("f", 2016, "1000 Multi_ScopusResults.txt", s_ScopusApiLine("2", "J B"), s_ScopusApiLine("2", "J A"))
+        WoSandScopus.ScopusApiListJournalsByYear(sRoot, 1000, 2015, 2016, s_Out("jy.txt"), New Search)
+        Assert.Equal(New String() {s_Row("Journal1000Year", "2015", "2016"), s_Row("J A", "2", "1"), s_Row("J B", "0", "1")}, File.ReadAllLines(s_Out("jy.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub FieldCodesOfEachScopusIdAreListedFromTheFileNamesOfAFolderTree()
+        Dim sApi As String = Directory.CreateDirectory(Path.Combine(sFolder, "ids", "sub")).FullName
+        File.WriteAllLines(Path.Combine(sFolder, "ids", "1000 Multi_ScopusResults.txt"), {"header", s_ScopusApiLine("0", "SCOPUS_ID:123")})
+        File.WriteAllLines(Path.Combine(sApi, "1102 Agronomy_ScopusResults.txt"), {"header", s_ScopusApiLine("0", "SCOPUS_ID:123"), s_ScopusApiLine("0", "SCOPUS_ID:45")})
+        WoSandScopus.ListFieldCodesForEachScopusId(Path.Combine(sFolder, "ids"), s_Out("fields.txt"), New Search)
+        Assert.Equal(New String() {s_Row("ScopusIdRev", "Fields"), s_Row("321", "1000|1102"), s_Row("54", "1102")}, File.ReadAllLines(s_Out("fields.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub PagesOfEachScopusIdAreAddedFromAReversedIdLookup()
+        Dim sLookup As String = s_In("lookup.txt", s_Row("ScopusIdRev", "Pages"), s_Row("321", "12"))
+        Dim sIn As String = s_In("ids.txt", s_Row("ID", "a", "b", "c", "d", "e", "f"), s_Row("123", "", "", "", "", "", ""), s_Row("999", "", "", "", "", "", ""), "123")
+        WoSandScopus.ScopusIdAddInfoColMatchingScopusReverseId(sIn, sLookup, s_Out("with pages.txt"), New Search)
+        Assert.Equal(New String() {s_Row("ID", "a", "b", "c", "d", "e", "f", "Pages"), s_Row("123", "", "", "", "", "", "", "12"), s_Row("999", "", "", "", "", "", "", "")}, File.ReadAllLines(s_Out("with pages.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CitationsAreAveragedByJournalVolumeAndIssueCarryingMissingYearsForward()
+        Dim sIn As String = s_In("issues.txt", "Vol1", s_Row("Type", "Journal", "Vol", "Issue", "2010", "2011"), s_Row("Article", "J A", "1", "2", "2", "-1"), s_Row("Article", "j a", "1", "2", "4", "6"), _
+            s_Row("Review", "J A", "1", "2", "9", "9"), "", s_Row("Article", "J B", "3", "1", "1", "1"))
+        Mendeley.AverageCitationsByPublicationVolumeAndIssue(sIn, 0, "Article", 1, 2, 3, 4, False, s_Out("issue av.txt"))
+        Assert.Equal(New String() {s_Row("J A", "1", "2", "2", "3.000", "4.000"), s_Row("J B", "3", "1", "1", "1.000", "1.000")}, File.ReadAllLines(s_Out("issue av.txt")).Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub MeshTreeNumbersLookUpTheirHeadingIdAndDescriptor()
+        Dim sIn As String = s_In("super.txt", s_Row("ID", "Descriptor", "Tree"), s_Row("D1", "Cells", "A11|A11.1"), s_Row("D2", "Body", "A01"), s_Row("D3", "None", ""))
+        WoSandScopus.MeshMakeTreeLookup(sIn, 0, 1, 2, s_Out("tree.txt"), New Search)
+        Assert.Equal(New String() {s_Row("Tree", "MatchingTermId", "TermDescription"), s_Row("A11", "D1", "Cells"), s_Row("A11.1", "D1", "Cells"), s_Row("A01", "D2", "Body")}, File.ReadAllLines(s_Out("tree.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusApiFilesAreCopiedAsAiFriendlyFilesWithLogCounts()
+        Dim sScopus As String = Directory.CreateDirectory(Path.Combine(sFolder, "ai", "2018 in 2024", "Scopus")).FullName
+        File.WriteAllLines(Path.Combine(sScopus, "q_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "1", "1", "Caf" & ChrW(233), "11", "Background: Text. " & ChrW(169) & " 2018 Elsevier", "16", "1|2|2", "17", "5|6", "20", "UK|UK", "21", "subjmain(1000)%20AND%20DOCTYPE(ar)%20AND%20SRCTYPE(j)&date=2018"), "short"})
+        WoSandScopus.ScopusApiConvertToAiFriendly(Path.Combine(sFolder, "ai"), 2018, 2018, True, True, s_Out("ai out"), New Search)
+        Dim sLines() As String = File.ReadAllLines(Path.Combine(sFolder, "ai out", "2018 in 2024", "q_ScopusResults.txt"))
+        Assert.Equal(2, sLines.Length)
+        Assert.Equal(s_ScopusApiLine("0", "1", "1", "Caf", "7", "1.099", "8", "0.693", "11", "Text.  2018 Elsevier", "16", "1|2|2", "17", "1.099", "18", "1", "20", "UK|UK", "21", "1000:2018"), sLines(1))
+    End Sub
+
+    <Fact>
+    Public Sub FieldTermFrequencyFilesGiveAFieldByFieldCosineMatrix()
+        Dim sFields As String = Directory.CreateDirectory(s_Out("fieldterms")).FullName
+        File.WriteAllLines(Path.Combine(sFields, "A.txt"), {"ID", s_Row("1", "cell", "2"), s_Row("2", "gene", "1")})
+        File.WriteAllLines(Path.Combine(sFields, "B.txt"), {"ID", s_Row("1", "cell", "2"), s_Row("3", "rock", "1")})
+        File.WriteAllLines(Path.Combine(sFields, "C.txt"), {"ID", s_Row("3", "rock", "1"), s_Row("4", "star", "1")})
+        ScopusApiIndex.CalculateSimilarityBetweenFields(sFields, s_Out("fieldcos.txt"), New Search)
+        Assert.Equal(New String() {s_Row("", "A", "B", "C"), s_Row("A", "0.000000", "0.531179", "0.000000"), s_Row("B", "0.531179", "0.000000", "0.154844"), s_Row("C", "0.000000", "0.154844", "0.000000")}, File.ReadAllLines(s_Out("fieldcos.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ATermIndexOfAFolderOfFieldFilesIsSavedWithItsJournalAndFieldTables()
+        Dim sIdx As String = Directory.CreateDirectory(s_Out("idx")).FullName
+        File.WriteAllLines(Path.Combine(sIdx, "1000 Multi_ScopusResults.txt"), {"header", s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "Cell growth", "2", "J A", "11", "Cells grow fast."), s_ScopusApiLine("0", "SCOPUS_ID:2", "1", "Star light", "2", "J B", "11", "Stars shine.")})
+        File.WriteAllLines(Path.Combine(sIdx, "1102 Agronomy_ScopusResults.txt"), {"header", s_ScopusApiLine("0", "SCOPUS_ID:3", "1", "Crop growth", "2", "J C", "11", "Crops grow.")})
+        Call New ScopusApiIndex().InitialiseClassWithFolderAndAllSubfolders(sIdx, False, False, False, 1, s_Out("index"), New Search)
+        Assert.StartsWith("11 1grams, 3 articles, 3 journals, and 13 term-article connections.", File.ReadAllLines(s_Out("index_readme.txt"))(1))
+        Assert.Contains(File.ReadAllLines(s_Out("index_terms.txt")), Function(x) x.EndsWith(vbTab & "growth" & vbTab & "2" & vbTab & "2"))
+        Assert.Equal(4, File.ReadAllLines(s_Out("index_field_term_chisq.txt")).Length - 1)
+    End Sub
+
+    <Fact>
+    Public Sub MaleAndFemaleRegressionFilesAreJoinedIntoTheBothFile()
+        Dim sM As String = s_In("setM2015_cov.txt", s_Row("ID", "ln(1+c)/MLCS (NLCS: average for MNLCS)"), s_Row("1", "0.5"))
+        s_In("setF2015_cov.txt", s_Row("ID", "ln(1+c)/MLCS (NLCS: average for MNLCS)"), s_Row("2", "1.5"))
+        WoSandScopus.MatchArticlesWithScopusAPIFilesAddRegressionCovariates(New String() {sM, s_Out("setF2015_cov.txt")})
+        Assert.Equal(New String() {s_Row("ID", "NLCS"), s_Row("1", "0.5"), s_Row("2", "1.5")}, File.ReadAllLines(s_Out("setB2015_cov.txt")))
+    End Sub
+
+    Private Shared Function s_RefLine(ByVal ParamArray sPairs() As String) As String
+        Dim sCols(47) As String
+        For i As Integer = 0 To 47 : sCols(i) = "" : Next
+        For i As Integer = 0 To sPairs.Length - 1 Step 2 : sCols(CInt(sPairs(i))) = sPairs(i + 1) : Next
+        Return String.Join(vbTab, sCols)
+    End Function
+
+    <Fact>
+    Public Sub InstitutionGpaIsComparedWithItsAuthorWeightedGpaInEachUnit()
+        Dim sIn As String = s_In("tara.txt", "header", s_RefLine("1", "3", "4", "Uni A", "24", "0", "47", "4"), s_RefLine("1", "3", "4", "Uni A ", "24", "1", "47", "2"), s_RefLine("1", "3", "4", "Uni B", "24", "0", "47", "3"))
+        WoSandScopus.TaraWeightedGpaVsGpa(sIn, s_Out("gpa.txt"), New Search)
+        Dim sLines As List(Of String) = File.ReadAllLines(s_Out("gpa.txt")).ToList
+        Dim iUoA3 As Integer = sLines.FindIndex(Function(x) x.StartsWith("UoA 3 "))
+        Assert.Equal(s_Row("uni a", "3.000000", "3.333333", "-0.333333", "0.500000", "0.666667", "-0.166667"), sLines(iUoA3 + 2))
+        Assert.Equal(s_Row("uni b", "3.000000", "3.000000", "0.000000", "0.250000", "0.250000", "0.000000"), sLines(iUoA3 + 3))
+    End Sub
+
+    <Fact>
+    Public Sub PartialScoringIsSimulatedForEachUnitAndSampleSize()
+        Dim sIn As String = s_In("partial.txt", "header", s_RefLine("1", "3", "4", "Uni A", "47", "4"), s_RefLine("1", "3", "4", "Uni A", "47", "2"), s_RefLine("1", "3", "4", "Uni B", "47", "3"), s_RefLine("1", "3", "4", "Uni B", "47", "0"))
+        WoSandScopus.RutraSimulatePartialScoring(sIn, New Search)
+        Assert.Equal(New String() {s_Row("uni a", "2", "0.500"), s_Row("uni b", "2", "0.125")}, File.ReadAllLines(s_Out("partial 50 sample10UoA3.txt")).Skip(1).Select(Function(x) String.Join(vbTab, x.Split(vbTab).Take(3))))
+        Assert.True(File.Exists(s_Out("partial 10 sample10UoA34.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ArticlesAreCountedByFieldAndYearSharingThoseInSeveralFields()
+        s_Tree("fy", 2015, "1000 Multi_ScopusResults.txt", s_ScopusApiLine("0", "SCOPUS_ID:1"), s_ScopusApiLine("0", "SCOPUS_ID:2"))
+        Dim sRoot As String = s_Tree("fy", 2015, "1102 Agronomy_ScopusResults.txt", s_ScopusApiLine("0", "SCOPUS_ID:2"), s_ScopusApiLine("0", "SCOPUS_ID:3"), s_ScopusApiLine("0", "SCOPUS_ID:4"))
+        WoSandScopus.ScopusApiCountArticlesByFieldAndYear(sRoot, 2015, 2015, s_Out("fields by year.txt"), New Search)
+        Dim sLines() As String = File.ReadAllLines(s_Out("fields by year.txt"))
+        Assert.Equal(3, sLines.Length)
+        Assert.Contains(s_Row("1000", "2015", "2", "1.500"), sLines)
+        Assert.Contains(s_Row("1102", "2015", "3", "2.500"), sLines)
+    End Sub
+
+    <Fact>
+    Public Sub ArticlesAndJournalsAreCountedForEachFieldFileAndTabulated()
+        s_Tree("fj", 2015, "1000 Multi_ScopusResults.txt", s_ScopusApiLine("2", "J A", "10", "2015-01-01", "11", "abstract"), s_ScopusApiLine("2", "J B", "10", "2015-02-01", "11", "abstract"), s_ScopusApiLine("2", "J B", "10", "2015-02-01", "11", "abstract"))
+        Dim sRoot As String = s_Tree("fj", 2016, "1000 Multi_ScopusResults.txt", s_ScopusApiLine("2", "J A", "10", "2016-01-01", "11", "abstract"), s_ScopusApiLine("2", "J C", "10", "2016-01-01", "11", "no"))
+        WoSandScopus.ScopusApiCountFieldJournalArticlesByYear(sRoot, 5, s_Out("fj.txt"), s_Out("fj journals.txt"), New Search)
+        Dim sLines() As String = File.ReadAllLines(s_Out("fj.txt"))
+        Assert.Equal(3, sLines.Length)
+        Assert.Contains(s_Row("1000 Multi", "2015", "3", "2"), sLines)
+        Assert.Contains(s_Row("1000 Multi", "2016", "1", "1"), sLines)
+        Dim sTable() As String = File.ReadAllLines(s_Out("fj_journals.txt"))
+        Assert.Equal(If(sTable(0).EndsWith("2015"), s_Row("1000 Multi", "1", "2"), s_Row("1000 Multi", "2", "1")), sTable(1))
+    End Sub
+
+    <Fact>
+    Public Sub GeometricMeanCitationsPerYearComeFromEachYearsUniqueArticles()
+        s_Tree("g", 2015, "a_ScopusResults.txt", s_ScopusApiLine("0", "SCOPUS_ID:1", "11", "one two", "13", "3"), s_ScopusApiLine("0", "SCOPUS_ID:2", "11", "one", "13", "0"), s_ScopusApiLine("0", "SCOPUS_ID:1", "11", "one two", "13", "3"))
+        Dim sRoot As String = s_Tree("g", 2016, "a_ScopusResults.txt", s_ScopusApiLine("0", "SCOPUS_ID:5", "11", "x", "13", "7"))
+        WoSandScopus.ScopusApiListUniqueIdsAndCitationCountsByYear(sRoot, True, New Search)
+        Assert.Equal(New String() {"1" & vbTab & "3", "2" & vbTab & "0"}, File.ReadAllLines(Path.Combine(sRoot, "2015 in 2024", "AllUniqueScopusIdsAndCitations.txt")).Skip(1).Select(Function(x) String.Join(vbTab, x.Split(vbTab).Take(2))))
+        WoSandScopus.ScopusApiGeomeanCitationsPerYear(sRoot, True, 0, s_Out("geo.txt"), New Search)
+        Dim sLines() As String = File.ReadAllLines(s_Out("geo.txt"))
+        Assert.Contains(sLines, Function(x) x.StartsWith(s_Row("2015", "2", "1.500", "1.000")))
+        Assert.Contains(sLines, Function(x) x.StartsWith(s_Row("2016", "1", "7.000", "7.000")))
+    End Sub
+
+    <Fact>
+    Public Sub RefOutputsAreMergedWithScopusRecordsOfTheSameDoi()
+        Dim sRef As String = s_In("refdoi.txt", s_Row("UoA", "DOI"), s_Row("3", "10.1/A"), s_Row("4", "10.1/b"), s_Row("5", ""))
+        Dim sApi As String = Directory.CreateDirectory(Path.Combine(sFolder, "doiapi", "sub")).FullName
+        File.WriteAllLines(Path.Combine(sApi, "q_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "SCOPUS_ID:1", "9", "10.1/a"), s_ScopusApiLine("0", "SCOPUS_ID:2", "9", "10.1/z")})
+        Assert.Equal(1, WoSandScopus.i_MergeRutraWithScopusByDoi(sRef, 1, Path.Combine(sFolder, "doiapi"), 9, New Search))
+        Assert.Equal(New String() {s_ScopusApiLine("0", "ID") & vbTab & s_Row("UoA", "DOI"), s_ScopusApiLine("0", "SCOPUS_ID:1", "9", "10.1/a") & vbTab & s_Row("3", "10.1/A")}, File.ReadAllLines(s_Out("refdoiScopus.txt")))
+        Assert.Equal(New String() {s_Row("UoA", "DOI"), s_Row("4", "10.1/b"), s_Row("5", "")}, File.ReadAllLines(s_Out("refdoiNoScopus.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub FundedRecordsAreFlaggedWhenTheirFirstFunderIsAUniversity()
+        Dim sUnis As String = s_In("unis list.txt", "University of Leeds", "Harvard University")
+        Dim sIn As String = s_In("funded.txt", s_Row("ID", "Funder"), s_Row("1", "University of Leeds|Wellcome"), s_Row("2", "Wellcome|University of Leeds"), s_Row("3", ""), "4")
+        WoSandScopus.ScopusFundingColumnIfUni(sIn, sUnis, 1, s_Out("unifund.txt"))
+        Assert.Equal(New String() {s_Row("ID", "Funder", "Unifunder"), s_Row("1", "University of Leeds|Wellcome", "1"), s_Row("2", "Wellcome|University of Leeds", "0"), s_Row("3", "", "0")}, File.ReadAllLines(s_Out("unifund.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub IndicatorsAndTheirConfidenceLimitsAreTabulatedByFieldAndYearFromTheReports()
+        Dim s2015 As String = Directory.CreateDirectory(Path.Combine(sFolder, "rep", "2015 in 2024")).FullName
+        Dim s2016 As String = Directory.CreateDirectory(Path.Combine(sFolder, "rep", "2016 in 2024")).FullName
+        File.WriteAllLines(Path.Combine(s2015, "Report1.txt"), {"MNLCS", s_Row("Set (e.g.,Field/Year)", "MNLCS", "L95", "U95"), s_Row("1000 Multi", "1.2", "1.0", "1.4"), s_Row("1102 Agro", "0.8", "0.7", "0.9"), "========", s_Row("3000 x", "9", "9", "9")})
+        File.WriteAllLines(Path.Combine(s2016, "Report1.txt"), {s_Row("Set (e.g.,Field/Year)", "MNLCS"), s_Row("1000 Multi", "1.5", "1.3", "1.7")})
+        WoSandScopus.MakeFileOfResultsFileIndicatorsFromFoldersOfScopusApiFiles(1, Path.Combine(sFolder, "rep"), 2015, 2016, s_Out("ind.txt"), New Search)
+        Assert.Equal(New String() {s_Row("Field", "Name", "2015", "2016", "2015L95", "2015U95", "2016L95", "2016U95"), s_Row("1000", "Multidisciplinary", "1.200", "1.500", "1.000", "1.400", "1.300", "1.700"), _
+            s_Row("1102", "Agronomy and Crop Science", "0.800", "0.000", "0.700", "0.900", "0.000", "0.000")}, File.ReadAllLines(s_Out("ind.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub MnlcsIsCalculatedForTheFilesOfEachFieldFolder()
+        Dim sYear As String = Directory.CreateDirectory(Path.Combine(sFolder, "mnlcs", "1000 Multi", "2015")).FullName
+        File.WriteAllLines(Path.Combine(sYear, "a_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "SCOPUS_ID:1", "13", "3"), s_ScopusApiLine("0", "SCOPUS_ID:2", "13", "0")})
+        File.WriteAllLines(Path.Combine(sYear, "b_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "SCOPUS_ID:3", "13", "1")})
+        WoSandScopus.ScopusApiFilesInfoldersCalculateMNLCS(Path.Combine(sFolder, "mnlcs"), True, New Search)
+        Dim sField As String = Path.Combine(sFolder, "mnlcs", "1000 Multi")
+        Dim sData() As String = File.ReadAllLines(Path.Combine(sField, "AllData.txt"))
+        Assert.Equal(s_Row("Set", "Group", "RawData", "RawDataNormLogTrans"), sData(0))
+        Assert.Equal(New String() {s_Row("a_ScopusResults", "", "0", "0.000000"), s_Row("a_ScopusResults", "", "3", "2.000000"), s_Row("b_ScopusResults", "", "1", "1.000000")}, sData.Skip(1).OrderBy(Function(x) x))
+        Assert.Contains(File.ReadAllLines(Path.Combine(sField, "Report.txt")), Function(x) x.StartsWith(s_Row("a_ScopusResults ", "", "2", "1.500000", "0.500000")))
+    End Sub
+
 End Class
