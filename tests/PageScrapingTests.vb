@@ -77,4 +77,12 @@ Public Class PageScrapingTests
         Assert.Equal({"Name|Gender|Prob|Coverage|Country|FirstName", "anna|female|0.98|120||Anna", "jan|male|0.7|50|NL|Jan|NL", "jan||0|0||Jan|Holland"}, R("out.txt"))
     End Sub
 
+    <Fact>
+    Public Sub NamesAreStrippedToTheirAloisExceptAnAloiStartingTheCell()
+        Dim sMsg As String = ""
+        PageScraping.StripNamesFromNamesAndALOIs(W("in.txt", "Smith J[ALOI:3]|Jones K|[X:1]", "", "Lee[Y:2]"), P("out.txt"), P("log.txt"), sMsg)
+        Assert.Equal({"[ALOI:3]|Jones K|[X:1]", "[Y:2]"}, R("out.txt"))
+        Assert.Equal({"[ALOI:3]|Smith J[ALOI:3]", "[Y:2]|Lee[Y:2]"}, R("log.txt"))
+    End Sub
+
 End Class
