@@ -35,6 +35,19 @@ Public Class PageScrapingTests
         Return File.ReadAllLines(P(sName)).Select(Function(s) s.Replace(vbTab, "|")).ToArray
     End Function
 
+
+    ''' <summary>A saved crawl page: the URL after a DOCHDR line, then the HTML.</summary>
+    Private Function Pg(ByVal sName As String, ByVal sURL As String, ParamArray sHtml() As String) As String
+        Return W(sName, {"<DOC>", "<DOCNO>" & sName & "</DOCNO>", "<DOCHDR>", sURL, "</DOCHDR>"}.Concat(sHtml).ToArray)
+    End Function
+
+    Private Sub Dump(ParamArray sNames() As String)
+        Directory.CreateDirectory("/tmp/ps/dump")
+        For Each s As String In sNames
+            File.WriteAllLines("/tmp/ps/dump/" & s.Replace("\", "_"), R(s))
+        Next
+    End Sub
+
     <Fact>
     Public Sub SitemapUrlsAreAppendedButALocAtTheLineStartIsSkipped()
         W("urls.txt", "old")
@@ -83,6 +96,62 @@ Public Class PageScrapingTests
         PageScraping.StripNamesFromNamesAndALOIs(W("in.txt", "Smith J[ALOI:3]|Jones K|[X:1]", "", "Lee[Y:2]"), P("out.txt"), P("log.txt"), sMsg)
         Assert.Equal({"[ALOI:3]|Jones K|[X:1]", "[Y:2]"}, R("out.txt"))
         Assert.Equal({"[ALOI:3]|Smith J[ALOI:3]", "[Y:2]|Lee[Y:2]"}, R("log.txt"))
+    End Sub
+
+
+    <Fact>
+    Public Sub DrugsPagesGiveADrugRowAndTheirReferences()
+        Pg("c\d.htm", "http://drugs.example/x.html", "<title>X drug</title><meta name=""description"" content=""About X"">",
+           "<div class='pronounce-title clearAfter'><h1>Xanol</h1></div><p><b>Class:</b> analgesic</p>",
+           "<h4 id=""refs"">References</h4> <p id=""ref1"">1. ""Xanol."" Mayo Clinic. 2015.</p></div>")
+        PageScraping.DrugsComExtractInfo(P("c"), P("d.txt"), P("r1.txt"), P("r2.txt"), P("id.txt"), frmSearch)
+        Assert.Equal("http://drugs.example/x.html|X drug|About X||Xanol|analgesic||||<i>Xanol.</i> Mayo Clinic. 2015.", R("d.txt")(1))
+        Assert.Equal({"URL|PubMed|Doi|Reference", "http://drugs.example/x.html|||<i>Xanol.</i> Mayo Clinic. 2015."}, R("id.txt"))
+        Assert.Equal(2, R("r1.txt").Length)
+    End Sub
+
+    <Fact>
+    Public Sub ReevooReviewsGiveAPositiveAndANegativeRowEach()
+        W("c\r.htm", "x Some customer reviews of kettles <a href=""/categories"">All products</a> <a href=""/browse/product_type/kettles"">Kettles</a>",
+          "<li class=""last productName"">K1</li><div class=""review comment""><span title=""Score is 8 out of 10"">",
+          "<dd class=""pros"">Boils fast</dd><dd class=""cons"">None</dd>",
+          "<div class=""review comment""><span title=""Score is 3 out of 10""><dd class=""pros"">Cheap</dd><dd class=""cons"">Leaks water</dd>")
+        PageScraping.ExtractReevooAspects(P("c"), P("out.txt"), frmSearch)
+        Assert.Equal({"Pos(1) or neg (-1)|Comment|Type|Product|Score", "1|Boils fast|Kettles|K1|8", "1|Cheap|Kettles|K1|3", "-1|Leaks water|Kettles|K1|3"}, R("out.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ProQuestRecordsMentioningAJournalAreListed()
+        Dim sMsg As String = ""
+        Dim sSep As String = New String("_"c, 60)
+        W("pq\a.txt", sSep, "Full text: A study in the British Medical Journal found it.", "Subject: Health", "Title: Study", "ProQuest document ID: 123", sSep,
+          "Full text: Nothing here.", "Subject: Other", sSep)
+        PageScraping.ExtractJournalMentionsFromProQuestFiles(P("pq"), P("out.txt"), frmSearch, sMsg)
+        Assert.Equal({"123", "British Medical Journal", "BRITISH MEDICAL JOURNAL", "", "Health", "Study"}, R("out.txt")(1).Split("|"c).Take(6))
+        Assert.Equal(2, R("out.txt").Length)
+        Assert.Equal("1 files checked" & vbCrLf & "2 sections checked" & vbCrLf & "1 citations found", sMsg)
+    End Sub
+
+    <Fact>
+    Public Sub NewsCrawlPagesGiveAnArticleRowEach()
+        Pg("c\a.htm", "http://www.reuters.example/article/idUS1", "<html><head><title>Big find</title><meta name=""description"" content=""A find"">",
+           "<meta property=""og:article:section"" content=""Science""></head><body><p>Writing in the journal Nature, researchers said so.</p></body></html>")
+        PageScraping.ReutersNewsCrawlInfo(P("c"), P("out.txt"), frmSearch)
+        PageScraping.BbcNewsCrawlInfo(P("c"), P("bbc.txt"), frmSearch)
+        PageScraping.CnnNewsCrawlInfo(P("c"), P("cnn.txt"), frmSearch)
+        PageScraping.GuardianNewsCrawlInfo(P("c"), P("g.txt"), frmSearch)
+        Assert.Equal("c\a.htm|http://www.reuters.example/article/idUS1|idUS1||Science||Big find||A find|Nature||", R("out.txt")(1))
+        Assert.Equal("c\a.htm|http://www.reuters.example/article/idUS1|http://www.reuters.example/article/idUS1||||Science|||Big find||A find", R("bbc.txt")(1))
+        Assert.Equal("c\a.htm|http://www.reuters.example/article/idUS1|idUS1|||||Big find||A find|Nature||", R("cnn.txt")(1))
+        Assert.Equal("c\a.htm|http://www.reuters.example/article/idUS1|idUS1||||Big find|||Nature||", R("g.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub CrawlJournalMentionsAndCitationsAreListed()
+        Pg("c\a.htm", "http://news.example/s/1.stm", "<html><head><title>Bees - BBC News</title></head><body>",
+           "<p>The study, published in the journal Nature, is at <a href=""http://dx.doi.org/10.1/x"">the paper</a>.</p></body></html>")
+        PageScraping.ExtractJournalMentionsAndArticleCitationsFromSocSciBotCrawl(P("c"), P("out.txt"), frmSearch)
+        Assert.Equal({"c\a.htm", "http://news.example/s/1.stm", "http://news.example/s/1.stm", "", "", "", "", "", "", "Bees", "", "", "Nature", "http://dx.doi.org/10.1/x", ""}, R("out.txt")(1).Split("|"c).Skip(1))
     End Sub
 
 End Class
