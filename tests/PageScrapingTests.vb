@@ -38,13 +38,13 @@ Public Class PageScrapingTests
 
     ''' <summary>A saved crawl page: the URL after a DOCHDR line, then the HTML.</summary>
     Private Function Pg(ByVal sName As String, ByVal sURL As String, ParamArray sHtml() As String) As String
-        Return W(sName, {"<DOC>", "<DOCNO>" & sName & "</DOCNO>", "<DOCHDR>", sURL, "</DOCHDR>"}.Concat(sHtml).ToArray)
+        Return W(sName, {"<DOC>", "<DOCNO>" & sName & "</DOCNO>", "<DOCHDR>", sURL, "Pragma: no-cache", "</DOCHDR>"}.Concat(sHtml).ToArray)
     End Function
 
     Private Sub Dump(ParamArray sNames() As String)
         Directory.CreateDirectory("/tmp/ps/dump")
         For Each s As String In sNames
-            File.WriteAllLines("/tmp/ps/dump/" & s.Replace("\", "_"), R(s))
+            File.WriteAllLines("/tmp/ps/dump/" & New Diagnostics.StackFrame(1).GetMethod().Name & "_" & s.Replace("\", "_"), R(s))
         Next
     End Sub
 
@@ -152,6 +152,77 @@ Public Class PageScrapingTests
            "<p>The study, published in the journal Nature, is at <a href=""http://dx.doi.org/10.1/x"">the paper</a>.</p></body></html>")
         PageScraping.ExtractJournalMentionsAndArticleCitationsFromSocSciBotCrawl(P("c"), P("out.txt"), frmSearch)
         Assert.Equal({"c\a.htm", "http://news.example/s/1.stm", "http://news.example/s/1.stm", "", "", "", "", "", "", "Bees", "", "", "Nature", "http://dx.doi.org/10.1/x", ""}, R("out.txt")(1).Split("|"c).Skip(1))
+    End Sub
+
+
+    Private Function F1000Xml(ByVal sDoi As String, ByVal sBody As String, ParamArray sRest() As String) As String
+        Return String.Join(vbCrLf, {"<article article-type=""research-article""><front><article-id pub-id-type=""doi"">" & sDoi & "</article-id>",
+            "<article-title>Bees</article-title><fn-group content-type=""pub-status""><fn><p>[version 1; peer review: 2 approved]</p></fn></fn-group>",
+            "<contrib><surname>Ash</surname><given-names>Ann</given-names></contrib><aff><label>1</label>Uni, Leeds, UK</aff>",
+            "<abstract>Short abstract</abstract></front><body>" & sBody & "</body>"}.Concat(sRest))
+    End Function
+
+    <Fact>
+    Public Sub F1000ResearchReportsAreTabledAndArticlesSavedAsText()
+        W("x\a.xml", F1000Xml("10.12688/f1000research.5.1", "<sec><title>Methods</title><p>We counted.</p></sec>",
+          "<sub-article article-type=""reviewer-report"" id=""r1""><front-stub><article-title>Referee response for version 1</article-title>",
+          "<contrib><surname>Oak</surname><given-names>Bo</given-names><role>Referee</role></contrib><aff><label>a</label>Lab, Paris, France</aff>",
+          "<meta-value>approved</meta-value></front-stub><body><p>Good.</p><p>Fine.</p></body></sub-article></article>"))
+        PageScraping.F1000ResearchExtractFromXML(P("x"), P("out.txt"), frmSearch)
+        PageScraping.F1000ResearchConvertXMLToText(P("x"), P("t.txt"), frmSearch)
+        Dump("out.txt", "t.txt", "x\text\a.txt")
+    End Sub
+
+    <Fact>
+    Public Sub F1000ResearchVersionsOneAndTwoAreComparedBySection()
+        W("x\a.xml", F1000Xml("10.1/f.5.1", "<sec><title>Methods</title><p>We counted.</p></sec>"))
+        W("x\b.xml", F1000Xml("10.1/f.5.2", "<sec><title>Methods</title><p>We counted bees.</p></sec><sec><title>Limits</title><p>Few.</p></sec>"))
+        PageScraping.F1000ResearchCompareArticleVersions1And2(P("x"), P("out.txt"), frmSearch)
+        Dump("out.txt", "outstats.txt")
+    End Sub
+
+    <Fact>
+    Public Sub RefCaseStudySourcesAreListed()
+        Pg("c\a.htm", "http://ref.example/cs/1", "<h4><strong>Submitting Institution</strong></h4> Uni of Leeds </div><span class='pill pill-uoa'>Physics</span>",
+           "<span class='pill pill-pathway'>Health</span><h3><b>Sources to corroborate the impact </b></h3><p>1. Report  by NHS</p> <p>2. News</p></div>")
+        PageScraping.RefCaseStudyExtractSourcesToCorroborateImpact(P("c"), P("out.txt"), frmSearch)
+        Dump("out.txt")
+    End Sub
+
+    <Fact>
+    Public Sub GoogleCodeProjectsAreTabled()
+        Pg("c\a.htm", "http://code.example/p/x", "<span itemprop=""name"">xlib</span><span itemprop=""description"">A lib</span><span id=""star_count"">7</span>",
+           "<span><b>Labels</b><br/><a href=""l1"">Java</a> <a href=""l2"">Web</a></span><b>Code license</b><a href=""lic"">MIT License</a>")
+        PageScraping.ExtractGoogleCodeExtractCrawlInfo(P("c"), P("out.txt"), P("other.txt"), frmSearch)
+        Dump("out.txt", "other.txt")
+    End Sub
+
+    <Fact>
+    Public Sub GooglePatentsAreTabled()
+        Pg("c\a.htm", "http://patents.example/US1", "<meta name=""DC.title"" content=""Widget"">",
+           "<tr><td>Publication number</td><td class=""single-patent-bibdata"">US1 A</td></tr><tr><td>Filing date</td><td class=""single-patent-bibdata"">Jan 1, 2001</td></tr>",
+           "<td>Inventors</td><td><a>Ann Ash</a></td><a href=""#backward-citations"">Patent Citations</a> (12)")
+        PageScraping.ExtractGooglePatentExtractCrawlInfo(P("c"), P("out.txt"), frmSearch)
+        Dump("out.txt")
+    End Sub
+
+    <Fact>
+    Public Sub WhoPublicationMetadataAndReferencesAreTabled()
+        Pg("c\a.htm", "http://who.example/p/1", "<meta name=""citation_title"" content=""Malaria report"">",
+           "<meta name=""citation_author"" content=""WHO""><meta name=""citation_author"" content=""Ann Ash""><meta name=""citation_date"" content=""2015"">",
+           "<p>References</p><p>[1] Ash A (2010). Bees. Nature 1:2.</p><p>[2] Oak B (2011). Ants. Science 3:4.</p>")
+        PageScraping.WHOExtractPublicationMetadata(P("c"), P("m.txt"))
+        PageScraping.WHOExtractReferences(P("c"), P("r.txt"))
+        Dump("m.txt", "r.txt")
+    End Sub
+
+    <Fact>
+    Public Sub DryadDatasetsAreTabledWithTheirDownloads()
+        Pg("c\a.htm", "http://datadryad.example/r/1", "<title>Bee data</title><tr><th>DOI</th><td>10.5061/dryad.1</td></tr><tr><th>Pageviews</th><td>40</td>",
+           "<table class=""package-file-description""><tr><th>Downloaded</th><td>5 times</td></tr></table>",
+           "<table class=""package-file-description""><tr><th>Downloaded</th><td>9 times</td></tr></table>When using this data, please cite")
+        PageScraping.DataDryadExtractInfo(P("c"), P("out.txt"))
+        Dump("out.txt")
     End Sub
 
 End Class
