@@ -170,7 +170,9 @@ Public Class PageScrapingTests
           "<meta-value>approved</meta-value></front-stub><body><p>Good.</p><p>Fine.</p></body></sub-article></article>"))
         PageScraping.F1000ResearchExtractFromXML(P("x"), P("out.txt"), frmSearch)
         PageScraping.F1000ResearchConvertXMLToText(P("x"), P("t.txt"), frmSearch)
-        Dump("out.txt", "t.txt", "x\text\a.txt")
+        Assert.Equal({"10.12688/f1000research.5.1", "research-article", "1", "Ash,Ann", "Uni, Leeds", "UK", "r1", "Referee response for version 1", "Oak, Bo", "Lab, Paris", "France", "Referee", "approved"}, R("out.txt")(1).Split("|"c).Take(13))
+        Assert.Equal({"10.12688/f1000research.5.1", "[version 1; peer review: 2 approved]", "2", "0", "0", "", "research-article", "True", "Bees"}, R("t.txt")(1).Split("|"c).Skip(1))
+        Assert.Equal({"Bees", "Abstract", "Short abstract", "Methods", "We counted."}, R("x\text\a.txt"))
     End Sub
 
     <Fact>
@@ -178,7 +180,8 @@ Public Class PageScrapingTests
         W("x\a.xml", F1000Xml("10.1/f.5.1", "<sec><title>Methods</title><p>We counted.</p></sec>"))
         W("x\b.xml", F1000Xml("10.1/f.5.2", "<sec><title>Methods</title><p>We counted bees.</p></sec><sec><title>Limits</title><p>Few.</p></sec>"))
         PageScraping.F1000ResearchCompareArticleVersions1And2(P("x"), P("out.txt"), frmSearch)
-        Dump("out.txt", "outstats.txt")
+        Assert.Equal("10.1/f.5.1|a.xml|research-article|Abstract|14|14|Methods|40|45|Limits|0|32|", R("out.txt")(1))
+        Assert.Equal("method|1|0.117647|0.117647|0.117647|0.117647|0.000000|1.000000", R("outstats.txt")(2))
     End Sub
 
     <Fact>
@@ -186,7 +189,7 @@ Public Class PageScrapingTests
         Pg("c\a.htm", "http://ref.example/cs/1", "<h4><strong>Submitting Institution</strong></h4> Uni of Leeds </div><span class='pill pill-uoa'>Physics</span>",
            "<span class='pill pill-pathway'>Health</span><h3><b>Sources to corroborate the impact </b></h3><p>1. Report  by NHS</p> <p>2. News</p></div>")
         PageScraping.RefCaseStudyExtractSourcesToCorroborateImpact(P("c"), P("out.txt"), frmSearch)
-        Dump("out.txt")
+        Assert.Equal("c\a.htm|http://ref.example/cs/1|Uni of Leeds|Physics|Health|1. Report by NHS 2. News", R("out.txt")(1))
     End Sub
 
     <Fact>
@@ -194,7 +197,8 @@ Public Class PageScrapingTests
         Pg("c\a.htm", "http://code.example/p/x", "<span itemprop=""name"">xlib</span><span itemprop=""description"">A lib</span><span id=""star_count"">7</span>",
            "<span><b>Labels</b><br/><a href=""l1"">Java</a> <a href=""l2"">Web</a></span><b>Code license</b><a href=""lic"">MIT License</a>")
         PageScraping.ExtractGoogleCodeExtractCrawlInfo(P("c"), P("out.txt"), P("other.txt"), frmSearch)
-        Dump("out.txt", "other.txt")
+        Assert.Equal("http://code.example/p/x|c\a.htm|324|xlib|A lib|MIT License|7|Java,Web,", R("other.txt")(1))
+        Assert.Equal("http://code.example/p/x|c\a.htm|324|xlib|A lib|||0|0|0|0|-1|0", R("out.txt")(1))
     End Sub
 
     <Fact>
@@ -203,7 +207,7 @@ Public Class PageScrapingTests
            "<tr><td>Publication number</td><td class=""single-patent-bibdata"">US1 A</td></tr><tr><td>Filing date</td><td class=""single-patent-bibdata"">Jan 1, 2001</td></tr>",
            "<td>Inventors</td><td><a>Ann Ash</a></td><a href=""#backward-citations"">Patent Citations</a> (12)")
         PageScraping.ExtractGooglePatentExtractCrawlInfo(P("c"), P("out.txt"), frmSearch)
-        Dump("out.txt")
+        Assert.Equal("|c\a.htm|Widget|US1 A||||Jan 1, 2001||||Ann Ash|||||||12||||http://patents.example/US1|", R("out.txt")(1))
     End Sub
 
     <Fact>
@@ -213,7 +217,8 @@ Public Class PageScrapingTests
            "<p>References</p><p>[1] Ash A (2010). Bees. Nature 1:2.</p><p>[2] Oak B (2011). Ants. Science 3:4.</p>")
         PageScraping.WHOExtractPublicationMetadata(P("c"), P("m.txt"))
         PageScraping.WHOExtractReferences(P("c"), P("r.txt"))
-        Dump("m.txt", "r.txt")
+        Assert.Equal({"PDFURL|Title|Authors|PublicationDate|Publisher|Language|Keywords|Subjects|PageURL", "|Malaria report|WHO; Ann Ash|2015|||||http://who.example/p/1"}, R("m.txt"))
+        Assert.Equal({"[1]|Ash A|2010|Bees|||||Ash A (2010). Bees. Nature 1:2.", "[2]|Oak B|2011|Ants|||||Oak B (2011). Ants. Science 3:4."}, R("r.txt").Skip(1).Select(Function(x) x.Substring(x.IndexOf("|") + 1)))
     End Sub
 
     <Fact>
@@ -222,7 +227,103 @@ Public Class PageScrapingTests
            "<table class=""package-file-description""><tr><th>Downloaded</th><td>5 times</td></tr></table>",
            "<table class=""package-file-description""><tr><th>Downloaded</th><td>9 times</td></tr></table>When using this data, please cite")
         PageScraping.DataDryadExtractInfo(P("c"), P("out.txt"))
-        Dump("out.txt")
+        Dim sRow() As String = R("out.txt")(1).Split("|"c)
+        Assert.Equal({"http://datadryad.example/r/1", "Bee data"}, sRow.Take(2))
+        Assert.Equal({"40", "2", "9", "14"}, {sRow(7), sRow(13), sRow(14), sRow(15)})
+    End Sub
+
+
+    <Fact>
+    Public Sub GbifCrawlDatasetPagesAreTabled()
+        Pg("c\a.htm", "http://gbif.example/dataset/1", "<script>getTitle('Bird counts')</script><meta name=""citation_doi"" content=""10.15468/x"">",
+           "<h2>Citation</h2><p>Bird counts. <i>GBIF</i> accessed via GBIF.org</p>")
+        PageScraping.ExtractGBIFDataSetsInfoFromSocSciBotCrawl(P("c"), P("out.txt"), frmSearch)
+        Assert.Equal("c\a.htm|http://gbif.example/dataset/1|Bird counts|10.15468/x|Bird counts. GBIF", R("out.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub ResearchGatePublicationPagesAreTabled()
+        Pg("c\a.htm", "http://rg.example/publication/1_Bees", "<meta property=""citation_title"" content=""Bees"" /><meta property=""citation_author"" content=""Ann Ash"" />",
+           "<meta property=""citation_doi"" content=""10.1/b"" /><script>{""journal"":{""title"":""Nature""},""citationsCount"":5,""referencesCount"":9,}</script>")
+        PageScraping.ExtractResearchGatePublicationInfo(P("c"), P("out.txt"), frmSearch)
+        Assert.Equal("c\a.htm|350|http://rg.example/publication/1_Bees|Bees|Ann Ash|||10.1/b|N|Nature||5|9||", R("out.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub AcademiaInstitutionPagesCountPeopleAndDocuments()
+        Pg("c\a.htm", "http://leeds.academia.example/", "<title>Uni of Leeds - Academia.edu</title>",
+           "<span class=""user_count"">12 people, 30 documents</span><span class=""user_count"">1 person, 4 documents</span>")
+        PageScraping.ExtractAcademiaInstitutionalProfileInfo(P("c"), P("out.txt"), frmSearch)
+        Assert.Equal("http://leeds.academia.example/|Uni of Leeds|13|34|2", R("out.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub TedTalkPagesAreTabled()
+        Pg("c\a.htm", "http://ted.example/talks/x", "<title>Bees - TED</title>", "<meta property=""og:title"" content=""Why bees matter"" />",
+           "<meta property=""video:duration"" content=""600"" />", "<meta property=""og:url"" content=""http://ted.example/talks/x"" />")
+        PageScraping.ExtractTedVideos(P("c"), P("out.txt"), frmSearch)
+        Assert.Equal({"Why bees matter", "600", "", "", "http://ted.example/talks/x"}, R("out.txt")(1).Split("|"c).Take(5))
+    End Sub
+
+    <Fact>
+    Public Sub FigshareProfilesGiveViewsAndShares()
+        PageScraping.ExtractInfoFromFighshareProfiles({W("p1.htm", "<title>Ann Ash</title><div class=""nr_uploads""><p>3 uploads in total</div>",
+            "<div class=""ego"" id=""sview""><span class=""egonr"">120</span></div><div class=""ego"" id=""sshare""><span class=""egonr"">7</span></div>")}, P("out.txt"), frmSearch)
+        Assert.Equal("Ann Ash||120|7|3||||||||||", R("out.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub FigshareStatsGiveTheLogMeanOfEachCategory()
+        Dim sHead As String = String.Join("|", Enumerable.Range(0, 162).Select(Function(i) "c" & i))
+        Dim sRow As String = String.Join("|", Enumerable.Range(0, 161).Select(Function(i) If(i = 4, "1", "0")))
+        W("in.txt", sHead, sRow & "|0", sRow & "|" & (Math.E * Math.E - 1).ToString(Globalization.CultureInfo.InvariantCulture), sRow.Replace("|1|", "|0|") & "|5")
+        PageScraping.FigshareStats(P("in.txt"), P("out.txt"))
+        Assert.Equal({"Category|c161_Lower95|c161_LogMean|c161_Upper95|c161_N", "c4|-11.710|1.000|13.710|2", "c5|NaN|NaN|NaN|0"}, R("out.txt").Take(3))
+    End Sub
+
+
+    Private Function Books() As String
+        Return W("m_Books.txt", "Member|BookID|Title|Author|DateRead|DateAdded|Avg|Rating|Year",
+          "m1|b1|Dune|Herbert|Jan 01, 2010|Jan 01, 2010|4.2|5|1965", "m1|b2|Emma|Austen|Feb 01, 2010|Feb 01, 2010|3.9|4|1815",
+          "m2|b1|Dune|Herbert|Mar 01, 2011|Mar 01, 2011|4.2|3|1965", "m2|b2|Emma|Austen|Apr 01, 2011|Apr 01, 2011|3.9|4|1815",
+          "m3|b1|Dune|Herbert|Mar 01, 2012|Mar 01, 2012|4.2|3|1965")
+    End Function
+
+    <Fact>
+    Public Sub GoodreadsCoReadingNetworksLinkBooksReadByTheSameMembers()
+        PageScraping.GoodreadsMakeBookReadingNetwork(Books(), 10, P("b.net"), P("a.net"), P("bf.txt"), P("af.txt"), P("bpa.txt"), 1, frmSearch)
+        Assert.Equal({"*Vertices 2", " 1 ""b1"" ellipse ic red x_fact 10.0 y_fact 10.0", " 2 ""b2"" ellipse ic red x_fact 6.7 y_fact 6.7", "*Edges", " 1 2 2 ic Black", " 2 1 2 ic Black"}, R("b.net"))
+        Assert.Equal(" 1 ""Herbert"" ellipse ic red x_fact 10.0 y_fact 10.0", R("a.net")(1))
+        Assert.Equal({"BookID|Readers|Title|Author|AverageRating|PublicationYear", "b1|3|Dune|Herbert|4.2|1965", "b2|2|Emma|Austen|3.9|1815"}, R("bf.txt"))
+        Assert.Equal({"Author|Readers (per book)", "Herbert|3", "Austen|2"}, R("af.txt"))
+        Assert.StartsWith("Herbert|1|1|0|", R("bpa.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub GoodreadsReadingOrderListsTheBooksReadNext()
+        PageScraping.GoodreadsInvestigateBookReadingOrder(Books(), P("order.txt"), frmSearch)
+        Assert.Equal({"Book following b1|Freq", "b2|2"}, R("order_Top1_b1.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub EditorsArePairedWithTheAuthorsOfTheirBooksChapters()
+        Dim sMsg As String = ""
+        PageScraping.MatchEditorsWithAuthors(W("ed.txt", "bk1|Ann Ash|Bo Oak", "bk2|Cy Elm"), W("ch.txt", "bk1|Di Fir|Ann Ash", "bk3|Ed Yew"), "", P("out.txt"), sMsg)
+        Assert.Equal({"EditedBookID|Editor|ChapterAuthor", "bk1|Ann Ash|Di Fir", "bk1|Bo Oak|Di Fir", "bk1|Bo Oak|Ann Ash"}, R("out.txt"))
+        Assert.StartsWith("3 author-editor pairings made from 2 edited books", sMsg)
+    End Sub
+
+    <Fact>
+    Public Sub MeetupCrawlRecordsAreSummarisedIntoGroupsAndTopics()
+        W("c\a.htm", "<DOC>", "<DOCNO>m1</DOCNO>", "<DOCHDR>", "http://meetup.example/topics/hiking/gb/leeds/", "X-Meetup-server: 1", "</DOCHDR>",
+          "<title>Hiking groups in Leeds  - Meetup</title>",
+          "<div class=""groupCard--content""><h3 class=""padding-none inline-block loading"" itemprop=""name"">Leeds Walkers</h3><p class=""small ellipsize"">1,200 Walkers</p></div>",
+          "<div class=""groupCard--content""><h3 class=""padding-none inline-block loading"" itemprop=""name"">Dales &amp; Moors</h3><p class=""small ellipsize"">40 Members</p></div>")
+        PageScraping.MeetupCrawlInfo(P("c"), P("rec.txt"), frmSearch)
+        PageScraping.MeetupSummariseExtractedRecords(P("rec.txt"), P("sum.txt"), frmSearch)
+        Assert.Equal({"m1|http://meetup.example/topics/hiking/gb/leeds/|Hiking groups in Leeds||gb||leeds|hiking|Leeds Walkers|1,200", "m1|http://meetup.example/topics/hiking/gb/leeds/|Hiking groups in Leeds||gb||leeds|hiking|Dales & Moors|40"}, R("rec.txt").Skip(1))
+        Assert.Equal({"Topic|Groups|MaxMembers|MeanMembers|GeoMeanMembers", "hiking|2|1200|620.0|220.9"}, R("sum.txt"))
+        Assert.Equal({"Group|Country|Members", "Leeds Walkers|gb|1200", "Dales & Moors|gb|40"}, R("sum_groups.txt"))
     End Sub
 
 End Class
