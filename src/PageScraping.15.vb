@@ -669,7 +669,7 @@ Partial Module PageScraping
                 If Not sEmail Is Nothing Then
                     ' Keeps the file name up to its first dot, with the folder removed. For
                     ' example, "C:\in\report.v2.txt" gives "report".
-                    sTruncatedFileName = sLine.Substring(sLine.LastIndexOf("\") + 1)
+                    sTruncatedFileName = sLine.Substring(sLine.LastIndexOfAny({"\"c, "/"c}) + 1)
                     sTruncatedFileName = sTruncatedFileName.Substring(0, sTruncatedFileName.IndexOf("."))
 
                     swResults.WriteLine(sTruncatedFileName & vbTab & sEmail)

@@ -326,4 +326,69 @@ Public Class PageScrapingTests
         Assert.Equal({"Group|Country|Members", "Leeds Walkers|gb|1200", "Dales & Moors|gb|40"}, R("sum_groups.txt"))
     End Sub
 
+
+    <Fact>
+    Public Sub DataSharingStatementsOfConvertedPdfsAreClassified()
+        W("pdf\a.pdf", "%PDF-1.4")
+        W("pdf\a.txt", "Title", "Data availability: All data are openly available in the Dryad repository.", "Methods")
+        PageScraping.DataSharingConvertPdfAndClassifyDataSharing(P("pdf"), "pdftotext", P("out.txt"), frmSearch)
+        Assert.Equal({"Filename|What|How|Why|Statement", "a|All|Reposit|None| All data are openly available in the Dryad repository."}, R("out.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub NiceCksReferencesAreTabled()
+        For Each sName As String In {"a", "b"}
+            W("n\" & sName & ".html", "<html>", "<title>Asthma " & sName & " - NICE CKS</title><span class=""last_revision"">Last revised in May 2015</span>",
+              "<span property=""author bibo:authorList"">Ash, A., Oak, B.</span> (<span property=""datePublished dcterms:issued"">2010</span>) <span property=""name dc:title"">Inhalers</span></div>")
+        Next
+        PageScraping.ExtractReferencesFromNiceCKSs(P("n"), P("out.txt"))
+        Assert.Equal({"Asthma a| May 2015|Ash, A.; Oak, B.|2010|Inhalers||||-|||||", "Asthma b| May 2015|Ash, A.; Oak, B.|2010|Inhalers||||-|||||"},
+                     R("out.txt").Skip(1).Select(Function(x) x.Substring(x.IndexOf("|") + 1)).OrderBy(Function(x) x))
+    End Sub
+
+    <Fact>
+    Public Sub FirstEmailOfEachDocumentIsListedWithItsCountry()
+        W("d\a.txt", "Ann Ash, Uni of Leeds, UK. ann@leeds.ac.uk and bo@x.com")
+        W("d\b.htm", New String("-"c, 120), "<html>Contact cy@elm.fr Paris, France</html>")
+        Using dlg As New DialogAnswers
+            dlg.Texts.Enqueue("") : dlg.Texts.Enqueue("1")
+            PageScraping.ExtractFirstEmailFromAllFilesInFolderWithCountryFiltering(P("d"), P("out.txt"), frmSearch)
+        End Using
+        Assert.Equal({"a|ann@leeds.ac.uk", "b|cy@elm.fr"}, R("out.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub AllEmailsOfSavedPagesAreListedWithThePageUrl()
+        W("h\a.htm", "http://a.example/", New String("-"c, 120), "<p>Mail ann@a.org or bo@a.org today</p>")
+        W("h\s\b.html", New String("-"c, 120), "<p>cy@b.net (office)</p>")
+        Dim n = PageScraping.i_ExtractAllEmailsFromAllHTMLFilesInFolderAndSubfolders(P("h"), P("out.txt"), frmSearch)
+        Assert.Equal(3, n)
+        Assert.Equal({"Email|URL", "ann@a.org|http://a.example/", "bo@a.org|http://a.example/"}, R("out.txt").Take(3))
+        Assert.StartsWith("cy@b.net|", R("out.txt")(3))
+    End Sub
+
+    <Fact>
+    Public Sub FacebookCommentsAndRepliesAreListed()
+        W("fb.htm", "<html><body>", New String("-"c, 20), "<div aria-label=""Comment by Ann Ash"" role=""article""><span>Great post</span></div>",
+          "<div aria-label=""Reply by Bo Oak to Ann Ash's comment""><span>I agree</span></div></html>")
+        PageScraping.FacebookExtractCommentsFromSavedPage(P("fb.htm"), P("out.txt"))
+        Assert.Equal({"CommentInfo|Comment", "Comment by Ann Ash|Great post", "Reply by Bo Oak to Ann Ash's comment|I agree"}, R("out.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub GlassdoorReviewsAreTabled()
+        W("g\a.htm", "<span class=""ratingNumber mr-xsm"">4.0</span><a class=""reviewLink"" href=""/Reviews/x.htm"">Good place</a>",
+          "<span class=""authorJobTitle middle"">Jan 5, 2020 - Engineer</span><span class=""authorLocation"">Leeds</span>",
+          "<span data-test=""pros"">Friendly</span><span data-test=""cons"">Pay</span>")
+        PageScraping.GlassdoorReviewsExtract(P("g"), P("out.txt"), frmSearch)
+        Assert.Equal("Jan 5, 2020|Engineer|Leeds|4.0||Good place|U|U|U|Friendly|Pay", R("out.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub FullTextFeaturesAreCountedForEachFile()
+        W("ft\a.txt", "Intro text. See Table 1 and Table 2 and Figure 1 here. Supplementary material online. Data availability: on request.")
+        PageScraping.FullTextProcessingForAiFeatures(P("ft"), False, P("out.txt"), frmSearch)
+        Assert.Equal("a|16|118|0|2|1|0|1|1", R("out.txt")(1))
+    End Sub
+
 End Class
