@@ -389,6 +389,35 @@ Public Class PageScrapingTests
         W("ft\a.txt", "Intro text. See Table 1 and Table 2 and Figure 1 here. Supplementary material online. Data availability: on request.")
         PageScraping.FullTextProcessingForAiFeatures(P("ft"), False, P("out.txt"), frmSearch)
         Assert.Equal("a|16|118|0|2|1|0|1|1", R("out.txt")(1))
+        W("sc\x_ScopusResults.txt", "c0|c1|c2|c3|c4|c5|c6|c7|c8|DOI", "p|1|2|3|4|5|6|7|8|10.1/A", "q|1|2|3|4|5|6|7|8|10.1/b")
+        W("f.txt", "Doi|Words|Tables", "10.1/a|16|2")
+        Using dlg As New DialogAnswers
+            PageScraping.CoreMatchFilenumberWithDoi(P("f.txt"), 0, {1, 2}, P("sc"), frmSearch)
+            Assert.Equal("1 matches and 1 nonmatches out of 2 which is 50.0%", dlg.Messages.Single)
+        End Using
+        Assert.Equal({"c0|c1|c2|c3|c4|c5|c6|c7|c8|DOI|Words|Tables", "p|1|2|3|4|5|6|7|8|10.1/A|16|2"}, R("sc\Text2x_ScopusResults.txt"))
     End Sub
 
+
+    <Fact>
+    Public Sub RefSamplesPickTopAndBottomHeisThenTheirArticles()
+        For i As Integer = 1 To 34
+            W("UoA_" & i & ".txt", "HEI|Articles|Score", "A|2|3.5", "B|2|2.0", "C|1|3.0")
+        Next
+        PageScraping.RefPickNarticlesInTopAndBottomHeis_AllFiles(P("UoA_1.txt"), 1, frmSearch)
+        Assert.Equal({"HEI|Articles|Score|Select", "B|2|2.000|1", "C|1|3.000|0", "A|2|3.500|1"}, R("UoA_12_1x2.txt"))
+        W("rutra.txt", "ID|HEI|UoA|Score", "SCOPUS_ID:1|A|1|4", "SCOPUS_ID:2|A|1|3", "SCOPUS_ID:3|B|1|2", "SCOPUS_ID:4|B|1|1", "SCOPUS_ID:5|C|1|3", "SCOPUS_ID:6|A|2|4")
+        PageScraping.ListScopusIdsOfNArticles_All_files(P("rutra.txt"), 0, 1, 2, 3, True, P("UoA_1_1x2.txt"), frmSearch)
+        Assert.Equal({"A", "B", "C"}, R("rutra_HEIs.txt"))
+        Dim sIds() As String = R("UoA_1_1x2_Ids.txt")
+        Assert.Equal(3, sIds.Length)
+        Assert.Contains(sIds(1), {"1|A|3.500|4.000", "2|A|3.500|3.000"})
+        Assert.Contains(sIds(2), {"3|B|2.000|2.000", "4|B|2.000|1.000"})
+        Assert.Equal({"Scopus_Id|Hei|Av score|Score", "6|A|3.500|4.000"}, R("UoA_2_1x2_all_Ids.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub PeerReviewPagesOfEachPublisherGiveAReviewTable()
+        Dump()
+    End Sub
 End Class
