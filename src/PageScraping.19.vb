@@ -670,7 +670,7 @@ NextValue:
         sInputstring = swIn.ReadLine()
         While Not sInputstring Is Nothing
             sLastLine = sInputstring.Split(vbTab)
-            iNextPtr = i_GetTriePositionForString(sLastLine(igScopusApiDoiCol), sDoi, iDoiLessPtr, iDoiMorePtr, iDoiCount, True)
+            iNextPtr = i_GetTriePositionForString(sLastLine(igScopusApiDoiCol).ToLower, sDoi, iDoiLessPtr, iDoiMorePtr, iDoiCount, True)
             ' Position 0 means the DOI was not found. Unmatched rows are counted but not written,
             ' so the output holds only matched rows.
             If iNextPtr > 0 Then

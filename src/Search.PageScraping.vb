@@ -234,7 +234,7 @@ Partial Public Class Search
             Dim sKeys As String = s_TpOpen("Tab-separated file of GBIF dataset keys") : If sKeys = "" Then Exit Sub
             Dim iCol As Integer = i_TpAsk("Column of the dataset keys (first column is 1)", 1)
             Dim sSave As String = s_TpSave("Citing literature table", s_TpStem(sKeys) & "_refs.txt") : If sSave = "" Then Exit Sub
-            PageScraping.GBIFListDatasetReferencesViaApi(sKeys, iCol, sSave, Me)
+            PageScraping.GBIFListDatasetReferencesViaApi(sKeys, iCol - 1, sSave, Me)
             TpFinished(sSave)
         End If
     End Sub
@@ -432,7 +432,7 @@ Partial Public Class Search
         Dim sFile As String = s_TpOpen("Tab-separated file of URLs") : If sFile = "" Then Exit Sub
         Dim iCol As Integer = i_TpAsk("Column of the URLs (first column is 1)", 1)
         Dim sSave As String = s_TpSave("Whois table", s_TpStem(sFile) & "_whois.txt") : If sSave = "" Then Exit Sub
-        PageScraping.WhoIs(sFile, iCol, sSave, Me)
+        PageScraping.WhoIs(sFile, iCol - 1, sSave, Me)
         TpFinished(sSave)
     End Sub
 
@@ -500,9 +500,9 @@ Partial Public Class Search
         Else
             Dim sFile As String = s_TpOpen("Full text feature file") : If sFile = "" Then Exit Sub
             Dim iDoiCol As Integer = i_TpAsk("DOI column of the feature file (first column is 1)", 1)
-            Dim iCols() As Integer = i_TpCols("Feature columns to add, separated by commas", "2")
+            Dim iCols() As Integer = i_TpCols("Feature columns to add, separated by commas (first column is 1)", "2")
             Dim sScopus As String = s_TpFolder("Folder of Scopus files") : If sScopus = "" Then Exit Sub
-            PageScraping.CoreMatchFilenumberWithDoi(sFile, iDoiCol, iCols, sScopus, Me)
+            PageScraping.CoreMatchFilenumberWithDoi(sFile, iDoiCol - 1, iCols.Select(Function(i) i - 1).ToArray, sScopus, Me)
             TpFinished(sScopus)
         End If
     End Sub
@@ -510,11 +510,11 @@ Partial Public Class Search
     Private Sub mnuPsRefSamples_Click(sender As Object, e As EventArgs) Handles mnuPsRefSamples.Click
         If b_TpYes("List the Scopus IDs of the articles of each UoA from a rutra file? (No = pick N articles in the top and bottom HEIs)") Then
             Dim sFile As String = s_TpOpen("rutra file") : If sFile = "" Then Exit Sub
-            Dim iCols() As Integer = i_TpCols("Columns of the Scopus ID, HEI, UoA and score, separated by commas", "1,2,3,4")
+            Dim iCols() As Integer = i_TpCols("Columns of the Scopus ID, HEI, UoA and score, separated by commas (first column is 1)", "1,2,3,4")
             If iCols.Length < 4 Then Exit Sub
             Dim bAll As Boolean = b_TpYes("Make the complete set too?")
-            Dim sUoa1 As String = s_TpSave("Name of the UoA_1 file", "UoA_1.txt") : If sUoa1 = "" Then Exit Sub
-            PageScraping.ListScopusIdsOfNArticles_All_files(sFile, iCols(0), iCols(1), iCols(2), iCols(3), bAll, sUoa1, Me)
+            Dim sUoa1 As String = s_TpOpen("UoA_1 file of the articles to pick (UoA_1_Nx2.txt)") : If sUoa1 = "" Then Exit Sub
+            PageScraping.ListScopusIdsOfNArticles_All_files(sFile, iCols(0) - 1, iCols(1) - 1, iCols(2) - 1, iCols(3) - 1, bAll, sUoa1, Me)
             TpFinished(sUoa1)
         Else
             Dim sUoa1 As String = s_TpOpen("UoA_1 file") : If sUoa1 = "" Then Exit Sub

@@ -1870,7 +1870,7 @@ L0:     MsgBox("File not found! " & sFileName)
         If sFilename Is Nothing OrElse sFilename.Length < 4 Then Return ""
 
         ' c:\data\f.txt gives c:\data, and c:\f.txt gives c:.
-        i = sFilename.LastIndexOf("\")
+        i = sFilename.LastIndexOfAny({"\"c, "/"c})
         If i < 0 Then
             Return ""
         Else
