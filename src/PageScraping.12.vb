@@ -445,6 +445,7 @@ Partial Module PageScraping
             ' The info is tab-joined, so it fills several columns after MemberURL in the members
             ' file.
             sListOfMembersInfo(iListOfMembersCount) = sMemberID & vbTab & sMemberURL & vbTab & sBooksCount & vbTab & sDateJoined
+            iRecordStart = iRecordEnd
 
         Loop
     End Sub

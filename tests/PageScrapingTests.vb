@@ -417,7 +417,58 @@ Public Class PageScrapingTests
     End Sub
 
     <Fact>
-    Public Sub PeerReviewPagesOfEachPublisherGiveAReviewTable()
-        Dump()
+    Public Sub PeerReviewPagesGiveAReviewTable()
+        W("bmj\a.html", "<html><b>TITLE (PROVISIONAL) </b><br/>Bees and<br/>ants.<b>AUTHORS</b>",
+          "<b>REVIEWER</b> Ann<b>GENERAL COMMENTS</b><br/>Good study.<b>REVIEWER</b> Bo<b>GENERAL COMMENTS</b><br/>Weak.<b>VERSION 1 - AUTHOR RESPONSE</b></html>")
+        Assert.Equal(1, PageScraping.i_BmjOpenArticlesExtractFromHtml(P("bmj"), P("out.txt"), frmSearch))
+        W("plos\a.html", "<html><link rel=""canonical"" href=""http://plos.example/a""><meta name=""citation_title"" content=""Ants"">",
+          "<meta name=""citation_journal_title"" content=""PLOS Biology""><a href=""https://doi.org/10.1/p"">doi</a></html>")
+        Assert.Equal(1, PageScraping.i_PlosReviewsExtractFromHtml(P("plos"), P("plos.txt"), frmSearch))
+        Assert.Equal("Bmj Open|Bees and ants|Good study|Weak|", R("out.txt")(1).Substring(R("out.txt")(1).IndexOf("|") + 1))
+        Assert.EndsWith("a.html|http://plos.example/a|Ants|10.1/p|PLOS Biology||||||||||", R("plos.txt")(1))
+    End Sub
+
+    Private Function Store(ByVal sHost As String, ByVal sFile As String, ParamArray sLines() As String) As String
+        Dim sFolder As String = Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT") & "/" & sHost
+        Directory.CreateDirectory(Path.GetDirectoryName(sFolder & "/" & sFile))
+        File.WriteAllText(sFolder & "/" & sFile, String.Join(vbLf, sLines.Select(Function(x) x.Replace("|", vbTab))) & vbLf)
+        Return sFolder
+    End Function
+
+    <Fact>
+    Public Sub GbifDatasetsAreListedPageByPage()
+        Store("api.gbif.org", "datasets.tsv", "k1|i1|o1|10.15468/a|OCCURRENCE|Birds|2015-01-02", "k2|i2|o1||CHECKLIST|Bees|2016-03-04")
+        PageScraping.GBIFListDatasetsViaApi(P("out.txt"), frmSearch)
+        Assert.Equal({"k1|o1|10.15468/a|OCCURRENCE|Birds||||||2015-01-02|", "k2|o1||CHECKLIST|Bees||||||2016-03-04|"}, R("out.txt").Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub GbifLiteratureCitingEachDatasetIsListed()
+        Store("www.gbif.org", "literature.tsv", "k1|r1|Bird study|2019|Ibis|10.1/i|Ann|Ash", "k1|r2|More birds|2020|Auk||Bo|Oak", "k9|r3|Other|2020|X||Cy|Elm")
+        PageScraping.GBIFListDatasetReferencesViaApi(W("keys.txt", "Title|Key", "Birds|k1", "Bees|k2"), 1, P("out.txt"), frmSearch)
+        Assert.Equal({"k1|r1|Bird study|2019|Ibis|10.1/i|||||Ann|Ash||literature||", "k1|r2|More birds|2020|Auk||||||Bo|Oak||literature||"}, R("out.txt").Skip(1))
+        Assert.Equal({"Citations|Title|Key", "2|Birds|k1", "0|Bees|k2"}, R("out_res.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub DataCiteWorksOfADataCentreAreListed()
+        Store("api.datacite.org", "works.tsv", "10.5061/a|dryad.x|dryad|Bird data|Dryad|2015|Ash, Ann", "10.5061/b|other.y|dryad|Bee data|Other|2016|Oak, Bo")
+        PageScraping.DataCiteListResources("dryad.x", "", P("out.txt"), frmSearch)
+        Assert.Equal({"https://doi.org/10.5061/a|works|10.5061/a|https://doi.org/10.5061/a|Bird data|Dryad||dryad.x|dryad||||||2015||Ash, Ann|||"}, R("out.txt").Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub WhoisListsEachSiteOfAColumnOnce()
+        PageScraping.WhoIs(W("in.txt", "x|http://www.a.example/p1", "y|http://www.a.example/p2"), 1, P("out.txt"), frmSearch)
+        Assert.Equal({"a.example|", "a.example|"}, R("out.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub EmailsOfTheLongResultsPagesAreAddedToEachLine()
+        Store("lr.example", "p1.html", New String("-"c, 120), "<p>Write to ann@lr.org in Leeds, UK today</p>")
+        Dim sCountry() As String = {"", "UK"}
+        PageScraping.ExtractEmailAddressesFromURLListInLongResultsFile(W("lr.txt", "http://lr.example/p1.html|Page one|q"), {""}, 0, sCountry, 1, P("out.txt"), P("page"), frmSearch)
+        Assert.Equal({"http://lr.example/p1.html|Page one|q|ann@lr.org"}, R("out.txt"))
+        Assert.Contains("ann@lr.org", File.ReadAllText(P("page1.txt")))
     End Sub
 End Class
