@@ -471,4 +471,44 @@ Public Class PageScrapingTests
         Assert.Equal({"http://lr.example/p1.html|Page one|q|ann@lr.org"}, R("out.txt"))
         Assert.Contains("ann@lr.org", File.ReadAllText(P("page1.txt")))
     End Sub
+
+    <Fact>
+    Public Sub GoodreadsGroupMembersAndTheBooksTheyReadAreListed()
+        Store("www.goodreads.com", "group/1-birders/members", "<html>",
+              "<div class=""elementList""><a title=""Ann"" href=""/user/show/1-ann"">Ann</a><span class=""meta"">--------------------------------<a href=""/b"">12 books</a></span> member since Jan 2010</div>",
+              "<div class=""elementList""><a title=""Bo"" href=""/user/show/2-bo"">Bo</a> member since May 2012</div></html>")
+        Store("www.goodreads.com", "review/list/1", "<html>Ann on Goodreads (2 books)<tbody id=""booksBody"">",
+              "<tr id=""r1""><a title=""Dune"" href=""/book/show/7-dune"">Dune</a><a href=""/author/show/5-herbert"">Herbert</a><span class=""date_read_value"">Jan 01, 2010</span></tr>",
+              "<tr id=""r2""><a title=""Emma"" href=""/book/show/8-emma"">Emma</a><a href=""/author/show/6-austen"">Austen</a></tr></tbody></html>")
+        Store("www.goodreads.com", "review/list/2", "<html>Bo on Goodreads (0 books)</html>")
+        PageScraping.GoodreadsExtractForumMemberInformation("https://www.goodreads.com/group/1-birders/members", P("m.txt"), frmSearch)
+        Assert.Equal({"https://www.goodreads.com/user/show/1-ann|Ann||12|Jan 2010|2", "https://www.goodreads.com/user/show/2-bo|Bo|||May 2012|0"}, R("m.txt").Skip(1))
+        Assert.Equal({"1-ann|7-dune|Dune|5-herbert|Jan 01, 2010||||", "1-ann|8-emma|Emma|6-austen|||||"}, R("m_Books.txt").Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub GoodreadsGroupMessagesAreListed()
+        Store("www.goodreads.com", "topic/list_group/1-birders", "<html><a class=""folderLink"" href=""/topic/group_folder/5"">General</a></html>")
+        Store("www.goodreads.com", "topic/group_folder/5", "<html><a class="""" href=""/topic/show/9-hello"">Hello</a></html>")
+        Store("www.goodreads.com", "topic/show/9-hello", "<html><a href=""/group/show/1-birders"">Birders</a> <a href=""/topic/group_folder/5"">General</a> &gt; Hello<br/>",
+              "<strong>message 1:</strong> by <a title=""Ann"" href=""/user/show/1-ann"">Ann</a><div class=""mediumText reviewText"" style=""margin-top: 10px"">Hi all</div><div class=""right"">x</div></html>")
+        PageScraping.GoodreadsExtractForumComments("https://www.goodreads.com/topic/list_group/1-birders", P("c.txt"), frmSearch)
+        Assert.Equal({"Birders|General|Hello|Ann|/user/show/1-ann|||1|Hi all"}, R("c.txt").Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub GoodreadsShelfBooksAreListed()
+        Store("www.goodreads.com", "shelf/show/birds", "<html><a title=""Bird Book"" class=""bookTitle"" href=""/book/show/3"">Bird Book</a>",
+              "<span itemprop=""name"">Ann Ash</span> published 1999</span><span class=""greyText smallText"">avg rating 4.1 — 50 ratings</span></html>")
+        PageScraping.GoodreadsDownloadListsOrShelves(W("urls.txt", "https://www.goodreads.com/shelf/show/birds"), P("s.txt"), frmSearch)
+        Assert.Equal({"https://www.goodreads.com/shelf/show/birds|||Bird Book|Ann Ash|1999|4.1|50||"}, R("s.txt").Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub GoodreadsAuthorsBooksAreListed()
+        Store("www.goodreads.com", "author/list/5-herbert", "<html><tr itemscope itemtype=""http://schema.org/Book""><a title=""Dune"" href=""/book/show/7-dune"">Dune</a>",
+              "<a href=""/author/show/5-herbert"">Herbert</a><span><span>x</span></span> 4.25 avg rating &mdash; 900 ratings</tr></html>")
+        PageScraping.GoodreadsGetAuthorReaderBooks(W("a.txt", "https://www.goodreads.com/author/show/5-herbert"), P("ab.txt"), frmSearch)
+        Assert.Equal({"AuthorID|BookID|BookTitle|BookAuthor|BookAverageRating|RatingCount", "5-herbert|7-dune|Dune|5-herbert|4.25|900"}, R("abAuthorBooks.txt"))
+    End Sub
 End Class
