@@ -511,4 +511,45 @@ Public Class PageScrapingTests
         PageScraping.GoodreadsGetAuthorReaderBooks(W("a.txt", "https://www.goodreads.com/author/show/5-herbert"), P("ab.txt"), frmSearch)
         Assert.Equal({"AuthorID|BookID|BookTitle|BookAuthor|BookAverageRating|RatingCount", "5-herbert|7-dune|Dune|5-herbert|4.25|900"}, R("abAuthorBooks.txt"))
     End Sub
+
+    Private Function BcnPost(ByVal iNo As Integer, ByVal sUser As String, ByVal sText As String) As String
+        Return "<div id='post_" & iNo & "' class='p'><span class=""creator""><a itemprop=""url"" href='/u/" & sUser & "'><span itemprop='name'>" & sUser & "</span></a></span>" &
+            "<time itemprop='datePublished' datetime='2020-0" & iNo & "-01' class='post-time'></time><div class='post' itemprop='articleBody'> " & sText & " </div>" & New String(" "c, 60)
+    End Function
+
+    <Fact>
+    Public Sub HealthForumThreadPostsAreListed()
+        Store("forum.example", "t/1", "<html><meta property=""og:title"" content=""Chemo tips"" /><span class='category-name' itemprop='name'>Support</span>",
+              BcnPost(1, "ann", "Rest a lot"), BcnPost(2, "bo", "Drink water"), "<footer ></footer></html>")
+        Assert.Equal(2, PageScraping.i_BreastCancerNowPostsExtract(W("urls.txt", "http://forum.example/t/1"), True, P("posts.txt"), frmSearch))
+        Assert.Equal({"http://forum.example/t/1|Support|Chemo tips|1|Rest a lot|/u/ann|ann|2020-01-01", "http://forum.example/t/1|Support|Chemo tips|2|Drink water|/u/bo|bo|2020-02-01"}, R("posts.txt").Skip(1))
+        Assert.StartsWith("http://forum.example/t/1", File.ReadAllText(P("posts.txt_1.html")))
+    End Sub
+
+    <Fact>
+    Public Sub IndeedReviewsOfEachCompanyFoundAreListed()
+        Store("uk.indeed.com", "companies", "<html><script>{""searchResults"":[{""name"":""Acme"",""reviewsUrl"":""\/cmp\/Acme\/reviews"",""rating"":3.5,""reviewsCount"":2,""highlightMessage"":""Fair"",""x"":1}]}</script></html>")
+        Store("uk.indeed.com", "cmp/Acme/reviews", "<html><script>JSON.parse({""reviewsList"":{""companyName"":""Acme Ltd"",""items"":[",
+              "{""comments"":[],""reviewUid"":""u1"",""currentEmployee"":true,""location"":""Leeds"",""title"":{""text"":""Nice""},""text"":{""text"":""Good pay""},""overallRating"":4,""submissionDate"":""2020-01-01""}",
+              "]}})</script></html>")
+        Assert.Equal(1, PageScraping.i_IndeedComReviewsExtract("https://uk.indeed.com/companies", P("r.txt"), frmSearch))
+        Assert.Equal({"Acme|u1|Acme Ltd|Leeds|true|Good pay|||Nice||||||||4|2020-01-01"}, R("r.txt").Skip(1))
+        Assert.Equal({"Organisation|URL|AverageStars|Reviews|About", "Acme|/cmp/Acme/reviews|3.5|2|Fair"}, R("rOrgs.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub PurePdfsAreDownloadedAndTheirDataSharingClassified()
+        Store("pure.example", "portal/search.html", "<html><ol><li class=""portal_list_item""><a href=""http://pure.example/files/a.pdf"">PDF</a>",
+              "<h2 class=""title""><a href=""http://pure.example/p/a""><span>Bird data</span></a></h2><span class=""type_classification"">Article</span>",
+              "<a rel=""Person"" href=""http://pure.example/ann""><span>Ann Ash</span></a><span class=""date"">2019</span></li></ol></html>")
+        Store("pure.example", "files/a.pdf", "%PDF-1.4 bird data")
+        W("pure\Pdf\2.txt", "Bird data", "Data availability: All data are openly available in the Dryad repository.")
+        Using dlg As New DialogAnswers
+            PageScraping.PureDownloadPdfMatchingQueryConvertToTextClassifyDataSharingStatements("http://pure.example/portal/search.html?search=birds", P("pure"), "pdftotext", 0, frmSearch)
+        End Using
+        Assert.Equal("%PDF-1.4 bird data", File.ReadAllText(P("pure\Pdf\2.pdf")).Trim)
+        Assert.Contains("for %%f in (*.pdf) do ""pdftotext"" %%f", R("pure\Pdf\Pdf2Text.bat"))
+        Assert.Equal({"Line|PDF|HTML|Type|Journal|Title|Author|AuthorURL|Date|Filename|What|How|Why|Statement",
+                      "2|http://pure.example/files/a.pdf|http://pure.example/p/a|Article||Bird data|Ann Ash|http://pure.example/ann|2019|2|All|Reposit|None| All data are openly available in the Dryad repository."}, R("pure\FinalMergedList.txt"))
+    End Sub
 End Class
