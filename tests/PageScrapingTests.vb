@@ -552,4 +552,63 @@ Public Class PageScrapingTests
         Assert.Equal({"Line|PDF|HTML|Type|Journal|Title|Author|AuthorURL|Date|Filename|What|How|Why|Statement",
                       "2|http://pure.example/files/a.pdf|http://pure.example/p/a|Article||Bird data|Ann Ash|http://pure.example/ann|2019|2|All|Reposit|None| All data are openly available in the Dryad repository."}, R("pure\FinalMergedList.txt"))
     End Sub
+
+    <Fact>
+    Public Sub PageScraperScrapesEverySavedResultPageOfTheFolder()
+        W("se\a.htm", "x<q>bees</q> <u>http://a.com/</u> <s>About  bees</s> <u>http://b.com/</u> <s>More</s> end")
+        Using frmScraper As New frmPageScraper, dlg As New DialogAnswers
+            frmScraper.Show()
+            frmScraper.txtStartQuery.Text = "<q>" : frmScraper.txtEndQuery.Text = "</q>"
+            frmScraper.txtURLStart.Text = "<u>" : frmScraper.txtURLEnd.Text = "</u>"
+            frmScraper.txtSnippetStart.Text = "<s>" : frmScraper.txtSnippetEnd.Text = "</s>"
+            frmScraper.chkExtractURLBeforeSnippet.Checked = True
+            dlg.FileNames.Enqueue(P("se\a.htm")) : dlg.FileNames.Enqueue(P("out.txt"))
+            frmScraper.mnuProcessAllSearchEngineHTMLFilesInFolder.PerformClick()
+            Assert.StartsWith("Total results saved 2 in 1 pages.", dlg.Messages.Single)
+        End Using
+        Assert.Equal({"http://a.com/|About bees|bees", "http://b.com/|More|bees"}, R("out.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub PageScraperMergesTheTextFilesOfAFolderNamingEachLine()
+        W("m\a.txt", "one", "two")
+        W("m\b.txt", "three")
+        Using frmScraper As New frmPageScraper, dlg As New DialogAnswers
+            frmScraper.Show()
+            dlg.FileNames.Enqueue(P("m\a.txt")) : dlg.FileNames.Enqueue(P("merged.txt"))
+            frmScraper.mnuMergeFilesWithName.PerformClick()
+        End Using
+        Assert.Equal({"one(a)", "two(a)", "three(b)"}, R("merged.txt").OrderBy(Function(x) x.Last = "b"c))
+    End Sub
+
+    <Fact>
+    Public Sub MonitorMergesTheResultsFilesOfAFolder()
+        W("res\bees.txt", "3|2020-01-01|40", "4|2020-01-02|42")
+        W("res\ants.txt", "4|2020-01-02|7")
+        Using frmMonitor As New MonitorStatsInPages, dlg As New DialogAnswers
+            frmMonitor.Show()
+            frmMonitor.fbdFolderBrowser.SelectedPath = P("res")
+            frmMonitor.mnuMergeResultsFiles.PerformClick()
+        End Using
+        Dump("res\monitoringresults.txt")
+    End Sub
+
+    <Fact>
+    Public Sub MonitorDefinesAPageAndTestsItsExtraction()
+        Store("stats.example", "p.html", "<html><p>Members: <b>1,234</b></p></html>")
+        Using frmMonitor As New MonitorStatsInPages, dlg As New DialogAnswers
+            frmMonitor.Show()
+            dlg.Texts.Enqueue("Members")
+            frmMonitor.mnuMonitorNewPage.PerformClick()
+            frmMonitor.txtURL.Text = "http://stats.example/p.html"
+            frmMonitor.txtHtmlBeforeStat1.Text = "Members: <b>"
+            frmMonitor.txtHtmlAfterStat.Text = "</b>"
+            frmMonitor.cmdTestHTMLExtraction.PerformClick()
+            dlg.FileNames.Enqueue(P("pages.text"))
+            frmMonitor.fbdFolderBrowser.SelectedPath = sDir
+            frmMonitor.cmdSaveChanges.PerformClick()
+            Assert.Equal("Data extracted was: [1,234]", dlg.Messages.Last)
+        End Using
+        Dump("pages.text")
+    End Sub
 End Class
