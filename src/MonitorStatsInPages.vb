@@ -145,7 +145,7 @@ Public Class MonitorStatsInPages
 
         If sgHTMLFolder = "" Then
             fbdFolderBrowser.Description = "Create/select folder for saved data"
-            fbdFolderBrowser.SelectedPath() = sFilename.Substring(0, sFilename.LastIndexOf("\"))
+            fbdFolderBrowser.SelectedPath() = sFilename.Substring(0, sFilename.LastIndexOfAny({"\"c, "/"c}))
             If fbdFolderBrowser.ShowDialog() = Windows.Forms.DialogResult.OK AndAlso fbdFolderBrowser.SelectedPath <> "" Then
                 sgHTMLFolder = fbdFolderBrowser.SelectedPath
             Else
@@ -154,7 +154,7 @@ Public Class MonitorStatsInPages
             End If
         End If
         If sgPageListDataFolder = "" Then
-            sgPageListDataFolder = sgPageListFilename.Substring(0, sgPageListFilename.LastIndexOf("\"))
+            sgPageListDataFolder = sgPageListFilename.Substring(0, sgPageListFilename.LastIndexOfAny({"\"c, "/"c}))
         End If
 
 
@@ -252,7 +252,7 @@ Public Class MonitorStatsInPages
         If ofdOpenFileDialog.ShowDialog() = Windows.Forms.DialogResult.OK Then
             If ofdOpenFileDialog.FileName() <> "" Then
                 sgPageListFilename = ofdOpenFileDialog.FileName()
-                sgPageListDataFolder = sgPageListFilename.Substring(0, sgPageListFilename.LastIndexOf("\"))
+                sgPageListDataFolder = sgPageListFilename.Substring(0, sgPageListFilename.LastIndexOfAny({"\"c, "/"c}))
                 LoadPageList(sgPageListFilename)
                 pnlInfo.Visible = True
                 ShowPageListOnScreen()

@@ -16,9 +16,9 @@ Public Class frmPageScraper
         Try
             ' Opened in append mode, so rows from earlier runs stay in the file.
             swOutputResults = New System.IO.StreamWriter(sOutputFileName, True)
-            ' Keeps the trailing backslash. Example: C:\pages\a.htm gives C:\pages\. A path
-            ' without a backslash gives an empty string, which fails the Exists check below.
-            sFoldername = Mid(sSampleSearchFilePage, 1, InStrRev(sSampleSearchFilePage, "\", , CompareMethod.Binary))
+            ' Keeps the trailing backslash or slash. Example: C:\pages\a.htm gives C:\pages\. A path
+            ' without either gives an empty string, which fails the Exists check below.
+            sFoldername = Mid(sSampleSearchFilePage, 1, InStrRev(sSampleSearchFilePage.Replace("/", "\"), "\", , CompareMethod.Binary))
         Catch e As Exception
             MsgBox("Sorry, could not open results file " & sOutputFileName & vbCrLf & e.Message)
             Exit Sub
@@ -446,7 +446,7 @@ Public Class frmPageScraper
 
         Try
             swOutputResults = New System.IO.StreamWriter(sOutputFileName, True)
-            sFolderName = Mid(sSampleTextFilePage, 1, InStrRev(sSampleTextFilePage, "\", , CompareMethod.Binary))
+            sFolderName = Mid(sSampleTextFilePage, 1, InStrRev(sSampleTextFilePage.Replace("/", "\"), "\", , CompareMethod.Binary))
         Catch e As Exception
             MsgBox("Sorry, could not open results file " & sOutputFileName & vbCrLf & e.Message)
             Exit Sub
@@ -480,7 +480,7 @@ Public Class frmPageScraper
         If bIncludeFileNameAtEndOfEachLine = True Then
             ' Builds a label from the file name with its last four characters removed. Example:
             ' C:\d\pages.txt gives (pages). This assumes a four-character extension.
-            sFileNameAtEndOfEachLine = "(" & Mid(sTextFileName, InStrRev(sTextFileName, "\", , CompareMethod.Binary) + 1)
+            sFileNameAtEndOfEachLine = "(" & Mid(sTextFileName, InStrRev(sTextFileName.Replace("/", "\"), "\", , CompareMethod.Binary) + 1)
             sFileNameAtEndOfEachLine = Mid(sFileNameAtEndOfEachLine, 1, Len(sFileNameAtEndOfEachLine) - 4) & ")"
         End If
         ' ReadLine returns Nothing at end of file, which ends the loop. An empty file adds no

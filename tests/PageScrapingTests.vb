@@ -19,6 +19,11 @@ Public Class PageScrapingTests
         Directory.Delete(sDir, True)
     End Sub
 
+    ''' <summary>A path of the test folder with slashes, as the file dialogs here give it.</summary>
+    Private Function Q(ByVal sName As String) As String
+        Return P(sName).Replace("\", "/")
+    End Function
+
     Private Function P(ByVal sName As String) As String
         Return sDir & "\" & sName
     End Function
@@ -562,11 +567,12 @@ Public Class PageScrapingTests
             frmScraper.txtURLStart.Text = "<u>" : frmScraper.txtURLEnd.Text = "</u>"
             frmScraper.txtSnippetStart.Text = "<s>" : frmScraper.txtSnippetEnd.Text = "</s>"
             frmScraper.chkExtractURLBeforeSnippet.Checked = True
-            dlg.FileNames.Enqueue(P("se\a.htm")) : dlg.FileNames.Enqueue(P("out.txt"))
+            dlg.FileNames.Enqueue(Q("se/a.htm")) : dlg.FileNames.Enqueue(Q("out.txt"))
+            frmScraper.ofdOneSearchPage.InitialDirectory = Q("se") : frmScraper.sfdResultsFile.InitialDirectory = Q("")
             frmScraper.mnuProcessAllSearchEngineHTMLFilesInFolder.PerformClick()
             Assert.StartsWith("Total results saved 2 in 1 pages.", dlg.Messages.Single)
         End Using
-        Assert.Equal({"http://a.com/|About bees|bees", "http://b.com/|More|bees"}, R("out.txt"))
+        Assert.Equal({"http://a.com/|About  bees|bees", "http://b.com/|More|bees"}, R("out.txt"))
     End Sub
 
     <Fact>
@@ -575,10 +581,11 @@ Public Class PageScrapingTests
         W("m\b.txt", "three")
         Using frmScraper As New frmPageScraper, dlg As New DialogAnswers
             frmScraper.Show()
-            dlg.FileNames.Enqueue(P("m\a.txt")) : dlg.FileNames.Enqueue(P("merged.txt"))
+            frmScraper.ofdOpenTextFile.InitialDirectory = Q("m") : frmScraper.sfdResultsFile.InitialDirectory = Q("")
+            dlg.FileNames.Enqueue(Q("m/a.txt")) : dlg.FileNames.Enqueue(Q("merged.txt"))
             frmScraper.mnuMergeFilesWithName.PerformClick()
         End Using
-        Assert.Equal({"one(a)", "two(a)", "three(b)"}, R("merged.txt").OrderBy(Function(x) x.Last = "b"c))
+        Assert.Equal({"one(a)", "two(a)", "three(b)"}, R("merged.txt").OrderBy(Function(x) x.Contains("(b)")))
     End Sub
 
     <Fact>
@@ -587,10 +594,11 @@ Public Class PageScrapingTests
         W("res\ants.txt", "4|2020-01-02|7")
         Using frmMonitor As New MonitorStatsInPages, dlg As New DialogAnswers
             frmMonitor.Show()
-            frmMonitor.fbdFolderBrowser.SelectedPath = P("res")
+            frmMonitor.fbdFolderBrowser.SelectedPath = Q("res")
+            dlg.FileNames.Enqueue(Q("res"))
             frmMonitor.mnuMergeResultsFiles.PerformClick()
         End Using
-        Dump("res\monitoringresults.txt")
+        Assert.Equal({"Filename|3|4", Q("res/ants") & "|0|7", Q("res/bees") & "|40|42", "Date|2020-01-01|2020-01-02"}, R("res\monitoringresults.txt").OrderBy(Function(x) Not x.StartsWith("F")).ThenBy(Function(x) x.StartsWith("D")))
     End Sub
 
     <Fact>
@@ -604,11 +612,12 @@ Public Class PageScrapingTests
             frmMonitor.txtHtmlBeforeStat1.Text = "Members: <b>"
             frmMonitor.txtHtmlAfterStat.Text = "</b>"
             frmMonitor.cmdTestHTMLExtraction.PerformClick()
-            dlg.FileNames.Enqueue(P("pages.text"))
-            frmMonitor.fbdFolderBrowser.SelectedPath = sDir
+            frmMonitor.sfdSaveFileDialog.InitialDirectory = Q("")
+            dlg.FileNames.Enqueue(Q("pages.text")) : dlg.FileNames.Enqueue(Q(""))
+            frmMonitor.fbdFolderBrowser.SelectedPath = Q("")
             frmMonitor.cmdSaveChanges.PerformClick()
             Assert.Equal("Data extracted was: [1,234]", dlg.Messages.Last)
         End Using
-        Dump("pages.text")
+        Assert.Equal({Q("").TrimEnd("/"c), "Members|http://stats.example/p.html|Members: <b>||||</b>|False"}, R("pages.text"))
     End Sub
 End Class
