@@ -75,7 +75,7 @@ Public Class YouTubeTests
 
     <Fact>
     Public Sub CommentsWithRepliesThenReplyNetwork()
-        Dim sIn As String = s_In("vids.txt", "aaaaaaaaaaa", "bbbbbbbbbbb")
+        Dim sIn As String = s_In("vids.txt", "aaaaaaaaaaa", "zzzzzzzzzzz", "bbbbbbbbbbb")
         Dim sOut As String = Path.Combine(sFolder, "comments.txt")
         YouTubeV3.GetCommentThreads(sIn, 0, 100, False, 0, sOut, New Search)
         Dim sLines() As String = File.ReadAllLines(sOut)
@@ -96,10 +96,10 @@ Public Class YouTubeTests
 
     <Fact>
     Public Sub ClosedCaptionsJoinTheTimedTexts()
-        Dim sIn As String = s_In("cc.txt", "aaaaaaaaaaa")
+        Dim sIn As String = s_In("cc.txt", "aaaaaaaaaaa", "bbbbbbbbbbb")
         Dim sOut As String = Path.Combine(sFolder, "captions.txt")
         YouTubeV3.GetYouTubeClosedCaptionsAllIDsInFile(sIn, 0, False, False, 0, sOut, New Search)
-        Assert.Contains("Hello cats", File.ReadAllText(sOut))
+        Assert.Equal({"VideoID|Closed captions", "aaaaaaaaaaa|Hello cats bye", "bbbbbbbbbbb|"}, File.ReadAllLines(sOut).Select(Function(l) l.Replace(vbTab, "|")))
     End Sub
 
     <Fact>
@@ -228,11 +228,15 @@ Public Class YouTubeTests
         Assert.Equal({"UCAnn|Ann|2|2|2", "UCCat|Cat|0|0|0", "UCDog|Dogs|0|0|0"}, File.ReadAllLines(Path.Combine(sFolder, "users.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
         clsComments.SaveGapFrequencyList(Path.Combine(sFolder, "gaps.txt"))
         Assert.Equal({"2|1", "3|2"}, File.ReadAllLines(Path.Combine(sFolder, "gaps.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+        clsComments.SaveChannelCountFrequencyList(Path.Combine(sFolder, "chans.txt"))
+        Assert.Equal({"0|2", "2|1"}, File.ReadAllLines(Path.Combine(sFolder, "chans.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+        clsComments.SaveCommentListPlusInfo(Path.Combine(sFolder, "list.txt"))
+        Assert.Equal("nice one|UCAnn|Ann|aaaaaaaaaaa|UCCat|Cat", File.ReadAllLines(Path.Combine(sFolder, "list.txt"))(1).Replace(vbTab, "|"))
     End Sub
 
     <Fact>
     Public Sub V2CommentsOldestFirstWithCommenterProfiles()
-        Dim sIn As String = s_In("v2ids.txt", "https://www.youtube.com/watch?v=aaaaaaaaaaa")
+        Dim sIn As String = s_In("v2ids.txt", "https://www.youtube.com/watch?v=aaaaaaaaaaa", "zzzzzzzzzzz")
         Dim sOut As String = Path.Combine(sFolder, "v2comments.txt")
         SearchYouTube.GetYouTubeComments(sIn, True, False, True, False, 0, sOut, sOut & ".info.txt", New Search)
         Dim sLines() As String = File.ReadAllLines(sOut)
@@ -241,6 +245,7 @@ Public Class YouTubeTests
         Assert.EndsWith("Nice" & vbTab & "Ann" & vbTab & "http://gdata.youtube.com/feeds/api/users/Ann" & vbTab & "Ann" & vbTab & "Ann" & vbTab & "Lee" & vbTab & "2010-01-01T00:00:00Z", String.Join(vbTab, sLines(1).Split(vbTab).Take(12)))
         Assert.Equal("aaaaaaaaaaa" & vbTab & "Comments on 'Black cats'", String.Join(vbTab, File.ReadAllLines(sOut & ".info.txt")(1).Split(vbTab).Take(2)))
         Assert.EndsWith(vbTab & "3", File.ReadAllLines(sOut & ".info.txt")(1))
+        Assert.Equal(2, File.ReadAllLines(sOut & ".info.txt").Length)
     End Sub
 
     <Fact>
@@ -298,6 +303,112 @@ Public Class YouTubeTests
         Assert.Equal("aaaaaaaaaaa|" & sBase & "|1|2", File.ReadAllLines(sBase & "UserCountAndLog.txt").Last().Replace(vbTab, "|"))
         Assert.Equal({"Bob|cattv", "Ann|cattv"}, File.ReadAllLines(sBase & "1Subscriptions.txt").Skip(1).Select(Function(l) String.Join("|", l.Split(vbTab).Take(2))))
         Assert.Contains(" 1 2 10.0 ic Black", File.ReadAllLines(sBase & "1SubscriptionsInCommon.net"))
+    End Sub
+
+    <Fact>
+    Public Sub V2VideoAndPublisherSummary()
+        Dim sCells() As String = Enumerable.Repeat("", 42).ToArray()
+        sCells(0) = "aaaaaaaaaaa" : sCells(1) = "2020-01-01" : sCells(24) = "30" : sCells(27) = "f" : sCells(31) = "Leeds, UK" : sCells(34) = "single" : sCells(38) = "100" : sCells(40) = "7"
+        Dim sIn As String = s_In("v2sum.txt", "header", String.Join("|", sCells))
+        Dim sOut As String = Path.Combine(sFolder, "v2sum.out.txt")
+        SearchYouTube.SummariseYouTubeInfo(sIn, New Date(2021, 1, 1), sOut, New Search)
+        Dim sAll As String = File.ReadAllText(sOut).Replace(vbTab, "|")
+        For Each sPart As String In {"Male|0|Female|1|Unknown|0", "UK|1", "single|1", "Publisher age at publication|Count" & vbCrLf & "29|1", "366|1", "ViewCount Mean|100|Median|100"}
+            Assert.Contains(sPart.Replace(vbCrLf, Environment.NewLine), sAll)
+        Next
+        Assert.Equal({"7"}, File.ReadAllLines(Path.Combine(sFolder, "v2sum.out_SubscriberCount.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub V2CommentersListedAndNetworked()
+        Dim sIn As String = s_In("v2c.txt", "h", "v1|c|p|u|t|x|A|uA", "v1|c|p|u|t|y|A|uA", "v1|c|p|u|t|z|B|uB", "v2|c|p|u|t|w|A|uA", "v2|c|p|u|t|w|C|uC")
+        Dim sOut As String = Path.Combine(sFolder, "v2c.out.txt")
+        SearchYouTube.ListCommenterInfo(sIn, 2, sOut & ".byvideo.txt", sOut, sOut & ".net")
+        Assert.Equal(5, File.ReadAllLines(sOut & ".byvideo.txt").Length)
+        Assert.Equal({"2|v1|c|p|u|t|x|A|uA", "1|v1|c|p|u|t|z|B|uB", "1|v2|c|p|u|t|w|C|uC"}, File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+        SearchYouTube.MakeVideoNetworkFromComments(sIn, sOut & ".pervideo.txt", sOut & ".videos.net")
+        Assert.Equal({"uA|v1", "uA|v2"}, File.ReadAllLines(sOut & ".pervideo.txt").Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub V2RandomCommentsSummarised()
+        Dim sIn As String = s_In("v2rs.txt", "h", "cats|2|5|vid|pub|4|10|2|1|text", "dogs|1|1|vid|pub|0|0|0|0|")
+        Dim sOut As String = Path.Combine(sFolder, "v2rs.out.txt")
+        SearchYouTube.GetRandomCommentPerQuerySummarise(sIn, sOut, sOut & ".commenters.txt")
+        Assert.Equal({"cats|2|5|4|10|2|1|0.2500", "dogs|1|1|0|0|0|0|-1"}, File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
+    Public Sub V2LastLinesOfCommenterFiles()
+        Dim sSub As String = Directory.CreateDirectory(Path.Combine(sFolder, "last")).FullName
+        File.WriteAllLines(Path.Combine(sSub, "net1Comments.txt"), Enumerable.Range(1, 17).Select(Function(i) "line" & i))
+        File.WriteAllLines(Path.Combine(sSub, "net1CommentsAndReplies.txt"), {"other"})
+        SearchYouTube.ExtractLastNLinesInEachYouTubeCommenterFile(sSub, Path.Combine(sFolder, "last.txt"))
+        Dim sLines() As String = File.ReadAllLines(Path.Combine(sFolder, "last.txt"))
+        Assert.Equal(15, sLines.Length)
+        Assert.Equal("net1Comments" & vbTab & "line3", sLines(0))
+    End Sub
+
+    <Fact>
+    Public Sub PagesAreFollowedToTheLastPage()
+        Dim sIds() As String = Enumerable.Range(1, 101).Select(Function(i) "p" & i.ToString("D10")).ToArray()
+        File.WriteAllText(Path.Combine(Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT"), "www.googleapis.com", "youtube.json"), ("{'videos': [" &
+            String.Join(",", sIds.Take(51).Select(Function(s) "{'id': '" & s & "', 'channelId': 'UCpppppppppppppppppppppp', 'title': 'cat " & s & "', 'publishedAt': '2020-01-02T00:00:00Z'}")) &
+            "], 'channels': [{'id': 'UCpppppppppppppppppppppp', 'username': 'pager', 'subscriptions': [" & String.Join(",", sIds.Take(51).Select(Function(s) "{'channelId': 'UC" & s & "'}")) & "]}]," &
+            "'comments': [" & String.Join(",", sIds.Select(Function(s) "{'id': '" & s & "', 'videoId': '" & sIds(0) & "', 'authorDisplayName': 'Ann', 'textDisplay': 'hi', 'publishedAt': '2020-01-03T00:00:00Z'}")) & "]}").Replace("'", """"))
+        Dim sOut As String = Path.Combine(sFolder, "pages")
+        Dim iGot As Integer
+        YouTubeV3.SearchForYouTubeVideosQuery("cat", "", "date", False, 500, False, False, False, sOut & ".search.txt", iGot, New Search)
+        YouTubeV3.GetYouTubeChannelSubcriptionsForAllIdsInFile(s_In("pch.txt", "ChannelID", "UCpppppppppppppppppppppp"), 0, False, 0, sOut & ".subs.txt", New Search)
+        YouTubeV3.GetCommentThreads(s_In("pv.txt", sIds(0)), 0, 1000, False, 0, sOut & ".comments.txt", New Search)
+        SearchYouTube.GetSubscriptionsForYouTubeUsers(s_In("pu.txt", "pager"), sOut & ".v2subs.txt", New Search, 0)
+        SearchYouTube.GetYouTubeComments(s_In("pv.txt", sIds(0)), False, False, False, False, 0, sOut & ".v2comments.txt", sOut & ".v2info.txt", New Search)
+        Assert.Equal({52, 52, 102, 52, 102}, {".search.txt", ".subs.txt", ".comments.txt", ".v2subs.txt", ".v2comments.txt"}.Select(Function(s) File.ReadAllLines(sOut & s).Length))
+    End Sub
+
+    <Fact>
+    Public Sub QueryFileSplitsAlternativesAndSkipsVideosFoundBefore()
+        Dim sIn As String = Path.Combine(sFolder, "qf.txt")
+        File.WriteAllLines(sIn, {"cats|Dogs" & vbTab & "note", "cats"})
+        Dim sOut As String = Path.Combine(sFolder, "qf.out.txt")
+        Dim iGot As Integer
+        YouTubeV3.SearchForYouTubeVideosFile(sIn, "", "date", False, 50, False, False, False, False, sOut, iGot, New Search)
+        Assert.Equal({"bbbbbbbbbbb", "aaaaaaaaaaa", "ddddddddddd", "ccccccccccc"}, File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Split(vbTab)(1)))
+        Assert.StartsWith("cats|Dogs" & vbTab, File.ReadAllLines(sOut)(1))
+        YouTubeV3.SearchForYouTubeVideosFile(sIn, "", "date", False, 50, False, False, False, True, sOut & "2", iGot, New Search)
+        Assert.Equal(7, File.ReadAllLines(sOut & "2").Length)
+    End Sub
+
+    <Fact>
+    Public Sub ChannelValuesShorterThanAnIDAreQueriedFirst()
+        Dim sIn As String = s_In("chv.txt", "Channel ID", "cattv", "UCaaaaaaaaaaaaaaaaaaaaaa")
+        Dim sOut As String = Path.Combine(sFolder, "chv.out.txt")
+        dlg.Replies.Enqueue("No")
+        YouTubeV3.GetYouTubeChannelInfoForAllUsernamesInFile(sIn, 1, True, False, 0, "statistics", sOut, New Search)
+        Assert.Contains(dlg.Messages, Function(m) m.Contains("Expecting 24 character channel IDs") AndAlso m.Contains("cattv"))
+        Assert.Equal(2, File.ReadAllLines(sOut).Length)
+    End Sub
+
+    <Fact>
+    Public Sub CommentsOfSearchResultsKeepTheQueryAndTitle()
+        Dim sIn As String = s_In("sr.txt", "Search|VideoID|PublishedAt|ChannelId|ChannelTitle|Title|Description", "cats|aaaaaaaaaaa|2020|UCa|Cat TV|Black cats|d", "cats|short|2020|UCa|Cat TV|Odd|d")
+        Dim sOut As String = Path.Combine(sFolder, "sr.out.txt")
+        YouTubeV3.GetCommentThreads(sIn, 2, 100, False, 0, sOut, New Search)
+        Dim sLines() As String = File.ReadAllLines(sOut)
+        Assert.StartsWith("Search" & vbTab & "Title" & vbTab & "VideoID", sLines(0))
+        Assert.Equal(4, sLines.Length)
+        Assert.True(sLines.Skip(1).All(Function(l) l.StartsWith("cats" & vbTab & "Black cats" & vbTab & "aaaaaaaaaaa")))
+    End Sub
+
+    <Fact>
+    Public Sub CommenterGendersForEachFileOfAFolder()
+        Dim sSub As String = Directory.CreateDirectory(Path.Combine(sFolder, "gf")).FullName
+        File.WriteAllLines(Path.Combine(sSub, "a.txt"), {"Video" & vbTab & "Name", "aaaaaaaaaaa" & vbTab & "Ann"})
+        File.WriteAllLines(Path.Combine(sSub, "b.txt"), {"Video" & vbTab & "Name", "bbbbbbbbbbb" & vbTab & "John"})
+        YouTubeV3.GenderVideosByCommenters(Path.Combine(sSub, "a.txt"), 1, 0, s_In("m.txt", "john"), s_In("f.txt", "ann"), True, Path.Combine(sFolder, "unused.txt"), New Search)
+        Assert.Equal("aaaaaaaaaaa|1|0|0|1|1.0000", File.ReadAllLines(Path.Combine(sSub, "a.GenVids.txt"))(1).Replace(vbTab, "|"))
+        Assert.Equal("bbbbbbbbbbb|0|1|0|1|0.0000", File.ReadAllLines(Path.Combine(sSub, "b.GenVids.txt"))(1).Replace(vbTab, "|"))
+        Assert.False(File.Exists(Path.Combine(sFolder, "unused.txt")))
     End Sub
 
 End Class
