@@ -1094,4 +1094,19 @@ Public Class TextProcessingTests
         Assert.Equal({"A title", "Abstract", "An abstract."}, R("t\3\85001.txt"))
     End Sub
 
+    <Fact>
+    Public Sub TheNetworkDialogMakesCosineSimilaritiesWhenAsked()
+        W("n.txt", "node|word", "a|x", "a|y", "b|x", "b|y", "c|z")
+        Using frmConvert As New ConvertTextToNetwork
+            frmConvert.Show()
+            frmConvert.ofdOpenFileDialog.InitialDirectory = sDir.Replace("\", "/")
+            frmConvert.sfdSaveFileDialog.InitialDirectory = sDir.Replace("\", "/")
+            frmConvert.chkCalculateCosineSimilarityNetworks.Checked = True
+            dlg.FileNames.Enqueue(P("n.txt").Replace("\", "/")) : dlg.FileNames.Enqueue(P("n.net").Replace("\", "/"))
+            frmConvert.cmdMakeNetwork.PerformClick()
+        End Using
+        Assert.Equal({"|a|b|c", "a|1.000|1.000|0.000", "b|1.000|1.000|0.000", "c|0.000|0.000|1.000"}, R("n_.txt"))
+        Assert.Equal({"Term|a|b|c", "x|1|1|0", "y|1|1|0", "z|0|0|1"}, R("n_vectors.txt"))
+    End Sub
+
 End Class
