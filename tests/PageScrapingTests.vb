@@ -620,4 +620,92 @@ Public Class PageScrapingTests
         End Using
         Assert.Equal({Q("").TrimEnd("/"c), "Members|http://stats.example/p.html|Members: <b>||||</b>|False"}, R("pages.text"))
     End Sub
+
+    ' The rules, branches and error paths that the jobs rest on.
+
+    <Fact>
+    Public Sub DataSharingStatementFollowsItsHeadingOnItsLineOrTheNextTextLine()
+        W("t\a.txt", "Data sharing statement", "", "7", "Data are held by the authors.")
+        W("t\b.txt", "DATA AVAILABILITY. Shared on request.")
+        W("t\c.txt", "Data were collected in 2010 and nothing else is said.")
+        PageScraping.DataSharingConvertPdfAndClassifyDataSharing(P("t"), "pdftotext", P("out.txt"), frmSearch)
+        Assert.Equal({"a|Unclear|Author|None|Data are held by the authors.", "b|Unclear|Author|None| Shared on request.", "c||||"}, R("out.txt").Skip(1).OrderBy(Function(x) x))
+    End Sub
+
+    <Fact>
+    Public Sub ReevooShortNothingConsAndEmptyProsAreDropped()
+        W("c\r.htm", "x Some customer reviews of kettles <a href=""/categories"">All products</a> <a href=""/browse/product_type/kettles"">Kettles</a>",
+          "<li class=""last productName"">K1</li><div class=""review comment""><span title=""Score is 6 out of 10"">",
+          "<dd class=""pros"">Reviewer left no comment</dd><dd class=""cons"">None of the lids fit</dd>",
+          "<div class=""review comment""><span title=""Score is 7 out of 10""><dd class=""pros"">Quiet</dd><dd class=""cons"">Nothing really</dd>")
+        PageScraping.ExtractReevooAspects(P("c"), P("out.txt"), frmSearch)
+        Assert.Equal({"-1|None of the lids fit|Kettles|K1|6", "1|Quiet|Kettles|K1|7"}, R("out.txt").Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub EmailsNeedATwoToFourLetterEndingAndLieAfterThePageHead()
+        W("h\a.htm", "<p>head@early.org</p>", New String("-"c, 120), "<p>x@y.example, ann@uni.ac.uk and bo@lab.com. Thanks all</p>")
+        Assert.Equal(2, PageScraping.i_ExtractAllEmailsFromAllHTMLFilesInFolderAndSubfolders(P("h"), P("out.txt"), frmSearch))
+        Assert.Equal({"ann@uni.ac.uk", "bo@lab.com"}, R("out.txt").Skip(1).Select(Function(x) x.Split("|"c)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub ProQuestScansOnlyTheFullTextBetweenSeparators()
+        Dim sMsg As String = ""
+        Dim sSep As String = New String("_"c, 60)
+        W("pq\a.txt", "Before: the journal Nature.", sSep, "Title: A note in the journal Science", "Full text: Nothing about it.", "Subject: Health", sSep,
+          "Full text: As the Lancet reported.", "Subject: Other", sSep, "After: in the journal Cell.")
+        PageScraping.ExtractJournalMentionsFromProQuestFiles(P("pq"), P("out.txt"), frmSearch, sMsg)
+        Assert.Equal({"|As the Lancet|AS THE LANCET||Other"}, R("out.txt").Skip(1).Select(Function(x) String.Join("|", x.Split("|"c).Take(5))))
+        Assert.Equal("1 files checked" & vbCrLf & "2 sections checked" & vbCrLf & "1 citations found", sMsg)
+    End Sub
+
+    <Fact>
+    Public Sub GbifAndDataCiteFollowTheirPagesToTheEnd()
+        Store("api.gbif.org", "datasets.tsv", Enumerable.Range(1, 21).Select(Function(i) "k" & i & "|i" & i & "|o1||OCCURRENCE|Set " & i).ToArray)
+        PageScraping.GBIFListDatasetsViaApi(P("g.txt"), frmSearch)
+        Assert.Equal(22, R("g.txt").Length)
+        Assert.StartsWith("k21|o1||OCCURRENCE|Set 21", R("g.txt")(21))
+        Store("api.datacite.org", "works.tsv", Enumerable.Range(1, 26).Select(Function(i) "10.1/w" & i & "|c1|m1|Work " & i).ToArray)
+        PageScraping.DataCiteListResources("", "m1", P("d.txt"), frmSearch)
+        Assert.Equal(27, R("d.txt").Length)
+        Assert.StartsWith("https://doi.org/10.1/w26|works|10.1/w26", R("d.txt")(26))
+    End Sub
+
+    <Fact>
+    Public Sub F1000ReportsOfAnotherVersionAreLeftOut()
+        W("x\a.xml", F1000Xml("10.1/f.5.1", "<sec><title>Methods</title><p>We counted.</p></sec>",
+          "<sub-article article-type=""reviewer-report"" id=""r1""><front-stub><article-title>Referee response for version 1</article-title><meta-value>approved</meta-value></front-stub><body><p>Fine.</p></body></sub-article>",
+          "<sub-article article-type=""reviewer-report"" id=""r2""><front-stub><article-title>Referee response for version 2</article-title><meta-value>approved</meta-value></front-stub><body><p>Later.</p></body></sub-article></article>"))
+        PageScraping.F1000ResearchExtractFromXML(P("x"), P("out.txt"), frmSearch)
+        Assert.Equal({"r1"}, R("out.txt").Skip(1).Select(Function(x) x.Split("|"c)(6)))
+    End Sub
+
+    <Fact>
+    Public Sub DrugsNumberedReferenceListsAreReadToo()
+        Pg("c\d.htm", "http://drugs.example/y.html", "<title>Y</title><h3>  References</h3>  <p>1. Ash A. Bees. Nature 2001.</p>  <p>2. https://www.ncbi.nlm.nih.gov/pubmed/123/</p><h3>More</h3>")
+        PageScraping.DrugsComExtractInfo(P("c"), P("d.txt"), P("r1.txt"), P("r2.txt"), P("id.txt"), frmSearch)
+        Assert.Equal("http://drugs.example/y.html|Y||||||||Ash A. Bees. Nature 2001.|https://www.ncbi.nlm.nih.gov/pubmed/123/", R("d.txt")(1))
+        Assert.Equal(3, R("id.txt").Length)
+    End Sub
+
+    <Fact>
+    Public Sub GoodreadsMembersListFollowsItsNextPage()
+        Store("www.goodreads.com", "group/2-readers/members", "<html><a class=""next_page"" rel=""next"" href=""/group/2-readers/members?page=2"">next</a>",
+              "<div class=""elementList""><a title=""Di"" href=""/user/show/4-di"">Di</a></div></html>")
+        Store("www.goodreads.com", "group/2-readers/members?page=2", "<html><div class=""elementList""><a title=""Ed"" href=""/user/show/5-ed"">Ed</a></div></html>")
+        Store("www.goodreads.com", "review/list/4", "<html></html>")
+        Store("www.goodreads.com", "review/list/5", "<html></html>")
+        PageScraping.GoodreadsExtractForumMemberInformation("https://www.goodreads.com/group/2-readers/members", P("m.txt"), frmSearch)
+        Assert.Equal({"https://www.goodreads.com/user/show/4-di", "https://www.goodreads.com/user/show/5-ed"}, R("m.txt").Skip(1).Select(Function(x) x.Split("|"c)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub MeetupGroupsWithoutMembersAreLeftOutOfTheSummary()
+        W("rec.txt", "DocNo|URL|Title|Keywords|Country|State|Location|Topic|Group|Members", "m1|u|t||gb||leeds|hiking|Walkers|30",
+          "m1|u|t||gb||leeds|hiking|Planned|0", "m2|u|t||fr||paris|chess|Rooks|10", "m3|u|t||gb||leeds|chess|Walkers|30")
+        PageScraping.MeetupSummariseExtractedRecords(P("rec.txt"), P("sum.txt"), frmSearch)
+        Assert.Equal({"Topic|Groups|MaxMembers|MeanMembers|GeoMeanMembers", "chess|2|30|20.0|17.5", "hiking|1|30|30.0|30.0"}, R("sum.txt"))
+        Assert.Equal({"Group|Country|Members", "Walkers|gb|30", "Rooks|fr|10"}, R("sum_groups.txt"))
+    End Sub
 End Class
