@@ -287,7 +287,7 @@ Partial Public Class Search
         If b_FrYes("From narrow field files named with their codes (Yes) or from one file by Scopus IDs (No)?") Then
             Dim sFolder As String = s_FrFolder("Folder of narrow field files") : If sFolder = "" Then Exit Sub
             FrFinished(WoSandScopus.i_MakeBroadFieldFilesFromStandardNamedNarrowFiles(sFolder, InputBox("File name pattern", , "*.txt"), InputBox("Country", , "UK"), _
-                InputBox("Columns to keep (0 = first), separated by commas", , "0"), i_WbCol("Abstract column"), i_WbNum("Minimum abstract length", "0"), b_FrYes("Also subfolders?"), Me) & " broad field files made")
+                InputBox("Columns to keep (1 = first), separated by commas", , "1"), i_WbCol("Abstract column"), i_WbNum("Minimum abstract length", "0"), b_FrYes("Also subfolders?"), Me) & " broad field files made")
         Else
             Dim sIn As String = s_FrOpen("File with Scopus IDs") : If sIn = "" Then Exit Sub
             Dim sLookup As String = s_FrOpen("Scopus ID to field lookup file") : If sLookup = "" Then Exit Sub
@@ -335,7 +335,7 @@ Partial Public Class Search
 
     Private Sub mnuWbExtraCols_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbExtraCols.Click
         Dim sFolder As String = s_FrFolder("Folder of AI files (with subfolders and <file>.extra files)") : If sFolder = "" Then Exit Sub
-        WoSandScopus.ScopusApiAddExtraColumnsToScopusAiFilesInFolderAndSubfolder(sFolder, InputBox("File name pattern", , "*_ScopusResults.txt"), Me)
+        WoSandScopus.ScopusApiAddExtraColumnsToScopusAiFilesInFolderAndSubfolder(sFolder, InputBox("File name pattern of the extra column files (<file>.extra)", , "*.extra"), Me)
         FrFinished("Extra columns added in " & sFolder)
     End Sub
 

@@ -178,12 +178,12 @@ Partial Module WoSandScopus
         Call QuickSortIntIntStringIntViaIndex(iFileYear, iFileUoA, sFileScopusIdRev, iFileScore, iFilelineIndex, 1, iFileCount)
         If Not Directory.Exists(sSaveFolder) Then Directory.CreateDirectory(sSaveFolder)
         iFileYear1 = 1
-        For j = 2 To iFileCount
+        For j = 1 To iFileCount
             ' A group ends at the last record or where the next sorted record has a different UoA.
             ' OrElse is needed because iFilelineIndex runs only to iFileCount, so j + 1 would be
             ' out of range on the last record. With fewer than two records the loop does not run
             ' and no file is written.
-            If j = iFileCount OrElse iFileUoA(iFilelineIndex(j)) <> iFileUoA(iFilelineIndex(j + 1)) Then
+            If j = iFileCount OrElse iFileUoA(iFilelineIndex(j)) <> iFileUoA(iFilelineIndex(j + 1)) OrElse iFileYear(iFilelineIndex(j)) <> iFileYear(iFilelineIndex(j + 1)) Then
                 ' For example, UoA 7 and year 2016 give a name ending "-7-2016_ScopusResults.txt".
                 sFileName = sSaveFolder & "\" & s_FilenameNewEnding(s_FileNameOfFile(sRutraFile), "-" & CStr(iFileUoA(iFilelineIndex(j))) & "-" & CStr(iFileYear(iFilelineIndex(j))) & "_ScopusResults.txt")
                 Call LookBusyAgain(sFileName, frmSearch, 0, 0)
@@ -210,8 +210,8 @@ Partial Module WoSandScopus
         Next
         Call QuickSortIntIntStringIntViaIndex(iFileYear, iPaneliArray, sFileScopusIdRev, iFileScore, iFilelineIndex, 1, iFileCount)
         iFileYear1 = 1
-        For j = 2 To iFileCount
-            If j = iFileCount OrElse iPaneliArray(iFilelineIndex(j)) <> iPaneliArray(iFilelineIndex(j + 1)) Then
+        For j = 1 To iFileCount
+            If j = iFileCount OrElse iPaneliArray(iFilelineIndex(j)) <> iPaneliArray(iFilelineIndex(j + 1)) OrElse iFileYear(iFilelineIndex(j)) <> iFileYear(iFilelineIndex(j + 1)) Then
                 sFileName = sSaveFolder & "\" & s_FilenameNewEnding(s_FileNameOfFile(sRutraFile), "-" & s_RefPanelLetter(iFileUoA(iFilelineIndex(j))) & "-" & CStr(iFileYear(iFilelineIndex(j))) & "_ScopusResults.txt")
                 Call LookBusyAgain(sFileName, frmSearch, 0, 0)
                 Call RutraSaveToMachingFile(iFilelineIndex, iDuplicateSampleStrategy, sFileLines, sFileScopusIdRev, iFileYear, iFileUoA, iFileScore, iFileYear1, j, sFileName)
@@ -231,8 +231,8 @@ Partial Module WoSandScopus
         Call QuickSortIntIntStringIntViaIndex(iFileYear, iFileUoA, sFileScopusIdRev, iFileScore, iFilelineIndex, 1, iFileCount)
         iFileYear1 = 1
         Call LookBusyAgain("UoAs 2014-18", frmSearch, 0, 0)
-        For j = 2 To iFileCount
-            If j = iFileCount OrElse iFileUoA(iFilelineIndex(j)) <> iFileUoA(iFilelineIndex(j + 1)) Then
+        For j = 1 To iFileCount
+            If j = iFileCount OrElse iFileUoA(iFilelineIndex(j)) <> iFileUoA(iFilelineIndex(j + 1)) OrElse iFileYear(iFilelineIndex(j)) <> iFileYear(iFilelineIndex(j + 1)) Then
                 sFileName = sSaveFolder & "\" & s_FilenameNewEnding(s_FileNameOfFile(sRutraFile), "-" & CStr(iFileUoA(iFilelineIndex(j))) & "-2014-18_ScopusResults.txt")
                 Call RutraSaveToMachingFile(iFilelineIndex, iDuplicateSampleStrategy, sFileLines, sFileScopusIdRev, iFileYear, iFileUoA, iFileScore, iFileYear1, j, sFileName)
                 Call LookBusyAgain(sFileName, frmSearch, 0, 0)
@@ -249,8 +249,8 @@ Partial Module WoSandScopus
         Call QuickSortIntIntStringIntViaIndex(iFileYear, iPaneliArray, sFileScopusIdRev, iFileScore, iFilelineIndex, 1, iFileCount)
         iFileYear1 = 1
         Call LookBusyAgain("Main panels 2014-18", frmSearch, 0, 0)
-        For j = 2 To iFileCount
-            If j = iFileCount OrElse iPaneliArray(iFilelineIndex(j)) <> iPaneliArray(iFilelineIndex(j + 1)) Then
+        For j = 1 To iFileCount
+            If j = iFileCount OrElse iPaneliArray(iFilelineIndex(j)) <> iPaneliArray(iFilelineIndex(j + 1)) OrElse iFileYear(iFilelineIndex(j)) <> iFileYear(iFilelineIndex(j + 1)) Then
                 sFileName = sSaveFolder & "\" & s_FilenameNewEnding(s_FileNameOfFile(sRutraFile), "-" & s_RefPanelLetter(iFileUoA(iFilelineIndex(j))) & "-2014-18_ScopusResults.txt")
                 Call RutraSaveToMachingFile(iFilelineIndex, iDuplicateSampleStrategy, sFileLines, sFileScopusIdRev, iFileYear, iFileUoA, iFileScore, iFileYear1, j, sFileName)
                 Call LookBusyAgain(sFileName, frmSearch, 0, 0)
@@ -270,7 +270,7 @@ Partial Module WoSandScopus
         Call QuickSortIntIntStringIntViaIndex(iFileYear, iFileUoA, sFileScopusIdRev, iFileScore, iFilelineIndex, 1, iFileCount)
         iFileYear1 = 1
         Call LookBusyAgain("UoAs 2014-20", frmSearch, 0, 0)
-        For j = 2 To iFileCount
+        For j = 1 To iFileCount
             If j = iFileCount OrElse iFileUoA(iFilelineIndex(j)) <> iFileUoA(iFilelineIndex(j + 1)) Then
                 sFileName = sSaveFolder & "\" & s_FilenameNewEnding(s_FileNameOfFile(sRutraFile), "-" & CStr(iFileUoA(iFilelineIndex(j))) & "-2014-20_ScopusResults.txt")
                 Call RutraSaveToMachingFile(iFilelineIndex, iDuplicateSampleStrategy, sFileLines, sFileScopusIdRev, iFileYear, iFileUoA, iFileScore, iFileYear1, j, sFileName)
@@ -285,7 +285,7 @@ Partial Module WoSandScopus
         Call QuickSortIntIntStringIntViaIndex(iFileYear, iPaneliArray, sFileScopusIdRev, iFileScore, iFilelineIndex, 1, iFileCount)
         iFileYear1 = 1
         Call LookBusyAgain("Main panels 2014-20", frmSearch, 0, 0)
-        For j = 2 To iFileCount
+        For j = 1 To iFileCount
             If j = iFileCount OrElse iPaneliArray(iFilelineIndex(j)) <> iPaneliArray(iFilelineIndex(j + 1)) Then
                 sFileName = sSaveFolder & "\" & s_FilenameNewEnding(s_FileNameOfFile(sRutraFile), "-" & s_RefPanelLetter(iFileUoA(iFilelineIndex(j))) & "-2014-20_ScopusResults.txt")
                 Call RutraSaveToMachingFile(iFilelineIndex, iDuplicateSampleStrategy, sFileLines, sFileScopusIdRev, iFileYear, iFileUoA, iFileScore, iFileYear1, j, sFileName)

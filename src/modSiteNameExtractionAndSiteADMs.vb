@@ -1847,7 +1847,7 @@ L0:     MsgBox("File not found! " & sFileName)
         End If
     End Function
     Public Function s_FolderParent(ByRef sFoldername As String) As String
-        'Returns the parent folder from a full directory name with each folder in the directory separated by "\"
+        'Returns the parent folder from a full directory name with each folder in the directory separated by "\" or "/"
         'When no parent exists, it returns an empty string
         'It removes any trailing "\".
         Dim i As Integer
@@ -1856,7 +1856,7 @@ L0:     MsgBox("File not found! " & sFileName)
 
         ' Trim drops backslashes at both ends: c:\windows\system\ gives c:\windows.
         sFoldername = sFoldername.Trim(CChar("\"))
-        i = sFoldername.LastIndexOf("\")
+        i = sFoldername.LastIndexOfAny({"\"c, "/"c})
         If i < 0 Then
             Return ""
         Else

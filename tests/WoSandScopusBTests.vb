@@ -691,4 +691,206 @@ Public Class WoSandScopusBTests
         Assert.Contains(File.ReadAllLines(Path.Combine(sField, "Report.txt")), Function(x) x.StartsWith(s_Row("a_ScopusResults ", "", "2", "1.500000", "0.500000")))
     End Sub
 
+    <Fact>
+    Public Sub AFieldChisquareFileIsSplitIntoOneFileForEachField()
+        Dim sIn As String = s_In("ix_field_term_chisq.txt", s_Row("Field", "TermId", "Term", "Freq", "Chisq", "Field-terms count", "3"), s_Row("1000", "4", "growth", "1.000", "0.500"), s_Row("1000", "2", "grow", "1.000", "0.250"), s_Row("1102", "4", "growth", "2.000", "0.100"), "")
+        ScopusApiIndex.SplitFieldChisquareFileIntoFieldFiles(sIn, New Search)
+        Assert.Equal(New String() {s_Row("TermId", "Term", "Freq", "Chisq", "Field-terms count", "3"), s_Row("4", "growth", "1.000", "0.500"), s_Row("2", "grow", "1.000", "0.250")}, File.ReadAllLines(s_Out("ix_field_term_chisq1000 Multidisciplinary.txt")))
+        Assert.Equal(s_Row("4", "growth", "2.000", "0.100"), File.ReadAllLines(s_Out("ix_field_term_chisq1102 Agronomy and Crop Science.txt"))(1))
+    End Sub
+
+    <Fact>
+    Public Sub NarrowFieldFilesArePooledIntoBroadFieldFilesOfOneCountrysArticles()
+        Dim sNarrow As String = Directory.CreateDirectory(s_Out("narrow")).FullName
+        File.WriteAllLines(Path.Combine(sNarrow, "1000 Multi_ScopusResults.txt"), {s_ScopusApiLine("0", "ID", "1", "Title"), s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "A", "20", "UK"), s_ScopusApiLine("0", "SCOPUS_ID:2", "1", "B", "20", "UK|FR")})
+        File.WriteAllLines(Path.Combine(sNarrow, "1102 Agronomy_ScopusResults.txt"), {s_ScopusApiLine("0", "ID", "1", "Title"), s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "A", "20", "UK"), s_ScopusApiLine("0", "SCOPUS_ID:3", "1", "C", "20", "UK|UK")})
+        Assert.Equal(2, WoSandScopus.i_MakeBroadFieldFilesFromStandardNamedNarrowFiles(sNarrow, "*_ScopusResults.txt", "UK", "1,2", 11, 0, False, New Search))
+        Assert.Equal(New String() {s_Row("ID", "Title"), s_Row("SCOPUS_ID:1", "A")}, File.ReadAllLines(Path.Combine(sNarrow, "UK0.txt")))
+        Assert.Equal(New String() {s_Row("ID", "Title"), s_Row("SCOPUS_ID:1", "A"), s_Row("SCOPUS_ID:3", "C")}, File.ReadAllLines(Path.Combine(sNarrow, "UK1.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub AJifColumnIsAddedToEveryScopusFileOfTheFolderTree()
+        Dim sJif As String = s_In("jifs.txt", s_Row("Journal", "JIF"), s_Row("J A", "2.5"))
+        Dim sSub As String = Directory.CreateDirectory(Path.Combine(sFolder, "jiftree", "2015")).FullName
+        File.WriteAllLines(Path.Combine(sSub, "q_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "1", "2", "J A"), s_ScopusApiLine("0", "2", "2", "J B")})
+        WoSandScopus.ScopusAddJifColumnToFileEndsAllFilesInFolderAndSubfolders(sJif, Path.Combine(sFolder, "jiftree"), New Search)
+        Assert.Equal(New String() {s_ScopusApiLine("0", "ID") & vbTab & "jifs", s_ScopusApiLine("0", "1", "2", "J A") & vbTab & "2.500000", s_ScopusApiLine("0", "2", "2", "J B") & vbTab}, File.ReadAllLines(Path.Combine(sSub, "q_ScopusResults.txt")))
+    End Sub
+
+    Private Shared Function s_Cols(ByVal iLast As Integer, ByVal ParamArray sPairs() As String) As String
+        Dim sCols(iLast) As String
+        For i As Integer = 0 To iLast : sCols(i) = "" : Next
+        For i As Integer = 0 To sPairs.Length - 1 Step 2 : sCols(CInt(sPairs(i))) = sPairs(i + 1) : Next
+        Return String.Join(vbTab, sCols)
+    End Function
+
+    <Fact>
+    Public Sub ScoreMinusPredictionIsSummarisedByJournalAndInstitution()
+        Dim sPred As String = Directory.CreateDirectory(s_Out("pred")).FullName
+        File.WriteAllLines(Path.Combine(sPred, "x_predIdsScop.txt"), {s_Cols(85, "0", "ID"), s_Cols(85, "2", "J A", "33", "Uni A", "84", "3", "85", "2"), s_Cols(85, "2", "J A", "33", "Uni B", "84", "2", "85", "2"), s_Cols(85, "2", "J B", "33", "Uni A", "84", "1", "85", "2")})
+        WoSandScopus.RutraCompareActualAndPredictedScoreByJournalJifEtc(sPred)
+        Dim sJournals() As String = File.ReadAllLines(Path.Combine(sPred, "x_predIdsScopJnl.txt"))
+        Assert.StartsWith(s_Row("J A", "2", "0", "1", "1", "0", "2", "0", "0", "1", "1"), sJournals(1))
+        Assert.StartsWith(s_Row("J B", "1", "1", "0", "0", "0", "1", "0", "1", "0", "0"), sJournals(2))
+        Assert.Equal(New String() {s_Row("Text", "ActualGpa", "PredictedGpa", "ActualGpaRank", "PredictedGpaRank"), s_Row("Uni A", "2.000", "2.000", "1.500", "1.500"), s_Row("Uni B", "2.000", "2.000", "1.500", "1.500")}, File.ReadAllLines(Path.Combine(sPred, "x_predIdsScopHei.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub RefRecordsAreSplitByUnitOrPanelAndYear()
+        Dim sIn As String = s_In("refsplit.txt", s_Row("ID", "Year", "UoA", "Score"), s_Row("SCOPUS_ID:1", "2015", "3", "4"), s_Row("SCOPUS_ID:2", "2015", "3", "3"), s_Row("SCOPUS_ID:3", "2015", "8", "2"), s_Row("SCOPUS_ID:4", "2020", "8", "1"))
+        WoSandScopus.RutraSplitRawDataFileByYearAndPanel(sIn, 0, 0, 1, 2, 3, s_Out("split"), New Search)
+        Dim f As Func(Of String, String()) = Function(sEnd) File.ReadAllLines(Path.Combine(s_Out("split"), "refsplit-" & sEnd & "_ScopusResults.txt")).Skip(1).Select(Function(x) x.Split(vbTab)(0).Substring(10)).ToArray
+        Assert.Equal(New String() {"1", "2"}, f("3-2015"))
+        Assert.Equal(New String() {"3"}, f("8-2015"))
+        Assert.Equal(New String() {"4"}, f("B-2020"))
+        Assert.Equal(New String() {"3"}, f("8-2014-18"))
+        Assert.Equal(New String() {"3", "4"}, f("B-2014-20"))
+    End Sub
+
+    <Fact>
+    Public Sub UniqueDoisOfAFolderTreeAreListedOnce()
+        Dim sSub As String = Directory.CreateDirectory(Path.Combine(sFolder, "dois", "sub")).FullName
+        File.WriteAllLines(Path.Combine(sFolder, "dois", "a.txt"), {s_Row("ID", "DOI"), s_Row("1", "10.1/a"), s_Row("2", ""), s_Row("3", "10.1/b")})
+        File.WriteAllLines(Path.Combine(sSub, "b.txt"), {s_Row("ID", "DOI"), s_Row("4", "10.1/a"), s_Row("5", "10.1/c")})
+        Assert.Equal(3, WoSandScopus.i_DoiListUniqueDoisInFolderAndSubfolders(Path.Combine(sFolder, "dois"), "*.txt", 1, s_Out("unique dois.txt"), New Search))
+        Assert.Equal(New String() {"10.1/a", "10.1/b", "10.1/c"}, File.ReadAllLines(s_Out("unique dois.txt")).Where(Function(x) x.StartsWith("10.")).OrderBy(Function(x) x))
+    End Sub
+
+    <Fact>
+    Public Sub MendeleyReadersOfEachIdAreTabulatedOverTheFilesDates()
+        Dim sMend As String = Directory.CreateDirectory(s_Out("mendtime")).FullName
+        File.WriteAllLines(Path.Combine(sMend, "a_colsXpercent_SRmerged.txt"), {s_Row("ID", "Readers"), s_Row("x1", "3"), s_Row("x2", "5")})
+        File.WriteAllLines(Path.Combine(sMend, "b_colsXpercent_SRmerged.txt"), {s_Row("ID", "Readers"), s_Row("x1", "4"), s_Row("x3", "1")})
+        File.SetLastWriteTime(Path.Combine(sMend, "a_colsXpercent_SRmerged.txt"), New Date(2020, 1, 1))
+        File.SetLastWriteTime(Path.Combine(sMend, "b_colsXpercent_SRmerged.txt"), New Date(2021, 1, 1))
+        Mendeley.CompareMendeleyOverTime(sMend, 1, 0, s_Out("readers over time.txt"))
+        Assert.Equal(New String() {s_Row("x1", "3", "4", "x1", "4"), s_Row("x3", "0", "1", "x3", "1"), s_Row("x2", "5", "0")}, File.ReadAllLines(s_Out("readers over time.txt")).Skip(2))
+    End Sub
+
+    <Fact>
+    Public Sub ScopusCitationsAreCorrelatedWithMendeleyReadersForEachFile()
+        Dim sSm As String = Directory.CreateDirectory(s_Out("scopmend")).FullName
+        File.WriteAllLines(Path.Combine(sSm, "x_pubsFound_nodup_colsXpercent_SRmerged.txt"), {s_Row("Year", "Readers", "Cited by"), s_Row("2010", "1", "2"), s_Row("2010", "5", "9"), s_Row("2010", "3", "4"), s_Row("2011", "7", "1"), s_Row("2010", "", "6")})
+        Mendeley.CompareScopusAndMendeleyFolder(sSm, 2010, "Year", "Readers", "", "", "Cited by", s_Out("sm.txt"), New Search)
+        Assert.EndsWith("SRmerged.txt" & vbTab & s_Row("0.4000", "4", "1", "1.0000", "3", "2"), File.ReadAllLines(s_Out("sm.txt"))(1))
+        Assert.Equal(New String() {s_Row("2", "1", "2", "1", ""), s_Row("6", "0", "", "", "")}, File.ReadAllLines(s_Out("sm_table.txt")).Where(Function(x, i) i = 1 OrElse i = 4))
+    End Sub
+
+    <Fact>
+    Public Sub AiFilesBecomeLibsvmNgramFilesWithTheirKeys()
+        Dim sAi As String = Directory.CreateDirectory(s_Out("libsvm")).FullName
+        File.WriteAllLines(Path.Combine(sAi, "q_ScopusResults.txt"), {s_ScopusApiLine("0", "ID", "1", "Title", "11", "Abstract", "13", "Score"), s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "Cell growth", "11", "Cells grow.", "13", "4"), s_ScopusApiLine("0", "SCOPUS_ID:2", "1", "Star light", "11", "Cells shine.", "13", "2")})
+        WoSandScopus.ScopusApiConvertScopusFolderAndSubfoldersToLibsvm(sAi, "*_ScopusResults.txt", 0, New Integer() {13}, 1, 1, False, True, New Search)
+        Dim sOut As String = Path.Combine(sAi, "libsvmCh0Ng1WdM1 13")
+        Assert.Equal(New String() {"3 1:1 2:1 3:1 4:1", "1 3:1 5:1 6:1 7:1"}, File.ReadAllLines(Path.Combine(sOut, "q_ScopusResultsLibsvm.txt")))
+        Assert.Equal(New String() {"SCOPUS_ID:1", "SCOPUS_ID:2"}, File.ReadAllLines(Path.Combine(sOut, "q_ScopusResultsLibsvm_ScopusIDs.txt")))
+        Assert.Equal(New String() {s_Row("0", "Score"), s_Row("1", "cell"), s_Row("2", "growth"), s_Row("3", "cells")}, File.ReadAllLines(Path.Combine(sOut, "q_ScopusResultsLibsvm_key.text")).Take(4))
+    End Sub
+
+    <Fact>
+    Public Sub LibsvmFeaturesAreRankedByChisquareAgainstTheClasses()
+        Dim sSvm As String = Directory.CreateDirectory(s_Out("chisq")).FullName
+        File.WriteAllLines(Path.Combine(sSvm, "qLibsvm.txt"), {"3 1:1 2:1", "3 1:1 2:1", "1 3:1 2:1", "1 3:1"})
+        File.WriteAllLines(Path.Combine(sSvm, "qLibsvm_key.text"), {s_Row("0", "Score"), s_Row("1", "cell"), s_Row("2", "grow"), s_Row("3", "star")})
+        WoSandScopus.ScopusApiAiCalculateChisquareForLibsvm(sFolder, "*Libsvm.txt", 3, New Search)
+        Assert.Equal(New String() {s_Row("ID", "Term", "Chisq", "1", "2", "3"), s_Row("All", "NA", "NA", "2", "0", "2"), s_Row("1", "cell", "1.0", "0", "0", "2"), s_Row("3", "star", "1.0", "2", "0", "0"), s_Row("2", "grow", "0.0", "1", "0", "2")}, File.ReadAllLines(Path.Combine(sSvm, "qLibsvmchisq.text")))
+    End Sub
+
+    <Fact>
+    Public Sub PredictionsAreJoinedToTheirScopusIdsAndFullScopusRecords()
+        Dim sPred As String = Directory.CreateDirectory(s_Out("p1")).FullName, sIds As String = Directory.CreateDirectory(s_Out("p2")).FullName, sApi As String = Directory.CreateDirectory(Path.Combine(sFolder, "p3", "2015")).FullName
+        File.WriteAllLines(Path.Combine(sPred, "q_pred.txt"), {s_Row("DocID", "Actual", "Pred"), s_Row("1", "3", "2"), s_Row("2", "1", "1")})
+        File.WriteAllLines(Path.Combine(sIds, "q_ScopusResultsLibsvm_ScopusIDs.txt"), {"SCOPUS_ID:11", "SCOPUS_ID:12"})
+        File.WriteAllLines(Path.Combine(sApi, "q_ScopusResults.txt"), {s_ScopusApiLine("0", "ID", "1", "Title"), s_ScopusApiLine("0", "SCOPUS_ID:12", "1", "Twelve"), s_ScopusApiLine("0", "SCOPUS_ID:11", "1", "Eleven")})
+        dlg.Replies.Enqueue("No") : dlg.Replies.Enqueue("No")
+        WoSandScopus.MatchPredictionsWithScopusIdsAndFullScopusFiles_AllFiles(sPred, sIds, Path.Combine(sFolder, "p3"), sPred, New Search)
+        Assert.Equal(New String() {s_Row("ScopusID", "DocID", "Actual", "Pred"), s_Row("SCOPUS_ID:11", "1", "3", "2"), s_Row("SCOPUS_ID:12", "2", "1", "1")}, File.ReadAllLines(Path.Combine(sPred, "q_predIds.txt")))
+        Assert.Equal(s_ScopusApiLine("0", "SCOPUS_ID:11", "1", "Eleven") & vbTab & s_Row("SCOPUS_ID:11", "1", "3", "2"), File.ReadAllLines(Path.Combine(sPred, "q_predIdsScop.txt"))(1))
+    End Sub
+
+    <Fact>
+    Public Sub ASecondConversionContinuesTheIdsAndJournalsOfTheFirstAndCanLeaveAbstractsOut()
+        Dim sSave As String = Directory.CreateDirectory(s_Out("sqlrun")).FullName & "/"
+        For Each iYear As Integer In {2020, 2021}
+            Dim sScopus As String = Directory.CreateDirectory(Path.Combine(sFolder, "run" & iYear, iYear.ToString, "Scopus")).FullName
+            File.WriteAllLines(Path.Combine(sScopus, "q_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "SCOPUS_ID:" & iYear, "1", "Paper " & iYear, "2", "J Tests", "10", iYear & "-01-01", "11", "Text", "14", "Smith A.", "15", "Ann", "16", "11")})
+            Call New ConvertToMySql().ConvertScopusApiFolderStructureToSQL(Path.Combine(sFolder, "run" & iYear), 0, iYear = 2021, False, 2024, 2, "scopus", sSave, sSave, New Search)
+        Next
+        Assert.Equal(s_Row("2021", "Paper 2021", "1", "2021", ""), String.Join(vbTab, File.ReadAllLines(sSave & "Scopus 2021_1articles.txt")(1).Split(vbTab).Take(5)))
+        Assert.Equal("Text", File.ReadAllLines(sSave & "Scopus 2020_1articles.txt")(1).Split(vbTab)(4))
+        Assert.Single(File.ReadAllLines(sSave & "Scopus 2021_0journals.txt"))
+        Assert.Single(File.ReadAllLines(sSave & "Scopus 2021_2authors.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub ExtraColumnFilesAreAddedToTheirScopusFilesWithNegativesAsZero()
+        Dim sAi As String = Directory.CreateDirectory(Path.Combine(sFolder, "extra", "sub")).FullName
+        File.WriteAllLines(Path.Combine(sAi, "q_ScopusResults.txt"), {s_Row("ID", "T"), s_Row("1", "A"), s_Row("2", "B")})
+        File.WriteAllLines(Path.Combine(sAi, "q_ScopusResults.txt.extra"), {s_Row("ID", "Readability"), s_Row("1", "5.5"), s_Row("2", "-3")})
+        WoSandScopus.ScopusApiAddExtraColumnsToScopusAiFilesInFolderAndSubfolder(Path.Combine(sFolder, "extra"), "*.extra", New Search)
+        Assert.Equal(New String() {s_Row("ID", "T", "Readability"), s_Row("1", "A", "5.5"), s_Row("2", "B", "0")}, File.ReadAllLines(Path.Combine(sAi, "q_ScopusResults.txt")))
+        Assert.False(File.Exists(Path.Combine(sAi, "q_ScopusResults.txt.extra")))
+    End Sub
+
+    <Fact>
+    Public Sub FirstNamesAreAnnotatedWithTheGenderOfTheirNameInTheirCountry()
+        Dim sGenders As String = Directory.CreateDirectory(s_Out("genders")).FullName
+        File.WriteAllLines(Path.Combine(sGenders, "Female names UK.txt"), {"Ann"})
+        File.WriteAllLines(Path.Combine(sGenders, "Male names UK.txt"), {"Bob"})
+        Dim sAi As String = Directory.CreateDirectory(s_Out("gendered")).FullName
+        File.WriteAllLines(Path.Combine(sAi, "q_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "1", "15", "Ann|Bob Jo|Cy", "20", "United Kingdom|United Kingdom|United Kingdom"), s_ScopusApiLine("0", "2", "15", "Ann", "20", "France")})
+        WoSandScopus.ScopusApiAnnotateFirstNamesWithGendersAllFilesInFolderAndSubfolder(sAi, "*_ScopusResults.txt", sGenders, 20, 15, New Search)
+        Dim sLines() As String = File.ReadAllLines(Path.Combine(sAi, "q_ScopusResults.txt"))
+        Assert.Equal("Ann [F]|Bob Jo [M]|Cy", sLines(1).Split(vbTab)(15))
+        Assert.Equal("Ann", sLines(2).Split(vbTab)(15))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorsAndScoresAreCorrelatedForEachFileOfTheYears()
+        Dim sCor As String = Directory.CreateDirectory(s_Out("authcor")).FullName
+        File.WriteAllLines(Path.Combine(sCor, "x_ScopusResults.txt"), {s_Row("Year", "Authors", "Score"), s_Row("2015", "1", "1"), s_Row("2015", "2", "2"), s_Row("2016", "3", "3"), s_Row("2016", "4", "5"), s_Row("2013", "9", "0")})
+        WoSandScopus.AuthorsVsScoreCorrelateByFile(sCor, "*_ScopusResults.txt", 0, 2014, 2016, 1, 2, s_Out("authcor.txt"), New Search)
+        Assert.EndsWith("x_ScopusResults.txt" & vbTab & s_Row("4", "1.000", "0.000", "0.000", "0.983", "0.593", "0.017"), File.ReadAllLines(s_Out("authcor.txt"))(1))
+        Assert.True(File.Exists(s_Out("authcorDistr.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub RecordsAreCopiedToTheBroadFieldFilesOfTheirScopusIds()
+        Dim sLookup As String = s_In("idfields.txt", s_Row("ScopusIdRev", "Fields"), s_Row("321", "1000|1102|1105"), s_Row("54", "1102"))
+        Dim sBroad As String = Directory.CreateDirectory(s_Out("broad")).FullName
+        Dim sIn As String = Path.Combine(sBroad, "in.txt")
+        File.WriteAllLines(sIn, {s_Row("ID", "a", "b", "c", "d", "e", "f"), s_Row("SCOPUS_ID:123", "x", "", "", "", "", ""), s_Row("SCOPUS_ID:45", "y", "", "", "", "", ""), s_Row("SCOPUS_ID:9", "z", "", "", "", "", "")})
+        Assert.Equal(2, WoSandScopus.i_MakeBroadFieldFilesFromSingleFileByScopusIds(sIn, sLookup, New Search))
+        Assert.Equal(New String() {"ID", "SCOPUS_ID:123"}, File.ReadAllLines(Path.Combine(sBroad, "10 in.txt")).Select(Function(x) x.Split(vbTab)(0)))
+        Assert.Equal(New String() {"ID", "SCOPUS_ID:123", "SCOPUS_ID:45"}, File.ReadAllLines(Path.Combine(sBroad, "11 in.txt")).Select(Function(x) x.Split(vbTab)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub JournalImpactFilesAreMadeForEachFolderOfScopusFiles()
+        Dim sYear As String = Directory.CreateDirectory(Path.Combine(sFolder, "mkjif", "ai", "2015")).FullName
+        File.WriteAllLines(Path.Combine(sYear, "1000 a_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "1", "2", "J A", "6", "2.5"), s_ScopusApiLine("0", "2", "2", "J A", "6", "2.5"), s_ScopusApiLine("0", "3", "2", "J B", "6", "1")})
+        File.WriteAllLines(Path.Combine(sYear, "1102 b_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "4", "2", "J A", "6", "3.5")})
+        WoSandScopus.MakeJifsForScopusApiFiles(Path.Combine(sFolder, "mkjif"), New Search)
+        Assert.Equal(New String() {s_Row("JournalLc", "Jif2015", "Fields"), s_Row("j a", "3.000000", "2"), s_Row("j b", "1", "1")}, File.ReadAllLines(Path.Combine(sFolder, "mkjif", "ai", "2015_JIFs.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub InstitutionSizesAreAddedToTheInstitutionPredictionFiles()
+        Dim sFreq As String = s_In("heifreq.txt", s_Row("HEI", "Articles"), s_Row("Uni A", "120"), s_Row("Uni B", "30"))
+        Dim sHei As String = Directory.CreateDirectory(s_Out("heis")).FullName
+        File.WriteAllLines(Path.Combine(sHei, "Q_Outputs3ScopusDoiOrTitle-3_I.txt"), {s_Row("HEI", "Score", "Note: x"), s_Row("Uni A", "3.1"), s_Row("Uni C", "2.0")})
+        dlg.Replies.Enqueue("No")
+        WoSandScopus.ScopusAiRutraAnnotateInstitutionSizesOnInstitutionFiles(sFreq, sHei, "*I.txt", "*Hei.txt", New Search)
+        Assert.Equal(New String() {s_Row("HEI", "Score", "HeiArticles", "Note: x"), s_Row("Uni A", "3.1", "120"), s_Row("Uni C", "2.0", "")}, File.ReadAllLines(Path.Combine(sHei, "3_ISz.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub TheFundedShareOfEachJournalIsSavedBesideEachFile()
+        Dim sFund As String = Directory.CreateDirectory(s_Out("fundpc")).FullName
+        File.WriteAllLines(Path.Combine(sFund, "s.txt"), {s_Row("Journal", "Funder"), s_Row("J A", "Wellcome"), s_Row("J A ", ""), s_Row("J B", "NSF"), s_Row("J A", "ab")})
+        WoSandScopus.FundingPercentByJournalAllFiles(sFund, 1, 0, New Search)
+        Assert.Equal(New String() {s_Row("Journal", "Percent funded", "Articles", "Funded"), s_Row("J A", "0.333333", "3", "1"), s_Row("J B", "1.000000", "1", "1")}, File.ReadAllLines(Path.Combine(sFund, "sJournFundPc.txt")))
+    End Sub
+
 End Class
