@@ -1559,6 +1559,7 @@ Module Images
         Dim bmdBitmapData As System.Drawing.Imaging.BitmapData
         Dim byPixels() As Byte
         LockBitmap(bmBitmap, bmdBitmapData, byPixels)
+        Dim byOriginalPixels() As Byte = CType(byPixels.Clone(), Byte())
 
         Dim iHorizontal As Integer
         Dim iVertical As Integer
@@ -1568,7 +1569,7 @@ Module Images
         For iVertical = 0 To bmBitmap.Height - 1
             For iHorizontal = 0 To bmBitmap.Width - 1
 
-                If i_ComparePixelToSurroundings(byPixels, bmBitmap.Height, bmBitmap.Width, iHorizontal, iVertical) < iMinDifferenceToKeep Then
+                If i_ComparePixelToSurroundings(byOriginalPixels, bmBitmap.Height, bmBitmap.Width, iHorizontal, iVertical) < iMinDifferenceToKeep Then
                     ' If not pixel is white - this is the operative part of the code!
                     For iCount = 0 To 2
                         byPixels(iNewRedPos) = 255

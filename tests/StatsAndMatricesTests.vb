@@ -495,4 +495,39 @@ Public Class StatsAndMatricesTests
         Assert.Equal("Colink matrices not calculated - search results incomplete", dlg.Messages(1))
     End Sub
 
+    <Fact>
+    Public Sub ImageResizedByScaleAndFromTheMenuToASizeAndItsEdgesFound()
+        Using bmImage As New System.Drawing.Bitmap(4, 2)
+            For iX As Integer = 0 To 3
+                bmImage.SetPixel(iX, 0, If(iX = 3, System.Drawing.Color.Red, System.Drawing.Color.Black))
+                bmImage.SetPixel(iX, 1, If(iX = 3, System.Drawing.Color.Red, System.Drawing.Color.Black))
+            Next iX
+            bmImage.Save(P("in.bmp"), System.Drawing.Imaging.ImageFormat.Bmp)
+        End Using
+        Images.ResizeImage(P("in.bmp"), 0.5, P("half.png"))
+        dlg.FileNames.Enqueue(P("in.bmp"))
+        dlg.Texts.Enqueue("2")
+        dlg.FileNames.Enqueue(P("sized.png"))
+        dlg.Texts.Enqueue("8,6")
+        frm.mnuImagesTransform.PerformClick()
+        Images.ImageEdgeDetection(P("in.bmp"), 100, P("edges.png"))
+        Using bmHalf As New System.Drawing.Bitmap(P("half.png")), bmSized As New System.Drawing.Bitmap(P("sized.png")), bmEdges As New System.Drawing.Bitmap(P("edges.png"))
+            Assert.Equal({2, 1, 8, 6}, {bmHalf.Width, bmHalf.Height, bmSized.Width, bmSized.Height})
+            ' A pixel as dark as all its neighbours turns white; one beside the red column stays.
+            Assert.Equal({System.Drawing.Color.White.ToArgb(), System.Drawing.Color.White.ToArgb(), System.Drawing.Color.Black.ToArgb(), System.Drawing.Color.Red.ToArgb()},
+                         Enumerable.Range(0, 4).Select(Function(iX) bmEdges.GetPixel(iX, 0).ToArgb()).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WebPageOfRandomPictures()
+        W("t_piclog.txt", "No|URL|Tweets", "1|http://p/1|3")
+        W("tweets.txt", "No|Tweet|Date|Author URL|Author", "1|hi|2020-01-01|user|User|||||||||")
+        Images.MakeRandNPicsWebpage(P("t_piclog.txt"), P("tweets.txt"), 1, 2, 3, 4, 5, frm)
+        Dim sOut() As String = R(P("t_piclog rand1alltweets.html"))
+        Assert.Contains("<h2>Image number 1, Random ID 1</h2>", sOut)
+        ' An author without a URL is linked to the author's Twitter page.
+        Assert.Contains("<li>hi [2020-01-01] <a href=""https://twitter.com/user"">User</a></li>", sOut)
+    End Sub
+
 End Class
