@@ -256,6 +256,10 @@ Public Class SearchToolsTests
         Assert.Equal({"http://www.alpha.org/p^A^Beta -site:beta.org^Alpha^alpha.org^Beta^beta.org"}, R(P("in_used.txt")))
         GenericSearch.ConvertComentionToPajek(W("q.txt", "Alpha", "Beta"), W("short.txt", "4^Alpha Beta^3", "9^Alpha^9", "5^Beta^5"), "", P("cm"))
         Assert.Equal({"*Edges", " 1 2 3 ic Black", " 2 1 3 ic Black"}, R(P("cm_URLCounts_exactFigs.net")).Skip(3))
+        ' A results file whose name tells no search type gives a message and no network.
+        GenericSearch.ConvertTitleOrURLcitationOrLinkSearchesToPajek(P("sites.txt"), W("plain.txt", "1^""beta.org"" site:alpha.org^1"), False, 0, False, "", 0, P("plain.net"))
+        Assert.StartsWith("Unknown file type!", dlg.Messages.Single())
+        Assert.False(File.Exists(P("plain.net")))
     End Sub
 
     <Fact>
@@ -426,6 +430,52 @@ Public Class SearchToolsTests
         ' The dialog's defaults: a header line, the query in column 1, 1000 a page.
         Assert.Equal("Ti='zq menu gears'^mine^41^^^^^zq menu gears^2017^^^^^^^^^0^-15.0", R(P("menu MA.txt"))(1))
         Assert.StartsWith("1 articles saved in", dlg.Messages.Last())
+    End Sub
+
+    <Fact>
+    Public Sub KeysAreRegisteredOnlyInTheirFormats()
+        Dim sOld As String = BingSearch.sgWindowsAzureAccountKey, sOldV7 As String = BingCognitiveServices.sgWindowsCognitiveServicesServiceAccountKey
+        Try
+            Assert.False(BingCognitiveServices.b_RegisterCognitiveServicesKey("short key"))
+            Assert.True(BingCognitiveServices.b_RegisterCognitiveServicesKey(" " & New String("a"c, 32) & " "))
+            Assert.Equal(New String("a"c, 32), BingCognitiveServices.sgWindowsCognitiveServicesServiceAccountKey)
+            Assert.False(BingSearch.b_RegisterBingAzureKey("too short"))
+            Assert.True(BingSearch.b_RegisterBingAzureKey(New String("b"c, 41)))
+            Assert.Equal(New String("b"c, 41), BingSearch.sgWindowsAzureAccountKey)
+            Assert.Equal(2, dlg.Messages.Count) ' one for each refused key
+        Finally
+            BingSearch.sgWindowsAzureAccountKey = sOld
+            BingCognitiveServices.sgWindowsCognitiveServicesServiceAccountKey = sOldV7
+            GenericSearch.bgUsePageCounts = False ' which a v7 key turns on
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub NamesFileMixingUrlOnlyLinesAsksAndGoesOnWhenToldNotToGiveUp()
+        dlg.Replies.Enqueue("No")
+        GenericSearch.MakeMultipleDirectWebNetworkSearches(W("mixed.txt", "Alpha^alpha.org", "beta.org"), "", False, 0, False, P("t.txt"), P("u.txt"))
+        Assert.Contains("Some lines contain just URLs or just titles", dlg.Messages.Single())
+        Assert.Equal({"""beta.org"" site:alpha.org ", """alpha.org"" site:beta.org "}, R(P("u.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub MenuItemsPassColumnsAndScoresAsTheirJobsCountThem()
+        frm.ofdOpenFileDialog.InitialDirectory = sDir
+        frm.sfdSaveFileDialog.InitialDirectory = sDir
+        dlg.Texts.Enqueue("1") : dlg.Texts.Enqueue("1") : dlg.Texts.Enqueue("2") ' institutions and countries: the 2nd and 3rd columns
+        dlg.FileNames.Enqueue(W("s.txt", "Title^AffiliationNames^Countries", "a^Uni A^UK"))
+        dlg.FileNames.Enqueue(P("inst.txt"))
+        frm.mnuStScopusWoS.PerformClick()
+        Assert.Equal({"UK^1^1.00", "Uni A^1^1.00"}, R(P("inst.txt")).Where(Function(s) s.EndsWith("^1.00")))
+        For Each sText As String In {"1", "0.6931472", "1", "1", "1"} ' URLs, the world mean of the logs, its SD, non-zero values, sample size
+            dlg.Texts.Enqueue(sText)
+        Next
+        dlg.FileNames.Enqueue(W("q-g1.txt", "q1"))
+        dlg.FileNames.Enqueue(W("long.txt", "http://a.org/^A^q1^s", "http://b.org/^B^q1^s", "http://c.org/^C^q1^s"))
+        dlg.FileNames.Enqueue(P("counts.txt"))
+        frm.mnuStNormalisedScores.PerformClick()
+        Assert.Equal({"Set^Group^Query^UniqueURLCount^UniqueDomainCount^UniqueSiteCount^UniqueSTLDCount^UniqueTLDCount^UniqueURLCountLognorm^UniqueDomainCountLognorm^UniqueSiteCountLognorm^UniqueSTLDCountLognorm^UniqueTLDCountLognorm",
+                      "q^g1^q1^3^3^3^1^1^2.000000^0.000000^0.000000^0.000000^0.000000"}, R(P("counts.txt")))
     End Sub
 
 End Class
