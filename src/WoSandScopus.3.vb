@@ -73,6 +73,7 @@ Partial Module WoSandScopus
             sIssn = s_TextInMiddle(sXml, "<issn pub-type=""ppub"">", "</issn>", ithk)
             sIssnEpub = s_TextInMiddle(sXml, "<issn pub-type=""epub"">", "</issn>", ithk)
         End If
+        If ithk < 0 Then ithk = 0 ' a reply without journal-meta (an efetch error for an unknown ID) is searched from its start
 
         iar = sXml.IndexOf("<article-categories>")
         If iar > 0 Then

@@ -654,4 +654,96 @@ Public Class WoSandScopusATests
         Assert.Equal({"Text" & T & "Frequency", "john" & T & "1"}, R("o_freq.txt"))
     End Sub
 
+    <Fact>
+    Public Sub ScoreFilesToRInput()
+        Dim sRows As New List(Of String) From {String.Join(T, Enumerable.Range(0, 77).Select(Function(i) "c" & i))}
+        For Each sValues() As String In {({"2010", "4", "1.5", "UK|France", "7"}), ({"2011", "2", "0.5", "UK", "3"})}
+            Dim sCols(76) As String
+            sCols(10) = sValues(0) : sCols(13) = sValues(1) : sCols(18) = sValues(2) : sCols(20) = sValues(3) : sCols(76) = sValues(4)
+            sRows.Add(String.Join(T, sCols))
+        Next
+        W("rr/a_ScopusResults.txt", sRows.ToArray())
+        WoSandScopus.ScopusApiConvertToRInputAllFiles(P("rr"), 0, New Search)
+        Assert.Equal({"Score" & T & "NLCS" & T & "Citations" & T & "LogAuthors" & T & "Year" & T & "UK" & T & "France" & T & "Other", "7" & T & "1.5" & T & "4" & T & "0.693147180559945" & T & "2010" & T & "0.5" & T & "0.5" & T & "0", "3" & T & "0.5" & T & "2" & T & "0" & T & "2011" & T & "1" & T & "0" & T & "0"}, R("rr/a_ScopusResults R.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub CountryMnlcsByField()
+        W("r/2010 in 2019/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Brown B.", "John|Bo", "7|8", "UK|France"), Sapi("SCOPUS_ID:2", "T2", "J", "2010-02-01", "1", "Smith J.", "John", "7", "UK"))
+        W("r/2010 in 2019/publicationNlcsAll_fields.txt", "Field" & T & "Name" & T & "MeanLog", "1101" & T & "Agri" & T & "1")
+        WoSandScopus.ScopusApiCalculateCountryMnlcs(P("r"), 2010, 2010, P("o.txt"), New Search)
+        Dim sOut() As String = R("o.txt")
+        Assert.Equal({"UK" & T & "0.924196240746594" & T & "0.924196240746594", "France" & T & "1.38629436111989" & T & "1.38629436111989"}, sOut.Skip(2).Take(2).ToArray())
+        Assert.Equal({"UK" & T & "1.5" & T & "1.5", "France" & T & "0.5" & T & "0.5"}, sOut.Skip(sOut.Length - 2).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ArticleNlcsFilesOfTheArchive()
+        ' The field means come from the year's MNLCS report (column 8 of its field rows).
+        W("r/2010 in 2019/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.", "John", "7", "UK"), Sapi("SCOPUS_ID:2", "T2", "J", "2010-02-01", "1", "Smith J.", "John", "7", "UK"))
+        W("r/2010 in 2019/Report 2010.txt", "MNLCS report", "Set (e.g.,Field/Year)" & T & "a", "1101 Agri" & T & "0" & T & "0" & T & "0" & T & "0" & T & "0" & T & "0" & T & "2", "========")
+        WoSandScopus.ScopusApiMakeArticleIdTabNlcsFiles(P("r"), New Search)
+        Assert.Equal({"ScopusId", "1", "2"}, R("r/2010 in 2019/publicationIDs.txt"))
+        Assert.Equal({"1" & T & "2.000" & T & "0.693" & T & "2010" & T & "1101" & T & "1" & T & "Agricultural and Biological Sciences (miscellaneous)" & T & "3", "2" & T & "2.000" & T & "0.347" & T & "2010" & T & "1101" & T & "1" & T & "Agricultural and Biological Sciences (miscellaneous)" & T & "1"}, R("r/2010 in 2019/publicationNlcs.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub CountsPerYearByFieldOfTheArchive()
+        W("r/2010 in 2019/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Brown B.", "John|Bo", "7|8", "United Kingdom|France", "Oxford|Paris"), Sapi("SCOPUS_ID:2", "T2", "J", "2010-02-01", "1", "Smith J.", "John", "7", "United Kingdom", "Oxford"))
+        W("r/2010 in 2019/Report 2010.txt", "MNLCS report", "Set (e.g.,Field/Year)" & T & "a", "1101 Agri" & T & "0" & T & "0" & T & "0" & T & "0" & T & "0" & T & "0" & T & "2", "========")
+        WoSandScopus.ScopusApiCountAuthorsCountriesInstitutionsCitationsPerYearByField(0, "", False, False, "", "", "", "", "", "", P("r"), 2010, 2010, P("c"), New Search)
+        Dim sHead() As String = R("cBroad.txt")(0).Split(ChrW(9)), sRow() As String = R("cBroad.txt")(1).Split(ChrW(9))
+        Assert.Equal("2", sRow(Array.IndexOf(sHead, "Agricultural and Biological Sciences_articles")))
+        Assert.Equal("1.414214", sRow(Array.IndexOf(sHead, "Agricultural and Biological Sciences_GeomeanAuthors")))
+    End Sub
+
+    <Fact>
+    Public Sub JournalsWithManyUncitedArticlesDropped()
+        For iYear As Integer = 1996 To 2018
+            W("a/" & iYear & " in " & If(iYear < 2015, "2018", "2020") & "/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J1", iYear & "-01-01", "0", "A", "B", "1", "UK"), Sapi("SCOPUS_ID:2", "T2", "J1", iYear & "-01-01", "0", "A", "B", "1", "UK"), Sapi("SCOPUS_ID:3", "T3", "J2", iYear & "-01-01", "4", "A", "B", "1", "UK"))
+        Next
+        WoSandScopus.RemoveJournalsWithTooManyUncitedArticlesAndMakeNewScopusApiFileset(P("a"), 2, 0.5, P("n"), New Search)
+        Assert.Equal({sSapiHeader, Sapi("SCOPUS_ID:3", "T3", "J2", "2010-01-01", "4", "A", "B", "1", "UK")}, R("n/2010 in 2018/Scopus/1101 a_ScopusResults.txt"))
+        Assert.Equal({"Set" & T & "Group" & T & "RawData" & T & "RawDataNormLogTrans", "1101 a_ScopusResults" & T & T & "4" & T & "1.000000"}, R("n/2010 in 2018/AllData 2010.txt"))
+        Assert.True(File.Exists(P("n/2016 in 2020/Report 2016.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub LaterYearsWithinTheEarlierYearsInterval()
+        Dim swOut As New StreamWriter(P("o.txt"))
+        WoSandScopus.ConfidenceIntervalInCitationTimeSeries(W("t.txt", "Row (type)" & T & "Arithmetic mean of raw data" & T & "Geomean" & T & "L95" & T & "U95", "J1 2010" & T & "Group" & T & "2" & T & "1" & T & "3", "J1 2011" & T & "Group" & T & "2.5" & T & "1.5" & T & "3.5", "J1 2012" & T & "Group" & T & "5" & T & "4" & T & "6"), "Geomean", 2015, swOut)
+        swOut.Close()
+        Assert.StartsWith(P("t.txt") & T & "1" & T & "0.50" & T & "1" & T & "0.50" & T & "2" & T & "0" & T & "0.00" & T & "1" & T & "1.00" & T & "1" & T & "0" & T, R("o.txt")(0))
+    End Sub
+
+    <Fact>
+    Public Sub PubMedMetadataByDoiAndRowsWithoutAnyIdLeftOut()
+        WriteStore("eutils.ncbi.nlm.nih.gov/pmc/doi.tsv", "10.1000/pm1" & T & "PMC77")
+        WriteStore("eutils.ncbi.nlm.nih.gov/pmc/PMC77.xml", "<article><front><journal-meta><journal-title>J Med</journal-title></journal-meta><article-meta><title-group><article-title>Open data study</article-title></title-group></article-meta></front></article>")
+        WoSandScopus.PubMedGetArticleMetadata(W("a.txt", "Title" & T & "DOI" & T & "PMCID", "a" & T & "10.1000/pm1" & T & "", "b" & T & "" & T & "", "c" & T & "10.1000/none" & T & ""), "pmc", 1, 2, "me@example.org", P("o.txt"), New Search)
+        Dim sOut() As String = R("o.txt")
+        Assert.Equal(3, sOut.Length)
+        Assert.StartsWith("a" & T & "10.1000/pm1" & T & T & "Open data study" & T & T & "J Med" & T, sOut(1))
+        Assert.StartsWith("c" & T & "10.1000/none" & T & T & T & T & T, sOut(2))
+    End Sub
+
+    <Fact>
+    Public Sub MenuItemsAskForTheirFilesAndRunTheirJobs()
+        Using frm As New Search
+            frm.Show()
+            frm.ofdOpenFileDialog.InitialDirectory = sFolder
+            frm.sfdSaveFileDialog.InitialDirectory = sFolder
+            dlg.FileNames.Enqueue(W("j.txt", "JournalTitle: Journal of Tests", "MedAbbr: J Tests"))
+            dlg.FileNames.Enqueue(P("o.txt"))
+            frm.mnuWaPmcAbbreviations.PerformClick()
+            dlg.Replies.Enqueue("No")
+            dlg.FileNames.Enqueue(W("x.xml", "<OAI-PMH><ListRecords><record><header><identifier>oai:arXiv.org:1</identifier><datestamp>2020-01-01</datestamp></header><metadata><arXivRaw><id>1</id><title>A title</title></arXivRaw></metadata></record><resumptionToken>tok9</resumptionToken></ListRecords></OAI-PMH>"))
+            dlg.FileNames.Enqueue(P("a.txt"))
+            frm.mnuWaArXiv.PerformClick()
+        End Using
+        Assert.Equal("J Tests" & T & "Journal of Tests", R("o.txt")(1))
+        Assert.StartsWith("oai:arXiv.org:1" & T & "2020-01-01" & T & T & "1", R("a.txt")(1))
+        Assert.Contains("tok9 is resumption token", dlg.Messages)
+    End Sub
+
 End Class
