@@ -46,13 +46,6 @@ Public Class PageScrapingTests
         Return W(sName, {"<DOC>", "<DOCNO>" & sName & "</DOCNO>", "<DOCHDR>", sURL, "Pragma: no-cache", "</DOCHDR>"}.Concat(sHtml).ToArray)
     End Function
 
-    Private Sub Dump(ParamArray sNames() As String)
-        Directory.CreateDirectory("/tmp/ps/dump")
-        For Each s As String In sNames
-            File.WriteAllLines("/tmp/ps/dump/" & New Diagnostics.StackFrame(1).GetMethod().Name & "_" & s.Replace("\", "_"), R(s))
-        Next
-    End Sub
-
     <Fact>
     Public Sub SitemapUrlsAreAppendedButALocAtTheLineStartIsSkipped()
         W("urls.txt", "old")
@@ -707,5 +700,67 @@ Public Class PageScrapingTests
         PageScraping.MeetupSummariseExtractedRecords(P("rec.txt"), P("sum.txt"), frmSearch)
         Assert.Equal({"Topic|Groups|MaxMembers|MeanMembers|GeoMeanMembers", "chess|2|30|20.0|17.5", "hiking|1|30|30.0|30.0"}, R("sum.txt"))
         Assert.Equal({"Group|Country|Members", "Walkers|gb|30", "Rooks|fr|10"}, R("sum_groups.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub LongResultsEmailsNeedACountryBeforeTheEndMarker()
+        Store("lr.example", "p2.html", New String("-"c, 120), "<p>Mail cy@lr.org, Leeds, UK.</p><h2>References</h2><p>Other text</p>")
+        Store("lr.example", "p3.html", New String("-"c, 120), "<p>Mail bo@fr.org, Paris, France.</p><h2>References</h2><p>UK</p>")
+        PageScraping.ExtractEmailAddressesFromURLListInLongResultsFile(W("lr.txt", "http://lr.example/p2.html|Two|q", "http://lr.example/p3.html|Three|q"),
+                                                                       {"", "References"}, 1, {"", "UK"}, 1, P("out.txt"), "", frmSearch)
+        Assert.Equal({"http://lr.example/p2.html|Two|q|cy@lr.org|UK", "http://lr.example/p3.html|Three|q||"}, R("out.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub NewsPageRedirectsAreMadeAbsoluteOnTheirSite()
+        Pg("c\a.htm", "http://news.example/s/1.stm", "Location: /s/2.stm", "<html><head><title>Moved - BBC News</title></head><body></body></html>")
+        PageScraping.BbcNewsCrawlInfo(P("c"), P("out.txt"), frmSearch)
+        Assert.Equal({"Moved", "http://news.example/s/2.stm"}, R("out.txt")(1).Split("|"c).Skip(9).Take(2))
+    End Sub
+
+    <Fact>
+    Public Sub DataSharingWithUnconvertedPdfsWritesTheConversionBatchFirst()
+        W("pdf\a.pdf", "%PDF-1.4")
+        Using dlg As New DialogAnswers
+            PageScraping.DataSharingConvertPdfAndClassifyDataSharing(P("pdf"), "pdftotext", P("out.txt"), frmSearch)
+            Assert.StartsWith("Click OK when the batch file has finished", dlg.Messages.Last)
+        End Using
+        Assert.Contains("for %%f in (*.pdf) do ""pdftotext"" ""%%f""", R("pdf\Pdf2Text.bat"))
+        Assert.False(File.Exists(P("out.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub OtherPublishersReviewPagesGiveARowEach()
+        W("cop\a.html", "<html><a name=1></a>Biogeosciences,<br/><b>Interactive comment on ""Bees in soil""<br/> https://doi.org/10.5194/bg-1 x</html>")
+        W("nat\a.html", "<html><meta property=""og:title"" content=""Ants at night""><b>Journal: </b>Nature Communications<br/></html>")
+        W("pj\a.html", "<html><meta itemprop=""name"" content=""Worms""><meta itemprop=""sameAs"" content=""https://doi.org/10.7717/peerj.1""></html>")
+        W("el\a.html", "<html><meta name=""citation_title"" content=""Flies""></html>")
+        W("sp\a.html", "<html><title>SciPost Submission Page: Spins</title></html>")
+        Dim iRows() As Integer = {PageScraping.i_CopernicusArticlesExtractFromHtml(P("cop"), P("cop.txt"), frmSearch), PageScraping.i_NatureReviewsExtractFromHtml(P("nat"), P("nat.txt"), frmSearch),
+            PageScraping.i_PeerJReviewsExtractFromHtml(P("pj"), P("pj.txt"), frmSearch), PageScraping.i_ElifeReviewsExtractFromHtml(P("el"), P("el.txt"), frmSearch),
+            PageScraping.i_SciPostToPlainTextFromHtml(P("sp"), P("sp.txt"), frmSearch), PageScraping.i_SciPostReviewsExtractFromHtml(P("sp"), False, P("spr.txt"), frmSearch)}
+        Assert.Equal({1, 1, 1, 1, 1, 1}, iRows)
+        Dim Row = Function(sFile As String) R(sFile)(1).Substring(R(sFile)(1).IndexOf("|") + 1)
+        Assert.Equal("10.5194/bg-1|Biogeosciences|Bees in soil""|||", Row("cop.txt"))
+        Assert.Equal("Ants at night||||Nature Communications|", Row("nat.txt"))
+        Assert.Equal("|Worms|10.7717/peerj.1|PeerJ||||||", Row("pj.txt"))
+        Assert.Equal("||||eLife|||||||", Row("el.txt"))
+        Assert.Equal(2, R("spr.txt").Length)
+    End Sub
+
+    <Fact>
+    Public Sub ProfileCrawlsOfResearchGateAndAcademiaUsersAreTabled()
+        Pg("rg\a.htm", "http://rg.example/profile/Ann_Ash", "<link rel=""profile"" href=""x""><title>Ann Ash |  ResearchGate</title>",
+           "<span class=""institution org"">Uni of Leeds</span>")
+        PageScraping.ExtractResearchGateUserProfileInfo(P("rg"), P("rgu.txt"), P("rgp.txt"), frmSearch)
+        Pg("ac\a.htm", "http://leeds.academia.example/AnnAsh", "<title>Ann Ash | Uni of Leeds - Academia.edu</title>")
+        PageScraping.ExtractAcademiaUserProfileInfo(P("ac"), P("acu.txt"), P("acp.txt"), frmSearch)
+        Pg("ri\a.htm", "http://rg.example/institution/Uni_of_Leeds", "<title>Uni of Leeds</title>")
+        PageScraping.ExtractResearchGateInstitutionProfileInfo(P("ri"), P("ri.txt"), frmSearch)
+        PageScraping.SocSciBotListURLsCrawled(P("ri"), P("urls.txt"), frmSearch)
+        Assert.Equal("http://rg.example/profile/Ann_Ash||Uni of Leeds|||0|0|0", R("rgu.txt")(1))
+        Assert.Equal("http://leeds.academia.example/AnnAsh|Ann Ash | Uni of Leeds||||||||||||||", R("acu.txt")(1).Replace(vbTab, "|"))
+        Assert.Equal("http://rg.example/institution/Uni_of_Leeds|Uni of Leeds|-1|-1.00|-1|-1.00|", R("ri.txt")(1))
+        Assert.Equal("http://rg.example/institution/Uni_of_Leeds|144||Uni of Leeds", R("urls.txt")(1))
     End Sub
 End Class
