@@ -531,7 +531,7 @@ Partial Module WoSandScopus
          ByRef iArticleMax As Integer, ByRef frmSearch As Search)
         ' Files ending in "results.txt" in a folder are read before its subfolders, depth first.
         ' The count and capacity carry across files through ByRef.
-        Dim sFiles() As String = Directory.GetFiles(sScopusFolder, "*results.txt")
+        Dim sFiles() As String = Directory.GetFiles(sScopusFolder, "*Results.txt")
         Dim iFile As Integer, sSubFolders() As String, i As Integer
         For iFile = 0 To UBound(sFiles)
             frmSearch.Text = iScopusIDCount & " " & sFiles(iFile)

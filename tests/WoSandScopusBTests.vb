@@ -570,7 +570,7 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
-    Public Sub ATermIndexOfAFolderOfFieldFilesIsSavedWithItsJournalAndFieldTables()
+    Public Sub ATermIndexOfAFolderOfFieldFilesIsSavedAndReloadedToRemakeItsFieldTables()
         Dim sIdx As String = Directory.CreateDirectory(s_Out("idx")).FullName
         File.WriteAllLines(Path.Combine(sIdx, "1000 Multi_ScopusResults.txt"), {"header", s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "Cell growth", "2", "J A", "11", "Cells grow fast."), s_ScopusApiLine("0", "SCOPUS_ID:2", "1", "Star light", "2", "J B", "11", "Stars shine.")})
         File.WriteAllLines(Path.Combine(sIdx, "1102 Agronomy_ScopusResults.txt"), {"header", s_ScopusApiLine("0", "SCOPUS_ID:3", "1", "Crop growth", "2", "J C", "11", "Crops grow.")})
@@ -578,6 +578,10 @@ Public Class WoSandScopusBTests
         Assert.StartsWith("11 1grams, 3 articles, 3 journals, and 13 term-article connections.", File.ReadAllLines(s_Out("index_readme.txt"))(1))
         Assert.Contains(File.ReadAllLines(s_Out("index_terms.txt")), Function(x) x.EndsWith(vbTab & "growth" & vbTab & "2" & vbTab & "2"))
         Assert.Equal(4, File.ReadAllLines(s_Out("index_field_term_chisq.txt")).Length - 1)
+        Dim oReloaded As New ScopusApiIndex
+        oReloaded.InitialiseClassWithSavedData(s_Out("index"), New Search)
+        oReloaded.MakeFieldTermFrequencyTableAgain(s_Out("index_journal_term_freq.txt"), s_Out("again_field_term_freq.txt"), s_Out("again_field_term_chisq.txt"), New Search)
+        Assert.Equal(File.ReadAllLines(s_Out("index_field_term_freq.txt")), File.ReadAllLines(s_Out("again_field_term_freq.txt")))
     End Sub
 
     <Fact>
@@ -789,12 +793,14 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
-    Public Sub LibsvmFeaturesAreRankedByChisquareAgainstTheClasses()
+    Public Sub LibsvmFeaturesAreRankedByChisquareAgainstTheClassesAndTheTopOnesSummarised()
         Dim sSvm As String = Directory.CreateDirectory(s_Out("chisq")).FullName
         File.WriteAllLines(Path.Combine(sSvm, "qLibsvm.txt"), {"3 1:1 2:1", "3 1:1 2:1", "1 3:1 2:1", "1 3:1"})
         File.WriteAllLines(Path.Combine(sSvm, "qLibsvm_key.text"), {s_Row("0", "Score"), s_Row("1", "cell"), s_Row("2", "grow"), s_Row("3", "star")})
         WoSandScopus.ScopusApiAiCalculateChisquareForLibsvm(sFolder, "*Libsvm.txt", 3, New Search)
         Assert.Equal(New String() {s_Row("ID", "Term", "Chisq", "1", "2", "3"), s_Row("All", "NA", "NA", "2", "0", "2"), s_Row("1", "cell", "1.0", "0", "0", "2"), s_Row("3", "star", "1.0", "2", "0", "0"), s_Row("2", "grow", "0.0", "1", "0", "2")}, File.ReadAllLines(Path.Combine(sSvm, "qLibsvmchisq.text")))
+        WoSandScopus.ScopusApiSummariseTopNChisquareFilesInFolderAndAllSubfolders(sFolder, "*chisq.text", 2, New Search)
+        Assert.Equal(s_Row("qLibsvmchisq.text", "cell", "star", "2", "0", "2", "cell", "1.0", "0", "0", "2", "star", "1.0", "2", "0", "0"), File.ReadAllLines(Path.Combine(sSvm, "Chi squared all top 2.txt"))(1))
     End Sub
 
     <Fact>
@@ -891,6 +897,79 @@ Public Class WoSandScopusBTests
         File.WriteAllLines(Path.Combine(sFund, "s.txt"), {s_Row("Journal", "Funder"), s_Row("J A", "Wellcome"), s_Row("J A ", ""), s_Row("J B", "NSF"), s_Row("J A", "ab")})
         WoSandScopus.FundingPercentByJournalAllFiles(sFund, 1, 0, New Search)
         Assert.Equal(New String() {s_Row("Journal", "Percent funded", "Articles", "Funded"), s_Row("J A", "0.333333", "3", "1"), s_Row("J B", "1.000000", "1", "1")}, File.ReadAllLines(Path.Combine(sFund, "sJournFundPc.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub MeshHeadingsAreListedWithTheirBroaderHeadingsFromTheRdfTriples()
+        Dim m As String = "<http://id.nlm.nih.gov/mesh/"
+        Dim sIn As String = s_In("mesh.nt", s_Row(m & "D1>", m & "vocab#active>", """true""^^<x> ."), s_Row(m & "D1>", "<http://www.w3.org/2000/01/rdf-schema#label>", """Cells""@en ."), _
+            s_Row(m & "D2>", m & "vocab#broaderDescriptor>", m & "D1> ."), s_Row(m & "D2>", "<http://www.w3.org/2000/01/rdf-schema#label>", """Neurons""@en ."), s_Row(m & "D3>", m & "vocab#broaderDescriptor>", m & "D2> ."))
+        WoSandScopus.MeshSummariseHeadingsAboveTerms(sIn, s_Out("super.txt"), New Search)
+        Assert.Equal(New String() {s_Row("D1", "", "True", "Cells", "", "", "", ""), s_Row("D2", "", "False", "Neurons", "D1", "Cells", "D1", ""), s_Row("D3", "", "False", "", "D2", "Neurons", "D2|D1", "")}, File.ReadAllLines(s_Out("super.txt")).Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub ArticleMeshHeadingsAreAnnotatedWithTheirNestedBroaderHeadings()
+        Dim sSuper As String = s_In("superh.txt", s_Row("ID", "Type", "Active", "Descriptor", "BroaderIDs", "BroaderIdDescriptors", "Nested", "Trees"), s_Row("D1", "vocab#TopicalDescriptor", "True", "Cells", "", "", "", "A11"), _
+            s_Row("D2", "vocab#TopicalDescriptor", "True", "Neurons", "D1", "Cells", "D1", "A11.1"))
+        Dim sIn As String = s_In("articles.txt", s_Row("PMID", "MeSH"), s_Row("1", "Neurons;Major|Unknown"), s_Row("2", ""))
+        WoSandScopus.MeshAnnotateHeadingsWithNestedDescriptors(sIn, 1, sSuper, 0, 1, 2, 3, 4, 5, 6, 7, s_Out("annotated.txt"), New Search)
+        Assert.Equal(New String() {s_Row("PMID", "MeSH", "DescriptorIDListNested", "DescriptorNameListNested", "Trees"), s_Row("1", "Neurons;Major|Unknown", "D1|D2", "Cells|Neurons", "A11.1")}, File.ReadAllLines(s_Out("annotated.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ActiveLearningSummaryAsksForItsFilesWhenTheFolderHasNone()
+        WoSandScopus.ActiveLearningResultsSummarise(Directory.CreateDirectory(s_Out("noactive")).FullName, New Search)
+        Assert.Contains("Files should be named Active learning*.txt in " & s_Out("noactive"), dlg.Messages)
+    End Sub
+
+    <Fact>
+    Public Sub ArticlesSharingEnoughAuthorIdsAreClusteredAndSmallClustersDropped()
+        Dim sCl As String = Directory.CreateDirectory(s_Out("clust")).FullName
+        File.WriteAllLines(Path.Combine(sCl, "a_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "SCOPUS_ID:1", "16", "11|12|13"), s_ScopusApiLine("0", "SCOPUS_ID:2", "16", "11|12|14"), _
+            s_ScopusApiLine("0", "SCOPUS_ID:3", "16", "21|22|23"), s_ScopusApiLine("0", "SCOPUS_ID:4", "16", "11|12|13|15"), s_ScopusApiLine("0", "SCOPUS_ID:5", "16", "11|12")})
+        WoSandScopus.ClusterScopusAuthorIDs(sCl, 3, 0.5, 2, s_Out("clusters.txt"), New Search)
+        Assert.Equal(New String() {s_Row("SCOPUS_ID:1", "3", "1"), s_Row("SCOPUS_ID:2", "3", "1"), s_Row("SCOPUS_ID:4", "4", "1")}, File.ReadAllLines(s_Out("clusters.txt")).Skip(1).OrderBy(Function(x) x))
+    End Sub
+
+    <Fact>
+    Public Sub JournalAndArticleScoreAgreementIsReportedForTheRefOutputs()
+        Dim sIn As String = s_In("agree.txt", "header", s_RefLine("1", "3", "4", "Uni A", "12", "J A", "18", "1111", "19", "10.1/a", "47", "4"), s_RefLine("1", "3", "4", "Uni B", "12", "J A", "18", "1111", "19", "10.1/A ", "47", "3"), _
+            s_RefLine("1", "5", "4", "Uni B", "12", "J A", "18", "1111", "19", "10.1/b", "47", "4"), s_RefLine("1", "5", "4", "Uni A", "12", "J B", "18", "2222", "19", "10.1/c", "47", "0"))
+        WoSandScopus.RutraCheckJournalAndArticleScoreAgreement(sIn, True, False, s_Out("agree journals.txt"), s_Out("agree articles.txt"), New Search)
+        Dim sLines() As String = File.ReadAllLines(s_Out("agree articles.txt"))
+        Assert.Equal(s_Row("1111", "J A", "3", "10.1/a", "0", "0", "0", "1", "1", "0.000000"), sLines(1))
+        Assert.Contains(s_Row("Articles checked:", "3"), sLines)
+        Assert.StartsWith(s_Row("3:Allied Health Professions, Dentistry, Nursing and Pharmacy", "2", "3.500000", "2", "2"), File.ReadAllLines(s_Out("agree articlesWithinUoaDisagreements.txt"))(3))
+    End Sub
+
+    <Fact>
+    Public Sub CareersAreFilteredByTheirLastYearAndCountry()
+        Dim sIn As String = s_In("careers.txt", s_Cols(11, "0", "ID"), s_Cols(11, "0", "a1", "8", "UK", "11", "2012"), s_Cols(11, "0", "a2", "8", "UK", "11", "2005"), s_Cols(11, "0", "a3", "8", "FR", "11", "2015"), "a4")
+        Assert.Equal(1, WoSandScopus.i_CreateAuthorSampleFromCareerFileFilter(sIn, 2010, "UK", s_Out("careers uk.txt"), New Search))
+        Assert.Equal(New String() {"ID", "a1"}, File.ReadAllLines(s_Out("careers uk.txt")).Select(Function(x) x.Split(vbTab)(0)))
+    End Sub
+
+    <Fact>
+    Public Sub MendeleyQueryResultsAreComparedOverTheFilesDates()
+        Dim sQ As String = Directory.CreateDirectory(s_Out("mq time")).FullName
+        Dim sHead As String = s_Row("Query", "ID", "Title", "Outlet", "Year", "Vol", "Part", "Type", "URL", "Readers")
+        File.WriteAllLines(Path.Combine(sQ, "a.txt"), {sHead, s_Row("q1", "m1", "T1", "J", "2010", "1", "2", "Article", "u1", "3"), s_Row("q1", "m2", "T2", "J", "2010", "1", "2", "Article", "u2", "1")})
+        File.WriteAllLines(Path.Combine(sQ, "b.txt"), {sHead, s_Row("q1", "m1", "T1", "J", "2010", "1", "2", "Article", "u1", "5")})
+        File.SetLastWriteTime(Path.Combine(sQ, "a.txt"), New Date(2020, 1, 1)) : File.SetLastWriteTime(Path.Combine(sQ, "b.txt"), New Date(2021, 1, 1))
+        Assert.False(Mendeley.b_CompareMendeleyQueriesOverTime(Directory.CreateDirectory(s_Out("mendtime0")).FullName, 0, 1, 2, 3, 4, 5, 6, 7, 8, 9, False, "*.txt", s_Out("none"), New Search))
+        Assert.True(Mendeley.b_CompareMendeleyQueriesOverTime(sQ, 0, 1, 2, 3, 4, 5, 6, 7, 8, 9, False, "*.txt", s_Out("over time"), New Search))
+        Assert.Equal(New String() {s_Row("q1", "m1", "T1", "J", "2010", "1", "2", "Article", "u1", "3", "5"), s_Row("q1", "m2", "T2", "J", "2010", "1", "2", "Article", "u2", "1", "-1")}, File.ReadAllLines(s_Out("over time q1.txt")).Skip(2))
+    End Sub
+
+    <Fact>
+    Public Sub MendeleyProfilePagesOfACrawlGiveTheirAuthorsLocationsAndFields()
+        Dim sCrawl As String = Directory.CreateDirectory(s_Out("crawl")).FullName
+        File.WriteAllText(Path.Combine(sCrawl, "a.htm"), "<DOCHDR>x Date: 2012" & vbLf & "<a href=""http://www.mendeley.com/profiles/ann-smith/"">x</a><div class=""profile_main_info_right""><h1 class=""underlined"">Ann Smith</h1></div>" & _
+            "<span class=""location_name"">Leeds, UK</span><span class=""bold"">Research field: Biology</span>")
+        File.WriteAllText(Path.Combine(sCrawl, "b.htm"), "<html>not a profile</html>")
+        Mendeley.ExtractMendeleySocSciBotCrawlAuthorInfoFromSocSciBotCrawl(sCrawl, s_Out("profiles.txt"), New Search)
+        Assert.Equal(New String() {s_Row("x", "Ann Smith", "Leeds, UK", "Biology", "", "", "")}, File.ReadAllLines(s_Out("profiles.txt")).Skip(1))
     End Sub
 
 End Class
