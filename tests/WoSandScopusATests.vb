@@ -746,4 +746,25 @@ Public Class WoSandScopusATests
         Assert.Contains("tok9 is resumption token", dlg.Messages)
     End Sub
 
+    <Fact>
+    Public Sub SplitHalfMnlcsCheckOfAllDataFiles()
+        Dim sRows As New List(Of String) From {"Set" & T & "Group" & T & "Value"}
+        For i As Integer = 1 To 90
+            sRows.Add("1101 2010" & T & If(i <= 10, "UK", "world") & T & (i Mod 7))
+        Next
+        W("m/a AllData.txt", sRows.ToArray())
+        WoSandScopus.CalculateAndAssessMNLCSsplitsAllFiles(P("m"), 0.5, P("o.txt"), New Search)
+        ' The halves are drawn at random, so only the number of tests is fixed: one set with enough world articles.
+        Dim sRow() As String = R("o.txt")(1).Split(ChrW(9))
+        Assert.EndsWith("a AllData.txt", sRow(0))
+        Assert.Equal("1", sRow(2))
+    End Sub
+
+    <Fact>
+    Public Sub CitationCountsByReferencePosition()
+        W("ext.txt", String.Join(T, Enumerable.Range(0, 14).Select(Function(i) "h" & i)), String.Join(T, {"a", "b", "c", "2010", "d", "e", "10.9/x", "3", "0", "0", "0", "0", "0", "0"}), String.Join(T, {"a", "b", "c", "2011", "d", "e", "10.9/y", "1", "0", "0", "0", "0", "0", "0"}))
+        WoSandScopus.PmcAverageCitationCountByReferencePosition(W("r.txt", "P" & T & "D" & T & "Section" & T & "Refs", "P1" & T & "D1" & T & "Introduction" & T & "10.9/x 10.9/y", "P2" & T & "D2" & T & "Introduction" & T & "10.9/y 10.9/x"), P("ext.txt"), "Introduction", P("o.txt"))
+        Assert.StartsWith("ext" & T & "Introduction" & T & "1.828" & T & "1.828" & T & "NaN" & T, R("o.txt")(1))
+    End Sub
+
 End Class
