@@ -118,7 +118,7 @@ Partial Module TextProcessing
     ''' iLastArrayEntry is passed by value, so when the returned index exceeds it the caller must
     ''' advance its own counter. Example: with entries 0 to 4 and a new value, 5 is returned.
     ''' </summary>
-    Function i_ArrayFindOrAddInteger(ByRef iInteger As Integer, ByRef iArray() As Integer, ByVal iLastArrayEntry As Integer) As Integer
+    Function i_ArrayFindOrAddInteger(ByRef iInteger As Integer, ByRef iArray() As Integer, ByRef iLastArrayEntry As Integer) As Integer
         For i As Integer = 0 To iLastArrayEntry
             If iInteger = iArray(i) Then Return i
         Next i
@@ -129,7 +129,7 @@ Partial Module TextProcessing
         iArray(iLastArrayEntry) = iInteger
         Return iLastArrayEntry
     End Function
-    Function i_ArrayFindOrAddString(ByRef sText As String, ByRef sArray() As String, ByVal iLastArrayEntry As Integer) As Integer
+    Function i_ArrayFindOrAddString(ByRef sText As String, ByRef sArray() As String, ByRef iLastArrayEntry As Integer) As Integer
         'This version assumes sText is known to be non-blank
         For i As Integer = 0 To iLastArrayEntry
             If sText = sArray(i) Then Return i

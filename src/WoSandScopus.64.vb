@@ -358,7 +358,7 @@ Partial Module WoSandScopus
         Next
 
         For iIteration = iARTS80PERC To iARTS95PERC
-            fCorrectPredictionByNumberOfArticlesSorted(iIteration) = f_SampleMeanIntByCol(iNArticlesAboveThreshold, iIteration, 0, iLastFile - iFirstFile + 1, -1)
+            fCorrectPredictionByNumberOfArticlesSorted(iIteration) = f_SampleMeanIntByCol(iNArticlesAboveThreshold, iIteration, 0, iLastFile - iFirstFile, -1)
         Next
 
         'Write Summary line

@@ -106,7 +106,7 @@ Partial Module WoSandScopus
 
         RutraFilenameExtractAiInfoFromAllFiles(sScopusRutraComboFolder, sFilenamePattern, sAiMethod, sYears, lFeatures, iTrainingSetSize, iIterations, sFiles, lFileYearId, lFileMethodId, lFileUoa, lFilePanel, lFileFeaturesId, lFileTrainingSetSizeActual, lFileTrainingSetSizeOrder, lFileIteration)
         Dim bUseFiles(UBound(sFiles)) As Boolean
-        Dim sActualVsPredictedFiles() As String
+        Dim sActualVsPredictedFiles() As String = sFiles
         Dim sAggregateFile As String
 
         For iUoaToSelect = 1 To 34

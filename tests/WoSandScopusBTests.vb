@@ -972,4 +972,131 @@ Public Class WoSandScopusBTests
         Assert.Equal(New String() {s_Row("x", "Ann Smith", "Leeds, UK", "Biology", "", "", "")}, File.ReadAllLines(s_Out("profiles.txt")).Skip(1))
     End Sub
 
+    <Fact>
+    Public Sub BiasGainsAreAveragedPerGroupTrainsetAndActiveSetOfTheChosenFiles()
+        Dim sBias As String = Directory.CreateDirectory(s_Out("bias")).FullName
+        File.WriteAllLines(Path.Combine(sBias, "HeiDiffPredictions.txt"), {"Head", s_Cols(9, "0", "A", "8", "0.2", "9", "m1 tr500 act20 a.txt"), s_Cols(9, "0", "A", "8", "0.6", "9", "m1 tr500 act20 b.txt"), s_Cols(9, "0", "A", "8", "9", "9", "m2 tr500 act20 c.txt")})
+        WoSandScopus.RutraBiasMeansAndRanges(sBias, {"m1"}, New Search)
+        Dim sLines() As String = File.ReadAllLines(Path.Combine(sBias, "HeiDiffPredictionsSum.txt"))
+        Assert.Equal(2, sLines.Length)
+        Assert.StartsWith(s_Row("A", "m1", "500", "20", "0.400000", "0.200000", "0.600000", "2"), sLines(1))
+    End Sub
+
+    <Fact>
+    Public Sub CountryPredictionsArePooledOverTheFilesOfEachMethod()
+        Dim sPred As String = Directory.CreateDirectory(s_Out("bycountry")).FullName
+        File.WriteAllLines(Path.Combine(sPred, "a_RF 1_predIdsScopByC.txt"), {"Head", s_Cols(8, "0", "UK", "2", "2", "3", "3", "4", "3.5", "8", "1")})
+        File.WriteAllLines(Path.Combine(sPred, "b_RF 2_predIdsScopByC.txt"), {"Head", s_Cols(8, "0", "UK", "2", "2", "3", "1", "4", "1.5", "8", "0.5")})
+        WoSandScopus.ScopusAiSummariseCountryInstitutionAllFilesAndSubfolders(sPred, New Search)
+        Assert.Equal(s_Row("UK", "RF", "4", "1.000", "1.250", "0.250", "2"), File.ReadAllLines(Path.Combine(sPred, "CountrySum.txt"))(1))
+    End Sub
+
+    <Fact>
+    Public Sub ScoreVsPredictionCorrelationsKeepOnlyRowsAboveEachAccuracyThreshold()
+        Dim sPred As String = Directory.CreateDirectory(s_Out("scorepred")).FullName
+        File.WriteAllLines(Path.Combine(sPred, "p1.txt"), {"Head", s_Row("x", "1", "1", "0.9", "0", "0"), s_Row("x", "2", "2", "0", "0.96", "0"), s_Row("x", "3", "1", "0.5", "0", "0"), "short"})
+        WoSandScopus.RutraCorrelateScoreVsPredictionByMethodAndDataset(sPred, "p*.txt", s_Out("cor.txt"), New Search)
+        Dim sLines() As String = File.ReadAllLines(s_Out("cor.txt"))
+        Assert.Equal(2, sLines.Length)
+        Assert.Equal(New String() {"3", "2", "2", "2", "1", "0.000000", "1.000000"}, sLines(1).Split(vbTab).Skip(7).Take(7))
+    End Sub
+
+    <Fact>
+    Public Sub CorrespondingEmailsGoToMatchingAuthorsAndUnknownIdsToTheExtraFile()
+        Dim sAuthors As String = s_In("authors.txt", s_Row("ID", "Name"), s_Row("111", "Smith"), s_Row("222", "Jones"))
+        Dim sCsv As String = Directory.CreateDirectory(s_Out("csv")).FullName
+        File.WriteAllLines(Path.Combine(sCsv, "a.csv"), {"Authors,Corresponding", """Smith, J. (111); Brown, K. (333)"",""Smith J.; Leeds; email: js@x.ac.uk""", """Brown, K. (333)"",""Brown K.; York; brown@y.ac.uk"""})
+        Assert.Equal(1, WoSandScopus.i_CareersAddCorrespondingEmailsFromScopusWebToAuthorFile(sAuthors, 0, sCsv, 1, 0, s_Out("emails.txt"), New Search))
+        Assert.Equal(New String() {s_Row("js@x.ac.uk", "111", "111", "Smith"), s_Row("", "222", "222", "Jones")}, File.ReadAllLines(s_Out("emails.txt")).Skip(1))
+        Assert.Equal(New String() {s_Row("brown@y.ac.uk", "333", "Brown, K. (333) -> Brown K.;  York;  brown@y.ac.uk")}, File.ReadAllLines(s_Out("emails extra.txt")).Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub ActualAndPredictedClassesAreScoredPerInstitution()
+        Dim sAi As String = Directory.CreateDirectory(s_Out("aivp")).FullName
+        File.WriteAllLines(Path.Combine(sAi, "x_predIdsScop.txt"), {s_Cols(25, "0", "ID"), s_Cols(25, "15", "Ann", "19", "Uni A", "20", "P1", "24", "3", "25", "2"), s_Cols(25, "15", "Bob", "19", "Uni A", "20", "P1", "24", "1", "25", "3")})
+        WoSandScopus.ScopusAiActualVsPredicted(sAi, "*_predIdsScop.txt", False, New Search)
+        Assert.StartsWith(s_Row("Uni A", "P1", "2", "1.00", "1.25", "0.25", "0.500000", "0.625000", "0.125000"), File.ReadAllLines(Path.Combine(sAi, "HeiDiffPredictions.txt"))(1))
+        Assert.StartsWith(s_Row("P1", "", "2", "1.00", "1.25"), File.ReadAllLines(Path.Combine(sAi, "x_predIdsScopByC.txt"))(1))
+    End Sub
+
+    <Fact>
+    Public Sub PredictionSummariesOfOneUoaMethodAndSettingArePooled()
+        Dim sAi As String = Directory.CreateDirectory(s_Out("sets")).FullName
+        File.WriteAllLines(Path.Combine(sAi, "x DoiOrTitle-5-2019_2020_RF ft2 tr100 it0@x_predIdsScopByG.txt"), {"Head", s_Row("F", "", "2", "1.5", "2.5"), s_Row("F", "", "2", "0.5", "0.5")})
+        WoSandScopus.ScopusRutraAiSummariseEcrInstitutionActualVsPredictedAcrossSetsOfFiles(sAi, "G", New Search)
+        Assert.Equal(s_Row("F", "4", "0.500000", "0.750000", "0.250000"), File.ReadAllLines(Path.Combine(sAi, "SummaryG UoA5 method-RF ft-2 trainSize-1.txt"))(1))
+        Assert.Single(File.ReadAllLines(Path.Combine(sAi, "SummaryG UoA6 method-RF ft-2 trainSize-1.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub ArticlesAboveEachAccuracyAreAveragedOverTheIterationsOfOneSetting()
+        Dim sProb As String = Directory.CreateDirectory(s_Out("probs")).FullName
+        For Each sIt In {"1", "2"}
+            File.WriteAllLines(Path.Combine(sProb, "x-11-2014_RF tr50 ft1000 it" & sIt & "@y_DocProbPred.txt"), {"Head", s_Row("d1", "1", "1", "-0.1", "-3", "-3"), s_Row("d2", "2", "2", "-3", "-0.5", "-3"), s_Row("d3", "1", "2", "-1", "-0.9", "-3")})
+        Next
+        WoSandScopus.ScopusApiSummarisePredictionProbabilitiesAllFilesAndSubfolders(sProb, New Search)
+        Assert.Equal(New String() {"RF", "2014", "11", "50", "1000", "2", "2.00", "2.00", "2.00", "2.00"}, File.ReadAllLines(sProb & " prob4percentiles.txt")(1).Split(vbTab).Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub QuantilesAreRecalculatedInPlaceInTheFilesOfSubfolders()
+        Dim sSub As String = Directory.CreateDirectory(s_Out("quant/sub")).FullName
+        File.WriteAllLines(Path.Combine(sSub, "a_AI.txt"), {s_Row("ID", "Nlcs", "Jif", "NlcsQ", "JifQ"), s_Row("1", "1", "4", "9", "9"), s_Row("2", "2", "3", "9", "9"), s_Row("3", "3", "2", "9", "9"), s_Row("4", "4", "1", "9", "9")})
+        WoSandScopus.ScopusApiRecalculateQuantiles(s_Out("quant"), "*_AI.txt", 1, 2, 3, 4, 2, New Search)
+        Assert.Equal(New String() {s_Row("ID", "Nlcs", "Jif", "NlcsQ", "JifQ"), s_Row("1", "1", "4", "1", "2"), s_Row("2", "2", "3", "2", "2"), s_Row("3", "3", "2", "2", "2"), s_Row("4", "4", "1", "2", "1")}, File.ReadAllLines(Path.Combine(sSub, "a_AI.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CovFilePapersAreCountedByAuthorNumbersWithTheGeometricMeanOfAuthors()
+        Dim sCov As String = s_In("x1102_cov.txt", "Head", s_Cols(12, "0", "2-s2.0-000A", "2", "1", "3", "2015", "8", "1"), s_Cols(12, "0", "2-s2.0-000B", "2", "3", "3", "2015", "8", "1"), _
+            s_Cols(12, "0", "2-s2.0-000C", "2", "2", "3", "2015", "8", "3"), s_Cols(12, "0", "2-s2.0-000D", "2", "2", "3", "2016", "8", "1"), s_Cols(12, "0", "short", "3", "2015", "8", "1"))
+        WoSandScopus.AverageMNLCSandReportSampleSizesFromCovFiles({sCov}, 2015, 2015, 0, 2, 0, 0, 1, s_Out("mnlcs.txt"), New Search)
+        Dim sCells() As String = File.ReadAllLines(s_Out("mnlcs.txt"))(1).Split(vbTab)
+        Assert.Equal(New String() {"1102-1102", "2015", "2015", "2", "0", "1"}, sCells.Take(6))
+        Assert.Equal("1.4422", sCells.Last)
+    End Sub
+
+    <Fact>
+    Public Sub ScoresAreCorrelatedWithIndicatorsByBroadFieldForBothYearRanges()
+        Dim sLookup As String = s_In("fields.txt", s_Row("ID", "Fields"), s_Row("101", "1102"), s_Row("201", "1105"), s_Row("301", "1101"), s_Row("401", "1102"))
+        Dim sRef As String = s_In("ref.txt", "Head", s_Cols(76, "0", "SCOPUS_ID:101", "6", "5", "10", "2016-01-01", "76", "3"), s_Cols(76, "0", "SCOPUS_ID:102", "6", "1", "10", "2016-02-01", "76", "1"), _
+            s_Cols(76, "0", "SCOPUS_ID:103", "6", "3", "10", "2017-01-01", "76", "2"), s_Cols(76, "0", "SCOPUS_ID:104", "6", "4", "10", "2019-01-01", "76", "2"))
+        WoSandScopus.RutraScoreCorrelations(sRef, sLookup, New Search)
+        Assert.Equal(New String() {"11", "3", "1.000000"}, File.ReadAllLines(s_Out("refScopusBroadCor2014-18.txt"))(1).Split(vbTab).Skip(1).Take(3))
+        Assert.Equal(New String() {"11", "4"}, File.ReadAllLines(s_Out("refScopusBroadCor2014-20.txt"))(1).Split(vbTab).Skip(1).Take(2))
+    End Sub
+
+    <Fact>
+    Public Sub BiasFromBibliometricsCountsHeisInterdisciplinaryAndArticlesOfTheYears()
+        Dim sBias As String = Directory.CreateDirectory(s_Out("bibbias")).FullName
+        File.WriteAllLines(Path.Combine(sBias, "x_R.txt"), {"Head", s_Cols(76, "6", "1", "15", "Ann Smith", "18", "2", "33", "U1", "50", "2015", "58", "TRUE", "76", "3"), s_Cols(76, "6", "1", "15", "Bob Li", "18", "1", "33", "U1", "50", "2015", "76", "2"), _
+            s_Cols(76, "6", "2", "15", "Ann Li", "18", "0.5", "33", "U2", "50", "2015", "58", "TRUE", "76", "1"), s_Cols(76, "6", "2", "15", "Bob Smith", "18", "1.5", "33", "U2", "50", "2015", "76", "2"), s_Cols(76, "33", "U3", "50", "2016", "76", "2")})
+        WoSandScopus.RutraBiasFromBibliometricsByHeiEtc(sBias, "*_R.txt", 2015, 2015, s_In("female.txt", "ann"), s_In("male.txt", "bob"), s_Out("bias.txt"), New Search)
+        Dim sCells() As String = File.ReadAllLines(s_Out("bias.txt"))(1).Split(vbTab)
+        Assert.Equal(New String() {"2015", "2015", "2"}, sCells.Skip(1).Take(3))
+        Assert.Equal(New String() {"2", "2", "4"}, sCells.Skip(6).Take(3))
+        Assert.True(File.Exists(Path.Combine(sBias, "x_R2015NlcsPredict.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub BroadFieldSamplesKeepAllEligibleArticlesWhenFewerThanAsked()
+        Dim sSample As String = Directory.CreateDirectory(s_Out("sample")).FullName
+        Dim sRows() As String = {"Head", s_Cols(11, "0", "a1", "2", "J1", "11", "a long abstract"), s_Cols(11, "0", "a2", "2", "J1", "11", "another abstract"), s_Cols(11, "0", "a3", "2", "J2", "11", "x"), "short"}
+        File.WriteAllLines(Path.Combine(sSample, "Broad11 a.txt"), sRows)
+        WoSandScopus.SampleJournalsInUniqueBroadFieldsInSetOfYearsContinued(sSample, "*.txt", 10, 5, 100, 0, 0, New Search)
+        Assert.Equal(sRows.Take(3), File.ReadAllLines(Path.Combine(sSample, "Broad11 a_sample.txt")).OrderBy(Function(x) x.Length))
+    End Sub
+
+    <Fact>
+    Public Sub JournalsAreCategorisedByTheirScopusFieldAgainstTheTopTextMatches()
+        Dim sSim As String = s_In("similarity.txt", "Title", "Head", s_Cols(36, "2", "5", "3", "1102", "4", "0", "15", "0.9", "27", "1102 a", "28", "1103 b", "29", "1104 c", "30", "1105 d", "31", "1106 e", "32", "0.9", "33", "0.5", "34", "0.4", "35", "0.3", "36", "0.2"), _
+            s_Cols(36, "2", "1", "3", "1200"))
+        ScopusApiIndex.CategoriseJournalsInEachField(sSim, 2, s_Out("classes.txt"))
+        Dim sLines() As String = File.ReadAllLines(s_Out("classes.txt"))
+        Assert.Equal(6, sLines.Length)
+        Assert.Equal(New String() {"1102", "1", "1", "0"}, sLines(1).Split(vbTab).Where(Function(x, i) i = 0 OrElse i = 2 OrElse i = 3 OrElse i = 4))
+        Assert.Equal(New String() {"1103", "1", "1"}, sLines(2).Split(vbTab).Where(Function(x, i) i = 0 OrElse i = 2 OrElse i = 13))
+    End Sub
+
 End Class
