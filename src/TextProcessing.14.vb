@@ -115,8 +115,8 @@ Partial Module TextProcessing
         Return i
     End Function
     ''' <summary>
-    ''' iLastArrayEntry is passed by value, so when the returned index exceeds it the caller must
-    ''' advance its own counter. Example: with entries 0 to 4 and a new value, 5 is returned.
+    ''' iLastArrayEntry is advanced when a value is added, so the caller's count follows. Example:
+    ''' with entries 0 to 4 and a new value, 5 is returned and becomes the count.
     ''' </summary>
     Function i_ArrayFindOrAddInteger(ByRef iInteger As Integer, ByRef iArray() As Integer, ByRef iLastArrayEntry As Integer) As Integer
         For i As Integer = 0 To iLastArrayEntry

@@ -193,7 +193,7 @@ Partial Module WoSandScopus
         ReDim fOverallUoaPredictedHeiGpa(iHeiCount, 100)
         ' Indexed by iIteration, which never exceeds the number of files, so this size is always
         ' enough.
-        ReDim fAccuracy(UBound(iUoA_Array))
+        ReDim fAccuracy(UBound(iUoA_Array) + 1)
         ReDim iUoaHeiSamplePredictedArticleCount(iHeiCount, 100)
         ReDim fUoaActualHeiResearchPower(iHeiCount, 100)
         ReDim fUoaPredictedHeiResearchPower(iHeiCount, 100)

@@ -1099,4 +1099,41 @@ Public Class WoSandScopusBTests
         Assert.Equal(New String() {"1103", "1", "1"}, sLines(2).Split(vbTab).Where(Function(x, i) i = 0 OrElse i = 2 OrElse i = 13))
     End Sub
 
+    <Fact>
+    Public Sub PredictedScoresAreComparedWithTheRefProfileOfEachHei()
+        Dim sPred As String = Directory.CreateDirectory(s_Out("gpa")).FullName
+        Dim sProfile As String = s_In("profile.txt", "Head", s_Cols(17, "0", "10007", "1", "Uni A", "4", "5", "9", "Outputs", "10", "4", "13", "50", "14", "50"), s_Cols(17, "0", "10008", "1", "Uni B", "4", "5", "9", "Outputs", "10", "4", "14", "100"))
+        For Each sIt In {"1", "2"}
+            File.WriteAllLines(Path.Combine(sPred, "Q DoiOrTitle-5-2014-18_RF ft1 tr100 it" & sIt & "@x_predIdsScop.txt"), {"Head", s_Cols(81, "32", "10007", "80", "3", "81", "3"), s_Cols(81, "32", "10007", "80", "2", "81", "3"), s_Cols(81, "32", "10008", "80", "2", "81", "2")})
+        Next
+        Dim sOut(7) As String
+        For i As Integer = 0 To 7 : sOut(i) = s_Out("gpa" & i & ".txt") : Next
+        WoSandScopus.RutraCompareActualAndPredictedScoreByHeiWithAllOutputs(sPred, sProfile, sOut(0), sOut(1), sOut(2), sOut(3), sOut(4), sOut(5), sOut(6), sOut(7), New Search)
+        Assert.Equal(New String() {s_Row("5", "100", "RF", "0.666667", "Uni A", "10", "2.0", "3.500000", "0.500000", "0.500000", "0.500000"), s_Row("5", "100", "RF", "0.666667", "Uni B", "10", "1.0", "3.000000", "0.000000", "0.000000", "0.000000")}, File.ReadAllLines(sOut(0)).Skip(1))
+    End Sub
+
+    <Fact>
+    Public Sub AuthorStatsOfTheYearsAreAppendedForTheFirstAndMostProlificAuthor()
+        Dim sApi As String = s_Out("authorapi")
+        Directory.CreateDirectory(Path.Combine(sApi, "2015 in x")) : Directory.CreateDirectory(Path.Combine(sApi, "2016 in x"))
+        File.WriteAllLines(Path.Combine(sApi, "2015 in x", "AuthorMnlcs.txt"), {"Head", s_Row("a1", "4", "2", "1.5"), s_Row("a2", "1", "1", "3")})
+        File.WriteAllLines(Path.Combine(sApi, "2016 in x", "AuthorMnlcs.txt"), {"Head", s_Row("a1", "6", "3", "1.0")})
+        Dim sFiles As String = Directory.CreateDirectory(s_Out("authorfiles")).FullName
+        Dim sRows() As String = {"Head", s_Cols(16, "16", "a2|a1"), s_Cols(16, "16", "zz")}
+        File.WriteAllLines(Path.Combine(sFiles, "x_ScopusResults.txt"), sRows)
+        WoSandScopus.i_ScopusApiAddAuthorStatsColsToEndOfFiles(sApi, 2015, 2016, sFiles, New Search)
+        Assert.Equal(New String() {sRows(1) & vbTab & s_Row("10", "5.000", "1.200", "1", "1.000", "3.000"), sRows(2) & vbTab & s_Row("1", "1", "1", "1", "1", "1")}, File.ReadAllLines(Path.Combine(sFiles, "x_ScopusResults.txt")).Skip(1))
+        Assert.True(File.Exists(Path.Combine(sFiles, "author info added")))
+    End Sub
+
+    <Fact>
+    Public Sub PythonAccuracyFilesAreCompiledByDatasetMethodAndYear()
+        Dim sAcc As String = Directory.CreateDirectory(s_Out("pyacc")).FullName
+        File.WriteAllLines(Path.Combine(sAcc, "All files and methods accuracy 2019.txt"), {s_Row("Method", "Articles", "x", "Baseline", "Dataset", "F1"), s_Row("Method", "", "", "", "", "100"), s_Row("RF", "50", "x", "0.4", "Bio12345", "0.7")})
+        WoSandScopus.AnalysePythonScopusAiAccuracyFilesInFolderAndSubfolders(sAcc, False, True, New Search)
+        Dim sLines() As String = File.ReadAllLines(Path.Combine(sAcc, "Ai 100t F1f compiled accuracy.txt"))
+        Assert.Equal(s_Row("Bio", "50", "0.400000", "0.700000", "RF"), sLines(Array.IndexOf(sLines, "2019") + 2))
+        Assert.Equal(s_Row("Bio", "0", "0.000000", "", "RF"), sLines(Array.IndexOf(sLines, "2018") + 2))
+    End Sub
+
 End Class
