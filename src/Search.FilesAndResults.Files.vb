@@ -38,12 +38,12 @@ Partial Public Class Search
 
     Private Sub mnuFrSplitInTwo_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrSplitInTwo.Click
         Dim sIn As String = s_FrOpen("Text file to split") : If sIn = "" Then Exit Sub
-        Dim sWay As String = InputBox("Split by: 1 = lines containing a text, 2 = lines starting with one of several texts, 3 = odd and even lines", , "1")
+        Dim sWay As String = InputBox("Split by: 1 = lines containing a text, 2 = lines containing one of several lower-case texts (any case in the file), 3 = odd and even lines", , "1")
         Dim sOut1 As String = s_FrSave(If(sWay = "3", "Save the odd lines as", "Save the matching lines as"), sIn & ".1.txt") : If sOut1 = "" Then Exit Sub
         Dim sOut2 As String = s_FrSave(If(sWay = "3", "Save the even lines as", "Save the other lines as"), sIn & ".2.txt") : If sOut2 = "" Then Exit Sub
         Select Case sWay
             Case "2"
-                Dim sStarts() As String = ("|" & InputBox("Line starts, separated by |")).Split("|"c)
+                Dim sStarts() As String = ("|" & InputBox("Lower-case texts, separated by |")).Split("|"c)
                 modBasicFileOperations.SplitTextFileInTwo(sIn, sStarts, UBound(sStarts), sOut1, sOut2)
             Case "3"
                 modBasicFileOperations.s_SplitFileIntoTwoAlternateLines(sIn, sOut1, sOut2)
@@ -208,8 +208,8 @@ Partial Public Class Search
         Dim iCols(UBound(sCols)) As Integer
         For i As Integer = 0 To UBound(sCols) : iCols(i) = CInt(Val(sCols(i))) - 1 : Next
         Dim sExtra As String = InputBox("Text added to each copy's file name", , "_cols")
-        Dim iFiles As Integer = modBasicFileOperations.i_ExtractColumnsFomFileAllFilesInFolderAndSubfolders(sFolder, InputBox("File name pattern", , "*.txt"), sExtra, iCols)
-        FrFinished(iFiles & " files copied with the columns")
+        Dim iShort As Integer = modBasicFileOperations.i_ExtractColumnsFomFileAllFilesInFolderAndSubfolders(sFolder, InputBox("File name pattern", , "*.txt"), sExtra, iCols)
+        FrFinished("Columns copied to <file>" & sExtra & ".txt; " & iShort & " lines lacked the columns")
     End Sub
 
     Private Sub mnuFrDeleteOrRedate_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrDeleteOrRedate.Click
@@ -436,7 +436,7 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuFrMaxRows_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrMaxRows.Click
-        If b_FrYes("Keep the row with the highest value for each name (Yes) or match IDs with domains (No)?") Then
+        If b_FrYes("Keep the first, last, lowest and highest rows of each run of a name (Yes) or match IDs with domains (No)?") Then
             Dim sIn As String = s_FrOpen("Tab-separated file") : If sIn = "" Then Exit Sub
             Dim iName As Integer = i_FrCol("Name column")
             Dim iData As Integer = i_FrCol("Value column", "2")
@@ -510,7 +510,7 @@ Partial Public Class Search
     Private Sub mnuFrOrderDois_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrOrderDois.Click
         Dim sIn As String = s_FrOpen("DOI list") : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save the ordered DOIs as", sIn & ".ordered.txt") : If sOut = "" Then Exit Sub
-        FrFinished(modBasicFileOperations.i_OrderDoisToWidelySpacePublishers(sIn, sOut) & " DOIs ordered in " & sOut)
+        FrFinished("DOIs ordered in " & sOut & "; a publisher's DOIs are " & modBasicFileOperations.i_OrderDoisToWidelySpacePublishers(sIn, sOut) & " or more lines apart")
     End Sub
 
 End Class

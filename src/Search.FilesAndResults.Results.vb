@@ -156,7 +156,7 @@ Partial Public Class Search
         Dim sTarget As String = InputBox("Folder for the command's output", , sFolder & "\out")
         Dim sEnding As String = InputBox("Ending of the output files", , ".out.txt")
         Dim sOut As String = s_FrSave("Save the batch file as", sFolder & "\process.bat") : If sOut = "" Then Exit Sub
-        ResultsFilesProcessing.MakeBatchFileToProcessAllFilesInFolder(sFolder, sPattern, sCommand, sTarget, sEnding, sOut)
+        ResultsFilesProcessing.MakeBatchFileToProcessAllFilesInFolder(sFolder, sPattern, sCommand.TrimEnd() & " ", sTarget, sEnding, sOut)
         FrFinished("Batch file saved in " & sOut)
     End Sub
 
@@ -203,14 +203,17 @@ Partial Public Class Search
 
     Private Sub mnuFrSyllabusFilter_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrSyllabusFilter.Click
         Dim sIn As String = s_FrOpen("Long results file") : If sIn = "" Then Exit Sub
-        Dim sSnippet As String = InputBox("Snippets must contain one of (case sensitive, separated by |)", , "syllabus|Syllabus")
-        Dim sTitleIn As String = InputBox("Titles must contain one of (separated by |; blank for any)")
-        Dim sTitleOut As String = InputBox("Titles must not contain any of (separated by |)")
-        Dim sURLIn As String = InputBox("URLs must contain one of (separated by |; blank for any)")
-        Dim sURLOut As String = InputBox("URLs must not contain any of (separated by |)")
+        ' Words of the lists, separated by |, * at an end for any start or end. A blank list would stop
+        ' the job; a tab, which no field holds, stands for it and matches nothing.
+        Dim sPrompts() As String = {"Keep the results whose snippet has a word of (case sensitive)", "... or whose title has a word of",
+            "... or whose URL has a part of", "Then remove those whose title has a word of", "... or whose URL has a part of"}
+        Dim sLists() As String = {"syllabus|Syllabus", "syllabus", "syllabus", "", ""}
+        For i As Integer = 0 To 4
+            sLists(i) = InputBox(sPrompts(i) & " (separated by |; blank for none)", , sLists(i)) : If sLists(i) = "" Then sLists(i) = vbTab
+        Next
         Dim sKept As String = s_FrSave("Save the results kept as", sIn & ".kept.txt") : If sKept = "" Then Exit Sub
         Dim sRemoved As String = s_FrSave("Save the results removed as", sIn & ".removed.txt") : If sRemoved = "" Then Exit Sub
-        ResultsFilesProcessing.CheckSearchResultsForSyllabusMentions(sIn, sSnippet, sTitleIn, sTitleOut, sURLIn, sURLOut, sKept, sRemoved, Me)
+        ResultsFilesProcessing.CheckSearchResultsForSyllabusMentions(sIn, sLists(0), sLists(1), sLists(3), sLists(2), sLists(4), sKept, sRemoved, Me)
         FrFinished("Results kept saved in " & sKept)
     End Sub
 

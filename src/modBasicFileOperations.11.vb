@@ -34,7 +34,7 @@ Partial Module modBasicFileOperations
             Else
                 If iRepeats > iMaxRepeats Then
                     iMaxRepeats = iRepeats
-                    iIndexMaxRepeats = iIndexTemp(i - 1)
+                    iIndexMaxRepeats = i - 1
                 End If
                 iRepeats = 1
             End If
