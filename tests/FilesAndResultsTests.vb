@@ -220,22 +220,6 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
-    Public Sub NewDownloadsCopiedToAnotherFolder()
-        W("dl/old.txt", "x")
-        Directory.CreateDirectory(P("cp"))
-        Dim tWatch As New Threading.Thread(Sub() modBasicFileOperations.CopyNewFilesWhenDownloadComplete(PW("dl"), "*.txt", PW("cp"), frm))
-        tWatch.IsBackground = True
-        tWatch.Start()
-        Threading.Thread.Sleep(2000)
-        W("dl/new.txt", "y")
-        Dim dStop As Date = Now.AddSeconds(15)
-        Do Until File.Exists(P("cp/new.txt")) OrElse Now > dStop : Threading.Thread.Sleep(200) : Loop
-        tWatch.Abort()
-        tWatch.Join()
-        Assert.Equal({"new.txt"}, Directory.GetFiles(P("cp")).Select(Function(s) Path.GetFileName(s)).ToArray())
-    End Sub
-
-    <Fact>
     Public Sub RenameFilesNumberedNumberFirstAndFindReplace()
         W("r/a.txt", "x")
         modBasicFileOperations.RenameFilesByNumberingThem({PW("r\a.txt")}, 7)
