@@ -133,6 +133,8 @@ Public Class StatsAndMatricesTests
     Public Sub LinesWhoseFirstFieldEndsWithTheText()
         modSiteNameExtractionAndSiteADMs.CopyLinesInFileContainingText(W("in.txt", "apple|1", "pear|2", "pineapple|3", "apples|4"), P("out.txt"), "apple", 1)
         Assert.Equal({"apple|1", "pineapple|3"}, R(P("out.txt")))
+        modSiteNameExtractionAndSiteADMs.CopyLinesInFileContainingText(P("in.txt"), P("any.txt"), "apple", 0)
+        Assert.Equal({"apple|1", "pineapple|3", "apples|4"}, R(P("any.txt")))
     End Sub
 
     <Fact>
@@ -361,6 +363,9 @@ Public Class StatsAndMatricesTests
           "<ExternalPage about=""http://b.org"">", "  <topic>Top/World/Deutsch/Kunst</topic>", "</ExternalPage>")
         modSiteNameExtractionAndSiteADMs.DmozMatchUrlsWithCategories(W("urls.txt", "http://www.a.com/", "b.org", "c.net"), P("rdf.txt"), "", P("out.txt"), frm)
         Assert.Equal({"Site|A Category|A World Category", "a.com|Arts/Music|", "b.org||World/Deutsch/Kunst", "c.net||"}, R(P("out.txt")))
+        ' A limiting file names the categories to use in its second column, after 20 characters.
+        modSiteNameExtractionAndSiteADMs.DmozMatchUrlsWithCategories(P("urls.txt"), P("rdf.txt"), W("limit.txt", "q|http://www.dmoz.org/Arts/Music/"), P("out2.txt"), frm)
+        Assert.Equal({"a.com|Arts/Music|", "b.org||", "c.net||"}, R(P("out2.txt")).Skip(1).ToArray())
     End Sub
 
     <Fact>
@@ -379,6 +384,13 @@ Public Class StatsAndMatricesTests
         Assert.Equal({"http://good.com/|y"}, R(sIn))
         Assert.Equal({"http://pipl.com/a|x"}, R(P("res_spam.log")))
         Assert.Equal(2, R(P("res_raw.log")).Length)
+        ' A second run keeps the first raw file as .bak and takes the spam domains from <base>spam.txt.
+        File.WriteAllLines(sIn, {"http://x.com/a" & vbTab & "1", "http://good.com/" & vbTab & "2"})
+        W("resspam.txt", "x.com")
+        modSiteNameExtractionAndSiteADMs.RemoveSpamFromLongResultsFile(P("res"), sIn)
+        Assert.Equal({"http://good.com/|2"}, R(sIn))
+        Assert.Equal({"http://x.com/a|1"}, R(P("res_spam.log")))
+        Assert.Equal(2, R(P("res_raw.log.bak")).Length)
     End Sub
 
     <Fact>
@@ -438,6 +450,9 @@ Public Class StatsAndMatricesTests
         Assert.Equal({"2019|a|2|1.5000|1.5000|0.7071", "2019|b|1|3.0000|3.0000|0.0000", "2020|a|2|6.0000|6.0000|1.4142"}, R(P("ab.txt")).Skip(1).Select(Function(s) String.Join("|", s.Split("|"c).Take(6))).ToArray())
         Stats.CorrelateByDate(sIn, 2, 3, 0, 1, False, P("cor.txt"))
         Assert.Equal({"01/01/2019 00:00:00|3|2.0000|2.0000|0.5000|0.5000", "01/01/2020 00:00:00|2|6.0000|8.5000|-1.0000|-1.0000"}, R(P("cor.txt")).Skip(1).ToArray())
+        Stats.CorrelateByDate(W("head.txt", "year|g|x|y"), 2, 3, 0, 1, False, P("none.txt"))
+        Assert.Equal("No data in " & P("head.txt"), dlg.Messages.Single())
+        Assert.False(File.Exists(P("none.txt")))
     End Sub
 
     <Fact>
@@ -450,8 +465,11 @@ Public Class StatsAndMatricesTests
         dlg.FileNames.Enqueue(sIn)
         dlg.Texts.Enqueue("2")
         dlg.Texts.Enqueue("1")
+        File.AppendAllText(sIn, "d" & vbCrLf)
         frm.mnuStatsSortFile.PerformClick()
+        ' A row too short for the sort column is reported and left out.
         Assert.Equal({"h|n|t", "b|33|a", "b|10|x", "a|2|y", "c|1|q"}, R(sIn))
+        Assert.Contains(dlg.Messages, Function(s) s.Contains("column that is incomplete or does not exist: 2"))
     End Sub
 
     <Fact>
