@@ -54,7 +54,6 @@ def pages(req):
                 return status, {"Location": target[0], "Content-Type": "text/html; charset=utf-8"}, body
     rel = urllib.parse.unquote(req.path).lstrip("/")
     full = os.path.normpath(os.path.join(folder, rel))
-    ext = os.path.splitext(full)[1].lower()
     if qs and os.path.isfile(full + "?" + qs):
         full += "?" + qs
     if not (full + os.sep).startswith(os.path.normpath(folder) + os.sep) and full != os.path.normpath(folder):
@@ -64,6 +63,7 @@ def pages(req):
             if os.path.isfile(os.path.join(full, name)):
                 full = os.path.join(full, name)
                 break
+    ext = os.path.splitext(full.split("?")[0])[1].lower()
     if not full or not os.path.isfile(full) or os.path.basename(full) == "_redirects.txt":
         return 404, {"Content-Type": "text/html; charset=utf-8"}, \
             "<html><head><title>404 Not Found</title></head><body>Not Found: %s</body></html>" % req.path
