@@ -123,11 +123,11 @@ Partial Module PageScraping
         ReDim iBooksPerMember(iMaxBooks)
         ' This walks rows in file order, not through a sorted index. A member's rows must be
         ' contiguous in the file, or that member's books are split into separate groups.
-        For i = 1 To iBookCount
+        For i = 1 To iBookCount + 1
 
             ' The flush runs before the current row is added. The current row therefore starts the
-            ' new member's list.
-            If iBooksPerMemberCount > 0 AndAlso sMemberID(i) <> sMemberID(i - 1) OrElse i = iBookCount Then
+            ' new member's list, and the pass after the last row flushes the last member's list.
+            If i > iBookCount OrElse iBooksPerMemberCount > 0 AndAlso sMemberID(i) <> sMemberID(i - 1) Then
                 'Save previous info:
                 For j = 1 To iBooksPerMemberCount
                     ' Each unordered pair within a member's list is counted once, in both
@@ -140,6 +140,7 @@ Partial Module PageScraping
                 Next j
                 iBooksPerMemberCount = 0
             End If
+            If i > iBookCount Then Exit For
 
             iTriePosition = Trie.i_GetTriePositionForString(sBookID(i), sBookListID, iBookListLessPtr, iBookListMorePtr, iBookListCount, False)
             ' A book outside the top iMaxBooks gets no positive node, so it is left out of the
@@ -180,10 +181,10 @@ Partial Module PageScraping
 
         ReDim iAdjacencyMatrix(iMaxAuthors, iMaxAuthors)
         ReDim iAuthorsPerMember(iMaxAuthors)
-        For i = 1 To iMemberBookCount
+        For i = 1 To iMemberBookCount + 1
             ' This relies on the member/author order of iMemberAuthorIndex, so a member's rows are
-            ' contiguous here even if they are not in the file.
-            If iAuthorsPerMemberCount > 0 AndAlso sMemberID(iMemberAuthorIndex(i)) <> sMemberID(iMemberAuthorIndex(i - 1)) OrElse i = iMemberBookCount Then
+            ' contiguous here even if they are not in the file. The pass after the last row flushes.
+            If i > iMemberBookCount OrElse iAuthorsPerMemberCount > 0 AndAlso sMemberID(iMemberAuthorIndex(i)) <> sMemberID(iMemberAuthorIndex(i - 1)) Then
                 'Save previous info:
                 For j = 1 To iAuthorsPerMemberCount
                     For n = j + 1 To iAuthorsPerMemberCount
@@ -193,6 +194,7 @@ Partial Module PageScraping
                 Next j
                 iAuthorsPerMemberCount = 0
             End If
+            If i > iMemberBookCount Then Exit For
 
             ' Only the first row of each member/author run is looked up. An author is added once
             ' per member however many of their books that member read, so pair counts are numbers
@@ -387,7 +389,7 @@ Partial Module PageScraping
         ' the run's first row.
         m = 1
         j = iMemberAuthorIndex(1)
-        For i = 1 To iMemberBookCount
+        For i = 2 To iMemberBookCount
             k = iMemberAuthorIndex(i)
             ' A run ends only when the author changes.
             If sMemberBookAuthor(k) <> sMemberBookAuthor(j) Then 'Reached a new author, so must save latest stuff for author:

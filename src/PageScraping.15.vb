@@ -370,8 +370,8 @@ Partial Module PageScraping
     End Sub
     Private Function s_WhoIs(ByRef sWebsite As String) As String
         Dim sURL As String = "http://whoiz.herokuapp.com/lookup.json?url=" & sWebsite
-        WebDownload.Download(sURL)
-        If httpClass.sgHTML = "" Then s_WhoIs = ""
+        ' The answer is JSON, which the page download drops, so it is read as text.
+        s_WhoIs = FileDownload.s_DownloadTextURL2(sURL)
     End Function
 
 
@@ -389,6 +389,7 @@ Partial Module PageScraping
         Dim iCount As Integer
         ' Used only for the progress text.
         Dim iExpectedLines As Integer = modBasicFileOperations.i_CountLinesInFile(sLongResults, False)
+        ResultsFilesProcessing.s_CleanEmail("", True)
         Dim swTemp As StreamWriter
         s = srIn.ReadLine
 
@@ -510,6 +511,7 @@ Partial Module PageScraping
         Dim iEndMarkerCount As Integer
         ' Marker and country lists are loaded once and shared by all passes.
         WoSandScopus.GetEndMarkersAndCountries(sEndMarker, iEndMarkerCount, sCountry, iCountryCount)
+        ResultsFilesProcessing.s_CleanEmail("", True)
 
         Dim swOut As New StreamWriter(sResultsFile)
         Dim sFile() As String = Directory.GetFiles(sSourceFilesFolder, "*.pdf")
@@ -538,6 +540,7 @@ Partial Module PageScraping
         Dim iEmailCount As Integer
         ' The column order must match the WriteLine in i_ExtractAllEmailsAndURLFromFile.
         swOut.WriteLine("Email" & vbTab & "URL")
+        ResultsFilesProcessing.s_CleanEmail("", True)
 
 
         iEmailCount = i_ExtractAllEmailsAndURLsFromAllFilesInFolderAndSubfolders(sSourceFilesFolder, "*.htm", swOut, frmSearch)

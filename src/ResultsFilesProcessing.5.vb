@@ -830,8 +830,8 @@ Partial Module ResultsFilesProcessing
             ' capped at the domain count.
             SelectRandomURLsByDomainFromList(sURLList, sTitle, sSnippet, iLess, iMore, iCount, iNumberToSelect, sHTMLStart, sOutputFileName, bIncludePageTitles, bIncludeSnippet)
 
-            'parse short results file to get search list (and keep comments at start)
-            If iSearchType = 2 Then
+            'read the rest of the file as one search, which closes it (type 2 closed it already)
+            If iSearchType <> 2 Then
                 Call ExtractURLsFromLongResultsFileForNextIndividualSearch(sInputFileName, 2, sURLList, sTitle, sSnippet, iLess, iMore, iCount, iIndex, "Dummy", False, False)
             End If
         End If

@@ -468,10 +468,10 @@ Partial Module ResultsFilesProcessing
                             sSiteMinSCHead(iHeadMinSCPtr) = sHead
                         End If
 
-                        ' A repeated site and head pair overwrites the earlier values. Val gives 0
-                        ' for text that does not start with a number.
-                        iSiteMinSCHeadMGTP(iSiteMinSCPtr, iHeadMinSCPtr) = Val(sSplit(2))
-                        iSiteMinSCHeadMinSC(iSiteMinSCPtr, iHeadMinSCPtr) = Val(sSplit(3))
+                        ' A repeated site and head pair overwrites the earlier values. The cells'
+                        ' links are stripped before Val reads the numbers.
+                        iSiteMinSCHeadMGTP(iSiteMinSCPtr, iHeadMinSCPtr) = Val(s_StripTagsFromHTML(sSplit(2)))
+                        iSiteMinSCHeadMinSC(iSiteMinSCPtr, iHeadMinSCPtr) = Val(s_StripTagsFromHTML(sSplit(3)))
                     End If
                 End If
             End If

@@ -176,7 +176,7 @@ Partial Module ResultsFilesProcessing
     End Function
 
 
-    Public Function s_CleanEmail(ByVal sEmail As String) As String
+    Public Function s_CleanEmail(ByVal sEmail As String, Optional ByVal bNewScan As Boolean = False) As String
 
         Const iMaxEmails As Integer = 1000000
         Static iMaxQueries As Integer = iMaxEmails
@@ -188,6 +188,8 @@ Partial Module ResultsFilesProcessing
         Dim i, j, k, iPrevCount As Integer
         Dim sBigrams, sLCEmail As String
 
+        ' A new scan forgets the addresses found by earlier jobs.
+        If bNewScan Then iQueryCount = 0
         If sEmail.IndexOf("%20") > 0 Then sEmail = sEmail.Replace("%20", "")
         If sEmail.IndexOf("%22") > 0 Then sEmail = sEmail.Replace("%22", "")
         If sEmail.IndexOf("--") > 0 Then sEmail = sEmail.Replace("--", "")
