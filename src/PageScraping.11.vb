@@ -391,8 +391,8 @@ Partial Module PageScraping
         j = iMemberAuthorIndex(1)
         For i = 2 To iMemberBookCount
             k = iMemberAuthorIndex(i)
-            ' A run ends only when the author changes.
-            If sMemberBookAuthor(k) <> sMemberBookAuthor(j) Then 'Reached a new author, so must save latest stuff for author:
+            ' A run ends when the author or the reader changes.
+            If sMemberBookAuthor(k) <> sMemberBookAuthor(j) OrElse sMemberID(k) <> sMemberID(j) Then 'Reached a new author, so must save latest stuff for author:
                 iTriePos = Trie.i_GetTriePositionForString(sMemberBookAuthor(j), sAuthorListID, iAuthorListLessPtr, iAuthorListMorePtr, iAuthorListCount, False)
                 ' Runs of 50 or more all fall in the last column, which the header labels 50+.
                 If m > 50 Then m = 50

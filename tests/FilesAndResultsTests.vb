@@ -470,9 +470,11 @@ Public Class FilesAndResultsTests
 
     <Fact>
     Public Sub RandomUrlPerDomainWebPage()
-        ResultsFilesProcessing.SelectRandomURLsFromFileByDomain(LR("lr.txt"), 2, 1, P("r.htm"), True, True)
+        Dim sIn As String = LR("lr.txt")
+        ResultsFilesProcessing.SelectRandomURLsFromFileByDomain(sIn, 2, 1, P("r.htm"), True, True)
         Dim sPage As String = File.ReadAllText(P("r.htm"))
         Assert.Equal(2, Text.RegularExpressions.Regex.Matches(sPage, "<td><a href=").Count)
+        Assert.Equal(3, ResultsFilesProcessing.i_ListUniqueURLsinLongResultsFile(sIn, P("u.txt"), frm))
     End Sub
 
     <Fact>
@@ -568,7 +570,7 @@ Public Class FilesAndResultsTests
 
     <Fact>
     Public Sub OverviewTableBySite()
-        ResultsFilesProcessing.SummariseOverviewTableBySite(W("overview.html", "<tr><td>-</td><td>cats site:a.example</td><td>3</td><td>5</td><td>x</td></tr>"), P("out.txt"))
+        ResultsFilesProcessing.SummariseOverviewTableBySite(W("overview.html", "<tr><td>-</td><td>cats site:a.example</td><td><a href=""urls1.htm"">3</a></td><td><a href=""domains1.htm"">5</a></td><td>x</td></tr>"), P("out.txt"))
         Assert.Equal({"Site|cats", "a.example|3", "", "Site|cats", "a.example|5"}, R(P("out.txt")))
     End Sub
 

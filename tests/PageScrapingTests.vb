@@ -281,10 +281,9 @@ Public Class PageScrapingTests
 
 
     Private Function Books() As String
-        Return W("m_Books.txt", "Member|BookID|Title|Author|DateRead|DateAdded|Avg|Rating|Year",
+        Return W("m_Books.txt", "Member|BookID|Title|Author|DateRead|DateAdded|Avg|Rating|Year", "m3|b1|Dune|Herbert|Mar 01, 2012|Mar 01, 2012|4.2|3|1965",
           "m1|b1|Dune|Herbert|Jan 01, 2010|Jan 01, 2010|4.2|5|1965", "m1|b2|Emma|Austen|Feb 01, 2010|Feb 01, 2010|3.9|4|1815",
-          "m2|b1|Dune|Herbert|Mar 01, 2011|Mar 01, 2011|4.2|3|1965", "m2|b2|Emma|Austen|Apr 01, 2011|Apr 01, 2011|3.9|4|1815",
-          "m3|b1|Dune|Herbert|Mar 01, 2012|Mar 01, 2012|4.2|3|1965")
+          "m2|b1|Dune|Herbert|Mar 01, 2011|Mar 01, 2011|4.2|3|1965", "m2|b2|Emma|Austen|Apr 01, 2011|Apr 01, 2011|3.9|4|1815")
     End Function
 
     <Fact>
@@ -294,7 +293,8 @@ Public Class PageScrapingTests
         Assert.Equal(" 1 ""Herbert"" ellipse ic red x_fact 10.0 y_fact 10.0", R("a.net")(1))
         Assert.Equal({"BookID|Readers|Title|Author|AverageRating|PublicationYear", "b1|3|Dune|Herbert|4.2|1965", "b2|2|Emma|Austen|3.9|1815"}, R("bf.txt"))
         Assert.Equal({"Author|Readers (per book)", "Herbert|3", "Austen|2"}, R("af.txt"))
-        Assert.StartsWith("Herbert|1|1|0|", R("bpa.txt")(1))
+        Assert.StartsWith("Herbert|3|0|", R("bpa.txt")(1))
+        Assert.StartsWith("Austen|2|0|", R("bpa.txt")(2))
     End Sub
 
     <Fact>
@@ -353,6 +353,7 @@ Public Class PageScrapingTests
             PageScraping.ExtractFirstEmailFromAllFilesInFolderWithCountryFiltering(P("d"), P("out.txt"), frmSearch)
         End Using
         Assert.Equal({"a|ann@leeds.ac.uk", "b|cy@elm.fr"}, R("out.txt"))
+        Assert.Equal(1, PageScraping.i_ExtractAllEmailsFromAllHTMLFilesInFolderAndSubfolders(P("d"), P("all.txt"), frmSearch))
     End Sub
 
     <Fact>
@@ -457,8 +458,9 @@ Public Class PageScrapingTests
 
     <Fact>
     Public Sub WhoisListsEachSiteOfAColumnOnce()
+        Store("whoiz.herokuapp.com", "lookup.json?url=a.example", "{""registrar"":""Reg A""}")
         PageScraping.WhoIs(W("in.txt", "x|http://www.a.example/p1", "y|http://www.a.example/p2"), 1, P("out.txt"), frmSearch)
-        Assert.Equal({"a.example|", "a.example|"}, R("out.txt"))
+        Assert.Equal({"a.example|{""registrar"":""Reg A""}", "a.example|{""registrar"":""Reg A""}"}, R("out.txt").Where(Function(x) x <> ""))
     End Sub
 
     <Fact>
