@@ -301,6 +301,8 @@ Module BingSearch
                         iResultRowsCounter += 1
                     End If
                 Next pProperties
+                ' The feed holds no total, so each page's slot gets the number of results it returned.
+                iWebResultsPagesHitCounts(iWebResultsPagesCount) = entries.Count
                 ' Counts every successfully parsed page, even one that added no new URLs.
                 iWebResultsPagesCount += 1
                 If iResultURLsTotal = 0 Then

@@ -159,7 +159,7 @@ Partial Public Class Search
             Case "3"
                 BingCognitiveServices.ScopusQueryMake(sIn, i_StCol("Column to use"), bHeader, _
                     CInt(Val(InputBox("Search type (1 = REF, 2 = REFTITLE, 3 = REFSRCTITLE, 4 = TI)", , "4"))), _
-                    b_FrYes("Combine the searches with OR?"), b_FrYes("Clean the input?"), sOut)
+                    b_FrYes("Combine the searches with OR (Yes) or AND (No)?"), b_FrYes("Clean the input?"), sOut)
             Case Else
                 BingCognitiveServices.MicrosoftAcademicQueriesMake(sIn, i_StCol("Title column"), i_StCol("Author column", "1"), _
                     i_StCol("Year column", "2"), i_StCol("Journal column", "3"), bHeader, _
@@ -222,6 +222,7 @@ Partial Public Class Search
                     sOut, sOut & ".coinlink.net")
             Case "3"
                 GenericSearch.ConvertComentionToPajek(sNames, sResults, sExtra, sOut)
+                FrFinished("Saved in " & sOut & "_URLCounts_exactFigs.net, " & sOut & "_URLCounts_Normalised.net and " & sOut & "_URLCounts_Log.net") : Exit Sub
             Case Else
                 Dim bLong As Boolean = b_FrYes("Is the results file a long results file?")
                 GenericSearch.ConvertTitleOrURLcitationOrLinkSearchesToPajek(sNames, sResults, bLong, _

@@ -32,6 +32,7 @@ Public Class Search
 
     Private Sub mnuGetAllSearchMatches_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuGetAllSearchMatches.Click
         mnuGetAllSearchMatches.Checked = Not mnuGetAllSearchMatches.Checked
+        bgGetAllSearchEngineMatches = mnuGetAllSearchMatches.Checked
     End Sub
 
 End Class
