@@ -62,7 +62,7 @@ Public Class SearchTests
         WritePage("b.qaz.example/y.html", "Second", "Only bramblequist here.")
         Dim sResults()() As String = RunQueries("Azure", "quillofrond|bramblequist")
         Assert.Equal(2, sResults(0).Length)
-        Assert.Equal({"0" & vbTab & "quillofrond|bramblequist" & vbTab & "2"}, sResults(1))
+        Assert.Equal({"2" & vbTab & "quillofrond|bramblequist" & vbTab & "2"}, sResults(1))
     End Sub
 
     <Fact>
@@ -107,6 +107,24 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub UntickedGetAllSearchMatchesWritesNoPageCountsInTheWizardsRun()
+        WritePage("www.wire3.example/index.html", "Pellowmarsh", "All about pellowmarsh.")
+        Dim sQueryFile As String = Path.Combine(sTemp, "first.txt")
+        File.WriteAllLines(sQueryFile, {"pellowmarsh"})
+        Assert.True(BingCognitiveServices.b_RegisterCognitiveServicesKey("0123456789abcdef0123456789abcdef"))
+        GoogleCustomSearch.sgGoogleCustomSearchAPIKey = ""
+        Dim frmSearch As New Search
+        frmSearch.mnuGetAllSearchMatches.PerformClick()
+        Dim frmStart As New frmWizard With {.fgClassicInterfaceForm = frmSearch}
+        frmStart.ofdOpenFile.FileName = sQueryFile
+        GetType(frmWizard).GetMethod("AutomaticWIRE", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(frmStart, Nothing)
+        frmSearch.mnuGetAllSearchMatches.PerformClick()
+        Assert.Single(File.ReadAllLines(Path.Combine(sTemp, "first. Bing long results.txt")))
+        Assert.False(File.Exists(Path.Combine(sTemp, "first. Bing page counts.txt")))
+        frmSearch.Close()
+    End Sub
+
+    <Fact>
     Public Sub TheWizardOpensTheSearchOptionsBeforeItSearches()
         Dim frmStart As New frmWizard With {.fgClassicInterfaceForm = New Search}
         frmStart.chkShowProfessionalAdvancedOptions.Checked = True
@@ -135,7 +153,7 @@ Public Class SearchTests
         Dim sChildFolder As String = Environment.GetEnvironmentVariable(CHILD_VARIABLE)
         If sChildFolder Is Nothing Then
             WritePage("www.lire-home.example/index.html", "Quorvane Institute", "The Quorvane Institute.")
-            WritePage("blog.lire-linker.example/a.html", "Linked", "The Quorvane Institute at <a href=""http://www.lire-home.example/"">www.lire-home.example</a>.")
+            WritePage("blog.lire-linker.example/index.html", "Linked", "The Quorvane Institute at <a href=""http://www.lire-home.example/"">www.lire-home.example</a>.")
             WritePage("news.lire-mention.example/b.html", "Mentioned", "The Quorvane Institute is somewhere.")
             File.WriteAllLines(Path.Combine(sTemp, "sites.txt"), {"Quorvane Institute" & vbTab & "http://www.lire-home.example/"})
             Dim pChild As New Process
@@ -174,7 +192,7 @@ Public Class SearchTests
         Dim sFolder As String = RunLinkImpactReport(NameOf(LinkImpactReportOfTitleMentionsFindsEveryMention), "Title")
         If sFolder = "" Then Exit Sub
         Dim sLong As String = File.ReadAllText(Path.Combine(sFolder, "sites titleSch. Bing long results.txt"))
-        Assert.Contains("blog.lire-linker.example/a.html", sLong)
+        Assert.Contains("http://blog.lire-linker.example/" & vbTab, sLong)
         Assert.Contains("news.lire-mention.example/b.html", sLong)
         Assert.True(File.Exists(Path.Combine(sFolder, "sites titleSch. Bing long results report", "index.html")))
     End Sub
@@ -184,7 +202,7 @@ Public Class SearchTests
         Dim sFolder As String = RunLinkImpactReport(NameOf(LinkImpactReportOfLinkedTitleMentionsKeepsOnlyPagesLinkingToTheSite), "Linked")
         If sFolder = "" Then Exit Sub
         Dim sLinked As String = File.ReadAllText(Path.Combine(sFolder, "sites titleSch. Bing long results_linked.txt"))
-        Assert.Contains("blog.lire-linker.example/a.html", sLinked)
+        Assert.Contains("http://blog.lire-linker.example/" & vbTab, sLinked) ' a home page
         Assert.DoesNotContain("news.lire-mention.example", sLinked)
         Assert.True(File.Exists(Path.Combine(sFolder, "sites titleSch. Bing long results_linked report", "index.html")))
     End Sub

@@ -168,23 +168,24 @@ Public Class SearchToolsTests
 
     <Fact>
     Public Sub LinkedMentionsKeepResultsWhosePageLinksToTheTarget()
-        Web("zqlink-a.example/p.html", "<html><body>See <a href=""http://www.zqtarget.example/about"">the target</a></body></html>")
+        Web("zqlink-a.example/index.html", "<html><body>See <a href=""http://www.zqtarget.example/about"">the target</a></body></html>")
         Web("zqlink-b.example/p.html", "<html><body>The target is not linked here.</body></html>")
-        Dim sLong As String = W("long.txt", "http://zqlink-a.example/p.html^A^zqt", "http://zqlink-b.example/p.html^B^zqt")
+        Dim sLong As String = W("long.txt", "http://zqlink-a.example/^A^zqt", "http://zqlink-b.example/p.html^B^zqt")
         LinkedTitleMentions.CheckSearchResultsForLinkedMentionsThreaded(sLong, W("q.txt", "zqt^www.zqtarget.example"), 2, True, P("yes.txt"), P("no.txt"), frm)
-        Assert.Equal({"http://zqlink-a.example/p.html^A^zqt"}, R(P("yes.txt")))
+        Assert.Equal({"http://zqlink-a.example/^A^zqt"}, R(P("yes.txt"))) ' a home page too
         Assert.Equal({"http://zqlink-b.example/p.html^B^zqt"}, R(P("no.txt")))
     End Sub
 
     <Fact>
     Public Sub PublicationSearchesTestEachJournalAndYear()
-        Web("zqpub.example/a.html", "<html><body>Zqjournal of Things 2010 review</body></html>")
+        Web("zqpub.example/a.html", "<html><body>A review of Smith J (2010) Gear wheels. Zqjournal of Things 3(1) 5-9.</body></html>")
         BingSearch.sgWindowsAzureAccountKey = "k"
         Dim iMade As Integer = 0, iMax As Integer = 100, iChars As Integer = 200
         WebCitationSearch.ProcessAllPublicationSearches(frm, W("pubs.txt", "AU^TI^SO^J9^JI^PY^VL^IS^BP^EP", "Smith, J^Gear wheels^Zqjournal of Things^ZQ THINGS^Zq. Things^2010^3^1^5^9"),
             {"", "review"}, "Bing", 1, "", iMade, iMax, iChars)
-        Assert.Equal({"Zqjournal of Things^review ""Zqjournal of Things"" 2010^0^ZQ THINGS^review ""ZQ THINGS"" 2010^0^"}, R(P("pubsBingresults journal estimates.txt")))
-        Assert.Equal(4, iMade) ' each test search is counted by the job and by the engine call
+        Assert.Equal({"Zqjournal of Things^review ""Zqjournal of Things"" 2010^1^ZQ THINGS^review ""ZQ THINGS"" 2010^0^"}, R(P("pubsBingresults journal estimates.txt")))
+        Assert.StartsWith("http://zqpub.example/a.html^", R(P("pubsBingresults.txt")).Single())
+        Assert.Equal(5, iMade) ' each test search is counted by the job and by the engine call, the article search by the engine
     End Sub
 
     <Fact>

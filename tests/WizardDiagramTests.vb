@@ -63,15 +63,15 @@ Public Class WizardDiagramTests
     <Fact>
     Public Sub WebEnvironmentNetworkDownloadsThePagesAndWritesTheCoInlinkNetwork()
         WritePage("www.wen-a.example/1.html", "Glinderfoss fan", "Glinderfoss.example.org <a href=""http://www.tgt-one.example/"">1</a> <a href=""http://www.tgt-two.example/"">2</a>")
-        WritePage("www.wen-b.example/2.html", "Glinderfoss news", "Glinderfoss.example.org <a href=""http://www.tgt-one.example/"">1</a> <a href=""http://www.tgt-two.example/"">2</a>")
+        WritePage("www.wen-b.example/index.html", "Glinderfoss news", "Glinderfoss.example.org <a href=""http://www.tgt-one.example/"">1</a>")
         Dim frmStart As frmWizard = NewWizard(Path.Combine(sTemp, "unused.txt"), {""})
         Dim sNetFile As String = Path.Combine(sTemp, "W.net")
         GetType(frmWizard).GetField("sgSaveNetworkFileName", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(frmStart, sNetFile)
         GetType(frmWizard).GetField("sgMainURLForWen", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(frmStart, "http://glinderfoss.example.org/")
         Invoke(frmStart, "AutomaticWebEnvironmentNetwork", False, 0)
         Dim sNet As String = File.ReadAllText(sNetFile)
-        Assert.Contains("tgt-one.example", sNet)
-        Assert.Contains("tgt-two.example", sNet)
+        Assert.Contains("""www.tgt-one.example"" ellipse ic red x_fact 10.0", sNet) ' linked by both pages, one a home page
+        Assert.Contains("""www.tgt-two.example"" ellipse ic red x_fact 5.0", sNet)
     End Sub
 
 End Class
