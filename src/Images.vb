@@ -588,7 +588,7 @@ Module Images
         ' and generate a webpage of the top iPicsToGet number of pictures
         ' in the first named file.
 
-        Dim sImageFolder As String = sPicLogFile.Substring(0, sPicLogFile.Length - 11) & "_pics\"
+        Dim sImageFolder As String = sPicLogFile.Substring(0, sPicLogFile.Length - 11) & "_pics" & IO.Path.DirectorySeparatorChar
         Dim sPicURL() As String
         Dim sPicFiles() As String
         Dim sLine As String
@@ -697,7 +697,7 @@ Module Images
         ' and generate a webpage of random pictures
         ' in the first named file.
 
-        Dim sImageFolder As String = sPicLogFile.Substring(0, sPicLogFile.Length - 11) & "_pics\"
+        Dim sImageFolder As String = sPicLogFile.Substring(0, sPicLogFile.Length - 11) & "_pics" & IO.Path.DirectorySeparatorChar
         Dim sPicURL() As String
         Dim sPicFiles() As String
         Dim sLine As String
@@ -1314,7 +1314,7 @@ Module Images
                 sPictures = sListOfDuplicates(iCount).Split("|"c)
                 For iPtr = 1 To UBound(sPictures)
                     iPicNumberToAdd = CInt(Val(sPictures(iPtr))) ' The number of a duplicate picture
-                    iPicIDFreq(iCount) += iPicIDFreq(iPicNumberToAdd)
+                    iPicIDFreq(CInt(Val(sPictures(0)))) += iPicIDFreq(iPicNumberToAdd)
                     iPicIDFreq(iPicNumberToAdd) = 0
                     sListOfDuplicates(iPicNumberToAdd) = ""
                 Next
@@ -1458,6 +1458,11 @@ Module Images
 
         Dim iPixelCount As Integer
         Dim rectBoundsRectangle As New Rectangle(0, 0, bmBitmapToLock.Width, bmBitmapToLock.Height)
+        If bmBitmapToLock.PixelFormat <> Imaging.PixelFormat.Format24bppRgb Then
+            Dim bmCopy As New Bitmap(bmBitmapToLock.Width, bmBitmapToLock.Height, Imaging.PixelFormat.Format24bppRgb)
+            Graphics.FromImage(bmCopy).DrawImage(bmBitmapToLock, rectBoundsRectangle)
+            bmBitmapToLock = bmCopy
+        End If
         bmdBitmapData = bmBitmapToLock.LockBits(rectBoundsRectangle, System.Drawing.Imaging.ImageLockMode.ReadWrite, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
         iPixelCount = bmdBitmapData.Stride * bmdBitmapData.Height
         ReDim byPixBytes(iPixelCount)
@@ -1776,7 +1781,7 @@ Module Images
 
                 If sOutputLine <> "" Then
 
-                    If Not sLine = "<ul>" AndAlso Not sLine = "</ul>" AndAlso Not sLine.IndexOf("<p><img ") = 0 Then
+                    If Not sLine = "<ul>" AndAlso Not sLine = "</ul>" AndAlso Not sLine.IndexOf("<p><img ") = 0 AndAlso Not sLine = "" AndAlso Not sLine.IndexOf("</body>") = 0 Then
 
                         Try
                             If sLine.IndexOf("<p>") = 0 Then

@@ -554,8 +554,8 @@ Partial Module Stats
     For i_d = 0 To UBound(sItem)
       ' A date column is one whose header ends in "-16" or "-17", such as "Mar-16". Dates are
       ' stored from index 1 in header order.
-      If sItem(i_d).LastIndexOf("-16") = sItem(i_d).Length - 3 _
-        OrElse sItem(i_d).LastIndexOf("-17") = sItem(i_d).Length - 3 Then
+      If sItem(i_d).EndsWith("-16") _
+        OrElse sItem(i_d).EndsWith("-17") Then
         bIsADateCol(i_d) = True
         iDatesCount += 1
         sDates(iDatesCount) = sItem(i_d)

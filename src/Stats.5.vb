@@ -110,7 +110,7 @@ Partial Module Stats
         Next
         oWrite.WriteLine()
         'Calc the 95% CI defined by the SEM
-        For iI = 1 To iTextCount
+        For iI = 0 To iTextCount
             For iJ = 0 To iDataColLast - iDataColFirst
                 ConfidenceInterval(fMean(iI, iJ), _
                          fSd(iI, iJ), iSampleSize(iI, iJ), _
