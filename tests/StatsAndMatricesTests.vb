@@ -37,6 +37,16 @@ Public Class StatsAndMatricesTests
         Return Path.Combine(sDir, sName)
     End Function
 
+    ''' <summary>Writes the same small picture under each name.</summary>
+    Private Sub SamePictures(ByVal ParamArray sNames() As String)
+        Using bmImage As New System.Drawing.Bitmap(2, 2)
+            For Each sName As String In sNames
+                Directory.CreateDirectory(Path.GetDirectoryName(P(sName)))
+                bmImage.Save(P(sName))
+            Next
+        End Using
+    End Sub
+
     ''' <summary>The lines of a written file, tabs shown as "|".</summary>
     Private Function R(ByVal sPath As String) As String()
         Return File.ReadAllLines(sPath).Select(Function(s) s.Replace(vbTab, "|")).ToArray()
@@ -83,7 +93,7 @@ Public Class StatsAndMatricesTests
     Public Sub SummaryByGroupIgnoresMinusOne()
         Stats.SummariseColsByCol(W("in.txt", "g|x", "a|1", "a|3", "b|2", "a|-1"), 1, 1, 0, 1, P("out.txt"))
         Dim sOut() As String = R(P("out.txt"))
-        Assert.StartsWith("All|3|2.0000|2.0000|1.0000|", sOut(1))
+        Assert.StartsWith("All|3|2.0000|2.0000|1.0000|0.0000|0.3750|-0.4826|4.4826|", sOut(1))
         Assert.StartsWith("a|2|2.0000|2.0000|1.4142|", sOut(2))
         Assert.StartsWith("b|1|2.0000|", sOut(3))
     End Sub
@@ -147,18 +157,18 @@ Public Class StatsAndMatricesTests
     <Fact>
     Public Sub AverageImageOfAFolder()
         Directory.CreateDirectory(P("images"))
-        Dim cColours() As System.Drawing.Color = {System.Drawing.Color.FromArgb(100, 0, 200), System.Drawing.Color.FromArgb(200, 50, 0)}
+        Dim cColours() As System.Drawing.Color = {System.Drawing.Color.FromArgb(96, 0, 200), System.Drawing.Color.FromArgb(200, 48, 0)}
         For i As Integer = 0 To 1
             Using bmImage As New System.Drawing.Bitmap(2, 2)
                 For iPixel As Integer = 0 To 3
                     bmImage.SetPixel(iPixel Mod 2, iPixel \ 2, cColours(i))
                 Next
-                bmImage.Save(P("images/" & i & ".png"), System.Drawing.Imaging.ImageFormat.Png)
+                bmImage.Save(P("images/" & i & ".gif"), System.Drawing.Imaging.ImageFormat.Gif)
             End Using
         Next i
         Images.AverageImagesInFolder(P("images"), 2, 2, P("average.png"))
         Using bmAverage As New System.Drawing.Bitmap(P("average.png"))
-            Assert.Equal(System.Drawing.Color.FromArgb(150, 25, 100).ToArgb(), bmAverage.GetPixel(1, 1).ToArgb())
+            Assert.Equal(System.Drawing.Color.FromArgb(148, 24, 100).ToArgb(), bmAverage.GetPixel(1, 1).ToArgb())
         End Using
     End Sub
 
@@ -243,7 +253,7 @@ Public Class StatsAndMatricesTests
         W("scopus.txt", sHead, "1|||J|2015|1|1|10|1", "2|||J|2015|1|1|20|2", "3|||J|2015|1|1|40|2", "4|||J|2015|1|1|30|4")
         Stats.CorrelateJournalIssuesByDate(sMendeley, P("scopus.txt"))
         ' Feb-16 has ties on both sides: ranks 1, 2.5, 2.5, 4 against 3, 1.5, 1.5, 4 give 1.5 / 4.5.
-        Assert.StartsWith("j|2015|1|1|4|0.800|0.333", R(P("mendeleyScopusCor.txt"))(1))
+        Assert.Equal({"Journal/Issue/Part correlation|SampleSize|Jan-16|Feb-16", "j|2015|1|1|4|0.800|0.333"}, R(P("mendeleyScopusCor.txt")))
     End Sub
 
     <Fact>
@@ -258,14 +268,15 @@ Public Class StatsAndMatricesTests
     <Fact>
     Public Sub InvertedImage()
         Using bmImage As New System.Drawing.Bitmap(2, 1)
-            bmImage.SetPixel(0, 0, System.Drawing.Color.FromArgb(10, 20, 30))
-            bmImage.SetPixel(1, 0, System.Drawing.Color.White)
-            bmImage.Save(P("in.png"), System.Drawing.Imaging.ImageFormat.Png)
+            bmImage.SetPixel(0, 0, System.Drawing.Color.FromArgb(8, 16, 24))
+            bmImage.SetPixel(1, 0, System.Drawing.Color.Black)
+            ' A GIF is read back as an 8-bit indexed bitmap.
+            bmImage.Save(P("in.gif"), System.Drawing.Imaging.ImageFormat.Gif)
         End Using
-        Images.InvertImage(P("in.png"), P("out.png"))
+        Images.InvertImage(P("in.gif"), P("out.png"))
         Using bmInverted As New System.Drawing.Bitmap(P("out.png"))
-            Assert.Equal(System.Drawing.Color.FromArgb(245, 235, 225).ToArgb(), bmInverted.GetPixel(0, 0).ToArgb())
-            Assert.Equal(System.Drawing.Color.Black.ToArgb(), bmInverted.GetPixel(1, 0).ToArgb())
+            Assert.Equal(System.Drawing.Color.FromArgb(247, 239, 231).ToArgb(), bmInverted.GetPixel(0, 0).ToArgb())
+            Assert.Equal(System.Drawing.Color.White.ToArgb(), bmInverted.GetPixel(1, 0).ToArgb())
         End Using
     End Sub
 
@@ -422,19 +433,21 @@ Public Class StatsAndMatricesTests
 
     <Fact>
     Public Sub WebPageOfTheMostTweetedPicture()
-        W("t_piclog.txt", "No|URL|Tweets", "1|http://p/1|3", "2|http://p/2|5")
-        W("tweets.txt", "No|Tweet|Date|Author URL|Author", "2|hi & bye|2020-01-01|http://tw/u|User|||||||||", "1|other|2020-01-02|http://tw/v|V|||||||||")
+        ' Pictures 1 and 3 are the same file: their 3 + 3 tweets put them above picture 2's 5.
+        SamePictures("t_pics/1.jpg", "t_pics/3.jpg")
+        W("t_piclog.txt", "No|URL|Tweets", "1|http://p/1|3", "2|http://p/2|5", "3|http://p/3|3")
+        W("tweets.txt", "No|Tweet|Date|Author URL|Author", "1|hi & bye|2020-01-01|http://tw/u|User|||||||||", "2|other|2020-01-02|http://tw/v|V|||||||||")
         Images.MakeTopNPicsWebpage(P("t_piclog.txt"), P("tweets.txt"), 1, 2, 3, 4, 5, frm)
         Dim sOut() As String = R(P("t_piclog top1alltweets.html"))
-        Dim iStart As Integer = Array.IndexOf(sOut, "<h2>Image number 2, ranked 1</h2>")
-        Assert.Equal({"<p>5 tweets of pic. URL <a href=""http://p/2"">http://p/2</a></p>"}, sOut.Skip(iStart + 1).Take(1).ToArray())
+        Dim iStart As Integer = Array.IndexOf(sOut, "<h2>Image number 3 (full list: 3 or 1), ranked 1</h2>")
+        Assert.Equal({"<p>6 tweets of pic. URL <a href=""http://p/3"">http://p/3</a></p>"}, sOut.Skip(iStart + 1).Take(1).ToArray())
         Assert.Equal({"<ul>", "<li>hi &amp; bye [2020-01-01] <a href=""http://tw/u"">User</a></li>"}, sOut.Skip(iStart + 3).Take(2).ToArray())
     End Sub
 
     <Fact>
     Public Sub PicturesListedFromAPictureWebPage()
         Dim sHtml As String = W("top.html", "<html><title>Top</title><body>", "<h2>Image number 4 (full list: 4 or 7), ranked 1</h2>", "<p>5 tweets of pic. URL <a href=""u"">u</a></p>", "<p><img src=""t_pics\4.jpg""></p>",
-                                "<ul>", "<li>hi [2020] <a href=""a"">A</a></li>", "<li>yo [2021] <a href=""b"">B</a></li>", "</ul>", "<h2>Image number 9, ranked 2</h2>", "<p>1 tweets</p>", "<ul>", "</ul>")
+                                "<ul>", "<li>hi [2020] <a href=""a"">A</a></li>", "<li>yo [2021] <a href=""b"">B</a></li>", "</ul>", "<h2>Image number 9, ranked 2</h2>", "<p>1 tweets</p>", "<ul>", "</ul>", "", "</body></html>")
         Assert.Equal(2, Images.i_MakeListOfImagesInTextFileForClassifications(sHtml, P("out.txt")))
         Assert.Equal({"Picture", "Image number 4 (full list: 4 or 7), ranked 1|hi [2020]|<a href=""a"">A</a>|yo [2021]|<a href=""b"">B</a>", "Image number 9, ranked 2"}, R(P("out.txt")))
     End Sub
@@ -539,11 +552,13 @@ Public Class StatsAndMatricesTests
 
     <Fact>
     Public Sub WebPageOfRandomPictures()
-        W("t_piclog.txt", "No|URL|Tweets", "1|http://p/1|3")
+        SamePictures("t_pics/1.jpg", "t_pics/2.jpg")
+        W("t_piclog.txt", "No|URL|Tweets", "1|http://p/1|3", "2|http://p/2|1")
         W("tweets.txt", "No|Tweet|Date|Author URL|Author", "1|hi|2020-01-01|user|User|||||||||")
         Images.MakeRandNPicsWebpage(P("t_piclog.txt"), P("tweets.txt"), 1, 2, 3, 4, 5, frm)
         Dim sOut() As String = R(P("t_piclog rand1alltweets.html"))
-        Assert.Contains("<h2>Image number 1, Random ID 1</h2>", sOut)
+        Assert.Contains("<title>Random pictures</title><body><h1>Random pictures out of 1 non-duplicates, all tweets</h1>", sOut)
+        Assert.Contains("<h2>Image number 2 (full list: 2 or 1), Random ID 1</h2>", sOut)
         ' An author without a URL is linked to the author's Twitter page.
         Assert.Contains("<li>hi [2020-01-01] <a href=""https://twitter.com/user"">User</a></li>", sOut)
     End Sub
