@@ -422,7 +422,7 @@ Partial Public Class Search
         If sSaveFile = "" Then Exit Sub
         Dim sMsg As String = ""
         Matrices.ConvertSourceTargetListColsToPajek(sInFile, sMustContain, sSaveFile, sMsg)
-        StatsJobFinished(sSaveFile & " " & sMsg)
+        If sMsg <> "" Then StatsJobFinished(sSaveFile & " " & sMsg)
     End Sub
 
     Private Sub mnuMatricesMatrixToPajek_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuMatricesMatrixToPajek.Click
@@ -760,7 +760,7 @@ Partial Public Class Search
         sfdSaveFileDialog.Title = "Copy the last saved query-splitting vocabulary to"
         If sfdSaveFileDialog.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
         modDynamicVocabulary.CopyLastSavedVocabularyToNewLocation(sfdSaveFileDialog.FileName)
-        StatsJobFinished(sfdSaveFileDialog.FileName)
+        If IO.File.Exists(sfdSaveFileDialog.FileName & ".right.dat") Then StatsJobFinished(sfdSaveFileDialog.FileName)
     End Sub
 
 End Class

@@ -203,6 +203,11 @@ Public Class StatsAndMatricesTests
         Matrices.ConvertSourceTargetListColsToPajek(W("in.txt", "a|b|c", "a|b"), "", P("out.net"), sMsg)
         Assert.Equal("3 nodes and 4 links (including duplicate links)", sMsg)
         Assert.Equal({"*Vertices 3", " 1 ""a""", " 2 ""b""", " 3 ""c""", "*Edges", " 1 2 2 ic Black", " 1 3 1 ic Black", " 2 3 1 ic Black"}, R(P("out.net")))
+        ' From the menu, lines of one item give no network, and no "Finished".
+        dlg.FileNames.Enqueue(W("lone.txt", "a", "b"))
+        dlg.FileNames.Enqueue(P("lone.net"))
+        frm.mnuMatricesCoOccurrenceToPajek.PerformClick()
+        Assert.Equal({"No links - can't create network!"}, dlg.Messages)
     End Sub
 
     <Fact>
@@ -429,6 +434,11 @@ Public Class StatsAndMatricesTests
         modDynamicVocabulary.CopyLastSavedVocabularyToNewLocation(P("copy"))
         Assert.Equal({"cat|2"}, R(P("copy.txt")))
         Assert.Equal(File.ReadAllBytes(P("v.left.dat")), File.ReadAllBytes(P("copy.left.dat")))
+        ' From the menu, a vocabulary not saved yet is not copied, and there is no "Finished".
+        modDynamicVocabulary.InitialiseVocabulary(P("w"), 10, -1)
+        dlg.FileNames.Enqueue(P("copy2"))
+        frm.mnuVocabularyCopy.PerformClick()
+        Assert.StartsWith("System error trying to copy vocabulary", dlg.Messages.Single())
     End Sub
 
     <Fact>
