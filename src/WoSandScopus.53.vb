@@ -98,7 +98,7 @@ Partial Module WoSandScopus
             WriteOCLCCats(sLine, -1, oWriter)
             sLine = oReader.ReadLine
         End If
-        Dim iISBN As Integer
+        Dim iISBN As Long
         Dim sCurLine() As String
         Dim sCurISBN As String
         Dim iLineCount As Integer
@@ -117,9 +117,7 @@ Partial Module WoSandScopus
             End If
             If Not (sCurISBN = "") Then
                 Try
-                    ' Val returns a Double. If the value does not fit in an Integer, the
-                    ' conversion throws, the catch leaves iISBN at 0, and the line is not written
-                    ' to the output.
+                    ' Val returns a Double; a Long holds an ISBN-13.
                     iISBN = Val(sCurISBN)
                 Catch ex As Exception
                 End Try
@@ -138,7 +136,7 @@ Partial Module WoSandScopus
     End Sub
 
     Public Sub WriteOCLCCats(ByRef sLineStart As String, _
-                             ByVal iISBN As Integer, _
+                             ByVal iISBN As Long, _
                              ByRef swOut As System.IO.StreamWriter)
         If iISBN = -1 Then
             swOut.WriteLine(sLineStart & Chr(9) & _

@@ -30,14 +30,14 @@ Public Class WoSandScopusBTests
     <Fact>
     Public Sub ClassesForIsbnsComeFromOclcAndUnknownIsbnsGetEmptyClasses()
         WriteStore("classify.oclc.org/books.tsv", "123456789" & vbTab & "025.04" & vbTab & "025.04" & vbTab & "Z699" & vbTab & "Z699.5")
-        Dim sIn As String = s_In("isbn.txt", "Title" & vbTab & "ISBN", "Book A" & vbTab & "0123456789", "Book B" & vbTab & "222222222", "No ISBN" & vbTab & "")
+        Dim sIn As String = s_In("isbn.txt", "Title" & vbTab & "ISBN", "Book A" & vbTab & "0123456789", "Book B" & vbTab & "9782222222222", "No ISBN" & vbTab & "")
         Dim sOut As String = Path.Combine(sFolder, "classes.txt")
         WoSandScopus.GetCategoriesForISBNFromOCLC(sIn, 2, sOut, New Search)
         Dim sLines() As String = File.ReadAllLines(sOut)
         Assert.Equal(3, sLines.Length)
         Assert.StartsWith("Title" & vbTab & "ISBN" & vbTab & "DDC_MostPopular_a", sLines(0))
         Assert.Equal("Book A" & vbTab & "0123456789" & vbTab & "025.04" & vbTab & "025.04" & vbTab & "Z699" & vbTab & "Z699.5", sLines(1))
-        Assert.Equal("Book B" & vbTab & "222222222" & vbTab & vbTab & vbTab & vbTab, sLines(2))
+        Assert.Equal("Book B" & vbTab & "9782222222222" & vbTab & vbTab & vbTab & vbTab, sLines(2))
     End Sub
 
     <Fact>
