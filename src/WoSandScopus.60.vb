@@ -151,7 +151,7 @@ Partial Module WoSandScopus
         Dim i_ScopusIDField As Integer = 0
         Dim i_CitationCountField As Integer = 13
         Dim i_DomainNameField As Integer = 11
-        Dim iScopusIDPreviousFileLine As Integer
+        Dim iScopusIDPreviousFileLine As Integer = iScopusIDCount
         Dim iScopusIDLine As Long
         Dim iScopusIDLinePosn As Integer
         Dim iCitations As Integer

@@ -644,6 +644,7 @@ Public Class WoSandScopusBTests
     <Fact>
     Public Sub GeometricMeanCitationsPerYearComeFromEachYearsUniqueArticles()
         s_Tree("g", 2015, "a_ScopusResults.txt", s_ScopusApiLine("0", "SCOPUS_ID:1", "11", "one two", "13", "3"), s_ScopusApiLine("0", "SCOPUS_ID:2", "11", "one", "13", "0"), s_ScopusApiLine("0", "SCOPUS_ID:1", "11", "one two", "13", "3"))
+        s_Tree("g", 2015, "b_ScopusResults.txt", s_ScopusApiLine("0", "SCOPUS_ID:1", "11", "one two", "13", "3"))
         Dim sRoot As String = s_Tree("g", 2016, "a_ScopusResults.txt", s_ScopusApiLine("0", "SCOPUS_ID:5", "11", "x", "13", "7"))
         WoSandScopus.ScopusApiListUniqueIdsAndCitationCountsByYear(sRoot, True, New Search)
         Assert.Equal(New String() {"1" & vbTab & "3", "2" & vbTab & "0"}, File.ReadAllLines(Path.Combine(sRoot, "2015 in 2024", "AllUniqueScopusIdsAndCitations.txt")).Skip(1).Select(Function(x) String.Join(vbTab, x.Split(vbTab).Take(2))))
