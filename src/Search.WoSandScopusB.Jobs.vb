@@ -231,7 +231,7 @@ Partial Public Class Search
 
     Private Sub mnuWbNlcsCols_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbNlcsCols.Click
         Dim sFolder As String = s_FrFolder("Folder of AI files (with subfolders)") : If sFolder = "" Then Exit Sub
-        Dim sPattern As String = InputBox("File name pattern", , "*_ScopusResults.txt")
+        Dim sPattern As String = "*" & InputBox("File name ending", , "_ScopusResults.txt")
         Dim bAdd As Boolean = b_FrYes("Add NLCS and journal MNLCS columns (Yes) or only recalculate quantiles (No)?")
         Dim iIdCol As Integer, iJournalCol As Integer
         If bAdd Then iIdCol = i_WbCol("Scopus ID column") : iJournalCol = i_WbCol("Journal name column")
@@ -252,7 +252,7 @@ Partial Public Class Search
             FrFinished(WoSandScopus.i_RemoveNegativesFromLibsvmFiles(sFolder, InputBox("File name pattern", , "*Libsvm.txt"), Me) & " files fixed")
             Exit Sub
         End If
-        Dim sEnding As String = InputBox("File name pattern", , "*_ScopusResults.txt")
+        Dim sEnding As String = "*" & InputBox("File name ending", , "_ScopusResults.txt")
         Dim iMin As Integer = i_WbNum("Minimum abstract length (characters)", "0")
         Dim sCols() As String = InputBox("Class column, then other columns (0 = first), separated by commas", , "0").Split(","c)
         Dim iCols(sCols.Length - 1) As Integer

@@ -1854,8 +1854,8 @@ L0:     MsgBox("File not found! " & sFileName)
         ' Nothing, or a name shorter than four characters, gives "".
         If sFoldername Is Nothing OrElse sFoldername.Length < 4 Then Return ""
 
-        ' Trim drops backslashes at both ends: c:\windows\system\ gives c:\windows.
-        sFoldername = sFoldername.Trim(CChar("\"))
+        ' TrimEnd drops trailing backslashes, keeping a leading one: c:\windows\system\ gives c:\windows.
+        sFoldername = sFoldername.TrimEnd(CChar("\"))
         i = sFoldername.LastIndexOfAny({"\"c, "/"c})
         If i < 0 Then
             Return ""
