@@ -878,7 +878,7 @@ Public Class WoSandScopusBTests
         Dim sYear As String = Directory.CreateDirectory(Path.Combine(sFolder, "mkjif", "ai", "2015")).FullName
         File.WriteAllLines(Path.Combine(sYear, "1000 a_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "1", "2", "J A", "6", "2.5"), s_ScopusApiLine("0", "2", "2", "J A", "6", "2.5"), s_ScopusApiLine("0", "3", "2", "J B", "6", "1")})
         File.WriteAllLines(Path.Combine(sYear, "1102 b_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "4", "2", "J A", "6", "3.5")})
-        WoSandScopus.MakeJifsForScopusApiFiles(Path.Combine(sFolder, "mkjif"), New Search)
+        WoSandScopus.MakeJifsForScopusApiFiles(Path.Combine(sFolder, "mkjif").Replace("/", "\"), New Search)
         Assert.Equal(New String() {s_Row("JournalLc", "Jif2015", "Fields"), s_Row("j a", "3.000000", "2"), s_Row("j b", "1", "1")}, File.ReadAllLines(Path.Combine(sFolder, "mkjif", "ai", "2015_JIFs.txt")))
     End Sub
 
