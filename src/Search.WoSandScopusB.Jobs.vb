@@ -352,6 +352,7 @@ Partial Public Class Search
             Dim sRoot As String = s_FrFolder("Scopus API root folder") : If sRoot = "" Then Exit Sub
             Dim sYears() As String = InputBox("Years, separated by commas", , "2019,2020").Split(","c)
             Dim sSave As String = InputBox("Folder to save the sample in", , sRoot & "\sample") : If sSave = "" Then Exit Sub
+            System.IO.Directory.CreateDirectory(sSave)
             WoSandScopus.SampleJournalsInUniqueBroadFieldsInSetOfYears(sRoot, sYears, sSave, Me)
             FrFinished("Sample saved in " & sSave)
         Else
