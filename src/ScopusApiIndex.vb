@@ -1033,7 +1033,7 @@ Public Class ScopusApiIndex
         Sort.QuickSortIntegerAscendingDoubleDescendingViaIndex(iJournal, fJournalTermChisq, ia, 1, iJournalTermsCount)
 
         ' A single header line with the pair count in column 6.
-        infJournalTermFreq.WriteLine("Journal" & vbTab & "TermID" & vbTab & "Term" & vbTab & "JournalTermFreq" & vbTab & "Chisq" & vbTab & "Journal-term pairs:" & vbTab & iJournalTermsCount)
+        infJournalTermFreq.WriteLine("Journal" & vbTab & "TermId" & vbTab & "Term" & vbTab & "JournalTermFreq" & vbTab & "Chisq" & vbTab & "Journal-term pairs:" & vbTab & iJournalTermsCount)
         For j = 1 To iJournalTermsCount
             i = ia(j)
             infJournalTermFreq.WriteLine(iJournal(i) & vbTab & iTerm(i) & vbTab & sgTerm(iTerm(i)) & vbTab & iJournalTermFreq(i) & vbTab & Format(fJournalTermChisq(i), "0.000"))
