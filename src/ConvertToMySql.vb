@@ -265,6 +265,7 @@ Public Class ConvertToMySql
 
         'Find the subfolders with Scopus format
         Dim sScopusYearFolders() As String = System.IO.Directory.GetDirectories(sScopusApiFolder)
+        Array.Sort(sScopusYearFolders)
         Dim sSaveFoldersWithData(UBound(sScopusYearFolders)) As String
         Dim sScopusFiles() As String
         Dim iTopFolder As Int32 = UBound(sScopusYearFolders)
@@ -276,8 +277,8 @@ Public Class ConvertToMySql
                 ' named Scopus.
                 If s_FolderFinalOfDirectory(sScopusFiles(0)) = "Scopus" Then
                     ' iStartYear is matched as text anywhere in the year folder's name, so 2016
-                    ' matches both "2016" and "2016-2017". Folders are skipped, in the order
-                    ' GetDirectories returns them, until the first match.
+                    ' matches both "2016" and "2016-2017". Folders are skipped, in name order,
+                    ' until the first match.
                     If iStartYear = 0 OrElse s_FolderPenultimateOfDirectory(sScopusFiles(0)).IndexOf(CStr(iStartYear)) >= 0 Then
                         ' Example: year folder "2016" gives the base sSaveFolder\Scopus 2016, so
                         ' the tables land in sSaveFolder as "Scopus 2016_1articles.txt" and so on.

@@ -435,6 +435,7 @@ Partial Public Class Search
         If bTree Then
             Dim sName As String = InputBox("Database name", , "scopus")
             Dim sSave As String = InputBox("Folder to save the files in", , sFolder & "\sql\") : If sSave = "" Then Exit Sub
+            System.IO.Directory.CreateDirectory(sSave)
             oConvert.ConvertScopusApiFolderStructureToSQL(sFolder, i_WbNum("First year", "2010"), bErase, bClean, iDataYear, iType, sName, sImport, sSave, Me)
             FrFinished("Files saved in " & sSave)
         Else

@@ -168,9 +168,10 @@ Public Class WoSandScopusBTests
         File.WriteAllLines(Path.Combine(sScopus, "q_ScopusResults.txt"), New String() {s_ScopusApiLine("0", "ID", "1", "Title"), _
             s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "Paper one", "2", "J Tests", "3", "12345678", "9", "10.1/a", "10", "2020-01-02", "11", "Abstract one", "12", "web|metrics", "13", "3", "14", "Smith A.|Jones B.", "15", "Ann|Bob", "16", "11|12", "17", "21", "19", "Uni A", "20", "UK"), _
             s_ScopusApiLine("0", "SCOPUS_ID:2", "1", "Paper two", "2", "J Tests", "3", "12345678", "9", "10.1/b", "10", "2020-03-04", "11", "Abstract two", "13", "0", "14", "Smith A.", "15", "Ann", "16", "11", "17", "22", "19", "Uni B", "20", "FR")})
+        File.WriteAllLines(Path.Combine(Directory.CreateDirectory(Path.Combine(sFolder, "api", "2018", "Scopus")).FullName, "q_ScopusResults.txt"), {s_ScopusApiLine("0", "ID", "1", "Title")})
         For iType As Integer = 1 To 2
             Dim sSave As String = Directory.CreateDirectory(Path.Combine(sFolder, "sql" & iType)).FullName & "/"
-            Call New ConvertToMySql().ConvertScopusApiFolderStructureToSQL(Path.Combine(sFolder, "api"), 0, False, False, 2024, iType, "wb" & Guid.NewGuid.ToString("N"), sSave, sSave, New Search)
+            Call New ConvertToMySql().ConvertScopusApiFolderStructureToSQL(Path.Combine(sFolder, "api"), 2018, False, False, 2024, iType, "wb" & Guid.NewGuid.ToString("N"), sSave, sSave, New Search)
             Dim sScript As String = sSave & "LOAD INFILE.sql"
             If iType = 2 Then
                 Assert.EndsWith("2" & vbTab & "Paper one" & vbTab & "j tests" & vbTab & "3", s_Run("sqlite3", "-bail """ & sFolder & "/db.sqlite"" "".read '" & sScript & "'"" ""SELECT COUNT(*), MIN(title), journal_name, (SELECT COUNT(*) FROM author_article) FROM articles JOIN journals USING (journal_id);"""))
