@@ -21,9 +21,9 @@ Partial Module WoSandScopus
         ' sgScopusApiFilenamePattern must be set before the call, because GetFiles throws on a
         ' null pattern.
         sFiles = Directory.GetFiles(sFolder, sgScopusApiFilenamePattern)
-        ' UBound is one less than the count, so at least 35 matching files are needed before
+        ' UBound is one less than the count, so at least 34 matching files are needed before
         ' merging.
-        If UBound(sFiles) < 34 Then Exit Sub
+        If UBound(sFiles) < 33 Then Exit Sub
         '   find the first dash
         iFirstDash = sFiles(0).IndexOf("-")
         '   Find the last dash

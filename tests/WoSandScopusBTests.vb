@@ -461,8 +461,8 @@ Public Class WoSandScopusBTests
     <Fact>
     Public Sub UnitOfAssessmentFilesAreMergedIntoTheFourMainPanelFiles()
         Dim sRef As String = Directory.CreateDirectory(s_Out("panels")).FullName
-        For i As Integer = 0 To 34
-            File.WriteAllLines(Path.Combine(sRef, "REF-" & If(i = 0, "all", CStr(i)) & "-2014_ScopusResults.txt"), {"header", "uoa " & i})
+        For i As Integer = 1 To 34
+            File.WriteAllLines(Path.Combine(sRef, "REF-" & i & "-2014_ScopusResults.txt"), {"header", "uoa " & i})
         Next
         WoSandScopus.RutraMergeMainPanelFiles(sFolder, New Search)
         Assert.Equal(New String() {"header", "uoa 1", "uoa 2", "uoa 3", "uoa 4", "uoa 5", "uoa 6"}, File.ReadAllLines(Path.Combine(sRef, "REF-A-2014_ScopusResults.txt")))
