@@ -200,8 +200,9 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuWbCovidScores_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbCovidScores.Click
-        WoSandScopus.DraneliaSummariseScoresByYear()
-        FrFinished("Scores by year, unit of assessment and covid marker saved")
+        Dim sIn As String = s_FrOpen("REF outputs file with a covid marker (UoA, covid marker, year and score in columns 1, 16, 28 and 54, 0 = first)") : If sIn = "" Then Exit Sub
+        WoSandScopus.DraneliaSummariseScoresByYear(sIn)
+        FrFinished("Scores by year, unit of assessment and covid marker saved beside " & sIn)
     End Sub
 
     Private Sub mnuWbFunding_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbFunding.Click

@@ -333,7 +333,7 @@ Partial Module WoSandScopus
 
     End Sub
 
-    Public Sub DraneliaSummariseScoresByYear()
+    Public Sub DraneliaSummariseScoresByYear(ByRef sInputFile As String)
 
         'Summarise the scores by UoA and year, overall and for covid-marked outputs.
 
@@ -343,7 +343,6 @@ Partial Module WoSandScopus
         Dim iScoreCol As Integer = 54
         Dim iCovidMarkerCol As Integer = 16
         Dim iYearCol As Integer = 28
-        Dim sInputFile As String = "E:\RUTRA\Original data and processing\Q_Outputs3 with covid marker.txt"
         ' At most 150,000 records fit.
         Const iMaxRecs As Integer = 150000
         Dim x As Integer

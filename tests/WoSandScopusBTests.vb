@@ -459,6 +459,14 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub RefScoresAreCountedByYearUnitAndCovidMarkerFromTheChosenFile()
+        Dim sRow() As String = Enumerable.Repeat("", 55).ToArray
+        sRow(1) = "3" : sRow(16) = "1" : sRow(28) = "2019" : sRow(54) = "4"
+        WoSandScopus.DraneliaSummariseScoresByYear(s_In("covid.txt", "header", String.Join(vbTab, sRow)))
+        Assert.Equal(2, File.ReadAllLines(s_Out("covid scores by year and uoA and covid.txt")).Count(Function(x) x = s_Row("3", "2019", "0", "0", "0", "0", "1")))
+    End Sub
+
+    <Fact>
     Public Sub UnitOfAssessmentFilesAreMergedIntoTheFourMainPanelFiles()
         Dim sRef As String = Directory.CreateDirectory(s_Out("panels")).FullName
         For i As Integer = 1 To 34
