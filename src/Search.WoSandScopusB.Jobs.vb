@@ -22,7 +22,7 @@ Partial Public Class Search
 
     Private Sub mnuWbIndicatorCI_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbIndicatorCI.Click
         Dim sRoot As String = s_FrFolder("Scopus API root folder (with year folders)") : If sRoot = "" Then Exit Sub
-        Dim iCol As Integer = i_WbCol("Indicator column of the reports", "1")
+        Dim iCol As Integer = i_WbCol("Indicator column of the reports, followed by its 95% limits: 4 = proportion non-zero, 7 = mean of ln(1+citations), 10 = geometric mean", "7")
         Dim iFirst As Integer = i_WbNum("First year", "2010") : Dim iLast As Integer = i_WbNum("Last year", "2020")
         Dim sOut As String = s_FrSave("Save the indicators as", sRoot & "\indicators.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.MakeFileOfResultsFileIndicatorsFromFoldersOfScopusApiFiles(iCol, sRoot, iFirst, iLast, sOut, Me)
@@ -116,13 +116,12 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuWbMatchingRefs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbMatchingRefs.Click
-        Dim sIn As String = s_FrOpen("Scopus export") : If sIn = "" Then Exit Sub
-        Dim iCol As Integer = i_WbCol("References column")
-        Dim sText As String = InputBox("Text that the references contain") : If sText = "" Then Exit Sub
+        Dim sIn As String = s_FrOpen("Scopus export (every semicolon-separated piece of each line is searched)") : If sIn = "" Then Exit Sub
+        Dim sText As String = InputBox("Text that the references contain (each line's matching pieces are copied to one line)") : If sText = "" Then Exit Sub
         Dim bLower As Boolean = b_FrYes("Ignore case?")
         Dim sOut As String = s_FrSave("Save the references as", sIn & ".refs.txt") : If sOut = "" Then Exit Sub
         If bLower Then sText = sText.ToLower
-        WoSandScopus.ExtractMatchingReferencesFromScopus(sIn, iCol, sText, bLower, sOut)
+        WoSandScopus.ExtractMatchingReferencesFromScopus(sIn, 0, sText, bLower, sOut)
         FrFinished("Saved " & sOut)
     End Sub
 
@@ -206,10 +205,10 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuWbAuthorsByJournal_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbAuthorsByJournal.Click
-        Dim sIn As String = s_FrOpen("Scopus API data file (AllData.txt)") : If sIn = "" Then Exit Sub
-        Dim sOut As String = s_FrSave("Save the results as", sIn & ".authors.txt") : If sOut = "" Then Exit Sub
+        Dim sIn As String = s_FrOpen("Scopus API results file (<field>_ScopusResults.txt)") : If sIn = "" Then Exit Sub
+        Dim sOut As String = s_FrSave("Save the records with an Authors column as (the table of journals is saved as <name>Table.txt)", sIn & ".authors.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.ScopusApiCountAuthorsByJournalForFile(sIn, sOut)
-        FrFinished("Saved " & sOut & " and " & sOut & "Table.txt")
+        FrFinished("Saved " & sOut & " and " & s_ChopFileNameExtension(sOut) & "Table.txt")
     End Sub
 
     Private Sub mnuWbAuthorshipIncrease_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbAuthorshipIncrease.Click
@@ -279,7 +278,8 @@ Partial Public Class Search
         Else
             Dim iFirst As Integer = i_WbNum("First year", "2010"), iLast As Integer = i_WbNum("Last year", "2020")
             Dim sFiles As String = s_FrFolder("Folder of files to add the columns to") : If sFiles = "" Then Exit Sub
-            FrFinished(WoSandScopus.i_ScopusApiAddAuthorStatsColsToEndOfFiles(sApi, iFirst, iLast, sFiles, Me) & " files extended")
+            Dim iUnknown As Integer = WoSandScopus.i_ScopusApiAddAuthorStatsColsToEndOfFiles(sApi, iFirst, iLast, sFiles, Me)
+            FrFinished("Author statistics columns added to the Scopus files of " & sFiles & " and its subfolders; " & iUnknown & " rows with an unknown first author got 1s")
         End If
     End Sub
 
@@ -287,11 +287,11 @@ Partial Public Class Search
         If b_FrYes("From narrow field files named with their codes (Yes) or from one file by Scopus IDs (No)?") Then
             Dim sFolder As String = s_FrFolder("Folder of narrow field files") : If sFolder = "" Then Exit Sub
             FrFinished(WoSandScopus.i_MakeBroadFieldFilesFromStandardNamedNarrowFiles(sFolder, InputBox("File name pattern", , "*.txt"), InputBox("Country", , "UK"), _
-                InputBox("Columns to keep (1 = first), separated by commas", , "1"), i_WbCol("Abstract column"), i_WbNum("Minimum abstract length", "0"), b_FrYes("Also subfolders?"), Me) & " broad field files made")
+                InputBox("Columns to keep (1 = first), separated by commas", , "1"), 0, 0, False, Me) & " articles with all authors from the country written to the broad field files <country>0.txt to <country>26.txt beside them")
         Else
             Dim sIn As String = s_FrOpen("File with Scopus IDs") : If sIn = "" Then Exit Sub
             Dim sLookup As String = s_FrOpen("Scopus ID to field lookup file") : If sLookup = "" Then Exit Sub
-            FrFinished(WoSandScopus.i_MakeBroadFieldFilesFromSingleFileByScopusIds(sIn, sLookup, Me) & " broad field files made")
+            FrFinished(WoSandScopus.i_MakeBroadFieldFilesFromSingleFileByScopusIds(sIn, sLookup, Me) & " articles written to the broad field files beside " & sIn)
         End If
     End Sub
 

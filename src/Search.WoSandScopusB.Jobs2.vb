@@ -343,7 +343,8 @@ Partial Public Class Search
         Dim sIds As String = s_FrOpen("Affiliation ID, name and country file") : If sIds = "" Then Exit Sub
         Dim iIdCol As Integer = i_WbCol("ID column"), iIdName As Integer = i_WbCol("Name column", "1"), iIdCountry As Integer = i_WbCol("Country column", "2")
         Dim sOut As String = s_FrSave("Save the matches as", sNames & ".ids.txt") : If sOut = "" Then Exit Sub
-        FrFinished(WoSandScopus.s_ScopusApiMatchUniversityNamesWithScopusIDs(sNames, iName, iCountry, sIds, iIdCol, iIdName, iIdCountry, sOut, Me))
+        WoSandScopus.s_ScopusApiMatchUniversityNamesWithScopusIDs(sNames, iName, iCountry, sIds, iIdCol, iIdName, iIdCountry, sOut, Me)
+        FrFinished("University names matched with affiliation IDs: saved " & sOut)
     End Sub
 
     Private Sub mnuWbQueryByAffiliation_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbQueryByAffiliation.Click
