@@ -30,14 +30,14 @@ Public Class WoSandScopusBTests
     <Fact>
     Public Sub ClassesForIsbnsComeFromOclcAndUnknownIsbnsGetEmptyClasses()
         WriteStore("classify.oclc.org/books.tsv", "123456789" & vbTab & "025.04" & vbTab & "025.04" & vbTab & "Z699" & vbTab & "Z699.5")
-        Dim sIn As String = s_In("isbn.txt", "Title" & vbTab & "ISBN", "Book A" & vbTab & "0123456789", "Book B" & vbTab & "222222222", "No ISBN" & vbTab & "")
+        Dim sIn As String = s_In("isbn.txt", "Title" & vbTab & "ISBN", "Book A" & vbTab & "0123456789", "Book B" & vbTab & "9782222222222", "No ISBN" & vbTab & "")
         Dim sOut As String = Path.Combine(sFolder, "classes.txt")
         WoSandScopus.GetCategoriesForISBNFromOCLC(sIn, 2, sOut, New Search)
         Dim sLines() As String = File.ReadAllLines(sOut)
         Assert.Equal(3, sLines.Length)
         Assert.StartsWith("Title" & vbTab & "ISBN" & vbTab & "DDC_MostPopular_a", sLines(0))
         Assert.Equal("Book A" & vbTab & "0123456789" & vbTab & "025.04" & vbTab & "025.04" & vbTab & "Z699" & vbTab & "Z699.5", sLines(1))
-        Assert.Equal("Book B" & vbTab & "222222222" & vbTab & vbTab & vbTab & vbTab, sLines(2))
+        Assert.Equal("Book B" & vbTab & "9782222222222" & vbTab & vbTab & vbTab & vbTab, sLines(2))
     End Sub
 
     <Fact>
@@ -168,9 +168,10 @@ Public Class WoSandScopusBTests
         File.WriteAllLines(Path.Combine(sScopus, "q_ScopusResults.txt"), New String() {s_ScopusApiLine("0", "ID", "1", "Title"), _
             s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "Paper one", "2", "J Tests", "3", "12345678", "9", "10.1/a", "10", "2020-01-02", "11", "Abstract one", "12", "web|metrics", "13", "3", "14", "Smith A.|Jones B.", "15", "Ann|Bob", "16", "11|12", "17", "21", "19", "Uni A", "20", "UK"), _
             s_ScopusApiLine("0", "SCOPUS_ID:2", "1", "Paper two", "2", "J Tests", "3", "12345678", "9", "10.1/b", "10", "2020-03-04", "11", "Abstract two", "13", "0", "14", "Smith A.", "15", "Ann", "16", "11", "17", "22", "19", "Uni B", "20", "FR")})
+        File.WriteAllLines(Path.Combine(Directory.CreateDirectory(Path.Combine(sFolder, "api", "2018", "Scopus")).FullName, "q_ScopusResults.txt"), {s_ScopusApiLine("0", "ID", "1", "Title")})
         For iType As Integer = 1 To 2
             Dim sSave As String = Directory.CreateDirectory(Path.Combine(sFolder, "sql" & iType)).FullName & "/"
-            Call New ConvertToMySql().ConvertScopusApiFolderStructureToSQL(Path.Combine(sFolder, "api"), 0, False, False, 2024, iType, "wb" & Guid.NewGuid.ToString("N"), sSave, sSave, New Search)
+            Call New ConvertToMySql().ConvertScopusApiFolderStructureToSQL(Path.Combine(sFolder, "api"), 2018, False, False, 2024, iType, "wb" & Guid.NewGuid.ToString("N"), sSave, sSave, New Search)
             Dim sScript As String = sSave & "LOAD INFILE.sql"
             If iType = 2 Then
                 Assert.EndsWith("2" & vbTab & "Paper one" & vbTab & "j tests" & vbTab & "3", s_Run("sqlite3", "-bail """ & sFolder & "/db.sqlite"" "".read '" & sScript & "'"" ""SELECT COUNT(*), MIN(title), journal_name, (SELECT COUNT(*) FROM author_article) FROM articles JOIN journals USING (journal_id);"""))
@@ -458,10 +459,18 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub RefScoresAreCountedByYearUnitAndCovidMarkerFromTheChosenFile()
+        Dim sRow() As String = Enumerable.Repeat("", 55).ToArray
+        sRow(1) = "3" : sRow(16) = "1" : sRow(28) = "2019" : sRow(54) = "4"
+        WoSandScopus.DraneliaSummariseScoresByYear(s_In("covid.txt", "header", String.Join(vbTab, sRow)))
+        Assert.Equal(2, File.ReadAllLines(s_Out("covid scores by year and uoA and covid.txt")).Count(Function(x) x = s_Row("3", "2019", "0", "0", "0", "0", "1")))
+    End Sub
+
+    <Fact>
     Public Sub UnitOfAssessmentFilesAreMergedIntoTheFourMainPanelFiles()
         Dim sRef As String = Directory.CreateDirectory(s_Out("panels")).FullName
-        For i As Integer = 0 To 34
-            File.WriteAllLines(Path.Combine(sRef, "REF-" & If(i = 0, "all", CStr(i)) & "-2014_ScopusResults.txt"), {"header", "uoa " & i})
+        For i As Integer = 1 To 34
+            File.WriteAllLines(Path.Combine(sRef, "REF-" & i & "-2014_ScopusResults.txt"), {"header", "uoa " & i})
         Next
         WoSandScopus.RutraMergeMainPanelFiles(sFolder, New Search)
         Assert.Equal(New String() {"header", "uoa 1", "uoa 2", "uoa 3", "uoa 4", "uoa 5", "uoa 6"}, File.ReadAllLines(Path.Combine(sRef, "REF-A-2014_ScopusResults.txt")))
@@ -644,6 +653,7 @@ Public Class WoSandScopusBTests
     <Fact>
     Public Sub GeometricMeanCitationsPerYearComeFromEachYearsUniqueArticles()
         s_Tree("g", 2015, "a_ScopusResults.txt", s_ScopusApiLine("0", "SCOPUS_ID:1", "11", "one two", "13", "3"), s_ScopusApiLine("0", "SCOPUS_ID:2", "11", "one", "13", "0"), s_ScopusApiLine("0", "SCOPUS_ID:1", "11", "one two", "13", "3"))
+        s_Tree("g", 2015, "b_ScopusResults.txt", s_ScopusApiLine("0", "SCOPUS_ID:1", "11", "one two", "13", "3"))
         Dim sRoot As String = s_Tree("g", 2016, "a_ScopusResults.txt", s_ScopusApiLine("0", "SCOPUS_ID:5", "11", "x", "13", "7"))
         WoSandScopus.ScopusApiListUniqueIdsAndCitationCountsByYear(sRoot, True, New Search)
         Assert.Equal(New String() {"1" & vbTab & "3", "2" & vbTab & "0"}, File.ReadAllLines(Path.Combine(sRoot, "2015 in 2024", "AllUniqueScopusIdsAndCitations.txt")).Skip(1).Select(Function(x) String.Join(vbTab, x.Split(vbTab).Take(2))))
@@ -693,6 +703,15 @@ Public Class WoSandScopusBTests
         Assert.Equal(s_Row("Set", "Group", "RawData", "RawDataNormLogTrans"), sData(0))
         Assert.Equal(New String() {s_Row("a_ScopusResults", "", "0", "0.000000"), s_Row("a_ScopusResults", "", "3", "2.000000"), s_Row("b_ScopusResults", "", "1", "1.000000")}, sData.Skip(1).OrderBy(Function(x) x))
         Assert.Contains(File.ReadAllLines(Path.Combine(sField, "Report.txt")), Function(x) x.StartsWith(s_Row("a_ScopusResults ", "", "2", "1.500000", "0.500000")))
+    End Sub
+
+    <Fact>
+    Public Sub TheIndexJournalChisquareFileIsSplitIntoOneFileForEachJournalOfAField()
+        Dim sIx As String = Directory.CreateDirectory(Path.Combine(sFolder, "ix")).FullName
+        File.WriteAllLines(Path.Combine(sIx, "1000 Multidisciplinary_ScopusResults.txt"), {s_ScopusApiLine("0", "ScopusId"), s_ScopusApiLine("0", "SCOPUS_ID:1", "2", "J A", "11", "growth rates"), s_ScopusApiLine("0", "SCOPUS_ID:2", "2", "J B", "11", "growth data")})
+        Call New ScopusApiIndex().InitialiseClassWithFolderAndAllSubfolders(sIx, False, False, False, 1, Path.Combine(sIx, "index"), New Search)
+        ScopusApiIndex.SplitJournalChisquareFileIntoJournalFiles(Path.Combine(sIx, "index_journal_term_chisq.txt"), 1000, New Search)
+        Assert.Equal(2, File.ReadAllLines(Path.Combine(sIx, "index_journal_term_chisq1000 J A.txt")).Length)
     End Sub
 
     <Fact>
@@ -877,7 +896,7 @@ Public Class WoSandScopusBTests
         Dim sYear As String = Directory.CreateDirectory(Path.Combine(sFolder, "mkjif", "ai", "2015")).FullName
         File.WriteAllLines(Path.Combine(sYear, "1000 a_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "1", "2", "J A", "6", "2.5"), s_ScopusApiLine("0", "2", "2", "J A", "6", "2.5"), s_ScopusApiLine("0", "3", "2", "J B", "6", "1")})
         File.WriteAllLines(Path.Combine(sYear, "1102 b_ScopusResults.txt"), {s_ScopusApiLine("0", "ID"), s_ScopusApiLine("0", "4", "2", "J A", "6", "3.5")})
-        WoSandScopus.MakeJifsForScopusApiFiles(Path.Combine(sFolder, "mkjif"), New Search)
+        WoSandScopus.MakeJifsForScopusApiFiles(Path.Combine(sFolder, "mkjif").Replace("/", "\"), New Search)
         Assert.Equal(New String() {s_Row("JournalLc", "Jif2015", "Fields"), s_Row("j a", "3.000000", "2"), s_Row("j b", "1", "1")}, File.ReadAllLines(Path.Combine(sFolder, "mkjif", "ai", "2015_JIFs.txt")))
     End Sub
 
