@@ -465,7 +465,7 @@ Partial Module TextProcessing
         Dim sv1 As String, sv2 As String
         Dim i As Integer, j, DC, iIterations, iNames As Integer
         Dim sVlist() As String, v1 As Integer
-        Dim iTotal() As Integer
+        Dim iTotal() As Double
         Dim Avalue() As Integer, Bvalue() As Integer
         Dim fMatrix(,) As Single
 
@@ -483,8 +483,8 @@ Partial Module TextProcessing
                 iIterations = iIterations + 1
                 sArray = sLine.Split(vbTab)
                 For i = 1 To DC ' find mean value for each data column
-                    ' iTotal is Integer, so each value is rounded as it is added. The mean is the
-                    ' total over the row count, e.g. totals of 7 over 2 rows give 3.50.
+                    ' The mean is the total over the row count, e.g. totals of 7 over 2 rows give
+                    ' 3.50.
                     iTotal(i) += Val(sArray(i))
                 Next
             End If

@@ -331,7 +331,7 @@ Partial Module TextProcessing
             ' The busy display is refreshed every 100 lines to keep the form responsive on large
             ' files.
             If iLinesRead Mod 100 = 0 Then LookBusyAgain(iLinesRead, frmSearch, 0, 0)
-            While iFirstPos > 0
+            While iFirstPos >= 0
                 iLastPos = sLine.IndexOf(sLastText, iFirstPos) 'The loc of the first letter in the first instance of sLastText
                 If iLastPos < 0 Then Exit While
                 ' The written text includes sFirstText and excludes sLastText. Example:

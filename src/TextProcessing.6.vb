@@ -63,7 +63,7 @@ Partial Module TextProcessing
                     'now the col should be words separated by single spaces
                     'number of words= spaces+1
                     iSpaceCount = i_CountMatchingStringsInString(sColItems(iCol), sTerminatingSpace)
-                    If iSpaceCount <> 0 Then
+                    If sColItems(iCol) <> "" Then
                         iWordsInCol = iSpaceCount + 1
                     Else
                         iWordsInCol = 0

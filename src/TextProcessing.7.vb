@@ -596,9 +596,9 @@ Partial Module TextProcessing
         srIn(0) = New StreamReader(sFiles(0))
         ' The first row holds the file names without extensions, in the order GetFiles returns
         ' them.
-        swOut.Write(s_ChopFileNameExtension(sFiles(0).Substring(sFiles(0).LastIndexOf("\") + 1)))
+        swOut.Write(s_FileNameOfFileWithoutExtension(sFiles(0)))
         For i = 1 To iNumberInputFiles - 1
-            sLine = s_ChopFileNameExtension(sFiles(i).Substring(sFiles(i).LastIndexOf("\") + 1))
+            sLine = s_FileNameOfFileWithoutExtension(sFiles(i))
             srIn(i) = New StreamReader(sFiles(i))
             swOut.Write(Chr(9) & sLine)
         Next

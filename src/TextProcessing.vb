@@ -242,11 +242,10 @@ Partial Module TextProcessing
         Do While sLine IsNot Nothing
 
             If sLine <> "" Then
-                ' The row itself is lowered, so with bMatchAnyCase the output file holds
-                ' lower-case copies of the matching rows.
-                If bMatchAnyCase Then sLine = sLine.ToLower
+                ' With bMatchAnyCase the cells are compared in lower case; the row is written
+                ' as read.
                 iPtr += 1
-                sData = sLine.Split(vbTab)
+                sData = If(bMatchAnyCase, sLine.ToLower, sLine).Split(vbTab)
 
                 bMatchesSomething = False
 

@@ -292,9 +292,7 @@ Partial Module modBasicFileOperations
                     sFollows = sFollows.Replace(vbLf, " ")
                 End If
             End If
-            sFilename = s_ChopFileNameExtension _
-            (sFile.Substring _
-            (sFile.LastIndexOf("\") + 1))
+            sFilename = s_FileNameOfFileWithoutExtension(sFile)
             pTargetFile.WriteLine(sFilename & vbTab & sFollows)
         Next
         pTargetFile.Close()
@@ -492,13 +490,9 @@ Partial Module modBasicFileOperations
 
         Dim sSubfolders() As String
         Dim i As Integer
-        ' Child folders are listed before RenameAllSubfoldersInFolder renames them, so recursion
-        ' receives the old paths. A renamed child no longer exists at that path, and this return
-        ' makes the call do nothing.
         If Not Directory.Exists(sFolder) Then
             Return
         End If
-        sSubfolders = Directory.GetDirectories(sFolder)
         frmForm.Text = sFolder
         Application.DoEvents()
         RenameAllSubfoldersInFolder _
@@ -507,6 +501,7 @@ Partial Module modBasicFileOperations
         , sReplace _
         , bShowDialog _
         , frmForm)
+        sSubfolders = Directory.GetDirectories(sFolder)
         For i = 0 To UBound(sSubfolders)
             RenameAllSubfoldersInFolderAndSubfolders _
                 (sSubfolders(i) _
@@ -610,7 +605,8 @@ Partial Module modBasicFileOperations
         Application.DoEvents()
         For Each sOriginalFile As String In sContains
             If sOriginalFile.IndexOf(sFind) > 0 Then
-                sRenamedFile = sOriginalFile.Replace(sFind, sReplace)
+                sOriginalFilename = s_FileNameOfFile(sOriginalFile)
+                sRenamedFile = Left(sOriginalFile, Len(sOriginalFile) - Len(sOriginalFilename)) & sOriginalFilename.Replace(sFind, sReplace)
                 If bShowDialog Then
                     If Not MsgBox("Renaming file " & vbCrLf & sOriginalFile & " as " & vbCrLf & sRenamedFile & vbCrLf & "OK?", MsgBoxStyle.YesNoCancel) = MsgBoxResult.Yes Then
                         Exit For

@@ -390,15 +390,11 @@ Partial Module modBasicFileOperations
             sLine = FileToMatch2.ReadLine()
             ' The filler for unmatched file 1 items copies the tab count of file 2's first line.
             sBlankLine = s_MakeTextWithSameNumberOfTabs(sLine)
-            ' The first line of file 2 is always treated as a heading and joined to the first line
-            ' of file 1.
-            OverlapFile.WriteLine(sFile1ID & vbTab & sLine)
-            sLine = FileToMatch2.ReadLine()
 
-            ' With header lines, the second line of file 2 is paired with file 1's first item.
-            ' That item is also marked matched so it is never reported as unmatched.
+            ' With header lines, the first line of file 2 is a heading, joined to the first line
+            ' of file 1. That item is also marked matched so it is never reported as unmatched.
             If bFilesContainHeaderLines = True Then
-                OverlapFile.WriteLine(sFile1Items(1) & vbTab & sLine)
+                OverlapFile.WriteLine(sFile1ID & vbTab & sLine)
                 bMatched(1) = True
                 sLine = FileToMatch2.ReadLine()
             End If

@@ -368,20 +368,20 @@ Partial Module modBasicFileOperations
     End Sub
 
     ''' <summary>
-    ''' If there are no terms, it writes no file and returns 0. Otherwise it writes a "Term", "Freq"
-    ''' header and then the terms in descending frequency.
+    ''' It writes a "Term", "Freq" header and then the terms in descending frequency. If there are
+    ''' no terms, the file holds the header alone and it returns 0.
     ''' </summary>
     Public Function i_PrintTermFreqTable(ByRef sTerm() As String, ByVal iTermFreq() As Integer, ByVal iTermCount As Integer, ByVal iMinTermFreqToSave As Integer, ByRef sSaveFile As String) As Integer
         '21.11.2017: now returns the greatest frequency found
         'print two tab separated values (terms and freq) if term has freq of at least iMinTermFreqToSave
-        If iTermCount < 1 Then Return 0
+        Dim sw As New System.IO.StreamWriter(sSaveFile)
+        sw.WriteLine("Term" & Chr(9) & "Freq")
+        If iTermCount < 1 Then sw.Close() : Return 0
         Dim iTermFreqSortIndex(iTermCount) As Integer
         For i = 1 To iTermCount
             iTermFreqSortIndex(i) = i
         Next i
         Sort.QuickSortNumbersDescendingViaIndex(iTermFreq, iTermFreqSortIndex, 1, iTermCount)
-        Dim sw As New System.IO.StreamWriter(sSaveFile)
-        sw.WriteLine("Term" & Chr(9) & "Freq")
         For i = 1 To iTermCount
             If iTermFreq(iTermFreqSortIndex(i)) >= iMinTermFreqToSave Then sw.WriteLine(sTerm(iTermFreqSortIndex(i)) & Chr(9) & iTermFreq(iTermFreqSortIndex(i)))
         Next i
