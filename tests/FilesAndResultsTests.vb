@@ -158,7 +158,7 @@ Public Class FilesAndResultsTests
     Public Sub MakeOneFileFromMultipleTextFilesOneRowEach()
         W("t/first.txt", "hello", "world")
         modBasicFileOperations.MakeOneFileFromMultipleTextFiles(P("t"), P("out.txt"))
-        Assert.Contains(R(P("out.txt")), Function(s) s.EndsWith("first|hello world"))
+        Assert.Equal({"first|hello world"}, R(P("out.txt")))
     End Sub
 
     <Fact>
@@ -227,11 +227,12 @@ Public Class FilesAndResultsTests
         W("r/b12c.txt", "x")
         modBasicFileOperations.RenameFilesByMovingNumberToFilenameStart({PW("r\b12c.txt")})
         Assert.True(File.Exists(P("r/12 bc.txt")))
-        W("r/s/old_name.txt", "x")
+        W("r/s_old/old_name.txt", "x")
         modBasicFileOperations.RenameAllFilesInFolderAndSubfolders(PW("r"), "old", "new", False, frm)
-        Assert.True(File.Exists(P("r/s/new_name.txt")))
-        modBasicFileOperations.RenameAllSubfoldersInFolderAndSubfolders(PW("r"), "s", "t", False, frm)
-        Assert.True(File.Exists(P("r/t/new_name.txt")))
+        Assert.True(File.Exists(P("r/s_old/new_name.txt")))
+        Directory.CreateDirectory(P("r/s_old/old_2"))
+        modBasicFileOperations.RenameAllSubfoldersInFolderAndSubfolders(PW("r"), "old", "new", False, frm)
+        Assert.True(File.Exists(P("r/s_new/new_name.txt")) AndAlso Directory.Exists(P("r/s_new/new_2")))
     End Sub
 
     <Fact>
@@ -351,10 +352,9 @@ Public Class FilesAndResultsTests
 
     <Fact>
     Public Sub JoinOneFileWithSeveralOnAKey()
-        Dim sOther As String = W("b.txt", "k2|bee", "k1|ay")
-        modBasicFileOperations.i_Match2FilesByColsAllFiles(W("a.txt", "k1|one", "k2|two"), {sOther}, 0, 0, False, False, frm)
-        Dim sOut() As String = R(Directory.GetFiles(sDir, "b*merged*")(0))
-        Assert.Contains(sOut, Function(s) s.Contains("k1") AndAlso s.Contains("one") AndAlso s.Contains("ay"))
+        Dim sOther As String = W("b.txt", "id|x", "k2|bee", "k1|ay")
+        modBasicFileOperations.i_Match2FilesByColsAllFiles(W("a.txt", "id|name", "k1|one", "k2|two"), {sOther}, 0, 0, False, True, frm, True)
+        Assert.Equal({"id|name|id|x", "k2|two|k2|bee", "k1|one|k1|ay"}, R(Directory.GetFiles(sDir, "b*merged*")(0)))
     End Sub
 
     <Fact>
@@ -402,14 +402,14 @@ Public Class FilesAndResultsTests
 
     <Fact>
     Public Sub WordAndNgramFrequenciesAndLongestNgrams()
-        Dim sIn As String = W("in.txt", "t", "big red dog", "big red cat", "big red dog")
+        Dim sIn As String = W("in.txt", {"t"}.Concat(Enumerable.Repeat("big red dog", 10)).ToArray())
         modBasicFileOperations.CountFreqOfWordsInColN(sIn, 0, True, True, P("w.txt"), frm)
-        Assert.Contains(R(P("w.txt")), Function(s) s.StartsWith("big|3") OrElse s.StartsWith("3|big"))
+        Assert.Contains(R(P("w.txt")), Function(s) s.StartsWith("big|10") OrElse s.StartsWith("10|big"))
         modBasicFileOperations.CountFreqOfNgramsInColN(sIn, 0, 2, True, True, P("n.txt"), frm)
-        Assert.Contains(R(P("n.txt")), Function(s) s.Contains("big red") AndAlso s.Contains("3"))
+        Assert.Contains(R(P("n.txt")), Function(s) s.Contains("big red") AndAlso s.Contains("10"))
         modBasicFileOperations.FindLongestNGramsInColN(sIn, 0, 2, 2, True, True, P("l.txt"), frm)
         Assert.Contains(R(P("l2grams.txt")), Function(s) s.StartsWith("big red|"))
-        Assert.Equal("Ngram|Freq|N", R(P("lLongestNgrams.txt"))(0))
+        Assert.Equal({"Ngram|Freq|N", "big red dog|10|3"}, R(P("lLongestNgrams.txt")))
         W("ng/a.txt", "t", "big red dog")
         W("ng/b.txt", "t", "big red cat")
         modBasicFileOperations.CountFreqOfNgramsInColNFolder(PW("ng"), 0, 2, True, True, 2, P("nf.txt"), frm)

@@ -55,11 +55,11 @@ Public Class TextProcessingTests
 
     <Fact>
     Public Sub WordCountStatisticsSkipTheHeaderAndShortRows()
-        W("a.txt", "id|text", "1|a b c", "2|d  e", "3")
+        W("a.txt", "id|text", "1|a b c", "2|d  e", "3", "4|f")
         Using swOut As New StreamWriter(P("s.txt"))
             TextProcessing.CountWordsInColumnN(P("a.txt"), 1, True, swOut)
         End Using
-        Assert.Equal(P("a.txt") & "|2|5|2.500|2.464|0.707", R("s.txt")(0))
+        Assert.Equal(P("a.txt") & "|3|6|2.000|1.884|1.000", R("s.txt")(0))
     End Sub
 
     <Fact>
@@ -138,10 +138,10 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
-    Public Sub TextBetweenMarkersIsCopiedUnlessAtTheLineStart()
+    Public Sub TextBetweenMarkersIsCopiedAlsoAtTheLineStart()
         W("a.txt", "x START one END y START two END", "START at the line start END", "x START no end")
         TextProcessing.CopyTextBetweenStartAndEndStrings(P("a.txt"), "START", "END", P("b.txt"), frmSearch)
-        Assert.Equal({"START one ", "START two "}, R("b.txt"))
+        Assert.Equal({"START one ", "START two ", "START at the line start "}, R("b.txt"))
     End Sub
 
     <Fact>
@@ -293,7 +293,7 @@ Public Class TextProcessingTests
         W("a.txt", "h|x|y", "1|Ann|b", "2|c|ANN", "3|d|e")
         TextProcessing.CopyFileWhenColMatchesSetOfTexts(P("a.txt"), "ann|zed", {1, 2}, False, True, True, P("m.txt"))
         Assert.Equal("2 found out of 3 lines, which is 66.666667%", dlg.Messages.Single)
-        Assert.Equal({"h|x|y", "1|ann|b", "2|c|ann"}, R("m.txt"))
+        Assert.Equal({"h|x|y", "1|Ann|b", "2|c|ANN"}, R("m.txt"))
     End Sub
 
     <Fact>
@@ -409,10 +409,10 @@ Public Class TextProcessingTests
         W("c\a.txt", "1", "2")
         W("c\b.txt", "3")
         TextProcessing.ConvertFilesIntoSingleFileOfColumns(P("c"), P("m.txt"))
-        If R("m.txt")(0).EndsWith("b") Then
-            Assert.Equal({"1|3", "2|"}, R("m.txt").Skip(1))
+        If R("m.txt")(0) = "a|b" Then
+            Assert.Equal({"a|b", "1|3", "2|"}, R("m.txt"))
         Else
-            Assert.Equal({"3|1"}, R("m.txt").Skip(1))
+            Assert.Equal({"b|a", "3|1"}, R("m.txt"))
         End If
     End Sub
 
@@ -908,9 +908,9 @@ Public Class TextProcessingTests
 
     <Fact>
     Public Sub AvsBColumnMeansBecomeASymmetricMatrix()
-        W("a.txt", "id|x vs. y|y vs. z", "1|2|4", "", "2|4|0")
+        W("a.txt", "id|x vs. y|y vs. z", "1|2.5|4", "", "2|4|0")
         TextProcessing.ConvertAvsBColumnsIntoMatrix(P("a.txt"), True, P("m.txt"))
-        Assert.Equal({"|x|y|z", "x|0.00|3.00|0.00", "y|3.00|0.00|2.00", "z|0.00|2.00|0.00"}, R("m.txt"))
+        Assert.Equal({"|x|y|z", "x|0.00|3.25|0.00", "y|3.25|0.00|2.00", "z|0.00|2.00|0.00"}, R("m.txt"))
     End Sub
 
     <Fact>
