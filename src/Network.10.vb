@@ -490,7 +490,7 @@ Partial Public Class Network
             For iNode = 1 To igNodeCount
                 ' Any single existing label stops the whole fetch, even if other nodes have no
                 ' label.
-                If s_NodeNameOnly(iNode) <> "" Then
+                If sgNodeName(iNode).IndexOf(vbTab) > -1 AndAlso s_NodeNameOnly(iNode) <> "" Then
                     Cursor = Cursors.Default
                     Exit Sub
                 End If
@@ -521,7 +521,7 @@ Partial Public Class Network
     Private Function b_NoLabelsExist() As Boolean
         Dim iNode As Integer
         For iNode = 1 To igNodeCount
-            If s_NodeNameOnly(iNode) <> "" Then
+            If sgNodeName(iNode).IndexOf(vbTab) > -1 AndAlso s_NodeNameOnly(iNode) <> "" Then
                 Return False
             End If
         Next
@@ -544,7 +544,7 @@ Partial Public Class Network
         'with the option of forcing a new label to be loaded
         'Get all webpage labels or just get a new webpage label for this node.
 
-        If bOverrideCurrentLabel = False AndAlso s_NodeNameOnly(iNode) <> "" Then Exit Sub
+        If bOverrideCurrentLabel = False AndAlso sgNodeName(iNode).IndexOf(vbTab) > -1 AndAlso s_NodeNameOnly(iNode) <> "" Then Exit Sub
 
         Dim sSite As String
         Dim sTitle As String
@@ -558,7 +558,8 @@ Partial Public Class Network
         ' paths; any new exit from this method must restore enc as well.
         httpClass.egDownloadTextEncoding = System.Text.Encoding.UTF8
 
-        WebDownload.Download(zPARSEURL.s_GetFullURL(sSite))
+        ' A name that is already a full URL (with "://") is downloaded as it is.
+        WebDownload.Download(If(sSite.IndexOf("://") < 1, zPARSEURL.s_GetFullURL(sSite), sSite))
         sTitle = WebDownload.s_PageTitle(50)
         zPARSEURL.TidyCharactersInHTML(sTitle)
         zPARSEURL.TidySpacesInHTML(sTitle)

@@ -164,12 +164,12 @@ Partial Public Class Network
 
                         If fTempDist < fDistance(iArrowTarget(m)) Then ' Is first, shortest path to node so far
                             fDistance(iArrowTarget(m)) = fTempDist
-                            iPaths(iArrowTarget(m)) = 1
+                            iPaths(iArrowTarget(m)) = iPaths(n)
                         ElseIf fTempDist = fDistance(iArrowTarget(m)) Then
-                            ' Each arrow that arrives at the current best distance adds one. Two
-                            ' parallel arrows from the same node therefore count twice, and a
-                            ' strictly shorter arrival resets the count to 1.
-                            iPaths(iArrowTarget(m)) += 1
+                            ' Each arrow that arrives at the current best distance adds the paths
+                            ' of the node it comes from. Two parallel arrows from the same node
+                            ' therefore count twice, and a strictly shorter arrival resets the count.
+                            iPaths(iArrowTarget(m)) += iPaths(n)
                         End If 'and increment the link count to i for this path length
                     End If
 
@@ -184,9 +184,9 @@ Partial Public Class Network
 
                         If fTempDist < fDistance(iArrowSource(m)) Then ' Is first, shortest path to node so far
                             fDistance(iArrowSource(m)) = fTempDist
-                            iPaths(iArrowSource(m)) = 1
+                            iPaths(iArrowSource(m)) = iPaths(n)
                         ElseIf fTempDist = fDistance(iArrowSource(m)) Then
-                            iPaths(iArrowSource(m)) += 1
+                            iPaths(iArrowSource(m)) += iPaths(n)
                         End If 'and increment the link count to i for this path length
                     End If
                 Next m
@@ -257,9 +257,9 @@ Partial Public Class Network
 
                         If fTempDist < fDistance(igArrowTarget(m)) Then ' Is first, shortest path to node so far
                             fDistance(igArrowTarget(m)) = fTempDist
-                            iPaths(igArrowTarget(m)) = 1
+                            iPaths(igArrowTarget(m)) = iPaths(n)
                         ElseIf fTempDist = fDistance(igArrowTarget(m)) Then
-                            iPaths(igArrowTarget(m)) += 1
+                            iPaths(igArrowTarget(m)) += iPaths(n)
                         End If 'and increment the link count to i for this path length
                     End If
 
@@ -272,9 +272,9 @@ Partial Public Class Network
 
                         If fTempDist < fDistance(igArrowSource(m)) Then ' Is first, shortest path to node so far
                             fDistance(igArrowSource(m)) = fTempDist
-                            iPaths(igArrowSource(m)) = 1
+                            iPaths(igArrowSource(m)) = iPaths(n)
                         ElseIf fTempDist = fDistance(igArrowSource(m)) Then
-                            iPaths(igArrowSource(m)) += 1
+                            iPaths(igArrowSource(m)) += iPaths(n)
                         End If 'and increment the link count to i for this path length
                     End If
                 Next m

@@ -454,10 +454,10 @@ Partial Public Class Network
                     Dim iArrAddress As Integer
                     sReadArrowLine = VB.Split(sLineRead, " ")
 
-                    ' A line is read as an arrow only when splitting on single spaces gives at
-                    ' least three pieces, e.g. "1 2 1". Runs of spaces add empty pieces that are
+                    ' A line is read as an arrow when splitting on single spaces gives at
+                    ' least two pieces, e.g. "1 2" or "1 2 1". Runs of spaces add empty pieces that are
                     ' skipped below.
-                    If UBound(sReadArrowLine) > 1 Then
+                    If UBound(sReadArrowLine) > 0 Then
 
                         'OK, next line of arrow read in shows arrow source, target, and width; may be space separated
                         iArrAddress = 0

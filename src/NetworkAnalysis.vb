@@ -504,9 +504,9 @@ Module NetworkAnalysis
                 data1 = rsMatrix.ReadLine  'Read the  next line
                 While data1 IsNot Nothing
                     Data = Split(Trim(data1), " ")
-                    ' Lines with fewer than three space-separated fields are skipped.
-                    If UBound(Data) > 1 Then
-                        If Data(0) <> "" Then
+                    ' Lines with fewer than two space-separated fields are skipped; a line without a width is 1.
+                    If UBound(Data) > 0 Then
+                        If UBound(Data) > 1 Then
                             iFrom = Val(Data(0))
                             iTo = Val(Data(1))
                             sValue = Val(Data(2))

@@ -3,7 +3,7 @@ Imports PelneRel
 
 ''' <summary>
 ''' The network window's jobs on a small Pajek file: two triangles of web sites (a.com, b.com,
-''' c.com and d.org, e.org, f.org) joined by the arc c.com -> d.org.
+''' c.com and d.org, e.org, f.org) joined by the arc c.com -> d.org, given without a width.
 ''' </summary>
 Public Class NetworkTests
     Implements IDisposable
@@ -15,7 +15,7 @@ Public Class NetworkTests
         Dim sFile As String = Path.Combine(sFolder, sName)
         File.WriteAllText(sFile, "*Vertices 6" & vbCrLf & "1 ""a.com""" & vbCrLf & "2 ""b.com""" & vbCrLf & "3 ""c.com""" & vbCrLf &
                           "4 ""d.org""" & vbCrLf & "5 ""e.org""" & vbCrLf & "6 ""f.org""" & vbCrLf & "*Arcs" & vbCrLf &
-                          "1 2 1" & vbCrLf & "2 3 1" & vbCrLf & "3 1 1" & vbCrLf & "4 5 1" & vbCrLf & "5 6 1" & vbCrLf & "6 4 1" & vbCrLf & "3 4 1" & vbCrLf & sExtraArcs)
+                          "1 2 1" & vbCrLf & "2 3 1" & vbCrLf & "3 1 1" & vbCrLf & "4 5 1" & vbCrLf & "5 6 1" & vbCrLf & "6 4 1" & vbCrLf & "3 4" & vbCrLf & sExtraArcs)
         Return sFile
     End Function
 
@@ -204,17 +204,33 @@ Public Class NetworkTests
 
     <Fact>
     Public Sub CentralitiesAreSavedForTheLoadedNetworkAFileAndAFolder()
-        Dim sPajek As String = s_WriteTriangles("triangles.net")
+        Dim sPajek As String = Path.Combine(sFolder, "diamond.net")
+        File.WriteAllText(sPajek, "*Vertices 5" & vbCrLf & "1 ""a""" & vbCrLf & "2 ""b""" & vbCrLf & "3 ""c""" & vbCrLf & "4 ""d""" & vbCrLf & "5 ""e""" & vbCrLf & "*Arcs" & vbCrLf & "1 2 1" & vbCrLf & "1 3 1" & vbCrLf & "2 4 1" & vbCrLf & "3 4 1" & vbCrLf & "4 5 1" & vbCrLf)
         Dim frmNetwork As Network = frm_LoadNetwork(sPajek)
         Dim sTable As String = Path.Combine(sFolder, "loaded_table.txt")
         s_Click(frmNetwork.mnuCalculateCentralitiesForLoadedNetwork, "file:" & sTable)
         Dim sLoaded() As String = File.ReadAllLines(sTable)
         s_Click(frmNetwork.mnuCalculateCentralitiesForNetworkFromFile, "file:" & sPajek, "file:" & Path.Combine(sFolder, "file_cent.txt"))
         Assert.Equal(sLoaded, File.ReadAllLines(Path.Combine(sFolder, "file_cent.txt")))
-        Assert.Contains(sLoaded, Function(sLine) sLine.StartsWith("d.org" & vbTab))
+        Assert.Contains(sLoaded, Function(sLine) sLine.StartsWith("b" & vbTab) AndAlso sLine.EndsWith(vbTab & "1.000"))
+        Assert.Contains(sLoaded, Function(sLine) sLine.StartsWith("c" & vbTab) AndAlso sLine.EndsWith(vbTab & "1.000"))
+        Assert.Contains(sLoaded, Function(sLine) sLine.StartsWith("d" & vbTab) AndAlso sLine.EndsWith(vbTab & "3.000"))
         frmNetwork.fbdFolders.SelectedPath = sFolder
         s_Click(frmNetwork.mnuCalculateCentralitiesForNetworksInFolder, "file:" & sFolder)
-        Assert.Equal(sLoaded, File.ReadAllLines(Path.Combine(sFolder, "triangles_cent.txt")))
+        Assert.Equal(sLoaded, File.ReadAllLines(Path.Combine(sFolder, "diamond_cent.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub NodesNamedByURLOnlyGetTheirNamesFromWebPageTitles()
+        Dim sWeb As String = Path.Combine(Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT"), "www.nettitles.org")
+        Directory.CreateDirectory(sWeb)
+        File.WriteAllText(Path.Combine(sWeb, "index.html"), "<html><head><title>Beta Org</title></head><body></body></html>")
+        Dim sPajek As String = Path.Combine(sFolder, "titles.net")
+        File.WriteAllText(sPajek, "*Vertices 1" & vbCrLf & "1 ""http://www.nettitles.org/""" & vbCrLf & "*Arcs" & vbCrLf)
+        Dim frmNetwork As Network = frm_LoadNetwork(sPajek)
+        frmNetwork.mnuAutoGetNodeNames.Checked = True
+        s_Click(frmNetwork.mnuLoadPajekOrWebNetwork, "file:" & sPajek, "reply:Yes")
+        Assert.Equal("http://www.nettitles.org/" & vbTab & "Beta Org", frmNetwork.sgNodeName(1))
     End Sub
 
     <Fact>
