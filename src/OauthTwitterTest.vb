@@ -1295,10 +1295,6 @@ Public Class OauthTwitterTest
         ' Me is passed so the paging loop can show its progress in this form's title.
         WriteAllAvailableSearchResultsToFileWithUserAccessToken(searchURL, iMaxPagesToGet, oauth_consumer_key, oauth_consumer_secret, oauth_token, oauth_token_secret, swOut, swLog, iQueriesLeft, iRateLimitResetSecs, iMinID, iMaxID, iTotalResultsSaved, Me)
 
-        Dim sLabel As String
-        sLabel = "Test"
-        PrintTwitterResults(sLabel, swOut)
-
         swOut.Close()
         swLog.Close()
 

@@ -126,7 +126,7 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuMoveFilesById_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuMoveFilesById.Click
-        Dim sIdFile As String = s_AskForFileToDownloadFrom("List of IDs (file names without extension) in the first column")
+        Dim sIdFile As String = s_AskForFileToDownloadFrom("List of IDs (file names without extension) in the first column, below a header line")
         If sIdFile = "" Then Exit Sub
         Dim sSourceFolder As String = InputBox("Folder of the files to move", "Move files", IO.Path.GetDirectoryName(sIdFile))
         Dim sPattern As String = InputBox("Files to look at", "Move files", "*.pdf")

@@ -75,10 +75,10 @@ Partial Public Class Search
     Private Sub mnuSmTweetsById_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuSmTweetsById.Click
         Dim sIn As String = s_FrOpen("List of tweet IDs or tweet URLs (one a line)")
         If sIn = "" Then Exit Sub
-        Dim sOut As String = s_FrSave("File for the tweets", "tweets.txt")
+        Dim sOut As String = s_FrSave("File name for the tweets (they go in <name>Json.txt; this file stays empty)", "tweets.txt")
         If sOut = "" Then Exit Sub
         twitterMonitor.GetTweet2UrlsById(sIn, sOut)
-        FrFinished("Tweets saved beside " & sOut)
+        FrFinished("Tweets saved in " & s_ChopFileNameExtension(sOut) & "Json.txt")
     End Sub
 
     Private Sub mnuSmTwitterWindow_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuSmTwitterWindow.Click
@@ -102,7 +102,7 @@ Partial Public Class Search
                 CInt(Val(.txtTweetDateCol.Text)) - 1, CInt(Val(.txtTweetRetweetCol.Text)) - 1, CInt(Val(.txtExtraInfoCol1.Text)) - 1, CInt(Val(.txtExtraInfoCol2.Text)) - 1,
                 sTarget, .optFilterIdenticalTweetsFromSameTweeter.Checked, .optFilterIdenticalTweets.Checked, .chkTruncateQueriesAtFirstAmpersand.Checked,
                 .chkRemoveHashtags.Checked, .chkRemoveAtNames.Checked, .chkRemoveLinks.Checked, .chkIgnoreTweetsWithDifferentLabel.Checked,
-                CInt(Val(.txtFirstYear.Text)), CInt(Val(.txtLastYear.Text)), bHTML, Me)
+                If(.chkFilterByYear.Checked, CInt(Val(.txtFirstYear.Text)), 0), If(.chkFilterByYear.Checked, CInt(Val(.txtLastYear.Text)), 0), bHTML, Me)
         End With
         frmOptions.Dispose()
         FrFinished("Converted files saved in " & sTarget)

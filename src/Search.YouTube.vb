@@ -223,8 +223,8 @@ Partial Public Class Search
     Private Sub mnuYtPronouns_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuYtPronouns.Click
         Dim iMin As Integer
         If b_FrYes("Count pronouns in comment files by video (Yes) or make a time series from a pronouns by video file (No)?") Then
-            Dim sFiles() As String = s_FrOpenMany("Comment file(s)") : If sFiles.Length = 0 Then Exit Sub
-            Dim sVid As String = s_FrOpen("Video details file") : If sVid = "" Then Exit Sub
+            Dim sFiles() As String = s_FrOpenMany("Comment file(s) (from Get the comments and replies)") : If sFiles.Length = 0 Then Exit Sub
+            Dim sVid As String = s_FrOpen("Video search results file (from Search for videos)") : If sVid = "" Then Exit Sub
             iMin = CInt(Val(InputBox("Fewest comments a video needs", , "1")))
             Dim sOut As String = s_FrSave("Base name of the files to save", sFiles(0) & ".pronouns") : If sOut = "" Then Exit Sub
             YouTubeV3.YouTubePronounAnalysis(sFiles, sVid, iMin, sOut, Me)
@@ -239,17 +239,17 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuYtCommenterStats_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuYtCommenterStats.Click
-        Dim sWay As String = InputBox("1 = commenters of all comment files of a folder, 2 = long-term commenter statistics of a comments file joined with video details, 3 = add video date and title to a commenter summary", , "1")
+        Dim sWay As String = InputBox("1 = commenters of all comment files of a folder, 2 = long-term commenter statistics of a comments file with video dates and channels added (by 3), 3 = add video date, title and channel to a comments file", , "1")
         Dim sOut As String
         Select Case sWay
             Case "2"
-                Dim sIn As String = s_FrOpen("Comments file joined with video details (sorted)") : If sIn = "" Then Exit Sub
+                Dim sIn As String = s_FrOpen("Comments file with video dates and channels added (by choice 3), sorted by commenter") : If sIn = "" Then Exit Sub
                 sOut = s_FrSave("Save the statistics as", sIn & ".longterm.txt") : If sOut = "" Then Exit Sub
                 YouTubeV3.YouTubeCommenterLongTermStats(sIn, sOut, Me)
             Case "3"
-                Dim sIn As String = s_FrOpen("Commenter summary file") : If sIn = "" Then Exit Sub
-                Dim sFolder As String = s_FrFolder("Folder of video details files") : If sFolder = "" Then Exit Sub
-                sOut = s_FrSave("Save the merged summary as", sIn & ".merged.txt") : If sOut = "" Then Exit Sub
+                Dim sIn As String = s_FrOpen("Comments file (from Get the comments and replies; video ID in column 3)") : If sIn = "" Then Exit Sub
+                Dim sFolder As String = s_FrFolder("Folder of video search results files (from Search for videos, names ending videos.txt)") : If sFolder = "" Then Exit Sub
+                sOut = s_FrSave("Save the comments with video dates as", sIn & ".merged.txt") : If sOut = "" Then Exit Sub
                 YouTubeV3.YouTubeMergeSummaryVideoDateTitle(sIn, sFolder, sOut, Me)
             Case "1"
                 Dim sFolder As String = s_FrFolder("Folder of comment files") : If sFolder = "" Then Exit Sub
@@ -263,8 +263,8 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuYtCommenterReports_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuYtCommenterReports.Click
-        Dim sComments As String = s_FrFolder("Folder of comment files") : If sComments = "" Then Exit Sub
-        Dim sVideos As String = s_FrFolder("Folder of video details files") : If sVideos = "" Then Exit Sub
+        Dim sComments As String = s_FrFolder("Folder of comment files (from Get the comments and replies, names ending .comments.txt)") : If sComments = "" Then Exit Sub
+        Dim sVideos As String = s_FrFolder("Folder of video search results files (from Search for videos, names ending Videos.txt)") : If sVideos = "" Then Exit Sub
         Dim sWay As String = InputBox("Report: 1 = channels and videos per commenter, 2 = comments with their video and commenter, 3 = gaps between comments, 4 = videos per commenter, 5 = channels per commenter, 6 = watch bursts", , "1")
         Dim sOut As String = s_FrSave("Save the report as", sComments & "\CommenterReport" & sWay & ".txt") : If sOut = "" Then Exit Sub
         clsYouTubeComments = New YouTubeComments
@@ -344,7 +344,7 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuYt2Summaries_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuYt2Summaries.Click
-        Dim sWay As String = InputBox("1 = summarise a video ID and URL file, 2 = list commenters, 3 = network of videos sharing commenters, 4 = summarise random comments, 5 = last lines of each commenter file of a folder", , "1")
+        Dim sWay As String = InputBox("1 = summarise a video and poster file of 42 or more columns (1 video ID, 2 published, 25 poster age, 28 gender m/f, 32 location, 35 relationship, 39 views, 40 watches, 41 subscribers), 2 = list commenters, 3 = network of videos sharing commenters, 4 = summarise random comments, 5 = last lines of each commenter file of a folder", , "1")
         Dim sIn As String = If(sWay = "5", s_FrFolder("Folder of commenter files"), s_FrOpen("File to summarise")) : If sIn = "" Then Exit Sub
         Dim sOut As String = s_FrSave("Save as", sIn & ".summary.txt") : If sOut = "" Then Exit Sub
         Select Case sWay

@@ -601,8 +601,9 @@ TidyUpAndExit:
     End Sub
 
     ''' <summary>
-    ''' Copies comment lines that begin with a listed video ID to sSaveFile. Every other non-blank
-    ''' line goes to sSaveFile with "_bad.txt" appended, for example "out.txt_bad.txt".
+    ''' Copies comment lines that begin with a listed video ID (v2 comments) or hold it as a whole
+    ''' column (v3 comments, after two source columns) to sSaveFile. Every other non-blank line goes
+    ''' to sSaveFile with "_bad.txt" appended, for example "out.txt_bad.txt".
     ''' </summary>
     Public Sub SelectOnlyValidComments(ByRef sIDFile As String, ByRef sCommentsFile As String, ByRef sSaveFile As String)
 
@@ -640,9 +641,9 @@ TidyUpAndExit:
             If sLine <> "" Then
                 'Does line not contain a comment not already downloaded and thus duplicated
                 For iVideoIDCounter = 1 To iVideoIDs
-                    ' The ID must start the line. A line also counts when the ID is only the start
-                    ' of a longer one. Each line is checked against every ID in turn.
-                    If sLine.IndexOf(sVideoIDs(iVideoIDCounter)) = 0 Then
+                    ' The ID must start the line or be a whole column. At the start, the ID may also be
+                    ' only the start of a longer one. Each line is checked against every ID in turn.
+                    If sLine.IndexOf(sVideoIDs(iVideoIDCounter)) = 0 OrElse sLine.IndexOf(vbTab & sVideoIDs(iVideoIDCounter) & vbTab) > 0 Then
                         sw2.WriteLine(sLine)
                         Exit For
                     End If

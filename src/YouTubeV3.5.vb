@@ -159,8 +159,8 @@ Partial Module YouTubeV3
         ' Days from now to 31 days before the newest video, usually negative. With now on day 100
         ' and the newest video on day 90, the cut-off is day 59 and this gives -41. The save
         ' routines then keep only videos dated no more than 41 days before now, that is, the last
-        ' 31 days up to the newest video.
-        Dim iOneMonth As Integer = DateDiff(DateInterval.Day, Now(), dMostRecentVideo.AddDays(-31))
+        ' 31 days up to the newest video. With no video date known there is no cut-off (0).
+        Dim iOneMonth As Integer = If(dMostRecentVideo = Nothing, 0, DateDiff(DateInterval.Day, Now(), dMostRecentVideo.AddDays(-31)))
 
 
         YouTubeSavePronounsByVid(sVideoId, iVideoIdCount, iVideoComments, iVideoIComments, iVideoYouComments, iVideoYouAndVocComments, iVideoHeComments, iVideoSheComments, iVideoItComments, iVideoWeComments, iVideoTheyComments, iVideoNonTrivialComments, sVideoTitle, sVideoDescription, sVideoChannel, sVideoChannelName, dVideoDate, 0, sByVideoFile, frmSearch)

@@ -254,6 +254,21 @@ Public Class SocialMediaTests
     End Sub
 
     <Fact>
+    Public Sub TheTwitterWindowSavesEachTweetOfAllSearchResultsOnce()
+        WriteStore("api.twitter.com/tweets.json", Tweets)
+        Dim sFolderBefore As String = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Directory.CreateDirectory(Path.Combine(sFolder, "F:")).Parent.FullName
+        For Each sText As String In {"x", "1234567", "https://api.twitter.com/1.1/search/tweets.json?q=cats&lang=en&count=100"} : dlg.Texts.Enqueue(sText) : Next
+        Using frmTwitter As New OauthTwitterTest
+            frmTwitter.Show()
+            frmTwitter.Button8.PerformClick()
+        End Using
+        Environment.CurrentDirectory = sFolderBefore
+        Assert.StartsWith("Saved 2 records", dlg.Messages.Last)
+        Assert.Equal(3, File.ReadAllLines(Path.Combine(sFolder, "F:", "twitterstreamingsearchbearerdemo.txt")).Length)
+    End Sub
+
+    <Fact>
     Public Sub TheConversionOptionsGiveTheColumnsOfTheDataTypeAndDropTheYearsWhenNotFiltering()
         Using frmOptions As New frmMozdehConversionOptions
             frmOptions.Show()

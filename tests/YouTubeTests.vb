@@ -105,11 +105,11 @@ Public Class YouTubeTests
     <Fact>
     Public Sub OnlyCommentsOfListedVideosAreKept()
         Dim sIDs As String = s_In("keep.txt", "aaaaaaaaaaa")
-        Dim sIn As String = s_In("all.txt", "aaaaaaaaaaa" & vbTab & "c1", "bbbbbbbbbbb" & vbTab & "c9")
+        Dim sIn As String = s_In("all.txt", s_Com("aaaaaaaaaaa", "Ann", "2020"), s_Com("bbbbbbbbbbb", "Bob", "2020"))
         Dim sOut As String = Path.Combine(sFolder, "valid.txt")
         YouTubeV3.SelectOnlyValidComments(sIDs, sIn, sOut)
-        Assert.Equal({"aaaaaaaaaaa" & vbTab & "c1"}, File.ReadAllLines(sOut))
-        Assert.Equal({"bbbbbbbbbbb" & vbTab & "c9"}, File.ReadAllLines(sOut & "_bad.txt"))
+        Assert.Equal({s_Com("aaaaaaaaaaa", "Ann", "2020").Replace("|", vbTab)}, File.ReadAllLines(sOut))
+        Assert.Equal({s_Com("bbbbbbbbbbb", "Bob", "2020").Replace("|", vbTab)}, File.ReadAllLines(sOut & "_bad.txt"))
     End Sub
 
     <Fact>
@@ -184,6 +184,8 @@ Public Class YouTubeTests
         Assert.StartsWith("UCa" & vbTab & "Cat TV" & vbTab & "3" & vbTab, File.ReadAllLines(sBase & "ByChannel.txt")(1))
         YouTubeV3.YouTubePronounsTimeSeriesAnalysis(sBase & "ByVideo.txt", 1, sBase & "Series.txt")
         Assert.Equal("UCa" & vbTab & "Cat TV" & vbTab & "3" & vbTab & "-0.500000", File.ReadAllLines(sBase & "Series.txt")(1))
+        YouTubeV3.YouTubePronounAnalysis({sCom}, "", 1, sBase & "NoDates", New Search)
+        Assert.Equal(4, File.ReadAllLines(sBase & "NoDatesByVideo1Months.txt").Length)
     End Sub
 
     <Fact>
