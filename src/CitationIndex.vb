@@ -217,8 +217,8 @@ Public Class CitationIndex
         sInputLine = InFile.ReadLine()
         Do Until sInputLine Is Nothing
             sR = sInputLine.Split(vbTab)
-            ' Rows whose ID column is missing or only one character long are copied unchanged.
-            If UBound(sR) >= iColWithIDs AndAlso sR(iColWithIDs).Length > 1 Then
+            ' Rows whose ID column is missing or empty are copied unchanged.
+            If UBound(sR) >= iColWithIDs AndAlso sR(iColWithIDs).Length > 0 Then
                 liRefIDs = sR(iColWithIDs).Split(" ")
                 ' Everything after the last tab is replaced by the converted list, so the IDs are
                 ' expected in the last column. iColWithIDs only chooses which column is read.
@@ -786,7 +786,7 @@ Public Class CitationIndex
             sR = sInputLine.Split(vbTab)
             ' Years come from the listed record itself, not its canonical record. An ID beyond the
             ' arrays throws, and it is written as -1 just like an ID with no stored year.
-            If UBound(sR) >= iColWithIDs AndAlso sR(iColWithIDs).Length > 1 Then
+            If UBound(sR) >= iColWithIDs AndAlso sR(iColWithIDs).Length > 0 Then
                 liRefIDs = sR(iColWithIDs).Split(" ")
                 iPos = sInputLine.LastIndexOf(vbTab)
                 sInputLine = sInputLine.Substring(0, iPos + 1)

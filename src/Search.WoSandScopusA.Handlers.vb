@@ -48,7 +48,7 @@ Partial Public Class Search
         Dim iDoi As Integer = i_FrCol("DOI column"), iPmid As Integer = i_FrCol("PubMed ID column")
         Dim sOut As String = s_FrSave("Save the records without duplicates as", sIn & ".nodup.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.FilterOutDOIandPubmedDuplicatesFromScopus(sIn, iDoi, iPmid, sOut)
-        FrFinished("Saved in " & sOut & " (records without a DOI or PubMed ID in " & sOut & "_noInfo.txt)")
+        FrFinished("Saved in " & sOut & " (records without a DOI or PubMed ID in " & s_ChopFileNameExtension(sOut) & "_noInfo.txt)")
     End Sub
 
     Private Sub mnuWaFilterCitations_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaFilterCitations.Click
@@ -65,16 +65,16 @@ Partial Public Class Search
             Dim fShare As Double = Val(InputBox("Minimum share of cited articles to keep a journal", , "0.5"))
             Dim sOut As String = s_FrSave("Save the articles kept as", sIn & ".cited.txt") : If sOut = "" Then Exit Sub
             WoSandScopus.RemoveLowCitedJournalsFromScopusData(sIn, iCite - 1, iJournal, fShare, sOut)
-            FrFinished("Saved in " & sOut & " (journal table in " & sOut & ".log)")
+            FrFinished("Saved in " & sOut & " (journal table in " & s_ChopFileNameExtension(sOut) & ".log)")
         End If
     End Sub
 
     Private Sub mnuWaAuthorMatches_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaAuthorMatches.Click
         Dim sIn As String = s_FrOpen("Scopus tab-separated file with the queries") : If sIn = "" Then Exit Sub
         Dim iQuery As Integer = i_FrCol("Query column") - 1, iAuthor As Integer = i_FrCol("Authors column") - 1
-        Dim iId As Integer = i_FrCol("Author IDs column") - 1, iAffil As Integer = i_FrCol("Affiliations column") - 1
+        Dim iAffil As Integer = i_FrCol("Affiliations column") - 1
         Dim sMatch As String = sIn & ".match.txt", sNomatch As String = sIn & ".nomatch.txt", sUnknown As String = sIn & ".unknown.txt", sProb As String = sIn & ".probability.txt"
-        WoSandScopus.ScopusRemoveNonmatchingAuthors(sIn, iQuery, iAuthor, iId, iAffil, sMatch, sNomatch, sUnknown, sProb)
+        WoSandScopus.ScopusRemoveNonmatchingAuthors(sIn, iQuery, iAuthor, -1, iAffil, sMatch, sNomatch, sUnknown, sProb)
         FrFinished("Saved in " & sMatch & ", " & sNomatch & ", " & sUnknown & " and " & sProb)
     End Sub
 
@@ -178,8 +178,8 @@ Partial Public Class Search
         Dim bHeader As Boolean = b_FrYes("Does the query file start with a header line?")
         Dim sOut As String = s_FrSave("Save the results table as", sIn & "_ScopusResults.txt") : If sOut = "" Then Exit Sub
         Dim sMessage As String = ""
-        Dim iCount As Integer = WoSandScopus.i_RunScopusQueriesAndSaveResults(sIn, sKey, bForget, bOnePage, sOut & ".json", sOut, bHeader, bCursors, Me, sMessage)
-        FrFinished(iCount & " results saved in " & sOut & " " & sMessage)
+        WoSandScopus.i_RunScopusQueriesAndSaveResults(sIn, sKey, bForget, bOnePage, sOut & ".json", sOut, bHeader, bCursors, Me, sMessage)
+        FrFinished("Results saved in " & sOut & " " & sMessage)
     End Sub
 
     Private Sub mnuWaWholeIssues_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaWholeIssues.Click
@@ -190,7 +190,7 @@ Partial Public Class Search
         Dim sFolder As String = InputBox("Folder for the whole issues", , System.IO.Path.GetDirectoryName(sFiles(0)) & "\issues") : If sFolder = "" Then Exit Sub
         Dim sNoHeaders() As String = {}
         Dim iCount As Integer = WoSandScopus.i_CompareScopusResultsWithWholeIssue(sFiles, iSource, iVol, iIssue, iDate, iCited, iAuthors, iTitle, sKey, sFolder, sNoHeaders, Me)
-        FrFinished(iCount & " checked; statistics saved beside the results files")
+        FrFinished(iCount & " new issues downloaded; statistics saved beside the results files (_stats.txt)")
     End Sub
 
     Private Sub mnuWaSummariseLogs_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaSummariseLogs.Click
@@ -246,7 +246,7 @@ Partial Public Class Search
     End Sub
 
     Private Sub mnuWaMatchArchive_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaMatchArchive.Click
-        Dim sWay As String = InputBox("1 = match titles (add fields and NLCS), 2 = save each matching record, 3 = save matching records for several files by Scopus ID", , "1")
+        Dim sWay As String = InputBox("1 = match titles (add fields and NLCS), 2 = save each matching record (by DOI or bare numeric Scopus ID, e.g. 1401), 3 = save matching records for several files by Scopus ID (with the prefix, e.g. SCOPUS_ID:1401)", , "1")
         Dim sArchive As String = InputBox("Scopus API archive root folder") : If sArchive = "" Then Exit Sub
         Dim iFirst As Integer = CInt(Val(InputBox("First year", , "2015"))), iLast As Integer = CInt(Val(InputBox("Last year", , "2015")))
         If sWay = "3" Then
@@ -286,9 +286,9 @@ Partial Public Class Search
         Dim sQuery As String = InputBox("Query")
         Dim sArchive As String = InputBox("Scopus API archive root folder") : If sArchive = "" Then Exit Sub
         Dim iFirst As Integer = CInt(Val(InputBox("First year", , "2015"))), iLast As Integer = CInt(Val(InputBox("Last year", , "2015")))
-        Dim sOut As String = s_FrSave("Save the article IDs as", "articles.txt") : If sOut = "" Then Exit Sub
+        Dim sOut As String = s_FrSave("Save the first names of the matching articles' first authors as", "firstnames.txt") : If sOut = "" Then Exit Sub
         WoSandScopus.FindArticlesWithinScopusAPIFilesFirstNames(sCountry, sGender, sF, sM, iField, sQuery, sArchive, iFirst, iLast, sOut, Me)
-        FrFinished("Saved in " & sOut)
+        FrFinished("Saved in " & sOut & " (name frequencies in " & s_ChopFileNameExtension(sOut) & "_freq.txt)")
     End Sub
 
     Private Sub mnuWaCountsByField_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWaCountsByField.Click
@@ -431,11 +431,11 @@ Partial Public Class Search
             WoSandScopus.ListAuthorsAndFractionalContributionsByAuthorIdAverages(sFolder, Me)
             FrFinished("Averages saved in " & sFolder) : Exit Sub
         End If
-        Dim sIn As String = s_FrOpen("Scopus API table with a score column") : If sIn = "" Then Exit Sub
+        Dim sIn As String = s_FrOpen("Scopus API table with a score column (author IDs in column " & WoSandScopus.igScopusApiAuthorIdsCol + 1 & ")") : If sIn = "" Then Exit Sub
         Dim bFirst As Boolean = b_FrYes("First authors only?"), bAll As Boolean = b_FrYes("Process all files in its folder?")
-        Dim iCount As Integer = WoSandScopus.i_ListAuthorsAndFractionalContributionsByAuthorIdFolder(sIn, bFirst, bAll, i_FrCol("Scopus ID column") - 1, i_FrCol("Author IDs column") - 1, _
+        Dim iCount As Integer = WoSandScopus.i_ListAuthorsAndFractionalContributionsByAuthorIdFolder(sIn, bFirst, bAll, i_FrCol("Scopus ID column") - 1, WoSandScopus.igScopusApiAuthorIdsCol, _
             i_FrCol("First names column") - 1, i_FrCol("Last names column") - 1, i_FrCol("Affiliation names column") - 1, i_FrCol("Affiliation countries column") - 1, _
-            i_FrCol("Score column") - 1, i_FrCol("Additional authors column") - 1, i_FrCol("Query column") - 1, Me)
+            i_FrCol("Score column") - 1, i_FrCol("Additional authors column") - 1, -1, Me)
         FrFinished(iCount & " authors; saved beside the input (AuthorStats.txt)")
     End Sub
 

@@ -36,7 +36,7 @@ Partial Public Class Search
             WoSandScopus.CalculateGeometricMeanTimeSeries(sIn, CInt(Val(sCols(0))), iJournal, iYear, iType, sType, sOut, iPeriod, Me)
         Else
             Dim iCols(UBound(sCols)) As Integer
-            For i As Integer = 0 To UBound(sCols) : iCols(i) = CInt(Val(sCols(i))) : Next
+            For i As Integer = 0 To UBound(sCols) : iCols(i) = CInt(Val(sCols(i))) - 1 : Next
             WoSandScopus.CalculateMultipleGeometricMeanTimeSeries(sIn, iCols, iJournal, iYear, iType, sType, b_FrYes("Separately by journal?"), CInt(Val(InputBox("Minimum count to use", , "0"))), sOut, iPeriod, Me)
         End If
         FrFinished("Saved in " & sOut)

@@ -50,16 +50,16 @@ Partial Module WoSandScopus
         sLine = soReader.ReadLine
         Do Until sLine Is Nothing
             sa = sLine.Split(vbTab)
-            ' Only the ID in column 0 and the date in column 1 are read, but lines with fewer than
-            ' three columns are skipped.
+            ' Only the ID and date columns are read, but lines with fewer than three columns are
+            ' skipped.
             If UBound(sa) >= 2 Then
                 bResult = False
                 ' bResult is False here, as in the preload subs that place names in the list.
-                iDocNum = i_GetTriePositionForString(sa(0), sDocYrIDs, piDocYrLessPtrs, piDocYrMorePtrs, I_count, bResult)
+                iDocNum = i_GetTriePositionForString(sa(iSourceIDCol), sDocYrIDs, piDocYrLessPtrs, piDocYrMorePtrs, I_count, bResult)
                 Try
                     ' If the year conversion throws, the Catch drops it and the slot for that ID
                     ' keeps no year.
-                    sDocYrs(iDocNum) = Val(s_GetYearOrScopusYear(sa(1)))
+                    sDocYrs(iDocNum) = Val(s_GetYearOrScopusYear(sa(iSourceDateCol)))
                 Catch ex As Exception
                 End Try
             End If

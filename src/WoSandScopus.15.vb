@@ -116,6 +116,7 @@ Partial Module WoSandScopus
 
         'Abbreviate the country names so there are enough chars for an extension; "United Kingdom" -> "Uk", "United States" -> "Usa", "Ireland" -> "Ie"
         sTargetCountries = sCountryNames.Split(CChar("|"))                                          'Split substrings delimited by "|" into an array
+        If sAllowedFirstNames IsNot Nothing Then sAllowedFirstNames = String.Join("|", sAllowedFirstNames).ToLower.Split(CChar("|"))
         Dim sCountryNamesAbbreviated As String
         ' Replacements run in order on the whole string, and then the pipes are removed, so
         ' "United Kingdom|Ireland" gives "UkIe". Countries not listed here keep their full names
@@ -192,8 +193,7 @@ Partial Module WoSandScopus
                             ' Nothing turns the filter off. An empty but non-Nothing list rejects
                             ' every row, since no name can be found in it.
                             If sAllowedFirstNames Is Nothing = False Then       'Only certain first names are valid, so check the current case's first name is on the list
-                                ' Names are lower-cased before lookup, and the lookup is exact, so
-                                ' sAllowedFirstNames must hold lower-case entries.
+                                ' Names and the list are lower-cased before the exact lookup.
                                 sFirstName = s_FirstNameOfFirstScopusAuthor(sDataBits(iFirstNameCol)).ToLower
                                 ' Names shorter than three characters are rejected even if they
                                 ' are on the list.
@@ -315,6 +315,7 @@ Partial Module WoSandScopus
         Dim srInStream As New System.IO.StreamReader(sScopusFile)
         Dim sInBits(-1) As String           'Array to hold the bits of the input string when it's split according to tab delim
         Dim sInString As String             'Input string from text file
+        srInStream.ReadLine()                       'Skip the header row
         sInString = srInStream.ReadLine
 
         Dim sCountryNames(-1) As String             'Store the relevant info from the author addresses field

@@ -720,7 +720,7 @@ Partial Module WoSandScopus
         'Loop through the rows, comparing period and year
         'if the same, add to the counts
         'When hit a different group, print the interval for the previous group and start a new count
-        For iDBRow = 2 To iDataRowCount
+        For iDBRow = 1 To iDataRowCount
             ' Records must arrive ordered by row: consecutive records from the same row, or from
             ' rows with the same period and year, are pooled.
             If iRowNo(iDBRow) = iRowNo(iCurrentGroupRow) OrElse (sTimeSeriesOfRowInfoPeriod(iRowNo(iDBRow)) = sTimeSeriesOfRowInfoPeriod(iRowNo(iCurrentGroupRow)) AndAlso iTimeSeriesOfRowInfoYear(iRowNo(iDBRow)) = iTimeSeriesOfRowInfoYear(iRowNo(iCurrentGroupRow))) Then ' add to the count

@@ -46,7 +46,7 @@ Partial Module WoSandScopus
         Dim sActualSeriesID As String
         Dim iSeriesPtr As Int32
 
-        Dim sr As New StreamReader(sRepecRdfFile, System.Text.Encoding.UTF7)
+        Dim sr As New StreamReader(sRepecRdfFile, System.Text.Encoding.UTF8)
         sLine = sr.ReadLine
         Do Until sLine Is Nothing
             ' A blank line ends a record, and the fields gathered since the previous blank line

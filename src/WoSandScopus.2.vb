@@ -490,10 +490,11 @@ Partial Module WoSandScopus
                 ElseIf iDoiCol >= 0 AndAlso sLineParts(iDoiCol) <> "" Then
                     sDoiOrId = sLineParts(iDoiCol).Trim
                     sUrlString = sBaseUrl & "doi=" & sDoiOrId & sEmail
+                    sDoiOrId = sDoiOrId.Replace("/", "_")
                 Else
                     sUrlString = ""
                 End If
-                ' The ID or DOI becomes the file name, so any line whose name would resolve
+                ' The ID or DOI (its "/" as "_") becomes the file name, so any line whose name would resolve
                 ' outside the save folder is skipped without a download.
                 If sUrlString <> "" AndAlso b_PathIsInsideFolder(sSaveFolder & "\", sSaveFolder & "\" & sDoiOrId & ".xml") Then
                     sHtmlOrXml = JSON.s_GetPageWaitAndTryAgainIfCantGetSimple(sUrlString, Nothing)

@@ -369,7 +369,7 @@ Partial Module WoSandScopus
 
         Dim bFirst As Boolean
 
-        ' This loop has no exit and runs until the process ends.
+        ' This loop runs until the process ends, or once when iRepeat is 0.
         Do While 1 = 1
 
             Select Case iRepeat
@@ -489,6 +489,7 @@ Partial Module WoSandScopus
 
             dgLastRunTime = dgNextRunTime
             iTimes += 1
+            If iRepeat = 0 Then Exit Do
 
         Loop
 

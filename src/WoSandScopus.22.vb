@@ -234,6 +234,7 @@ Partial Module WoSandScopus
         Dim pFilter() As Boolean
         ReDim swOutClassified(iClassificationCount), pFilter(iClassificationCount)
         Dim swIn As System.IO.StreamReader
+        System.IO.Directory.CreateDirectory(sNewClassFolder)
         swOutUnclassified = New System.IO.StreamWriter(sNewClassFolder & "\unclassified.log")
         For f As Integer = 0 To UBound(sFilesToSplit)
             swIn = New System.IO.StreamReader(sFilesToSplit(f))

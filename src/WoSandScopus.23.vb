@@ -435,6 +435,7 @@ Partial Module WoSandScopus
                         sReadLineSplit(iCountryCol) = sReadLineSplit(iCountryCol).Substring(0, iPtr)
                     End If
 
+                    iCountryNameCountPtr = 0
                     If sReadLineSplit(iCountryCol) <> "" Then
                         'find position of country name in list of possible country names
                         If iFirstAuthorCountryNamesCount = iFirstAuthorCountryNamesMax Then

@@ -325,6 +325,8 @@ Partial Module WoSandScopus
                 End If
                 If Not iBackEndPos < 0 Then
                     bFinishedOnThisLine = True
+                Else
+                    iBackEndPos = sLine.Length - 1
                 End If
 
                 If bInBack Then
@@ -336,7 +338,7 @@ Partial Module WoSandScopus
                         ' separator.
                         sReferenceDOIs = s_TagMiddleAll(sLine, "<pub-id pub-id-type=""doi"">", "</pub-id>", iBackPos, iBackEndPos, " ")
                     Else
-                        sReferenceDOIs &= s_TagMiddleAll(sLine, "<pub-id pub-id-type=""doi"">", "</pub-id>", iBackPos, iBackEndPos, " ")
+                        sReferenceDOIs = (sReferenceDOIs & " " & s_TagMiddleAll(sLine, "<pub-id pub-id-type=""doi"">", "</pub-id>", iBackPos, iBackEndPos, " ")).Trim
                     End If
 
                 End If

@@ -163,8 +163,8 @@ Partial Module WoSandScopus
                     End If
                     If iRowCountry > 0 AndAlso iColumnCountry > 0 Then
                         'both countries identified in array
-                        'increment value at corresponding array location
-                        iCountryMoves(iRowCountry, iColumnCountry) += 1
+                        'increment value at corresponding array location (stored [to, from], as PrintCountryMatrices prints row = second index)
+                        iCountryMoves(iColumnCountry, iRowCountry) += 1
                         ' Includes diagonal entries, so this is not only the number of changes.
                         iChangeMoCount += 1
                         ' Rows with "NA" on either side still enter the matrix but are left out of

@@ -23,7 +23,13 @@ Partial Module WoSandScopus
         'read the reference strings (cumulative since the arrays were declared)
         Dim iEntryIndex As Integer, sReferenceDelimiter As String
         sReferenceDelimiter = ";"
-        ReadTrieOfMultipleColumnReferencesFreq(sInputScopusFile, iReferencesCol, sReferenceDelimiter, sReferenceList, iSortIndexPos1, iSortIndexPos2, sReferenceSort, iCitationFreq, iEntryIndex, iEntryCount)
+        If bRepeatForAllFiles Then
+            For Each sFile As String In IO.Directory.GetFiles(s_FolderOfFile(sInputScopusFile), "*.txt")
+                ReadTrieOfMultipleColumnReferencesFreq(sFile, iReferencesCol, sReferenceDelimiter, sReferenceList, iSortIndexPos1, iSortIndexPos2, sReferenceSort, iCitationFreq, iEntryIndex, iEntryCount)
+            Next
+        Else
+            ReadTrieOfMultipleColumnReferencesFreq(sInputScopusFile, iReferencesCol, sReferenceDelimiter, sReferenceList, iSortIndexPos1, iSortIndexPos2, sReferenceSort, iCitationFreq, iEntryIndex, iEntryCount)
+        End If
 
         'save each reference with its citation frequency
         Dim sw As New System.IO.StreamWriter(sSaveFile)
@@ -151,6 +157,7 @@ Partial Module WoSandScopus
 
         Dim sFemaleList() As String = s_ReadFile(sFemaleFileName, True, True)
         Dim sMaleList() As String = s_ReadFile(sMaleFileName, True, True)
+        sFemaleList(0) = sFemaleList(0).Trim.ToLower : sMaleList(0) = sMaleList(0).Trim.ToLower 'the lists have no header line
 
         Dim iMaleSortPos1(UBound(sMaleList) + 1) As Integer
         Dim iFemaleSortPos1(UBound(sFemaleList) + 1) As Integer

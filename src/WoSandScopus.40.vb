@@ -208,6 +208,7 @@ Partial Module WoSandScopus
     Public Sub CountAuthorsWithInitialsAndListUngenderedAuthors(ByRef sInputScopusFile As String, ByVal bRepeatForAllFiles As Boolean, ByVal iAuthorFirstNameCol As Integer, ByRef sFemaleFile As String, ByRef sMaleFile As String, ByRef sSaveFile As String, ByRef sUngenderedListFile As String, ByRef frmSearch As Search)
         Dim sFemaleFirstNames As String() = s_ReadFile(sFemaleFile, True, True)
         Dim sMaleFirstNames As String() = s_ReadFile(sMaleFile, True, True)
+        sFemaleFirstNames(0) = sFemaleFirstNames(0).Trim.ToLower : sMaleFirstNames(0) = sMaleFirstNames(0).Trim.ToLower 'the lists have no header line
 
         ' Index element 0 keeps its default of 0, because the fill starts at 1.
         Dim iMaleIndex(UBound(sMaleFirstNames) + 1) As Integer
@@ -418,6 +419,7 @@ Partial Module WoSandScopus
 
         Dim sFemaleFirstNames As String() = s_ReadFile(sFemaleFile, True, True)
         Dim sMaleFirstNames As String() = s_ReadFile(sMaleFile, True, True)
+        sFemaleFirstNames(0) = sFemaleFirstNames(0).Trim.ToLower : sMaleFirstNames(0) = sMaleFirstNames(0).Trim.ToLower 'the lists have no header line
 
         Dim iMaleIndex(UBound(sMaleFirstNames) + 1) As Integer
         Dim i As Integer

@@ -356,8 +356,7 @@ Partial Module WoSandScopus
         Dim dMNLCS As Double
         swOut = New StreamWriter(sSaveFile)
         swOut.WriteLine("ScopusId" & vbTab & "MLCS (field mean log citation [average if multiple])" & vbTab & "ln(1+c)/MLCS (NLCS: average for MNLCS)" & vbTab & "YearMatched" & vbTab & "OneFieldMatched" & vbTab & "FieldsMatched" & vbTab & "OneFieldName" & vbTab & "Citations")
-        ' Index 1 is never written; rows start at index 2.
-        For i = 2 To iScopusIdMatchedCount
+        For i = 1 To iScopusIdMatchedCount
             If iFieldsMatched(i) > 0 Then
                 iMNCS = 0
                 For j = 1 To iFieldsMatched(i)

@@ -568,8 +568,8 @@ Partial Module WoSandScopus
         End Try
     End Function
     ''' <summary>
-    ''' Copies whole archive lines into sSampleRecord, keyed by column 0 lowercased and trimmed with
-    ''' no zero stripping, so sample IDs must be in that exact form. Only the first hit per sample
+    ''' Copies whole archive lines into sSampleRecord, keyed by column 0 trimmed with no zero
+    ''' stripping, so sample IDs must be in that exact form. Only the first hit per sample
     ''' is kept.
     ''' </summary>
     Private Sub FindRecordsOfFilesByScopusID(ByRef sScopusArchiveRootFolder As String, ByRef sSampleScopusID() As String, ByRef iSampleScopusIDIndex() As Int32, ByVal iSampleScopusIDCount As Int32,
@@ -606,7 +606,7 @@ Partial Module WoSandScopus
 
                 While Not (sScopusFileLine Is Nothing)      'returns nothing when end of file is reached
                     sScopusFileLineCols = sScopusFileLine.Split(vbTab)
-                    iSampleScopusIDPtr = i_FastFindStringInIndexSortedList(sScopusFileLineCols(0).ToLower.Trim, sSampleScopusID, iSampleScopusIDIndex, 1, iSampleScopusIDCount)
+                    iSampleScopusIDPtr = i_FastFindStringInIndexSortedList(sScopusFileLineCols(0).Trim, sSampleScopusID, iSampleScopusIDIndex, 1, iSampleScopusIDCount)
                     If iSampleScopusIDPtr > 0 Then
                         iSampleScopusIDPtr = iSampleScopusIDIndex(iSampleScopusIDPtr)
                         If sSampleRecord(iSampleScopusIDPtr) Is Nothing OrElse sSampleRecord(iSampleScopusIDPtr) = "" Then
