@@ -72,8 +72,11 @@ Public Class WoSandScopusATests
     <Fact>
     Public Sub PubMedXmlOfEachArticleSavedByIdOrDoi()
         WriteStore("eutils.ncbi.nlm.nih.gov/pubmed/123.xml", "<PubmedArticle><PMID>123</PMID></PubmedArticle>")
-        WoSandScopus.PubMedGetArticleXml(W("a.txt", "Title" & T & "PMID", "A" & T & "123"), "pubmed", -1, 1, "me@example.org", sFolder, New Search)
+        WriteStore("eutils.ncbi.nlm.nih.gov/pubmed/456.xml", "<PubmedArticle><PMID>456</PMID></PubmedArticle>")
+        WriteStore("eutils.ncbi.nlm.nih.gov/pubmed/doi.tsv", "10.1000/pm456" & T & "456")
+        WoSandScopus.PubMedGetArticleXml(W("a.txt", "Title" & T & "DOI" & T & "PMID", "A" & T & T & "123", "B" & T & "10.1000/pm456" & T), "pubmed", 1, 2, "me@example.org", sFolder, New Search)
         Assert.Contains("<PMID>123</PMID>", File.ReadAllText(P("123.xml")))
+        Assert.Contains("<PMID>456</PMID>", File.ReadAllText(P("10.1000_pm456.xml")))
     End Sub
 
     <Fact>
@@ -167,8 +170,11 @@ Public Class WoSandScopusATests
 
     <Fact>
     Public Sub ReferenceFrequencyList()
-        WoSandScopus.i_ConvertScopusReferenceListToCitationIndex(W("s.txt", "T" & T & "Refs", "a" & T & "R1; R2", "b" & T & "R1"), False, 1, P("o.txt"), New Search)
+        W("c/t.txt", "T" & T & "Refs", "c" & T & "R2")
+        WoSandScopus.i_ConvertScopusReferenceListToCitationIndex(W("c/s.txt", "T" & T & "Refs", "a" & T & "R1; R2", "b" & T & "R1"), False, 1, P("o.txt"), New Search)
         Assert.Equal({"Count" & T & "References", "2" & T & "R1", "1" & T & "R2"}, R("o.txt"))
+        WoSandScopus.i_ConvertScopusReferenceListToCitationIndex(P("c/s.txt"), True, 1, P("all.txt"), New Search)
+        Assert.Equal({"Count" & T & "References", "2" & T & "R1", "2" & T & "R2"}, R("all.txt"))
     End Sub
 
     <Fact>
@@ -222,8 +228,8 @@ Public Class WoSandScopusATests
     <Fact>
     Public Sub FilesSplitByFirstAuthorCountryWithFiftyRecords()
         Dim sRows As New List(Of String) From {String.Join(T, Enumerable.Range(0, 21).Select(Function(i) "H" & i))}
-        For i As Integer = 1 To 52
-            sRows.Add(String.Join(T, Enumerable.Repeat("x" & i, 20)) & T & If(i <= 50, "Spain|France", "Peru"))
+        For i As Integer = 1 To 53
+            sRows.Add(String.Join(T, Enumerable.Repeat("x" & i, 20)) & T & If(i <= 50, "Spain|France", If(i = 51, "", "Peru")))
         Next
         W("c/s.txt", sRows.ToArray())
         WoSandScopus.SplitScopusRecordsByFirstAuthorCountry(P("c"), False, New Search)
@@ -238,6 +244,7 @@ Public Class WoSandScopusATests
         Dim sOut As String = File.ReadAllText(P("f/s_CountryCount.txt"))
         Assert.Contains("UK", sOut)
         Assert.Contains("1.5", sOut)
+        Assert.DoesNotContain(vbLf & "C" & T, sOut)
     End Sub
 
     <Fact>
@@ -259,6 +266,7 @@ Public Class WoSandScopusATests
         Assert.Equal(2, iCount)
         Assert.Equal({"ID" & T & "C" & T & "FromCountry" & T & "ToCountry", "1" & T & "France" & T & "UK" & T & "France"}, R("moved.txt"))
         Assert.Equal("2" & T & "UK" & T & "UK", R("stayed.txt")(1))
+        Assert.Equal({"UK" & T & "1" & T & "1", "France" & T & "0" & T & "0"}, R("m.txt").Skip(1).Take(2))
     End Sub
 
     <Fact>
@@ -283,8 +291,8 @@ Public Class WoSandScopusATests
 
     <Fact>
     Public Sub GenderColumnAddedFromCountryNameLists()
-        W("g/Female names UK.txt", "Name", "mary", "anne")
-        W("g/Male names UK.txt", "Name", "john", "peter")
+        W("g/Female names UK.txt", "Mary", "anne")
+        W("g/Male names UK.txt", "John", "peter")
         WoSandScopus.AddAuthorGenderColToEndOfFileByCountryAndFirstName(P("g"), W("a.txt", "First" & T & "Country", "Mary" & T & "United Kingdom", "John Paul" & T & "United Kingdom", "Zed" & T & "United Kingdom"), 0, False, 1, New Search)
         Assert.Equal({"First" & T & "Country" & T & "Gender", "Mary" & T & "United Kingdom" & T & "F", "John Paul" & T & "United Kingdom" & T & "M", "Zed" & T & "United Kingdom" & T & "U"}, R("a.txt"))
         Assert.True(File.Exists(P("a.txt.bak")))
@@ -292,8 +300,8 @@ Public Class WoSandScopusATests
 
     <Fact>
     Public Sub AuthorGendersByPositionAndUngenderedNames()
-        W("f.lst", "Name", "mary", "anne")
-        W("m.lst", "Name", "john", "peter")
+        W("f.lst", "Mary", "anne")
+        W("m.lst", "John", "peter")
         W("p/s.txt", "FN" & T & "C", "Mary|John" & T & "UK|UK", "Zed|J." & T & "UK|UK")
         WoSandScopus.CountAuthorGendersByAuthorshipPosition(P("p/s.txt"), False, 0, P("f.lst"), P("m.lst"), 1, "UK", P("o.txt"), New Search)
         Assert.StartsWith(P("p/s.txt") & T & "2" & T & "1" & T & "0" & T & "1" & T & "0" & T & "1" & T & "1", R("o.txt")(1))
@@ -321,7 +329,7 @@ Public Class WoSandScopusATests
 
     <Fact>
     Public Sub MalletTopicsByYear()
-        WoSandScopus.ConvertMalletTopicModelIntoTimeSeries(W("d.txt", "doc1" & T & "2010" & T & "x", "doc2" & T & "2011" & T & "y"), 1, 2, W("m.txt", "0" & T & "doc1" & T & "0" & T & "0.7" & T & "1" & T & "0.3"), P("o.txt"))
+        WoSandScopus.ConvertMalletTopicModelIntoTimeSeries(W("d.txt", "x" & T & "doc1" & T & "2010", "y" & T & "doc2" & T & "2011"), 2, 3, W("m.txt", "0" & T & "doc1" & T & "0" & T & "0.7" & T & "1" & T & "0.3"), P("o.txt"))
         Assert.Equal({"Year" & T & "DocsInYear" & T & "0" & T & "1", "2010" & T & "1" & T & "0.700" & T & "0.300", "2011" & T & "0" & T & "0.000" & T & "0.000", "AllYears" & T & "1" & T & "0.700" & T & "0.300"}, R("o.txt"))
     End Sub
 
@@ -431,10 +439,11 @@ Public Class WoSandScopusATests
     <Fact>
     Public Sub PmcXmlOfTheChosenFileToARecord()
         W("n/a.nxml", "<article article-type=""research-article"">", "<front><journal-title>J Test</journal-title><article-id pub-id-type=""pmid"">111</article-id><article-title>First</article-title></front>", "</article>")
-        W("n/b.nxml", "<article article-type=""research-article"">", "<front><journal-title>J Test</journal-title><article-id pub-id-type=""pmid"">222</article-id><article-title>Second</article-title></front>", "</article>")
-        WoSandScopus.PublicationRecordsFromPubMed(P("n/b.nxml"), False, False, "research-article", P("o.txt"), New Search)
+        W("n/b.nxml", "<article article-type=""research-article"">", "<front><journal-title>J Test</journal-title><article-id pub-id-type=""pmid"">222</article-id><article-title>Second</article-title></front>", "<back><ref-list>", "<ref><pub-id pub-id-type=""doi"">10.1/r1</pub-id></ref>", "<ref><pub-id pub-id-type=""doi"">10.1/r2</pub-id></ref>", "</ref-list></back>", "</article>")
+        WoSandScopus.PublicationRecordsFromPubMed(P("n/b.nxml"), False, True, "research-article", P("o.txt"), New Search)
         Assert.Equal(2, R("o.txt").Length)
         Assert.StartsWith("222" & T & "Second" & T & "J Test", R("o.txt")(1))
+        Assert.Contains(T & "10.1/r1 10.1/r2" & T, R("o.txt")(1) & T)
     End Sub
 
     <Fact>
@@ -572,11 +581,11 @@ Public Class WoSandScopusATests
     <Fact>
     Public Sub RePEcPublicationsWithCitations()
         W("iscited.txt", "repec:abc:wpaper:1 repec:x:y:2#repec:x:y:3", "repec:abc:wpaper:2")
-        W("rdf/s/a.rdf", "Template-Type: ReDIF-Paper 1.0", "Title: A working paper", "Year: 2010", "Handle: RePEc:abc:wpaper:1", "", "Template-Type: ReDIF-Paper 1.0", "Title: Uncited paper", "Handle: RePEc:abc:wpaper:9", "")
+        W("rdf/s/a.rdf", "Template-Type: ReDIF-Paper 1.0", "Title: Money, C+ and banks", "Year: 2010", "Handle: RePEc:abc:wpaper:1", "", "Template-Type: ReDIF-Paper 1.0", "Title: Uncited paper", "Handle: RePEc:abc:wpaper:9", "")
         WoSandScopus.RePEcMatchPubAndCitationInformation(P("iscited.txt"), P("rdf"), P("o.txt"), New Search)
         Dim sOut() As String = R("o.txt")
         Assert.Equal(3, sOut.Length)
-        Assert.StartsWith("abc:wpaper:1" & T & T & "A working paper" & T & T & "2010" & T & T & T & T & "ReDIF-Paper 1.0" & T & "2" & T, sOut(1))
+        Assert.StartsWith("abc:wpaper:1" & T & T & "Money, C+ and banks" & T & T & "2010" & T & T & T & T & "ReDIF-Paper 1.0" & T & "2" & T, sOut(1))
         Assert.StartsWith("abc:wpaper:9" & T & T & "Uncited paper" & T, sOut(2))
         Assert.Contains(T & "ReDIF-Paper 1.0" & T & "0" & T, sOut(2))
     End Sub
@@ -584,8 +593,8 @@ Public Class WoSandScopusATests
     <Fact>
     Public Sub CitationIndexDocumentsToYears()
         W("ci/CitationIndex.txt", "ID" & T & "Doi" & T & "Title" & T & "Year", "1" & T & "10.1/a" & T & "A" & T & "2001" & New String(ChrW(9), 9) & "k1" & T & "1" & T & "1", "2" & T & "10.1/b" & T & "B" & T & "2005" & New String(ChrW(9), 9) & "k2" & T & "1" & T & "2")
-        WoSandScopus.PmcCitationIndexConvertDocumentsToYears(P("ci/CitationIndex.txt"), W("r.txt", "P" & T & "D" & T & "S" & T & "X" & T & "IDs", "P1" & T & "D1" & T & "Intro" & T & "x" & T & "1 2 9"), False, P("o.txt"), New Search)
-        Assert.Equal({"P" & T & "D" & T & "S" & T & "X" & T & "IDs", "P1" & T & "D1" & T & "Intro" & T & "x" & T & "2001 2005 -1"}, R("o.txt"))
+        WoSandScopus.PmcCitationIndexConvertDocumentsToYears(P("ci/CitationIndex.txt"), W("r.txt", "P" & T & "D" & T & "S" & T & "X" & T & "IDs", "P1" & T & "D1" & T & "Intro" & T & "x" & T & "1 2 9", "P1" & T & "D1" & T & "Methods" & T & "x" & T & "2"), False, P("o.txt"), New Search)
+        Assert.Equal({"P" & T & "D" & T & "S" & T & "X" & T & "IDs", "P1" & T & "D1" & T & "Intro" & T & "x" & T & "2001 2005 -1", "P1" & T & "D1" & T & "Methods" & T & "x" & T & "2005"}, R("o.txt"))
     End Sub
 
     <Fact>
@@ -635,12 +644,12 @@ Public Class WoSandScopusATests
 
     <Fact>
     Public Sub RegressionCovariatesForArticles()
-        ' The job looks up its IDs in lower case, as the archive's are compared.
+        ' The list's IDs as the archive writes them.
         W("f.lst", "Name", "mary")
         W("m.lst", "Name", "john")
         W("r/2010 in 2019/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Jones M.", "John|Mary", "7|9", "United Kingdom|France", "Oxford|Paris"), Sapi("SCOPUS_ID:2", "T2", "J", "2010-02-01", "1", "Smith J.", "John", "7", "United Kingdom", "Oxford"))
-        WoSandScopus.MatchArticlesWithScopusAPIFilesAddRegressionCovariates({W("l.txt", "ID" & T & "Note", "scopus_id:1" & T & "x")}, 0, P("r"), 2010, 2010, P("f.lst"), P("m.lst"), New Search)
-        Assert.StartsWith("scopus_id:1" & T & "x" & T & "2" & T & "2" & T & "2" & T, R("l_cov.txt")(1))
+        WoSandScopus.MatchArticlesWithScopusAPIFilesAddRegressionCovariates({W("l.txt", "ID" & T & "Note", "SCOPUS_ID:1" & T & "x")}, 0, P("r"), 2010, 2010, P("f.lst"), P("m.lst"), New Search)
+        Assert.StartsWith("SCOPUS_ID:1" & T & "x" & T & "2" & T & "2" & T & "2" & T, R("l_cov.txt")(1))
         Assert.EndsWith(T & Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.|Jones M.", "John|Mary", "7|9", "United Kingdom|France", "Oxford|Paris"), R("l_covRec.txt")(1))
     End Sub
 
@@ -695,6 +704,7 @@ Public Class WoSandScopusATests
         Dim sHead() As String = R("cBroad.txt")(0).Split(ChrW(9)), sRow() As String = R("cBroad.txt")(1).Split(ChrW(9))
         Assert.Equal("2", sRow(Array.IndexOf(sHead, "Agricultural and Biological Sciences_articles")))
         Assert.Equal("1.414214", sRow(Array.IndexOf(sHead, "Agricultural and Biological Sciences_GeomeanAuthors")))
+        Assert.StartsWith("scopus_id:1" & T & "2.000" & T & "0.693" & T, R("r/2010 in 2019/publicationNlcsAll.txt")(1))
     End Sub
 
     <Fact>
@@ -765,6 +775,41 @@ Public Class WoSandScopusATests
         W("ext.txt", String.Join(T, Enumerable.Range(0, 14).Select(Function(i) "h" & i)), String.Join(T, {"a", "b", "c", "2010", "d", "e", "10.9/x", "3", "0", "0", "0", "0", "0", "0"}), String.Join(T, {"a", "b", "c", "2011", "d", "e", "10.9/y", "1", "0", "0", "0", "0", "0", "0"}))
         WoSandScopus.PmcAverageCitationCountByReferencePosition(W("r.txt", "P" & T & "D" & T & "Section" & T & "Refs", "P1" & T & "D1" & T & "Introduction" & T & "10.9/x 10.9/y", "P2" & T & "D2" & T & "Introduction" & T & "10.9/y 10.9/x"), P("ext.txt"), "Introduction", P("o.txt"))
         Assert.StartsWith("ext" & T & "Introduction" & T & "1.828" & T & "1.828" & T & "NaN" & T, R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub RecordsFromACountryWithAllowedFirstNamesCopied()
+        W("c/s.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010", "1", "Smith A.", "Ann", "1", "United Kingdom"), Sapi("SCOPUS_ID:2", "T2", "J", "2010", "1", "Wu C.", "Carl", "2", "United Kingdom"), Sapi("SCOPUS_ID:3", "T3", "J", "2010", "1", "Ray D.", "Dee", "3", "China"))
+        WoSandScopus.CopyFilesWithMatchingCountryAffiliationsMultiple(P("c"), "United Kingdom", False, True, True, True, 20, {"Ann", "Dee"}, New Search)
+        Assert.Equal({sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010", "1", "Smith A.", "Ann", "1", "United Kingdom")}, R("c/s-FirstAuthUk.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub StabilityOfEachAllDataFileOfAFolder()
+        W("ad/a AllData.txt", "Set" & T & "Group" & T & "RawData", "JA 2014" & T & "world" & T & "0", "JA 2014" & T & "world" & T & "1", "JA 2014" & T & "UK" & T & "0")
+        WoSandScopus.TestConfidenceIntervalInPublicationsTimeSeriesAllFiles(P("ad"), False, False, P("ad/st.log"), New Search)
+        Assert.EndsWith(T & "0.5000" & T & "0.9055" & T & "1" & T & "2", R("ad/st_rows.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub DataFilesSplitByJournalClassIntoANewFolder()
+        W("c.txt", "Journal" & T & "Class", "Nature" & T & "General")
+        WoSandScopus.SplitBibliometricDataByJournal(P("c.txt"), 0, 1, {W("d.txt", "T" & T & "Journal", "a" & T & "Nature", "b" & T & "Unknown")}, 1, P("cl"), New Search)
+        Assert.Equal({"T" & T & "Journal", "a" & T & "Nature"}, R("cl/General.txt"))
+    End Sub
+
+    Private Function Nxml(ByVal sPmc As String, ByVal sSection As String) As String
+        Return "<article article-type=""research-article""><front><journal-title>J</journal-title><article-id pub-id-type=""pmc"">" & sPmc & "</article-id>" &
+            "<pub-date pub-type=""epub""><year>2015</year></pub-date></front>" & vbLf & "<body><sec><title>" & sSection & "</title><p>See <xref ref-type=""bibr"" rid=""r1"">1</xref>.</p></sec></body>" & vbLf &
+            "<back><ref-list>" & vbLf & "<ref id=""r1""><element-citation publication-type=""journal""><person-group person-group-type=""author""><name><surname>Smith</surname><given-names>Ann</given-names></name></person-group><article-title>Networks</article-title><source>Nature</source><year>2010</year><volume>1</volume><fpage>1</fpage><pub-id pub-id-type=""doi"">10.1000/ref1</pub-id></element-citation></ref>" & vbLf & "</ref-list></back></article>"
+    End Function
+
+    <Fact>
+    Public Sub CitationCountsOfTheReferencesOfEachSection()
+        W("p/a/PMC101.nxml", Nxml("101", "Introduction"))
+        W("p/a/PMC102.nxml", Nxml("102", "Methods"))
+        WoSandScopus.PmcExtractSpecifiedInfoFromAllXmlFilesInFolderAndSubfolders(P("p"), 6, P("o.txt"), P("o.jinfo.txt"), "", "research-article", 4, New Search)
+        Assert.Contains("101" & T & "J" & T & "2015" & T & "introduction" & T & "2", R("oCitationCounts.txt"))
     End Sub
 
 End Class
