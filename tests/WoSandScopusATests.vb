@@ -812,4 +812,18 @@ Public Class WoSandScopusATests
         Assert.Contains("101" & T & "J" & T & "2015" & T & "introduction" & T & "2", R("oCitationCounts.txt"))
     End Sub
 
+    <Fact>
+    Public Sub GeometricMeanSeriesOfSeveralCountColumnsFromTheMenu()
+        Using frm As New Search
+            frm.Show()
+            dlg.FileNames.Enqueue(W("g.txt", "Cites" & T & "Readers" & T & "Journal" & T & "Date" & T & "Type", "3" & T & "0" & T & "J" & T & "2010-05-12" & T & "Article", "1" & T & "0" & T & "J" & T & "2010-03-01" & T & "Article"))
+            For Each sText As String In {"1|2", "3", "4", "5", "Article", "2"} : dlg.Texts.Enqueue(sText) : Next
+            dlg.FileNames.Enqueue(P("gm.txt"))
+            dlg.Replies.Enqueue("No")
+            dlg.Texts.Enqueue("0")
+            frm.mnuWaGeomeanSeries.PerformClick()
+        End Using
+        Assert.StartsWith("01/01/2010" & T & "1.828" & T, R("gm.txt")(1))
+    End Sub
+
 End Class
