@@ -494,8 +494,8 @@ Partial Module WoSandScopus
                 Else
                     sUrlString = ""
                 End If
-                ' The ID or DOI (its "/" as "_") becomes the file name, so any line whose name would resolve
-                ' outside the save folder is skipped without a download.
+                ' The ID or DOI ("/" as "_") becomes the file name, so any line whose name would
+                ' resolve outside the save folder is skipped without a download.
                 If sUrlString <> "" AndAlso b_PathIsInsideFolder(sSaveFolder & "\", sSaveFolder & "\" & sDoiOrId & ".xml") Then
                     sHtmlOrXml = JSON.s_GetPageWaitAndTryAgainIfCantGetSimple(sUrlString, Nothing)
                     Call modBasicFileOperations.SaveTextToFile(sHtmlOrXml, sSaveFolder & "\" & sDoiOrId & ".xml", False)

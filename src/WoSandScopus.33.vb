@@ -163,7 +163,7 @@ Partial Module WoSandScopus
                     End If
                     If iRowCountry > 0 AndAlso iColumnCountry > 0 Then
                         'both countries identified in array
-                        'increment value at corresponding array location (stored [to, from], as PrintCountryMatrices prints row = second index)
+                        'increment value at [to, from]: PrintCountryMatrices prints the second index as the row
                         iCountryMoves(iColumnCountry, iRowCountry) += 1
                         ' Includes diagonal entries, so this is not only the number of changes.
                         iChangeMoCount += 1
