@@ -966,16 +966,7 @@ Partial Module GenericSearch
                     GetSourceAndTargetOrBothTargetsOfSearch(sSearchResultParts(1), sWebSiteNames, sWebSiteDomains, iWebSiteNames, iWebSiteDomains, iWebSiteCount, iSource, iTarget)
                     ' A pair adds to the link cell. A single source adds to that site's size, and
                     ' the first such line replaces the -1 marker.
-                    If iSource >= 0 And iTarget >= 0 Then
-                        iCountMatrix(iSource, iTarget) += iResultCount
-                        If bCoSearch Then iCountMatrix(iTarget, iSource) += iResultCount 'I'm fairly sure that colink is symmetrical so reports 2x in both directions.
-                    ElseIf iSource > 0 Then
-                        If iSiteSize(iSource) = -1 Then
-                            iSiteSize(iSource) = iResultCount
-                        Else
-                            iSiteSize(iSource) += iResultCount
-                        End If
-                    End If
+                    AddResultFrequencyToMatrix(iSource, iTarget, iResultCount, bCoSearch, iCountMatrix, iSiteSize)
                 End If
             End If
             sSearchResult = srInputFile.ReadLine
