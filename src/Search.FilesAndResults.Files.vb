@@ -490,6 +490,7 @@ Partial Public Class Search
                 Else
                     modBasicFileOperations.FindLongestNGramsInColN(sIn, iCol, iMinLength, iMinFreq, bLower, bHeader, sOut, Me)
                 End If
+                sOut = s_ChopFileNameExtension(sOut) & "LongestNgrams.txt"
             Case Else
                 modBasicFileOperations.CountFreqOfWordsInColN(sIn, iCol, bLower, bHeader, sOut, Me)
         End Select

@@ -533,7 +533,8 @@ Partial Module modBasicFileOperations
         Application.DoEvents()
         For Each sOriginalFile As String In sContains
             If sOriginalFile.IndexOf(sFind) > 0 Then
-                sRenamedFile = sOriginalFile.Replace(sFind, sReplace)
+                sOriginalFilename = s_FileNameOfFile(sOriginalFile)
+                sRenamedFile = Left(sOriginalFile, Len(sOriginalFile) - Len(sOriginalFilename)) & sOriginalFilename.Replace(sFind, sReplace)
                 If bShowDialog Then
                     If Not MsgBox("Renaming folder " & vbCrLf & sOriginalFile & " as " & vbCrLf & sRenamedFile & vbCrLf & "OK?", MsgBoxStyle.YesNoCancel) = MsgBoxResult.Yes Then
                         Exit For

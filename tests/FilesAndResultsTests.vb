@@ -227,12 +227,12 @@ Public Class FilesAndResultsTests
         W("r/b12c.txt", "x")
         modBasicFileOperations.RenameFilesByMovingNumberToFilenameStart({PW("r\b12c.txt")})
         Assert.True(File.Exists(P("r/12 bc.txt")))
-        W("r/s_old/old_name.txt", "x")
-        modBasicFileOperations.RenameAllFilesInFolderAndSubfolders(PW("r"), "old", "new", False, frm)
-        Assert.True(File.Exists(P("r/s_old/new_name.txt")))
-        Directory.CreateDirectory(P("r/s_old/old_2"))
-        modBasicFileOperations.RenameAllSubfoldersInFolderAndSubfolders(PW("r"), "old", "new", False, frm)
-        Assert.True(File.Exists(P("r/s_new/new_name.txt")) AndAlso Directory.Exists(P("r/s_new/new_2")))
+        W("old_r/s_old/old_name.txt", "x")
+        modBasicFileOperations.RenameAllFilesInFolderAndSubfolders(PW("old_r"), "old", "new", False, frm)
+        Assert.True(File.Exists(P("old_r/s_old/new_name.txt")))
+        Directory.CreateDirectory(P("old_r/s_old/old_2"))
+        modBasicFileOperations.RenameAllSubfoldersInFolderAndSubfolders(PW("old_r"), "old", "new", False, frm)
+        Assert.True(File.Exists(P("old_r/s_new/new_name.txt")) AndAlso Directory.Exists(P("old_r/s_new/new_2")), String.Join(";", dlg.Messages))
     End Sub
 
     <Fact>
@@ -414,8 +414,11 @@ Public Class FilesAndResultsTests
         W("ng/b.txt", "t", "big red cat")
         modBasicFileOperations.CountFreqOfNgramsInColNFolder(PW("ng"), 0, 2, True, True, 2, P("nf.txt"), frm)
         Assert.Equal({"Term|Freq", "big red|2"}, R(P("nf.txt")))
-        modBasicFileOperations.FindLongestNGramsInColNAllFiles(PW("ng"), 0, 2, 2, True, True, P("lf.txt"), frm)
+        dlg.FileNames.Enqueue(P("ng/a.txt")) : dlg.FileNames.Enqueue(P("lf.txt"))
+        For Each sText As String In {"3", "1", "2", "2"} : dlg.Texts.Enqueue(sText) : Next
+        frm.mnuFrNgrams.PerformClick()
         Assert.Contains(R(P("lf2grams.txt")), Function(s) s.StartsWith("big red|2"))
+        Assert.EndsWith("lfLongestNgrams.txt", dlg.Messages.Last())
     End Sub
 
     <Fact>
