@@ -46,8 +46,8 @@ Partial Module Stats
 
         'Calculate 95% CI.
         Dim fTCrit As Double = f_TTabulated(iSampleN, 0.05)
-        fLower95 = fMeanDiff - fTCrit * fSdPooled * (1 / Sqrt(iIndex1) + 1 / Sqrt(iIndex2))
-        fUpper95 = fMeanDiff + fTCrit * fSdPooled * (1 / Sqrt(iIndex1) + 1 / Sqrt(iIndex2))
+        fLower95 = fMeanDiff - fTCrit * fSdPooled * Sqrt(1 / iIndex1 + 1 / iIndex2)
+        fUpper95 = fMeanDiff + fTCrit * fSdPooled * Sqrt(1 / iIndex1 + 1 / iIndex2)
 
     End Sub
 

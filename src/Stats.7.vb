@@ -568,7 +568,6 @@ Partial Module Stats
         fMax = iMissing
 
         'Work it out.
-        If iCol2First = iCol2Last Then Exit Sub
         fMean = 0
         For i As Integer = iCol2First To iCol2Last
             ' A pair is skipped when either side equals the missing code, and it does not count in
@@ -579,7 +578,8 @@ Partial Module Stats
                 fMean = fMean + (fAddValue(iCol1, i) - fSubtractValue(iCol1, i))
                 If fAddValue(iCol1, i) - fSubtractValue(iCol1, i) < fMin OrElse fMin = iMissing Then
                     fMin = fAddValue(iCol1, i) - fSubtractValue(iCol1, i)
-                ElseIf fAddValue(iCol1, i) - fSubtractValue(iCol1, i) > fMax OrElse fMax = iMissing Then
+                End If
+                If fAddValue(iCol1, i) - fSubtractValue(iCol1, i) > fMax OrElse fMax = iMissing Then
                     fMax = fAddValue(iCol1, i) - fSubtractValue(iCol1, i)
                 End If
 

@@ -1087,14 +1087,15 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
-    Public Sub BiasFromBibliometricsCountsHeisInterdisciplinaryAndArticlesOfTheYears()
+    Public Sub BiasFromBibliometricsCountsArticlesOfTheYearsAndGivesPooledLimitsOfTheFemaleGain()
         Dim sBias As String = Directory.CreateDirectory(s_Out("bibbias")).FullName
-        File.WriteAllLines(Path.Combine(sBias, "x_R.txt"), {"Head", s_Cols(76, "6", "1", "15", "Ann Smith", "18", "2", "33", "U1", "50", "2015", "58", "TRUE", "76", "3"), s_Cols(76, "6", "1", "15", "Bob Li", "18", "1", "33", "U1", "50", "2015", "76", "2"), _
-            s_Cols(76, "6", "2", "15", "Ann Li", "18", "0.5", "33", "U2", "50", "2015", "58", "TRUE", "76", "1"), s_Cols(76, "6", "2", "15", "Bob Smith", "18", "1.5", "33", "U2", "50", "2015", "76", "2"), s_Cols(76, "33", "U3", "50", "2016", "76", "2")})
+        File.WriteAllLines(Path.Combine(sBias, "x_R.txt"), {"Head", s_Cols(76, "6", "1", "15", "Ann", "18", "0.5", "33", "U1", "50", "2015", "58", "TRUE", "76", "3"), s_Cols(76, "6", "1", "15", "Bob", "18", "1", "33", "U1", "50", "2015", "76", "2"), _
+            s_Cols(76, "6", "2", "15", "Ann", "18", "2", "33", "U2", "50", "2015", "58", "TRUE", "76", "1"), s_Cols(76, "6", "2", "15", "Bob", "18", "1.5", "33", "U2", "50", "2015", "76", "2"), s_Cols(76, "33", "U3", "50", "2016", "76", "2")})
         WoSandScopus.RutraBiasFromBibliometricsByHeiEtc(sBias, "*_R.txt", 2015, 2015, s_In("female.txt", "ann"), s_In("male.txt", "bob"), s_Out("bias.txt"), New Search)
         Dim sCells() As String = File.ReadAllLines(s_Out("bias.txt"))(1).Split(vbTab)
         Assert.Equal(New String() {"2015", "2015", "2"}, sCells.Skip(1).Take(3))
         Assert.Equal(New String() {"2", "2", "4"}, sCells.Skip(6).Take(3))
+        Assert.Equal(New String() {"0.000000", "-8.600000", "8.600000"}, sCells.Skip(12).Take(3))
         Assert.True(File.Exists(Path.Combine(sBias, "x_R2015NlcsPredict.txt")))
     End Sub
 
@@ -1119,12 +1120,10 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
-    Public Sub PredictedScoresAreComparedWithTheRefProfileOfEachHei()
+    Public Sub PredictedScoresAreComparedWithTheRefProfileOfEachHeiForAOneIterationGroup()
         Dim sPred As String = Directory.CreateDirectory(s_Out("gpa")).FullName
         Dim sProfile As String = s_In("profile.txt", "Head", s_Cols(17, "0", "10007", "1", "Uni A", "4", "5", "9", "Outputs", "10", "4", "13", "50", "14", "50"), s_Cols(17, "0", "10008", "1", "Uni B", "4", "5", "9", "Outputs", "10", "4", "14", "100"))
-        For Each sIt In {"1", "2"}
-            File.WriteAllLines(Path.Combine(sPred, "Q DoiOrTitle-5-2014-18_RF ft1 tr100 it" & sIt & "@x_predIdsScop.txt"), {"Head", s_Cols(81, "32", "10007", "80", "3", "81", "3"), s_Cols(81, "32", "10007", "80", "2", "81", "3"), s_Cols(81, "32", "10008", "80", "2", "81", "2")})
-        Next
+        File.WriteAllLines(Path.Combine(sPred, "Q DoiOrTitle-5-2014-18_RF ft1 tr100 it1@x_predIdsScop.txt"), {"Head", s_Cols(81, "32", "10007", "80", "3", "81", "3"), s_Cols(81, "32", "10007", "80", "2", "81", "3"), s_Cols(81, "32", "10008", "80", "2", "81", "2")})
         Dim sOut(7) As String
         For i As Integer = 0 To 7 : sOut(i) = s_Out("gpa" & i & ".txt") : Next
         WoSandScopus.RutraCompareActualAndPredictedScoreByHeiWithAllOutputs(sPred, sProfile, sOut(0), sOut(1), sOut(2), sOut(3), sOut(4), sOut(5), sOut(6), sOut(7), New Search)
