@@ -1776,6 +1776,15 @@ Partial Module WebCitationSearch
         iAuthorsFound = 0
 
         bError = False
+        bTooManyInstitutions = False
+
+        ' The per-country arrays are shared by every row and are cleared here, over the listed
+        ' countries only.
+        For i = 0 To sCountryList.Length - 1
+            bCountryIncluded(i) = False
+            bCountryFirstAuthor(i) = False
+            fCountryAuthorshipProportion(i) = 0.0F
+        Next
 
         If sAddressField Is Nothing OrElse sAddressField = "" Then Exit Sub
 
@@ -1787,14 +1796,6 @@ Partial Module WebCitationSearch
         ReDim sCountries(i)
         ReDim sDepartments(i)
         ReDim sInstitutions(i)
-
-        ' The per-country arrays are shared by every row and are cleared here, over the listed
-        ' countries only.
-        For i = 0 To sCountryList.Length - 1
-            bCountryIncluded(i) = False
-            bCountryFirstAuthor(i) = False
-            fCountryAuthorshipProportion(i) = 0.0F
-        Next
 
         Dim sAuthors() As String
         Dim sDepartmentsByAuthor() As String
@@ -1880,6 +1881,7 @@ Partial Module WebCitationSearch
         iAuthorsFound = 0
 
         bError = False
+        bTooManyInstitutions = False
 
         If sAddressField Is Nothing OrElse sAddressField = "" Then Exit Sub
 

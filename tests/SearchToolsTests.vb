@@ -368,13 +368,16 @@ Public Class SearchToolsTests
 
     <Fact>
     Public Sub WosAddressesGiveCountriesAndAuthorInformation()
-        Dim sIn As String = W("wos.txt", "AU^C1^RP", "Smith, J; Lee, A; Chan, B^[Smith, J; Lee, A] Univ Wolverhampton, Sch Math, Wolverhampton, England; [Chan, B] Peking Univ, Beijing, Peoples R China^Smith, J (reprint author), Univ Wolverhampton, Wolverhampton, England.")
+        Dim sIn As String = W("wos.txt", "AU^C1^RP", "Smith, J; Lee, A; Chan, B^[Smith, J; Lee, A] Univ Wolverhampton, Sch Math, Wolverhampton, England; [Chan, B; Lee, A] Peking Univ, Beijing, Peoples R China^Smith, J (reprint author), Univ Wolverhampton, Wolverhampton, England.", "Gee, F^^")
         WebCitationSearch.ExtractAuthorInfoFromWoS(sIn, 1, 2, 3, Nothing, 50, P("au.txt"))
         ' Two of the three authors are in the UK, the first author too; the countries are the address column's commonest.
-        Assert.Equal({"3", "2", "2", "2", "1", "1", "0.67", "0.33", "1", "0", "0", "3", "0", "0"}, R(P("au.txt"))(1).Split("^"c).Skip(3).Take(14))
+        Assert.Equal({"3", "2", "2", "2", "1", "1", "0.67", "0.33", "1", "0", "0", "3", "0", "1"}, R(P("au.txt"))(1).Split("^"c).Skip(3).Take(14))
+        ' A record with no address keeps nothing of the one before it (Lee, A has two affiliations there).
+        Assert.Equal({"1", "0", "0", "0", "0", "0", "0.00", "0.00", "0", "0", "0", "0", "1", "0"}, R(P("au.txt"))(2).Split("^"c).Skip(3).Take(14))
         Assert.Contains("UKIncluded^PeoplesRChinaIncluded", R(P("au.txt"))(0))
         WebCitationSearch.ExtractAuthorInfoFromWoS_US_UK_Only(sIn, 1, 2, 3, P("ukus.txt"))
         Assert.Equal({"0", "1", "0", "1", "0", "1"}, R(P("ukus.txt"))(1).Split("^"c).Skip(7).Take(6)) ' USA and UK: included, first author, reprint author
+        Assert.Equal({"1", "0"}, R(P("ukus.txt")).Skip(1).Select(Function(s) s.Split("^"c)(16))) ' multiple affiliations
     End Sub
 
     <Fact>
