@@ -46,7 +46,7 @@ Partial Module WebCitationSearch
                 Dim sReviewText As String = s_CleanTextFromTabCrLf(s_StripTagsFromHTML(sReview)).Trim
                 Dim sReplyText As String = s_CleanTextFromTabCrLf(s_StripTagsFromHTML(sReply)).Trim
                 sInfo &= vbTab & sReviewText & vbTab & sReplyText
-                sStats &= vbTab & i_CountWords(sReviewText) & vbTab & b_HasDocOrPdf(sReview) & vbTab & i_CountWords(sReplyText) & vbTab & b_HasDocOrPdf(sReply)
+                sStats &= vbTab & i_CountWords(sReviewText) & vbTab & If(b_HasDocOrPdf(sReview), 1, 0) & vbTab & i_CountWords(sReplyText) & vbTab & If(b_HasDocOrPdf(sReply), 1, 0)
             Next iReviewer
         Next iRound
 

@@ -2703,7 +2703,7 @@ Partial Module WebCitationSearch
             aiTable(iAnon(i), iLinksToPdf(i)) += 1
         Next i
 
-        swOut.WriteLine(vbTab & "NoAttach" & vbTab & "Attach" & vbTab & "%NoAttach" & vbTab & "Total")
+        swOut.WriteLine(vbTab & "NoAttach" & vbTab & "Attach" & vbTab & "%Attach" & vbTab & "Total")
         iTotal = aiTable(0, 0) + aiTable(0, 1)
         ' VB's / on integers returns a Double, so a row with no reviews prints NaN instead of
         ' throwing.
@@ -2723,7 +2723,7 @@ Partial Module WebCitationSearch
             aiResubmissionsTable(iAnon(i), iMajor(i)) += 1
         Next i
 
-        swOut.WriteLine(vbTab & "Minor" & vbTab & "Major" & vbTab & "%Minor" & vbTab & "Total")
+        swOut.WriteLine(vbTab & "Minor" & vbTab & "Major" & vbTab & "%Major" & vbTab & "Total")
         iTotal = aiResubmissionsTable(0, 0) + aiResubmissionsTable(0, 1)
         swOut.WriteLine("Signed" & vbTab & aiResubmissionsTable(0, 0) & vbTab & aiResubmissionsTable(0, 1) & vbTab & Format(aiResubmissionsTable(0, 1) / iTotal, "0.000%") & vbTab & iTotal)
 
@@ -2743,7 +2743,7 @@ Partial Module WebCitationSearch
             aiResubmissionAttachTable(iMajor(i), iLinksToPdf(i)) += 1
         Next i
 
-        swOut.WriteLine(vbTab & "NoAttach" & vbTab & "Attach" & vbTab & "%NoAttach" & vbTab & "Total")
+        swOut.WriteLine(vbTab & "NoAttach" & vbTab & "Attach" & vbTab & "%Attach" & vbTab & "Total")
         iTotal = aiResubmissionAttachTable(0, 0) + aiResubmissionAttachTable(0, 1)
         swOut.WriteLine("Minor" & vbTab & aiResubmissionAttachTable(0, 0) & vbTab & aiResubmissionAttachTable(0, 1) & vbTab & Format(aiResubmissionAttachTable(0, 1) / iTotal, "0.000%") & vbTab & iTotal)
 
@@ -2796,6 +2796,95 @@ Partial Module WebCitationSearch
                                 ByRef iAnon() As Integer, ByRef iLinksToPdf() As Integer, ByRef iReviewCount As Integer,
                                 ByRef swOut As StreamWriter)
 
+        swOut.WriteLine()
+        swOut.Write("YearIgnoringReviewsWithAttachments" & vbTab & "AllMedianLength" & vbTab & "AnonMedianLength" & vbTab & "SignedMedianLength" & vbTab & "MajorMedianLength" & vbTab & "MinorMedianLength" _
+                    & vbTab & "AllReviews" & vbTab & "AnonReviews" & vbTab & "SignedReviews" & vbTab & "MajorReviews" & vbTab & "MinorReviews")
+        swOut.Write(vbTab & "AllGeomean" & vbTab & "AllLower95Bar" & vbTab & "AllUpper95Bar")
+        swOut.Write(vbTab & "MajorGeomean" & vbTab & "MajorLower95Bar" & vbTab & "MajorUpper95Bar")
+        swOut.Write(vbTab & "MinorGeomean" & vbTab & "MinorLower95Bar" & vbTab & "MinorUpper95Bar")
+        swOut.Write(vbTab & "AnonGeomean" & vbTab & "AnonLower95Bar" & vbTab & "AnonUpper95Bar")
+        swOut.WriteLine(vbTab & "SignedGeomean" & vbTab & "SignedLower95Bar" & vbTab & "SignedUpper95Bar")
+
+        Const iFirstYear As Integer = 2015
+        Dim iLastYear As Integer
+        Dim iYear As Integer
+
+        Dim i As Integer
+        Dim iAll As Integer
+        Dim iMajorCount As Integer
+        Dim iMinorCount As Integer
+        Dim iSigned As Integer
+        Dim iAnonymous As Integer
+
+        Dim iAllSampleLengths(iReviewCount) As Integer
+        Dim iAnonymousSampleLengths(iReviewCount) As Integer
+        Dim iSignedSampleLengths(iReviewCount) As Integer
+        Dim iMajorDecisionSampleLengths(iReviewCount) As Integer
+        Dim iMinorDecisionSampleLengths(iReviewCount) As Integer
+
+        Dim dGeoMean As Double
+        Dim dLowerCutoff As Double
+        Dim dUpperCutoff As Double
+        Dim dCharacterMedian As Double
+
+        For i = 1 To iReviewCount
+            If iPubYear(i) > iLastYear Then iLastYear = iPubYear(i)
+        Next i
+
+        ' The rows are sorted by journal, not year, so each year's samples are gathered from all
+        ' the rows. As by journal, only entries 1 up to each count belong to the current year.
+        For iYear = iFirstYear To iLastYear
+            iAll = 0
+            iMajorCount = 0
+            iMinorCount = 0
+            iAnonymous = 0
+            iSigned = 0
+
+            For i = 1 To iReviewCount
+                ' Only reviews with no attachment enter the length samples, as the header states. A
+                ' year with no such reviews gets no output line.
+                If iPubYear(i) = iYear AndAlso iLinksToPdf(i) = 0 Then
+                    iAll += 1
+                    iAllSampleLengths(iAll) = iReviewChars(i)
+
+                    If iAnon(i) = 1 Then
+                        iAnonymous += 1
+                        iAnonymousSampleLengths(iAnonymous) = iReviewChars(i)
+                    End If
+
+                    If iAnon(i) = 0 Then
+                        iSigned += 1
+                        iSignedSampleLengths(iSigned) = iReviewChars(i)
+                    End If
+
+                    If iMajor(i) = 1 Then
+                        iMajorCount += 1
+                        iMajorDecisionSampleLengths(iMajorCount) = iReviewChars(i)
+                    End If
+                    If iMajor(i) = 0 Then
+                        iMinorCount += 1
+                        iMinorDecisionSampleLengths(iMinorCount) = iReviewChars(i)
+                    End If
+                End If
+            Next i
+
+            If iAll > 0 Then
+                swOut.Write(iYear & vbTab & Format(f_Median(iAllSampleLengths, iAll), "0.0") & vbTab & Format(f_Median(iAnonymousSampleLengths, iAnonymous), "0.0") & vbTab &
+                            Format(f_Median(iSignedSampleLengths, iSigned), "0.0") & vbTab & Format(f_Median(iMajorDecisionSampleLengths, iMajorCount), "0.0") & vbTab & Format(f_Median(iMinorDecisionSampleLengths, iMinorCount), "0.0") & vbTab &
+                   iAll & vbTab & iAnonymous & vbTab & iSigned & vbTab & iMajorCount & vbTab & iMinorCount)
+                Call ConfidenceIntervalGeometricErrorBars(iAllSampleLengths, iAll, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
+                swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
+                Call ConfidenceIntervalGeometricErrorBars(iMajorDecisionSampleLengths, iMajorCount, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
+                swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
+                Call ConfidenceIntervalGeometricErrorBars(iMinorDecisionSampleLengths, iMinorCount, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
+                swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
+                Call ConfidenceIntervalGeometricErrorBars(iAnonymousSampleLengths, iAnonymous, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
+                swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
+                Call ConfidenceIntervalGeometricErrorBars(iSignedSampleLengths, iSigned, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
+                swOut.WriteLine(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
+            End If
+        Next iYear
+
     End Sub
 
     Private Sub MdpiAnalyseReviewLengthByJournal(ByRef sDoi() As String, sJournal() As String, ByRef iPubYear() As Integer,
@@ -2804,7 +2893,7 @@ Partial Module WebCitationSearch
                                 ByRef swOut As StreamWriter)
 
         swOut.WriteLine()
-        swOut.Write("JournalIgnoringReviewsWithAttachments" & vbTab & "AllMedianLength" & vbTab & "SignedMedianLength" & vbTab & "AnonMedianLength" & vbTab & "MajorMedianLength" & vbTab & "MinorMedianLength" _
+        swOut.Write("JournalIgnoringReviewsWithAttachments" & vbTab & "AllMedianLength" & vbTab & "AnonMedianLength" & vbTab & "SignedMedianLength" & vbTab & "MajorMedianLength" & vbTab & "MinorMedianLength" _
                     & vbTab & "AllReviews" & vbTab & "AnonReviews" & vbTab & "SignedReviews" & vbTab & "MajorReviews" & vbTab & "MinorReviews")
         swOut.Write(vbTab & "AllGeomean" & vbTab & "AllLower95Bar" & vbTab & "AllUpper95Bar")
         swOut.Write(vbTab & "MajorGeomean" & vbTab & "MajorLower95Bar" & vbTab & "MajorUpper95Bar")
@@ -2895,15 +2984,15 @@ Partial Module WebCitationSearch
                                 Format(f_Median(iSignedSampleLengths, iSigned), "0.0") & vbTab & Format(f_Median(iMajorDecisionSampleLengths, iMajorCount), "0.0") & vbTab & Format(f_Median(iMinorDecisionSampleLengths, iMinorCount), "0.0") & vbTab &
                        iAll & vbTab & iAnonymous & vbTab & iSigned & vbTab & iMajorCount & vbTab & iMinorCount)
             Call ConfidenceIntervalGeometricErrorBars(iAllSampleLengths, iAll, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
-            swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(vbTab & dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
+            swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
             Call ConfidenceIntervalGeometricErrorBars(iMajorDecisionSampleLengths, iMajorCount, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
-            swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(vbTab & dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
+            swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
             Call ConfidenceIntervalGeometricErrorBars(iMinorDecisionSampleLengths, iMinorCount, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
-            swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(vbTab & dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
+            swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
             Call ConfidenceIntervalGeometricErrorBars(iAnonymousSampleLengths, iAnonymous, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
-            swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(vbTab & dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
+            swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
             Call ConfidenceIntervalGeometricErrorBars(iSignedSampleLengths, iSigned, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
-            swOut.WriteLine(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(vbTab & dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
+            swOut.WriteLine(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
 
         End If
 

@@ -340,7 +340,7 @@ Public Class SearchToolsTests
         Assert.Equal({"1.htm", "", "10.3390/x1", "Zqj", "2019", "Reviewer 1|Reviewer 2", "Reviewer 1 ReportGood paper overall", "Author ResponseThanks a lot",
                       "Reviewer 2 ReportSee notes", "", "", ""}, sInfo.Take(12))
         Assert.Equal("Reviewer 1 ReportFine now", sInfo(18)) ' round 2, reviewer 1
-        Assert.Equal({"5", "False", "4", "False", "4", "True", "0", "False"}, R(P("reviewsstats.txt"))(1).Split("^"c).Skip(6).Take(8))
+        Assert.Equal({"5", "0", "4", "0", "4", "1", "0", "0"}, R(P("reviewsstats.txt"))(1).Split("^"c).Skip(6).Take(8)) ' words and 0/1 file flags
     End Sub
 
     <Fact>
@@ -357,6 +357,13 @@ Public Class SearchToolsTests
         Dim sAnalysis() As String = R(P("analysis.txt"))
         Assert.Contains("2019^1^1^50.00%^2", sAnalysis) ' anonymous and signed reviews by year
         Assert.Contains("zqj^1^1^1^2^0.500^0.500^0.500", sAnalysis) ' signed, with attachments and major by journal
+        Assert.Equal({"^NoAttach^Attach^%Attach^Total", "^Minor^Major^%Major^Total", "^NoAttach^Attach^%Attach^Total"}, sAnalysis.Where(Function(s) s.StartsWith("^")))
+        Assert.Contains("Major^0^1^100.000%^1", sAnalysis) ' the share with a file of the major reviews
+        Assert.Contains(sAnalysis, Function(s) s.StartsWith("JournalIgnoringReviewsWithAttachments^AllMedianLength^AnonMedianLength^SignedMedianLength^"))
+        ' Lengths of the reviews without a file (one, signed and minor): the empty samples' mean and bars are NaN.
+        Dim sLengths As String = "^200.0^-1.0^200.0^-1.0^200.0^1^0^1^0^1^200.0^0.0^0.0^NaN^NaN^NaN^200.0^0.0^0.0^NaN^NaN^NaN^200.0^0.0^0.0"
+        Assert.Contains("2019" & sLengths, sAnalysis) ' by year
+        Assert.Contains("zqj" & sLengths, sAnalysis) ' by journal
     End Sub
 
     <Fact>
