@@ -1870,7 +1870,7 @@ Public Class ScopusApiIndex
             If iJournalCurrent = iJournalList(iPtr) Then
                 'Calculate the cosine similarity
                 vecTerms(iField).ScalarProductSparseReportProductTerms(iJournalPos, fId, 1, iJournalTermCount, thiscosine)
-                SaveTermWeights(sTerms, iJournalPos, fId, 1, iJournalTermCount, thiscosine, sJournalName(iJournalList(iPtr)), iJournalList(iPtr), sFieldCode, modSiteNameExtractionAndSiteADMs.s_FilenameNewEnding(sSaveFile, iJournalList(iPtr) & ".txt"))
+                SaveTermWeights(sTerms, iJournalPos, fId, 1, iJournalTermCount, thiscosine, sJournalName(iJournalList(iPtr)), iJournalList(iPtr), sFieldCode, modSiteNameExtractionAndSiteADMs.s_FilenameNewEnding(sSaveFile, "_" & iJournalList(iPtr) & ".txt"))
                 iJournalList(iPtr) = 0
                 Exit For
             End If

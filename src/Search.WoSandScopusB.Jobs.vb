@@ -410,7 +410,7 @@ Partial Public Class Search
         Dim bRemove As Boolean = b_FrYes("Remove each journal from its own fields?")
         Dim sSave As String = s_FrSave("Save as", sJournals & ".cosines.txt") : If sSave = "" Then Exit Sub
         If sWay = "2" Then
-            ScopusApiIndex.ReportCosineSimilarityCalculationsBetweenJournalsAndFields(sTerms, sFields, sJournalTerms, sJournals, bRemove, InputBox("Field codes, separated by commas"), InputBox("Journals, separated by |"), sSave, Me)
+            ScopusApiIndex.ReportCosineSimilarityCalculationsBetweenJournalsAndFields(sTerms, sFields, sJournalTerms, sJournals, bRemove, InputBox("Field codes, separated by commas").Replace(",", "|"), InputBox("Journals, separated by |"), sSave, Me)
         Else
             ScopusApiIndex.CalculateSimilarityBetweenJournalsAndFields(sFields, sJournalTerms, sJournals, bRemove, sSave, Me)
         End If

@@ -150,7 +150,7 @@ Partial Public Class Search
     Private Sub mnuWbRefByJournal_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefByJournal.Click
         Dim sFolder As String = s_FrFolder("Folder of joined prediction files") : If sFolder = "" Then Exit Sub
         WoSandScopus.RutraCompareActualAndPredictedScoreByJournalJifEtc(sFolder)
-        FrFinished("Results saved in " & sFolder)
+        FrFinished("Results saved in " & sFolder & ": by journal *Jnl.txt, by institution *Hei.txt, institution ranks *HeiRanks.txt")
     End Sub
 
     Private Sub mnuWbRefScoreCor_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuWbRefScoreCor.Click

@@ -335,10 +335,10 @@ Partial Module WoSandScopus
         ' 100 and 250 get orders 3, 1 and 2, so trainSize-1 is always the smallest in its
         ' combination.
         Dim lOrderedFile(UBound(sFiles)) As Integer
-        For lIndex As Integer = 1 To UBound(sFiles)
+        For lIndex As Integer = 0 To UBound(sFiles)
             lOrderedFile(lIndex) = lIndex
         Next
-        Sort.QuickSortNumbersViaIndex(iFileTrainingSetSizeActual, lOrderedFile, 1, UBound(sFiles))
+        Sort.QuickSortNumbersViaIndex(iFileTrainingSetSizeActual, lOrderedFile, 0, UBound(sFiles))
         ' The dimensions cap UoA at 34, panel at 4 and iteration at the largest iteration seen. A
         ' filename giving a UoA above 34 or a panel above 4 throws an index exception here.
         Dim iRankCount(iModels, iFeaturesets, iYears, 34, 4, iIterations) As Integer

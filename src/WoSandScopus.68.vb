@@ -21,7 +21,7 @@ Partial Module WoSandScopus
         ' For iUoA 4 this looks for "Title-4-20", which does not match "Title-14-20" because
         ' "Title-" must directly precede the number.
         sLookFor2 = "Title-" & CStr(iUoA) & "-20"
-        sUoAMatch = "Title-" & s_RefPanel(i) & "-20"
+        sUoAMatch = "Title-" & s_RefPanel(iPanel) & "-20"
         For i = 0 To UBound(sScopusAiActualVsPredictedFile)
             sFileName = s_FileNameOfFile(sScopusAiActualVsPredictedFile(i))
             If sLookFor1 = "" OrElse sFileName.IndexOf(sLookFor1) >= 0 Then

@@ -622,7 +622,7 @@ Partial Module WoSandScopus
 
         Call SummariseScoresPredictionsDifferencesByField(sScopusPredictionFile, iPredictActualColumn, iPredictPredictedColumn, iPredictFieldColumn, s_FilenameNewEnding(sScopusPredictionFile, "Jnl.txt"))
         Call SummariseScoresPredictionsDifferencesByField(sScopusPredictionFile, iPredictActualColumn, iPredictPredictedColumn, iPredictHeiOutputLevelColumn, s_FilenameNewEnding(sScopusPredictionFile, "Hei.txt"))
-        Call SummariseScoresPredictionsDifferencesByFieldRanks(sScopusPredictionFile, iPredictActualColumn, iPredictPredictedColumn, iPredictHeiOutputLevelColumn, s_FilenameNewEnding(sScopusPredictionFile, "Hei.txt"))
+        Call SummariseScoresPredictionsDifferencesByFieldRanks(sScopusPredictionFile, iPredictActualColumn, iPredictPredictedColumn, iPredictHeiOutputLevelColumn, s_FilenameNewEnding(sScopusPredictionFile, "HeiRanks.txt"))
     End Sub
 
 End Module

@@ -756,7 +756,8 @@ Public Class WoSandScopusBTests
         Dim sJournals() As String = File.ReadAllLines(Path.Combine(sPred, "x_predIdsScopJnl.txt"))
         Assert.StartsWith(s_Row("J A", "2", "0", "1", "1", "0", "2", "0", "0", "1", "1"), sJournals(1))
         Assert.StartsWith(s_Row("J B", "1", "1", "0", "0", "0", "1", "0", "1", "0", "0"), sJournals(2))
-        Assert.Equal(New String() {s_Row("Text", "ActualGpa", "PredictedGpa", "ActualGpaRank", "PredictedGpaRank"), s_Row("Uni A", "2.000", "2.000", "1.500", "1.500"), s_Row("Uni B", "2.000", "2.000", "1.500", "1.500")}, File.ReadAllLines(Path.Combine(sPred, "x_predIdsScopHei.txt")))
+        Assert.StartsWith(s_Row("Uni A", "2", "1", "0", "1", "0", "2", "0", "1", "0", "1"), File.ReadAllLines(Path.Combine(sPred, "x_predIdsScopHei.txt"))(1))
+        Assert.Equal(New String() {s_Row("Text", "ActualGpa", "PredictedGpa", "ActualGpaRank", "PredictedGpaRank"), s_Row("Uni A", "2.000", "2.000", "1.500", "1.500"), s_Row("Uni B", "2.000", "2.000", "1.500", "1.500")}, File.ReadAllLines(Path.Combine(sPred, "x_predIdsScopHeiRanks.txt")))
     End Sub
 
     <Fact>
@@ -1042,9 +1043,11 @@ Public Class WoSandScopusBTests
     <Fact>
     Public Sub PredictionSummariesOfOneUoaMethodAndSettingArePooled()
         Dim sAi As String = Directory.CreateDirectory(s_Out("sets")).FullName
+        File.WriteAllLines(Path.Combine(sAi, "aa DoiOrTitle-5-2019_2020_RF ft2 tr500 it0@x_predIdsScopByG.txt"), {"Head", s_Row("F", "", "1", "1", "0")})
         File.WriteAllLines(Path.Combine(sAi, "x DoiOrTitle-5-2019_2020_RF ft2 tr100 it0@x_predIdsScopByG.txt"), {"Head", s_Row("F", "", "2", "1.5", "2.5"), s_Row("F", "", "2", "0.5", "0.5")})
         WoSandScopus.ScopusRutraAiSummariseEcrInstitutionActualVsPredictedAcrossSetsOfFiles(sAi, "G", New Search)
         Assert.Equal(s_Row("F", "4", "0.500000", "0.750000", "0.250000"), File.ReadAllLines(Path.Combine(sAi, "SummaryG UoA5 method-RF ft-2 trainSize-1.txt"))(1))
+        Assert.Equal(s_Row("F", "1", "1.000000", "0.000000", "-1.000000"), File.ReadAllLines(Path.Combine(sAi, "SummaryG UoA5 method-RF ft-2 trainSize-2.txt"))(1))
         Assert.Single(File.ReadAllLines(Path.Combine(sAi, "SummaryG UoA6 method-RF ft-2 trainSize-1.txt")))
     End Sub
 
