@@ -445,6 +445,10 @@ Partial Module WoSandScopus
                                         srOutput.Write(Chr(9) & Format(fAccuracyU95(i4, i3, y, f, t), "0.000000"))
                                     Case "time"
                                         srOutput.Write(Chr(9) & Format(fTime(i4, i3, y, f, t), "0.000000"))
+                                    Case "mad"
+                                        srOutput.Write(Chr(9) & Format(fMad(i4, i3, y, f, t), "0.000000"))
+                                    Case "mad_below_baseline"
+                                        srOutput.Write(Chr(9) & Format(f_RelativeMad(fMad(i4, i3, y, f, t), fDatasetBaselineMad(i4, y)), "0.000000"))
                                 End Select
                             Next
                             srOutput.WriteLine()

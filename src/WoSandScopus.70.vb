@@ -66,11 +66,11 @@ Partial Module WoSandScopus
                 For iMethod = 1 To iMethodCount
                     Call PythonScopusAiHighestValueForDataSetAndMethod(fAccuracy, iDataSet, iMethod, iYear, iFeatureMax, iTrainMax, iMatrixFeature, iMatrixTrainSize)
                     ' A negative index from the search means no cell was found for this method.
-                    If iMatrixTrainSize >= 0 AndAlso iMatrixFeature >= 0 AndAlso fAccuracy(iDataSet, iMethod, iYear, iMatrixFeature, iMatrixTrainSize) > fBestAccuracy Then fBestAccuracy = fAccuracy(iDataSet, iMethod, iYear, iMatrixFeature, iMatrixTrainSize) : iTopMethod = iMethod : iTopFeature = iMatrixFeature : iTopTrainSize = iMatrixTrainSize
+                    If sSaveType.StartsWith("accuracy") AndAlso iMatrixTrainSize >= 0 AndAlso iMatrixFeature >= 0 AndAlso fAccuracy(iDataSet, iMethod, iYear, iMatrixFeature, iMatrixTrainSize) > fBestAccuracy Then fBestAccuracy = fAccuracy(iDataSet, iMethod, iYear, iMatrixFeature, iMatrixTrainSize) : iTopMethod = iMethod : iTopFeature = iMatrixFeature : iTopTrainSize = iMatrixTrainSize
                     Call PythonScopusAiLowestValueForDataSetAndMethod(fMad, iDataSet, iMethod, iYear, iFeatureMax, iTrainMax, iMadFeature, iMadTrainSize)
-                    ' The MAD result updates the same top method, feature and training-size
-                    ' variables as the accuracy result.
-                    If iMadTrainSize >= 0 AndAlso iMadFeature >= 0 AndAlso fMad(iDataSet, iMethod, iYear, iMadFeature, iMadTrainSize) < fBestMad Then fBestMad = fMad(iDataSet, iMethod, iYear, iMadFeature, iMadTrainSize) : iTopMethod = iMethod : iTopFeature = iMadFeature : iTopTrainSize = iMadTrainSize
+                    ' The MAD tables take their top from the MAD search and the accuracy tables
+                    ' from the accuracy search.
+                    If sSaveType.StartsWith("mad") AndAlso iMadTrainSize >= 0 AndAlso iMadFeature >= 0 AndAlso fMad(iDataSet, iMethod, iYear, iMadFeature, iMadTrainSize) < fBestMad Then fBestMad = fMad(iDataSet, iMethod, iYear, iMadFeature, iMadTrainSize) : iTopMethod = iMethod : iTopFeature = iMadFeature : iTopTrainSize = iMadTrainSize
                     ' A blank cell is written when no accuracy cell was found or the accuracy is
                     ' negative. This accuracy test also decides whether the MAD columns get a
                     ' value.

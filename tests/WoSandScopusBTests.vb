@@ -1155,4 +1155,24 @@ Public Class WoSandScopusBTests
         Assert.Equal(s_Row("Bio", "0", "0.000000", "", "RF"), sLines(Array.IndexOf(sLines, "2018") + 2))
     End Sub
 
+    <Fact>
+    Public Sub PythonMadTablesHoldTheMadOfEachFeatureSetAndTrainingSize()
+        Dim sAcc As String = Directory.CreateDirectory(s_Out("pymad")).FullName
+        File.WriteAllLines(Path.Combine(sAcc, "All files and methods accuracy 2019.txt"), {s_Row("Features", "", "", "", "", "F1"), s_Row("Method", "Articles", "x", "Baseline", "Dataset", "50"), s_Row("RF", "50", "x", "0.4", "Bio_2019", "0.7")})
+        File.WriteAllLines(Path.Combine(sAcc, "All files and methods mad 2019.txt"), {s_Row("Features", "", "", "", "", "F1"), s_Row("Method", "Articles", "x", "Baseline", "Dataset", "50"), s_Row("RF", "50", "x", "0.8", "Bio_2019", "0.5")})
+        WoSandScopus.PythonScopusAiAccuracySummariseFeaturesAndTrainsizeByDataSetAndMethodFromFilesInFolderAndSubfolders(sAcc, False, True, New Search)
+        Assert.Equal(New String() {"", s_Row("RF", "2019", "Bio", "mad"), s_Row("Training size\Features", "F1"), s_Row("50", "0.500000"), ""}, File.ReadAllLines(Path.Combine(sAcc, "MAD for methods and datasets by features and trainset sizes.txt")))
+        Assert.Contains(s_Row("50", "0.375000"), File.ReadAllLines(Path.Combine(sAcc, "MAD below baseline prop for methods and datasets by features and trainset sizes.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub PythonTopAccuracyAndTopMadComeFromTheirOwnSearches()
+        Dim sAcc As String = Directory.CreateDirectory(s_Out("pytop")).FullName
+        File.WriteAllLines(Path.Combine(sAcc, "All files and methods accuracy 2019.txt"), {s_Row("Features", "", "", "", "", "F1"), s_Row("Method", "Articles", "x", "Baseline", "Dataset", "50"), s_Row("RF", "50", "x", "0.4", "Bio_2019", "0.7"), s_Row("SVM", "50", "x", "0.4", "Bio_2019", "0.6")})
+        File.WriteAllLines(Path.Combine(sAcc, "All files and methods mad 2019.txt"), {s_Row("Features", "", "", "", "", "F1"), s_Row("Method", "Articles", "x", "Baseline", "Dataset", "50"), s_Row("RF", "50", "x", "0.8", "Bio_2019", "0.5"), s_Row("SVM", "50", "x", "0.8", "Bio_2019", "0.4")})
+        WoSandScopus.PythonScopusAiAccuracyFindTopByDataSetAndMethodFromFilesInFolderAndSubfolders(sAcc, False, True, New Search)
+        Assert.Contains(s_Row("Bio", "50", "0.400000", "0.700000", "0.600000", "0.700000", "RF", "F1", "50"), File.ReadAllLines(Path.Combine(sAcc, "top features and trainset sizes accuracy.txt")))
+        Assert.Contains(s_Row("Bio", "50", "0.800000", "0.500000", "0.400000", "0.400000", "SVM", "F1", "50"), File.ReadAllLines(Path.Combine(sAcc, "top features and trainset sizes mad.txt")))
+    End Sub
+
 End Class
