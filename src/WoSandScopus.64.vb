@@ -296,7 +296,7 @@ Partial Module WoSandScopus
         swOut = New StreamWriter(sSaveFile)
         swOut.WriteLine("File (e.g.)" & vbTab & "Method" & vbTab & "Years" & vbTab & "UoAOrPanel" & vbTab & "TrainsetSize" & vbTab & "Features" & vbTab & "Files" & vbTab & "80% accuracy articles" & vbTab & "85% accuracy articles" & vbTab & "90% accuracy articles" & vbTab & "95% accuracy articles")
 
-        For iLastRow = 1 To UBound(sDocProbFiles)
+        For iLastRow = 0 To UBound(sDocProbFiles)
             ' A group ends where method, years, UoA or panel, trainset size or features change
             ' between neighbours in sorted order. Iteration is not compared, so the iterations of
             ' one setting form one group. OrElse stops before iLastRow+1 is read at the last
@@ -351,10 +351,10 @@ Partial Module WoSandScopus
 
         ReDim iNArticlesAboveThreshold(iLastFile - iFirstFile + 1, 3), fCorrectPredictionByNumberOfArticlesSorted(3)
         For iIteration = iFirstFile To iLastFile
-            iNArticlesAboveThreshold(iIteration - iFirstFile, iARTS80PERC) = i_NumberOfArticlesPredictedWithProbabilityAboveThreshold(fAllFilesClassificationProbabilities, iIteration - iFirstFile, iMaxDocuments, 0.8)
-            iNArticlesAboveThreshold(iIteration - iFirstFile, iARTS85PERC) = i_NumberOfArticlesPredictedWithProbabilityAboveThreshold(fAllFilesClassificationProbabilities, iIteration - iFirstFile, iMaxDocuments, 0.85)
-            iNArticlesAboveThreshold(iIteration - iFirstFile, iARTS90PERC) = i_NumberOfArticlesPredictedWithProbabilityAboveThreshold(fAllFilesClassificationProbabilities, iIteration - iFirstFile, iMaxDocuments, 0.9)
-            iNArticlesAboveThreshold(iIteration - iFirstFile, iARTS95PERC) = i_NumberOfArticlesPredictedWithProbabilityAboveThreshold(fAllFilesClassificationProbabilities, iIteration - iFirstFile, iMaxDocuments, 0.95)
+            iNArticlesAboveThreshold(iIteration - iFirstFile, iARTS80PERC) = i_NumberOfArticlesPredictedWithProbabilityAboveThreshold(fAllFilesClassificationProbabilities, iIteration - iFirstFile, iDocsCategoryKey(iIndex(iIteration)), 0.8)
+            iNArticlesAboveThreshold(iIteration - iFirstFile, iARTS85PERC) = i_NumberOfArticlesPredictedWithProbabilityAboveThreshold(fAllFilesClassificationProbabilities, iIteration - iFirstFile, iDocsCategoryKey(iIndex(iIteration)), 0.85)
+            iNArticlesAboveThreshold(iIteration - iFirstFile, iARTS90PERC) = i_NumberOfArticlesPredictedWithProbabilityAboveThreshold(fAllFilesClassificationProbabilities, iIteration - iFirstFile, iDocsCategoryKey(iIndex(iIteration)), 0.9)
+            iNArticlesAboveThreshold(iIteration - iFirstFile, iARTS95PERC) = i_NumberOfArticlesPredictedWithProbabilityAboveThreshold(fAllFilesClassificationProbabilities, iIteration - iFirstFile, iDocsCategoryKey(iIndex(iIteration)), 0.95)
         Next
 
         For iIteration = iARTS80PERC To iARTS95PERC
@@ -373,7 +373,7 @@ Partial Module WoSandScopus
         sCorrectPredictionByNumberOfArticlesFile = s_FilenameNewEnding(sFiles(iIndex(iFirstFile)), " PredVsAccuracyByDoc.txt")
         SaveScopusApiAccuracyVsDocumentClassProbabilitiesByDocIndexed(sFiles, iIndex, iFirstFile, iLastFile, iDocsCategoryKey, iAllFilesMaxDocuments, fAllFilesClassificationProbabilities, 100, sCorrectPredictionByNumberOfArticlesFile)
         sCorrectPredictionByPercentilesFile = s_FilenameNewEnding(sFiles(iIndex(iFirstFile)), " PredVsAccuracyByPercent.txt")
-        SaveScopusApiAccuracyVsDocumentClassProbabilitiesByPercentIndexed(sFiles, iIndex, iFirstFile, iLastFile, iDocsCategoryKey, fAllFilesClassificationProbabilities, 100, sCorrectPredictionByPercentilesFile)
+        SaveScopusApiAccuracyVsDocumentClassProbabilitiesByPercentIndexed(sFiles, iIndex, iFirstFile, iLastFile, iDocsCategoryKey, fCorrectPredictionThresholds, 100, sCorrectPredictionByPercentilesFile)
 
     End Sub
 

@@ -66,7 +66,7 @@ Partial Module WoSandScopus
             resultsfile_stream.Write(iDoc)
             For iFile = iFirstFile To iLastFile
                 If iFileDocCount(iFileIndex(iFile)) >= iDocCountMinToInclude Then
-                    If iDoc <= iFileDocCount(iFile) Then
+                    If iDoc <= iFileDocCount(iFileIndex(iFile)) Then
                         ' Rows of the passed result array are relative to iFirstFile, so the first
                         ' indexed file is row 0.
                         resultsfile_stream.Write(Chr(9) & Format(fCorrectPredictionByNumberOfArticlesNotIndexed(iFile - iFirstFile, iDoc), "0.00000"))

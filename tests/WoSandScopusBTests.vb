@@ -1051,11 +1051,16 @@ Public Class WoSandScopusBTests
     <Fact>
     Public Sub ArticlesAboveEachAccuracyAreAveragedOverTheIterationsOfOneSetting()
         Dim sProb As String = Directory.CreateDirectory(s_Out("probs")).FullName
-        For Each sIt In {"1", "2"}
-            File.WriteAllLines(Path.Combine(sProb, "x-11-2014_RF tr50 ft1000 it" & sIt & "@y_DocProbPred.txt"), {"Head", s_Row("d1", "1", "1", "-0.1", "-3", "-3"), s_Row("d2", "2", "2", "-3", "-0.5", "-3"), s_Row("d3", "1", "2", "-1", "-0.9", "-3")})
-        Next
+        ' Predicted class 1 throughout, documents in falling order of confidence; sTrue holds the true classes.
+        Dim f As Action(Of String, String) = Sub(sName, sTrue) File.WriteAllLines(Path.Combine(sProb, "Ref-3-2014_" & sName & "@a_DocProbPred.txt"), {"Head"}.Concat(sTrue.Select(Function(c, i) s_Row("d", c, "1", "0", CStr(i - 200), "-1000"))))
+        f("NB tr50 ft100 it1", New String("1"c, 80) & New String("2"c, 20))
+        f("RF tr50 ft100 it1", "1111")
+        f("RF tr50 ft100 it2", "121")
         WoSandScopus.ScopusApiSummarisePredictionProbabilitiesAllFilesAndSubfolders(sProb, New Search)
-        Assert.Equal(New String() {"RF", "2014", "11", "50", "1000", "2", "2.00", "2.00", "2.00", "2.00"}, File.ReadAllLines(sProb & " prob4percentiles.txt")(1).Split(vbTab).Skip(1))
+        Assert.Equal(New String() {s_Row("NB", "2014", "3", "50", "100", "1", "100.00", "94.00", "88.00", "84.00"), s_Row("RF", "2014", "3", "50", "100", "2", "2.50", "2.50", "2.50", "2.50")}, File.ReadAllLines(sProb & " prob4percentiles.txt").Skip(1).Select(Function(x) x.Substring(x.IndexOf(vbTab) + 1)))
+        Dim sNb As String = Path.Combine(sProb, "Ref-3-2014_NB tr50 ft100 it1@a_DocProbPred")
+        Assert.Contains("100" & vbTab & "0.80000", File.ReadAllLines(sNb & " PredVsAccuracyByDoc.txt"))
+        Assert.Contains("0.850" & vbTab & "0.94118", File.ReadAllLines(sNb & " PredVsAccuracyByPercent.txt"))
     End Sub
 
     <Fact>
