@@ -415,6 +415,7 @@ Public Class FilesAndResultsTests
         modBasicFileOperations.CountFreqOfNgramsInColNFolder(PW("ng"), 0, 2, True, True, 2, P("nf.txt"), frm)
         Assert.Equal({"Term|Freq", "big red|2"}, R(P("nf.txt")))
         dlg.FileNames.Enqueue(P("ng/a.txt")) : dlg.FileNames.Enqueue(P("lf.txt"))
+        frm.ofdOpenFileDialog.InitialDirectory = P("ng") : frm.sfdSaveFileDialog.InitialDirectory = sDir
         For Each sText As String In {"3", "1", "2", "2"} : dlg.Texts.Enqueue(sText) : Next
         frm.mnuFrNgrams.PerformClick()
         Assert.Contains(R(P("lf2grams.txt")), Function(s) s.StartsWith("big red|2"))
