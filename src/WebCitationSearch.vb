@@ -2798,94 +2798,36 @@ Partial Module WebCitationSearch
                                 ByRef iAnon() As Integer, ByRef iLinksToPdf() As Integer, ByRef iReviewCount As Integer,
                                 ByRef swOut As StreamWriter)
 
-        swOut.WriteLine()
-        swOut.Write("YearIgnoringReviewsWithAttachments" & vbTab & "AllMedianLength" & vbTab & "AnonMedianLength" & vbTab & "SignedMedianLength" & vbTab & "MajorMedianLength" & vbTab & "MinorMedianLength" _
-                    & vbTab & "AllReviews" & vbTab & "AnonReviews" & vbTab & "SignedReviews" & vbTab & "MajorReviews" & vbTab & "MinorReviews")
-        swOut.Write(vbTab & "AllGeomean" & vbTab & "AllLower95Bar" & vbTab & "AllUpper95Bar")
-        swOut.Write(vbTab & "MajorGeomean" & vbTab & "MajorLower95Bar" & vbTab & "MajorUpper95Bar")
-        swOut.Write(vbTab & "MinorGeomean" & vbTab & "MinorLower95Bar" & vbTab & "MinorUpper95Bar")
-        swOut.Write(vbTab & "AnonGeomean" & vbTab & "AnonLower95Bar" & vbTab & "AnonUpper95Bar")
-        swOut.WriteLine(vbTab & "SignedGeomean" & vbTab & "SignedLower95Bar" & vbTab & "SignedUpper95Bar")
-
         Const iFirstYear As Integer = 2015
         Dim iLastYear As Integer
         Dim iYear As Integer
-
         Dim i As Integer
-        Dim iAll As Integer
-        Dim iMajorCount As Integer
-        Dim iMinorCount As Integer
-        Dim iSigned As Integer
-        Dim iAnonymous As Integer
-
-        Dim iAllSampleLengths(iReviewCount) As Integer
-        Dim iAnonymousSampleLengths(iReviewCount) As Integer
-        Dim iSignedSampleLengths(iReviewCount) As Integer
-        Dim iMajorDecisionSampleLengths(iReviewCount) As Integer
-        Dim iMinorDecisionSampleLengths(iReviewCount) As Integer
-
-        Dim dGeoMean As Double
-        Dim dLowerCutoff As Double
-        Dim dUpperCutoff As Double
-        Dim dCharacterMedian As Double
+        Dim iRow As Integer
+        Dim sYear(iReviewCount) As String
+        Dim iYearMajor(iReviewCount) As Integer
+        Dim iYearReviewChars(iReviewCount) As Integer
+        Dim iYearAnon(iReviewCount) As Integer
+        Dim iYearLinksToPdf(iReviewCount) As Integer
 
         For i = 1 To iReviewCount
             If iPubYear(i) > iLastYear Then iLastYear = iPubYear(i)
         Next i
 
-        ' The rows are sorted by journal, not year, so each year's samples are gathered from all
-        ' the rows. As by journal, only entries 1 up to each count belong to the current year.
+        ' The rows are sorted by journal, not year, so they are copied year by year and the copies
+        ' give the table a row for each year.
         For iYear = iFirstYear To iLastYear
-            iAll = 0
-            iMajorCount = 0
-            iMinorCount = 0
-            iAnonymous = 0
-            iSigned = 0
-
             For i = 1 To iReviewCount
-                ' Only reviews with no attachment enter the length samples, as the header states. A
-                ' year with no such reviews gets no output line.
-                If iPubYear(i) = iYear AndAlso iLinksToPdf(i) = 0 Then
-                    iAll += 1
-                    iAllSampleLengths(iAll) = iReviewChars(i)
-
-                    If iAnon(i) = 1 Then
-                        iAnonymous += 1
-                        iAnonymousSampleLengths(iAnonymous) = iReviewChars(i)
-                    End If
-
-                    If iAnon(i) = 0 Then
-                        iSigned += 1
-                        iSignedSampleLengths(iSigned) = iReviewChars(i)
-                    End If
-
-                    If iMajor(i) = 1 Then
-                        iMajorCount += 1
-                        iMajorDecisionSampleLengths(iMajorCount) = iReviewChars(i)
-                    End If
-                    If iMajor(i) = 0 Then
-                        iMinorCount += 1
-                        iMinorDecisionSampleLengths(iMinorCount) = iReviewChars(i)
-                    End If
+                If iPubYear(i) = iYear Then
+                    iRow += 1
+                    sYear(iRow) = CStr(iYear)
+                    iYearMajor(iRow) = iMajor(i)
+                    iYearReviewChars(iRow) = iReviewChars(i)
+                    iYearAnon(iRow) = iAnon(i)
+                    iYearLinksToPdf(iRow) = iLinksToPdf(i)
                 End If
             Next i
-
-            If iAll > 0 Then
-                swOut.Write(iYear & vbTab & Format(f_Median(iAllSampleLengths, iAll), "0.0") & vbTab & Format(f_Median(iAnonymousSampleLengths, iAnonymous), "0.0") & vbTab &
-                            Format(f_Median(iSignedSampleLengths, iSigned), "0.0") & vbTab & Format(f_Median(iMajorDecisionSampleLengths, iMajorCount), "0.0") & vbTab & Format(f_Median(iMinorDecisionSampleLengths, iMinorCount), "0.0") & vbTab &
-                   iAll & vbTab & iAnonymous & vbTab & iSigned & vbTab & iMajorCount & vbTab & iMinorCount)
-                Call ConfidenceIntervalGeometricErrorBars(iAllSampleLengths, iAll, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
-                swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
-                Call ConfidenceIntervalGeometricErrorBars(iMajorDecisionSampleLengths, iMajorCount, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
-                swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
-                Call ConfidenceIntervalGeometricErrorBars(iMinorDecisionSampleLengths, iMinorCount, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
-                swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
-                Call ConfidenceIntervalGeometricErrorBars(iAnonymousSampleLengths, iAnonymous, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
-                swOut.Write(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
-                Call ConfidenceIntervalGeometricErrorBars(iSignedSampleLengths, iSigned, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
-                swOut.WriteLine(vbTab & Format(dGeoMean, "0.0") & vbTab & Format(dLowerCutoff, "0.0") & vbTab & Format(dUpperCutoff, "0.0"))
-            End If
         Next iYear
+        MdpiAnalyseReviewLengthByKey("Year", sYear, iYearMajor, iYearReviewChars, iYearAnon, iYearLinksToPdf, iRow, swOut)
 
     End Sub
 
@@ -2894,8 +2836,21 @@ Partial Module WebCitationSearch
                                 ByRef iAnon() As Integer, ByRef iLinksToPdf() As Integer, ByRef iReviewCount As Integer,
                                 ByRef swOut As StreamWriter)
 
+        MdpiAnalyseReviewLengthByKey("Journal", sJournal, iMajor, iReviewChars, iAnon, iLinksToPdf, iReviewCount, swOut)
+
+    End Sub
+
+    ''' <summary>
+    ''' Writes a table of review lengths, ignoring reviews with attachments, with a row for each run of rows
+    ''' (1 to iReviewCount) that share a key; sKeyName names the key in the header.
+    ''' </summary>
+    Private Sub MdpiAnalyseReviewLengthByKey(ByVal sKeyName As String, sKey() As String,
+                                ByRef iMajor() As Integer, ByRef iReviewChars() As Integer,
+                                ByRef iAnon() As Integer, ByRef iLinksToPdf() As Integer, ByRef iReviewCount As Integer,
+                                ByRef swOut As StreamWriter)
+
         swOut.WriteLine()
-        swOut.Write("JournalIgnoringReviewsWithAttachments" & vbTab & "AllMedianLength" & vbTab & "AnonMedianLength" & vbTab & "SignedMedianLength" & vbTab & "MajorMedianLength" & vbTab & "MinorMedianLength" _
+        swOut.Write(sKeyName & "IgnoringReviewsWithAttachments" & vbTab & "AllMedianLength" & vbTab & "AnonMedianLength" & vbTab & "SignedMedianLength" & vbTab & "MajorMedianLength" & vbTab & "MinorMedianLength" _
                     & vbTab & "AllReviews" & vbTab & "AnonReviews" & vbTab & "SignedReviews" & vbTab & "MajorReviews" & vbTab & "MinorReviews")
         swOut.Write(vbTab & "AllGeomean" & vbTab & "AllLower95Bar" & vbTab & "AllUpper95Bar")
         swOut.Write(vbTab & "MajorGeomean" & vbTab & "MajorLower95Bar" & vbTab & "MajorUpper95Bar")
@@ -2923,9 +2878,9 @@ Partial Module WebCitationSearch
         Dim dCharacterMedian As Double
 
         For i = 1 To iReviewCount
-            If i > 1 AndAlso Not sJournal(i) = sJournal(i - 1) Then
+            If i > 1 AndAlso Not sKey(i) = sKey(i - 1) Then
                 If iAll > 0 Then
-                    swOut.Write(sJournal(i - 1) & vbTab & Format(f_Median(iAllSampleLengths, iAll), "0.0") & vbTab & Format(f_Median(iAnonymousSampleLengths, iAnonymous), "0.0") & vbTab &
+                    swOut.Write(sKey(i - 1) & vbTab & Format(f_Median(iAllSampleLengths, iAll), "0.0") & vbTab & Format(f_Median(iAnonymousSampleLengths, iAnonymous), "0.0") & vbTab &
                                 Format(f_Median(iSignedSampleLengths, iSigned), "0.0") & vbTab & Format(f_Median(iMajorDecisionSampleLengths, iMajorCount), "0.0") & vbTab & Format(f_Median(iMinorDecisionSampleLengths, iMinorCount), "0.0") & vbTab &
                        iAll & vbTab & iAnonymous & vbTab & iSigned & vbTab & iMajorCount & vbTab & iMinorCount)
                     Call ConfidenceIntervalGeometricErrorBars(iAllSampleLengths, iAll, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
@@ -2941,8 +2896,8 @@ Partial Module WebCitationSearch
 
                 End If
 
-                ' Counts are reset per journal, but the sample arrays are not cleared. Only
-                ' entries 1 up to each count belong to the current journal.
+                ' Counts are reset per key, but the sample arrays are not cleared. Only
+                ' entries 1 up to each count belong to the current key.
                 iAll = 0
                 iMajorCount = 0
                 iMinorCount = 0
@@ -2952,7 +2907,7 @@ Partial Module WebCitationSearch
             End If
 
             ' Only reviews with no attachment enter the length samples, as the header states. A
-            ' journal whose reviews all have attachments gets no output line.
+            ' key whose reviews all have attachments gets no output line.
             If iLinksToPdf(i) = 0 Then
                 iAll += 1
                 iAllSampleLengths(iAll) = iReviewChars(i)
@@ -2982,7 +2937,7 @@ Partial Module WebCitationSearch
 
 
         If iAll > 0 Then
-            swOut.Write(sJournal(iReviewCount) & vbTab & Format(f_Median(iAllSampleLengths, iAll), "0.0") & vbTab & Format(f_Median(iAnonymousSampleLengths, iAnonymous), "0.0") & vbTab &
+            swOut.Write(sKey(iReviewCount) & vbTab & Format(f_Median(iAllSampleLengths, iAll), "0.0") & vbTab & Format(f_Median(iAnonymousSampleLengths, iAnonymous), "0.0") & vbTab &
                                 Format(f_Median(iSignedSampleLengths, iSigned), "0.0") & vbTab & Format(f_Median(iMajorDecisionSampleLengths, iMajorCount), "0.0") & vbTab & Format(f_Median(iMinorDecisionSampleLengths, iMinorCount), "0.0") & vbTab &
                        iAll & vbTab & iAnonymous & vbTab & iSigned & vbTab & iMajorCount & vbTab & iMinorCount)
             Call ConfidenceIntervalGeometricErrorBars(iAllSampleLengths, iAll, dGeoMean, dCharacterMedian, dLowerCutoff, dUpperCutoff)
