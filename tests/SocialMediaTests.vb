@@ -237,16 +237,21 @@ Public Class SocialMediaTests
             "eel" & vbTab & "-0.5" & vbTab & "eel" & vbTab & "-0.2" & vbTab & "-0.20"}, File.ReadAllLines(Path.Combine(sA, "w_merged.txt")))
     End Sub
 
-    <Fact>
-    Public Sub TheTwitterWindowSavesTheTweetsOfItsDemonstrationSearch()
-        WriteStore("api.twitter.com/tweets.json", "[{'id':7,'created_at':'Mon Jan 06 10:00:00 +0000 2014','text':'dalrito news','screen_name':'ann','name':'Ann'},{'id':8,'text':'other'}]")
+    ''' <summary>Clicks a button of the Twitter window with the working folder holding the folder "F:" that its demonstrations write to.</summary>
+    Private Sub ClickTwitterButtonInFolderF(ByVal fnButton As Func(Of OauthTwitterTest, System.Windows.Forms.Button))
         Dim sFolderBefore As String = Environment.CurrentDirectory
         Environment.CurrentDirectory = Directory.CreateDirectory(Path.Combine(sFolder, "F:")).Parent.FullName
         Using frmTwitter As New OauthTwitterTest
             frmTwitter.Show()
-            frmTwitter.Button4.PerformClick()
+            fnButton(frmTwitter).PerformClick()
         End Using
         Environment.CurrentDirectory = sFolderBefore
+    End Sub
+
+    <Fact>
+    Public Sub TheTwitterWindowSavesTheTweetsOfItsDemonstrationSearch()
+        WriteStore("api.twitter.com/tweets.json", "[{'id':7,'created_at':'Mon Jan 06 10:00:00 +0000 2014','text':'dalrito news','screen_name':'ann','name':'Ann'},{'id':8,'text':'other'}]")
+        ClickTwitterButtonInFolderF(Function(frmTwitter) frmTwitter.Button4)
         Assert.Equal("Saved 1 records", dlg.Messages.Last)
         Dim sLines() As String = File.ReadAllLines(Path.Combine(sFolder, "F:", "twittersearchbearerdemo.txt"))
         Assert.Equal(2, sLines.Length)
@@ -256,14 +261,8 @@ Public Class SocialMediaTests
     <Fact>
     Public Sub TheTwitterWindowSavesEachTweetOfAllSearchResultsOnce()
         WriteStore("api.twitter.com/tweets.json", Tweets)
-        Dim sFolderBefore As String = Environment.CurrentDirectory
-        Environment.CurrentDirectory = Directory.CreateDirectory(Path.Combine(sFolder, "F:")).Parent.FullName
         For Each sText As String In {"x", "1234567", "https://api.twitter.com/1.1/search/tweets.json?q=cats&lang=en&count=100"} : dlg.Texts.Enqueue(sText) : Next
-        Using frmTwitter As New OauthTwitterTest
-            frmTwitter.Show()
-            frmTwitter.Button8.PerformClick()
-        End Using
-        Environment.CurrentDirectory = sFolderBefore
+        ClickTwitterButtonInFolderF(Function(frmTwitter) frmTwitter.Button8)
         Assert.StartsWith("Saved 2 records", dlg.Messages.Last)
         Assert.Equal(3, File.ReadAllLines(Path.Combine(sFolder, "F:", "twitterstreamingsearchbearerdemo.txt")).Length)
     End Sub
