@@ -40,6 +40,7 @@ Module ADM_Processing
         Call PrintLinkStructureFileForSelectedOutlinks(sCleanedLinkStructureFile, sSelectedLink, iSelectedLessPtr, iSelectedMorePtr, iLinksToUse, sColinkCount_sCleanedLinkStructureFile)
         Call CountColinksForSelectedLinks(sPajekColinksFile & ".txt", sSelectedLink, iSelectedLessPtr, iSelectedMorePtr, iLinksToUse, iColinkCount)
         Call SavePajekColinkFile(sSelectedLink, iSelectedLinkCount, iLinksToUse, iColinkCount, sPajekColinksFile, iMaxNodeSize, iMaxArcWidth)
+        sinLinkStructureFile.Close()
 
     End Sub
 
@@ -71,6 +72,16 @@ Module ADM_Processing
                 ' Tab-indented lines are targets. A line without a leading tab closes the block
                 ' and triggers output of the targets collected before it.
                 If sInputLine.Substring(0, 1) = vbTab Then
+                    ' The arrays double, for example from 10000 to 20000, before they fill, so
+                    ' the next insertion has a free slot.
+                    If iNumberOfElements = iArrayLength Then
+                        iArrayLength = iArrayLength * 2
+                        ' embiggen arrays
+                        ReDim Preserve sTruncatedTargetURL(iArrayLength)
+                        ReDim Preserve iTruncatedLessPtr(iArrayLength)
+                        ReDim Preserve iTruncatedMorePtr(iArrayLength)
+                        ReDim Preserve iTruncatedCount(iArrayLength)
+                    End If
                     If sInputLine.Substring(sInputLine.Length - 1, 1) = "/" Then
                         sTrimmedLine = sInputLine.Substring(0, sInputLine.Length - 1)
                         Call i_GetTriePositionForString(sTrimmedLine, sTruncatedTargetURL, iTruncatedLessPtr, iTruncatedMorePtr, iNumberOfElements, False)
@@ -84,16 +95,6 @@ Module ADM_Processing
                             If iSlashLocation < 1 Then
                                 iSlashLocation = sInputLine.IndexOf("/home.asp")
                             End If
-                        End If
-                        ' The arrays double, for example from 10000 to 20000, before they fill, so
-                        ' the next insertion has a free slot.
-                        If iNumberOfElements = iArrayLength Then
-                            iArrayLength = iArrayLength * 2
-                            ' embiggen arrays
-                            ReDim Preserve sTruncatedTargetURL(iArrayLength)
-                            ReDim Preserve iTruncatedLessPtr(iArrayLength)
-                            ReDim Preserve iTruncatedMorePtr(iArrayLength)
-                            ReDim Preserve iTruncatedCount(iArrayLength)
                         End If
                         If iSlashLocation > 0 Then
                             Call i_GetTriePositionForString(sInputLine.Substring(0, iSlashLocation), sTruncatedTargetURL, iTruncatedLessPtr, iTruncatedMorePtr, iNumberOfElements, False)
@@ -405,7 +406,7 @@ Module ADM_Processing
 
     Public Sub LSFMakeSourceTabTargetList(ByRef sSourceLSF As String, ByRef sPattern As String, ByRef sTargetFile As String)
 
-        ' sLinksFrom holds indexes 1 to 50000 for the matching targets of one block.
+        ' sLinksFrom starts with indexes 1 to 50000 for the matching targets of one block and grows as needed.
         Dim sInputLine, sLinksFrom(50000), sSourceURL As String
         Dim ioSourceLSF As StreamReader
         Dim ioTargetFile As StreamWriter
@@ -424,6 +425,7 @@ Module ADM_Processing
                 Select Case iTabLoc
                     Case 0
                         If sInputLine.IndexOf(sPattern) >= 0 Then
+                            If iTargetLinksFound = UBound(sLinksFrom) Then ReDim Preserve sLinksFrom(UBound(sLinksFrom) * 2)
                             iTargetLinksFound += 1
                             sLinksFrom(iTargetLinksFound) = sInputLine.Substring(1)
                         End If
