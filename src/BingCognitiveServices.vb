@@ -946,7 +946,7 @@ Module BingCognitiveServices
         If Not bSaveMatchEvenIfFoundInPreviousQuery Then ResetMicrosoftAcademicArticleIDs(100000)   'Default to 100,000 - no need to type hundreds of thousands of 0s.
         ' Page size is held between 1 and 1000, so 0 or 5000 become 1000.
         If iMaxResultsPerPage > 1000 OrElse iMaxResultsPerPage < 1 Then iMaxResultsPerPage = 1000
-        iColsMax = Math.Max(iQueryCol, Math.Max(iAuthorCol, Math.Max(iTitleCol, iDateCol)))
+        iColsMax = Math.Max(iQueryCol, Math.Max(iAuthorCol, Math.Max(iJournalCol, Math.Max(iTitleCol, iDateCol))))
         If iColsMax < 0 Then
             MsgBox("At least one column must be specified")
             Exit Function
@@ -987,6 +987,10 @@ Module BingCognitiveServices
         ' The _pages file gets one line per query: the query, then the running article count after
         ' each page, tab-separated.
         Dim swArticlesProcessed As New StreamWriter(s_ChopFileNameExtension(sSaveFile) & "_pages.txt")
+        ' Output is written through at once, so rows already written survive a quit from a prompt.
+        swOut.AutoFlush = True
+        swArticlesProcessed.AutoFlush = True
+        Try
 
         'Copy the header line with the extra column names
         sLine = srIn.ReadLine
@@ -1032,6 +1036,7 @@ Module BingCognitiveServices
                         End If
                         ' An empty reply, returned when an error prompt is cancelled, writes
                         ' nothing for that page.
+                        iTotalArticles = 0
                         If sJson.Length > 1 Then
                             iTotalArticles = i_ParseAndSaveMAJson(sJson, sQuery, sLine, swOut)
                             iMAArticles += iTotalArticles
@@ -1052,9 +1057,11 @@ Module BingCognitiveServices
             sLine = srIn.ReadLine
         Loop
 
-        srIn.Close()
-        swOut.Close()
-        swArticlesProcessed.Close()
+        Finally
+            srIn.Close()
+            swOut.Close()
+            swArticlesProcessed.Close()
+        End Try
         i_MicrosoftAcademicQueries = iCumulativeArticles
     End Function
 
@@ -1253,7 +1260,7 @@ Module BingCognitiveServices
                     If iTagPtr > 0 Then
                         Try
                             sFirstInitial = s_StripNonAlphaNumeric(asScopusSource(iReadCount).Substring(iTagPtr + 1)).Trim.ToLower
-                            sFirstSurname = s_StripNonAlphaNumeric(asScopusSource(iReadCount).Substring(0, iTagPtr - 1)).Trim.ToLower
+                            sFirstSurname = s_StripNonAlphaNumeric(asScopusSource(iReadCount).Substring(0, iTagPtr)).Trim.ToLower
                             sQuery = sQuery & "Composite(AA.AuN='" & sFirstInitial & " " & sFirstSurname & "')" & ","
                             iKey += 1
                         Catch ex As Exception
@@ -1462,6 +1469,7 @@ TryDownload:
                     Case MsgBoxResult.No
                         Dim sNewKey As String = InputBox(sWindowsAzureNewAcademicMicrosoftPrompt)
                         b_RegisterAzureMicrosoftAcademicKey(sNewKey)
+                        GoTo TryDownload
                     Case MsgBoxResult.Cancel
                         Return ""
                 End Select

@@ -96,6 +96,12 @@ Public Class SearchToolsTests
     End Sub
 
     <Fact>
+    Public Sub MicrosoftAcademicQueriesKeepWholeSurnamesOfWosAuthors()
+        BingCognitiveServices.MicrosoftAcademicQueriesMake(W("wos.txt", "Title^Authors", "Web links^Smith, J; Jones, A"), 0, 1, -1, -1, True, 2, 3, False, P("q.txt"))
+        Assert.StartsWith("And(Composite(AA.AuN='j smith'),Composite(AA.AuN='a jones'),", R(P("q.txt"))(1))
+    End Sub
+
+    <Fact>
     Public Sub ScopusInstitutionsAndCountriesAreCountedWholeAndFractionally()
         WebCitationSearch.ExtractInstitutionsCountriesFromScopus(W("s.txt", "Title^AffiliationNames^Countries", "a^Uni A|Uni B^UK|USA", "b^Uni A^UK"), 2, 3, P("out.txt"))
         Assert.Equal({"Lines:^2^PapersWithCountries:^2^PapersWithInstitutions:^2", "", "Country^Papers^PaperFractionalCount", "UK^2^1.50", "USA^1^0.50", "",
