@@ -45,6 +45,9 @@ Public Class BingOptions
         ' Setting Text rather than SelectedItem means a stored market that is not in the list
         ' still shows, and is saved back unchanged on OK.
         cboLanguageAndLocation.Text = BingSearch.sgBingMarket
+        'restore the batch search market list; with none stored, the designer's sample list stays
+        If ResultsFilesProcessing.sgSearchMarketListToUse <> "" Then txtSearchMarkets.Text = ResultsFilesProcessing.sgSearchMarketListToUse
+        chkUseSearchMarkets.Checked = (ResultsFilesProcessing.sgSearchMarketListToUse <> "")
 
 
         'adult filtering levels
