@@ -295,9 +295,9 @@ Public Class CitationIndex
         '-----------------------------------------------------------------------------------------------------------------------------------------------------------
         fResult = 1 '... calculates negatively
         '-----------------------------------------------------------------------------------------------------------------------------------------------------------
-        If sYear.Length = 4 AndAlso sYear2.Length = 4 AndAlso sPmID <> sPmID2 Then
+        If sYear.Length = 4 AndAlso sYear2.Length = 4 Then
             Try
-                Select Case Val(sYear) - Val(sYear2)
+                Select Case Math.Abs(Val(sYear) - Val(sYear2))
                     Case 0
                     Case 1
                         fResult *= 0.9
@@ -310,7 +310,7 @@ Public Class CitationIndex
             End Try
         End If
         ' The year counts toward the seven required elements whenever both years have four
-        ' characters, even if the gap check above was skipped.
+        ' characters.
         If sYear.Length = 4 AndAlso sYear2.Length = 4 Then
             iElementsTestedAndPassed += 1
         End If
@@ -389,8 +389,8 @@ Public Class CitationIndex
     End Function
     '==========================================================================================================================================================================================
     Private Function p_DocumentsAreTheSame(ByVal iD1 As Int32, ByVal iD2 As Int32) As Double
-        ' Argument order matters here too: the year gap is the first record's year minus the
-        ' second's.
+        ' The year gap is taken either way round, so the year test does not depend on argument
+        ' order.
         Return p_DocumentsAreTheSame(sgAuthor1Surname(iD1), sgAuthor2Surname(iD1), sgYear(iD1), sgTitle(iD1), sgJournal(iD1), sgVol(iD1), sgIssue(iD1), sgFirstPage(iD1), sgLastPage(iD1), sgDoi(iD1), sgPubMed(iD1),
                                      sgAuthor1Surname(iD2), sgAuthor2Surname(iD2), sgYear(iD2), sgTitle(iD2), sgJournal(iD2), sgVol(iD2), sgIssue(iD2), sgFirstPage(iD2), sgLastPage(iD2), sgDoi(iD2), sgPubMed(iD2))
     End Function
@@ -432,7 +432,7 @@ Public Class CitationIndex
         ' in one list.
         Sort.QuickSortStringsViaIndex(sgKeyInfo, aiIndex, 1, igDocumentCount)
         ' The later record in sort order is passed first. The year test in p_DocumentsAreTheSame
-        ' depends on argument order, so swapping the arguments can change the result.
+        ' takes the gap either way round, so swapping the arguments does not change it.
         For iD1 = 2 To igDocumentCount
             If p_DocumentsAreTheSame(aiIndex(iD1), aiIndex(iD1 - 1)) > 0.8 Then '... no need to test here, not yet decrementing incrementing citation counts
                 PointDocumentToRootEqualDocuments(aiIndex(iD1), aiIndex(iD1 - 1))
@@ -563,9 +563,17 @@ Public Class CitationIndex
         End If
     End Sub
     '==========================================================================================================================================================================================
+    Private Function i_RootDocument(ByVal iDoc As Int32) As Int32
+        Do While igCanonicalRecord(iDoc) > 0
+            iDoc = igCanonicalRecord(iDoc)
+        Loop
+        Return iDoc
+    End Function
+    '==========================================================================================================================================================================================
     Private Sub PointDocumentToRootEqualDocuments(ByVal iHigherDocument As Int32, ByVal iLowerDocument As Int32)
         '-----------------------------------------------------------------------------------------------------------------------------------------------------------
         Dim iholder As Int32
+        Dim iRootLower, iRootHigher As Int32
         '-----------------------------------------------------------------------------------------------------------------------------------------------------------
         If iHigherDocument = iLowerDocument Then
             MsgBox("Citation index error: " & iHigherDocument)
@@ -583,26 +591,27 @@ Public Class CitationIndex
             igCanonicalRecord(iHigherDocument) = igCanonicalRecord(iLowerDocument)
         ElseIf igCanonicalRecord(iLowerDocument) = Nothing Then
             ' The higher record already points somewhere and the lower one is a root. Whichever of
-            ' the lower record and that target is larger is pointed at the smaller. If they are
-            ' equal, the two are already linked and nothing changes.
-            If igCanonicalRecord(iHigherDocument) < iLowerDocument Then
-                igCanonicalRecord(iLowerDocument) = igCanonicalRecord(iHigherDocument)
-            ElseIf iLowerDocument < igCanonicalRecord(iHigherDocument) Then
-                igCanonicalRecord(igCanonicalRecord(iHigherDocument)) = iLowerDocument
+            ' the lower record and the higher record's root is larger is pointed at the smaller. If
+            ' they are equal, the two are already linked and nothing changes.
+            iholder = i_RootDocument(iHigherDocument)
+            If iholder < iLowerDocument Then
+                igCanonicalRecord(iLowerDocument) = iholder
+            ElseIf iLowerDocument < iholder Then
+                igCanonicalRecord(iholder) = iLowerDocument
                 igCanonicalRecord(iHigherDocument) = iLowerDocument
             End If
         Else
-            ' Both records already have pointers. The larger target is re-pointed at the smaller,
-            ' and the record that held it follows, so both groups meet at the smaller target.
-            ' Equal targets need no change.
-            If igCanonicalRecord(iLowerDocument) < igCanonicalRecord(iHigherDocument) Then
-                iholder = igCanonicalRecord(iHigherDocument)
-                igCanonicalRecord(iHigherDocument) = igCanonicalRecord(iLowerDocument)
-                igCanonicalRecord(iholder) = igCanonicalRecord(iLowerDocument)
-            ElseIf igCanonicalRecord(iLowerDocument) > igCanonicalRecord(iHigherDocument) Then
-                iholder = igCanonicalRecord(iLowerDocument)
-                igCanonicalRecord(iLowerDocument) = igCanonicalRecord(iHigherDocument)
-                igCanonicalRecord(iholder) = igCanonicalRecord(iHigherDocument)
+            ' Both records already have pointers. The larger root is re-pointed at the smaller,
+            ' and the record that led to it follows, so both groups meet at the smaller root.
+            ' Equal roots need no change.
+            iRootLower = i_RootDocument(iLowerDocument)
+            iRootHigher = i_RootDocument(iHigherDocument)
+            If iRootLower < iRootHigher Then
+                igCanonicalRecord(iHigherDocument) = iRootLower
+                igCanonicalRecord(iRootHigher) = iRootLower
+            ElseIf iRootLower > iRootHigher Then
+                igCanonicalRecord(iLowerDocument) = iRootHigher
+                igCanonicalRecord(iRootLower) = iRootHigher
             End If
         End If
         '-----------------------------------------------------------------------------------------------------------------------------------------------------------

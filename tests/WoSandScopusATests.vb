@@ -813,6 +813,15 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub ReferencesWithoutDoiYearsApartAreCountedApart()
+        Dim sTitle As String = "<article-title>A long study of the networks of citations between journals of one field</article-title>"
+        W("p/a/PMC101.nxml", Nxml("101", "Introduction").Replace("<article-title>Networks</article-title>", sTitle).Replace("<pub-id pub-id-type=""doi"">10.1000/ref1</pub-id>", ""))
+        W("p/a/PMC102.nxml", Nxml("102", "Introduction").Replace("<article-title>Networks</article-title>", sTitle).Replace("<pub-id pub-id-type=""doi"">10.1000/ref1</pub-id>", "").Replace("<year>2010</year>", "<year>2005</year>"))
+        WoSandScopus.PmcExtractSpecifiedInfoFromAllXmlFilesInFolderAndSubfolders(P("p"), 6, P("o.txt"), P("o.jinfo.txt"), "", "research-article", 4, New Search)
+        Assert.Contains("101" & T & "J" & T & "2015" & T & "introduction" & T & "1", R("oCitationCounts.txt"))
+    End Sub
+
+    <Fact>
     Public Sub GeometricMeanSeriesOfSeveralCountColumnsFromTheMenu()
         Using frm As New Search
             frm.Show()
