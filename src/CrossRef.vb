@@ -197,7 +197,7 @@ Module CrossRef
         ' breaks and tabs are stripped afterwards.
         sText = s_StripLfCrTab(System.Text.RegularExpressions.Regex.Unescape(sText))
 
-        If sText.IndexOf("""") > 0 Then 'Have to change double quotes to single else they will spoil the tab-separated file
+        If sText.IndexOf("""") >= 0 Then 'Have to change double quotes to single else they will spoil the tab-separated file
             sText = sText.Replace("""", "'")
         End If
 
