@@ -91,10 +91,9 @@ Partial Module FileDownload
             Loop
             If iPdfCount > 0 Then Exit Sub
 
-            iPos = sDiscussionHTML.IndexOf("<strong>RC</strong>")
             ' Reached only when the first pass saved nothing. Walks RC1, RC2 and so on, always
             ' searching for the number one above the PDFs saved so far.
-            If iPos > 0 Then iPos = sDiscussionHTML.IndexOf("<strong>RC1</strong>")
+            iPos = sDiscussionHTML.IndexOf("<strong>RC1</strong>")
             Do While iPos > 0
                 sLinkUrl = s_TextInMiddle(sDiscussionHTML, "href=" & Chr(34), Chr(34), iPos + 4)
                 If sLinkUrl.IndexOf(".pdf") > 0 Then
