@@ -38,7 +38,7 @@ Partial Module FileDownload
         Dim sSplitLine() As String
         Dim iLine As Integer
 
-        If iThreads < 1 Then MsgBox("At least 1 thread needed!") : Exit Sub
+        If iThreads < 1 Then MsgBox("At least 1 thread needed!") : srReader.Close() : Exit Sub
 
         'Do first pass through data file to establish array size
         igURLListCount = i_CountLinesInFile(sLongResultsOrURLs, False)
@@ -249,11 +249,15 @@ Partial Module FileDownload
         Dim NextLine As String
         Dim fs As FileStream
 
+        Dim bClaimed As Boolean
         For iLine = 1 To igURLListCount
-            If bgDownloaded(iLine) = False Then
+            SyncLock bgDownloaded
+                bClaimed = Not bgDownloaded(iLine)
                 bgDownloaded(iLine) = True
+            End SyncLock
+            If bClaimed Then
                 Try
-                    fgForm.Text = iLine & "/" & igURLListCount & " " & sgURLList(iLine)
+                    SetFormCaption(iLine & "/" & igURLListCount & " " & sgURLList(iLine))
                     Application.DoEvents()
                     NextLine = sgURLList(iLine)
                     bBinaryReader = by_GetURLDataBin(NextLine, sUserName, sPassword)
@@ -276,21 +280,31 @@ Partial Module FileDownload
         ' On exit a worker sets the first unset flag, so the flags count finished workers rather
         ' than naming one. The worker that sets index igThreadCount is the last to finish and
         ' reports all done.
+        SyncLock bgThreadFinished
         For iLine = 1 To igThreadCount
             If bgThreadFinished(iLine) = False Then
                 bgThreadFinished(iLine) = True
                 If iLine = igThreadCount Then
-                    fgForm.Text = igURLListCount & " ALL downloads finished"
+                    SetFormCaption(igURLListCount & " ALL downloads finished")
                     Application.DoEvents()
                 Else
                     ' Format "#,###" adds grouping, e.g. 1234 shows as "1,234".
-                    fgForm.Text = Format(iLine, "#,###") & "/" & Format(igURLListCount, "#,###") & " downloads finished"
+                    SetFormCaption(Format(iLine, "#,###") & "/" & Format(igURLListCount, "#,###") & " downloads finished")
                     Application.DoEvents()
                 End If
                 Exit For
             End If
         Next iLine
+        End SyncLock
 
+    End Sub
+
+    ''' <summary>
+    ''' Sets the caption from a worker thread through the form's own thread. A form without a
+    ''' window yet shows no caption, so it is left alone.
+    ''' </summary>
+    Private Sub SetFormCaption(ByVal sCaption As String)
+        If fgForm.IsHandleCreated Then fgForm.BeginInvoke(New MethodInvoker(Sub() fgForm.Text = sCaption))
     End Sub
 
     '==============================================================================================================
@@ -327,6 +341,9 @@ Partial Module FileDownload
                     Threading.Thread.Sleep(Val(sRetryAfterSecs) * 1000)
                     Application.DoEvents()
                     wrWebResponse.Close()
+                    wrWebRequest = WebRequest.Create(sURL)
+                    wrWebRequest.Timeout = iPauseSecs * 1000
+                    If Len(sUserName) > 0 Then wrWebRequest.Credentials = New NetworkCredential(sUserName, sPassword)
                     wrWebResponse = wrWebRequest.GetResponse
                 End If
             Catch ex As System.Exception
@@ -400,6 +417,9 @@ Partial Module FileDownload
                         Threading.Thread.Sleep(Val(sRetryAfterSecs) * 1000)
                         Application.DoEvents()
                         wrWebResp.Close()
+                        wrWebReq = WebRequest.Create(sURL)
+                        wrWebReq.Timeout = iTimeoutSecs * 1000
+                        If Len(sUserName) > 0 Then wrWebReq.Credentials = New NetworkCredential(sUserName, sPassword)
                         wrWebResp = wrWebReq.GetResponse
                     End If
 
@@ -407,11 +427,14 @@ Partial Module FileDownload
                     ' has no Location header and ResponseUri then carries the end URL.
                     sRetryAfterSecs = wrWebResp.GetResponseHeader("Location")
                     If sRetryAfterSecs <> "" Then
+                        wrWebResp.Close()
                         Return sRetryAfterSecs
                     End If
 
                     If wrWebResp.ResponseUri.AbsoluteUri <> "" Then
-                        Return wrWebResp.ResponseUri.AbsoluteUri
+                        sRetryAfterSecs = wrWebResp.ResponseUri.AbsoluteUri
+                        wrWebResp.Close()
+                        Return sRetryAfterSecs
                     End If
 
                 Catch ex As System.Exception
@@ -584,7 +607,7 @@ Partial Module FileDownload
         If iPos1 < 0 Then Return ""
         iPos1 += 3
         iPos2 = sXML.IndexOf(Chr(34) & "}", iPos1)
-        If iPos1 < 0 Then Return ""
+        If iPos2 < 0 Then Return ""
 
         Return sXML.Substring(iPos1, iPos2 - iPos1).Replace("\/", "/")
 
@@ -601,7 +624,7 @@ Partial Module FileDownload
         ' URL.
         iPos1 += 19
         iPos2 = sXML.IndexOf("]]></long-url>", iPos1)
-        If iPos1 < 0 Then Return ""
+        If iPos2 < 0 Then Return ""
 
         Return sXML.Substring(iPos1, iPos2 - iPos1)
 
@@ -624,7 +647,7 @@ Partial Module FileDownload
         If iPos1 < 0 Then Return ""
         iPos1 += 1
         iPos2 = sJSON.IndexOf("""", iPos1)
-        If iPos1 < 0 Then Return ""
+        If iPos2 < 0 Then Return ""
 
         sEndURL = sJSON.Substring(iPos1, iPos2 - iPos1).Replace("\/", "/")
         ' A value that already starts with http is returned as it is.
@@ -681,8 +704,8 @@ Partial Module FileDownload
 
         If sFullURL1.Length < 8 Or sPartialURL2.Length < 3 Then Return False
 
-        If sFullURL1.IndexOf("/") = sFullURL1.Length Then bOneEndsOffSemiColon = True
-        If sPartialURL2.IndexOf("/") = sPartialURL2.Length Then bPartEndsOffSemiColon = True
+        If sFullURL1.EndsWith("/") Then bOneEndsOffSemiColon = True
+        If sPartialURL2.EndsWith("/") Then bPartEndsOffSemiColon = True
 
         If sFullURL1.IndexOf(sPartialURL2) >= 0 Then
             Return True
@@ -727,8 +750,8 @@ Partial Module FileDownload
         ' Both URLs must be at least 8 characters for the suffix forms to be tried.
         If sURL1.Length < 8 Or sURL2.Length < 8 Then Return False
 
-        If sURL1.IndexOf("/") = sURL1.Length Then bOneEndsOffSemiColon = True
-        If sURL2.IndexOf("/") = sURL2.Length Then bTwoEndsOffSemiColon = True
+        If sURL1.EndsWith("/") Then bOneEndsOffSemiColon = True
+        If sURL2.EndsWith("/") Then bTwoEndsOffSemiColon = True
         If sURL1.Length > sURL2.Length Then
             bOneIsBiggerThanTwo = True
         Else
@@ -1131,6 +1154,7 @@ Partial Module FileDownload
         If iStart < 0 Then Exit Function
 
         iStartPos = sHTML.IndexOf("class=" & Chr(34) & "document-row" & Chr(34) & ">", iStart + 3)
+        If iStartPos < 0 Then Exit Function
         Do
             iStart = iStartPos
             ' Searching from iStart + 13 moves past the current marker so that the next one is
