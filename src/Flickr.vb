@@ -44,11 +44,13 @@ Module Flickr
         Dim lRecordCount As Integer
         Dim lRecordsDone As Integer
         lRecordCount = modBasicFileOperations.i_CountLinesInFile(sFlickrPhotoIDListFilename, False)
+        Dim swInput As IO.StreamReader = Nothing
+        Dim swFile As IO.StreamWriter = Nothing
         Try
-            Dim swInput As New IO.StreamReader(sFlickrPhotoIDListFilename)
+            swInput = New IO.StreamReader(sFlickrPhotoIDListFilename)
 
             'Set up and write a text file for the output data
-            Dim swFile As New IO.StreamWriter(modSiteNameExtractionAndSiteADMs.s_ChopFileNameExtension(sFlickrPhotoIDListFilename) & "_photoinfo.txt", True)
+            swFile = New IO.StreamWriter(modSiteNameExtractionAndSiteADMs.s_ChopFileNameExtension(sFlickrPhotoIDListFilename) & "_photoinfo.txt", True)
 
             swFile.WriteLine("QueryID" & vbTab & "Licence" & vbTab & "Rotation" & vbTab & "OriginalFormat" & vbTab & "IsFavorite" & vbTab & "Secret" & vbTab & "OriginalSecret" & vbTab & "Nsid" & vbTab & "Username" & vbTab & "RealName" & vbTab & "Location" & vbTab & "Title" & vbTab & "Description" & vbTab & "Posted" & vbTab & "Taken" & vbTab & "TakenGranularity" & vbTab & "LastUpdate" & vbTab & "PermComment" & vbTab & "PermAddMeta" & vbTab & "CanComment" & vbTab & "CanAddMeta" & vbTab & "Comments" & vbTab & "Notes" & vbTab & "Tags" & vbTab & "URLs" & vbTab & "Media" & vbTab & "Views")
             sText = swInput.ReadLine
@@ -82,6 +84,9 @@ Module Flickr
             swFile.Close()
         Catch ex As Exception
             MsgBox("Possible file error!" & vbCrLf & ex.Message, , "GetFlickrPhotoInfo")
+        Finally
+            If swInput IsNot Nothing Then swInput.Close()
+            If swFile IsNot Nothing Then swFile.Close()
         End Try
         frmForm.Text = "PelneRel"
     End Sub
