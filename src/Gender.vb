@@ -153,7 +153,7 @@ Public Class Gender
         Dim iIsMale As Integer = i_Gender(sName, sCountry)
         If iIsMale = IsMale Then Return "Male"
         If iIsMale = IsFemale Then Return "Female"
-        Return "Unknonwn"
+        Return "Unknown"
     End Function
 
     ''' <summary>
@@ -168,7 +168,8 @@ Public Class Gender
 
     Public Function s_ListCountries() As String
         ' Trie positions start at 1.
-        Dim sReturn As String = sgGenderCountryName(1)
+        Dim sReturn As String = ""
+        If igGenderCountryNameCount >= 1 Then sReturn = sgGenderCountryName(1)
 
         For i As Integer = 2 To igGenderCountryNameCount
             sReturn = sReturn & ", " & sgGenderCountryName(i)
