@@ -73,7 +73,8 @@ Module Gigablast
           End If
         Next i
       End If
-    Loop While (bgGetAllSearchEngineMatches AndAlso iResultsFetchedThisPage >= MIN_Gigablast_RESULTS_TO_SEARCH_AGAIN AndAlso bMoreResultsFollow=True)
+    Loop While (bgGetAllSearchEngineMatches AndAlso iResultsFetchedThisPage >= MIN_Gigablast_RESULTS_TO_SEARCH_AGAIN AndAlso bMoreResultsFollow=True _
+                AndAlso iWebResultsPagesCount < igGigablastMaxPages AndAlso iTotalSearchesMadeByPelneRel < iMaxWebSearchesForPelneRel)
   End Sub
 
 
