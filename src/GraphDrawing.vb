@@ -176,8 +176,11 @@ Module GraphDrawing
             ' Each series name is drawn at the horizontal centre, one text height lower per
             ' series, in the colour of its line so it acts as a legend.
             g.DrawString(sGraphLineName(iCount), myFont, pSolidBrush, iGraphMinX + ((iGraphMaxX - iGraphMinX) / 2), iGraphMinY + (g.MeasureString(sGraphLineName(iCount), myFont).Height * iCount))
+            pSolidBrush.Dispose()
 
         Next iCount
+
+        myFont.Dispose()
 
         '### Label y axis ###
 
