@@ -56,7 +56,7 @@ Module IHTMLDocument2Code
         Dim iIndexOf As Integer
         Dim iIndexOfOrigin As Integer = sHTML.IndexOf("<script", StringComparison.CurrentCultureIgnoreCase)
 
-        If iIndexOfOrigin > 0 Then
+        If iIndexOfOrigin >= 0 Then
             ' The search starts at the opening tag so that only a closing tag after it is matched.
             iIndexOf = sHTML.IndexOf("/script>", iIndexOfOrigin, StringComparison.CurrentCultureIgnoreCase)
         Else
@@ -69,7 +69,7 @@ Module IHTMLDocument2Code
             sHTML = sHTML.Substring(0, iIndexOfOrigin) & sHTML.Substring(iIndexOf + 8)
             ' The string has shrunk, so the search starts again from the beginning.
             iIndexOfOrigin = sHTML.IndexOf("<script", StringComparison.CurrentCultureIgnoreCase)
-            If iIndexOfOrigin > 0 Then
+            If iIndexOfOrigin >= 0 Then
                 iIndexOf = sHTML.IndexOf("/script>", iIndexOfOrigin, StringComparison.CurrentCultureIgnoreCase)
             Else
                 iIndexOf = -1
