@@ -189,14 +189,14 @@ Partial Public Class JournalIssues
         Dim i, k, l As Integer
         Dim iColToExtractFrom(UBound(sColumnHeadersToExtract)) As Integer
         Dim iScopusIDHit As Integer = -1
-        Dim ioriginalScopusIdCol As Integer = igArchiveScopusIdCol
-        Dim ioriginalIssueCol As Integer = igArchiveIssueCol
-        Dim ioriginalVolCol As Integer = igArchiveVolCol
-        Dim ioriginalSourceCol As Integer = igArchiveSourceCol
-        Dim ioriginalDateCol As Integer = igArchiveDateCol
-        Dim ioriginalCitedCol As Integer = igArchiveCitedCol
-        Dim ioriginalAuthorsCol As Integer = igArchiveAuthorsCol
-        Dim ioriginalTitleCol As Integer = igArchiveTitleCol
+        Dim ioriginalScopusIdCol As Integer = 0
+        Dim ioriginalIssueCol As Integer = igArchiveIssueCol - igArchiveScopusIdCol
+        Dim ioriginalVolCol As Integer = igArchiveVolCol - igArchiveScopusIdCol
+        Dim ioriginalSourceCol As Integer = igArchiveSourceCol - igArchiveScopusIdCol
+        Dim ioriginalDateCol As Integer = igArchiveDateCol - igArchiveScopusIdCol
+        Dim ioriginalCitedCol As Integer = igArchiveCitedCol - igArchiveScopusIdCol
+        Dim ioriginalAuthorsCol As Integer = igArchiveAuthorsCol - igArchiveScopusIdCol
+        Dim ioriginalTitleCol As Integer = igArchiveTitleCol - igArchiveScopusIdCol
 
         ' This is stored before any row is read so that IncreaseIssueArraysIfNecessary can size
         ' the extra-info array from the header count.
