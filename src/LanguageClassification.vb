@@ -60,8 +60,11 @@ NextLine:
 
         'create English and foreign versions
         sr = New System.IO.StreamReader(sInputYouTubeFile)
-        Dim swEnglish As New System.IO.StreamWriter(sEnglishFileName)
-        Dim swForeign As New System.IO.StreamWriter(sForeignFileName)
+        Dim swEnglish As System.IO.StreamWriter = Nothing
+        Dim swForeign As System.IO.StreamWriter = Nothing
+        Try
+        swEnglish = New System.IO.StreamWriter(sEnglishFileName)
+        swForeign = New System.IO.StreamWriter(sForeignFileName)
 
         sLine = sr.ReadLine
 
@@ -88,9 +91,11 @@ NextLine3:
             sLine = sr.ReadLine
         Loop
 
+        Finally
         sr.Close()
-        swEnglish.Close()
-        swForeign.Close()
+        If swEnglish IsNot Nothing Then swEnglish.Close()
+        If swForeign IsNot Nothing Then swForeign.Close()
+        End Try
 
     End Sub
     'actual language classification part
@@ -168,7 +173,7 @@ NextLine:
         'make sure < > tags are not glued to other words
         If sSentences.IndexOf("<") >= 0 Then sSentences = sSentences.Replace("<", " <")
         If sSentences.IndexOf(">") >= 0 Then sSentences = sSentences.Replace("> ", " ")
-        If sSentences.IndexOf(">") >= 0 Then sSentences = sSentences.Replace("> ", " ")
+        If sSentences.IndexOf(">") >= 0 Then sSentences = sSentences.Replace(">", "> ")
 
         'remove multiple spaces
         If sSentences.IndexOf("    ") >= 0 Then sSentences = sSentences.Replace("    ", " ")
@@ -255,7 +260,7 @@ ByRef iLanguageCount As Integer, ByRef iLanguageKeywordCount() As Integer)
 
         iLanguageCount += 1
         sLanguageName(iLanguageCount) = "Portuguese"
-        sWordsInOrder = "dem,nao,um,uma,os,bem,em,eleisso,sim,meu,muito,foi,ela,fazer,vai,isto,tem,minha,ao,tenho,vou,sei,quem,onde,entao,dizer,seu,coisa,mesmo,bom,mim".Split(",")
+        sWordsInOrder = "dem,nao,um,uma,os,bem,em,ele,isso,sim,meu,muito,foi,ela,fazer,vai,isto,tem,minha,ao,tenho,vou,sei,quem,onde,entao,dizer,seu,coisa,mesmo,bom,mim".Split(",")
         For jKeyword = 0 To UBound(sWordsInOrder)
             sLanguageKeywords(iLanguageCount, jKeyword + 1) = sWordsInOrder(jKeyword).ToLower
         Next jKeyword
