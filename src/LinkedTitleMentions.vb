@@ -125,6 +125,7 @@ Module LinkedTitleMentions
         ReDim iURL2PerSearchCount(iQueryRecordCount)
         ReDim iQueryLessPtr(iQueryRecordCount)
         ReDim iQueryMorePtr(iQueryRecordCount)
+        iQueryCount = 0
 
         Dim objReader As New IO.StreamReader(sOriginalQueryFile)
         Dim sLineText As String
@@ -316,8 +317,16 @@ Module LinkedTitleMentions
             MsgBox("System error! URL count mismatch in SetUpIndexForTitleMentionURLs")
         End If
     End Sub
+    Private Sub SetFormText(ByVal sText As String)
+        If fgForm.InvokeRequired Then
+            fgForm.BeginInvoke(New Action(Of String)(AddressOf SetFormText), sText)
+        Else
+            fgForm.Text = sText
+        End If
+    End Sub
     Private Sub CheckSavedLongResultsForTitleMentions()
         Dim iLoop As Integer
+        Dim bPageDownloaded As Boolean
         Dim iQueryNumber As Integer
         Dim iLineLoop As Integer
         Dim sSearchTerm As String
@@ -332,6 +341,7 @@ Module LinkedTitleMentions
             ' claimed it.
             If bgTitleMentionLineChecked(iLoop) = False Then
                 bgTitleMentionLineChecked(iLoop) = True
+                bPageDownloaded = False
 
                 For iLineLoop = igTitleMentionsLinesForURLFirstViaIndex(iLoop) To igTitleMentionsLinesForURLLastViaIndex(iLoop)
                     'FOR MULTIPLE SMALL FILES IT MIGHT WORK SLIGHTLY BETTER TO ORDER THE SEARCH TERMS BY THEIR FREQUENCY IN THE SEARCH ENGINE RESULTS
@@ -350,17 +360,18 @@ Module LinkedTitleMentions
                                 ' URLs containing "citeseerx" are never downloaded and count as
                                 ' containing no link.
                                 If sgTitleMentionsUrl(iLoop).IndexOf("citeseerx") < 0 Then
-                                    ' Only the first line of a group downloads the page. Later
-                                    ' lines pass an empty URL so the page held in oWebPageAndLinks
-                                    ' is checked again against that line's own query targets.
-                                    If iLineLoop = igTitleMentionsLinesForURLFirstViaIndex(iLoop) Then
+                                    ' Only the first line of a group with a known query downloads
+                                    ' the page. Later lines pass an empty URL so the page held in
+                                    ' oWebPageAndLinks is checked again against that line's own query targets.
+                                    If Not bPageDownloaded Then
                                         sFoundURL = FileDownload.s_FindAnyLinkURLInPageThreadSafe(oWebPageAndLinks, sgTitleMentionsUrl(iLoop), sgPartialURL, sgPartialURL2, iQueryNumber, igPartialURLPerSearchCount(iQueryNumber), igPartialURL2PerSearchCount(iQueryNumber), bgTitleMentionCheckLinksRatherThanSearchingFullText)
-                                        fgForm.Text = "URL " & iLoop & "/" & igTitleMentionsUrlCount & " from query " & iQueryNumber & " " & sgTitleMentionsUrl(iLoop)
+                                        bPageDownloaded = True
+                                        SetFormText("URL " & iLoop & "/" & igTitleMentionsUrlCount & " from query " & iQueryNumber & " " & sgTitleMentionsUrl(iLoop))
                                         Windows.Forms.Application.DoEvents()
                                     Else
                                         'Can skip downloading of page if already done
                                         sFoundURL = FileDownload.s_FindAnyLinkURLInPageThreadSafe(oWebPageAndLinks, "", sgPartialURL, sgPartialURL2, iQueryNumber, igPartialURLPerSearchCount(iQueryNumber), igPartialURL2PerSearchCount(iQueryNumber), bgTitleMentionCheckLinksRatherThanSearchingFullText)
-                                        fgForm.Text = "URL " & iLoop & "/" & igTitleMentionsUrlCount & " from query " & iQueryNumber & " " & sgTitleMentionsUrl(iLoop)
+                                        SetFormText("URL " & iLoop & "/" & igTitleMentionsUrlCount & " from query " & iQueryNumber & " " & sgTitleMentionsUrl(iLoop))
                                         Windows.Forms.Application.DoEvents()
                                     End If
                                 Else
@@ -378,7 +389,7 @@ Module LinkedTitleMentions
                     Else
                         ' Lines whose query is not found keep their initial False and end up in
                         ' the no-match file.
-                        fgForm.Text = "Skipping result (initial?) without query for url " & iLoop & " on line " & igTitleMentionUrlIDIndex(iLineLoop) & " " & sSearchTerm
+                        SetFormText("Skipping result (initial?) without query for url " & iLoop & " on line " & igTitleMentionUrlIDIndex(iLineLoop) & " " & sSearchTerm)
                         Windows.Forms.Application.DoEvents()
                     End If
                 Next

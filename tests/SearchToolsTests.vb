@@ -420,6 +420,23 @@ Public Class SearchToolsTests
     End Sub
 
     <Fact>
+    Public Sub LinkedMentionsFetchThePageForTheFirstResultWithAKnownQuery()
+        Web("zqlinkq.example/p.html", "<html><body>See <a href=""http://www.zqtargetq.example/"">it</a></body></html>")
+        LinkedTitleMentions.CheckSearchResultsForLinkedMentionsThreaded(W("long.txt", "http://zqlinkq.example/p.html^A^zqq", "http://zqlinkq.example/p.html^B^zqunknown"),
+            W("q.txt", "zqq^www.zqtargetq.example"), 1, True, P("yes.txt"), P("no.txt"), frm)
+        Assert.Equal({"http://zqlinkq.example/p.html^A^zqq"}, R(P("yes.txt"))) ' the sort puts the B line first in its URL's group
+    End Sub
+
+    <Fact>
+    Public Sub LinkedMentionsRunTwiceWithFewerQueriesTheSecondTime()
+        Web("zqlinkr.example/p.html", "<html><body>See <a href=""http://www.zqtargetr.example/"">it</a></body></html>")
+        Dim sLong As String = W("long.txt", "http://zqlinkr.example/p.html^A^zqr", "http://zqlinkr.example/gone.html^B^zqr")
+        LinkedTitleMentions.CheckSearchResultsForLinkedMentionsThreaded(sLong, W("q3.txt", "zqa^a.example", "zqb^b.example", "zqc^c.example"), 1, True, P("yes.txt"), P("no.txt"), frm)
+        LinkedTitleMentions.CheckSearchResultsForLinkedMentionsThreaded(sLong, W("q1.txt", "zqr^www.zqtargetr.example"), 1, True, P("yes.txt"), P("no.txt"), frm)
+        Assert.Equal({"http://zqlinkr.example/p.html^A^zqr"}, R(P("yes.txt")))
+    End Sub
+
+    <Fact>
     Public Sub AcademicQueriesFromRecordColumnsAndACancelledKeyPrompt()
         Web("api.labs.cognitive.microsoft.com/papers.json", "[{""Id"":31,""Ti"":""zq gears"",""Y"":2016,""CC"":2,""AA"":[{""AuN"":""a lee""}]}]")
         dlg.Replies.Enqueue("Cancel")
