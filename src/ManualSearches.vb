@@ -57,7 +57,12 @@ Public Class ManualSearches
         Application.DoEvents()
 
         swIn = New IO.StreamReader(txtSource.Text)
-        swOut = New IO.StreamWriter(txtTargetList.Text)
+        Try
+            swOut = New IO.StreamWriter(txtTargetList.Text)
+        Catch
+            swIn.Close()
+            Throw
+        End Try
         Me.WriteWebPageStart(swOut)
         sLine = swIn.ReadLine
         Do While Not sLine Is Nothing
@@ -81,7 +86,7 @@ Public Class ManualSearches
                     ' attribute.
                     swOut.WriteLine("<a href=""" & txtURLBeforeQuery.Text & _
                                     s_URLEncode(sQuery).Replace("""", "%22") & _
-                                    txtURLAfterQuery.Text & """ target=""results"">" & sQuery & _
+                                    txtURLAfterQuery.Text & """ target=""results"">" & System.Net.WebUtility.HtmlEncode(sQuery) & _
                                     "</a><br>")
                 Next
                 If bUseURL = True Then
@@ -130,7 +135,13 @@ Public Class ManualSearches
     Private Sub cmdMakeSearchURLList_Click(sender As Object, e As EventArgs) Handles cmdMakeSearchURLList.Click
         Dim bUseURL As Boolean
         Dim swIn As New IO.StreamReader(txtSource.Text)
-        Dim swOut As New IO.StreamWriter(txtTargetText.Text)
+        Dim swOut As IO.StreamWriter
+        Try
+            swOut = New IO.StreamWriter(txtTargetText.Text)
+        Catch
+            swIn.Close()
+            Throw
+        End Try
 
         Dim sLine As String = swIn.ReadLine
         Do Until sLine Is Nothing
