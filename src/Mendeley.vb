@@ -730,7 +730,7 @@ Module Mendeley
             If iQueryCol >= 0 AndAlso iQueryCol <= UBound(sData) Then
                 sQuery = sData(iQueryCol)
             End If
-            If iTitleCol > 0 AndAlso sData(iTitleCol) <> "" Then 'use Title
+            If iTitleCol >= 0 AndAlso UBound(sData) >= iTitleCol AndAlso sData(iTitleCol) <> "" Then 'use Title
                 'Remove strange characters
                 Call RemoveStrangeCharacters(sData(iTitleCol))
                 If sData(iTitleCol).IndexOf(";") >= 0 Then sData(iTitleCol) = sData(iTitleCol).Replace(";", "")
@@ -1134,7 +1134,7 @@ Module Mendeley
             Else
                 sFields = sLine.Split(vbTab)
                 sIDCount = sIDCount + 1
-                sIDs(sIDCount) = sFields(0)
+                sIDs(sIDCount) = sFields(iUniqueIDCol)
                 sLines(sIDCount) = sLine
             End If
             sLine = srMultiple.ReadLine
@@ -1431,7 +1431,8 @@ Module Mendeley
                     i = iIDCount
                     If iIDCount = iMaxLines Then
                         iMaxLines = iMaxLines * 2
-                        ReDim Preserve sIDs(iMaxLines), iIDsLessPtr(iMaxLines), iIDsMorePtr(iMaxLines), sInfo(iMaxLines), iReaders(iMaxLines, UBound(sFiles))
+                        ReDim Preserve sIDs(iMaxLines), iIDsLessPtr(iMaxLines), iIDsMorePtr(iMaxLines), sInfo(iMaxLines), sQueries(iMaxLines)
+                        iReaders = GrowReadersArray(iReaders, iMaxLines)
                     End If
                     iPos = i_GetTriePositionForString(sData(iMendeleyIDCol), sIDs, iIDsLessPtr, iIDsMorePtr, iIDCount, False)
                     If iIDCount <> i Then sInfo(iPos) = sData(iTitleCol) & vbTab & sData(iPublicationOutletCol) & vbTab & sData(iYearCol) & vbTab & sVol & vbTab & sPart & vbTab & sSubType & vbTab & sData(iMendeleyURLCol)
@@ -1475,6 +1476,17 @@ Module Mendeley
         Next
         swOut.Close()
     End Sub
+    Private Function GrowReadersArray(ByVal iOld(,) As Integer, ByVal iNewMax As Integer) As Integer(,)
+        Dim iNew(iNewMax, UBound(iOld, 2)) As Integer
+        Dim r As Integer
+        Dim j As Integer
+        For r = 0 To iNewMax
+            For j = 0 To UBound(iOld, 2)
+                If r <= UBound(iOld, 1) Then iNew(r, j) = iOld(r, j) Else iNew(r, j) = -1
+            Next
+        Next
+        Return iNew
+    End Function
     Public Sub CompareMendeleyOverTime(ByRef sFolder As String, ByVal iReaderCol As Integer, ByVal iIDCol As Integer, ByRef sSaveFile As String)
         'In:  folder containing Mendeley lists and reader numbers for each
         'Out: matrix of articles and readers (blank if not in list) and counts
@@ -1831,7 +1843,7 @@ Module Mendeley
             bOmitThisLine = False
             iCount = iCount + 1
             If UBound(sData) >= iMaxCol Then
-                If iYearToMatch >= 0 Then
+                If iYearToMatch > 0 Then
                     Try
                         If sData(iYearCol).IndexOf(sYear) < 0 Then bOmitThisLine = True
                     Catch ex As Exception
@@ -1953,7 +1965,7 @@ Module Mendeley
     End Sub
     Public Sub ExtractMendeleySocSciBotCrawlAuthorInfoFromSocSciBotCrawl(ByVal sRootFolder As String, ByVal sSaveFileName As String, ByRef frmSearch As Search)
         Dim swOut As New System.IO.StreamWriter(sSaveFileName)
-        swOut.WriteLine("ProfileURL" & vbTab & "Author" & vbTab & "Location" & vbTab & "Field" & vbTab & "Interests" & vbTab & "email" & vbTab & "URL")
+        swOut.WriteLine("Date" & vbTab & "Author" & vbTab & "Location" & vbTab & "Field" & vbTab & "Interests" & vbTab & "email" & vbTab & "URL")
         Call ExtractMendeleySocSciBotCrawlUserInfoFromSocSciBotCrawl(sRootFolder, swOut, frmSearch)
         swOut.Close()
     End Sub
@@ -1992,8 +2004,8 @@ Module Mendeley
     Public Sub ExtractMendeleySocSciBotCrawlPublicationInfo(ByVal sRootFolder As String, ByVal sPublicationIdentificationText As String, ByVal sSaveFileName As String, ByRef frmSearch As Search)
         Dim swOut As New System.IO.StreamWriter(sSaveFileName)
         swOut.WriteLine("Title" & vbTab & "Author" & vbTab & "Year" & vbTab & "Publisher" & vbTab & "ISBN" & vbTab & "Category" & vbTab & "Readers" & vbTab & _
-"Sports and Recreation" & vbTab & _
 "Philosophy" & vbTab & _
+"Sports and Recreation" & vbTab & _
 "Astronomy / Astrophysics / Space Science" & vbTab & _
 "Arts and Literature" & vbTab & _
 "Earth Sciences" & vbTab & _
@@ -2198,7 +2210,7 @@ Module Mendeley
             Select Case sString
                 Case "Post Doc" : sPostDoc = sPercent
                 Case "Doctoral Student" : sDoctoralStudent = sPercent
-                Case "Associate Professor" : sProfessor = sPercent
+                Case "Associate Professor" : sOtherStatus = sOtherStatus & sString & ": " & sPercent & ";"
                 Case "Other Professional" : sOtherProfessional = sPercent
                 Case "Researcher (at a non-Academic Institution)" : sResearcherNonAcademic = sPercent
                 Case "Student (Postgraduate)" : sStudentPostgrad = sPercent

@@ -450,6 +450,13 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub RecordsAreMergedByTheGivenIdColumn()
+        Dim sIn As String = s_In("cot2.txt", s_Row("Title", "ID", "2010"), s_Row("T", "b", "2"), s_Row("T", "a", "1"))
+        Mendeley.ConsolidateRecordsWithTheSameID(sIn, 2, 2, -1, s_Out("merged2.txt"))
+        Assert.Equal(New String() {s_Row("Title", "ID", "2010"), s_Row("T", "a", "1"), s_Row("T", "b", "2")}, File.ReadAllLines(s_Out("merged2.txt")))
+    End Sub
+
+    <Fact>
     Public Sub SitemapUrlsOfEveryXmlFileAreListed()
         Dim sMaps As String = Directory.CreateDirectory(s_Out("maps")).FullName
         File.WriteAllLines(Path.Combine(sMaps, "a.xml"), {"<urlset><url><loc>http://x/1</loc></url><url><loc>http://x/2</loc></url>", "<url><loc>http://x/3</loc></url></urlset>"})
