@@ -115,7 +115,10 @@ Public Class MendeleyArticle
             igDay = 0
         End Try
 
-        sgAbstract = s_TextInMiddle(sJson, Chr(34) & "abstract" & Chr(34) & ":" & Chr(34), Chr(34))
+        sgAbstract = s_TextInMiddle(sJson, Chr(34) & "abstract" & Chr(34) & ":" & Chr(34), Chr(34) & "," & Chr(34))
+        If sgAbstract.IndexOf("\" & Chr(34)) >= 0 Then
+            sgAbstract = sgAbstract.Replace("\" & Chr(34), Chr(34))
+        End If
         ' The title ends at quote-comma-quote rather than at the first quote, so an escaped quote
         ' inside it does not end it. Escaped quotes are then removed.
         sgTitle = s_TextInMiddle(sJson, Chr(34) & "title" & Chr(34) & ":" & Chr(34), Chr(34) & "," & Chr(34))
@@ -354,6 +357,12 @@ Public Class MendeleyArticle
         End Try
         Try
             If sStandardised.IndexOf("http://dx.doi.org/") = 0 Then sStandardised = sStandardised.Substring(18)
+        Catch
+            Return ""
+        End Try
+        Try
+            If sStandardised.IndexOf("https://dx.doi.org/") = 0 Then sStandardised = sStandardised.Substring(19)
+            If sStandardised.IndexOf("https://doi.org/") = 0 Then sStandardised = sStandardised.Substring(16)
         Catch
             Return ""
         End Try
