@@ -103,7 +103,7 @@ Public Class MendeleyV1
             Else
                 ' sPreviousSearch holds the last search written, so more failing rows from the
                 ' same search add nothing.
-                If sPreviousSearch <> sSearchList(iKeepGoing) Then
+                If sPreviousSearch <> sSearchList(iKeepGoing) AndAlso (iKeepGoing = iArticleListCount OrElse sSearchList(iKeepGoing + 1) <> sSearchList(iKeepGoing)) Then
                     SaveArticle(noMatch, sSearchList(iKeepGoing), sStatusList, iStatusListLessPtr, iStatusListMorePtr, iStatusListCount, sDisciplineList, iDisciplineListLessPtr, iDisciplineListMorePtr, iDisciplineListCount, sSubdisciplineList, iSubdisciplineListLessPtr, iSubdisciplineListMorePtr, iSubdisciplineListCount, sCountryList, iCountryListLessPtr, iCountryListMorePtr, iCountryListCount, swOut)
                     sPreviousSearch = sSearchList(iKeepGoing)
                 End If
@@ -1163,6 +1163,7 @@ Public Class MendeleyV1
                 Return sAll
 
             Catch ex As Exception
+                If sr IsNot Nothing Then sr.Close()
                 ' Status codes are found by searching the exception message text. Cancel in any of
                 ' these dialogs calls End, which closes the program at once and discards
                 ' everything not yet saved.
