@@ -100,8 +100,8 @@ Partial Public Class Network
         Dim i As Integer
         Dim dXFactor As Double
         Dim dYFactor As Double
-        Dim iMinX As Integer = 1000
-        Dim iMinY As Integer = 1000
+        Dim iMinX As Integer = Integer.MaxValue
+        Dim iMinY As Integer = Integer.MaxValue
         Dim iMaxX As Integer
         Dim iMaxY As Integer
 
@@ -123,9 +123,9 @@ Partial Public Class Network
             End If
         Next
 
-        ' iMinX stays at its starting value of 1000 when no selected node is found, and that value
+        ' iMinX stays at its starting value of Integer.MaxValue when no selected node is found, and that value
         ' is taken to mean nothing is selected.
-        If iMinX = 1000 Then Exit Sub 'no nodes selected
+        If iMinX = Integer.MaxValue Then Exit Sub 'no nodes selected
 
         ' The new right edge is min + factor × span, e.g. min 100, max 300, factor 2 gives 500,
         ' which is compared with the form width less a 50-pixel margin.
@@ -137,7 +137,7 @@ Partial Public Class Network
         End If
 
         'do the stretching
-        For i = 1 To igNodeCount
+        For i = 1 To igNodeCount + igInformationalNodes
             If bgNodeSelected(i) Then
                 ' Stretching is anchored at the top-left of the selection, e.g. min 100, factor 2:
                 ' a node at 200 moves to 100 + 2 × (200 − 100) = 300. The Double result is rounded
@@ -264,6 +264,8 @@ Partial Public Class Network
                     ' Reading stops when the file lists more nodes than the network has.
                     If iNodes > igNodeCount Then
                         MsgBox("More nodes in partition than in network! Giving up!")
+                        sr.Close()
+                        ofdOpen.Filter = sSearchString
                         Exit Sub
                     End If
                     iGroupAlloc(iNodes) = iGroup
