@@ -623,8 +623,8 @@ Partial Public Class Network
         If iToNode < 1 Or iToNode > igNodeCount Then Exit Sub
 
         For i = 1 To igArrowInfoCount
-            ' Node order does not matter, and a stored target of 0 matches either node.
-            If (igArrowInfoSource(i) = iFromNode And (igArrowInfoTarget(i) = iToNode Or igArrowInfoTarget(i) = 0)) Or (igArrowInfoSource(i) = iToNode And (igArrowInfoTarget(i) = iFromNode Or igArrowInfoTarget(i) = 0)) Then
+            ' Node order does not matter, and a stored source or target of 0 matches either node.
+            If (igArrowInfoSource(i) = iFromNode And (igArrowInfoTarget(i) = iToNode Or igArrowInfoTarget(i) = 0)) Or (igArrowInfoSource(i) = iToNode And (igArrowInfoTarget(i) = iFromNode Or igArrowInfoTarget(i) = 0)) Or (igArrowInfoSource(i) = 0 And (igArrowInfoTarget(i) = iFromNode Or igArrowInfoTarget(i) = iToNode)) Then
                 sb.Append(s_NodeNameOnly(igArrowInfoSource(i)))
                 sb.Append("-")
                 sb.Append(s_NodeNameOnly(igArrowInfoTarget(i)))
