@@ -15,6 +15,10 @@ Partial Public Class Network
         ' Asks only when key entries exist beyond a lone title.
         If Me.igInformationalNodes > 1 OrElse (Me.igInformationalNodes = 1 AndAlso Not Me.bgUseTitle) Then
             If MsgBox("This will override the current key. Continue anyway?", vbYesNoCancel) <> vbYes Then Exit Sub
+            If Me.bgUseTitle Then
+                Me.igInformationalNodes = 1
+            Else : Me.igInformationalNodes = 0
+            End If
         End If
 
         AddKey(False)
@@ -93,6 +97,7 @@ Partial Public Class Network
         Try
             Dim iNode As Integer
             iNode = Val(InputBox("Enter key entry number to edit", , "1"))
+            If iNode < 1 Then Exit Sub
             If Me.bgUseTitle Then
                 ' Turns the 1-based key entry number into a node array index, skipping the title
                 ' when there is one.
@@ -105,7 +110,9 @@ Partial Public Class Network
                 Exit Sub
             End If
 
-            Me.sgNodeName(iNode) = InputBox("Enter new name for key entry", , Me.sgNodeName(iNode))
+            Dim sNewName As String = InputBox("Enter new name for key entry", , Me.sgNodeName(iNode))
+            If sNewName = "" Then Exit Sub
+            Me.sgNodeName(iNode) = sNewName
 
             Me.Invalidate()
         Catch ex As Exception
@@ -129,7 +136,7 @@ Partial Public Class Network
 
         ' Shifts every extra node after the title by the same offset. The default horizontal move
         ' is the drawing's maximum X.
-        For iNode = iFirstNode To iFirstNode + Me.igInformationalNodes
+        For iNode = iFirstNode To Me.igNodeCount + Me.igInformationalNodes
             Me.igNodeX(iNode) += iXChange
             Me.igNodeY(iNode) += iYChange
         Next
@@ -168,7 +175,7 @@ Partial Public Class Network
         End If
 
         ' Negative input shrinks key nodes by the same amount each.
-        For iNode = iFirstNode To iFirstNode + Me.igInformationalNodes
+        For iNode = iFirstNode To Me.igNodeCount + Me.igInformationalNodes
             Me.fgNodeSize(iNode) += fNodeDistanceChange
         Next
 
@@ -189,7 +196,7 @@ Partial Public Class Network
 
         ' Each later entry takes the first entry's X and sits 20 pixels below the one before,
         ' matching the spacing AddKey uses.
-        For iNode = iFirstNode + 1 To iFirstNode + Me.igInformationalNodes
+        For iNode = iFirstNode + 1 To Me.igNodeCount + Me.igInformationalNodes
             igNodeX(iNode) = igNodeX(iFirstNode)
             igNodeY(iNode) = igNodeY(iNode - 1) + 20
         Next
@@ -234,6 +241,7 @@ Partial Public Class Network
             End If
         Next
 
+        iColourCount = iTLDCount
         Me.ColourNodes(iNodeColour, iColourCount)
 
         If MsgBox("Do you want to add a TLD key? This will override any existing key.", vbYesNoCancel) = vbYes Then
