@@ -98,7 +98,7 @@ Partial Public Class Network
     Private Sub mnuReplaceURLsWithTLDs_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuReplaceURLsWithTLDs.Click
         Dim n As Integer
 
-        n = InputBox("What do you want to replace URL with? TLD=4 (e.g., .uk), STLD=3 (e.g., .ac.uk), Site=2 (e.g., wlv.ac.uk), Domain=1 (e.g., www.wlv.ac.uk), cancel=0, ", "Automatic node colouring", "0")
+        n = Val(InputBox("What do you want to replace URL with? TLD=4 (e.g., .uk), STLD=3 (e.g., .ac.uk), Site=2 (e.g., wlv.ac.uk), Domain=1 (e.g., www.wlv.ac.uk), cancel=0, ", "Automatic node colouring", "0"))
 
         Select Case MsgBox("Replace URLs in Names rather than URLs?", MsgBoxStyle.YesNoCancel)
             Case MsgBoxResult.Yes
@@ -198,9 +198,9 @@ Partial Public Class Network
             n = Me.igNodeCount + 1
         End If
 
-        ' Key texts sit after the network nodes, at indices igNodeCount + 1 to igNodeCount +
-        ' igInformationalNodes, and are always treated as names.
-        ReplaceTLDsWithNames(igNodeCount + 1, igNodeCount + Me.igInformationalNodes, True)
+        ' Key texts sit after the network nodes, from index n (past the title, if used) to
+        ' igNodeCount + igInformationalNodes, and are always treated as names.
+        ReplaceTLDsWithNames(n, igNodeCount + Me.igInformationalNodes, True)
 
         Me.Invalidate()
     End Sub
@@ -488,13 +488,12 @@ Partial Public Class Network
     Private Sub mnuArrangeKeyInTwoColumns_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuArrangeKeyInTwoColumns.Click
         Try
             igKeyCols = Val(InputBox("Number of columns for key?", , "2"))
+            If igKeyCols < 1 Then igKeyCols = 1
             ArrangeKeyIntoColumns()
             Me.Invalidate()
         Catch ex As Exception
             MsgBox("Key columns must be an integer!")
         End Try
-
-        If igKeyCols < 1 Then igKeyCols = 1
 
     End Sub
     Private Sub ArrangeKeyIntoColumns()
@@ -506,10 +505,10 @@ Partial Public Class Network
         Dim iColNumber, iRowNumber As Integer
 
         iKeyMinIndex = Me.igNodeCount + 1 ' index of first piece of text in key
-        iKeyMaxIndex = iKeyMinIndex + Me.igInformationalNodes 'index of last piece of text in key
+        iKeyMaxIndex = Me.igNodeCount + Me.igInformationalNodes 'index of last piece of text in key
         If bgUseTitle = True Then iKeyMinIndex += 1 'Skip the title if used
         ' Example: 6 informational nodes with a title give a first index of igNodeCount + 2 and a
-        ' count of 6. Without a title the count is 7.
+        ' count of 5. Without a title the count is 6.
         iKeyTextCount = iKeyMaxIndex + 1 - iKeyMinIndex 'How many bits of text in the key other than the title?
 
         ' Fewer than four key texts leave the key as it is.
@@ -526,9 +525,9 @@ Partial Public Class Network
 
         ' Rows per column is the text count divided by the columns, rounded down, so more columns
         ' than igKeyCols can result. Example: 11 texts in 2 columns give 5 rows, and the 11th
-        ' entry starts a third column. igKeyCols must not exceed the text count, or iNodesDown is
-        ' 0 for the Mod below.
-        iNodesDown = Int(iKeyTextCount / Me.igKeyCols)
+        ' entry starts a third column. More columns than texts count as one per text, so
+        ' iNodesDown is at least 1 for the Mod below.
+        iNodesDown = Int(iKeyTextCount / Min(Me.igKeyCols, iKeyTextCount))
 
         For iNode = iKeyMinIndex To iKeyMaxIndex
             ' iArrow is the entry's position in the key, counted from 0. Entries fill each column
@@ -745,7 +744,7 @@ Partial Public Class Network
                             ' therefore expects exactly the optimal length, and narrower ones
                             ' expect longer. Example: optimal 50, largest width 10 and width 5
                             ' give 100, so an actual length of 80 adds 20.
-                            fStress += Math.Abs(fActualLen - (fOptimalArrowLen * fThresholdArrowWidth) / Me.fgArrowWidth(n))
+                            If Me.fgArrowWidth(n) <> 0 Then fStress += Math.Abs(fActualLen - (fOptimalArrowLen * fThresholdArrowWidth) / Me.fgArrowWidth(n))
                         Catch ex As Exception
 
                         End Try
