@@ -157,13 +157,17 @@ Partial Public Class Network
         igNodeY(iNodeToMove) = CType(igNodeY(iNodeToMove) + (igNodeY(iNodeToStay) - igNodeY(iNodeToMove)) * (fLength - fNewLength) / fLength, Integer)
     End Sub
     Private Sub mnuColourURLsByNameSiteOrTLD_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuColourURLsByNameSiteOrTLD.Click
-        Dim pos As Integer = 0
         Dim iTrieNodeCount As Integer = 0
         Dim nodetocolour(), ilevel As Integer
         Dim sTrieArray() As String
         Dim iTrieFirstChild() As Integer
         Dim iTrieNextSibling() As Integer
-        Dim ioption As Integer = CType(InputBox("What do you want to colour by? TLD=4 (e.g., .uk), STLD=3 (e.g., .ac.uk), Site=2 (e.g., daltevik.ac.uk), Domain=1 (e.g., www.daltevik.ac.uk), cancel=0, ", "Automatic node colouring", "0"), Integer)
+        Dim ioption As Integer
+        Try
+            ioption = CType(InputBox("What do you want to colour by? TLD=4 (e.g., .uk), STLD=3 (e.g., .ac.uk), Site=2 (e.g., daltevik.ac.uk), Domain=1 (e.g., www.daltevik.ac.uk), cancel=0, ", "Automatic node colouring", "0"), Integer)
+        Catch ex As Exception
+            Exit Sub
+        End Try
         If ioption <= 0 Then Exit Sub
         ' The trie arrays have one slot per node, with indices up to igNodeCount.
         ReDim nodetocolour(igNodeCount), sTrieArray(igNodeCount), iTrieFirstChild(igNodeCount), iTrieNextSibling(igNodeCount)
@@ -188,7 +192,7 @@ Partial Public Class Network
                 End Select
             End If
         Next i
-        ColourNodes(nodetocolour, pos)
+        ColourNodes(nodetocolour, iTrieNodeCount)
         If ioption = 4 Then
             ' Only Yes adds the key; No and Cancel both skip it.
             If MsgBox("Do you want to add a TLD key? This will override any existing key.", MsgBoxStyle.YesNoCancel) = MsgBoxResult.Yes Then
@@ -205,7 +209,13 @@ Partial Public Class Network
         Me.Invalidate()
     End Sub
     Private Sub mnuMultiplyNodeWidths_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuMultiplyNodeWidths.Click
-        Dim fMultiplier As Single = CType(InputBox("Enter node size multiplier (<1 to reduce size, 1 for no change)", , "0.1"), Single)
+        Dim fMultiplier As Single
+        Try
+            fMultiplier = CType(InputBox("Enter node size multiplier (<1 to reduce size, 1 for no change)", , "0.1"), Single)
+        Catch ex As Exception
+            MsgBox("Sorry, a number is needed.")
+            Exit Sub
+        End Try
         Dim i As Integer
 
         ' Zero, negative values and 1 change nothing. Repeated use compounds; for example, 0.1
@@ -427,7 +437,7 @@ Partial Public Class Network
         igNodeY(iNode2) = CType(igNodeY(iNode1) - fLength * Math.Cos(fNewAngleClockwise), Integer)
     End Sub
     Private Function f_AngleOfNode2FromNode1(ByVal iNode1 As Integer, ByVal iNode2 As Integer) As Single
-        If igNodeY(iNode1) = igNodeY(iNode2) Then
+        If igNodeY(iNode1) = igNodeY(iNode2) AndAlso igNodeX(iNode1) = igNodeX(iNode2) Then
             Return 0
         Else
             ' Atan2(dx, -dy) measures clockwise from straight up because screen Y grows downward,
