@@ -259,7 +259,7 @@ JumpNext:
         If iMinArrow = 0 Then Return 0
 
         fMinDistance = fMinDistance * fMinDistance
-        If fDistance2 < fMinDistance * fMinDistance Then
+        If fDistance2 < fMinDistance Then
             Return iMinArrow
         End If
 
@@ -449,7 +449,7 @@ JumpNext:
                             ' Coincident nodes are treated as 1 apart to avoid dividing by zero.
                             If rMinDistance = 0 Then rMinDistance = 1
 
-                            If rR_ij > 0 Then
+                            If deltaX <> 0 Or deltaY <> 0 Then
                                 'apply repulsive forces
                                 rX(iM) = rX(iM) + deltaX / rMinDistance * rKSquared / rMinDistance
                                 rY(iM) = rY(iM) + deltaY / rMinDistance * rKSquared / rMinDistance
@@ -629,7 +629,7 @@ JumpNext:
                 rDEdX_m(iI) = 0
                 rDEdY_m(iI) = 0
                 For iJ = 1 To iNodeCount
-                    If iJ <> iI Then
+                    If iJ <> iI AndAlso (igNodeX(iI) <> igNodeX(iJ) OrElse igNodeY(iI) <> igNodeY(iJ)) Then
                         'Collect vector forces along the link ij
                         rDEdX_m(iI) = rDEdX_m(iI) + rK_ij(iI, iJ) * (igNodeX(iI) - igNodeX(iJ) _
                             - rL_ij_prime(iI, iJ) * (igNodeX(iI) - igNodeX(iJ)) / Math.Sqrt((igNodeX(iI) - igNodeX(iJ)) ^ 2 + (igNodeY(iI) - igNodeY(iJ)) ^ 2))
@@ -667,7 +667,7 @@ JumpNext:
                 '(based on Hooke's law, 
                 'Graph theoretic distance is the rest length between nodes
                 For iI = 1 To igNodeCount
-                    If iI <> iThresholdIndex Then
+                    If iI <> iThresholdIndex AndAlso (igNodeX(iThresholdIndex) <> igNodeX(iI) OrElse igNodeY(iThresholdIndex) <> igNodeY(iI)) Then
                         rDEdX_m(iThresholdIndex) = rDEdX_m(iThresholdIndex) + rK_ij(iThresholdIndex, iI) * (igNodeX(iThresholdIndex) - igNodeX(iI) _
                            - rL_ij_prime(iThresholdIndex, iI) * (igNodeX(iThresholdIndex) - igNodeX(iI)) / Math.Sqrt((igNodeX(iThresholdIndex) - igNodeX(iI)) ^ 2 + (igNodeY(iThresholdIndex) - igNodeY(iI)) ^ 2))
 
@@ -692,9 +692,8 @@ JumpNext:
                 rEnergy(2, 1) = rD2EdynamicdXdY_m
                 If Not Matrices.f_Calculate2x2MatrixInverse(rEnergy, rEnergyInverse) Then
                     MsgBox("Warning! K-K terminated early due to singular matrix.")
-                    ' Exit Do leaves only the inner loop. The outer loop still tests its own stop
-                    ' condition.
-                    Exit Do
+                    ' Exit Sub ends the whole layout, leaving both loops.
+                    Exit Sub
                 End If
 
                 rDeltaX_m = -rDEdX_m(iThresholdIndex) * rEnergyInverse(1, 1) + -rDEdY_m(iThresholdIndex) * rEnergyInverse(1, 2)

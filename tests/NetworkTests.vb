@@ -148,6 +148,16 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
+    Public Sub TheKamadaKawaiLayoutRunsWithTwoNodesInOnePlace()
+        Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
+        frmNetwork.mnuCircular.PerformClick()
+        frmNetwork.igNodeX(2) = frmNetwork.igNodeX(1)
+        frmNetwork.igNodeY(2) = frmNetwork.igNodeY(1)
+        s_Click(frmNetwork.mnuKamadaKawai)
+        Assert.True(f_Distance(frmNetwork, 1, 2) < f_Distance(frmNetwork, 1, 5))
+    End Sub
+
+    <Fact>
     Public Sub ChildNodesAreArrangedAroundTheirParent()
         Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
         frmNetwork.mnuStarGraph.PerformClick()
