@@ -286,6 +286,9 @@ Partial Public Class Network
 
         Next i
         MyPen.Dispose()
+        For i = 1 To 6
+            aCap(i).Dispose()
+        Next
     End Sub
     Private Sub DrawKeyBox(ByRef g As Graphics)
         'Draws a box around the key.
@@ -329,6 +332,7 @@ Partial Public Class Network
         PNTo.X = iMaxX
         PNTo.Y = iMinY
         g.DrawLine(myPen, PNFrom, PNTo)
+        myPen.Dispose()
 
     End Sub
     ''' <summary>
@@ -416,6 +420,7 @@ Partial Public Class Network
                 g.FillEllipse(mybrush, rect)
                 g.DrawEllipse(myPen, rect)
             End If
+            mybrush.Dispose()
 
             'Update the X Y co-ordinate boundaries of the drawn network
             If igMinDrawnX > igNodeX(n) - fRadius Then
@@ -472,6 +477,7 @@ Partial Public Class Network
                         If mnuUseWhiteTextBackround.Checked = True Then
                             BackgroundBrush = New SolidBrush(Color.White)
                             g.FillRectangle(BackgroundBrush, rect)
+                            BackgroundBrush.Dispose()
                         End If
                         If n > igNodeCount Then
                             ' When bgUseTitle is set, the first key entry is the title and is left
@@ -510,16 +516,19 @@ Partial Public Class Network
                         If mnuUseWhiteTextBackround.Checked = True Then
                             BackgroundBrush = New SolidBrush(Color.White)
                             g.FillRectangle(BackgroundBrush, rect)
+                            BackgroundBrush.Dispose()
                         End If
                     End If 'box around text
                     ' Name text above the node pushes the top of the print bounds upward.
                     If igMinDrawnY > igNodeY(n) - drawFont.Height - 2 Then igMinDrawnY = igNodeY(n) - drawFont.Height - 2
-                    g.DrawString(sName, drawFont, blackBrush, igNodeX(n) + iOffsetX, igNodeY(n) - ioffsetY - drawFont.Height - 2)
+                    g.DrawString(sName, drawFont, blackBrush, igNodeX(n) + iOffsetX, igNodeY(n) + ioffsetY - drawFont.Height - 2)
 
                 End If 'Name
             End If 'Any names visible to draw
         Next
         myPen.Dispose()
+        blackBrush.Dispose()
+        greenBrush.Dispose()
         DrawKeyBox(g)
 
     End Sub
