@@ -238,6 +238,7 @@ Partial Public Class Network
 
         ' take screen co-ords and convert into relative co-ords
         Dim sw As New System.IO.StreamWriter(sFileName, False)
+        Try
         ' Key and title nodes are stored in the node arrays just after the igNodeCount network
         ' nodes, so they are written as extra vertices at the end.
         sw.WriteLine("*Vertices" & Str(iNodeCount + iKeyOffset))
@@ -299,7 +300,9 @@ Partial Public Class Network
             ' numbers together.
             sw.WriteLine(Str(iArrowSource(iArrow)) & Str(iArrowTarget(iArrow)) & " " & s_ConvertNumberToString(fArrowWidth(iArrow), 2) & " c black")
         Next
-        sw.Close()
+        Finally
+            sw.Close()
+        End Try
     End Sub
 
     ''' <summary>
@@ -582,9 +585,10 @@ Partial Public Class Network
 
         iDelStuff = 0
         ' The kept and removed sets are the reverse of RemoveSelectedOrphanNodes. Here selected
-        ' nodes survive. The same rule applies: arrows to removed nodes must be deleted first.
+        ' nodes and the key and title nodes survive. The same rule applies: arrows to removed
+        ' nodes must be deleted first.
         For n = 1 To igNodeCount + igInformationalNodes
-            If bgNodeSelected(n) = True Then
+            If bgNodeSelected(n) = True OrElse n > igNodeCount Then
 
                 iIndex += 1
                 If iIndex <> n Then
@@ -598,6 +602,7 @@ Partial Public Class Network
                     sgNodeShape(iIndex) = sgNodeShape(n)
                     fngNodeFont(iIndex) = fngNodeFont(n)
                     igNodeBorderWidth(iIndex) = igNodeBorderWidth(n)
+                    bgNodeSelected(iIndex) = bgNodeSelected(n)
                     For m = 1 To igArrowCount
                         If igArrowSource(m) = n Then igArrowSource(m) = iIndex
                         If igArrowTarget(m) = n Then igArrowTarget(m) = iIndex
@@ -637,6 +642,7 @@ Partial Public Class Network
                     sgNodeShape(iIndex) = sgNodeShape(n)
                     fngNodeFont(iIndex) = fngNodeFont(n)
                     igNodeBorderWidth(iIndex) = igNodeBorderWidth(n)
+                    bgNodeSelected(iIndex) = bgNodeSelected(n)
                     ' This rescans every arrow for each moved node, so the cost grows with nodes
                     ' times arrows.
                     For m = 1 To igArrowCount

@@ -183,6 +183,19 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
+    Public Sub DeletingTheUnselectedNodesKeepsTheKey()
+        Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
+        frmNetwork.mnuNewman2.PerformClick()
+        frmNetwork.mnuAddKey.PerformClick()
+        For i As Integer = 4 To 6
+            frmNetwork.bgNodeSelected(i) = True
+        Next
+        s_Click(frmNetwork.mnuDeleteUnselectedNodes, "reply:Yes")
+        Assert.Equal(3, frmNetwork.igNodeCount)
+        Assert.Equal({"d.org", "e.org", "f.org", "1", "2"}, frmNetwork.sgNodeName.Skip(1).Take(5))
+    End Sub
+
+    <Fact>
     Public Sub NodesAreColouredByTopLevelDomainAndByWebSite()
         Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
         s_Click(frmNetwork.mnuColourURLsByTLD, "reply:Yes", "reply:No")
