@@ -105,7 +105,7 @@ Partial Public Class Network
 
         ' This is how far the labels reach past the reserved text box. StretchNetworkToFillScreen
         ' keeps it out of the scaling so labels still fit after stretching. iMaxTextX starts at 0.
-        iTextOffset = iMaxX - iMaxTextX
+        iTextOffset = iMaxX - (iMaxTextX - iScreenMinX)
 
     End Sub
 
@@ -159,7 +159,7 @@ Partial Public Class Network
         GetNetworkDimensionsRelativeToScreen(iX1, iY1, iX2, iY2, iTextOffset)
         ' The first move puts the network's top-left at (2, 2), so the span measured next starts
         ' from a known origin.
-        MoveAllNodesOrSelectedNodes(2 - iX1, 2 - iY1, True)
+        MoveAllNodesOrSelectedNodes(2 - iX1, 2 - iY1, bOnlyMoveSelectedNodes)
 
         'Get current min and max and calculate stretch-factors required
         GetNetworkDimensionsRelativeToScreen(iX1, iY1, iX2, iY2, iTextOffset)
