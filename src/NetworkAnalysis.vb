@@ -18,6 +18,7 @@ Module NetworkAnalysis
         graphMatrix1.CalculateInlinkAndOutlinkCountsForMatrix()
         graphMatrix2.CalculateInlinkAndOutlinkCountsForMatrix()
         Dim swOutput As New StreamWriter(sOutputFile)
+        Try
         ListMatchingValues(
                 graphMatrix1.sgNodeLabels,
                 graphMatrix1.igInlinkingNodes,
@@ -79,7 +80,9 @@ Module NetworkAnalysis
                 graphMatrix2.sgNetworkName,
                 swOutput
                 )
-        swOutput.Close()
+        Finally
+            swOutput.Close()
+        End Try
     End Sub
 
     ''' <summary>
@@ -326,7 +329,11 @@ Module NetworkAnalysis
             For iCurrentFile = iFirstFile + 2 To iLastFile
                 ' The merged file is moved aside so it can be read as input while sMergedFile is
                 ' rewritten. File.Move throws if sTempFile already exists.
-                File.Move(sMergedFile, sTempFile)
+                If Right(sMergedFile, 4) = ".mat" Then
+                    File.Move(Mid(sMergedFile, 1, Len(sMergedFile) - 3) & "net", sTempFile)
+                Else
+                    File.Move(sMergedFile, sTempFile)
+                End If
                 LookBusyAgain("Adding " & sPajekFile(iCurrentFile), frmSearch, 0, 0)
                 MergeTwoPajekNetworks(sTempFile, sPajekFile(iCurrentFile), iNodeSizeCombinationMethod, bAddArrowWidths, sMergedFile)
                 ' Keeps the form responsive between file operations on long merges.
@@ -420,6 +427,7 @@ Module NetworkAnalysis
 
         'Open the ".mat" file for reading
         rsMatrix = New System.IO.StreamReader(sFileName)
+        Try
 
         'Read and parse the initial lines
         data1 = rsMatrix.ReadLine  'Read the first line
@@ -545,7 +553,9 @@ Module NetworkAnalysis
             MsgBox("Cannot process this type of Pajek Matrix or file error, sorry!")
         End If
 
-        rsMatrix.Close()
+        Finally
+            rsMatrix.Close()
+        End Try
 
     End Sub
 
