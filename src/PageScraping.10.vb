@@ -361,6 +361,8 @@ Partial Module PageScraping
             iCurrEndPos = sHTMLFile.IndexOf("<a href=""#"" class=""owner_only edit_mode_only edit_link"">", iCurrStartPos)
             If iCurrEndPos > 0 Then
                 sResearchInterests = sHTMLFile.Substring(iCurrStartPos, iCurrEndPos - iCurrStartPos)
+            Else
+                sResearchInterests = ""
             End If
             ' The "and N more" link is cut out: the text before "and" and the text after
             ' "more</a>" are joined with a space before tags are stripped.
@@ -610,6 +612,12 @@ Partial Module PageScraping
             If sPresentationViewsShares <> "" Then
                 sPresentationViewsShares = sPresentationViewsShares & "||"
             End If
+            If sThesisViewsShares <> "" Then
+                sThesisViewsShares = sThesisViewsShares & "||"
+            End If
+            If sCodeViewsShares <> "" Then
+                sCodeViewsShares = sCodeViewsShares & "||"
+            End If
             If sOtherViewsShares <> "" Then
                 sOtherViewsShares = sOtherViewsShares & "||"
             End If
@@ -779,7 +787,7 @@ Partial Module PageScraping
 
                 'Get Video Tag
                 iPos = sLine.IndexOf("<meta property=""video:tag""")
-                If iPos > 0 Then
+                If iPos >= 0 Then
                     ' Splitting on "/" puts each video:tag meta element in its own piece, since
                     ' each one ends with "/>". This way several tags on one line are all read.
                     sArr = sLine.Split("/")
