@@ -36,7 +36,7 @@ Partial Module PageScraping
             ' The last block runs to the end of the HTML; this sentinel is also what ends the loop
             ' below.
             If iPosNext < 0 Then iPosNext = sHTML.Length
-            sTitleURL = s_TextInMiddle(sHTML, "< href=" & Chr(34), Chr(34) & ">", i, iPosNext)
+            sTitleURL = s_TextInMiddle(sHTML, " href=" & Chr(34), Chr(34) & ">", i, iPosNext)
             sTitle = s_TextInMiddle(sHTML, "<a title=" & Chr(34), Chr(34) & " class=", i, iPosNext)
             sAuthor = s_TextInMiddle(sHTML, "<span itemprop=" & Chr(34) & "name" & Chr(34) & ">", "</span>", i, iPosNext)
             sDateAdded = s_TextInMiddle(sHTML, "published ", "</span>", i, iPosNext).Trim
@@ -246,7 +246,7 @@ Partial Module PageScraping
             sUserPageURL = s_TextInMiddle(sHTML, " href=" & Chr(34), Chr(34), iPos1, iPos2)
             sRating = s_TextInMiddle(sHTML, "<div class=" & Chr(34) & "right" & Chr(34) & " title=" & Chr(34), Chr(34), iPos1, iPos2)
             iPos1 = sHTML.IndexOf("<div class=" & Chr(34) & "mediumText reviewText" & Chr(34) & " style=" & Chr(34) & "margin-top: 10px" & Chr(34) & ">", iPos1)
-            If iPos1 > 0 Then
+            If iPos1 > 0 AndAlso iPos1 < iPos2 Then
                 sComment = s_StripLfCrTab(WoSandScopus.s_StripTagsFromHTML(sHTML.Substring(iPos1, iPos2 - iPos1))).Trim
                 ' A body starting with "Mod" marks the poster as a moderator, and the first four
                 ' characters ("Mod" and the character after it) are dropped. The length check
@@ -397,9 +397,9 @@ Partial Module PageScraping
                 If sName <> "" Then
                     Dim sURL As String
                     If bHasCountry Then
-                        sURL = "https://api.genderize.io/?name=" + sName + "&country_id=" + sCountry
+                        sURL = "https://api.genderize.io/?name=" + Uri.EscapeDataString(sName) + "&country_id=" + sCountry
                     Else
-                        sURL = "https://api.genderize.io/?name=" + sName
+                        sURL = "https://api.genderize.io/?name=" + Uri.EscapeDataString(sName)
                     End If
                     iCount += 1
                     frmSearch.Text = iCount & "/" & iLines & ": " & sURL
@@ -449,7 +449,7 @@ Partial Module PageScraping
         sInputLine = sr.ReadLine
         Do While Not sInputLine Is Nothing
             ' Lines not containing sMustBeInAuthorName are ignored.
-            If (sMustBeInAuthorName = "" AndAlso sInputLine <> "") OrElse sInputLine.IndexOf(sMustBeInAuthorName) >= 0 Then
+            If (sMustBeInAuthorName = "" AndAlso sInputLine <> "") OrElse (sMustBeInAuthorName <> "" AndAlso sInputLine.IndexOf(sMustBeInAuthorName) >= 0) Then
                 sParts = sInputLine.Split(vbTab)
                 ' Column 0 is the book ID and is trimmed at lookup; columns 1 and up are chapter
                 ' authors.
@@ -509,7 +509,7 @@ Partial Module PageScraping
         'sorting is determine dymamically.
         sInputLine = sr.ReadLine
         Do While Not sInputLine Is Nothing
-            If (sMustBeInAuthorName = "" AndAlso sInputLine <> "") OrElse sInputLine.IndexOf(sMustBeInAuthorName) >= 0 Then
+            If (sMustBeInAuthorName = "" AndAlso sInputLine <> "") OrElse (sMustBeInAuthorName <> "" AndAlso sInputLine.IndexOf(sMustBeInAuthorName) >= 0) Then
                 sParts = sInputLine.Split(vbTab)
                 iTriePosition = Trie.i_GetTriePositionForString(sParts(0).Trim, sEditedBookID, iEditedBookIDLessPtr, iEditedBookIDMorePtr, iEditedBookIDCount, False)
                 ' The editor line is stored at the returned position, so sEditorLine stays
@@ -682,7 +682,7 @@ Partial Module PageScraping
             sType = sType.Substring(0, sType.IndexOf(vbCrLf))
         End If
         sDocID = s_TextInMiddle(sData, "<DOCNO>", "</DOCNO>").Trim
-        sTitle = s_StripLfCrTab(s_TextInMiddle(sData, "<title>", "</title>").Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'")).Replace("  - Meetup", "")
+        sTitle = s_StripLfCrTab(s_TextInMiddle(sData, "<title>", "</title>").Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'")).Replace("  - Meetup", "")
         ' Keywords end before the fixed list of generic terms; when that list is absent, the whole
         ' content up to the closing quote is used.
         sKeywords = s_TextInMiddle(sData, "<meta name=" & Chr(34) & "keywords" & Chr(34) & " content=" & Chr(34), ",group,club,event,community,local,networking,meet,sharing,Meetup").Trim

@@ -497,11 +497,22 @@ Public Class PageScrapingTests
     End Sub
 
     <Fact>
+    Public Sub GoodreadsMessageWithoutABodyGetsAnEmptyComment()
+        Store("www.goodreads.com", "topic/list_group/2-owls", "<html><a class=""folderLink"" href=""/topic/group_folder/6"">General</a></html>")
+        Store("www.goodreads.com", "topic/group_folder/6", "<html><a class="""" href=""/topic/show/10-owls"">Owls</a></html>")
+        Store("www.goodreads.com", "topic/show/10-owls", "<html><a href=""/group/show/2-owls"">Owls</a> <a href=""/topic/group_folder/6"">General</a> &gt; Owls<br/>",
+              "<strong>message 1:</strong> by <a title=""Ann"" href=""/user/show/1-ann"">Ann</a><div class=""right"">x</div>",
+              "<strong>message 2:</strong> by <a title=""Bo"" href=""/user/show/2-bo"">Bo</a><div class=""mediumText reviewText"" style=""margin-top: 10px"">Hoot</div><div class=""right"">x</div></html>")
+        PageScraping.GoodreadsExtractForumComments("https://www.goodreads.com/topic/list_group/2-owls", P("c.txt"), frmSearch)
+        Assert.Equal({"Owls|General|Owls|Ann|/user/show/1-ann|||1|", "Owls|General|Owls|Bo|/user/show/2-bo|||2|Hoot"}, R("c.txt").Skip(1))
+    End Sub
+
+    <Fact>
     Public Sub GoodreadsShelfBooksAreListed()
         Store("www.goodreads.com", "shelf/show/birds", "<html><a title=""Bird Book"" class=""bookTitle"" href=""/book/show/3"">Bird Book</a>",
               "<span itemprop=""name"">Ann Ash</span> published 1999</span><span class=""greyText smallText"">avg rating 4.1 — 50 ratings</span></html>")
         PageScraping.GoodreadsDownloadListsOrShelves(W("urls.txt", "https://www.goodreads.com/shelf/show/birds"), P("s.txt"), frmSearch)
-        Assert.Equal({"https://www.goodreads.com/shelf/show/birds|||Bird Book|Ann Ash|1999|4.1|50||"}, R("s.txt").Skip(1))
+        Assert.Equal({"https://www.goodreads.com/shelf/show/birds||/book/show/3|Bird Book|Ann Ash|1999|4.1|50||"}, R("s.txt").Skip(1))
     End Sub
 
     <Fact>
