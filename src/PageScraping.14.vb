@@ -207,7 +207,7 @@ Partial Module PageScraping
             sBlock = s_TextInMiddle(sText, "<a rel=""Person""", "</a>", iBlockEnd, iBlockStart)
             sAuthorURL = s_TextInMiddle(sBlock, "href=""", """")
             sAuthor = s_TextInMiddle(sBlock, "<span>", "</span>")
-            sDate = s_TextInMiddle(sText, "<span class=""date"">", "</span>")
+            sDate = s_TextInMiddle(sText, "<span class=""date"">", "</span>", iBlockEnd, iBlockStart)
 
             swOut.WriteLine(sURLPdf & vbTab & sURLHTML & vbTab & sTypeClass & vbTab & sJournal & vbTab & sTitle & vbTab & sAuthor & vbTab & sAuthorURL & vbTab & sDate)
         Loop
@@ -527,7 +527,7 @@ Partial Module PageScraping
 
         Application.DoEvents()
         DownloadBinaryFromLongResultsOrUrlListFile(sSearchResultsList, ".pdf", iDelayMilliseconds, sPdfFolder, sDownloadFileList, frmSearch)
-        sBatch = "ECHO Starting to convert PDFs to text" & vbCrLf & sPdfFolder.Substring(0, 2) & vbCrLf & "CD """ & sPdfFolder & """" & vbCrLf & "for %%f in (*.pdf) do """ & sPdfToTextExe & """ %%f" & vbCrLf & "ECHO Now click OK in PelneRel to continue" & vbCrLf & "PAUSE"
+        sBatch = "ECHO Starting to convert PDFs to text" & vbCrLf & sPdfFolder.Substring(0, 2) & vbCrLf & "CD """ & sPdfFolder & """" & vbCrLf & "for %%f in (*.pdf) do """ & sPdfToTextExe & """ ""%%f""" & vbCrLf & "ECHO Now click OK in PelneRel to continue" & vbCrLf & "PAUSE"
 
         SaveTextToFile(sBatch, sPdfBatchFile, False)
         Try

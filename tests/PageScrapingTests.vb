@@ -559,9 +559,24 @@ Public Class PageScrapingTests
             PageScraping.PureDownloadPdfMatchingQueryConvertToTextClassifyDataSharingStatements("http://pure.example/portal/search.html?search=birds", P("pure"), "pdftotext", 0, frmSearch)
         End Using
         Assert.Equal("%PDF-1.4 bird data", File.ReadAllText(P("pure\Pdf\2.pdf")).Trim)
-        Assert.Contains("for %%f in (*.pdf) do ""pdftotext"" %%f", R("pure\Pdf\Pdf2Text.bat"))
+        Assert.Contains("for %%f in (*.pdf) do ""pdftotext"" ""%%f""", R("pure\Pdf\Pdf2Text.bat"))
         Assert.Equal({"Line|PDF|HTML|Type|Journal|Title|Author|AuthorURL|Date|Filename|What|How|Why|Statement",
                       "2|http://pure.example/files/a.pdf|http://pure.example/p/a|Article||Bird data|Ann Ash|http://pure.example/ann|2019|2|All|Reposit|None| All data are openly available in the Dryad repository."}, R("pure\FinalMergedList.txt"))
+    End Sub
+
+    <Fact>
+    Public Sub PureResultsKeepTheirOwnDates()
+        Store("pure.example", "portal/two.html", "<html><ol><li class=""portal_list_item""><a href=""http://pure.example/files/b.pdf"">PDF</a>",
+              "<h2 class=""title""><a href=""http://pure.example/p/b""><span>Bee data</span></a></h2><span class=""date"">2019</span></li>",
+              "<li class=""portal_list_item""><a href=""http://pure.example/files/c.pdf"">PDF</a>",
+              "<h2 class=""title""><a href=""http://pure.example/p/c""><span>Cat data</span></a></h2><span class=""date"">2020</span></li></ol></html>")
+        Store("pure.example", "files/b.pdf", "%PDF-1.4 bee data")
+        Store("pure.example", "files/c.pdf", "%PDF-1.4 cat data")
+        W("pure\Pdf\2.txt", "Bee data")
+        Using dlg As New DialogAnswers
+            PageScraping.PureDownloadPdfMatchingQueryConvertToTextClassifyDataSharingStatements("http://pure.example/portal/two.html?search=pets", P("pure"), "pdftotext", 0, frmSearch)
+        End Using
+        Assert.Equal({"Bee data|2019", "Cat data|2020"}, R("pure\SearchResultsList.txt").Skip(1).Select(Function(x) x.Split("|"c)(4) & "|" & x.Split("|"c)(7)))
     End Sub
 
     <Fact>
