@@ -65,7 +65,7 @@ Partial Module PageScraping
         sThisLine = srIn.ReadLine
         While Not sThisLine Is Nothing
             iPos = sThisLine.IndexOf("<loc>")
-            While iPos > 0
+            While iPos >= 0
                 iStopsBefore = sThisLine.IndexOf("</loc>", iPos)
                 If iStopsBefore > 0 Then
                     ' 5 is the length of "<loc>". Only tags that open and close on the same line
@@ -298,6 +298,8 @@ Partial Module PageScraping
                     If sHTML.Length > 100 Then
                         iPostsOnPage = i_BreastCancerNowPostsExtractFromUrl(sUrl, sHTML, 0, swOut, iLastPostFoundOnPage)
                         modBasicFileOperations.LookBusyAgain(sUrlList, frmSearch, iUrlCount, iSubstantiveUrls)
+                    Else
+                        iPostsOnPage = 0
                     End If
                     iTotalPostsFound += iPostsOnPage
 
@@ -320,6 +322,8 @@ Partial Module PageScraping
                         If sHTML.Length > 100 Then
                             iPostsOnPage = i_BreastCancerNowPostsExtractFromUrl(sPagedUrl, sHTML, iPreviousLastPostFound + 1, swOut, iLastPostFoundOnPage)
                             modBasicFileOperations.LookBusyAgain(sUrlList, frmSearch, iUrlCount, iSubstantiveUrls)
+                        Else
+                            iPostsOnPage = 0
                         End If
                         iTotalPostsFound += iPostsOnPage
                     End While

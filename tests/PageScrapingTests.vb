@@ -47,11 +47,11 @@ Public Class PageScrapingTests
     End Function
 
     <Fact>
-    Public Sub SitemapUrlsAreAppendedButALocAtTheLineStartIsSkipped()
+    Public Sub SitemapUrlsAreAppendedAndALocAtTheLineStartIsRead()
         W("urls.txt", "old")
         Dim n As Integer = PageScraping.i_ExtractURLsFromXMLSitemap(W("map.xml", "<urlset>", "  <url><loc>http://a.example/1</loc></url><url><loc>http://a.example/2</loc></url>", "<loc>http://a.example/3</loc>"), P("urls.txt"))
-        Assert.Equal(2, n)
-        Assert.Equal({"old", "http://a.example/1", "http://a.example/2"}, R("urls.txt"))
+        Assert.Equal(3, n)
+        Assert.Equal({"old", "http://a.example/1", "http://a.example/2", "http://a.example/3"}, R("urls.txt"))
     End Sub
 
     <Fact>
