@@ -304,7 +304,10 @@ Partial Module PageScraping
         ' some real text.
         Do While iStartPos > 0
             iEndPos = sReview.LastIndexOf("C", iStartPos)
-            If iEndPos > 0 Then sReview = sReview.Substring(0, iEndPos) & sReview.Substring(iStartPos + 5)
+            If iEndPos > 0 Then
+                sReview = sReview.Substring(0, iEndPos) & sReview.Substring(iStartPos + 5)
+                iStartPos = iEndPos - 1
+            End If
             ' The string shrinks on each deletion, so the loop stops when the position is within 4
             ' characters of the new end.
             If iStartPos > sReview.Length - 4 Then Exit Do
