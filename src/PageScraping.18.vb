@@ -176,13 +176,15 @@ Partial Module PageScraping
 
         'Run through the files and extract the peer review information...
         nFiles = UBound(sFiles)
-        For nFile = 0 To nFiles
-            sHTML = s_ReadFile(sFiles(nFile))
-            PlosReviewsExtractFromHtml(sFiles(nFile), sHTML, swOut)
-            LookBusyDoingArray(nFile, sFiles, frmSearch)
-        Next nFile
-
-        swOut.Close()
+        Try
+            For nFile = 0 To nFiles
+                sHTML = s_ReadFile(sFiles(nFile))
+                PlosReviewsExtractFromHtml(sFiles(nFile), sHTML, swOut)
+                LookBusyDoingArray(nFile, sFiles, frmSearch)
+            Next nFile
+        Finally
+            swOut.Close()
+        End Try
         ' Returns the number of files processed.
         Return UBound(sFiles) + 1
     End Function
@@ -312,6 +314,7 @@ Partial Module PageScraping
 
     Private Sub PlosOneExtractReviews(ByRef sHtml As String, ByRef sDecision As String, ByRef sQuestions As String, ByRef sReview() As String)
         Dim nRev As Integer, nTemp As Integer, nRevStart As Integer, nRevEnd As Integer, bReallyLastEnd As Boolean
+        Dim nSkip As Integer = 46
         Dim nDecisionStart(10) As Integer, nDecisionEnd As Integer, nTrim As Integer
 
         'The decision text is at start of review. Then starts "Dear ..," and ends before one of three strings.
@@ -337,10 +340,13 @@ Partial Module PageScraping
 
         'PLOS One has a set of questions prepared before the reviewers make comments. These start with "<p><strong>Comments to the Author</strong></p>"
         nTemp = sHtml.IndexOf("<p><strong>Comments to the Author</strong></p>")
-        If nTemp < 0 Then nTemp = sHtml.IndexOf("Comments to the Author")
+        If nTemp < 0 Then
+            nTemp = sHtml.IndexOf("Comments to the Author")
+            nSkip = 22
+        End If
         If nTemp > 0 Then
-            ' 46 is the length of <p><strong>Comments to the Author</strong></p>.
-            nTemp += 46                                         'This is the end of <p><strong>Comments to the Author</strong></p> tag.
+            ' nSkip is the length of the heading found: 46 for <p><strong>Comments to the Author</strong></p>, 22 for the bare text.
+            nTemp += nSkip                                      'This is the end of the heading now.
             ' The questions run up to the review heading. Without that heading sQuestions stays
             ' unset and is written as empty.
             nDecisionEnd = sHtml.IndexOf("5. Review Comments to the Author", nTemp)
@@ -452,7 +458,7 @@ Partial Module PageScraping
                     If nTrim < 0 Then nTrim = sReview.IndexOf("'", nResponseEnd + 1)
                     If nTrim > 0 Then sReview = sReview.Substring(nTrim + 1)
                 End If
-                sFirstResp = sReview.Substring(0, 40).ToLower
+                sFirstResp = sReview.Substring(0, Math.Min(40, sReview.Length)).ToLower
             End If
             ' Each offset is the phrase length plus one, e.g. "in this manuscript" is 18
             ' characters, so 19 also drops the space or comma after it. Only phrases starting in
