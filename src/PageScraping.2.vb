@@ -93,8 +93,11 @@ Partial Module PageScraping
         ' row written in JournalMentionsAndArticleCitationsProcessCrawlFile must keep this order.
         swOutList.WriteLine("File" & vbTab & "ID" & vbTab & "URL" & vbTab & "Page" & vbTab & "UKFS_URL" & vbTab & "IFS_URL" & vbTab & "OriginalPublicationDate" & vbTab & "Section" & vbTab & _
           "Keywords [optional]" & vbTab & "Headline" & vbTab & "Title" & vbTab & "RedirectURL" & vbTab & "Description" & vbTab & "Journals" & vbTab & "InTextJournalLinks" & vbTab & "RelatedLinks")
-        JournalMentionsAndArticleCitationsProcessCrawlFolder(sRootFolder, swOutList, frmSearch)
-        swOutList.Close()
+        Try
+            JournalMentionsAndArticleCitationsProcessCrawlFolder(sRootFolder, swOutList, frmSearch)
+        Finally
+            swOutList.Close()
+        End Try
     End Sub
 
     Private Sub JournalMentionsAndArticleCitationsProcessCrawlFolder(ByRef sJournalMentionsAndArticleCitationsCrawlFolder As String, ByRef swOutList As StreamWriter, ByRef frmSearch As Search)
@@ -320,7 +323,7 @@ Partial Module PageScraping
             ' The next search starts 9 characters past the current match, so a further match that
             ' begins inside those 9 characters is not found. The loop ends when IndexOf returns
             ' -1.
-            nPos = sHTMLLowerC.IndexOf(sJournalKeyWord, nPos + 9)
+            nPos = sHTMLLowerC.IndexOf(sJournalKeyWord, Math.Min(nPos + 9, sHTMLLowerC.Length))
 
         End While
 
@@ -359,15 +362,15 @@ Partial Module PageScraping
         If sOriginalPublicationDate = "" Then sOriginalPublicationDate = s_TextInMiddle(sHTML, """datePublished"": """, """").Trim
 
 
-        ' "&amp;quot;" must be replaced before "&amp", or it would turn into "&quot;" and no
+        ' "&amp;quot;" must be replaced before "&amp;", or it would turn into "&quot;" and no
         ' longer match. A double-escaped quote ends up as two apostrophes.
-        sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<title>", "</title>").Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'").Replace("&#039;", "'").Replace("&#34;", "'"))
+        sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<title>", "</title>").Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'").Replace("&#039;", "'").Replace("&#34;", "'"))
         sTitle = sTitle.Replace(" - BBC News", "").Replace(" - BBC Sport", "")
 
-        sDescription = s_StripLfCrTab(s_TextInMiddle(sHTML, " name=""Description"" content=""", """")).Trim.Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'")
+        sDescription = s_StripLfCrTab(s_TextInMiddle(sHTML, " name=""Description"" content=""", """")).Trim.Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'")
         ' Pages differ in the case of the attribute name, so the lower-case form is tried when the
         ' first search gives nothing.
-        If sDescription = "" Then sDescription = s_StripLfCrTab(s_TextInMiddle(sHTML, " name=""description"" content=""", """")).Trim.Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'")
+        If sDescription = "" Then sDescription = s_StripLfCrTab(s_TextInMiddle(sHTML, " name=""description"" content=""", """")).Trim.Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'")
 
         sRedirectURL = s_TextInMiddle(sHTML, "Location: ", vbCrLf).Trim
 
@@ -401,7 +404,7 @@ Partial Module PageScraping
             sKeywords = s_StripLfCrTab(sKeywords)
         End If
 
-        If sTitle = "" Then sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<TITLE>", "</TITLE>").Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'"))
+        If sTitle = "" Then sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<TITLE>", "</TITLE>").Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'"))
     End Sub
 
     Public Sub ReutersNewsCrawlInfo(ByRef sReutersNewsCrawlFolder As String, ByRef sSaveListFile As String, ByRef frmSearch As Search)
@@ -410,9 +413,11 @@ Partial Module PageScraping
         Dim swOutList As New StreamWriter(sSaveListFile)
         ReutersProcessCrawlFilePrintListHeader(swOutList)
 
-        ReutersProcessCrawlFolder(sReutersNewsCrawlFolder, swOutList, frmSearch)
-
-        swOutList.Close()
+        Try
+            ReutersProcessCrawlFolder(sReutersNewsCrawlFolder, swOutList, frmSearch)
+        Finally
+            swOutList.Close()
+        End Try
     End Sub
 
     Private Sub ReutersProcessCrawlFilePrintListHeader(ByRef swOutList As StreamWriter)
@@ -471,12 +476,12 @@ Partial Module PageScraping
             sRedirectURL = s_GetProtocolFromURL(sURL) & s_DomainNameOfURL(sURL, False, False) & sRedirectURL
         End If
 
-        sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<title>", "</title>").Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'").Replace("&#039;", "'").Replace("&#34;", "'"))
+        sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<title>", "</title>").Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'").Replace("&#039;", "'").Replace("&#34;", "'"))
         ' The upper-case tag is tried when the lower-case title search gives nothing.
-        If sTitle = "" Then sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<TITLE>", "</TITLE>").Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'"))
+        If sTitle = "" Then sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<TITLE>", "</TITLE>").Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'"))
         sTitle = sTitle.Replace("| Reuters", "")
 
-        sDescription = s_StripLfCrTab(s_TextInMiddle(sHTML, "<meta name=""description"" content=""", """")).Trim.Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'")
+        sDescription = s_StripLfCrTab(s_TextInMiddle(sHTML, "<meta name=""description"" content=""", """")).Trim.Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'")
 
         ' Date sources are listed in order of preference; the last one falls back to the heading
         ' text of archive pages.
@@ -497,9 +502,11 @@ Partial Module PageScraping
         Dim swOutList As New StreamWriter(sSaveListFile)
         GuardianProcessCrawlFilePrintListHeader(swOutList)
 
-        GuardianProcessCrawlFolder(sGuardianNewsCrawlFolder, swOutList, frmSearch)
-
-        swOutList.Close()
+        Try
+            GuardianProcessCrawlFolder(sGuardianNewsCrawlFolder, swOutList, frmSearch)
+        Finally
+            swOutList.Close()
+        End Try
     End Sub
 
     Private Sub GuardianProcessCrawlFilePrintListHeader(ByRef swOutList As StreamWriter)
