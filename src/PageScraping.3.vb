@@ -21,14 +21,14 @@ Partial Module PageScraping
 
         sOriginalPublicationDate = s_TextInMiddle(sHTML, """article:published_time"" content=""", """").Trim
 
-        ' "&amp;quot;" must be replaced before "&amp". Otherwise the shorter pattern would consume
+        ' "&amp;quot;" must be replaced before "&amp;". Otherwise the shorter pattern would consume
         ' its prefix and the two-quote substitution would never match.
-        sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<title>", "</title>").Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'").Replace("&#039;", "'").Replace("&#34;", "'"))
+        sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<title>", "</title>").Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'").Replace("&#039;", "'").Replace("&#34;", "'"))
         ' The uppercase TITLE tag is tried only when the lowercase search gives an empty title.
-        If sTitle = "" Then sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<TITLE>", "</TITLE>").Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'"))
+        If sTitle = "" Then sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<TITLE>", "</TITLE>").Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'"))
         sTitle = sTitle.Replace(" | The Guardian", "")
 
-        sDescription = s_StripLfCrTab(s_TextInMiddle(sHTML, "<meta property=""og:description"" content=""", """")).Trim.Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'")
+        sDescription = s_StripLfCrTab(s_TextInMiddle(sHTML, "<meta property=""og:description"" content=""", """")).Trim.Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'")
 
         sRedirectURL = s_TextInMiddle(sHTML, "Location: ", vbCrLf).Trim
         ' Any Location value containing a space is discarded, which leaves the redirect column
@@ -60,13 +60,16 @@ Partial Module PageScraping
 
         ' The output file is overwritten, not appended to.
         Dim swOutList As New IO.StreamWriter(sSaveListFile)
-        ' The header holds 13 columns in the same order as the row written in
-        ' CnnNewsProcessCrawlFile. Both must change together.
-        CnnProcessCrawlFilePrintListHeader(swOutList)
+        Try
+            ' The header holds 13 columns in the same order as the row written in
+            ' CnnNewsProcessCrawlFile. Both must change together.
+            CnnProcessCrawlFilePrintListHeader(swOutList)
 
 
-        CnnProcessCrawlFolder(sCnnNewsCrawlFolder, swOutList, frmSearch)
-        swOutList.Close()
+            CnnProcessCrawlFolder(sCnnNewsCrawlFolder, swOutList, frmSearch)
+        Finally
+            swOutList.Close()
+        End Try
     End Sub
     Private Sub CnnProcessCrawlFilePrintListHeader(ByRef swOutList As IO.StreamWriter)
 
@@ -201,13 +204,13 @@ Partial Module PageScraping
         ' JSON-escaped slashes are unescaped, so "a\/b" becomes "a/b".
         If sOriginalPublicationDate.IndexOf("\/") >= 0 Then sOriginalPublicationDate = sOriginalPublicationDate.Replace("\/", "/")
 
-        sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<title>", "</title>").Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'").Replace("&#039;", "'").Replace("&#34;", "'"))
-        If sTitle = "" Then sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<TITLE>", "</TITLE>").Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'"))
+        sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<title>", "</title>").Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'").Replace("&#039;", "'").Replace("&#34;", "'"))
+        If sTitle = "" Then sTitle = s_StripLfCrTab(s_TextInMiddle(sHTML, "<TITLE>", "</TITLE>").Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'"))
         ' The site suffix is removed wherever it occurs in the title, not only at the end.
         sTitle = sTitle.Replace(" - CNN.com", "")
         If sTitle.IndexOf("&#8211;") > 0 Then sTitle = sTitle.Replace("&#8211;", "-")
 
-        sDescription = s_StripLfCrTab(s_TextInMiddle(sHTML, " name=""description"" content=""", """")).Trim.Trim.Replace("&amp;quot;", "''").Replace("&amp", "&").Replace("&#x27;", "'").Replace("&#039;", "'")
+        sDescription = s_StripLfCrTab(s_TextInMiddle(sHTML, " name=""description"" content=""", """")).Trim.Trim.Replace("&amp;quot;", "''").Replace("&amp;", "&").Replace("&#x27;", "'").Replace("&#039;", "'")
 
         sRedirectURL = s_TextInMiddle(sHTML, "Location: ", vbCrLf).Trim
         If sRedirectURL.IndexOf(" ") >= 0 Then sRedirectURL = ""
@@ -453,34 +456,37 @@ Partial Module PageScraping
 
         'Найденные изменения записываются в результирующий файл
         Dim swResult As New IO.StreamWriter(sSaveFileName, False, System.Text.Encoding.UTF8)
-        swResult.WriteLine("Doi" & vbTab & "Filename" & vbTab & "Type" & vbTab & "Changes")
-        Dim sType As String, sChanges As String
-        'В цикле файлы, doi которых оканчивается на 1, сравниваются
-        'с версией 2 того же файла
-        Dim i As Integer
-        ' Pairs are found only between neighbours in DOI order: a DOI ending in "1" followed
-        ' directly by one ending in "2". Every sorted DOI must be non-empty, because
-        ' Substring(Length - 1) throws on an empty string.
-        For i = 2 To iFiles
-            If sFilesSorted(iFilesSortedIndex(i - 1)).Substring(sFilesSorted(iFilesSortedIndex(i - 1)).Length - 1) = "1" AndAlso _
-            sFilesSorted(iFilesSortedIndex(i)).Substring(sFilesSorted(iFilesSortedIndex(i)).Length - 1) = "2" Then
-                ' Both DOIs must match once their last character is dropped. For example, "x.1"
-                ' and "x.2" both reduce to "x.", so they are compared as versions 1 and 2 of one
-                ' article.
-                If sFilesSorted(iFilesSortedIndex(i - 1)).Substring(0, sFilesSorted(iFilesSortedIndex(i - 1)).Length - 1) = sFilesSorted(iFilesSortedIndex(i)).Substring(0, sFilesSorted(iFilesSortedIndex(i)).Length - 1) Then
-                    F1000ResearchCompareArticleVersions(sFiles(iFilesSortedIndex(i - 1)), sFiles(iFilesSortedIndex(i)), sType, sChanges)
-                    frmSearch.Text = i & " comparing " & iFiles & " files"
-                    Application.DoEvents()
-                    ' The row is keyed by the version-1 DOI and the version-1 file name. The
-                    ' version-2 file is not named in the output.
-                    swResult.WriteLine(sFilesSorted(iFilesSortedIndex(i - 1)) & _
-                                      vbTab & s_FileNameOfFile(sFiles(iFilesSortedIndex(i - 1))) & _
-                                      vbTab & sType & vbTab & sChanges)
+        Try
+            swResult.WriteLine("Doi" & vbTab & "Filename" & vbTab & "Type" & vbTab & "Changes")
+            Dim sType As String, sChanges As String
+            'В цикле файлы, doi которых оканчивается на 1, сравниваются
+            'с версией 2 того же файла
+            Dim i As Integer
+            ' Pairs are found only between neighbours in DOI order: a DOI ending in "1" followed
+            ' directly by one ending in "2". Every sorted DOI must be non-empty, because
+            ' Substring(Length - 1) throws on an empty string.
+            For i = 2 To iFiles
+                If sFilesSorted(iFilesSortedIndex(i - 1)).Substring(sFilesSorted(iFilesSortedIndex(i - 1)).Length - 1) = "1" AndAlso _
+                sFilesSorted(iFilesSortedIndex(i)).Substring(sFilesSorted(iFilesSortedIndex(i)).Length - 1) = "2" Then
+                    ' Both DOIs must match once their last character is dropped. For example, "x.1"
+                    ' and "x.2" both reduce to "x.", so they are compared as versions 1 and 2 of one
+                    ' article.
+                    If sFilesSorted(iFilesSortedIndex(i - 1)).Substring(0, sFilesSorted(iFilesSortedIndex(i - 1)).Length - 1) = sFilesSorted(iFilesSortedIndex(i)).Substring(0, sFilesSorted(iFilesSortedIndex(i)).Length - 1) Then
+                        F1000ResearchCompareArticleVersions(sFiles(iFilesSortedIndex(i - 1)), sFiles(iFilesSortedIndex(i)), sType, sChanges)
+                        frmSearch.Text = i & " comparing " & iFiles & " files"
+                        Application.DoEvents()
+                        ' The row is keyed by the version-1 DOI and the version-1 file name. The
+                        ' version-2 file is not named in the output.
+                        swResult.WriteLine(sFilesSorted(iFilesSortedIndex(i - 1)) & _
+                                          vbTab & s_FileNameOfFile(sFiles(iFilesSortedIndex(i - 1))) & _
+                                          vbTab & sType & vbTab & sChanges)
+                    End If
                 End If
-            End If
-        Next i
+            Next i
 
-        swResult.Close()
+        Finally
+            swResult.Close()
+        End Try
         ' This runs only after swResult is closed, so every row is flushed to disk before the
         ' results file name is passed on.
         CompareArticleVersionsStats(sSaveFileName, 2, "research-article", 3, s_ChopFileNameExtension(sSaveFileName) & "stats.txt")
