@@ -78,6 +78,10 @@ Partial Module PageScraping
 		Dim objStreamWriter As StreamWriter
 		objStreamWriter = New StreamWriter(sStatsFileName)
 		objStreamWriter.WriteLine("Title" & vbTab & "Papers" & vbTab & "MedianChange" & vbTab & "MeanChange" & vbTab & "L95" & vbTab & "U95" & vbTab & "StdDev" & vbTab & "ProportionChanged")
+		If iTitlesChanged = 0 Then
+			objStreamWriter.Close()
+			Exit Sub
+		End If
 
 		Dim dMedian, dMean, L95, U95, dStdDev, dProportionChanged As Double
 		Dim iChanges As Integer
@@ -86,8 +90,8 @@ Partial Module PageScraping
 		[iN] = 1
 		' This is the change relative to the mean of the two lengths. For example, 100 to 150
 		' gives 2*50/250 = 0.4. The range runs from -2 (the current length is 0) to +2 (the
-		' earlier length is 0).
-		dChange([iN]) = 2 * (iCVN1(iTitleRecd(p)) - iLCN1(iTitleRecd(p))) / (iCVN1(iTitleRecd(p)) + iLCN1(iTitleRecd(p)))
+		' earlier length is 0). Two zero lengths give 0, no change.
+		If iCVN1(iTitleRecd(p)) + iLCN1(iTitleRecd(p)) = 0 Then dChange([iN]) = 0 Else dChange([iN]) = 2 * (iCVN1(iTitleRecd(p)) - iLCN1(iTitleRecd(p))) / (iCVN1(iTitleRecd(p)) + iLCN1(iTitleRecd(p)))
 		If iCVN1(iTitleRecd(p)) <> iLCN1(iTitleRecd(p)) Then iChanges = iChanges + 1
 
 		For p = 2 To iTitlesChanged
@@ -106,7 +110,7 @@ Partial Module PageScraping
 				iChanges = 0
 			End If
 			[iN] = [iN] + 1
-			dChange([iN]) = 2 * (iCVN1(iTitleRecd(p)) - iLCN1(iTitleRecd(p))) / (iCVN1(iTitleRecd(p)) + iLCN1(iTitleRecd(p)))
+			If iCVN1(iTitleRecd(p)) + iLCN1(iTitleRecd(p)) = 0 Then dChange([iN]) = 0 Else dChange([iN]) = 2 * (iCVN1(iTitleRecd(p)) - iLCN1(iTitleRecd(p))) / (iCVN1(iTitleRecd(p)) + iLCN1(iTitleRecd(p)))
 			If iCVN1(iTitleRecd(p)) <> iLCN1(iTitleRecd(p)) Then iChanges = iChanges + 1
 		Next p
 
@@ -125,7 +129,7 @@ Partial Module PageScraping
 	Public Sub StandardiseSectionTitle(ByRef sSectionTitle As String)
 
 		sSectionTitle = sSectionTitle.ToLower
-		If sSectionTitle.IndexOf("&amp;") > 0 Then
+		If sSectionTitle.IndexOf("&amp;") >= 0 Then
 			sSectionTitle = sSectionTitle.Replace("&amp;", "and")
 		End If
 		If sSectionTitle.Length > 0 Then
@@ -265,8 +269,7 @@ Partial Module PageScraping
 					Exit Do
 				End If
 				If iNextStartTag < 0 Then
-					iPos = iNextEndTag
-					Exit Do
+					iNextStartTag = sXML.Length
 				End If
 				If iNextEndTag < iNextStartTag Then
 					If iLevel = 0 Then
@@ -301,8 +304,7 @@ Partial Module PageScraping
 					Exit Do
 				End If
 				If iNextStartTag1 < 0 Then
-					iPos = iNextEndTag
-					Exit Do
+					iNextStartTag1 = sXML.Length
 				End If
 				If iNextEndTag < iNextStartTag1 Then
 					If iLevel = 0 Then
@@ -455,6 +457,7 @@ Partial Module PageScraping
 		iNotApproved = 0
 
 		sReviews = s_TextInMiddle(sArticleVersion, "peer review: ", "]")
+		If sReviews.Length = 0 Then Exit Sub
 		j = sReviews.Split(",")
 		For i = 0 To UBound(j)
 			' The count is one digit and a space, so dropping two characters leaves the outcome.
