@@ -285,7 +285,7 @@ Partial Module PageScraping
         iLastCommaPosn = sReference.LastIndexOf(",")
         ' Second layout, e.g. "Smith J. Web metrics. Scientometrics, 2019, 12: 45-67". Authors
         ' come before the first period and the title runs up to the second. The journal runs up to
-        ' the last comma, the year sits between the last two commas and the pages follow the last
+        ' the second-last comma, the year sits between the last two commas and the pages follow the last
         ' comma.
         iPostPostCommaPeriodPosn = -1
         If iLastCommaPosn > 0 Then
@@ -321,7 +321,7 @@ Partial Module PageScraping
                         sTitle = sReference.Substring(iPreCommaPeriodPosn + 1, iPostCommaPeriodPosn - iPreCommaPeriodPosn).Trim
 
                         'Extract the journal name
-                        sJournal = sReference.Substring(iPostCommaPeriodPosn + 1, iLastCommaPosn - iPostCommaPeriodPosn).Trim
+                        sJournal = sReference.Substring(iPostCommaPeriodPosn + 1, iPostPostCommaPeriodPosn - iPostCommaPeriodPosn - 1).Trim
 
                         sVolPartPages = sReference.Substring(iLastCommaPosn + 1).Trim.Trim(".")
                         Exit Sub
@@ -385,7 +385,7 @@ Partial Module PageScraping
                     If iAppPosn > 0 Then
                         iPostTitlePeriodPosn = iAppPosn
                     Else
-                        iPostTitlePeriodPosn = sReference.Length
+                        iPostTitlePeriodPosn = sReference.Length - 1
                     End If
                 End If
             End If
