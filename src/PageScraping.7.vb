@@ -511,7 +511,7 @@ Partial Module PageScraping
             sNumConstituents = s_TextInMiddle(sJson, "numConstituents"":", ",", iStart, iEnd)
             sHomepage = s_TextInMiddle(sJson, "homepage"":""", """", iStart, iEnd)
             sCreator = s_TextInMiddle(sJson, "citation"":""", """", iStart, iEnd)
-            sCreator = s_TextInMiddle(sJson, "text"":""", """")
+            sCreator = s_TextInMiddle(sJson, "text"":""", """", iStart, iEnd)
             sPublished = s_TextInMiddle(sJson, "created"":""", """", iStart, iEnd)
             sModified = s_TextInMiddle(sJson, "modified"":""", """", iStart, iEnd)
 
@@ -606,6 +606,7 @@ Partial Module PageScraping
 
         swAuthorsOut.Close()
         swPublicationsOut.Close()
+        swPublicationsIndividualOut.Close()
 
     End Sub
 
