@@ -207,8 +207,8 @@ Partial Module PageScraping
                 End If
             End If
         Else
-            ' With no title, the later searches start at offset 100.
-            iPos = 100
+            ' With no title, the later searches start at offset 100, or at the end of a shorter page.
+            iPos = Math.Min(100, sHTMLFile.Length)
             If sHTMLFile.IndexOf("<h1>Page Not Found</h1>") > 0 Then
                 sAuthor = "PAGE NOT FOUND"
                 iPos = sHTMLFile.Length - 20
@@ -278,6 +278,10 @@ Partial Module PageScraping
         ' into reads and citations; the first is skipped.
         Dim x As String = 0
         While secondPos > 0
+            ' 18 is the length of the bold total marker, so the number starts right after it.
+            Dim iStrongPos As Integer = secondPos + 18
+            Dim iStrongEnd As Integer = sHTMLFile.IndexOf("</strong>", iStrongPos)
+            If iStrongEnd < 0 Then iStrongEnd = iStrongPos
             secondPos = sHTMLFile.IndexOf("<small>(", secondPos)
             If secondPos < 0 Then Exit While
             secondPos += 8
@@ -285,9 +289,9 @@ Partial Module PageScraping
             If thirdPos > 0 Then
                 x += 1
                 If x = 2 Then
-                    iTotalReads = Val(sHTMLFile.Substring(secondPos, thirdPos - secondPos))
+                    iTotalReads = Val(sHTMLFile.Substring(iStrongPos, iStrongEnd - iStrongPos))
                 ElseIf x = 3 Then
-                    iTotalCitations = Val(sHTMLFile.Substring(secondPos, thirdPos - secondPos))
+                    iTotalCitations = Val(sHTMLFile.Substring(iStrongPos, iStrongEnd - iStrongPos))
                 End If
             End If
             ' Resumes after the current label, so each bold total is paired with the next label
@@ -679,7 +683,7 @@ Partial Module PageScraping
         Dim secondPos As Integer
         Dim thirdPos As Integer
         Dim iImpactFactorInstitution As Single = -1
-        Dim iImpactFactorDepartment As Integer = -1
+        Dim iImpactFactorDepartment As Single = -1
 
         'Find the link
         iPos = sHTMLFile.IndexOf("http")
@@ -702,8 +706,8 @@ Partial Module PageScraping
             ' "&amp;" becomes "&".
             If sName.IndexOf(";") > 0 Then sName = System.Net.WebUtility.HtmlDecode(sName)
         Else
-            ' With no title, the later searches start at offset 100.
-            iPos = 100
+            ' With no title, the later searches start at offset 100, or at the end of a shorter page.
+            iPos = Math.Min(100, sHTMLFile.Length)
         End If
         'Find the location
         '<div class="meta" itemprop="location">

@@ -791,4 +791,12 @@ Public Class PageScrapingTests
         Assert.Equal("http://rg.example/institution/Uni_of_Leeds|Uni of Leeds|-1|-1.00|-1|-1.00|", R("ri.txt")(1))
         Assert.Equal("http://rg.example/institution/Uni_of_Leeds|144||Uni of Leeds", R("urls.txt")(1))
     End Sub
+
+    <Fact>
+    Public Sub ResearchGateProfileReadsAndCitationsAreTheBoldTotals()
+        Pg("rg\a.htm", "http://rg.example/profile/Ann_Ash", "<link rel=""profile"" href=""x""><title>Ann Ash</title>",
+           "<strong class=""lf"">12</strong><small>(Publications)</small><strong class=""lf"">408</strong><small>(Reads)</small><strong class=""lf"">33</strong><small>(Citations)</small>")
+        PageScraping.ExtractResearchGateUserProfileInfo(P("rg"), P("rgu.txt"), P("rgp.txt"), frmSearch)
+        Assert.Equal("http://rg.example/profile/Ann_Ash|||||0|408|33", R("rgu.txt")(1))
+    End Sub
 End Class
