@@ -146,6 +146,7 @@ Partial Module PageScraping
                                      & "Conference" & vbTab _
                                      & "Citations" & vbTab _
                                      & "References" & vbTab _
+                                     & "Projects" & vbTab _
                                      & "Comments")
     End Sub
 
@@ -202,8 +203,8 @@ Partial Module PageScraping
             End If
         Else
             ' A failed title search leaves iPos at -1, and IndexOf rejects a negative start index.
-            ' The later searches therefore start from a fixed offset instead.
-            iPos = 100
+            ' The later searches therefore start at offset 100, or at the end of a shorter page.
+            iPos = Math.Min(100, sHTMLFile.Length)
         End If
         iPos1 = sHTMLFile.IndexOf("<div class=""meta"" itemprop=""location"">", iPos)
         If iPos1 > 0 Then
@@ -521,7 +522,7 @@ Partial Module PageScraping
         Else
             ' Same reason as in the ResearchGate method: iPos is -1 here and cannot be used as a
             ' start index.
-            iPos = 100
+            iPos = Math.Min(100, sHTMLFile.Length)
             If sHTMLFile.IndexOf("<h1>Page Not Found</h1>") > 0 Then
                 sTitle = "PAGE NOT FOUND"
                 iPos = sHTMLFile.Length - 20
