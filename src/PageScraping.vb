@@ -127,7 +127,7 @@ Partial Module PageScraping
             '<h2>References</h2> 
             iRefCounter = 1
             iPos = sRefSection.IndexOf("<a id=""r")
-            Do While iPos > 0
+            Do While iPos >= 0
                 iPos = sRefSection.IndexOf("<p>", iPos + 26)
                 If iPos < 0 Then Exit Do
                 ' The reference text starts after the first ". " following the paragraph tag. This
@@ -223,10 +223,10 @@ Partial Module PageScraping
                 sRefSection = s_StripLfCrTab(s_TextInMiddle(sRest, "<h4>References for ", "</div>"))
 
                 If sRefSection <> "" Then
+                    iRefCounter = 1
                     Do While sRefSection <> ""
-                        iRefCounter = 1
-                        ' iRefCounter restarts for each section, so no "|" is added between the
-                        ' last reference of one section and the first of the next.
+                        ' iRefCounter is set once for all sections, so a "|" is also added between
+                        ' the last reference of one section and the first of the next.
                         iPos = sRefSection.IndexOf("<li>")
                         Do While iPos >= 0
                             iPos = iPos + 4
