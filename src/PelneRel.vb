@@ -365,9 +365,9 @@ Public Class PersonalHomePage
         iEndPos = findFirstOccurrenceOfAnyText(sEndMarker, iEndMarkerCount, iStartPos, iEndPos)
 
         iLocalCountryPos = findAnyText(sCountry, iCountryCount, iStartPos, iEndPos)
-        If iLocalCountryPos < 0 Then Return ""
+        If iLocalCountryPos = 0 Then Return ""
 
-        Return extractEmail(100, 0) & sCountry(iLocalCountryPos)
+        Return extractEmail(iStartPos, iEndPos) & sCountry(iLocalCountryPos)
     End Function
 
     Public Function extractEmail(Optional ByVal iStartPos As Integer = 100, Optional ByVal iEndPos As Integer = 0) As String
@@ -375,7 +375,7 @@ Public Class PersonalHomePage
         ' Finds next '@'. Works backwards to first character that's not a lower case char or '-' or '.' and then works forwards from '@'
 
         If iEndPos = 0 Then iEndPos = pageHTML.Length - 10
-        Dim iPos As Integer = pageHTML.IndexOf("@")
+        Dim iPos As Integer = pageHTML.IndexOf("@", Max(0, Min(iStartPos + 1, pageHTML.Length)))
         Dim i As Integer, iStartLocalPart As Integer, iEndLocalPart As Integer, iAtPos As Integer, sEmail As String
         ' Scanning stops as soon as an '@' lies at or before iStartPos or at or after iEndPos.
         Do While iPos > iStartPos And iPos < iEndPos
@@ -392,7 +392,7 @@ Public Class PersonalHomePage
             ' substring is taken.
             iStartLocalPart = i
             i = iPos + 1
-            Do While iStartLocalPart > iStartPos
+            Do While i < pageHTML.Length
                 Select Case pageHTML.Substring(i, 1)
                     ' '%' is accepted going forward so encoded text such as "%20" reaches
                     ' TidyEmail.
