@@ -45,6 +45,7 @@ Partial Module ResultsFilesProcessing
         ' Creating the writer replaces any existing report file. It is closed only at the end of
         ' this sub.
         Dim io As New System.IO.StreamWriter(sSaveReportFile)
+        Try
 
         io.WriteLine("Source of indicator data: " & sSourceFolderOrFile)
         If bReportWorldNormalisedValues Then
@@ -317,6 +318,7 @@ Partial Module ResultsFilesProcessing
                 StandardiseMNLCSNames(sbForCopy)
                 io.Write(sbForCopy.ToString)
                 WriteLineOfEqualsSigns(io, 2)
+                sbForCopy.Clear()
             End If
             io.WriteLine(vbCrLf & "MNPC calculations (don't use) - similar to the above. Confidence intervals are the weighted average of the confidence intervals for each individual field/year set.")
             If Not bReportWorldNormalisedValues Then io.WriteLine("Please ignore all MNPC values in the table below.")
@@ -330,7 +332,9 @@ Partial Module ResultsFilesProcessing
             io.WriteLine()
             io.WriteLine("To calcluate the same values for individual years, move all files from the same year into separate folders and calcuate separately for each folder.")
         End If
-        io.Close()
+        Finally
+            io.Close()
+        End Try
 
     End Sub
 
