@@ -69,6 +69,7 @@ Partial Module ResultsFilesProcessing
         ReDim iGroupQueryCount(UBound(sFieldAndYearWorldQueryFiles), iArrayMax, 5)
         ' The report file is created or overwritten here and closed only at the end of the method.
         DsReport = New System.IO.StreamWriter(sSaveReportFile)
+        Try
         DsReport.WriteLine("Source of web search results: " & sSourceFolderOrFile)
         DsReport.WriteLine("Total number of world files (e.g., one per field and year): " & (UBound(sFieldAndYearWorldQueryFiles) + 1))
         For k = 0 To UBound(sFieldAndYearWorldQueryFiles)
@@ -460,6 +461,7 @@ Partial Module ResultsFilesProcessing
                 WriteLineOfEqualsSigns(DsReport, 1)
                 DsReport.Write(scReport.ToString)
                 WriteLineOfEqualsSigns(DsReport, 1)
+                scReport.Remove(0, scReport.Length)
             End If
 
             'MNPC calculations
@@ -479,6 +481,8 @@ Partial Module ResultsFilesProcessing
             DsReport.WriteLine("To calcluate the same values for individual years, move all files from the same year into separate folders and calcuate separately for each folder")
 
         End If
-        DsReport.Close()
+        Finally
+            DsReport.Close()
+        End Try
     End Sub
 End Module
