@@ -491,6 +491,8 @@ Partial Module ResultsFilesProcessing
                     ' A set's weight is its share of the group's used sample. For example, used
                     ' sets of size 100 and 300 get weights 0.25 and 0.75.
                     fProportionNonZeroWeight_Z(iSetNr) = (iSampleSize(iGroupNr, iSetNr) / iEVNPCCount(iGroupNr))
+                    ' The ratio goes into fMNPCLower95_Z and its lower limit into fMNPC_Z; the
+                    ' averaging call below takes them in that same order, so the results match.
                     Call ConfidenceIntervalForSampleProportionRatio(fProportionNonZero_Z(iSetNr),
                                                                 iSampleSize(iGroupNr, iSetNr),
                                                                 fProportionNonZero_Z_World(iSetNr),
@@ -611,9 +613,9 @@ Partial Module ResultsFilesProcessing
         For iGroup = 1 To iGroupCount
             For iSet = 1 To iSetCount
                 iTotalSampleSize(iGroup) += iSampleSize(iGroup, iSet)
-                ' This denominator covers only sets where the group's own observed proportion is
+                ' This denominator covers only sets where the world group's observed proportion is
                 ' above zero.
-                If fProportionNonzero(iGroup, iSet) > 0 Then iTotalNonZeroSampleSize(iGroup) += iSampleSize(iGroup, iSet)
+                If fProportionNonzero(iWorldGroup, iSet) > 0 Then iTotalNonZeroSampleSize(iGroup) += iSampleSize(iGroup, iSet)
             Next iSet
         Next iGroup
 
