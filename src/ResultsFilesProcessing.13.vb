@@ -90,7 +90,7 @@ Partial Module ResultsFilesProcessing
         ReDim dGroupRowVariance(iGroupsCount, UBound(sVariableLabels) - iFirstDataCol)
         ReDim dL95CiLogMean(iGroupsCount, UBound(sVariableLabels) - iFirstDataCol)
         For i = 1 To iGroupsCount
-            For iRow = iFirstDataCol To UBound(sThisLineVariables)
+            For iRow = iFirstDataCol To UBound(sVariableLabels)
                 ' A group with no values in this column gives 0/0 in Double arithmetic, so the
                 ' mean is NaN.
                 dGroupRowMean(i, iRow - iFirstDataCol) = dGroupRowSum(i, iRow - iFirstDataCol) / iRowN(i, iRow - iFirstDataCol)
@@ -115,12 +115,13 @@ Partial Module ResultsFilesProcessing
         ReDim dLogGroupRowMean(iGroupsCount, UBound(sVariableLabels) - iFirstDataCol)
         ReDim dU95CiLogMean(iGroupsCount, UBound(sVariableLabels) - iFirstDataCol)
         For i = 1 To iGroupsCount
-            For iRow = iFirstDataCol To UBound(sThisLineVariables)
+            For iRow = iFirstDataCol To UBound(sVariableLabels)
                 dGroupRowMean(i, iRow - iFirstDataCol) = dGroupRowSum(i, iRow - iFirstDataCol) / iRowN(i, iRow - iFirstDataCol)
                 If iRowN(i, iRow - iFirstDataCol) = 1 Then
                     dGroupRowVariance(i, iRow - iFirstDataCol) = Double.NaN
+                    dLogGroupRowMean(i, iRow - iFirstDataCol) = Double.NaN
                     dL95CiLogMean(i, iRow - iFirstDataCol) = Double.NaN
-                    dL95CiLogMean(i, iRow - iFirstDataCol) = Double.NaN
+                    dU95CiLogMean(i, iRow - iFirstDataCol) = Double.NaN
                 Else
                     ' The quotient needs a positive world mean. When it is zero or negative, the
                     ' ratio and both limits are written as NaN.
@@ -164,7 +165,7 @@ Partial Module ResultsFilesProcessing
                 If sVariableLabels(iRow).IndexOf("Lognorm") < 0 Then
                     s_Output &= vbTab & iRowN(i, iRow - iFirstDataCol) & vbTab & Format(dLogGroupRowMean(i, iRow - iFirstDataCol), "0.000000") & vbTab & Format(dL95CiLogMean(i, iRow - iFirstDataCol), "0.000000") & vbTab & Format(dU95CiLogMean(i, iRow - iFirstDataCol), "0.000000")
                 Else
-                    s_Output &= vbTab & "NA" & vbTab & "NA" & vbTab & "NA" & vbTab & "NA" & vbTab & "NA"
+                    s_Output &= vbTab & "NA" & vbTab & "NA" & vbTab & "NA" & vbTab & "NA"
                 End If
             Next
             If swOut IsNot Nothing Then
@@ -250,7 +251,7 @@ Partial Module ResultsFilesProcessing
         ReDim dL95CiMean(iGroupsCount, UBound(sVariableLabels) - iFirstDataCol)
         ReDim dU95CiMean(iGroupsCount, UBound(sVariableLabels) - iFirstDataCol)
         For i = 1 To iGroupsCount
-            For iRow = iFirstDataCol To UBound(sThisLineVariables)
+            For iRow = iFirstDataCol To UBound(sVariableLabels)
                 ' A group with no values in this column gives 0/0 in Double arithmetic, so the
                 ' mean is NaN.
                 dGroupRowMean(i, iRow - iFirstDataCol) = dGroupRowSum(i, iRow - iFirstDataCol) / iRowN(i, iRow - iFirstDataCol)
