@@ -142,6 +142,8 @@ Partial Module ResultsFilesProcessing
         Try
             System.IO.File.Move(sLongResultsFile, sBackupFile)
         Catch ex As Exception
+            MsgBox("Could not move " & sLongResultsFile & " to " & sBackupFile & VB.vbCrLf & ex.Message)
+            Exit Sub
         End Try
 
 
@@ -203,6 +205,8 @@ Partial Module ResultsFilesProcessing
         Try
             System.IO.File.Move(sLongResultsFile, sBackupFile)
         Catch ex As Exception
+            MsgBox("Could not move " & sLongResultsFile & " to " & sBackupFile & VB.vbCrLf & ex.Message)
+            Exit Sub
         End Try
 
         srIn = New System.IO.StreamReader(sBackupFile)
@@ -300,10 +304,10 @@ Partial Module ResultsFilesProcessing
                 End If
                 'correct for abnormalities in Twitter messages
                 If sShortURL(iShortURLCount).Length > 0 Then
-                    ' The six characters cut are the length of the backslash-ufffd sequence, which
-                    ' is taken to end the URL.
+                    ' The backslash-ufffd sequence is taken to end the URL, so the text from its
+                    ' first occurrence onward is cut.
                     If sShortURL(iShortURLCount).IndexOf(Chr(92) & "ufffd") > 0 Then
-                        sShortURL(iShortURLCount) = sShortURL(iShortURLCount).Substring(0, sShortURL(iShortURLCount).Length - 6)
+                        sShortURL(iShortURLCount) = sShortURL(iShortURLCount).Substring(0, sShortURL(iShortURLCount).IndexOf(Chr(92) & "ufffd"))
                     End If
                 End If
 
@@ -421,6 +425,9 @@ Partial Module ResultsFilesProcessing
             srOut.Write(vbTab & CStr(iYear))
         Next
         srOut.WriteLine()
+        For i = 0 To 80
+            iYears(i) = -1
+        Next
 
         ' The file must start with a header line. That line is read before the loop and is not
         ' treated as data.
@@ -637,6 +644,7 @@ Partial Module ResultsFilesProcessing
             sw.WriteLine(sSource)
             sSource = sr.ReadLine
         End While
+        If bChangedLastPage Then iPagesChanged = iPagesChanged + 1
         sr.Close()
         sw.Close()
         MsgBox(iPatternCount & " changes made in " & iPagesChanged & " pages")
