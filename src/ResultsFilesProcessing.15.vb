@@ -10,8 +10,8 @@ Partial Module ResultsFilesProcessing
 
     '===================================================================================================
     Public Sub VelbenoProcessSentimentFormat(ByRef sInFile As String)
-        Dim swInFile As StreamReader = New StreamReader(sInFile, System.Text.Encoding.UTF7)
-        Dim swOutFile As StreamWriter = New StreamWriter(s_ChopFileNameExtension(sInFile) & "Out.txt", False, System.Text.Encoding.UTF8)
+        Using swInFile As StreamReader = New StreamReader(sInFile, System.Text.Encoding.Default, True)
+        Using swOutFile As StreamWriter = New StreamWriter(s_ChopFileNameExtension(sInFile) & "Out.txt", False, System.Text.Encoding.UTF8)
         Dim sLine As String = swInFile.ReadLine
         swOutFile.WriteLine(sLine)
         sLine = swInFile.ReadLine
@@ -39,8 +39,8 @@ Partial Module ResultsFilesProcessing
             End If
             sLine = swInFile.ReadLine
         Loop
-        swInFile.Close()
-        swOutFile.Close()
+        End Using
+        End Using
     End Sub
     '===================================================================================================
 
