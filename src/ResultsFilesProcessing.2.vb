@@ -168,8 +168,10 @@ Partial Module ResultsFilesProcessing
                 If bIncludeTitles Or bIncludeSnippets Then
                     If bIncludeTitles And bIncludeSnippets Then
                         PrintLine(iURLListOutFileNum, sNewURLList(i) & vbTab & sNewTitleList(i) & vbTab & sNewCoreQuery & vbTab & sNewSnippetList(i))
-                    Else
+                    ElseIf bIncludeTitles Then
                         PrintLine(iURLListOutFileNum, sNewURLList(i) & vbTab & sNewTitleList(i) & vbTab & sNewCoreQuery)
+                    Else
+                        PrintLine(iURLListOutFileNum, sNewURLList(i) & vbTab & sNewCoreQuery & vbTab & sNewSnippetList(i))
                     End If
                 Else
                     PrintLine(iURLListOutFileNum, sNewURLList(i) & vbTab & sNewCoreQuery)
@@ -221,7 +223,7 @@ Partial Module ResultsFilesProcessing
             dRandom(i) = Rnd()
             iIndex(i) = i
         Next i
-        Sort.QuickSortDoubleViaIndex(dRandom, iIndex, 1, iURLCount)
+        If bDownloadInRandomOrder Then Sort.QuickSortDoubleViaIndex(dRandom, iIndex, 1, iURLCount)
 
         DownloadSelectedURLsAndSaveLinksToLinkStructureFile(sURLList, iIndex, iURLCount, bSelected, sTargetLinkStructureFile, fClassicInterfaceForm)
 
@@ -425,7 +427,7 @@ Partial Module ResultsFilesProcessing
 
         Dim iFileNum As Integer = FreeFile()
         If iMaxBaseQueries = 0 Then
-            ' The lists start at 10000 entries and are not grown in this sub.
+            ' The lists start at 10000 entries and are doubled when full.
             iMaxBaseQueries = 10000
             ReDim sBaseQueryList(iMaxBaseQueries)
             ReDim iBaseQueryLastLinePos(iMaxBaseQueries)
@@ -448,6 +450,11 @@ Partial Module ResultsFilesProcessing
                 ' after a different one, is listed again.
                 If sQuery <> sLastQuery Then
                     If iLineCount > 1 Then
+                        If iBaseQueryCount >= iMaxBaseQueries Then
+                            iMaxBaseQueries = iMaxBaseQueries * 2
+                            ReDim Preserve sBaseQueryList(iMaxBaseQueries)
+                            ReDim Preserve iBaseQueryLastLinePos(iMaxBaseQueries)
+                        End If
                         iBaseQueryCount = iBaseQueryCount + 1
                         sBaseQueryList(iBaseQueryCount) = sLastQuery
                         iBaseQueryLastLinePos(iBaseQueryCount) = iLineCount - 1
@@ -467,6 +474,11 @@ Partial Module ResultsFilesProcessing
 
         'record the last query
         If sLastQuery <> "" Then
+            If iBaseQueryCount >= iMaxBaseQueries Then
+                iMaxBaseQueries = iMaxBaseQueries * 2
+                ReDim Preserve sBaseQueryList(iMaxBaseQueries)
+                ReDim Preserve iBaseQueryLastLinePos(iMaxBaseQueries)
+            End If
             iBaseQueryCount = iBaseQueryCount + 1
             sBaseQueryList(iBaseQueryCount) = sLastQuery
             iBaseQueryLastLinePos(iBaseQueryCount) = iLineCount

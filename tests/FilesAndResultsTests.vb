@@ -451,6 +451,12 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub SummariseLongResultsSearchesWithSnippetsButNoTitles()
+        ResultsFilesProcessing.SummariseLongResultsSearches(LR("lr.txt"), 1, P("counts.txt"), P("urls.txt"), False, True)
+        Assert.Contains("http://www.a.example/p1|cats|Snippet one", R(P("urls.txt")))
+    End Sub
+
+    <Fact>
     Public Sub MergeTwoLongResultsFilesKeepsQueriesTogether()
         ResultsFilesProcessing.MergeTwoLongResultsFiles(LR("a.txt"), W("b.txt", "http://d.example/|D|cats|s"), 1, P("m.txt"))
         Dim sOut() As String = R(P("m.txt"))
