@@ -273,7 +273,7 @@ Partial Module ResultsFilesProcessing
             os_Report.Close()
         End If
         'Delete unwanted results files
-        Call DeleteAllFilesInFolder(sOutputHTMLDir, "*.txt", sInputLongResultsOrURLListFileName)
+        Call DeleteAllFilesInFolder(sOutputHTMLDir, sResultsFileName & "*.txt", sInputLongResultsOrURLListFileName)
     End Sub
 	
 	Private Sub DeleteAllFilesInFolder _
@@ -487,9 +487,8 @@ Partial Module ResultsFilesProcessing
             If (Not System.IO.File.Exists(sMarketsFileName)) Then Exit Sub
             osr_Markets = New StreamReader(sMarketsFileName)
             sMarket = osr_Markets.ReadLine()
-            ' Nothing compares equal to an empty string here, so reading stops at the first blank
-            ' line as well as at end of file.
-            Do While (sMarket <> Nothing)
+            ' Reading stops at end of file; blank lines are skipped.
+            Do While (sMarket IsNot Nothing)
                 ' Lines are joined with single spaces. For example, "en-US" and "en-GB" give "
                 ' en-US en-GB".
                 If sMarket <> "" Then sMarketsSummary = sMarketsSummary & " " & sMarket
@@ -518,9 +517,8 @@ Partial Module ResultsFilesProcessing
                     "Query Submitted" & vbTab & vbTab & "Matching URLs (before spam filtering)" & vbNewLine
             End If
             sShortResultsLine = osr_ShortResultsFile.ReadLine()
-            ' As with the markets file, reading stops at the first blank line as well as at end of
-            ' file.
-            Do While (sShortResultsLine <> Nothing)
+            ' As with the markets file, reading stops at end of file.
+            Do While (sShortResultsLine IsNot Nothing)
                 ' Without the estimated-hits option, text up to and including the first tab is
                 ' dropped. For example, "1200<tab>q<tab>35" becomes "q<tab>35". Lines with no tab
                 ' are kept whole.

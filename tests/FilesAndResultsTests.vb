@@ -473,8 +473,10 @@ Public Class FilesAndResultsTests
     <Fact>
     Public Sub HtmlReportOfDomainsAndUrls()
         LR("rep/lr.txt")
+        W("rep/other data.txt", "kept")
         ResultsFilesProcessing.PrintADMSummaryOfURLList(PW("rep/lr.txt"), 1, True, True, True, False, 6, frm)
         Assert.True(File.Exists(P("rep/index.html")), String.Join(",", Directory.GetFiles(P("rep"))))
+        Assert.True(File.Exists(P("rep/other data.txt")), String.Join(",", Directory.GetFiles(P("rep"))))
         Assert.Contains("overview", File.ReadAllText(P("rep/index.html")))
     End Sub
 
