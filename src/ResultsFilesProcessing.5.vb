@@ -139,7 +139,7 @@ Partial Module ResultsFilesProcessing
                                     'this is a URL so any to should be an exact match
                                     sToDom = s_DomainNameOfURL(sDomainURLList(iFrom), False, False)
                                     If sFromDom.IndexOf(sToDom) >= 0 Then
-                                        If sFromDom.Length - sFromDom.LastIndexOf(sToDom) = sToDom.Length Then
+                                        If sFromDom = sToDom OrElse sFromDom.EndsWith("." & sToDom, StringComparison.Ordinal) Then
                                             'chop has only removed the base domain name, not part of a larger domain name
                                             swFileWithLinkQueriesUsed.WriteLine(sLine)
                                             swIssues.WriteLine(sFromURL & vbTab & " matches/ " & vbTab & sDomainURLList(iFrom))
@@ -160,7 +160,7 @@ Partial Module ResultsFilesProcessing
                                     If sFromDom.IndexOf(sDomainURLList(iFrom)) >= 0 Then
                                         'the two cut off parts are the Same, matches subdomain, or matches full domain name which is a suffix of from
                                         'check that match is not only an end segment of a larger domain name
-                                        If sFromDom.Length - sFromDom.LastIndexOf(sDomainURLList(iFrom)) = sDomainURLList(iFrom).Length Then
+                                        If sFromDom = sDomainURLList(iFrom) OrElse sFromDom.EndsWith("." & sDomainURLList(iFrom), StringComparison.Ordinal) Then
                                             'chop has only removed the base domain name, not part of a larger domain name
                                             swFileWithLinkQueriesUsed.WriteLine(sLine)
                                             If sFromDom = sDomainURLList(iFrom) Then
@@ -334,6 +334,8 @@ Partial Module ResultsFilesProcessing
             swNoMatch = New System.IO.StreamWriter(sNoMatchFile)
         Catch excError As Exception
             MsgBox("Error opening files!" & vbCrLf & excError.Message)
+            If Not srSource Is Nothing Then srSource.Close()
+            If Not swMatch Is Nothing Then swMatch.Close()
             Exit Sub
         End Try
 
@@ -419,6 +421,8 @@ Partial Module ResultsFilesProcessing
             swNoMatch = New System.IO.StreamWriter(sNoMatchFile)
         Catch excError As Exception
             MsgBox("Error opening files!" & vbCrLf & excError.Message)
+            If Not srSource Is Nothing Then srSource.Close()
+            If Not swMatch Is Nothing Then swMatch.Close()
             Exit Sub
         End Try
 
@@ -500,6 +504,8 @@ Partial Module ResultsFilesProcessing
             swNoMatch = New System.IO.StreamWriter(sNoMatchFile)
         Catch excError As Exception
             MsgBox("Error opening files!" & vbCrLf & excError.Message)
+            If Not srSource Is Nothing Then srSource.Close()
+            If Not swMatch Is Nothing Then swMatch.Close()
             Exit Sub
         End Try
         iUBoundPatterns = UBound(sPatterns)
