@@ -335,7 +335,7 @@ Partial Module ResultsFilesProcessing
                     ' becomes "cats". Only the first site term is ever removed.
                     sSearch = sSearch.Substring(0, iPos - 1)
                 Else
-                    sSearch = sSearch.Substring(0, iPos - 1) & sSearch.Substring(iNextSpace + 1)
+                    sSearch = sSearch.Substring(0, iPos) & sSearch.Substring(iNextSpace + 1)
                 End If
             End If
         End If

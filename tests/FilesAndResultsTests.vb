@@ -581,6 +581,12 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub TableOfSearchesDropsASiteTermBetweenWords()
+        ResultsFilesProcessing.MakeTableOfSearchesForEachURL({Nothing, W("lr.txt", "http://a.example/p|A|cats site:a.example dogs|s")}, 1, P("t.txt"))
+        Assert.Equal("URL|Title|Snippet|cats dogs", R(P("t.txt"))(0))
+    End Sub
+
+    <Fact>
     Public Sub OverviewTableBySite()
         ResultsFilesProcessing.SummariseOverviewTableBySite(W("overview.html", "<tr><td>-</td><td>cats site:a.example</td><td><a href=""urls1.htm"">3</a></td><td><a href=""domains1.htm"">5</a></td><td>x</td></tr>"), P("out.txt"))
         Assert.Equal({"Site|cats", "a.example|3", "", "Site|cats", "a.example|5"}, R(P("out.txt")))
