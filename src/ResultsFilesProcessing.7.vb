@@ -44,9 +44,9 @@ Partial Module ResultsFilesProcessing
 
         If iStartPos > iEnd Then Return ""
 
-        i = sText.IndexOf("@", iStartPos)
+        i = sText.IndexOf("@", iStartPos + 1)
         ' IndexOf returns -1 when no '@' remains, which ends the loop; an '@' exactly at iStartPos
-        ' is also not used.
+        ' is skipped, not taken as the end of the page.
         Do While i > iStartPos And i < iEnd
             i0 = i - 1
             Do While i0 > iStartPos
@@ -132,7 +132,7 @@ Partial Module ResultsFilesProcessing
             If sCountryName = "" Then Return vbTab
         End If
 
-        i0 = sText.IndexOf("@")
+        i0 = sText.IndexOf("@", Math.Min(iStartPos + 1, sText.Length))
         Do While i0 > iStartPos And i0 < iEnd
             i1 = i0 - 1
             Do While i1 > iStartPos
@@ -210,6 +210,7 @@ Partial Module ResultsFilesProcessing
                 Return ""
             End If
         End If
+        i = sEmail.IndexOf("@")
 
         '********************************************************
         ' Limit the end of the email domain name (.aaa, .com, 
@@ -380,9 +381,9 @@ Partial Module ResultsFilesProcessing
         Dim sChar As String
 
         j = sTextLC.length
-        ' The loop stops at j - 2, so the last character is never tested. When every tested
-        ' character is a letter, the result is j - 1. For "cats" starting at 0, the result is 3.
-        For i = iTermMidPos To j - 2
+        ' The loop runs to j - 1, so every character is tested. When every tested
+        ' character is a letter, the result is j. For "cats" starting at 0, the result is 4.
+        For i = iTermMidPos To j - 1
             sChar = sTextLC.Substring(i, 1)
             If sChar >= "a"c AndAlso sChar <= "z"c Then
             Else
