@@ -34,11 +34,13 @@ Partial Module ResultsFilesProcessing
         sTitleIncludeNCS = sTitleIncludeNCS.ToLower
         sURLIncludeNCS = sURLIncludeNCS.ToLower
         sURLExcludeNCS = sURLExcludeNCS.ToLower
+        sTitleExcludeNCS = sTitleExcludeNCS.ToLower
 
         ' Patterns get the same spacing as the titles and snippets below, so "dept." becomes "dept
         ' ." and still matches word by word.
         ResultsFilesProcessing.InsertSpacesAroundPunctuation(sTitleIncludeNCS)
         ResultsFilesProcessing.InsertSpacesAroundPunctuation(sSnippetIncludeCS)
+        ResultsFilesProcessing.InsertSpacesAroundPunctuation(sTitleExcludeNCS)
 
         ' Spaces next to "|" would otherwise stay on the split patterns and have to match
         ' literally.
@@ -113,7 +115,9 @@ Exclude:                SWRemoved.WriteLine(sRecord)
             ' Only the first occurrence of each pattern is tested; if that one fails the
             ' word-boundary checks, later occurrences in the same text are not tried.
             iLoc = sText.IndexOf(sFind(i))
-            If iLoc >= 0 Then
+            ' An empty pattern, left by a blank list or a doubled "|", matches nothing; a lone "*"
+            ' (empty with the end flag) still matches every text.
+            If iLoc >= 0 AndAlso (sFind(i) <> "" OrElse bHasWildcardAtEnd(i)) Then
                 If iLoc = 0 OrElse sText.Substring(iLoc - 1, 1) = sSeparator Then
                     ' Passes when the pattern has a trailing wildcard, ends exactly at the end of
                     ' the text, or is followed by the separator; the length test comes first, so
@@ -152,10 +156,9 @@ Exclude:                SWRemoved.WriteLine(sRecord)
         ReDim bHasWildcardAtStart(UBound(sTexts))
         ReDim bHasWildcardAtEnd(UBound(sTexts))
         For i = 0 To UBound(sTexts)
-            ' An empty element makes LastIndexOf and Length - 1 both -1, so Substring(0, -1)
-            ' throws; every element must be non-empty. The trailing "*" is stripped before the
-            ' leading one, so a lone "*" becomes "" with only the end flag set.
-            If sTexts(i).LastIndexOf("*") = sTexts(i).Length - 1 Then
+            ' An empty element is left as it is, with no flags. The trailing "*" is stripped before
+            ' the leading one, so a lone "*" becomes "" with only the end flag set.
+            If sTexts(i).Length > 0 AndAlso sTexts(i).LastIndexOf("*") = sTexts(i).Length - 1 Then
                 sTexts(i) = sTexts(i).Substring(0, sTexts(i).Length - 1)
                 bHasWildcardAtEnd(i) = True
             End If
@@ -238,6 +241,7 @@ Exclude:                SWRemoved.WriteLine(sRecord)
         Dim SRLong As New IO.StreamReader(sLongResults)
         Dim SRQuery As New IO.StreamReader(sQueryFile)
         Dim SW As New IO.StreamWriter(sShortResultsFile)
+        Try
 
         ' Both files need at least one line, because the first ReadLine result is split at once
         ' and Nothing would fail there.
@@ -298,9 +302,11 @@ Exclude:                SWRemoved.WriteLine(sRecord)
             Loop While Not sQueryRecord Is Nothing
         End If
 
+        Finally
         SRLong.Close()
         SRQuery.Close()
         SW.Close()
+        End Try
     End Sub
 
     ''' <summary>
@@ -591,7 +597,7 @@ Exclude:                SWRemoved.WriteLine(sRecord)
         Dim SW As New IO.StreamWriter(sTargetLongFile)
 
         sLine = SR.ReadLine
-        While Not sLine = Nothing
+        While Not sLine Is Nothing
             ssplit = Split(sLine, ControlChars.Tab)
 
             If Not UBound(ssplit) < 2 Then

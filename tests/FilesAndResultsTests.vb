@@ -471,6 +471,12 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub MergeMultipleQueriesCopiesLinesAfterABlankLine()
+        ResultsFilesProcessing.MergeMultipleQueriesInLongFile(W("lr.txt", "http://a.example/|A|cats|s", "", "http://b.example/|B|dogs|s"), {"", "cats"}, 1, P("m.txt"))
+        Assert.Contains("http://b.example/|B|dogs|s", R(P("m.txt")))
+    End Sub
+
+    <Fact>
     Public Sub HtmlReportOfDomainsAndUrls()
         LR("rep/lr.txt")
         W("rep/other data.txt", "kept")
