@@ -268,6 +268,7 @@ Module SearchYouTube
                 ExtractCommentsFromYouTubeXML_xml(sResults, sgCommentID, sgCommentPublished, sgCommentUpdated, sgCommentTitle, sgCommentContent, sgCommentAuthorName, sgCommentAuthorURI, sgCommentInReplyTo, igCommentCount, sNextPageURL)
                 If bSaveAPIXML Then swLogFile.WriteLine(sResults)
             End While
+            If igCommentCount > UBound(sgCommentPosterInfo) Then ReDim Preserve sgCommentPosterInfo(UBound(sgCommentID))
             For iIndex = 1 To igCommentCount
                 ' The poster-info array is not cleared when igCommentCount is reset, so any text
                 ' left in this slot from an earlier video is removed first.
@@ -978,6 +979,8 @@ Module SearchYouTube
                 swOutputDetailed.Close()
             Catch ex As Exception
                 MsgBox("Can't open results files! " & sOutputYouTubeVideoIDandURLFile & " and/or " & sOutputYouTubeVideoIDFile, vbOKOnly, ex.Message)
+                If swOutputID IsNot Nothing Then swOutputID.Close()
+                If swOutputDetailed IsNot Nothing Then swOutputDetailed.Close()
                 Exit Sub
             End Try
         End If
@@ -1492,6 +1495,7 @@ Module SearchYouTube
         End Try
 
         'Print headings here to avoid having them for each search term
+        Call GetYouTubeUserInfo_HeaderRow(sYouTubeCommenterHeaderInfo)
         swOutputCommentsAndCommenterInfo.WriteLine("Search" & vbTab & "Videos" & vbTab & "Matches" & vbTab & "VideoID" _
                                             & vbTab & "Published" & vbTab & "CommentsGot" & vbTab & "AllComments" & vbTab & "Replies" & vbTab & "MatchingReplies" _
                                             & vbTab & "Comment" & vbTab & sYouTubeCommenterHeaderInfo)
@@ -3099,13 +3103,9 @@ Module SearchYouTube
         If iDescriptionWordCount = -1 Then iDescriptionWordCount = 0
         Call ExtractTextAndCountWords(sVideoInfo, "<media:title type='plain'>", "</media:title>", sTitle, iTitleWordCount)
         If iTitleWordCount = -1 Then iTitleWordCount = 0
-        If sTitle.IndexOf(vbTab) <> 0 Then
-            sTitle = sTitle.Replace(vbTab, "     ")
-            If sTitle.IndexOf(vbLf) <> 0 Then
-                sTitle = sTitle.Replace(vbLf, "")
-                If sTitle.IndexOf(vbCr) <> 0 Then sTitle = sTitle.Replace(vbCr, "<br>")
-            End If
-        End If
+        If sTitle.IndexOf(vbTab) >= 0 Then sTitle = sTitle.Replace(vbTab, "     ")
+        If sTitle.IndexOf(vbLf) >= 0 Then sTitle = sTitle.Replace(vbLf, "")
+        If sTitle.IndexOf(vbCr) >= 0 Then sTitle = sTitle.Replace(vbCr, "<br>")
         swVideoInfo.WriteLine(sYouTubeID _
                             & vbTab & iViewCount _
                             & vbTab & iCommentHintCount _
