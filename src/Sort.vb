@@ -867,7 +867,7 @@ Module Sort
 
         ' The Integer/Integer overload sorts by frequency ascending and then by original position.
         QuickSortNumbersWithNumbers(iFreq, iIndexSortOfFrequency, 1, iLastElement)
-        For i = 1 To iLastElement
+        For i = iLastElement To 1 Step -1
             iPosition = iIndexSortOfFrequency(i)
             ' Output stops at the first entry below iMinFrequencyToPrint, and later entries are
             ' not examined. With the default 0 and non-negative frequencies, every entry is
@@ -2219,6 +2219,7 @@ Module Sort
 
         ' First read in input file
         FileOpen(1, sInputFile, OpenMode.Input)
+        Try
         Do Until EOF(1)
             sLineRead = LineInput(1)
             ' Blank lines are dropped, so the output can have fewer lines than the input.
@@ -2229,7 +2230,9 @@ Module Sort
 
         Loop
 
-        FileClose(1)
+        Finally
+            FileClose(1)
+        End Try
         ' Sort lines
         QuickSortStrings(sOutputLines, 1, iLineCount)
 
@@ -2885,6 +2888,7 @@ Module Sort
 
         Dim SR As New System.IO.StreamReader(sInputFile)
         Dim SW As New System.IO.StreamWriter(sOutputFile)
+        Try
         sNextLine = SR.ReadLine
         If sNextLine IsNot Nothing Then
             If bContainsHeader Then
@@ -2915,7 +2919,10 @@ Module Sort
         ' Sort iIndex(), ascending to order the sort by primary, secondary
         ' Make index
         Indexed2IntegersSortAndWrite(sAllLines, iSortColumn1, iSortColumn2, iIndex, iL, bSortAscending, SW)
-        SW.Close()
+        Finally
+            SR.Close()
+            SW.Close()
+        End Try
     End Sub
     ''' <summary>
     ''' Two text columns, 1-based on input, compared with the string operators.
@@ -3159,8 +3166,8 @@ Module Sort
 
         Do While Not sNextLine Is Nothing
             sFields = sNextLine.Split(ControlChars.Tab)
-            ' A line is kept when it has at least iInsertCol + 1 fields.
-            If UBound(sFields) >= iInsertCol Then
+            ' A line is kept when it has both the lookup and the insert column.
+            If UBound(sFields) >= System.Math.Max(iInsertCol, iLookupCol) Then
                 ' can use this line
                 iKeyCount = iKeyCount + 1
                 sKey(iKeyCount) = sFields(iLookupCol)
@@ -3286,6 +3293,7 @@ Module Sort
         ' Integer division here rounds to nearest even. 250,000,000 lines gives 2.5, which becomes
         ' 2 chunks, and 350,000,000 gives 3.5, which becomes 4.
         iChunks = iMaxLines / MaxChunk
+        If iChunks < 1 Then iChunks = 1
         If iMaxLines < 2 Then Exit Sub
 
         Dim iX() As Integer
@@ -3325,14 +3333,14 @@ Module Sort
         ' sort the chunked column one so you can chunk the file up into that many chunks
         Application.DoEvents()
         QuickSortIntegers(iX, 1, j)
-        iBreaks(0) = iX(1)
+        iBreaks(0) = Integer.MinValue
         For iL = 1 To iChunks - 1
             ' The breaks are evenly spaced samples in the sorted column. With j = 100 and iChunks
-            ' = 4 they are iX(25), iX(50) and iX(75), plus iX(1) and iX(100) at the ends. j /
-            ' iChunks * iL is a floating value rounded to an index.
+            ' = 4 they are iX(25), iX(50) and iX(75), plus the lowest and highest Integer values
+            ' at the ends. j / iChunks * iL is a floating value rounded to an index.
             iBreaks(iL) = iX(j / iChunks * iL)
         Next
-        iBreaks(iChunks) = iX(j)
+        iBreaks(iChunks) = Integer.MaxValue
 
         ' Sort each chunk that is new and then add the file
         For iL = 1 To iChunks
@@ -3349,13 +3357,15 @@ Module Sort
         ' Ranges are [b0, b1-1], [b1, b2-1] and so on, and the last one is [b(n-1), bn] inclusive.
         ' They do not overlap, so appending them in order keeps the primary key ascending. Each
         ' call reads the whole source file twice, once to count and once to load.
-        SortFile2IntegersAscendingBetweenTwoIntegerValues(sSourceFile, iCol1, iCol2, iBreaks(0), iBreaks(1) - 1, bContainsHeader, swOut)
-        Application.DoEvents()
+        If iChunks > 1 Then
+            SortFile2IntegersAscendingBetweenTwoIntegerValues(sSourceFile, iCol1, iCol2, iBreaks(0), iBreaks(1) - 1, bContainsHeader, swOut)
+            Application.DoEvents()
+        End If
         For iL = 2 To iChunks - 1
             SortFile2IntegersAscendingBetweenTwoIntegerValues(sSourceFile, iCol1, iCol2, iBreaks(iL - 1), iBreaks(iL) - 1, False, swOut)
             Application.DoEvents()
         Next
-        SortFile2IntegersAscendingBetweenTwoIntegerValues(sSourceFile, iCol1, iCol2, iBreaks(iChunks - 1), iBreaks(iChunks), False, swOut)
+        SortFile2IntegersAscendingBetweenTwoIntegerValues(sSourceFile, iCol1, iCol2, iBreaks(iChunks - 1), iBreaks(iChunks), bContainsHeader And iChunks = 1, swOut)
         Application.DoEvents()
         swOut.Close()
     End Sub
@@ -3405,6 +3415,8 @@ Module Sort
                     iLineRead = iLineRead - 1
 
                 End If
+            Else
+                iLineRead = iLineRead - 1
             End If
 
             ' Get next line
@@ -3449,6 +3461,7 @@ Module Sort
         ' This rounds like the division above: 150,000,000 lines gives 1.5, which becomes 2
         ' chunks.
         iChunks = iMaxLines / MaxChunk
+        If iChunks < 1 Then iChunks = 1
         If iMaxLines < 2 Then
             Exit Sub
         End If
@@ -3490,11 +3503,11 @@ Module Sort
         ' sort the chunked column one so you can chunk the file up into that many chunks
         Application.DoEvents()
         QuickSortIntegers(iX, 1, j)
-        iBreaks(0) = iX(1)
+        iBreaks(0) = Integer.MinValue
         For iL = 1 To iChunks - 1
             iBreaks(iL) = iX(j / iChunks * iL)
         Next
-        iBreaks(iChunks) = iX(j)
+        iBreaks(iChunks) = Integer.MaxValue
 
         ' Sort each chunk that is new and then add the file
         For iL = 1 To iChunks
@@ -3508,13 +3521,15 @@ Module Sort
         Dim swOut As New System.IO.StreamWriter(sSaveFile)
         ' The first chunk always writes the header, so the output keeps the first line of the
         ' source.
-        SortFileIntegerAscendingDoubleDescendingBetweenTwoIntegerValues(sSourceFile, iIntegerCol, iDoubleCol, iBreaks(0), iBreaks(1) - 1, True, swOut)
-        Application.DoEvents()
+        If iChunks > 1 Then
+            SortFileIntegerAscendingDoubleDescendingBetweenTwoIntegerValues(sSourceFile, iIntegerCol, iDoubleCol, iBreaks(0), iBreaks(1) - 1, True, swOut)
+            Application.DoEvents()
+        End If
         For iL = 2 To iChunks - 1
             SortFileIntegerAscendingDoubleDescendingBetweenTwoIntegerValues(sSourceFile, iIntegerCol, iDoubleCol, iBreaks(iL - 1), iBreaks(iL) - 1, False, swOut)
             Application.DoEvents()
         Next
-        SortFileIntegerAscendingDoubleDescendingBetweenTwoIntegerValues(sSourceFile, iIntegerCol, iDoubleCol, iBreaks(iChunks - 1), iBreaks(iChunks), False, swOut)
+        SortFileIntegerAscendingDoubleDescendingBetweenTwoIntegerValues(sSourceFile, iIntegerCol, iDoubleCol, iBreaks(iChunks - 1), iBreaks(iChunks), iChunks = 1, swOut)
         Application.DoEvents()
         swOut.Close()
     End Sub
@@ -3563,6 +3578,8 @@ Module Sort
                     iLineRead = iLineRead - 1
 
                 End If
+            Else
+                iLineRead = iLineRead - 1
             End If
 
             ' Get next line
