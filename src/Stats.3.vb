@@ -225,6 +225,7 @@ Partial Module Stats
                         Exit For
                     End If
                 Next j
+                If j = iValueCount Then iValueFrequencyInResample(iValueCount) += 1
             Next k
             iSample(i) = i
             For j = 1 To iValueCount
@@ -370,6 +371,7 @@ Partial Module Stats
         Dim iBlankCount As Integer
         Dim sSave As System.IO.StreamWriter
         Dim sr As New System.IO.StreamReader(sInputFile)
+        Try
         s = sr.ReadLine
         If s <> "" Then
             StringArrayHeader = s.Split(vbTab)
@@ -409,7 +411,9 @@ Partial Module Stats
                 End If
                 If iSplitCol >= 0 Then
                     'Populate the Split description array
-                    If sSplitDelimiterUseTextAfter <> "" Then
+                    If UBound(StringArray) < iSplitCol Then
+                        sSplitSource = ""
+                    ElseIf sSplitDelimiterUseTextAfter <> "" Then
                         iSplitPosition = StringArray(iSplitCol).LastIndexOf(sSplitDelimiterUseTextAfter)
                         ' Only one character after the match is skipped, so the delimiter is
                         ' treated as a single character. If the delimiter is absent, the whole
@@ -423,7 +427,9 @@ Partial Module Stats
             End If
             s = sr.ReadLine
         End While
+        Finally
         sr.Close()
+        End Try
         Application.DoEvents()
         If iBlankCount = 0 Then
             Exit Sub
@@ -460,9 +466,9 @@ Partial Module Stats
                 iCount1 = 0
                 iCount2 = 0
                 ' fData1 to fData4 are reused for every split and column. Only the first iCount1
-                ' or iCount2 entries belong to the current split.
+                ' or iCount2 entries belong to the current split. Missing cells (-1) are left out.
                 For k = 1 To iBlankCount
-                    If iTriePosition(k) = i Then
+                    If iTriePosition(k) = i AndAlso fData(j, k) <> iNonSelectionCodeBlank Then
                         ' Flagged rows go to the Nonblank set (fData2/fData4, iCount2), and the
                         ' rest go to the Blank set (fData1/fData3, iCount1).
                         If bFlagMissingDataBlankInOptionalSplitColumn(k) Then 'Data is present in the optional select column (OPTIONAL) and the data has an entry in that column

@@ -271,6 +271,12 @@ Public Class StatsAndMatricesTests
     End Sub
 
     <Fact>
+    Public Sub MeansAndConfidenceIntervalsLeaveOutBlankCells()
+        Stats.CalculateMeanAnd95CIForColsInAllFiles({W("in.txt", "g|x", "a|1", "a|", "a|2")}, {2}, 1, "", 0)
+        Assert.Contains(R(P("in_CIs.txt")), Function(s) s.StartsWith("a|2|1.500000|6.355000|6.355000|0.707107|"))
+    End Sub
+
+    <Fact>
     Public Sub InvertedImage()
         Using bmImage As New System.Drawing.Bitmap(2, 1)
             bmImage.SetPixel(0, 0, System.Drawing.Color.FromArgb(8, 16, 24))
