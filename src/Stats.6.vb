@@ -16,6 +16,7 @@ Partial Module Stats
         iDatesCount = 0
 
         Dim sr As New StreamReader(sSourceFile)
+        Try
         ' The first line is a header and is skipped.
         Dim sLine As String = sr.ReadLine
         If Not sLine Is Nothing Then
@@ -33,7 +34,11 @@ Partial Module Stats
                 If words(iDatesCol).Length = 4 Then
                     ' A four-character date field is read as a year and set to 1 January, e.g.
                     ' "2015" becomes 1 Jan 2015.
-                    dateValue = New Date(CInt(Val(words(iDatesCol))), 1, 1)
+                    Try
+                        dateValue = New Date(CInt(Val(words(iDatesCol))), 1, 1)
+                    Catch ex As Exception
+                        dateValue = New Date(1900, 1, 1)
+                    End Try
                 Else
                     Try
                         dateValue = DateTime.Parse(words(iDatesCol))
@@ -77,7 +82,9 @@ Partial Module Stats
             End If
             sLine = sr.ReadLine
         Loop
-        sr.Close()
+        Finally
+            sr.Close()
+        End Try
 
         ' Only values of exactly -1 become 0; other negative values are kept.
         If bTreatMinus1AsZero Then
@@ -129,6 +136,7 @@ Partial Module Stats
         ' The file is opened for appending, so each run adds a new header row and its results
         ' below any earlier output.
         Dim sw As New StreamWriter(sSaveFile, True)
+        Try
         sw.Write("File" & vbTab & "Records")
         For c = 0 To UBound(sColNames)
             sw.Write(vbTab & words(iCols(c)))
@@ -147,7 +155,9 @@ Partial Module Stats
             sw.WriteLine()
         Next r
 
-        sw.Close()
+        Finally
+            sw.Close()
+        End Try
 
     End Sub
 
@@ -634,7 +644,7 @@ Partial Module Stats
     End Sub
 
     Public Sub CombineMutipleSamples(ByVal fMean() As Double, ByVal fSD() As Double, ByRef iSampleSize() As Integer, ByVal iFirstSample As Integer, ByVal iLastSample As Integer, _
-                                     ByVal fMeanCombined As Double, ByVal fSDCombined As Double, ByVal iNCombined As Integer)
+                                     ByRef fMeanCombined As Double, ByRef fSDCombined As Double, ByRef iNCombined As Integer)
 
         Dim a As Integer
 
@@ -775,7 +785,7 @@ Partial Module Stats
         Loop
 
         'final line in file
-        PrintWeightedEntriesInLine(sCurrentMain, iSecondaryItemNames, dSecondaryItemWeightedSum, iSecondaryItemCount, sw)
+        If iSecondaryItemCount > 0 Then PrintWeightedEntriesInLine(sCurrentMain, iSecondaryItemNames, dSecondaryItemWeightedSum, iSecondaryItemCount, sw)
 
         sr.Close()
         sw.Close()
