@@ -42,7 +42,7 @@ Partial Module Stats
         Return n
     End Function
     Public Function f_SampleMeanByCol(ByRef iArr(,) As Integer, iCol As Integer, iArrFirst As Integer, iArrLast As Integer, iMissing As Double) As Double
-        Dim Sum As Integer
+        Dim Sum As Double
         Dim iCount As Integer
         Dim i As Integer
         'Guard
@@ -527,7 +527,7 @@ Partial Module Stats
     End Function
     Public Function f_MeanIntFixedCol1(ByRef iArray(,) As Integer, iFirstCol As Integer, iSecondColFirst As Integer, iSecondColLast As Integer, iMissing As Integer) As Double
         Dim iCount As Integer
-        Dim iSum As Integer
+        Dim iSum As Long
         Dim i As Integer
         For i = iSecondColFirst To iSecondColLast
             If iArray(iFirstCol, i) <> iMissing Then
