@@ -95,7 +95,7 @@ Module SubQueryGenerator
             If fThisTermProportion <= fProportionOfHitsToSplitUpon Then
                 ' This is a substring test, so a term that appears anywhere inside the query text,
                 ' even within a longer word, is skipped.
-                If InStr(sMainQuery, modDynamicVocabulary.sgVocab(iSortedIndex(i)), CompareMethod.Binary) = 0 Then
+                If InStr(sMainQuery, modDynamicVocabulary.sgVocab(iSortedIndex(i)), CompareMethod.Text) = 0 Then
                     'If the term is not already in the query then
                     'Set the new subquery 1 to be the main query with the string added...
                     sSubQuery1 = sMainQuery + " " + modDynamicVocabulary.sgVocab(iSortedIndex(i))
@@ -112,7 +112,7 @@ Module SubQueryGenerator
             ' A proportion of 1 is excluded because every page already has the word, so adding or
             ' negating it cannot split the results.
             If fThisTermProportion > fProportionOfHitsToSplitUpon And fThisTermProportion < 1 Then
-                If InStr(sMainQuery, modDynamicVocabulary.sgVocab(iSortedIndex(i)), CompareMethod.Binary) = 0 Then
+                If InStr(sMainQuery, modDynamicVocabulary.sgVocab(iSortedIndex(i)), CompareMethod.Text) = 0 Then
                     'If the term is not already in the query then
                     'Set the new subquery 1 to be the main query with the string added...
                     sSubQuery1 = sMainQuery + " " + modDynamicVocabulary.sgVocab(iSortedIndex(i))
