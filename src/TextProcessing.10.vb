@@ -18,9 +18,12 @@ Partial Module TextProcessing
         iMatchCol -= 1
         iSaveCol -= 1
 
-        Dim iLines As Integer = i_CountLinesInFile(sFiles(UBound(sFiles)), False)
-        ' Room for every line of every file being a distinct key, sized from the last file by
-        ' array index. Example: 3 files of 100 lines gives 101 * 3 = 303 slots.
+        Dim iLines As Integer = 0
+        For iFile = 0 To UBound(sFiles)
+            iLines = Math.Max(iLines, CInt(i_CountLinesInFile(sFiles(iFile), False)))
+        Next
+        ' Room for every line of every file being a distinct key, sized from the longest file.
+        ' Example: 3 files of at most 100 lines gives 101 * 3 = 303 slots.
         Dim iMaxPossUniqueStrings As Integer = (iLines + 1) * (UBound(sFiles) + 1)
         Dim iOutputData(,) As String
 
@@ -278,9 +281,9 @@ Partial Module TextProcessing
     Public Function s_StringAfterFirstMatch(ByRef sText As String, ByRef sMatchString As String) As String
         Dim iIndex As Integer = sText.IndexOf(sMatchString)
         If iIndex < 0 Then Return ""
-        ' Returns text from one character after the match start, so "a=b" with "=" gives "b", and
+        ' Returns text after the end of the match, so "a=b" with "=" gives "b", and
         ' a separator at the end gives "".
-        If iIndex = sText.Length Then Return "" Else Return sText.Substring(iIndex + 1)
+        If iIndex = sText.Length Then Return "" Else Return sText.Substring(iIndex + sMatchString.Length)
     End Function
 
     ''' <summary>
@@ -660,8 +663,6 @@ Partial Module TextProcessing
                 If bFirstCharIsLower Then
                     Return sText.Substring(0, i)
                 End If
-            Else
-                bFirstCharIsLower = False
             End If
         Next
         Return sText 'no truncation needed

@@ -961,6 +961,15 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub ColumnsMergeWhenAnEarlierFileHasMoreKeysThanTheLast()
+        W("b.txt", "k|n", "p|1", "q|2", "r|3", "s|4", "t|5", "u|6", "v|7", "w|8")
+        W("a.txt", "k|n", "p|9")
+        File.SetLastWriteTime(P("b.txt"), Date.Now.AddDays(-1))
+        TextProcessing.MergeTextFileColumns({P("b.txt"), P("a.txt")}, 1, 2, False, False, P("m.txt"))
+        Assert.Equal({"n|b|a", "p|1|9", "q|2|", "r|3|", "s|4|", "t|5|", "u|6|", "v|7|", "w|8|", ""}, R("m.txt"))
+    End Sub
+
+    <Fact>
     Public Sub CommentSearchesAreReplacedByTheVideosChannelIds()
         W("v.txt", "video|channel|name", "v1|c1|Cat TV", "v2|c1|Cats", "v3|c2|Dogs")
         W("c.txt", "q|video|text", "s|v2|nice", "s|v9|odd", "s|v1|ok", "short")
