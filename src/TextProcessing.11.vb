@@ -43,7 +43,10 @@ Partial Module TextProcessing
 
         Dim sLine As String
         Dim sBufferArray() As String
+        ' A capacity below 1 could never grow by doubling, so nothing is read.
+        If iDataMax < 1 Then Exit Sub
         Dim InFile As New StreamReader(sFilename)
+        Try
         sLine = InFile.ReadLine
         If Not sLine Is Nothing Then
             sLine = InFile.ReadLine
@@ -68,7 +71,9 @@ Partial Module TextProcessing
             End If
             sLine = InFile.ReadLine()
         End While
-        InFile.Close()
+        Finally
+            InFile.Close()
+        End Try
     End Sub
     ''' <summary>
     ''' Unlike the numeric reader, every non-blank line takes a slot even when the row is too short,
