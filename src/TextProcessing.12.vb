@@ -88,6 +88,7 @@ Partial Module TextProcessing
         File.Move(sFile, sBakFile)
         Dim oRead As New StreamReader(sBakFile)
         Dim oWrite As New StreamWriter(sFile)
+        Try
         sLine = oRead.ReadLine
         Do While Not sLine Is Nothing
             ' Lines without a quotation mark are copied unchanged.
@@ -112,7 +113,9 @@ Partial Module TextProcessing
             oWrite.WriteLine(sLine)
             sLine = oRead.ReadLine
         Loop
-        oRead.Close() : oWrite.Close()
+        Finally
+            oRead.Close() : oWrite.Close()
+        End Try
     End Sub
     ''' <summary>
     ''' Returns the number of entries put in a local trie; a negative column gives 0 without opening
@@ -146,6 +149,10 @@ Partial Module TextProcessing
                     ' value of its own.
                     sSplit = sLine.Split(CChar(sSplitter))
                     For iSplit = 0 To UBound(sSplit)
+                        If iDifferentValues = iUpperLimitOfLines Then
+                            iUpperLimitOfLines = iUpperLimitOfLines * 2
+                            ReDim Preserve sTrieString(iUpperLimitOfLines), iTrieLessPtr(iUpperLimitOfLines), iTrieMorePtr(iUpperLimitOfLines)
+                        End If
                         iTriePtr = i_GetTriePositionForString(sSplit(iSplit), sTrieString, iTrieLessPtr, iTrieMorePtr, iDifferentValues, False)
                     Next
                 End If
@@ -454,7 +461,7 @@ Partial Module TextProcessing
         iFirstIdenticalWord = iFirstWord
         ' Entries iFirstWord to iLastWord of iWordShortIndex must be sorted on sWordShortened so
         ' that equal short forms are adjacent.
-        For iWord1 = iFirstWord + 1 To iLastWord
+        For iWord1 = iFirstWord To iLastWord
             ' OrElse stops before reading iWord1 + 1 on the last entry, which would be past the
             ' range. A group ends where the next shortened word differs or the range ends.
             If iWord1 = iLastWord OrElse sWordShortened(iWordShortIndex(iWord1)) <> sWordShortened(iWordShortIndex(iWord1 + 1)) Then
@@ -491,7 +498,7 @@ Partial Module TextProcessing
     End Sub
     Public Sub LoadCorrectSpellingWords(ByRef sCorrectSpellingFileNameSorted As String, ByRef sCorrectWord() As String, ByRef iCorrectWordCount As Integer, ByRef iCorrectWordMax As Integer)
         'Read a sorted list of correct spelling words into array sCorrectWord
-        Dim oRead As IO.StreamReader
+        Dim oRead As IO.StreamReader = Nothing
         Dim sLine As String
         ' A missing file returns at once, leaving the array and the count as they were.
         If Not File.Exists(sCorrectSpellingFileNameSorted) Then Exit Sub
@@ -521,6 +528,8 @@ Partial Module TextProcessing
             ' A read error is shown in a message box; words read before it stay, and
             ' iCorrectWordCount counts them.
             MsgBox("Error reading file " & sCorrectSpellingFileNameSorted & vbCrLf & ex.Message)
+        Finally
+            If oRead IsNot Nothing Then oRead.Close()
         End Try
     End Sub
     Public Sub ConsolidateFileColumnSetsAllFiles(ByRef sSourceFolder As String)
@@ -577,7 +586,8 @@ Partial Module TextProcessing
         'Create header line and subsequent lines
         sLine = oReader.ReadLine
         ' Skips lines shorter than two characters or starting with a tab, up to the header line.
-        Do While sLine.Length < 2 OrElse sLine.IndexOf(CStr(vbTab)) = 0 : sLine = oReader.ReadLine : Loop
+        Do While sLine IsNot Nothing AndAlso (sLine.Length < 2 OrElse sLine.IndexOf(CStr(vbTab)) = 0) : sLine = oReader.ReadLine : Loop
+        If sLine Is Nothing Then oReader.Close() : Exit Sub
         sSplit = sLine.Split(CChar(vbTab))
         ' The header's first cell becomes the title of the output's first column.
         sFirstColTitle = sSplit(0)

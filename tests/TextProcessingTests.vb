@@ -614,6 +614,15 @@ Public Class TextProcessingTests
         Assert.StartsWith("cool|cool|", R("s.txt")(1))
     End Sub
 
+    <Fact>
+    Public Sub AWordWithAShortFormOfItsOwnIsNotGroupedWithTheNext()
+        W("w.txt", "word|freq", "ant|4", "cool|5", "coool|2")
+        W("spell.txt", "ant", "cool")
+        TextProcessing.AnalyseLetterRepetitionInWords(P("w.txt"), True, 0, 1, P("spell.txt"), P("s.txt"))
+        Assert.Equal(2, R("s.txt").Length)
+        Assert.StartsWith("cool|cool|5|7|", R("s.txt")(1))
+    End Sub
+
     '''<summary>A rutra row: ID from the eleventh character of column 0, title 1, abstract 11, score 76.</summary>
     Private Shared Function RutraRow(ByVal sID As String, ByVal sTitle As String, ByVal sAbstract As String, ByVal sScore As String) As String
         Dim sCells(76) As String
