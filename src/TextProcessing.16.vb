@@ -8,6 +8,7 @@ Partial Module TextProcessing
             sTargetFile = sFolder & "\" & s_FolderFinalOfDirectory(sFolder) & " Jsonl.txt"
         End If
         Dim swOutput As New StreamWriter(sTargetFile)
+        Try
 
         Dim sFiles() As String = Directory.GetFiles(sFolder, sFileNameEndingPattern)
         For iFile As Integer = 0 To UBound(sFiles)
@@ -19,7 +20,9 @@ Partial Module TextProcessing
             End If
         Next iFile
 
-        swOutput.Close()
+        Finally
+            swOutput.Close()
+        End Try
     End Sub
 
     Public Sub EscapeLineForJson(ByRef sLine As String)
@@ -49,6 +52,7 @@ Partial Module TextProcessing
         Dim srIn As New StreamReader(sTsvFile, System.Text.Encoding.UTF8)
         Dim swOut As New StreamWriter(sJsonSaveFile, False, System.Text.Encoding.UTF8)
         Dim swOutFT As New StreamWriter(sFineTuneSaveFile, False, System.Text.Encoding.UTF8)
+        Try
         Dim sInline As String
         sInline = srIn.ReadLine
         ' The first line is a header and is skipped.
@@ -71,9 +75,11 @@ Partial Module TextProcessing
             End If
             sInline = srIn.ReadLine
         Loop
-        srIn.Close()
-        swOut.Close()
-        swOutFT.Close()
+        Finally
+            srIn.Close()
+            swOut.Close()
+            swOutFT.Close()
+        End Try
     End Sub
     Public Function s_SentimentPrompt(ByRef sPos As String, ByRef sNeg As String) As String
         Dim sPosPrompt, sNegPrompt, sPrompt As String
@@ -233,7 +239,7 @@ Partial Module TextProcessing
         ' No header is skipped, so the first line is converted like the rest.
         Do Until sInline Is Nothing
             sParts = sInline.Split(vbTab)
-            If UBound(sParts) >= iIDCol Then
+            If UBound(sParts) >= iIDCol AndAlso UBound(sParts) >= iTextCols.Max() Then
                 swOut.Write(sParts(iIDCol) & vbTab)
                 For iCol = 0 To UBound(iTextCols)
                     EscapeLineForJson(sParts(iTextCols(iCol)))
