@@ -51,7 +51,7 @@ Partial Module TextProcessing
         If sBlock(iSortIndex(iSameStart)).IndexOf("©") >= 0 _
         AndAlso sBlock(iSortIndex(iSameEnd)).IndexOf("©") >= 0 Then b = True
         If sBlock(iSortIndex(iSameStart)).IndexOf("Downloaded from") >= 0 _
-        AndAlso sBlock(iSortIndex(iSameEnd)).IndexOf("Downloaded from") = 0 Then b = True
+        AndAlso sBlock(iSortIndex(iSameEnd)).IndexOf("Downloaded from") >= 0 Then b = True
         If sBlock(iSortIndex(iSameStart)).IndexOf("Journal of ") = 0 _
         AndAlso sBlock(iSortIndex(iSameEnd)).IndexOf("Journal of ") = 0 Then b = True
         If sBlock(iSortIndex(iSameStart)).IndexOf("Journal of Altmetrics") >= 0 _
@@ -277,6 +277,7 @@ Partial Module TextProcessing
         Next iUoA
         Dim iYear As Integer
         Dim swIndex As New StreamWriter(sSourceFolder & "\ai index.txt")
+        Try
         swIndex.WriteLine("Scopus_ID" & vbTab & "Filename" & vbTab & "Score")
         Dim sFiles() As String = Directory.GetFiles(sSourceFolder, "*_ScopusResults.txt")
         For j = 0 To UBound(sFiles)
@@ -289,7 +290,9 @@ Partial Module TextProcessing
                 Application.DoEvents()
             End If
         Next j
-        swIndex.Close()
+        Finally
+            swIndex.Close()
+        End Try
     End Sub
 
     Private Sub RutraGetYearAndUoaFromFilename(ByRef sFile As String, ByRef iUoA As Integer, ByRef iYear As Integer)
@@ -313,6 +316,7 @@ Partial Module TextProcessing
 
     Public Sub ConvertRutraFileToTitleAbstractInputs(ByRef sRutraFile As String, ByRef sTargetUoAFolder As String, ByRef swIndex As StreamWriter)
         Dim srRutra As New StreamReader(sRutraFile)
+        Try
         Dim sLine As String = srRutra.ReadLine
         Dim iTitleIndex As Integer = 1
         Dim iAbstractIndex As Integer = 11
@@ -344,7 +348,9 @@ Partial Module TextProcessing
             End If
             sLine = srRutra.ReadLine
         End While
-        srRutra.Close()
+        Finally
+            srRutra.Close()
+        End Try
     End Sub
 
     Public Sub MakeTitleOnlyAndAbstractOnlyVersionsOfPapers(ByRef sFolder As String, ByVal bAddSpacesAfterFullStopsInAbstract As Boolean _
@@ -369,11 +375,16 @@ Partial Module TextProcessing
     Private Sub MakeTitleOnlyAndAbstractOnlyVersionsOfPaper(ByRef sFile As String, ByVal bAddSpacesAfterFullStopsInAbstract As Boolean _
                                                             , ByRef sTruncatedFile As String, ByRef sAbstractFile As String _
                                                             , ByRef sTitleFile As String)
-        Dim srFile As New StreamReader(sFile)
+        Dim srFile As StreamReader = Nothing
         Dim sLine As String
-        Dim swTruncatedFile As New StreamWriter(sTruncatedFile)
-        Dim swAbstractFile As New StreamWriter(sAbstractFile)
-        Dim swTitleFile As New StreamWriter(sTitleFile)
+        Dim swTruncatedFile As StreamWriter = Nothing
+        Dim swAbstractFile As StreamWriter = Nothing
+        Dim swTitleFile As StreamWriter = Nothing
+        Try
+        srFile = New StreamReader(sFile)
+        swTruncatedFile = New StreamWriter(sTruncatedFile)
+        swAbstractFile = New StreamWriter(sAbstractFile)
+        swTitleFile = New StreamWriter(sTitleFile)
 
         sLine = srFile.ReadLine
         Dim iLine As Integer
@@ -401,10 +412,12 @@ Partial Module TextProcessing
             If sLine <> "" Then swTruncatedFile.WriteLine(sLine)
             sLine = srFile.ReadLine()
         End While
-        srFile.Close()
-        swTruncatedFile.Close()
-        swAbstractFile.Close()
-        swTitleFile.Close()
+        Finally
+            If srFile IsNot Nothing Then srFile.Close()
+            If swTruncatedFile IsNot Nothing Then swTruncatedFile.Close()
+            If swAbstractFile IsNot Nothing Then swAbstractFile.Close()
+            If swTitleFile IsNot Nothing Then swTitleFile.Close()
+        End Try
     End Sub
 
     Public Sub ConvertJsonArticlesToPlainTextAndSubfolders(ByRef sFolder As String, ByRef frmSearch As Search)
