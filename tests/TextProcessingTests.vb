@@ -528,6 +528,15 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub LlmReportsAlreadyScoredAreSkippedOnARerun()
+        W("REF run\b_record.txt", "p1|The paper has no clear score at all.")
+        dlg.Texts.Enqueue("2")
+        TextProcessing.ChatGPTExtractRefScoresFromAllReports(P("REF run"), TextProcessing.i_ChatGptReportFormat(P("REF run")), False, frmSearch)
+        TextProcessing.ChatGPTExtractRefScoresFromAllReports(P("REF run"), TextProcessing.i_ChatGptReportFormat(P("REF run")), False, frmSearch)
+        Assert.Equal("p1|2.000", R("REF run\b_record_scores.txt")(1))
+    End Sub
+
+    <Fact>
     Public Sub LlmReportsAreListedByArticle()
         W("r\b_record.txt", "{""id"": ""x"", ""custom_id"": ""A1"", ""body"": {""choices"": [{""message"": {""role"": ""assistant"", ""content"": ""Great paper"", ""refusal"": null}}]}}")
         TextProcessing.ChatGPTListReportsByArticle(P("r"), frmSearch)
