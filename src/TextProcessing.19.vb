@@ -6,11 +6,11 @@ Partial Module TextProcessing
                                    ByVal iScoreCount As Integer, ByRef sSaveFile As String)
 
         Dim sFileNameBest As String = s_FileNameOfFileWithoutExtension(sSaveFile)
-        ' Strips the 11-character "_gem_scores" tail and keeps only the text after the last
+        ' Strips the last "_gem_scores" marker and any text after it, and keeps only the text after the last
         ' remaining underscore for the score column label. For example, "run_model_gem_scores"
         ' becomes "run_model" and then "model". A match at position 0 is not counted.
         If sFileNameBest.IndexOf("_gem_scores") > 0 Then
-            sFileNameBest = sFileNameBest.Substring(0, sFileNameBest.Length - 11)
+            sFileNameBest = sFileNameBest.Substring(0, sFileNameBest.LastIndexOf("_gem_scores"))
             If sFileNameBest.IndexOf("_") > 0 Then
                 sFileNameBest = sFileNameBest.Substring(sFileNameBest.LastIndexOf("_") + 1)
             End If
