@@ -2,8 +2,8 @@ Imports VB = Microsoft.VisualBasic
 Partial Module TextProcessing
 
     Private Function f_F1000ResearchRecommendation(ByRef sCompletion As String, ByRef sBeforeText As String, ByRef sAfterText As String) As Double
-        ' A marker found only at index 0 also gives -1, as does a missing one.
-        If sCompletion.IndexOf(sBeforeText) <= 0 Then
+        ' A missing marker gives -1.
+        If sCompletion.IndexOf(sBeforeText) < 0 Then
             Return -1
         End If
         Dim dReco As Double = -1
