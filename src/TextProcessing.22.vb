@@ -348,6 +348,7 @@ Partial Module TextProcessing
                         fRefScore = f_FindNumberInText(sBio)
                         ' Only a first number from 1 to 4 is returned here.
                         If fRefScore >= 1 And fRefScore <= 4 Then Return fRefScore
+                        fRefScore = 0
                     End If
                 End If
             End If
@@ -432,7 +433,7 @@ Partial Module TextProcessing
     End Function
 
     ''' <summary>
-    ''' iStartPos limits only the presence check; the extraction calls are given no position. The
+    ''' iStartPos limits both the presence check and the extraction calls. The
     ''' end markers are tried in order, and the first nonzero number wins.
     ''' </summary>
     Public Function f_GetIclrScoreFromTextAfterPos(ByRef sCompletion As String, ByRef sBeforeText As String, iStartPos As Integer) As Double
@@ -440,19 +441,19 @@ Partial Module TextProcessing
         Dim sBio As String
         Dim iPosGreaterThan As Integer = sCompletion.IndexOf(sBeforeText, iStartPos)
         If iPosGreaterThan >= 0 Then
-            sBio = s_TextInMiddle(sCompletion, sBeforeText, "*")
+            sBio = s_TextInMiddle(sCompletion, sBeforeText, "*", iStartPos)
             Dim fScore As Double = f_ExtractNumberFromSection(sBio)
             If fScore = 0 Then
-                sBio = s_TextInMiddle(sCompletion, sBeforeText, "/10")
+                sBio = s_TextInMiddle(sCompletion, sBeforeText, "/10", iStartPos)
                 fScore = f_ExtractNumberFromSection(sBio)
             End If
             If fScore = 0 Then
                 ' This is a literal backslash-n, the escaped newline of the raw text.
-                sBio = s_TextInMiddle(sCompletion, sBeforeText, "\n")
+                sBio = s_TextInMiddle(sCompletion, sBeforeText, "\n", iStartPos)
                 fScore = f_ExtractNumberFromSection(sBio)
             End If
             If fScore = 0 Then
-                sBio = s_TextInMiddle(sCompletion, sBeforeText, " out of 10")
+                sBio = s_TextInMiddle(sCompletion, sBeforeText, " out of 10", iStartPos)
                 fScore = f_ExtractNumberFromSection(sBio)
             End If
             Return fScore
@@ -466,7 +467,7 @@ Partial Module TextProcessing
         Dim sBio As String
         Dim iPosGreaterThan As Integer = sCompletion.IndexOf(sBeforeText, iStartPos)
         If iPosGreaterThan >= 0 Then
-            sBio = s_TextInMiddle(sCompletion, sBeforeText, "*")
+            sBio = s_TextInMiddle(sCompletion, sBeforeText, "*", iStartPos)
             Return f_ExtractRefScoreFromSection(sBio)
 
         End If
@@ -488,9 +489,8 @@ Partial Module TextProcessing
         ' If a match is found, return the number
         If oMatch.Success Then
             Dim result As Double
-            ' The parse uses the current culture, so "." is read as a decimal point only where
-            ' that culture uses one.
-            If Double.TryParse(oMatch.Value, result) Then
+            ' The parse uses the invariant culture, so "." is always read as a decimal point.
+            If Double.TryParse(oMatch.Value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, result) Then
                 Return result
             End If
         End If
@@ -505,7 +505,7 @@ Partial Module TextProcessing
     ''' </summary>
     Private Function f_ChatGPTCheckScore(ByRef sCompletion As String, fPossibleScore As Double, Optional ByRef sTitle As String = "Confirm/enter score, or -1 if no score", Optional iMinScore As Integer = 1, Optional iMaxScore As Integer = 10, Optional iReportFormat As Integer = 0) As Double
         'allow completion edit before score check
-        Dim frmInput As New frmWideInputBox
+        Using frmInput As New frmWideInputBox
         frmInput.Text = sTitle
         frmInput.LoadTextWithBoldTerms(sCompletion, sgRefRatings)
         Do
@@ -520,6 +520,7 @@ Partial Module TextProcessing
             Catch ex As Exception
             End Try
         Loop
+        End Using
 
     End Function
 
