@@ -304,6 +304,7 @@ Partial Module TextProcessing
         Dim iArticleCount As Integer
 
         Dim srRutra As New System.IO.StreamReader(sRutraFile)
+        Try
         Dim sLine = srRutra.ReadLine
         ' The first line is skipped as a header.
         If Not sLine Is Nothing Then sLine = srRutra.ReadLine
@@ -323,7 +324,9 @@ Partial Module TextProcessing
             End If
             sLine = srRutra.ReadLine
         Loop
-        srRutra.Close()
+        Finally
+            srRutra.Close()
+        End Try
 
         Dim swRecords As New StreamWriter(sCorrelations)
         swRecords.WriteLine("UoA" & vbTab & "Institutions" & vbTab & "Articles" & vbTab & "Spearman with average score" & vbTab & "Pearson with average score")
@@ -396,7 +399,7 @@ Partial Module TextProcessing
         Dim iStart As Integer = iMidPos - iWidth
         If iStart < 0 Then iStart = 0
         Dim iEnd As Integer = iMidPos + iWidth
-        If iEnd > sText.Length - 2 Then iEnd = sText.Length - 1
+        If iEnd > sText.Length Then iEnd = sText.Length
         ' An empty or inverted window returns an empty string.
         If iEnd - iStart < 1 Then Return ""
         Return sText.Substring(iStart, iEnd - iStart)
