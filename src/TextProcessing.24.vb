@@ -485,10 +485,15 @@ Partial Module TextProcessing
         Dim iCj As Integer
         If Not sJournalInfo(1) Is Nothing Then iInfoCols = i_CountMatchingCharsInString(sJournalInfo(1), vbTab)
         sMissing = s_RepeatedStrings(vbTab, iInfoCols)
-        ' The width of this file's block is read from journal iJournalCount. That entry holds this
-        ' file's info whenever the file created at least one new journal, since new journals take
-        ' the highest number.
-        iInfoCols = i_CountMatchingCharsInString(sJournalInfoNew(iJournalCount), vbTab)
+        ' The width of this file's block is read from the highest-numbered journal that holds
+        ' info from this file, since every entry from one file has the same number of columns.
+        iInfoCols = 0
+        For iCj = iJournalCount To 1 Step -1
+            If Not sJournalInfoNew(iCj) Is Nothing AndAlso sJournalInfoNew(iCj) <> "" Then
+                iInfoCols = i_CountMatchingCharsInString(sJournalInfoNew(iCj), vbTab)
+                Exit For
+            End If
+        Next iCj
         sMissingNew = s_RepeatedStrings(vbTab, iInfoCols)
         For iCj = 1 To iJournalCount
             If sJournalInfo(iCj) Is Nothing OrElse sJournalInfo(iCj) = "" Then sJournalInfo(iCj) = sMissing
@@ -563,11 +568,13 @@ Partial Module TextProcessing
         ' Journals matched by one row are kept from index 1, up to 100.
         Dim iJournalIdSet(100), iJournalIdSetCount As Integer
         Dim srInput As New System.IO.StreamReader(sInFile)
+        Try
         sScrap = srInput.ReadLine
-        Dim sScrap1() As String = sScrap.Split(vbTab)
+        Dim sScrap1() As String
         sNewHeader = ""
-        If UBound(iInfoCols) >= 0 Then sNewHeader = vbTab & sScrap1(iInfoCols(0))
         If Not sScrap Is Nothing Then
+            sScrap1 = sScrap.Split(vbTab)
+            If UBound(iInfoCols) >= 0 Then sNewHeader = vbTab & sScrap1(iInfoCols(0))
             sScrap = srInput.ReadLine
         End If
         Do Until sScrap Is Nothing
@@ -633,16 +640,19 @@ Partial Module TextProcessing
                 If sJournalInfoThis(iCp) Is Nothing OrElse sJournalInfoThis(iCp) = "" Then
                     ' Only the first row in this file that maps to a journal supplies its info.
                     ' Later rows for that journal add names and ISSNs only.
-                    sJournalInfoThis(iCp) = vbTab & sScrap1(iInfoCols(0))
+                    ' A cell missing from a short row is left empty.
+                    sJournalInfoThis(iCp) = ""
                     Dim iCj As Integer
-                    For iCj = 1 To UBound(iInfoCols)
-                        sJournalInfoThis(iCp) &= vbTab & sScrap1(iInfoCols(iCj))
+                    For iCj = 0 To UBound(iInfoCols)
+                        If iInfoCols(iCj) <= UBound(sScrap1) Then sJournalInfoThis(iCp) &= vbTab & sScrap1(iInfoCols(iCj)) Else sJournalInfoThis(iCp) &= vbTab
                     Next iCj
                 End If
             End If
             sScrap = srInput.ReadLine()
         Loop
-        srInput.Close()
+        Finally
+            srInput.Close()
+        End Try
     End Sub
     Private Sub AddJournalList_RecordJournalID(ByRef sData() As String,
                                                ByVal iLengthMin As Integer,
@@ -661,7 +671,7 @@ Partial Module TextProcessing
         If iNameCols Is Nothing Then Exit Sub
         For iCnDelete = 0 To UBound(iNameCols)
             ' The length test here sees the text already normalised by AddJournalList_MakeIdList.
-            If sData(iNameCols(iCnDelete)).Length >= iLengthMin Then
+            If iNameCols(iCnDelete) <= UBound(sData) AndAlso sData(iNameCols(iCnDelete)).Length >= iLengthMin Then
                 iNamePtr = i_GetTriePositionForString(sData(iNameCols(iCnDelete)),
                                                       sName,
                                                       iNameLessPtr,
@@ -690,7 +700,7 @@ Partial Module TextProcessing
         Dim iCn As Integer
         If iNameCols Is Nothing Then Exit Sub
         For iCn = 0 To UBound(iNameCols)
-            If sData(iNameCols(iCn)).Length >= iLengthMin Then
+            If iNameCols(iCn) <= UBound(sData) AndAlso sData(iNameCols(iCn)).Length >= iLengthMin Then
                 ' Normalises the cell in place, to quotes and spaces trimmed and lowercase.
                 ' AddJournalList_RecordJournalID runs later on the same sData without normalising,
                 ' and relies on this to reach the same Trie entries.

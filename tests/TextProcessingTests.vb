@@ -970,6 +970,14 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub JournalListOfKnownJournalsWithAShortRowIsMerged()
+        W("a.txt", "Name|ISSN|Rank", "Nature|1234|A", "Cell|5678|B")
+        W("b.txt", "Title|ISSN|Field", "NATURE|1234|Science", "nature")
+        TextProcessing.MergeJournalLists({"", P("a.txt"), P("b.txt")}, {"", "1", "1"}, {"", "2", "2"}, {"", "3", "3"}, 2, P("m.txt"), frmSearch)
+        Assert.Equal({"Journal name|Rank|Field", "nature|A|Science", "cell|B|"}, R("m.txt"))
+    End Sub
+
+    <Fact>
     Public Sub OneColumnOfDatedSnapshotsIsMergedIntoATable()
         W("b.txt", "k|n", "y|5", "z|7")
         W("a.txt", "k|n", "x|1", "y|2", "short")
