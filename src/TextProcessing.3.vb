@@ -38,6 +38,7 @@ Partial Module TextProcessing
         Dim iText As Integer
 
         srSource = New StreamReader(sSourceFile)
+        Try
         lineIn = srSource.ReadLine
         Do Until lineIn Is Nothing
             If lineIn <> "" Then
@@ -65,8 +66,9 @@ Partial Module TextProcessing
                                 End If
                                 iTextPositionInTrie = i_GetTriePositionForStringAndRecordCount(TextListItems(iText), 1, WordTrie, TextLines, TextIndex, TextFrequency, NoOfTexts)
                                 ' Val gives 0 for a non-numeric frequency cell, so such a cell
-                                ' adds nothing to the frequency total.
-                                TextFrequencyInLine(iTextPositionInTrie) = CInt(TextFrequencyInLine(iTextPositionInTrie) + Val(LineItems(iFreqCol)))
+                                ' adds nothing to the frequency total; nor does a row too short
+                                ' to hold the frequency cell.
+                                If UBound(LineItems) >= iFreqCol Then TextFrequencyInLine(iTextPositionInTrie) = CInt(TextFrequencyInLine(iTextPositionInTrie) + Val(LineItems(iFreqCol)))
                                 '-------------------------------------------------------------
                             End If
                         Next iText
@@ -75,7 +77,9 @@ Partial Module TextProcessing
             End If
             lineIn = srSource.ReadLine
         Loop
-        srSource.Close()
+        Finally
+            srSource.Close()
+        End Try
         'Now print output
         swTarget = New StreamWriter(sTargetFile)
         swTarget.WriteLine("Text" & vbTab & "Lines" & vbTab & "FrequencyTotal")
@@ -185,10 +189,11 @@ Partial Module TextProcessing
         Dim sSentence As String = ""
         Dim iEnd As Integer
         Dim srIn As StreamReader
-        Dim swOut As StreamWriter
+        Dim swOut As StreamWriter = Nothing
         Dim bSkip As Boolean
 
         srIn = New StreamReader(sInput, System.Text.Encoding.UTF8)
+        Try
         swOut = New StreamWriter(sOutput)
         sLine = srIn.ReadLine
         Do Until sLine Is Nothing
@@ -199,6 +204,7 @@ Partial Module TextProcessing
                 sLine = srIn.ReadLine
                 sLine = srIn.ReadLine
             End If
+            If sLine Is Nothing Then Exit Do
             ' Any line containing "<" is treated as markup: it is not split, and it ends the
             ' pending sentence.
             If sLine.IndexOf("<") >= 0 Then
@@ -229,8 +235,10 @@ Partial Module TextProcessing
         Loop
         ' Writes any sentence left unfinished at the end of the file.
         PrintIfNotNull(sSentence, swOut)
-        srIn.Close()
-        swOut.Close()
+        Finally
+            srIn.Close()
+            If swOut IsNot Nothing Then swOut.Close()
+        End Try
     End Sub
 
     Public Function i_SentenceEnd(ByRef sLine As String, ByRef sSentenceEnders() As String) As Integer
@@ -311,7 +319,7 @@ Partial Module TextProcessing
         Dim iLengthBefore As Integer
         If sText.IndexOf("  ") < 0 AndAlso sText.IndexOf(vbTab) < 0 Then Exit Sub
         ' Tabs become spaces first, so runs mixing tabs and spaces collapse together.
-        If sText.IndexOf(vbTab) > 0 Then
+        If sText.IndexOf(vbTab) >= 0 Then
             sText = sText.Replace(vbTab, " ")
         End If
         Do Until sText.IndexOf("        ") < 0

@@ -54,6 +54,13 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub ValueFrequenciesCountARowWithoutItsFrequencyCell()
+        W("a.txt", "x|2", "x", "y|3")
+        TextProcessing.CountFrequencyOfTextsInColumnNVariableSeparatorAndFreq(P("a.txt"), 1, 2, True, P("f.txt"), ";")
+        Assert.Equal({"Text|Lines|FrequencyTotal", "x|2|2", "y|1|3"}, R("f.txt"))
+    End Sub
+
+    <Fact>
     Public Sub WordCountStatisticsSkipTheHeaderAndShortRows()
         W("a.txt", "id|text", "1|a b c", "2|d  e", "3", "4|f")
         Using swOut As New StreamWriter(P("s.txt"))
