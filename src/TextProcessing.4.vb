@@ -106,6 +106,7 @@ Partial Module TextProcessing
 										ReDim Preserve iArtWordLessPtr(iArtWordMax)
 										ReDim Preserve iArtWordMorePtr(iArtWordMax)
 									End If
+									DocLineBroken2(k) = DocLineBroken2(k).ToLower
 									If b_MakeWordValidToIndex(DocLineBroken2(k)) = True Then
 										' The row's words go into a separate small tree first, so
 										' the totals below are updated once per entry of that tree
@@ -218,6 +219,7 @@ Partial Module TextProcessing
 								ReDim Preserve iArtWordLessPtr(iArtWordMax)
 								ReDim Preserve iArtWordMorePtr(iArtWordMax)
 							End If
+							DocLineBroken2(k) = DocLineBroken2(k).ToLower
 							If b_MakeWordValidToIndex(DocLineBroken2(k)) = True Then
 								i_GetTriePositionForString(DocLineBroken2(k).ToLower, SelectedWords_WordsInArtTag, iArtWordLessPtr, iArtWordMorePtr, iArtWordCount, False)
 							End If
@@ -469,7 +471,7 @@ Partial Module TextProcessing
 				If InStr(sWord, "&mdash;") > 0 Then sWord = Left(sWord, InStr(sWord, "&mdash;") - 1)
 				If InStr(sWord, "&ndash;") > 0 Then sWord = Left(sWord, InStr(sWord, "&ndash;") - 1)
 				If InStr(sWord, "&#160;") > 0 Then sWord = Left(sWord, InStr(sWord, "&#160;") - 1)
-				If InStr(sWord, "&gt;") > 0 Then sWord = Mid(sWord, InStrRev(sWord, "&gt;") + 1)
+				If InStr(sWord, "&gt;") > 0 Then sWord = Mid(sWord, InStrRev(sWord, "&gt;") + 4)
 			End If
 		End If
 	End Sub
