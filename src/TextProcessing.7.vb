@@ -112,12 +112,14 @@ Partial Module TextProcessing
                                 If frmForm.sfdSaveFileDialog.ShowDialog = DialogResult.OK Then
                                     swOut(iNumberTypes) = New StreamWriter(frmForm.sfdSaveFileDialog.FileName)
                                 Else
+                                    sr.Close()
+                                    For iType As Integer = 1 To iNumberTypes - 1
+                                        swOut(iType).Close()
+                                    Next
                                     Exit Sub
                                 End If
                             End Try
-                            If iColToSave >= 0 Then
-                                swOut(iPos).WriteLine(sDataOut(iColToSave).Trim)
-                            Else
+                            If bSaveFirstLineToEachFile Then
                                 swOut(iPos).WriteLine(sFirstLine)
                             End If
                         End If 'new file written to
@@ -632,11 +634,15 @@ Partial Module TextProcessing
         Dim sLines(iMaxLines) As String
         Dim sNewLine As String
         Dim sr As New StreamReader(sInputFile)
-        ' The input may have at most 1000 lines: sLines has slots 0 to 1000, and the Nothing that
-        ' ends the read also needs one.
+        ' sLines starts with slots 0 to 1000 and is doubled as needed; the Nothing that ends the
+        ' read also needs one.
         sLines(iLines) = sr.ReadLine
         Do Until sLines(iLines) Is Nothing
             iLines += 1
+            If iLines > iMaxLines Then
+                iMaxLines = iMaxLines * 2
+                ReDim Preserve sLines(iMaxLines)
+            End If
             sLines(iLines) = sr.ReadLine
         Loop
         sr.Close()

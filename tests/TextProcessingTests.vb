@@ -924,6 +924,14 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub AllLinesOfAFileOfOverAThousandLinesAreCopied()
+        W("a.txt", Enumerable.Range(1, 1200).Select(Function(i) "N " & i).ToArray)
+        TextProcessing.ReplicateLinesOfFile1toN(P("a.txt"), 1, 1, "N", "x", P("b.txt"))
+        Assert.Equal(1200, R("b.txt").Length)
+        Assert.Equal("1x 1200", R("b.txt").Last)
+    End Sub
+
+    <Fact>
     Public Sub PlaysAreSplitIntoLongAndShortSentences()
         W("s\play.txt", "Who goes there? A friend", "of mine; I say!", "<Exit>", "Done")
         TextProcessing.CreateShakespeareSentencesAllFilesInFolder(P("s"))
