@@ -120,6 +120,12 @@ Module Trie
 		' An empty trie has nothing to remove.
 		If iLastElement = 0 Then Exit Sub
 
+		' A trie holding only the root has no slot that points to it.
+		If iLastElement = 1 Then
+			iLastElement = 0
+			Exit Sub
+		End If
+
 		' The newest node is always a leaf, since nothing was inserted after it, so unlinking it
 		' only needs the one slot that points to it. A parent always has a lower index than its
 		' child because children are appended after their parents, so the search runs downward
