@@ -233,7 +233,7 @@ Module Tumblr
                     sSourceOrLinkOrAskingURL = s_StripLfCrTab(Regex.Unescape(s_GetJsonValue(sJSON, "source", iThisTweetJsonStart, iNextTweetJsonStart)))
 
                 Case "link" ' also have a "title" field with the text for the link and a "url" field and a "description" field which can have caption text or html in it
-                    sTitleTextOrQuestion = s_GetJsonValue(sJSON, "text", iThisTweetJsonStart, iNextTweetJsonStart)
+                    sTitleTextOrQuestion = s_GetJsonValue(sJSON, "title", iThisTweetJsonStart, iNextTweetJsonStart)
                     sCaptionBodyOrAnswer = s_StripLfCrTab(Regex.Unescape(s_GetJsonValue(sJSON, "description", iThisTweetJsonStart, iNextTweetJsonStart)))
                     sSourceOrLinkOrAskingURL = s_StripLfCrTab(Regex.Unescape(s_GetJsonValue(sJSON, "url", iThisTweetJsonStart, iNextTweetJsonStart)))
 
@@ -451,6 +451,8 @@ Module Tumblr
                             sThisURL = ""
                         End If
                     End If
+                Else
+                    sThisURL = sThisLine
                 End If
 
             Else

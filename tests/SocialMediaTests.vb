@@ -180,6 +180,15 @@ Public Class SocialMediaTests
     End Sub
 
     <Fact>
+    Public Sub SavesThePicturesOfAListOfPostUrls()
+        WriteStore("b1.example/post/1", "<html><head><title>A photo post on a Tumblr blog</title></head><body><div class='photo'><img src='http://media.example/pic1.png' alt='pic'></div></body></html>")
+        WriteStore("media.example/pic1.png", "PNGDATA")
+        Dim sSave As String = Path.Combine(sFolder, "urlpics.txt")
+        Assert.Equal(1, Tumblr.i_DownloadTumblrPics(s_InputFile("urls.txt", "http://b1.example/post/1"), 0, 0, sSave, New Search))
+        Assert.Equal("PNGDATA", File.ReadAllText(Path.Combine(sFolder, "urlpics_pics", "1.png")))
+    End Sub
+
+    <Fact>
     Public Sub FetchesEveryPageOfLongDailyMotionAndFlickrListings()
         WriteStore("api.dailymotion.com/videos.json", "[" & String.Join(",", Enumerable.Range(1, 101).Select(Function(i) "{'id':'v" & i & "','channel':'big'}")) & "]")
         Dim sOut As String = Path.Combine(sFolder, "big.txt")
