@@ -54,9 +54,9 @@ Public Class Vector
             If igSparseVectorElements = 0 Then
                 fgElementValueMax = Double.MinValue
             Else
-                fgElementValueMax = fgSparseVectorValue(igSparseVectorRow(1))
+                fgElementValueMax = fgSparseVectorValue(1)
                 For iElement = 2 To igSparseVectorElements
-                    If fgElementValueMax < fgSparseVectorValue(igSparseVectorRow(iElement)) Then fgElementValueMax = fgSparseVectorValue(igSparseVectorRow(iElement))
+                    If fgElementValueMax < fgSparseVectorValue(iElement) Then fgElementValueMax = fgSparseVectorValue(iElement)
                 Next
             End If
         Else
@@ -276,7 +276,7 @@ Public Class Vector
         'separate function from above for efficiency, so only finds element with both vectors non-zero
 
         Dim iElement As Integer
-        Dim fScalarProduct As String
+        Dim fScalarProduct As Double
         Dim fVector1Length As Double
 
         fVector1Length = f_VectorLength(fVector1Value, iVector1First, iVector1Last)
