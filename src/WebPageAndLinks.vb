@@ -62,6 +62,7 @@ Public Class WebPageAndLinks
     ''' the header check off.
     ''' </summary>
     Sub Download(ByRef sNewURL As String)
+        sgResponseHeader = ""
         GetURLHTTPWebResponse(sNewURL)
         sgMIME_Type = zPARSEURL.s_GetHeaderArgument(sgResponseHeader, "Content-Type:")
         sgETag = zPARSEURL.s_GetHeaderArgument(sgResponseHeader, "ETag:")
@@ -148,6 +149,7 @@ Public Class WebPageAndLinks
                 sgHTML = ""
                 Debug.WriteLine("Error getting URL:" & sURL & vbNewLine & e.Message)
                 igHttpResponseType = HttpTempDownloadError
+                swrResponse.Close()
                 Exit Sub
             End Try
         Else
@@ -155,10 +157,11 @@ Public Class WebPageAndLinks
         End If
         ' Runs for error replies as well, and sets the final status.
         FlagResponseStatus(swrResponse, sURL)
+        swrResponse.Close()
     End Sub
 
     ''' <summary>
-    ''' 200 stays HttpOK, or becomes 303 when Content-Location is present. 301, 302 and 303 become
+    ''' 200 stays HttpOK, or becomes 303 when Content-Location is present. 301, 302, 303, 307 and 308 become
     ''' 303 with the Location value, and every other status becomes 404.
     ''' </summary>
     Private Sub FlagResponseStatus(ByRef hrsResponse As System.Net.HttpWebResponse, ByRef sURL As String)
@@ -173,12 +176,17 @@ Public Class WebPageAndLinks
                 Else
                     igHttpResponseType = HttpOK
                 End If
-            Case System.Net.HttpStatusCode.MovedPermanently, System.Net.HttpStatusCode.Found, System.Net.HttpStatusCode.SeeOther
+            Case System.Net.HttpStatusCode.MovedPermanently, System.Net.HttpStatusCode.Found, System.Net.HttpStatusCode.SeeOther, System.Net.HttpStatusCode.TemporaryRedirect, CType(308, System.Net.HttpStatusCode)
                 '301 Moved permanently
                 '302 Found (moved temporarily)
                 '303 See other
                 sgChangedURL = hrsResponse.Headers.Get("location")
-                If InStr(sgChangedURL, "://") < 1 Then sgChangedURL = "http://" & zPARSEURL.s_GetHostFromURL(sURL) & sgChangedURL
+                Dim uChangedURL As System.Uri = Nothing
+                If InStr(sgChangedURL, "://") < 1 AndAlso System.Uri.TryCreate(New System.Uri(sURL), sgChangedURL, uChangedURL) Then
+                    sgChangedURL = uChangedURL.AbsoluteUri
+                ElseIf InStr(sgChangedURL, "://") < 1 Then
+                    sgChangedURL = "http://" & zPARSEURL.s_GetHostFromURL(sURL) & sgChangedURL
+                End If
                 igHttpResponseType = HttpChangedURL
             Case System.Net.HttpStatusCode.Unauthorized, System.Net.HttpStatusCode.Forbidden, System.Net.HttpStatusCode.NotFound, System.Net.HttpStatusCode.Gone
                 'Permanent errors: page cannot be viewed.
@@ -254,8 +262,8 @@ Public Class WebPageAndLinks
         Dim lBasePosition As Integer = InStr(sgHTML, "<base")
         If lBasePosition > 0 Then 'HTML document has a <base> command
             igCharPos = lBasePosition
-            sTagArgument = s_TagArgument("href", sgHTML).ToLower
-            If InStr(sTagArgument, "http://") > 0 Then
+            sTagArgument = s_TagArgument("href", sgHTML)
+            If InStr(1, sTagArgument, "http://", Microsoft.VisualBasic.CompareMethod.Text) > 0 Then
                 bgPageUsesHTMLBaseCommand = True
                 sgBaseURL = sTagArgument
                 If Mid(sgBaseURL, Len(sgBaseURL)) <> "/" Then sgBaseURL = sgBaseURL & "/"
@@ -381,7 +389,7 @@ Public Class WebPageAndLinks
             igCharPos += 1
             sstring = Mid(sHTML, igCharPos, 1)
             If bAtEndOfTag Then
-                If sstring = " " OrElse sstring = vbCr OrElse sstring = vbLf OrElse sstring = vbTab OrElse sstring = sqMyQuote Then Return sLcase
+                If sstring = vbCr OrElse sstring = vbLf OrElse sstring = vbTab OrElse sstring = sqMyQuote Then Return sLcase
             Else
                 If sstring = vbCr OrElse sstring = vbLf OrElse sstring = " " OrElse sstring = vbTab OrElse sstring = ">" Then Return sLcase
             End If
@@ -430,7 +438,7 @@ Public Class WebPageAndLinks
             bgIncludesRelativePaths = True
             If bgPageUsesHTMLBaseCommand Then
                 If Mid(sURL, 1, 1) = "/" Then
-                    sURL = sgBaseURL & Mid(sURL, 2)
+                    sURL = "http://" & zPARSEURL.s_GetHostFromURL(sgBaseURL) & sURL
                 Else
                     sURL = sgBaseURL & sURL
                 End If
@@ -454,7 +462,8 @@ Public Class WebPageAndLinks
                 If sgLink(istrPtr) = sURL Then Exit Sub 'Link is already in array.
             End If
         Next istrPtr
-        If igLinkCount < MAX_LINKS Then igLinkCount += 1
+        If igLinkCount >= MAX_LINKS Then Exit Sub
+        igLinkCount += 1
         sgLink(igLinkCount) = sURL
 
         ' Also adds each address returned by s_DownDirectory in turn until it returns "", stopping
@@ -468,7 +477,8 @@ Public Class WebPageAndLinks
                         If sgLink(istrPtr) = sURL Then Exit Sub 'Link is already in array.
                     End If
                 Next istrPtr
-                If igLinkCount < MAX_LINKS Then igLinkCount += 1
+                If igLinkCount >= MAX_LINKS Then Exit Sub
+                igLinkCount += 1
                 sgLink(igLinkCount) = sURL
                 sURL = zPARSEURL.s_DownDirectory(sURL)
             Loop

@@ -79,9 +79,18 @@ Public Class DownloadTests
         Dim sOut As String = Path.Combine(sFolder, "out.txt")
         Assert.Equal("1 URLs redirected and 2 not redirected", FileDownload.s_GetRedirectedURLs(sIn, 0, 5, sOut, New Search))
         Assert.Equal({"RedirectedURL" & vbTab & "URL" & vbTab & "Name",
-                      "http://short.example/end.html" & vbTab & "https://short.example/x" & vbTab & "a",
+                      "https://short.example/end.html" & vbTab & "https://short.example/x" & vbTab & "a",
                       "https://short.example/end.html" & vbTab & "https://short.example/end.html" & vbTab & "b",
                       "404 https://short.example/lost" & vbTab & "https://short.example/lost" & vbTab & "c"}, File.ReadAllLines(sOut))
+    End Sub
+
+    <Fact>
+    Public Sub FollowsATemporaryRedirect()
+        WritePage("temp.example/t/end.html", "<html>end</html>")
+        WritePage("temp.example/_redirects.txt", "/t/x" & vbTab & "/t/end.html" & vbTab & "307" & vbLf)
+        Dim sOut As String = Path.Combine(sFolder, "out307.txt")
+        Assert.Equal("1 URLs redirected and 0 not redirected", FileDownload.s_GetRedirectedURLs(s_InputFile("t.txt", "URL", "http://temp.example/t/x"), 0, 5, sOut, New Search))
+        Assert.Equal("http://temp.example/t/end.html" & vbTab & "http://temp.example/t/x", File.ReadAllLines(sOut)(1))
     End Sub
 
     <Fact>
