@@ -104,7 +104,7 @@ Partial Module WoSandScopus
 
   ''' <summary>
   ''' Only positive years set the range, so the in-press, undated and year-0 codes do not stretch
-  ''' it. With no positive year the range is left at 9999 to -9999.
+  ''' it. With no positive year the range is 0 to 0, as with no year column.
   ''' </summary>
   Private Sub SetFirstAndLastYearOfDocuments(ByRef iDocumentYear() As Integer, ByVal iDocumentCount As Integer, ByRef iFirstYear As Integer, ByRef iLastYear As Integer)
     iFirstYear = 9999
@@ -117,6 +117,10 @@ Partial Module WoSandScopus
         If iDocumentYear(i) < iFirstYear Then iFirstYear = iDocumentYear(i)
       End If
     Next i
+    If iFirstYear > iLastYear Then
+      iFirstYear = 0
+      iLastYear = 0
+    End If
   End Sub
 
   ' Writes out citation and altmetric correlations and geometric mean data to a multiline file
@@ -182,7 +186,7 @@ Partial Module WoSandScopus
     Next iJournalYear
     ' The index is sorted only here. Otherwise it stays in file order, so groups are runs of
     ' adjacent records with equal year and journal.
-    If iJournalCol > 0 Then
+    If iJournalCol >= 0 OrElse iYearCol >= 0 Then
       Sort.QuickSort2IntegersViaIndex(iDocumentYear, iDocumentJournalID, iDocumentIndex, 1, iDocumentCount)
     End If
 

@@ -480,6 +480,22 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub CitationAltmetricCorrelationsWithTheJournalInTheFirstColumn()
+        Dim sRows As New List(Of String) From {"J" & T & "Cites" & T & "Alt" & T & "Y" & T & "Type"}
+        For i As Integer = 1 To 6
+            sRows.Add(If(i Mod 2 = 1, "J1", "J2") & T & i & T & (i * 2) & T & "2010" & T & "Article")
+        Next
+        WoSandScopus.CalculateMultiYearCorrelations(W("c.txt", sRows.ToArray()), 2, 3, 1, 4, 5, "Article", True, P("o.txt"), Nothing, New Search)
+        Assert.StartsWith("J1" & T & "0" & T & "0" & T & "0" & T & "3" & T & "-9" & T & "-9" & T & "-9" & T & "1.000" & T, R("o.txt")(1))
+    End Sub
+
+    <Fact>
+    Public Sub CitationAltmetricCorrelationsWhenNoDocumentIsDated()
+        WoSandScopus.CalculateMultiYearCorrelations(W("c.txt", "Cites" & T & "Alt" & T & "J" & T & "Y" & T & "Type", "1" & T & "2" & T & "J1" & T & T & "Article", "3" & T & "4" & T & "J1" & T & T & "Article"), 1, 2, 3, 4, 5, "Article", True, P("o.txt"), Nothing, New Search)
+        Assert.StartsWith("J1" & T & "0" & T & "0" & T & "2" & T, R("o.txt")(1))
+    End Sub
+
+    <Fact>
     Public Sub SavedJournalPagesToReferenceTable()
         W("j/v1/a.htm", "<html><head><meta name=""x"" content=""http://www.digitalstudies.org/a""></head><body>", "<h2>Abstract</h2><p>An abstract text</p></div>", "<h2 id=""references"">Works Cited</h2><p>Ref one.</p><p>Ref two.</p></div></body></html>")
         WoSandScopus.ExtractCitationAndReferencesFromSocSciBotSavedOnlineJournal(P("j"), P("o.txt"))
