@@ -18,9 +18,9 @@ Partial Module WoSandScopus
              ByRef iCountryListMax As Integer, ByRef iCountryListAllAuthorsCount() As Integer,
              ByRef iCountryListExactAuthorsOnlyCount() As Integer,
              ByRef fCountryListAuthorshipShareAll(,) As Double, ByRef fCountryListAuthorshipShareExactOnly(,) As Double,
-             ByRef fCountryListAuthorshipShareAllCitations(,) As Double, ByVal fCountryListAuthorshipShareAllLogCitations(,) As Double,
+             ByRef fCountryListAuthorshipShareAllCitations(,) As Double, ByRef fCountryListAuthorshipShareAllLogCitations(,) As Double,
              ByRef fCountryListAuthorshipShareExactOnlyCitations(,) As Double, ByRef fCountryListAuthorshipShareExactOnlyLogCitations(,) As Double,
-             ByRef fCountryListAuthorshipShareAllAltmetric(,) As Double, ByVal fCountryListAuthorshipShareAllLogAltmetric(,) As Double,
+             ByRef fCountryListAuthorshipShareAllAltmetric(,) As Double, ByRef fCountryListAuthorshipShareAllLogAltmetric(,) As Double,
              ByRef fCountryListAuthorshipShareExactOnlyAltmetric(,) As Double, ByRef fCountryListAuthorshipShareExactOnlyLogAltmetric(,) As Double)
         '20160707 Add option to filter by document type
         '20160902 Columns provided for Scopus citations/altmetric may be inconsistent
@@ -68,6 +68,7 @@ Partial Module WoSandScopus
         ReDim iCountriesDistinctFreq(iCountriesDistinctMax)
 
         Dim srReadDataFile As New StreamReader(sScopusInputFile)
+        Try
         sScopusLine = srReadDataFile.ReadLine
         ' The first line is a header and is never counted.
         If sScopusLine IsNot Nothing Then sScopusLine = srReadDataFile.ReadLine
@@ -123,6 +124,10 @@ Partial Module WoSandScopus
                                     ReDim Preserve fCountryListAuthorshipShareExactOnlyCitations(iLastFile, iCountryListMax)
                                     ReDim Preserve fCountryListAuthorshipShareAllAltmetric(iLastFile, iCountryListMax)
                                     ReDim Preserve fCountryListAuthorshipShareExactOnlyAltmetric(iLastFile, iCountryListMax)
+                                    ReDim Preserve fCountryListAuthorshipShareAllLogCitations(iLastFile, iCountryListMax)
+                                    ReDim Preserve fCountryListAuthorshipShareExactOnlyLogCitations(iLastFile, iCountryListMax)
+                                    ReDim Preserve fCountryListAuthorshipShareAllLogAltmetric(iLastFile, iCountryListMax)
+                                    ReDim Preserve fCountryListAuthorshipShareExactOnlyLogAltmetric(iLastFile, iCountryListMax)
                                 End If
                                 iPtr2 = Trie.i_GetTriePositionForString(sCountriesDistinct(i), sCountryList, iCountryListLessPtr, iCountryListMorePtr,
                                                                    iCountryListCount, False)
@@ -157,7 +162,9 @@ Partial Module WoSandScopus
             End If
             sScopusLine = srReadDataFile.ReadLine
         Loop
+        Finally
         srReadDataFile.Close()
+        End Try
 
     End Sub
     ''' <summary>
@@ -513,8 +520,8 @@ Partial Module WoSandScopus
         Dim sFiles() As String = Directory.GetFiles(sFolder, sPattern)
 
         Dim iFile As Integer
-        ' Data rows are stored from index 1, so at most iMaxRecords rows fit per file and index 0
-        ' stays unused.
+        ' Data rows are stored from index 1, starting with room for iMaxRecords rows per file, and
+        ' index 0 stays unused.
         Dim iCitations(,) As Integer = New Integer(UBound(sFiles), iMaxRecords) {}
         Dim iRecords(UBound(sFiles)) As Integer
         Dim srRead As StreamReader
@@ -528,11 +535,13 @@ Partial Module WoSandScopus
 
         For iFile = 0 To UBound(sFiles)
             srRead = New StreamReader(sFiles(iFile))
+            Try
             frmSearch.Text = sFiles(iFile)
             ' Lets the form repaint its title with the current file name during a long run.
             Application.DoEvents()
 
             sLine = srRead.ReadLine
+            If sLine Is Nothing Then sLine = ""
             sParts = sLine.Split(vbTab)
 
             iCol = -1
@@ -552,6 +561,7 @@ Partial Module WoSandScopus
                     ' Short rows are skipped without leaving a gap, so output row n is the nth
                     ' usable row of each file, not its nth line.
                     If UBound(sParts) >= iCol Then
+                        If iRecords(iFile) = UBound(iCitations, 2) Then ReDim Preserve iCitations(UBound(sFiles), UBound(iCitations, 2) * 2)
                         iRecords(iFile) += 1
                         iCitations(iFile, iRecords(iFile)) = Val(sParts(iCol))
                     End If
@@ -560,14 +570,17 @@ Partial Module WoSandScopus
 
             End If
 
+            Finally
             srRead.Close()
+            End Try
             If iRecords(iFile) > iMaxRecordFound Then iMaxRecordFound = iRecords(iFile)
         Next
 
         srWrite = New StreamWriter(sSaveFile)
+        Try
         ' The header row holds full file paths in the order GetFiles returned them, and the
         ' columns below follow that order.
-        srWrite.Write(sFiles(0))
+        If UBound(sFiles) >= 0 Then srWrite.Write(sFiles(0))
         For iFile = 1 To UBound(sFiles)
             srWrite.Write(vbTab + sFiles(iFile))
         Next
@@ -586,7 +599,9 @@ Partial Module WoSandScopus
             srWrite.WriteLine()
         Next
 
+        Finally
         srWrite.Close()
+        End Try
     End Sub
     ''' <summary>
     ''' Empties a link that has no slash or that ends in a common image extension. Other links are
