@@ -35,8 +35,10 @@ Partial Module WoSandScopus
         Next i
         ' Only the index array is reordered. The data arrays keep file order, which the
         ' per-article table at the end relies on.
-        QuickSortNumbersViaIndex(iYear, iIndexYearSorted, 1, iRecordCount)
-        CalculateGMNCSByYear(iCitationCount, iYear, iIndexYearSorted, iRecordCount, fMNCS)
+        If iRecordCount > 0 Then
+            QuickSortNumbersViaIndex(iYear, iIndexYearSorted, 1, iRecordCount)
+            CalculateGMNCSByYear(iCitationCount, iYear, iIndexYearSorted, iRecordCount, fMNCS)
+        End If
         'Confidence Intervals for each year for Unselected and Selected
         ReDim iYearList(0 To iArticles)
         ' There cannot be more distinct years than records, so the line count is enough for the
@@ -266,9 +268,9 @@ Partial Module WoSandScopus
         Dim sFiles() As String
         Dim iMax As Integer = 100000
         Dim fRawData(iMax) As Double, iDataGroup(iMax) As Integer, iDataCount As Integer, iDataSet(iMax) As Integer
-        ' Group names fit only at indices 1 to 10, because ReadAllDataReportFile does not enlarge
+        ' Group names fit only at indices 1 to 1000, because ReadAllDataReportFile does not enlarge
         ' this array.
-        Dim iGroupCount As Integer, sGroupName(10) As String, iSetCount As Integer, sSetName(1000) As String
+        Dim iGroupCount As Integer, sGroupName(1000) As String, iSetCount As Integer, sSetName(1000) As String
         Dim i As Integer
         Dim iSetStart As Integer
 
@@ -311,6 +313,7 @@ Partial Module WoSandScopus
         Dim i As Integer, j As Integer, bFound As Boolean
         Dim iCurrentGroup As Integer, iCurrentSet As Integer
         Dim bURLCount As Boolean = False
+        Try
         'read header line to check for URLCount
         s = srIN.ReadLine
         If s = "" = False Then
@@ -352,7 +355,6 @@ Partial Module WoSandScopus
                     j = iSetCount
                 End If
                 iCurrentSet = j
-            End If
             'check data storage max
             If iDataCount = iDataMax Then
                 iDataMax *= 2
@@ -366,9 +368,12 @@ Partial Module WoSandScopus
             End If
             iDataGroup(iDataCount) = iCurrentGroup
             iDataSet(iDataCount) = iCurrentSet
+            End If
             s = srIN.ReadLine
         End While
+        Finally
         srIN.Close()
+        End Try
         Return
     End Sub
     Private Sub MNCSNormaliseData(ByRef fData() As Double, ByRef iDataGroup() As Integer, ByRef iDataSet() As Integer, iDataStart As Integer, iDataEnd As Integer, ByRef sGroupName() As String, iGroupCount As Integer, ByRef sSetName() As String, iSetCount As Integer, ByRef sFileName As String)
@@ -571,7 +576,7 @@ Partial Module WoSandScopus
         If k > 0 Then
             k += 4
             'check for a following "."
-            If sReference.IndexOf(".", k) = k + 1 Then k += 1
+            If sReference.IndexOf(".", k) = k Then k += 1
             ' "<i>Lancet</i> 2001;45:12-15." gives year "2001", volume "45" and pages "12-15". The
             ' year ends at ";" or else at ",". Only the ";" form sets m, so a comma-terminated
             ' year yields no volume or pages.

@@ -328,6 +328,12 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub MncsOfAnAllDataFileWithABlankLine()
+        WoSandScopus.AddMNCSValuesToAllDataFile(W("a.txt", "Set" & T & "Group" & T & "Value", "S1" & T & "world" & T & "2", "", "S1" & T & "world" & T & "4", "S1" & T & "UK" & T & "6"), P("o.txt"))
+        Assert.Equal({"S1" & T & "world" & T & "2" & T & "0.666667", "S1" & T & "world" & T & "4" & T & "1.333333", "S1" & T & "UK" & T & "6" & T & "2.000000"}, R("o.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub MalletTopicsByYear()
         WoSandScopus.ConvertMalletTopicModelIntoTimeSeries(W("d.txt", "x" & T & "doc1" & T & "2010", "y" & T & "doc2" & T & "2011"), 2, 3, W("m.txt", "0" & T & "doc1" & T & "0" & T & "0.7" & T & "1" & T & "0.3"), P("o.txt"))
         Assert.Equal({"Year" & T & "DocsInYear" & T & "0" & T & "1", "2010" & T & "1" & T & "0.700" & T & "0.300", "2011" & T & "0" & T & "0.000" & T & "0.000", "AllYears" & T & "1" & T & "0.700" & T & "0.300"}, R("o.txt"))
