@@ -149,6 +149,7 @@ Partial Module WoSandScopus
             End
         End Try
         Dim srIn As New System.IO.StreamReader(sScopusFile)
+        Try
         sDataLine = srIn.ReadLine()                'Read in the next line of data from the input file to the string variable
         If sDataLine Is Nothing = False Then        'Copy column headings
             swOut.WriteLine(sDataLine)
@@ -194,7 +195,8 @@ Partial Module WoSandScopus
                             ' every row, since no name can be found in it.
                             If sAllowedFirstNames Is Nothing = False Then       'Only certain first names are valid, so check the current case's first name is on the list
                                 ' Names and the list are lower-cased before the exact lookup.
-                                sFirstName = s_FirstNameOfFirstScopusAuthor(sDataBits(iFirstNameCol)).ToLower
+                                sFirstName = ""
+                                If UBound(sDataBits) >= iFirstNameCol Then sFirstName = s_FirstNameOfFirstScopusAuthor(sDataBits(iFirstNameCol)).ToLower
                                 ' Names shorter than three characters are rejected even if they
                                 ' are on the list.
                                 If sFirstName.Length < 3 OrElse b_ItemInList(sAllowedFirstNames, sFirstName) = False Then
@@ -223,8 +225,10 @@ Partial Module WoSandScopus
             sDataLine = srIn.ReadLine               'Read in the next line of data from the input file to the string variable
         Loop
 
+        Finally
         srIn.Close()                         'Close the input stream file
         swOut.Close()               'Close the output stream
+        End Try
     End Sub
 
     ''' <summary>
