@@ -60,7 +60,7 @@ Partial Module WoSandScopus
         ReDim fCitationsGroup(MAX_ARTS)
         Dim iPos2 As Integer
         iPos2 = 1
-        For iCount = 2 To iPreviousCitationPubRealKey
+        For iCount = 1 To iPreviousCitationPubRealKey
             ' A block ends when a record matches the block's first record (iPos2) on neither key
             ' nor label and year, so records of one block must be contiguous. Key values index
             ' sLabel and iYear, so each must lie in 1 to iPreviousCitationArticleCount.
@@ -95,7 +95,7 @@ Partial Module WoSandScopus
 
         Next iCount
         ' The last block has no following boundary, so it is assessed here after the loop.
-        If iCurrentWorldCount >= 6 Then
+        If iCurrentWorldCount >= 74 Then
             iWorldCount += 1
             If b_MNLCSPart2InCIForPart1(fCitationsGroup, iCurrentGroupCount, fCitationsWorld, iCurrentWorldCount, bSplitProportion) Then iHitCount += 1
         End If
@@ -384,7 +384,7 @@ Partial Module WoSandScopus
         Loop
 
         If iTotalSources > 0 Then
-            swOut.Write(sGroup & vbTab & sJournal & vbTab & "all" & vbTab & Format(fSumOfWeightedProportions / iSumOfWeights, "0.000") & vbTab & CStr(iSumOfWeights))
+            swOut.Write(sGroup & vbTab & sJournal.Replace(" AllData.txt", "") & vbTab & "all" & vbTab & Format(fSumOfWeightedProportions / iSumOfWeights, "0.000") & vbTab & CStr(iSumOfWeights))
             For iRowInResults = 1 To 19
                 swOut.Write(vbTab & Format(fSumOfWeightedProportionsByYearDiff(iRowInResults) / iTotalProportionTests(iRowInResults), "0.000"))
             Next iRowInResults
