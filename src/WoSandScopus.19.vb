@@ -238,12 +238,14 @@ Partial Module WoSandScopus
 
         Dim swSaveFile As System.IO.StreamWriter
         swSaveFile = New System.IO.StreamWriter(sTabDelimitedFile)
-        DimensionsWriteHeader(swSaveFile)
+        Try
+            DimensionsWriteHeader(swSaveFile)
 
-        Dim iResults, iPublicationsLoadedSoFar As Integer
-        iResults = i_DimensionsConvertJsonToTabDelimited(sDimJsonFile, sQuery, swSaveFile, bOneResultPerQuery, iPublicationsLoadedSoFar, frmSearch)
-
-        swSaveFile.Close()
+            Dim iResults, iPublicationsLoadedSoFar As Integer
+            iResults = i_DimensionsConvertJsonToTabDelimited(sDimJsonFile, sQuery, swSaveFile, bOneResultPerQuery, iPublicationsLoadedSoFar, frmSearch)
+        Finally
+            swSaveFile.Close()
+        End Try
 
     End Sub
 
@@ -251,12 +253,14 @@ Partial Module WoSandScopus
 
         Dim swSaveFile As System.IO.StreamWriter
         swSaveFile = New System.IO.StreamWriter(sTabDelimitedFile)
-        DimensionsWriteHeaderBulk(swSaveFile)
+        Try
+            DimensionsWriteHeaderBulk(swSaveFile)
 
-        Dim iPubsSoFar As Integer
-        DimensionsConvertJsonToTabDelimitedBulk(sDimJsonFile, swSaveFile, iPubsSoFar, frmSearch)
-
-        swSaveFile.Close()
+            Dim iPubsSoFar As Integer
+            DimensionsConvertJsonToTabDelimitedBulk(sDimJsonFile, swSaveFile, iPubsSoFar, frmSearch)
+        Finally
+            swSaveFile.Close()
+        End Try
 
     End Sub
 
@@ -268,11 +272,13 @@ Partial Module WoSandScopus
 
         Dim swSaveFile As System.IO.StreamWriter
         swSaveFile = New System.IO.StreamWriter(sTabDelimitedSaveFile)
-        DimensionsWriteHeaderBulk(swSaveFile)
+        Try
+            DimensionsWriteHeaderBulk(swSaveFile)
 
-        DimensionsConvertJsonToTabDelimitedBulkAllFilesInFolderAndSubfolders(sDimFolder, swSaveFile, frmSearch)
-
-        swSaveFile.Close()
+            DimensionsConvertJsonToTabDelimitedBulkAllFilesInFolderAndSubfolders(sDimFolder, swSaveFile, frmSearch)
+        Finally
+            swSaveFile.Close()
+        End Try
 
     End Sub
 
