@@ -132,7 +132,7 @@ Partial Module WoSandScopus
                                 ' way. An author with a family name but no given name is still
                                 ' kept.
                                 If sAuthorsFamily <> "" Then
-                                    If sAuthFirstNames = "" Then
+                                    If sAuth = "" Then
                                         sAuthFirstNames = sAuthorsGiven
                                         sAuth = sAuthorsGiven & " " & sAuthorsFamily
                                         sAuthorsId = sAuthorsIds2
@@ -160,7 +160,7 @@ Partial Module WoSandScopus
                         ' Despite the variable name, this column carries
                         ' research_org_country_names with the quotes removed.
                         sNumAuthors = twitter.s_GetJsonValue(sTextLine, sJson, iArrayStart, iArrayEnd)
-                        If sNumAuthors.IndexOf(" , ") > 0 Then sNumAuthors = sNumAuthors.Replace("""" & ", " & """", "|")
+                        If sNumAuthors.IndexOf(", ") > 0 Then sNumAuthors = sNumAuthors.Replace("""" & ", " & """", "|")
                         sNumAuthors = sNumAuthors.Replace("""", "")
 
                         sJson = "altmetric"
@@ -359,7 +359,7 @@ Partial Module WoSandScopus
                             If sAuthorsIds2 = "" Then
                                 sAuthorsIds2 = twitter.s_GetJsonValue(sAffiliations, "id", iPos, iPos2)
                             End If
-                            If sAuthFirstNames = "" Then
+                            If sAuth = "" Then
                                 sAuthFirstNames = sAuthorsGiven
                                 sAuth = sAuthorsGiven & " " & sAuthorsFamily
                                 sAuthorsId = sAuthorsIds2
@@ -465,7 +465,7 @@ Partial Module WoSandScopus
             HttpWReq = System.Net.WebRequest.Create("https://search.webofknowledge.com/esti/wokmws/ws/WOKMWSAuthenticate")
             HttpWReq.Headers.Add("SOAPAction", "")
 
-            HttpWReq.Headers.Add("Authenticate", "Basic " & sAuthHeader)
+            HttpWReq.Headers.Add("Authorization", "Basic " & sAuthHeader)
 
             HttpWReq.ContentType = "text/xml; charset=utf-8"
             ' The length is the UTF-8 byte count, not the character count, so multi-byte

@@ -592,6 +592,13 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub DimensionsJsonFirstAuthorWithoutFirstNameKept()
+        W("d.json", "search publications for ""citation"" return publications limit 49", "{""_stats"": {""total_count"": 1, ""limit"": 49, ""offset"": 0}, ""publications"": [{""id"": ""pub.1000001"", ""title"": ""Citation analysis"", ""year"": 2010, ""author_affiliations"": [[{""first_name"": """", ""last_name"": ""Smith"", ""researcher_id"": ""ur.1"", ""affiliations"": []}, {""first_name"": ""Mary"", ""last_name"": ""Jones"", ""researcher_id"": ""ur.2"", ""affiliations"": []}]]}]}")
+        WoSandScopus.DimensionsConvertJsonToTabDelimited(P("d.json"), "citation", P("o.txt"), False, New Search)
+        Assert.Equal({" Smith|Mary Jones", "|Mary", "ur.1|ur.2"}, R("o.txt")(1).Split(ChrW(9)).Skip(14).Take(3).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub DimensionsSearchesRunAgainstTheStandIn()
         WriteStore("app.dimensions.ai/publications.jsonl", "{""id"": ""pub.1"", ""title"": ""Open data in science"", ""journal"": {""id"": ""jour.1"", ""title"": ""J Inf""}, ""year"": 2019, ""doi"": ""10.1000/od1"", ""times_cited"": 3}", "{""id"": ""pub.2"", ""title"": ""Closed doors"", ""year"": 2018}")
         WoSandScopus.DimensionsRunSearches("https://app.dimensions.ai/", "user", "secret", W("q.txt", "Queries", "search publications for ""open data"" return publications"), False, P("dim.txt"), New Search)
