@@ -155,7 +155,7 @@ Partial Module WoSandScopus
             Case 2400
                 Return (2406)
             Case 2500
-                Return (2508)
+                Return (2509)
             Case 2600
                 Return (2614)
             Case 2700
@@ -171,7 +171,7 @@ Partial Module WoSandScopus
             Case 3200
                 Return (3207)
             Case 3300
-                Return (3322)
+                Return (3323)
             Case 3400
                 Return (3404)
             Case 3500
@@ -207,7 +207,7 @@ Partial Module WoSandScopus
             Case 2401
                 Return (2406)
             Case 2501
-                Return (2508)
+                Return (2509)
             Case 2601
                 Return (2614)
             Case 2701
@@ -223,7 +223,7 @@ Partial Module WoSandScopus
             Case 3201
                 Return (3207)
             Case 3301
-                Return (3322)
+                Return (3323)
             Case 3401
                 Return (3404)
             Case 3501
@@ -248,6 +248,7 @@ Partial Module WoSandScopus
         Dim sOutput As String
         Dim srInput As StreamReader
         Dim swOutput As New StreamWriter(sFirstNamesFile, False, System.Text.Encoding.UTF8)
+        Try
 
         swOutput.WriteLine("FirstName")
         For k = 0 To UBound(sScopusOrMendeleyFiles)
@@ -276,7 +277,10 @@ Partial Module WoSandScopus
             Application.DoEvents()
         Next k
 
-        swOutput.Close()
+        Finally
+            swOutput.Close()
+            If Not srInput Is Nothing Then srInput.Close()
+        End Try
 
     End Sub
     ''' <summary>
@@ -523,6 +527,7 @@ Partial Module WoSandScopus
         ' file of the same name is left untouched.
         If sDimensionsLoginToken = "" Then Exit Sub
         frmSearch.sbrStatusBar.Text = "Dimensions token: " & sDimensionsLoginToken
+        Try
         srInput = New StreamReader(sQueryFile)
         ' The save file is overwritten on each call, while the log file below is opened to append,
         ' so the log keeps the counts of every run.
@@ -552,9 +557,11 @@ Partial Module WoSandScopus
             End If
             sLine = srInput.ReadLine
         Loop
-        srInput.Close()
-        swOutput.Close()
-        swLogFile.Close()
+        Finally
+            If Not srInput Is Nothing Then srInput.Close()
+            If Not swOutput Is Nothing Then swOutput.Close()
+            If Not swLogFile Is Nothing Then swLogFile.Close()
+        End Try
 
     End Sub
 
