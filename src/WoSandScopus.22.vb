@@ -86,6 +86,7 @@ Partial Module WoSandScopus
                         ' On the first 403 since the last good page, log in once without asking.
                         ' The new token goes back to the caller through the ByRef sToken.
                         sToken = s_DimensionsLoginToken(sBaseURL, sUsername, sPassword)
+                        wClient.Headers(System.Net.HttpRequestHeader.Authorization) = "JWT " & sToken
                         If sToken = "" Then
                             ' End stops the whole program at once, not just this query.
                             If MsgBox("Could not revalidate user name " & sUsername & " and password (length " & sPassword.Length & "chars) with base URL " & sBaseURL & ". Try again?" & vbCrLf & vbCrLf & "Click cancel to end", MsgBoxStyle.OkCancel) = vbCancel Then
@@ -110,6 +111,7 @@ Partial Module WoSandScopus
                                             End If
                                         End If
                                     Loop Until sToken <> ""
+                                    wClient.Headers(System.Net.HttpRequestHeader.Authorization) = "JWT " & sToken
                                 Case MsgBoxResult.No : Exit Sub
                                 Case MsgBoxResult.Cancel : End
                             End Select
@@ -134,7 +136,7 @@ Partial Module WoSandScopus
     ''' </summary>
     Private Function s_DimensionsLoginToken(ByRef sBaseURL As String, ByRef sUsername As String, ByRef sPassword As String) As String
         Dim sURL As String = sBaseURL & "api/auth.json"
-        Dim sPostData As String = "{""username"": """ & sUsername & """,""password"": """ & sPassword & """}"
+        Dim sPostData As String = "{""username"": """ & s_JsonEscape(sUsername) & """,""password"": """ & s_JsonEscape(sPassword) & """}"
         Dim wClient As New System.Net.WebClient
         Dim sResult As String
         Try
@@ -150,6 +152,10 @@ Partial Module WoSandScopus
             Return ""
         End If
         Return sToken
+    End Function
+
+    Private Function s_JsonEscape(ByVal sText As String) As String
+        Return sText.Replace("\", "\\").Replace("""", "\""")
     End Function
 
     ''' <summary>
@@ -187,8 +193,10 @@ Partial Module WoSandScopus
         Dim iIndex, iJournalNamePtr As Integer
         Dim swIn As New System.IO.StreamReader(sDataFile)
         Dim swOut As New System.IO.StreamWriter(sSaveFile)
+        Try
 
         Dim sLine As String = swIn.ReadLine
+        If sLine Is Nothing Then Exit Sub
         Dim sData() As String = sLine.Split(vbTab)
         WriteInsertArray(sData, iJournalCol, "SM", swOut)
         If sLine IsNot Nothing Then sLine = swIn.ReadLine
@@ -210,8 +218,10 @@ Partial Module WoSandScopus
             End If
             sLine = swIn.ReadLine
         End While
-        swIn.Close()
-        swOut.Close()
+        Finally
+            swIn.Close()
+            swOut.Close()
+        End Try
     End Sub
 
     ''' <summary>
@@ -285,9 +295,9 @@ Partial Module WoSandScopus
                             If iASJCPtr < 1 AndAlso sJournalTextWoS.IndexOf("(") > 9 Then
                                 'remove subtitle
                                 iIndex0 = sJournalTextWoS.IndexOf("(")
-                                ' The substring ends one character before '(', dropping the space
-                                ' usually there; Trim removes any left.
-                                sJournalTextWoSTemp = sJournalTextWoS.Substring(0, iIndex0 - 1).Trim
+                                ' The substring ends just before '('; Trim removes the space
+                                ' usually there.
+                                sJournalTextWoSTemp = sJournalTextWoS.Substring(0, iIndex0).Trim
                                 iASJCPtr = i_GetTriePositionForString(sJournalTextWoSTemp, sJournalName, iJournalNameLessPtr, iJournalNameMorePtr, iJournalCount, True)
                             End If
                             bNameChanged = False
@@ -416,7 +426,7 @@ Partial Module WoSandScopus
             bNameChanged = True
         End If
         Dim iJPtr As Integer = sJournalNameToFindLC.LastIndexOf(" " & sMatchText)
-        If iJPtr = sJournalNameToFindLC.Length - sMatchText.Length - 1 Then
+        If iJPtr >= 0 AndAlso iJPtr = sJournalNameToFindLC.Length - sMatchText.Length - 1 Then
             sJournalNameToFindLC = sJournalNameToFindLC.Substring(0, sJournalNameToFindLC.Length - sMatchText.Length - 1) & " " & sReplaceText
             bNameChanged = True
         End If
@@ -483,6 +493,7 @@ Partial Module WoSandScopus
                 ' CrossrefGetDoiInfoSave writes the looked-up fields without ending the line; this
                 ' adds the separator and the original row.
                 swOut.WriteLine(vbTab & sLine)
+                iRecord += 1
                 frmSearch.Text = iRecord & ": " & sDOI
                 Application.DoEvents()
             End If
@@ -498,7 +509,7 @@ Partial Module WoSandScopus
     ''' </summary>
     Private Sub CrossrefGetDoiInfoSave(ByRef sDOI As String, ByRef swOut As System.IO.StreamWriter)
         Dim sBaseURL As String = "https://api.crossref.org/works/"
-        Dim sURL As String = sBaseURL & sDOI
+        Dim sURL As String = sBaseURL & Uri.EscapeDataString(sDOI).Replace("%2F", "/")
         Dim wClient As New System.Net.WebClient
         wClient.Headers.Add("User-Agent", "PelneRel (http://calralors.example/;mailto:contact@calralors.example)")
         Try
