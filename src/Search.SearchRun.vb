@@ -172,7 +172,7 @@ Partial Public Class Search
     ''' <summary>
     ''' Makes the domain, site and TLD summaries of a long results file, and with bReport the HTML
     ''' report (index.html and its pages), in a folder of their own beside the file: the report
-    ''' deletes the other text files of its folder, so it works on a copy there. The report then
+    ''' writes and deletes text files named after its input there, so it works on a copy. The report then
     ''' opens in the browser; with bRequestUserToCloseBrowser it asks to be closed to see the network.
     ''' </summary>
     Public Sub PrintADMcountSummariesofURListorLongResultsFile(ByVal iSearchEngine As Integer, ByVal bReport As Boolean, ByVal sLongFile As String, ByVal bTitles As Boolean,
