@@ -522,7 +522,7 @@ ProcError:
                             sWord = Left(sWord, InStr(sWord, "&#160;") - 1)
                         End If
                         If InStr(sWord, "&gt;") > 0 Then
-                            sWord = Mid(sWord, InStrRev(sWord, "&gt;") + 1)
+                            sWord = Mid(sWord, InStrRev(sWord, "&gt;") + 4)
                         End If
                     End If
                 End If
