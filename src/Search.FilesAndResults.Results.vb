@@ -203,8 +203,8 @@ Partial Public Class Search
 
     Private Sub mnuFrSyllabusFilter_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrSyllabusFilter.Click
         Dim sIn As String = s_FrOpen("Long results file") : If sIn = "" Then Exit Sub
-        ' Words of the lists, separated by |, * at an end for any start or end. A blank list would stop
-        ' the job; a tab, which no field holds, stands for it and matches nothing.
+        ' Words of the lists, separated by |, * at an end for any start or end. A tab, which no field
+        ' holds, stands for a blank list and matches nothing, as an empty list does.
         Dim sPrompts() As String = {"Keep the results whose snippet has a word of (case sensitive)", "... or whose title has a word of",
             "... or whose URL has a part of", "Then remove those whose title has a word of", "... or whose URL has a part of"}
         Dim sLists() As String = {"syllabus|Syllabus", "syllabus", "syllabus", "", ""}
