@@ -428,7 +428,11 @@ Partial Module Stats
                     If sItems(iDatesCol).Length = 4 Then
                         'Note: Date can be in the format of YYYY or MM/DD/YY or DD/MM/YY or DD/MMM/YY or DD/MMM/YYYY
                         'If YYYY is given, assume Jan 01st
-                        dDateRecord = New Date(CInt(Val(sItems(iDatesCol))), 1, 1)
+                        Try
+                            dDateRecord = New Date(CInt(Val(sItems(iDatesCol))), 1, 1)
+                        Catch ex As Exception
+                            dDateRecord = New Date(1900, 1, 1)
+                        End Try
                     Else
                         If sItems(iDatesCol).Length > 4 Then
                             Try
