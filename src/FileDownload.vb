@@ -257,7 +257,7 @@ Partial Module FileDownload
             End SyncLock
             If bClaimed Then
                 Try
-                    SetFormCaption(iLine & "/" & igURLListCount & " " & sgURLList(iLine))
+                    SetFormCaption(fgForm, iLine & "/" & igURLListCount & " " & sgURLList(iLine))
                     Application.DoEvents()
                     NextLine = sgURLList(iLine)
                     bBinaryReader = by_GetURLDataBin(NextLine, sUserName, sPassword)
@@ -285,11 +285,11 @@ Partial Module FileDownload
             If bgThreadFinished(iLine) = False Then
                 bgThreadFinished(iLine) = True
                 If iLine = igThreadCount Then
-                    SetFormCaption(igURLListCount & " ALL downloads finished")
+                    SetFormCaption(fgForm, igURLListCount & " ALL downloads finished")
                     Application.DoEvents()
                 Else
                     ' Format "#,###" adds grouping, e.g. 1234 shows as "1,234".
-                    SetFormCaption(Format(iLine, "#,###") & "/" & Format(igURLListCount, "#,###") & " downloads finished")
+                    SetFormCaption(fgForm, Format(iLine, "#,###") & "/" & Format(igURLListCount, "#,###") & " downloads finished")
                     Application.DoEvents()
                 End If
                 Exit For
@@ -300,11 +300,14 @@ Partial Module FileDownload
     End Sub
 
     ''' <summary>
-    ''' Sets the caption from a worker thread through the form's own thread. A form without a
-    ''' window yet shows no caption, so it is left alone.
+    ''' Sets a form's caption from any thread: a worker thread hands it to the form's own thread.
     ''' </summary>
-    Private Sub SetFormCaption(ByVal sCaption As String)
-        If fgForm.IsHandleCreated Then fgForm.BeginInvoke(New MethodInvoker(Sub() fgForm.Text = sCaption))
+    Friend Sub SetFormCaption(ByVal frmForm As Form, ByVal sCaption As String)
+        If frmForm.InvokeRequired Then
+            frmForm.BeginInvoke(New Action(Of Form, String)(AddressOf SetFormCaption), frmForm, sCaption)
+        Else
+            frmForm.Text = sCaption
+        End If
     End Sub
 
     '==============================================================================================================

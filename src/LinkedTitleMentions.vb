@@ -317,13 +317,6 @@ Module LinkedTitleMentions
             MsgBox("System error! URL count mismatch in SetUpIndexForTitleMentionURLs")
         End If
     End Sub
-    Private Sub SetFormText(ByVal sText As String)
-        If fgForm.InvokeRequired Then
-            fgForm.BeginInvoke(New Action(Of String)(AddressOf SetFormText), sText)
-        Else
-            fgForm.Text = sText
-        End If
-    End Sub
     Private Sub CheckSavedLongResultsForTitleMentions()
         Dim iLoop As Integer
         Dim bPageDownloaded As Boolean
@@ -366,12 +359,12 @@ Module LinkedTitleMentions
                                     If Not bPageDownloaded Then
                                         sFoundURL = FileDownload.s_FindAnyLinkURLInPageThreadSafe(oWebPageAndLinks, sgTitleMentionsUrl(iLoop), sgPartialURL, sgPartialURL2, iQueryNumber, igPartialURLPerSearchCount(iQueryNumber), igPartialURL2PerSearchCount(iQueryNumber), bgTitleMentionCheckLinksRatherThanSearchingFullText)
                                         bPageDownloaded = True
-                                        SetFormText("URL " & iLoop & "/" & igTitleMentionsUrlCount & " from query " & iQueryNumber & " " & sgTitleMentionsUrl(iLoop))
+                                        FileDownload.SetFormCaption(fgForm, "URL " & iLoop & "/" & igTitleMentionsUrlCount & " from query " & iQueryNumber & " " & sgTitleMentionsUrl(iLoop))
                                         Windows.Forms.Application.DoEvents()
                                     Else
                                         'Can skip downloading of page if already done
                                         sFoundURL = FileDownload.s_FindAnyLinkURLInPageThreadSafe(oWebPageAndLinks, "", sgPartialURL, sgPartialURL2, iQueryNumber, igPartialURLPerSearchCount(iQueryNumber), igPartialURL2PerSearchCount(iQueryNumber), bgTitleMentionCheckLinksRatherThanSearchingFullText)
-                                        SetFormText("URL " & iLoop & "/" & igTitleMentionsUrlCount & " from query " & iQueryNumber & " " & sgTitleMentionsUrl(iLoop))
+                                        FileDownload.SetFormCaption(fgForm, "URL " & iLoop & "/" & igTitleMentionsUrlCount & " from query " & iQueryNumber & " " & sgTitleMentionsUrl(iLoop))
                                         Windows.Forms.Application.DoEvents()
                                     End If
                                 Else
@@ -389,7 +382,7 @@ Module LinkedTitleMentions
                     Else
                         ' Lines whose query is not found keep their initial False and end up in
                         ' the no-match file.
-                        SetFormText("Skipping result (initial?) without query for url " & iLoop & " on line " & igTitleMentionUrlIDIndex(iLineLoop) & " " & sSearchTerm)
+                        FileDownload.SetFormCaption(fgForm, "Skipping result (initial?) without query for url " & iLoop & " on line " & igTitleMentionUrlIDIndex(iLineLoop) & " " & sSearchTerm)
                         Windows.Forms.Application.DoEvents()
                     End If
                 Next
