@@ -310,6 +310,18 @@ Partial Module FileDownload
         End If
     End Sub
 
+    ''' <summary>
+    ''' A request for sURL that times out after iTimeoutSecs seconds, with credentials only when a
+    ''' user name is given.
+    ''' </summary>
+    Private Function wr_NewWebRequest(ByVal sURL As String, ByVal iTimeoutSecs As Integer, ByRef sUserName As String, ByRef sPassword As String) As HttpWebRequest
+        Dim wrWebRequest As HttpWebRequest = WebRequest.Create(sURL)
+        ' Seconds to milliseconds, e.g. 30 gives 30000.
+        wrWebRequest.Timeout = iTimeoutSecs * 1000
+        If Len(sUserName) > 0 Then wrWebRequest.Credentials = New NetworkCredential(sUserName, sPassword)
+        Return wrWebRequest
+    End Function
+
     '==============================================================================================================
 
     Public Function by_GetURLDataBin(ByVal sURL As String, Optional ByRef sUserName As String = "", Optional ByRef sPassword As String = "", Optional ByVal iPauseSecs As Integer = 30) As Byte()
@@ -326,12 +338,7 @@ Partial Module FileDownload
 
         Try
 
-            wrWebRequest = WebRequest.Create(sURL)
-            ' Seconds to milliseconds, e.g. 30 gives 30000.
-            wrWebRequest.Timeout = iPauseSecs * 1000
-            If Len(sUserName) > 0 Then
-                wrWebRequest.Credentials = New NetworkCredential(sUserName, sPassword)
-            End If
+            wrWebRequest = wr_NewWebRequest(sURL, iPauseSecs, sUserName, sPassword)
 
             wrWebResponse = wrWebRequest.GetResponse
 
@@ -344,9 +351,7 @@ Partial Module FileDownload
                     Threading.Thread.Sleep(Val(sRetryAfterSecs) * 1000)
                     Application.DoEvents()
                     wrWebResponse.Close()
-                    wrWebRequest = WebRequest.Create(sURL)
-                    wrWebRequest.Timeout = iPauseSecs * 1000
-                    If Len(sUserName) > 0 Then wrWebRequest.Credentials = New NetworkCredential(sUserName, sPassword)
+                    wrWebRequest = wr_NewWebRequest(sURL, iPauseSecs, sUserName, sPassword)
                     wrWebResponse = wrWebRequest.GetResponse
                 End If
             Catch ex As System.Exception
@@ -409,9 +414,7 @@ Partial Module FileDownload
 
             Do
                 sNewURL = sURL
-                wrWebReq = WebRequest.Create(sURL)
-                wrWebReq.Timeout = iTimeoutSecs * 1000
-                If Len(sUserName) > 0 Then wrWebReq.Credentials = New NetworkCredential(sUserName, sPassword)
+                wrWebReq = wr_NewWebRequest(sURL, iTimeoutSecs, sUserName, sPassword)
 
                 wrWebResp = wrWebReq.GetResponse
                 Try
@@ -420,9 +423,7 @@ Partial Module FileDownload
                         Threading.Thread.Sleep(Val(sRetryAfterSecs) * 1000)
                         Application.DoEvents()
                         wrWebResp.Close()
-                        wrWebReq = WebRequest.Create(sURL)
-                        wrWebReq.Timeout = iTimeoutSecs * 1000
-                        If Len(sUserName) > 0 Then wrWebReq.Credentials = New NetworkCredential(sUserName, sPassword)
+                        wrWebReq = wr_NewWebRequest(sURL, iTimeoutSecs, sUserName, sPassword)
                         wrWebResp = wrWebReq.GetResponse
                     End If
 
