@@ -18,10 +18,7 @@ Partial Module TextProcessing
         iMatchCol -= 1
         iSaveCol -= 1
 
-        Dim iLines As Integer = 0
-        For iFile = 0 To UBound(sFiles)
-            iLines = Math.Max(iLines, CInt(i_CountLinesInFile(sFiles(iFile), False)))
-        Next
+        Dim iLines As Integer = i_CountLinesInLongestFile(sFiles)
         ' Room for every line of every file being a distinct key, sized from the longest file.
         ' Example: 3 files of at most 100 lines gives 101 * 3 = 303 slots.
         Dim iMaxPossUniqueStrings As Integer = (iLines + 1) * (UBound(sFiles) + 1)

@@ -541,10 +541,7 @@ Partial Module TextProcessing
 
       If UBound(sFiles) < 1 Then Exit Sub
       Dim sHeaders(UBound(sFiles)) As String
-      Dim iLineCount As Integer = 0
-      For Each sFile As String In sFiles
-         iLineCount = Math.Max(iLineCount, i_CountLinesInFile(sFile, False))
-      Next
+      Dim iLineCount As Integer = i_CountLinesInLongestFile(sFiles)
       ' Capacity is (lines counted in the longest file + 1) times the file count, e.g. 99 lines and
       ' 3 files give 300 slots, room for every line of every file being a distinct key.
       Dim iPossibleLines As Integer = (iLineCount + 1) * (UBound(sFiles) + 1)

@@ -238,6 +238,18 @@ Partial Module modBasicFileOperations
 
     End Function
 
+    Public Function i_CountLinesInLongestFile(ByRef sFileNames() As String) As Integer
+
+        'Return the line count of the longest of the files.
+
+        Dim iMostLines As Integer = 0
+        For Each sFileName As String In sFileNames
+            iMostLines = Math.Max(iMostLines, i_CountLinesInFile(sFileName, False))
+        Next
+        Return iMostLines
+
+    End Function
+
     Public Function i_CountColumnsInFile(ByRef sFileName As String, _
                                 Optional ByVal bFirstLineOnly As Boolean = False, _
                                 Optional ByVal bIgnoreEmptyLines As Boolean = False) As Integer
