@@ -426,11 +426,11 @@ Partial Module WoSandScopus
                 sReadLineSplit = sRecordTitle.Split(CType(vbTab, Char))
                 If UBound(sReadLineSplit) >= iCountryCol Then
                     ' Only the part before the first "|" is kept, e.g. "A|B" becomes "A". A field
-                    ' that starts with "|" is replaced by "0".
+                    ' that starts with "|" is emptied, as in the counting pass.
                     iPtr = sReadLineSplit(iCountryCol).IndexOf("|")
                     'first check for | in country field in which case only use part before break
                     If iPtr = 0 Then
-                        sReadLineSplit(iCountryCol) = 0
+                        sReadLineSplit(iCountryCol) = ""
                     ElseIf iPtr > 0 Then
                         sReadLineSplit(iCountryCol) = sReadLineSplit(iCountryCol).Substring(0, iPtr)
                     End If

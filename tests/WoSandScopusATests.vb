@@ -238,6 +238,17 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub FilesSplitByFirstAuthorCountryWhenACountryCellStartsWithABar()
+        Dim sRows As New List(Of String) From {String.Join(T, Enumerable.Range(0, 21).Select(Function(i) "H" & i))}
+        For i As Integer = 1 To 51
+            sRows.Add(String.Join(T, Enumerable.Repeat("x" & i, 20)) & T & If(i <= 50, "Spain", "|France"))
+        Next
+        W("c/s.txt", sRows.ToArray())
+        WoSandScopus.SplitScopusRecordsByFirstAuthorCountry(P("c"), False, New Search)
+        Assert.Equal(51, R("c/sFirstAuthSpain.txt").Length)
+    End Sub
+
+    <Fact>
     Public Sub FractionalCountryCountsOfEachFile()
         W("f/s.txt", "T" & T & "C", "a" & T & "UK", "b" & T & "UK|France", "c" & T & "")
         WoSandScopus.CountFractionalAffiliationsAllFilesInFolder(P("f"), 1, New Search)
