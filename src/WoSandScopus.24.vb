@@ -35,7 +35,7 @@ Partial Module WoSandScopus
                     ' Keeps the text before the first "|". For example, "UK|USA" becomes "UK".
                     iPtr = sSplit(iCountryCol).IndexOf("|")
                     If iPtr = 0 Then
-                        sSplit(iCountryCol) = 0
+                        sSplit(iCountryCol) = ""
                     ElseIf iPtr > 0 Then
                         sSplit(iCountryCol) = sSplit(iCountryCol).Substring(0, iPtr)
                     End If
@@ -224,6 +224,7 @@ Partial Module WoSandScopus
                     If sInput.IndexOf(vbTab) > 0 Then
                         Try
                             sInput = sInput.Substring(0, sInput.IndexOf(vbTab))
+                            sId = sInput.Trim
                         Catch ex As Exception
 
                         End Try
@@ -293,12 +294,14 @@ Partial Module WoSandScopus
                                 End If
                             End If
                         End If
-                        ' A row is written for every failure, 404s included, so IDs that were
-                        ' looked up but not found still appear in the output.
-                        If bHeaderLine Then
-                            swOut.WriteLine(sInput & vbTab & sId & sTab)
-                        Else
-                            swOut.WriteLine(sId & sTab)
+                        ' A row is written for every failure other than rate limiting, which is
+                        ' retried, so IDs that were looked up but not found still appear in the output.
+                        If Not bAltMetricError Then
+                            If bHeaderLine Then
+                                swOut.WriteLine(sInput & vbTab & sId & sTab)
+                            Else
+                                swOut.WriteLine(sId & sTab)
+                            End If
                         End If
 
                         bGetOK = False
@@ -383,7 +386,7 @@ Partial Module WoSandScopus
                 If sInput.IndexOf("\" & """") > 0 Then
                     sInput = sInput.Replace("\" & """", "'")
                 End If
-                If sInput.IndexOf("""") > 0 Then
+                If sInput.IndexOf("""") >= 0 Then
                     sInput = sInput.Replace("""", "'")
                 End If
                 sSplit = sInput.Split(vbTab)
@@ -566,7 +569,7 @@ Partial Module WoSandScopus
             End If
             iPtr = sData(iAbstractCol).IndexOf(".", iStart)
             If iPtr > 0 Then
-                sData(iAbstractCol) = sData(iAbstractCol).Substring(0, iPtr - 1)
+                sData(iAbstractCol) = sData(iAbstractCol).Substring(iPtr + 1)
             Else
                 'Remains as is
             End If
@@ -641,7 +644,7 @@ Partial Module WoSandScopus
         iPtr = sData(iAbstractCol).IndexOf(sTerm)
         If iPtr >= 0 Then sData(iAbstractCol) = sData(iAbstractCol).Replace(sTerm, "")
 
-        sTerm = "INTRODOCTION"
+        sTerm = "INTRODUCTION"
         iPtr = sData(iAbstractCol).IndexOf(sTerm)
         If iPtr >= 0 Then sData(iAbstractCol) = sData(iAbstractCol).Replace(sTerm, "")
 

@@ -381,6 +381,13 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub AltmetricDataForTheFirstColumnWhenNoIdColumnIsGiven()
+        WriteStore("api.altmetric.com/articles.tsv", "altmetric_id" & T & "doi" & T & "title" & T & "score", "12" & T & "10.1000/ABC" & T & "A paper" & T & "7.5")
+        WoSandScopus.GetAltmetricInfoForFileOfIDs(W("i.txt", "10.1000/abc" & T & "a"), 2, "key", -1, False, P("o.txt"), New Search)
+        Assert.StartsWith("10.1000/abc" & T & "A paper" & T, R("o.txt")(1))
+    End Sub
+
+    <Fact>
     Public Sub DoiLookedUpForEachQuery()
         WriteStore("search.labs.crossref.org/works.tsv", "10.1000/a1" & T & "2010" & T & "Citation analysis of the web" & T & "Smith, J. (2010) Citation analysis of the web", "10.1000/b2" & T & "2011" & T & "Other" & T & "X")
         WoSandScopus.DoiLookup(W("q.txt", "Query", "Smith citation web", "nothing here"), P("o.txt"), New Search)
