@@ -107,6 +107,7 @@ Partial Module WoSandScopus
         ' Sections are separated by "|", and each one adds one output row per file.
         sSectionsSplit = sSectionsToProcess.Split(Chr(124))
         swOut = New StreamWriter(sSaveFile)
+        Try
         ' The second heading sits above the section name that PmcPrintCitationOrderAverages
         ' writes. The blocks that follow must stay in the order that routine writes them.
         swOut.Write("File" & Chr(9) & "Geometric mean citations")
@@ -150,7 +151,9 @@ Partial Module WoSandScopus
                 PmcCountAverageCitationsByOrder(s_Filename, sPmcDoiReferencesBySectionFile, sSectionsSplit(iSection), sDOI, iDOI, iDOIMore, iDOICount, iDOIYear, fDOICitations, swOut)
             Next
         Next
-        swOut.Close()
+        Finally
+            swOut.Close()
+        End Try
     End Sub
 
     Private Sub PmcCountAverageCitationsByOrderCitationIndex(ByRef sReferencesBySectionFile As String, ByRef sSectionToProcess As String, iSectionCol As Integer,
@@ -567,12 +570,16 @@ Partial Module WoSandScopus
         Dim swOut As StreamWriter
 
         swOut = New StreamWriter(sTargetFile)
-        swOut.WriteLine("SourceFolder" & Chr(9) & "SourceJournal" & Chr(9) & "Articles" & Chr(9) & "blank" & Chr(9) & "TypesList")
-        ' ju and jv are module-level and are not reset here, so they carry over from any earlier
-        ' call.
-        PmcSummariseTypesByJournalFolderAndSubfolders(sFolder, swOut, frmSearch)
-
-        swOut.Close()
+        Try
+            swOut.WriteLine("SourceFolder" & Chr(9) & "SourceJournal" & Chr(9) & "Articles" & Chr(9) & "blank" & Chr(9) & "TypesList")
+            ' ju and jv are module-level and are reset here, so each call starts its progress
+            ' afresh.
+            ju = 0
+            jv = 0
+            PmcSummariseTypesByJournalFolderAndSubfolders(sFolder, swOut, frmSearch)
+        Finally
+            swOut.Close()
+        End Try
 
     End Sub
 
