@@ -11,6 +11,7 @@ Partial Module WoSandScopus
         ' In citation-index-only mode no writer is opened and swOut stays Nothing. Results are
         ' saved through ogCi after the walk instead.
         If iSpecifiedInformation <> igPmcCitationIndex Then swOut = New StreamWriter(sTargetFile)
+        Try
         Select Case iSpecifiedInformation
             Case igPmcExtractEmails
                 PmcExtractEmailInfoFromXmlFileHeader(swOut)
@@ -41,6 +42,12 @@ Partial Module WoSandScopus
         End Select
         PmcExtractSpecifiedInfoFromAllXmlFilesInFolderAndSubfoldersInternal(sPmcFolder, iSpecifiedInformation,
                         sSearchStrings, sTypesToProcess, bReportTitleIfNoTypeTag, iWhereToSearch, swOut, frmSearch)
+        Catch
+            If swOut IsNot Nothing Then swOut.Close()
+            If swgJournalInfoList IsNot Nothing Then swgJournalInfoList.Close()
+            swgJournalInfoList = Nothing
+            Throw
+        End Try
         If iSpecifiedInformation <> igPmcCitationIndex Then swOut.Close()
         ' The writer is reset to Nothing so that a later run in a mode that opens no journal-info
         ' writer finds none left over.
@@ -232,6 +239,8 @@ Partial Module WoSandScopus
             ' Sections starting after "</body" are not counted, so the walk stops at sections
             ' outside the body.
             If iSecStart < 0 OrElse iSecStart > iBodyEnd Then Exit Do
+            ' Text outside sections is counted below as "[preamble]" and "[endtext]".
+            If sSubHead = "[nosection]" Then Continue Do
             ' The preamble is checked only while the list is still empty, that is, before the
             ' first section is added. Its value is the tag-stripped length of the text between
             ' "<body>" and the first section, recorded only when over 10 characters.
@@ -484,7 +493,7 @@ Partial Module WoSandScopus
             If sSectionHeading.IndexOf("<bold>") >= 0 Then sSectionHeading = sSectionHeading.Replace("<bold>", "")
             If sSectionHeading.IndexOf("</bold>") >= 0 Then sSectionHeading = sSectionHeading.Replace("</bold>", "")
         End If
-        If sSectionHeading.IndexOf("&#") > 0 Then
+        If sSectionHeading.IndexOf("&#") >= 0 Then
             If sSectionHeading.IndexOf("&#x02010;") > 0 Then sSectionHeading = sSectionHeading.Replace("&#x02010;", "-")
             If sSectionHeading.IndexOf("&#x000a0;") >= 0 Then sSectionHeading = sSectionHeading.Replace("&#x000a0;", " ").Trim
             If sSectionHeading.IndexOf("&#x00026;") > 0 Then sSectionHeading = sSectionHeading.Replace("&#x00026;", "&")
