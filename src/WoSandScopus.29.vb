@@ -25,6 +25,7 @@ Partial Module WoSandScopus
             iSectionStart = sPmcXml.IndexOf(">", iEarliestStart - 1) + 1
             If iSectionStart > iSectionEnd Then iSectionStart = iEarliestStart
             sSecType = "[nosection]"
+            Exit Sub
         End If
         ' A bare "<sec>" has no sec-type, so its type comes from the title or becomes "[blank]".
         If iSecNextShort > 0 And (iSecNextShort < iSectionStart Or iSectionStart < 0) Then
@@ -38,10 +39,13 @@ Partial Module WoSandScopus
 
         If iSectionStart > iEarliestStart + 20 Then
             'Also go from start of body to start of first section
-            iSectionEnd = iSectionStart
+            ' The gap ends 5 characters before the section tag, as callers resume their search 4
+            ' or 5 characters past the end they are given and must still find this section.
+            iSectionEnd = iSectionStart - 5
             iSectionStart = sPmcXml.IndexOf(">", iEarliestStart - 1) + 1
             If iSectionStart > iSectionEnd Then iSectionStart = iEarliestStart
             sSecType = "[nosection]"
+            Exit Sub
         End If
 
         If bReportTitleIfNoTypeTagAlsoStandardiseTitles And sSecType = "" Then
@@ -466,6 +470,8 @@ Partial Module WoSandScopus
                         ' IndexOf compares case-sensitively, so search strings must be lower case
                         ' to match in mode 4.
                         If iWhereToSearch = 4 Then sBody = sBody.ToLower
+                    Else
+                        sBody = sXML
                     End If
                 Case 1
                     iStartBody = 1

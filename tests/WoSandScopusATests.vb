@@ -538,6 +538,15 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub PmcSectionsAfterAPreambleKeepTheirHeadings()
+        W("p/x/a.nxml", "<article article-type=""research-article""><front><article-id pub-id-type=""pmc"">9</article-id></front>", "<body><p>A preamble cites <xref ref-type=""bibr"" rid=""r1"">1</xref> first.</p><sec><title>Introduction</title><p>Intro cites <xref ref-type=""bibr"" rid=""r2"">2</xref> here.</p></sec></body>", "<back><ref-list><ref id=""r1""><pub-id pub-id-type=""doi"">10.1/a</pub-id></ref><ref id=""r2""><pub-id pub-id-type=""doi"">10.1/b</pub-id></ref></ref-list></back></article>")
+        WoSandScopus.PmcExtractSpecifiedInfoFromAllXmlFilesInFolderAndSubfolders(P("p"), 2, P("o2.txt"), P("o2.jinfo.txt"), "", "research-article", 4, New Search)
+        Assert.Equal({"9" & T & T & "[nosection]" & T & "10.1/a", "9" & T & T & "introduction" & T & "10.1/b"}, R("o2.txt").Skip(1).ToArray())
+        WoSandScopus.PmcExtractSpecifiedInfoFromAllXmlFilesInFolderAndSubfolders(P("p"), 3, P("o3.txt"), P("o3.jinfo.txt"), "", "research-article", 4, New Search)
+        Assert.EndsWith(T & "[preamble]" & T & "25" & T & "introduction" & T & "31", R("o3.txt")(1))
+    End Sub
+
+    <Fact>
     Public Sub ResultsCheckedAgainstTheirWholeIssue()
         ' IDs other than the Scopus download test's: a run skips the records that it has already got.
         WriteStore("api.elsevier.com/scopus.tsv", "dc:identifier" & T & "dc:title" & T & "prism:publicationName" & T & "prism:volume" & T & "prism:issueIdentifier" & T & "prism:coverDate" & T & "citedby-count", "SCOPUS_ID:11" & T & "T1" & T & "J Inf" & T & "4" & T & "2" & T & "2010-01-01" & T & "5", "SCOPUS_ID:12" & T & "T2" & T & "J Inf" & T & "4" & T & "2" & T & "2010-01-01" & T & "1", "SCOPUS_ID:13" & T & "T3" & T & "J Inf" & T & "4" & T & "2" & T & "2010-01-01" & T & "0", "SCOPUS_ID:14" & T & "T4" & T & "J Inf" & T & "5" & T & "1" & T & "2011-01-01" & T & "9")
