@@ -86,7 +86,7 @@ Partial Module WoSandScopus
 
         iis = sXml.IndexOf("<pub-date pub-type=""ppub"">")
         If iis > 0 Then
-            sYear = s_TextInMiddle(sXml, "<year>", "</year>", ithk)
+            sYear = s_TextInMiddle(sXml, "<year>", "</year>", iis)
             ChopAfterInteger(sYear)
         End If
 
@@ -95,7 +95,7 @@ Partial Module WoSandScopus
         If iis > 0 Then
             ' The epub year is taken only when no ppub year was found.
             If sYear = "" Then
-                sYear = s_TextInMiddle(sXml, "<year>", "</year>", ithk)
+                sYear = s_TextInMiddle(sXml, "<year>", "</year>", iis)
                 ChopAfterInteger(sYear)
             End If
         End If
@@ -248,7 +248,7 @@ Partial Module WoSandScopus
             Dim sTitleRep As String
             sTitleRep = sJson.Replace("""""", "'")
             Dim sTitleTemp As String = s_TextInMiddle(sTitleRep, "name """, """", ithk)
-            StripLfCrTab(sTitle)
+            StripLfCrTab(sTitleTemp)
             If sTitleTemp.Length > sTitle.Length Then sTitle = sTitleTemp
         End If
 
@@ -559,7 +559,7 @@ Partial Module WoSandScopus
         If (bIsUniversity AndAlso sAffil.IndexOf("liege") >= 0) OrElse (sAffil.IndexOf("liege") >= 0 AndAlso sAffil.IndexOf("spatial") >= 0) Then Return 302
 
         If (sAffil.IndexOf("solar") >= 0 AndAlso sAffil.IndexOf("terrestrial") >= 0 AndAlso sAffil.IndexOf("cent") >= 0 AndAlso sAffil.IndexOf("excellence") >= 0) _
-            OrElse (bRoyal AndAlso sAffil.IndexOf("obervatory of belgium") >= 0) _
+            OrElse (bRoyal AndAlso sAffil.IndexOf("observatory of belgium") >= 0) _
             OrElse (bRoyal AndAlso bIsInstitution AndAlso sAffil.IndexOf("meteorological") >= 0) _
             OrElse (bRoyal AndAlso bIsInstitution AndAlso sAffil.IndexOf("space aeronomy") >= 0) Then Return 303
         If bRoyal AndAlso (sAffil.IndexOf("military academy") >= 0 OrElse sAffil.IndexOf("militaire school") >= 0) Then Return 304

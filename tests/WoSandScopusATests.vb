@@ -794,6 +794,14 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub PubMedMetadataTakesThePrintYearBeforeTheOnlineYear()
+        WriteStore("eutils.ncbi.nlm.nih.gov/pmc/doi.tsv", "10.1000/pm2" & T & "PMC78")
+        WriteStore("eutils.ncbi.nlm.nih.gov/pmc/PMC78.xml", "<article><front><journal-meta><journal-title>J Med</journal-title></journal-meta><article-meta><title-group><article-title>Open data study</article-title></title-group><pub-date pub-type=""epub""><year>2019</year></pub-date><pub-date pub-type=""ppub""><year>2020</year></pub-date></article-meta></front></article>")
+        WoSandScopus.PubMedGetArticleMetadata(W("a.txt", "Title" & T & "DOI" & T & "PMCID", "a" & T & "10.1000/pm2" & T & ""), "pmc", 1, 2, "me@example.org", P("o.txt"), New Search)
+        Assert.StartsWith("a" & T & "10.1000/pm2" & T & T & "Open data study" & T & T & "J Med" & T & T & T & T & "2020" & T, R("o.txt")(1))
+    End Sub
+
+    <Fact>
     Public Sub MenuItemsAskForTheirFilesAndRunTheirJobs()
         Using frm As New Search
             frm.Show()
