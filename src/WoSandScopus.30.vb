@@ -38,7 +38,7 @@ Partial Module WoSandScopus
                         ' Mode 0 does not strip tags, so positions are offsets into the raw body
                         ' substring. The search window skips its first five and last five
                         ' characters.
-                        iStartIntPos = 5 : iEndIntPos = sBackground.Length - 5
+                        iStartIntPos = Math.Min(5, sBackground.Length) : iEndIntPos = sBackground.Length - 5
                     Else ' in cases 3 and 4 we will need to clean HTML tags and probably convert to lower case:
                         ' Cases 3 and 4 search the tag-free text from position 0 to its last
                         ' index.
@@ -67,7 +67,7 @@ Partial Module WoSandScopus
                 ' Only the first occurrence after iStartIntPos is tested, so each column is a 0/1
                 ' presence flag rather than a count. If that first hit lies past iEndIntPos, the
                 ' flag stays 0 even when nothing else matches.
-                If iPos > 0 And iPos < iEndIntPos Then iSearchStringsFound(iFound) = 1 ' ++ or =1
+                If iPos >= 0 And iPos < iEndIntPos Then iSearchStringsFound(iFound) = 1 ' ++ or =1
             Next iFound
 
             ' This column order is fixed. The search-string flags follow after sType, and no
