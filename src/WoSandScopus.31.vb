@@ -45,7 +45,7 @@ Partial Module WoSandScopus
                 sAffiliation = s_StripTagsFromHTML(sAffiliation)
             End If
             ' Double quotes become apostrophes, so the affiliation holds no double quotes.
-            If sAffiliation.IndexOf("""") > 0 Then
+            If sAffiliation.IndexOf("""") >= 0 Then
                 sAffiliation = sAffiliation.Replace("""", "'")
             End If
         Else
@@ -149,7 +149,7 @@ Partial Module WoSandScopus
                             iParagraphStart = sLine.IndexOf("<p>")
                         End If
 
-                        While iParagraphStart > 0
+                        While iParagraphStart >= 0
                             ' Get paragraph end position
                             iPeriodEndPos = sLine.IndexOf("</p>", iParagraphStart + 3)
                             If iPeriodEndPos < 0 Then
@@ -212,6 +212,7 @@ Partial Module WoSandScopus
                     ' still scanned.
                     If bBodymatterFinishedOnThisLine Then
                         bInBody = False
+                        bBodymatterFinishedOnThisLine = False
                     End If
                 End If
             End If
@@ -344,6 +345,7 @@ Partial Module WoSandScopus
                 End If
                 If bFinishedOnThisLine Then
                     bInBack = False
+                    bFinishedOnThisLine = False
                 End If
             End If
             sLine = srIn.ReadLine
