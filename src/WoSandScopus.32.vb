@@ -85,6 +85,7 @@ Partial Module WoSandScopus
         ' One writer, opened in overwrite mode, collects rows from every file so the result is a
         ' single table. It must stay open until all files are done.
         Dim swOut As New System.IO.StreamWriter(sSaveFile)
+        Try
         ' The metadata header wins over the filename header; with neither option set, no header is
         ' written.
         If bIncludeMetadata Then swOut.WriteLine("ID" & vbTab & "Journal" & vbTab & "Year" & vbTab & "Citation context")
@@ -112,7 +113,9 @@ Partial Module WoSandScopus
         Else
             ExtractCitationContextsTextFile(sInputFullTextFile, bIncludeFilename, bIncludeMetadata, sJournalMedAbbr, sJournalFullName, iJournalMedAbbrIndex, iJournalCount, swOut)
         End If
-        swOut.Close()
+        Finally
+            swOut.Close()
+        End Try
 
     End Sub
     Public Sub ExtractCitationContextsTextFile(ByRef sInputPubMedTextFile As String, bIncludeFilename As Boolean, bIncludeMetadata As Boolean, ByRef sJournalMedAbbr() As String, ByRef sJournalFullName() As String, ByRef iJournalMedAbbrIndex() As Integer, iJournalCount As Integer, ByRef swOut As System.IO.StreamWriter)
@@ -150,6 +153,7 @@ Partial Module WoSandScopus
         Dim iPosEtAl As Integer
 
         Dim srIn As New System.IO.StreamReader(sInputPubMedTextFile)
+        Try
         ' The first line holds the file name and is skipped. An empty file gives Nothing and the
         ' loop never runs.
         sLine = srIn.ReadLine
@@ -227,7 +231,7 @@ Partial Module WoSandScopus
                                         StringStartAtFirstCapitalLetter(sJournal)
                                     End If
                                     'Extra step for JAMA research letters to eLife journal...
-                                    If Not sJournal.IndexOf("LifeeLife") < 0 Then sJournal = "eLife"
+                                    If sJournal IsNot Nothing AndAlso Not sJournal.IndexOf("LifeeLife") < 0 Then sJournal = "eLife"
                                 End If
                                 'Clip any excessive length journal names to stop any system overload...
                                 If sJournal IsNot Nothing AndAlso sJournal.Length > 239 Then sJournal = sJournal.Substring(0, 239)
@@ -290,10 +294,10 @@ Partial Module WoSandScopus
                                         Exit Do
                                     End If
                                 Loop
-                                ' With no further ". " the end becomes the last character index,
-                                ' and Substring stops before it, so the line's final character is
-                                ' never part of the sentence.
-                                If iEndPos < 0 Then iEndPos = sLine.Length - 1
+                                ' With no further ". " the end becomes the line length, so
+                                ' Substring runs through the line's final character and the
+                                ' sentence keeps it.
+                                If iEndPos < 0 Then iEndPos = sLine.Length
 
                                 'Step 4a: Select and extract any valid sentences with citations...
                                 sSentence_ = sLine.Substring(iInLineBracket, iEndPos - iInLineBracket)
@@ -350,7 +354,9 @@ Partial Module WoSandScopus
             End If
             sLine = srIn.ReadLine
         Loop
-        srIn.Close()
+        Finally
+            srIn.Close()
+        End Try
 
     End Sub
 
