@@ -310,8 +310,8 @@ Partial Module WoSandScopus
             If UBound(sRecord) < iScopusAuthorIDCol OrElse sRecord(iScopusAuthorIDCol) = "" Then
                 'do nothing
             Else 'check if record linked to a specific author and record this in the output file
-                ' A cell without "|" is looked up whole; otherwise it is split on sIDSeparator.
-                If sRecord(iScopusAuthorIDCol).IndexOf("|") < 0 Then
+                ' A cell without sIDSeparator is looked up whole; otherwise it is split on sIDSeparator.
+                If sRecord(iScopusAuthorIDCol).IndexOf(sIDSeparator) < 0 Then
                     'Only single scopus ID in Scopus iScopusAuthorIDCol
                     iAuthorIDPosition = i_GetTriePositionForString(sRecord(iScopusAuthorIDCol), sAuthor, iAuthorLessPtr, iAuthorMorePtr, iAuthorCount, True)
                     If iAuthorIDPosition > 0 Then
@@ -350,11 +350,11 @@ Partial Module WoSandScopus
         Dim i, iFileCount As Integer
 
         Dim sFileNames() As String = IO.Directory.GetFiles(s_FolderOfFile(sInputScopusFile), "*.txt")
-        ' All files are read into the country trie before any matrix is built. Each per-file
+        ' All files except earlier "_countryMat.txt" output are read into the country trie before any matrix is built. Each per-file
         ' matrix then lists every country found in the folder, even ones absent from that file.
         If bRepeatForAllFiles Then
             For i = 0 To UBound(sFileNames)
-                ReadTrieOfMultipleColumnValues(sFileNames(i), iCountryAffiliationCol, "|", sCountry, iCountryLessPtr, iCountryMorePtr, iCountryFound, iMaxCountries)
+                If Not sFileNames(i).EndsWith("_countryMat.txt", StringComparison.OrdinalIgnoreCase) Then ReadTrieOfMultipleColumnValues(sFileNames(i), iCountryAffiliationCol, "|", sCountry, iCountryLessPtr, iCountryMorePtr, iCountryFound, iMaxCountries)
             Next i
         Else
             ReadTrieOfMultipleColumnValues(sInputScopusFile, iCountryAffiliationCol, "|", sCountry, iCountryLessPtr, iCountryMorePtr, iCountryFound, iMaxCountries)
@@ -363,7 +363,7 @@ Partial Module WoSandScopus
             For i = 0 To UBound(sFileNames)
                 ' Each file gets its own matrix named after it with "_countryMat.txt"; the return
                 ' value sums counted rows across files.
-                iFileCount += i_MakeMatrixOfCountryCoAffiliationsFile(sFileNames(i), iCountryAffiliationCol, "|", sCountry, iCountryLessPtr, iCountryMorePtr, iCountryFound, iMaxCountries, s_ChopFileNameExtension(sFileNames(i)) & "_countryMat.txt", frmSearch)
+                If Not sFileNames(i).EndsWith("_countryMat.txt", StringComparison.OrdinalIgnoreCase) Then iFileCount += i_MakeMatrixOfCountryCoAffiliationsFile(sFileNames(i), iCountryAffiliationCol, "|", sCountry, iCountryLessPtr, iCountryMorePtr, iCountryFound, iMaxCountries, s_ChopFileNameExtension(sFileNames(i)) & "_countryMat.txt", frmSearch)
             Next i
         Else
             iFileCount = i_MakeMatrixOfCountryCoAffiliationsFile(sInputScopusFile, iCountryAffiliationCol, "|", sCountry, iCountryLessPtr, iCountryMorePtr, iCountryFound, iMaxCountries, sSaveFile, frmSearch)
