@@ -107,7 +107,7 @@ Partial Module WoSandScopus
 
         sLineText = sr.ReadLine 'read second line
         Dim iGenderPos As Integer
-        For iLine = 1 To iNumOfAuthors
+        Do Until sLineText Is Nothing
             sWords = sLineText.Split(vbTab)  'load words into array
             If UBound(sWords) >= iMaxCol Then 'if enough columns, try to process
                 ' iGenderPos advances only for rows with enough columns. This matches how
@@ -117,7 +117,7 @@ Partial Module WoSandScopus
                 sw.WriteLine(sLineText & vbTab & sGender(iGenderPos))
             End If
             sLineText = sr.ReadLine         'read next line
-        Next
+        Loop
         sr.Close()
         sw.Close()
 
@@ -467,6 +467,7 @@ Partial Module WoSandScopus
         For iPattern = 0 To 26
             Try
                 fProportionFemaleJoinAuthors = (iLeave(1, iPattern) + iStay(1, iPattern) + iJoin(1, iPattern)) / (iLeave(1, iPattern) + iStay(1, iPattern) + iJoin(1, iPattern) + iLeave(0, iPattern) + iStay(0, iPattern) + iJoin(0, iPattern))
+                If Double.IsNaN(fProportionFemaleJoinAuthors) Then fProportionFemaleJoinAuthors = -1
             Catch ex As Exception
                 fProportionFemaleJoinAuthors = -1
             End Try

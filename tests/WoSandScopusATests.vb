@@ -310,6 +310,14 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub GenderColumnAddedAfterAShortRow()
+        W("g/Female names UK.txt", "Mary")
+        W("g/Male names UK.txt", "John")
+        WoSandScopus.AddAuthorGenderColToEndOfFileByCountryAndFirstName(P("g"), W("a.txt", "First" & T & "Country", "Mary" & T & "United Kingdom", "Short", "John" & T & "United Kingdom"), 0, False, 1, New Search)
+        Assert.Equal("John" & T & "United Kingdom" & T & "M", R("a.txt").Last())
+    End Sub
+
+    <Fact>
     Public Sub AuthorGendersByPositionAndUngenderedNames()
         W("f.lst", "Mary", "anne")
         W("m.lst", "John", "peter")
