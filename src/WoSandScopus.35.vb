@@ -485,7 +485,7 @@ Partial Module WoSandScopus
         Dim fNlcsAverage As Double, iPubCount As Integer
         ' Each researcher's mean is weighted by publications. For example, 2 papers at 1.5 and 1
         ' at 0.6 give (3.0 + 0.6) / 3 = 1.2, so those years become 0.3 and -0.6. Years without
-        ' papers keep 0 in fNlcsNormalised.
+        ' papers get the -999 missing marker in fNlcsNormalised.
         For iLine = 1 To iTrajectoryCount
             fNlcsAverage = 0
             iPubCount = 0
@@ -500,6 +500,8 @@ Partial Module WoSandScopus
                     ' This is only reached when the year has papers, so iPubCount is at least that
                     ' year's count and the division never sees zero.
                     fNlcsNormalised(iLine, iPos) = fNlcs(iLine, iPos) - fNlcsAverage / iPubCount
+                Else
+                    fNlcsNormalised(iLine, iPos) = -999
                 End If
             Next
 
