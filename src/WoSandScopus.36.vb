@@ -77,6 +77,10 @@ Partial Module WoSandScopus
         Dim fAuthoryearNlcsSum(,) As Double
         Dim fLnCoauthorSum(,) As Double
 
+        'date range not supplied
+        If iFirstYear = -1 Then iFirstYear = 1996
+        If iLastYear = -1 Then iLastYear = 2019
+
         'get subfolder names
         Call ScopusApiSubSubFoldersList(sScopusApiFolder, iFirstYear, iLastYear, sScopusSubfolder)
 
