@@ -202,15 +202,15 @@ Partial Module WoSandScopus
         Dim iScopusIDOfRecord As Long
         Dim iYearSearched As Integer
         Dim iAuthorPtr As Integer
-        ' Each record may list at most 1001 author IDs (indexes 0 to 1000). A longer list runs
-        ' past these buffers and raises an exception.
+        ' These buffers start with 1001 slots (indexes 0 to 1000) and grow when a record lists
+        ' more author IDs.
         Dim iArrayOfAuthorIDs(1000) As Long
         Dim iDate As Integer
         Dim iFirstNonduplicateAuthor As Integer
         Dim bAuthorIdIsDuplicate(1000) As Boolean
         Dim iAuthor2 As Integer
         Dim iLastNonduplicateAuthor As Integer
-        Dim s_data As StreamReader = New StreamReader(sInputScopusFile)
+        Using s_data As StreamReader = New StreamReader(sInputScopusFile)
 
         Dim sLine As String = s_data.ReadLine()
         ' Skips the header line.
@@ -288,6 +288,10 @@ Partial Module WoSandScopus
                                             ReDim Preserve iAuthorOtherYear(iAuthorsMax)
                                         End If
 
+                                        If UBound(sAuthorIDs) > UBound(iArrayOfAuthorIDs) Then
+                                            ReDim iArrayOfAuthorIDs(UBound(sAuthorIDs))
+                                            ReDim bAuthorIdIsDuplicate(UBound(sAuthorIDs))
+                                        End If
                                         For iAuthor = 0 To UBound(sAuthorIDs)
                                             ' Val turns a blank or non-numeric ID into 0, so such
                                             ' entries count as duplicates of one another.
@@ -341,7 +345,7 @@ Partial Module WoSandScopus
                                                 ' first name.
                                                 If iAuthorIDPaperCount(iAuthorPtr) = 1 Then
                                                     sAuthorFirstNameFirst(iAuthorPtr) = sAuthorFirstNames(iAuthor)
-                                                    sAuthorFullName(iAuthorPtr) = sAuthorFullNames(iAuthor)
+                                                    If iAuthor <= UBound(sAuthorFullNames) Then sAuthorFullName(iAuthorPtr) = sAuthorFullNames(iAuthor)
                                                 ElseIf iAuthorIDPaperCount(iAuthorPtr) = 2 Then
                                                     sAuthorFirstNameLast(iAuthorPtr) = sAuthorFirstNames(iAuthor)
                                                 Else
@@ -419,7 +423,7 @@ Partial Module WoSandScopus
             End If
             sLine = s_data.ReadLine()
         End While
-        s_data.Close()
+        End Using
     End Sub
     ''' <summary>
     ''' Writes one tab-separated row per author, with a header row, and overwrites sSaveFile.
