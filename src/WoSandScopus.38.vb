@@ -56,7 +56,7 @@ Partial Module WoSandScopus
         While sLineIn IsNot Nothing
             Dim sCurrentAuthorArray() As String = sLineIn.Split(vbTab)
             If UBound(sCurrentAuthorArray) >= iScoreCol Then
-                Dim sAuthorIdArray() As String = sCurrentAuthorArray(igScopusApiAuthorIdsCol).Split("|")
+                Dim sAuthorIdArray() As String = sCurrentAuthorArray(iAuthorIDCol).Split("|")
 
                 If UBound(sAuthorIdArray) >= 0 Then
                     Dim sFirstNameArray() As String = sCurrentAuthorArray(iAuthorFirstNameCol).Split("|")
