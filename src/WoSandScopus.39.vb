@@ -245,7 +245,7 @@ Partial Module WoSandScopus
     Private Sub ListPapersByAuthors(ByRef sInputScopusFile As String, ByVal iScopusIDCol As Integer, ByVal iAuthorIDCol As Integer, ByVal iAuthorFirstNameCol As Integer, ByVal iAuthorAffiliationCountryCol As Integer, ByVal iDateCol As Integer, ByVal iQueryCol As Integer, ByVal bFirstAuthorsOnly As Boolean, ByRef iAuthorID() As Int64, ByRef iAuthorIDLessPtr() As Integer, ByRef iAuthorIDMorePtr() As Integer, ByRef iAuthorIDCount As Integer, ByRef iAuthorIDScopusIdCount() As Integer, ByRef sAuthorFirstName() As String, ByRef sAuthorCountry() As String, ByRef iAuthorsMax As Integer, ByRef iScopusID() As Int64, ByRef iScopusIDLessPtr() As Integer, ByRef iScopusIDMorePtr() As Integer, ByRef iScopusIDYear() As Integer, ByRef iScopusIDFieldIDs(,) As Integer, ByRef iScopusIDCount As Integer, ByRef iScopusMax As Integer, ByRef iAAlinkAuthorIdPos() As Integer, ByRef iAAlinkScopusIdPos() As Integer, ByRef iAAlinkCount As Integer, ByRef iAAlinkMax As Integer, ByRef frmSearch As Search)
         ' Extract publications and their authors
 
-        Dim objInfile As New System.IO.StreamReader(sInputScopusFile)
+        Using objInfile As New System.IO.StreamReader(sInputScopusFile)
         ' The first line is a header. On an empty file sLine stays Nothing and the loop never
         ' runs.
         Dim sLine As String = objInfile.ReadLine ' skip header
@@ -340,6 +340,7 @@ Partial Module WoSandScopus
 
                                 ' IDs are parsed up front so that duplicates are compared as
                                 ' numbers. A non-numeric ID becomes 0.
+                                If UBound(sAuthorIDs) > UBound(iAuthorSeqId) Then ReDim iAuthorSeqId(UBound(sAuthorIDs))
                                 For i = 0 To UBound(sAuthorIDs)
                                     iAuthorSeqId(i) = CLng(Val(sAuthorIDs(i)))
                                 Next i
@@ -392,6 +393,7 @@ Partial Module WoSandScopus
         Loop
 
         objInfile.Close()
+        End Using
 
     End Sub
 
