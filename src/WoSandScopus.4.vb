@@ -638,6 +638,7 @@ Partial Module WoSandScopus
             ' An empty response keeps the same token, so the same page is requested again.
             If sResult = "" Then
                 strmWriterLog.WriteLine("Empty response")
+                iSec = 100
                 System.Threading.Thread.Sleep(iSec * 1000)
             ElseIf sResult.IndexOf("The operation has timed out") >= 0 Then
                 strmWriterLog.WriteLine("Timed out - waiting " & 100 & " seconds")
