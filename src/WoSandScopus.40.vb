@@ -37,6 +37,7 @@ Partial Module WoSandScopus
         iMaxCol = Math.Max(iMaxCol, iAuthorAffiliationCountryCol)
 
         sr = New StreamReader(sInputScopusFile)
+        Try
 
         ' The first line is a header and is skipped. An empty file gives no records.
         sLine = sr.ReadLine
@@ -56,11 +57,13 @@ Partial Module WoSandScopus
 
             ' Lines that are too short are skipped silently and add nothing to the counts.
             If UBound(sLineParts) >= iMaxCol Then
-                ' The arrays grow before any author of this record is added, doubling once fewer
-                ' than 100 free slots remain. For example, a count of 900 with a max of 1000 gives
+                ' The arrays grow before any author of this record is added, doubling (or more, for
+                ' a record with many IDs) once fewer than 100 free slots would remain beyond this
+                ' record's extra IDs. For example, a count of 900 with a max of 1000 and one ID gives
                 ' 2000. Callers must pass arrays already sized to iAuthorsMax.
-                If iAuthorIDCount >= iAuthorsMax - 100 Then
-                    iAuthorsMax = iAuthorsMax * 2
+                sAuthorIDs = sLineParts(iAuthorIDCol).Split("|"c)
+                If iAuthorIDCount + UBound(sAuthorIDs) >= iAuthorsMax - 100 Then
+                    iAuthorsMax = Math.Max(iAuthorsMax * 2, iAuthorIDCount + UBound(sAuthorIDs) + 101)
                     ReDim Preserve sAuthorID(iAuthorsMax)
                     ReDim Preserve iAuthorIDsLessPtr(iAuthorsMax)
                     ReDim Preserve iAuthorIDMorePtr(iAuthorsMax)
@@ -87,7 +90,6 @@ Partial Module WoSandScopus
 
                 ' Split always returns at least one element. An empty ID field yields one empty
                 ' ID, which is skipped below.
-                sAuthorIDs = sLineParts(iAuthorIDCol).Split("|"c)
                 If UBound(sAuthorIDs) >= 0 Then
 
                     ' Every enabled column must list the same number of "|"-separated entries as
@@ -168,7 +170,9 @@ Partial Module WoSandScopus
             sLine = sr.ReadLine
         Loop
 
-        sr.Close()
+        Finally
+            sr.Close()
+        End Try
 
 
     End Sub
