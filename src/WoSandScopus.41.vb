@@ -496,7 +496,7 @@ Public Sub CountFrequencyAndUncitedArticlesForEachJournal(ByRef sScopusFile As S
   'Update one set of journal data arrays with the data for one Scopus data file
 
   'Reset the journal name trie
-  If iJournalNameCount > 0 Then SetTrieToZero(iJournalNameLessPtr, iJournalNameMorePtr, iJournalNameCount) : iJournalNameCount = 0
+  If iJournalNameCount > 0 Then Array.Clear(iJournalArticleCount, 0, iJournalNameCount + 1) : Array.Clear(iJournalUncitedCount, 0, iJournalNameCount + 1) : SetTrieToZero(iJournalNameLessPtr, iJournalNameMorePtr, iJournalNameCount) : iJournalNameCount = 0
   Dim vLine() As String
   Dim p, iJournalNameCol, iUncitedCountCol As Int32
   iJournalNameCol = 2

@@ -776,8 +776,11 @@ Public Class WoSandScopusATests
         For iYear As Integer = 1996 To 2018
             W("a/" & iYear & " in " & If(iYear < 2015, "2018", "2020") & "/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J1", iYear & "-01-01", "0", "A", "B", "1", "UK"), Sapi("SCOPUS_ID:2", "T2", "J1", iYear & "-01-01", "0", "A", "B", "1", "UK"), Sapi("SCOPUS_ID:3", "T3", "J2", iYear & "-01-01", "4", "A", "B", "1", "UK"))
         Next
+        ' A later file meeting its journals in another order must not take the earlier file's counts.
+        W("a/2011 in 2018/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:3", "T3", "J2", "2011-01-01", "4", "A", "B", "1", "UK"), Sapi("SCOPUS_ID:1", "T1", "J1", "2011-01-01", "0", "A", "B", "1", "UK"), Sapi("SCOPUS_ID:2", "T2", "J1", "2011-01-01", "0", "A", "B", "1", "UK"))
         WoSandScopus.RemoveJournalsWithTooManyUncitedArticlesAndMakeNewScopusApiFileset(P("a"), 2, 0.5, P("n"), New Search)
         Assert.Equal({sSapiHeader, Sapi("SCOPUS_ID:3", "T3", "J2", "2010-01-01", "4", "A", "B", "1", "UK")}, R("n/2010 in 2018/Scopus/1101 a_ScopusResults.txt"))
+        Assert.Equal({sSapiHeader, Sapi("SCOPUS_ID:3", "T3", "J2", "2011-01-01", "4", "A", "B", "1", "UK")}, R("n/2011 in 2018/Scopus/1101 a_ScopusResults.txt"))
         Assert.Equal({"Set" & T & "Group" & T & "RawData" & T & "RawDataNormLogTrans", "1101 a_ScopusResults" & T & T & "4" & T & "1.000000"}, R("n/2010 in 2018/AllData 2010.txt"))
         Assert.True(File.Exists(P("n/2016 in 2020/Report 2016.txt")))
     End Sub
