@@ -224,6 +224,7 @@ Partial Module WoSandScopus
                 If sRecord IsNot Nothing Then sRecord = srIn.ReadLine 'Read the first record
                 While sRecord IsNot Nothing
                     sRecordFields = sRecord.Split(Chr(9))
+                    If UBound(sRecordFields) >= Max(iIDCol, iTitleCol) Then 'there can be a return in the Abstract for Scopus API files
                     ' Titles are lowercased and trimmed so that case and outer-space variants
                     ' collapse to one key.
                     sRecordFields(iTitleCol) = sRecordFields(iTitleCol).ToLower.Trim
@@ -249,11 +250,12 @@ Partial Module WoSandScopus
                         Else
                             ' The same ID met again, for example from the same article in another
                             ' field file, is not added or counted twice.
-                            If sScopusIDList(iTitlePtr).IndexOf(sRecordFields(iIDCol)) < 0 Then
+                            If ("|" & sScopusIDList(iTitlePtr) & "|").IndexOf("|" & sRecordFields(iIDCol) & "|") < 0 Then
                                 sScopusIDList(iTitlePtr) &= "|" & sRecordFields(iIDCol)
                                 iTitleIdCount(iTitlePtr) += 1
                             End If
                         End If
+                    End If
                     End If
                     sRecord = srIn.ReadLine()
                 End While
@@ -292,12 +294,15 @@ Partial Module WoSandScopus
         swOutBroad.WriteLine()
         ' Each call allocates fresh arrays, so articles are de-duplicated only within a single
         ' year. Each year writes one row to each file.
-        For iYear = iFirstYear To iLastYear
-            ScopusApiCountAuthorsCountriesInstitutionsCitationsByField(iMinCharsInAbstract, sCountry, bAllAuthorsSameNationality, bFirstAuthorMustMatchCountry,
-                    sGender, sGenderFileF, sGenderFileM, sListOfJournals, sQuery, sTitleAbstractKeywordsIndicators, sScopusArchiveRootFolder, iYear, swOutNarrow, swOutBroad, frmSearch)
-        Next
-        swOutNarrow.Close()
-        swOutBroad.Close()
+        Try
+            For iYear = iFirstYear To iLastYear
+                ScopusApiCountAuthorsCountriesInstitutionsCitationsByField(iMinCharsInAbstract, sCountry, bAllAuthorsSameNationality, bFirstAuthorMustMatchCountry,
+                        sGender, sGenderFileF, sGenderFileM, sListOfJournals, sQuery, sTitleAbstractKeywordsIndicators, sScopusArchiveRootFolder, iYear, swOutNarrow, swOutBroad, frmSearch)
+            Next
+        Finally
+            swOutNarrow.Close()
+            swOutBroad.Close()
+        End Try
     End Sub
 
     Public Sub WriteFieldHeadings(iFieldCode As Integer, iStartFieldCode As Integer, iEndFieldCode As Integer, ByRef sAppendText As String, ByRef swOut As StreamWriter)

@@ -421,9 +421,9 @@ Public Class WoSandScopusATests
 
     <Fact>
     Public Sub DuplicateTitlesInTheArchive()
-        W("a/2010 in 2019/Scopus/1101 Agri ScopusResults.txt", "ID" & T & "Title", "SCOPUS_ID:1" & T & "A long title here", "SCOPUS_ID:2" & T & "A Long Title here", "SCOPUS_ID:3" & T & "Short")
+        W("a/2010 in 2019/Scopus/1101 Agri ScopusResults.txt", "ID" & T & "Title", "SCOPUS_ID:1" & T & "A long title here", "SCOPUS_ID:2" & T & "A Long Title here", "SCOPUS_ID:3" & T & "Short", "SCOPUS_ID:45" & T & "Another long title", "SCOPUS_ID:5" & T & "Another long title")
         WoSandScopus.ScopusApiListDuplicateTitles(P("a"), 2010, 2010, 3, P("o.txt"), New Search)
-        Assert.Equal({"Freq" & T & "ScopusIDList" & T & "Title", "2" & T & "1|2" & T & "a long title here"}, R("o.txt"))
+        Assert.Equal({"Freq" & T & "ScopusIDList" & T & "Title", "2" & T & "1|2" & T & "a long title here", "2" & T & "45|5" & T & "another long title"}, R("o.txt"))
     End Sub
 
     ''' <summary>A row of the 25-column Scopus API table (IDs, names and countries separated by "|").</summary>
