@@ -147,30 +147,29 @@ Partial Module WoSandScopus
         Dim iM As Integer
         ' Buffer indices run 1..iArticleCount and it is reused for every field. bArticleInField is
         ' indexed (field, article).
-        Dim iArticles(iArticleCount) As Integer
+        Dim fArticles(iArticleCount) As Double
         For iField = iFirstField To iLastField
-            'Fill iArticles
+            'Fill fArticles
             For i = 1 To iArticleCount
                 If bArticleInField(iField, i) Then
                     ' -1 is the readers' marker for no score, so those articles are left out of
                     ' the field mean.
                     If fArticleProperty(i) > -1 Then
                         iM += 1
-                        ' CInt rounds half to even, so the mean is of rounded values. For example,
-                        ' 2.5 becomes 2 and 3.5 becomes 4.
-                        iArticles(iM) = CInt(fArticleProperty(i))
+                        ' Scores are kept unrounded, so the mean is of the values themselves.
+                        fArticles(iM) = fArticleProperty(i)
                     End If
                 End If
             Next
             ' Writes a leading tab and no line end; the caller writes the row start and the
             ' newline. Output has six decimals.
-            swOut.Write(vbTab & Format(f_SampleMean(iArticles, 1, iM), "0.000000"))
+            swOut.Write(vbTab & Format(f_SampleMean(fArticles, 1, iM), "0.000000"))
             ' Clears only the iM slots used, which is enough because the next field writes from
             ' slot 1 up. The clearing is skipped after the last field because the buffer is not
             ' reused.
             If iField < iLastField Then
                 For i = 1 To iM
-                    iArticles(i) = 0
+                    fArticles(i) = 0
                 Next
                 iM = 0
             End If

@@ -768,6 +768,7 @@ Public Class WoSandScopusATests
         Dim sHead() As String = R("cBroad.txt")(0).Split(ChrW(9)), sRow() As String = R("cBroad.txt")(1).Split(ChrW(9))
         Assert.Equal("2", sRow(Array.IndexOf(sHead, "Agricultural and Biological Sciences_articles")))
         Assert.Equal("1.414214", sRow(Array.IndexOf(sHead, "Agricultural and Biological Sciences_GeomeanAuthors")))
+        Assert.Equal("0.520000", sRow(Array.IndexOf(sHead, "Agricultural and Biological Sciences_MNLCS")))
         Assert.StartsWith("scopus_id:1" & T & "2.000" & T & "0.693" & T, R("r/2010 in 2019/publicationNlcsAll.txt")(1))
     End Sub
 
