@@ -433,6 +433,7 @@ Partial Module WoSandScopus
             swbLog = New System.IO.StreamWriter(s_FilenameNewEnding(sLastNameCountrySaveFile, " matches.log"))
         End If
         Dim iYear As Integer
+        Try
         For iYear = iScopusApiFirstYear To iScopusApiLastYear
             ' Only the first subfolder returned for each year is scanned. A year folder with no
             ' subfolders makes sScopusApiSubFolder(0) throw.
@@ -451,9 +452,11 @@ Partial Module WoSandScopus
                 Call CountAuthorNamesByCountryOneFile(bFirstAuthorOnly, bLastNameOnly, bAllowMultipleEntriesPerAuthorId, sTextToMatchLine, sScopusApiFile(iFileCount), sCountry, iCountryLessPtr, iCountryMorePtr, iCountryCount, iCountryMax, sAuthorId, bAuthorIDTextMatch, iAuthorIdLessPtr, iAuthorIdMorePtr, iAuthorIdCount, iAuthorIDMax, sFirstName, iFirstNameLessPtr, iFirstNameMorePtr, iFirstNameCount, iFirstNameCountryFreq, iFirstNameMax, sLastName, iLastNameLessPtr, iLastNameMorePtr, iLastNameCount, iLastNameCountryFreq, iLastNameMax, swbLog)
             Next
         Next
+        Finally
         If sTextToMatch <> "" Then
             swbLog.Close()
         End If
+        End Try
 
         ' The last-name table is always written; the first-name table is written only when last
         ' names alone were not requested.
