@@ -62,7 +62,7 @@ Partial Module WoSandScopus
                             ' Floor puts every proportion in 0..100, and 100 is reached only when
                             ' one country holds all of a name's counts. Example: 3 of 4 gives 75.
                             ' The bucket grows by the count itself, not by 1.
-                            iPercentile = CInt(Floor(iScopusCount / iWoSCount * 100))
+                            iPercentile = CInt(CLng(iScopusCount) * 100 \ iWoSCount)
                             iWoSPercentilePerYear(iCol, iPercentile) = iWoSPercentilePerYear(iCol, iPercentile) + iScopusCount
                             iScopusPercentileTotalsPerYear(iCol) = iScopusPercentileTotalsPerYear(iCol) + iScopusCount
                             ' Adds count * (count / row total), so dividing by the column total
@@ -190,7 +190,7 @@ Partial Module WoSandScopus
         For iPercentile = 0 To 100
             Try
                 dValue = iPercentileNonCountryMentionedFrequency(iPercentile) / iPercentileNonCountryFrequency(iPercentile)
-                sValue = Format(dValue, "0.000000")
+                If iPercentileNonCountryFrequency(iPercentile) = 0 Then sValue = "" Else sValue = Format(dValue, "0.000000")
             Catch ex As Exception
                 sValue = ""
             End Try
@@ -333,6 +333,7 @@ Partial Module WoSandScopus
                     dProportion(iRowCount) = iCountryness(iRowCount) / iTotalAuthors(iRowCount)
                 End If
             End If
+            If UBound(sOut) > UBound(iTotalAuthorCountOverCountries) Then ReDim Preserve iTotalAuthorCountOverCountries(UBound(sOut))
             For iCol = 1 To UBound(sOut)
                 If Not sOut(iCol) = "0" Then iTotalAuthorCountOverCountries(iCol) = iTotalAuthorCountOverCountries(iCol) + CInt(Val(sOut(iCol)))
             Next iCol

@@ -439,7 +439,14 @@ Public Class WoSandScopusBTests
         Dim sMentions As String = s_In("mentions.txt", s_Row("Name", "UK", "FR"), s_Row("Ann", "1", "2"))
         WoSandScopus.SummariseCountryMentionsByAuthorNationality(sGeneral, sMentions, "UK", s_Out("nat.txt"))
         Assert.Equal(s_Row("60", "Ann", "1", "10", "4", "2", "0.500000"), File.ReadAllLines(s_Out("nat 10f.txt"))(61))
-        Assert.Equal(s_Row("60", "", "0", "0", "0", "0", "NaN"), File.ReadAllLines(s_Out("nat 100f.txt"))(61))
+        Assert.Equal(s_Row("60", "", "0", "0", "0", "0", ""), File.ReadAllLines(s_Out("nat 100f.txt"))(61))
+    End Sub
+
+    <Fact>
+    Public Sub NameCountsAreSharedOutByTheWholePercentileOfTheirCountry()
+        Dim sIn As String = s_In("names.txt", s_Row("Name", "UK", "FR"), s_Row("Ann", "29", "71"))
+        WoSandScopus.ProportionOfNamesByPercentile(sIn, s_Out("pc.txt"))
+        Assert.Equal(s_Row("29", "1.000000", "1.000000"), File.ReadAllLines(s_Out("pc.txt"))(72))
     End Sub
 
     <Fact>
