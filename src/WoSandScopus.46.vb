@@ -126,7 +126,7 @@ Partial Module WoSandScopus
 
                             'constrain to query country
                             If sQueryCountry <> "" Then
-                                bAddThis = b_FirstOrAllAuthorsCountryAffiliationMatch(sQueryCountry, bAllAuthorsSameNationality, bFirstAuthorMustMatchCountry, sLineContents(iCountryCitySetCol))
+                                If Not b_FirstOrAllAuthorsCountryAffiliationMatch(sQueryCountry, bAllAuthorsSameNationality, bFirstAuthorMustMatchCountry, sLineContents(iCountryCitySetCol)) Then bAddThis = False
                             End If
 
                             If sQueryGender <> "" Then
@@ -335,7 +335,7 @@ Partial Module WoSandScopus
         Dim sAffiliationsArray() As String = sScopusAffiliationsCol.Split(Chr(124))
         ' Blank entries between bars are ignored in the all-same test.
         If bAllAuthorsSameNationality Then
-            For i = 1 To UBound(sAffiliationsArray)
+            For i = 0 To UBound(sAffiliationsArray)
                 If sAffiliationsArray(i) <> "" AndAlso sAffiliationsArray(i) <> sQueryCountry Then Return False
             Next i
             Return True
@@ -378,6 +378,7 @@ Partial Module WoSandScopus
         For iYear = iFirstYear To iLastYear
 
             sSampleScopusFolders = Directory.GetDirectories(s_ScopusApiFolderMatchingYear(sScopusArchiveRootFolder, iYear), "*.*")
+            If sSampleScopusFolders.Length = 0 Then Continue For
             sSampleScopusFiles = Directory.GetFiles(sSampleScopusFolders(0), "*.txt")
             frmSearch.Text = "Matching files with ScopusAPI complete data from: " & iYear
             Application.DoEvents()
@@ -385,7 +386,7 @@ Partial Module WoSandScopus
             For iSampleScopusFileCount = 0 To UBound(sSampleScopusFiles)
                 iSampleFileScopusYear = CInt(Val(s_FileNameOfFile(sSampleScopusFiles(iSampleScopusFileCount)).Substring(0, 4)))
 
-                Dim myStreamReader As New StreamReader(sSampleScopusFiles(iSampleScopusFileCount))
+                Using myStreamReader As New StreamReader(sSampleScopusFiles(iSampleScopusFileCount))
 
                 frmSearch.Text = iSampleFileScopusYear & "/3616: " & iYear & " matched " & iArticlesMatchedCount & ". Articles: " & iSampleCount
                 Application.DoEvents()
@@ -396,7 +397,7 @@ Partial Module WoSandScopus
                     sScopusFileLineCols = sScopusFileLine.Split(vbTab)
                     ' Values of five characters or fewer, and values exactly equal to "Editorial",
                     ' are never matched.
-                    If sScopusFileLineCols(iMatchCol).Length > 5 AndAlso sScopusFileLineCols(iMatchCol) <> "Editorial" Then
+                    If UBound(sScopusFileLineCols) >= iMatchCol AndAlso sScopusFileLineCols(iMatchCol).Length > 5 AndAlso sScopusFileLineCols(iMatchCol) <> "Editorial" Then
                         sSampleMatchCurrent = sScopusFileLineCols(iMatchCol).ToLower.Trim      'article must have more than five character title AND not editorial
                         ' sSampleMatchCol must be ordered through iSampleMatchSortIndex over 1 to
                         ' iSampleCount. The result is a position in that order, which the next
@@ -438,6 +439,7 @@ Partial Module WoSandScopus
                     sScopusFileLine = myStreamReader.ReadLine()
                 End While
                 myStreamReader.Close()
+                End Using
 
             Next iSampleScopusFileCount
         Next iYear
@@ -480,6 +482,7 @@ Partial Module WoSandScopus
         For iYear = iFirstYear To iLastYear
 
             sSampleScopusFolders = Directory.GetDirectories(s_ScopusApiFolderMatchingYear(sScopusArchiveRootFolder, iYear), "*.*")
+            If sSampleScopusFolders.Length = 0 Then Continue For
             sSampleScopusFiles = Directory.GetFiles(sSampleScopusFolders(0), "*.txt")
             frmSearch.Text = "Matching files with ScopusAPI complete data from: " & iYear
             Application.DoEvents()
@@ -583,6 +586,7 @@ Partial Module WoSandScopus
         For iYear = iFirstYear To iLastYear
 
             sSampleScopusFolders = Directory.GetDirectories(s_ScopusApiFolderMatchingYear(sScopusArchiveRootFolder, iYear), "*.*")
+            If sSampleScopusFolders.Length = 0 Then Continue For
             sSampleScopusFiles = Directory.GetFiles(sSampleScopusFolders(0), "*.txt")
             frmSearch.Text = "Matching files with ScopusAPI complete data from: " & iYear
             Application.DoEvents()
