@@ -13,9 +13,9 @@ Partial Module WoSandScopus
     ''' </summary>
     Private Sub FindRecordOfArticlesByScopusID(ByRef sScopusArchiveRootFolder As String, ByRef sSampleScopusID() As String, ByRef iSampleScopusIDIndex() As Integer, ByVal iSampleScopusIDCount As Integer, ByVal iFirstYear As Integer, ByVal iLastYear As Integer, ByRef sSampleMatchingScopusLine() As String, ByRef sSampleMatchingFields() As String, ByRef frmSearch As Search)
         ' Static, so the running match count keeps growing across every call in the session, and
-        ' the header line is captured only on the first call ever made.
+        ' the header line is captured from the first file read in each call.
         Static iMatchedCount As Integer
-        Static bFirst As Boolean = True
+        Dim bFirst As Boolean = True
         Dim iYear As Integer
         Dim iArticleFile As Integer
         Dim iFileYear As Integer
@@ -78,7 +78,7 @@ Partial Module WoSandScopus
     ''' </summary>
     Private Sub FindRecordOfArticlesByScopusDoi(ByRef sScopusArchiveRootFolder As String, ByRef sSampleScopusDoi() As String, ByRef iSampleScopusDoiIndex() As Integer, ByVal iSampleScopusDoiCount As Integer, ByVal iFirstYear As Integer, ByVal iLastYear As Integer, ByRef sSampleMatchingScopusLine() As String, ByRef sSampleMatchingFields() As String, ByRef frmSearch As Search)
         Static iMatchedCount As Integer
-        Static bFirst As Boolean = True
+        Dim bFirst As Boolean = True
         Dim iYear As Integer
         Dim iArticleFile As Integer
         Dim iFileYear As Integer
@@ -135,7 +135,7 @@ Partial Module WoSandScopus
     ''' </summary>
     Private Sub FindRecordOfArticlesByScopusIDInt64(ByRef sScopusArchiveRootFolder As String, ByRef iSampleScopusID() As Long, ByVal iSampleScopusIDCount As Integer, ByVal iFirstYear As Integer, ByVal iLastYear As Integer, ByRef sSampleMatchingScopusLine() As String, ByRef frmSearch As Search)
         Static iMatchedCount As Integer
-        Static bFirst As Boolean = True
+        Dim bFirst As Boolean = True
         Dim iYear As Integer
         Dim iArticleFile As Integer
         Dim iFileYear As Integer
@@ -456,6 +456,7 @@ Partial Module WoSandScopus
                 End If
                 If sLine.IndexOf(vbTab) >= 0 Then
                     sFields = sLine.Split(Chr(9))
+                    iField = 0
                     Try
                         iField = Val(sFields(0).Substring(0, 4))
                         If iField >= 1000 Then
@@ -471,7 +472,7 @@ Partial Module WoSandScopus
                         ' The prompt appears only when the value itself was not stored. If the
                         ' value column was read and only a limit column is missing, the row is
                         ' kept silently with zero limits.
-                        If fYearFieldIndicator(iYearFieldRow, iField - 1000) = 0 Then
+                        If iField < 1000 OrElse iField > 3616 OrElse fYearFieldIndicator(iYearFieldRow, iField - 1000) = 0 Then
                             If MsgBox("Error processing " & sResultsTableFile & vbCrLf & ex.Message & vbCrLf & _
                                 "Give up?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                                 End
