@@ -221,7 +221,7 @@ Partial Module WoSandScopus
 
             ' The list serves as its own queue: newly added ancestors are expanded in turn until
             ' the cap or the end of the list is reached.
-            Do While iCurrentPtr < iMaxTopics AndAlso iCurrentPtr < iInputTopics
+            Do While iCurrentPtr < iMaxTopics AndAlso iCurrentPtr < iInputTopics AndAlso iInputTopics < iMaxTopics
                 iCurrentPtr += 1
                 iPtr = i_GetTriePositionForString(sAllTopics(iCurrentPtr), sTopic, iTopicLessPtr, iTopicMorePtr, iTopicCount, True)
 
