@@ -91,7 +91,7 @@ Partial Module WoSandScopus
             ' and year or one key produces several output rows.
             If sTable(0) <> sType OrElse sTable(1) <> sSubType OrElse sTable(2) <> sYear Then
                 If ArticleRowsByTypeAndYear > 0 Then
-                    Call WriteAverageColumnsByTypeAndYear(sType, sSubType, sYear, fColSum, iColArticles, fColFractionalSum, 3, iCols, sw)
+                    Call WriteAverageColumnsByTypeAndYear(sType, sSubType, sYear, fColSum, iColArticles, fColFractionalSum, 3, iCols - 1, sw)
                     For pc = 0 To iCols
                         fColSum(pc) = 0
                         iColArticles(pc) = 0
@@ -119,7 +119,7 @@ Partial Module WoSandScopus
             sLine = sr.ReadLine
         Loop
         If ArticleRowsByTypeAndYear > 0 Then
-            Call WriteAverageColumnsByTypeAndYear(sType, sSubType, sYear, fColSum, iColArticles, fColFractionalSum, 3, iCols, sw)
+            Call WriteAverageColumnsByTypeAndYear(sType, sSubType, sYear, fColSum, iColArticles, fColFractionalSum, 3, iCols - 1, sw)
         End If
         sr.Close()
         sw.Close()
@@ -163,6 +163,7 @@ Partial Module WoSandScopus
 
 
         sr = New StreamReader(sClusterFile)
+        Try
         sw = New StreamWriter(sSaveFile)
         sw.WriteLine("Cluster" & vbTab & "Articles" & vbTab & "FirstAuthors" & vbTab & "LastAuthors" & vbTab & "AvAuthors" & vbTab & "AuthorsMin" & vbTab & "AuthorsMax" & vbTab & "AvYear" & vbTab & "YearMin" & vbTab & "YearMax" & vbTab & "FirstTitle" & vbTab & "LastTitle" & vbTab & "Journal1" & vbTab & "Journal1%" & vbTab & "Journal2" & vbTab & "Journal2%" & vbTab & "Journal3" & vbTab & "Journal3%" & vbTab & "Journal4" & vbTab & "Journal4%" & vbTab & "Journal5" & vbTab & "Journal5%")
         ' The first line is a header and is skipped.
@@ -196,8 +197,10 @@ Partial Module WoSandScopus
         If iRows > 0 Then
             Call SaveClusterInfo(iCurrentClust, iArt, sJournal, sAuthorNames, sTitle, iYear, iRows, sw)
         End If
-        sr.Close()
-        sw.Close()
+        Finally
+            If sw IsNot Nothing Then sw.Close()
+            sr.Close()
+        End Try
     End Sub
 
     Private Sub SaveClusterInfo(ByVal iCluster As Integer, ByRef iAuthors() As Integer, ByRef sJournal() As String, ByRef sAuthorNames() As String, ByRef sTitle() As String, ByRef iYear() As Integer, ByVal iArticleCount As Integer, ByRef swOut As StreamWriter)

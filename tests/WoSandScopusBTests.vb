@@ -201,7 +201,7 @@ Public Class WoSandScopusBTests
         WoSandScopus.AverageColumnsByTypeAndYear(sIn, s_Out("av.txt"))
         Dim sLines() As String = File.ReadAllLines(s_Out("av.txt"))
         Assert.Equal(3, sLines.Length)
-        Assert.StartsWith(s_Row("a", "x", "2020", "1.500", "6.000", "4.000", "0.000", "2", "1", "0", "1.500", "1.000"), sLines(1))
+        Assert.StartsWith(s_Row("a", "x", "2020", "1.500", "6.000", "4.000", "2", "1", "1.500", "1.000"), sLines(1))
     End Sub
 
     <Fact>
