@@ -304,10 +304,11 @@ Partial Module WoSandScopus
                                 ' (Val, so empty text gives 0), while 0 is written under
                                 ' "Citations updated from issue".
                                 If iCitationCount < 0 Then
+                                    iTempCit = 0
                                     If iCitedCol >= 0 Then
                                         iTempCit = Val(sSplitRec(iCitedCol))
-                                        iCitationCount = 0
                                     End If
+                                    iCitationCount = 0
                                 Else
                                     iTempCit = iCitationCount
                                 End If
@@ -369,7 +370,7 @@ Partial Module WoSandScopus
             ' Example: SRCTITLE("Some Journal") AND YEAR(2015) AND VOLUME(9) AND ISSUE(2). Volume
             ' and issue terms are added only when present, so a blank one widens the search to the
             ' whole year.
-            sQuery = "SRCTITLE(" & Chr(34) & sJournalName.Replace("  ", " ").Replace("  ", " ") & Chr(34) & ") AND YEAR(" & sYear & ")"
+            sQuery = "SRCTITLE(" & Chr(34) & sJournalName.Replace("  ", " ").Replace("  ", " ").Replace("&", "%26").Replace("#", "%23") & Chr(34) & ") AND YEAR(" & sYear & ")"
             'To speed up processing only focus on year if available
             If sVol <> "" Then sQuery = sQuery & " AND VOLUME(" & sVol & ")"
             If sIssue <> "" Then sQuery = sQuery & " AND ISSUE(" & sIssue & ")"
@@ -468,11 +469,14 @@ Partial Module WoSandScopus
                     query = sStartingPath.Replace("&start=", "&start=" & iStart)
                     iTotalQueries = iTotalQueries + 1
 
-                    Dim wRequest As WebClient = New WebClient()
-                    Dim reply As Stream = wRequest.OpenRead(query)
-                    Dim readStream As StreamReader = New StreamReader(reply)
-                    responseString = readStream.ReadToEnd()
-                    reply.Close()
+                    Using wRequest As WebClient = New WebClient()
+                        Using reply As Stream = wRequest.OpenRead(query)
+                            Using readStream As StreamReader = New StreamReader(reply)
+                                responseString = readStream.ReadToEnd()
+                                reply.Close()
+                            End Using
+                        End Using
+                    End Using
 
                     'responseString contains fields from entry elements in feed
                     ExtractScopusRecords(responseString, swTable, iNewItems, iResultsFound, iExtractCount, sQuery, jIssues, iIssueID, sLastError)
@@ -483,14 +487,14 @@ Partial Module WoSandScopus
                     'Only get iMaxResults the first run through - the total number of items we can get
                     If iMaxResults = 0 Then iMaxResults = iResultsFound
                     'Exit if we've got all items noted in feed
-                    If iDownloadedItems >= iMaxResults Then Exit Function
+                    If iDownloadedItems >= iMaxResults Then Return iTotalQueries
 
                     'Once we've got at least one set of items, step on by 25 to get the next items.
                     'This skips loop on first run to get count of items
                     If iMaxResults > 0 Then iStart = iStart + 25
                     'Halt after limit of 4975 items to avoid POST parsed query limit of 5000. Needed to get other items.
                     'Need to do some rework with dates when limit hit first time probably
-                    If iStart >= (iMaxResults - 1) Then Exit Function
+                    If iStart >= iMaxResults Then Return iTotalQueries
 
                     If iNewItems = 0 Then
                         iNoResults = iNoResults + 1
