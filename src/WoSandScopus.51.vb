@@ -169,7 +169,7 @@ Partial Module WoSandScopus
                 iLastAuthorGender = iGender
                 fGenderKnownProportion = (iMales + iFemales) / iUniqueAuthorsFromGenders
             End If
-            If iUniqueAuthorsFromGenders <> iUniqueAuthorsFromGenders And bWarnedOfMiscount = False Then
+            If iUniqueAuthorsFromGenders <> iUniqueAuthors And bWarnedOfMiscount = False Then
                 MsgBox("Warning! Unique authors not counted differently at" & vbNewLine & sScopusRecord(iFirstAuthorPosition) & vbNewLine & sScopusRecord(iAuthorsPosition))
                 bWarnedOfMiscount = True
             End If
@@ -511,8 +511,8 @@ Partial Module WoSandScopus
             ' read.
             If UBound(sInArray) >= iLastAuthorGenderPosition Then
 
-                ' Rows whose identifier is 8 characters or shorter are skipped.
-                If sInArray(iIdPosition).Length > 8 Then
+                ' Rows whose identifier is 9 characters or shorter are skipped.
+                If sInArray(iIdPosition).Length > 9 Then
 
                     'Screen the input data for the restrictions based on country limits and author genders
 
