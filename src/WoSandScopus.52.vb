@@ -501,8 +501,9 @@ Partial Module WoSandScopus
         Dim sSourceFields() As String
         Dim sReferencesLc As String
         Dim iIndex As Integer
-        Dim oFileReader As StreamReader
-        Dim oFileWriter As StreamWriter
+        Dim oFileReader As StreamReader = Nothing
+        Dim oFileWriter As StreamWriter = Nothing
+        Try
         oFileReader = New StreamReader(sSourceFile)
         oFileWriter = New StreamWriter(sTargetFile)
 
@@ -533,8 +534,10 @@ Partial Module WoSandScopus
             oFileWriter.WriteLine()
             sSourceLine = oFileReader.ReadLine
         End While
-        oFileReader.Close()
-        oFileWriter.Close()
+        Finally
+            If oFileReader IsNot Nothing Then oFileReader.Close()
+            If oFileWriter IsNot Nothing Then oFileWriter.Close()
+        End Try
 
     End Sub
 
