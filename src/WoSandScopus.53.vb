@@ -92,6 +92,7 @@ Partial Module WoSandScopus
         iISBNCol -= 1
         Dim oReader As New System.IO.StreamReader(sInputFile)
         Dim oWriter As New System.IO.StreamWriter(sSaveFile)
+        Try
         Dim sLine As String = oReader.ReadLine
         If sLine Is Nothing = False Then
             ' -1 makes WriteOCLCCats write the column headings after the input header.
@@ -109,7 +110,7 @@ Partial Module WoSandScopus
             ' The title shows progress every 5 lines, for example "25/300".
             If iLineCount Mod 5 = 0 Then frmForm.Text = iLineCount & "/" & iTotalLines
 
-            If sLine.IndexOf(vbTab) > 0 Then
+            If sLine.IndexOf(vbTab) >= 0 Then
                 sCurLine = sLine.Split(Chr(9))
                 If iISBNCol <= UBound(sCurLine) Then sCurISBN = sCurLine(iISBNCol)
             Else
@@ -131,8 +132,10 @@ Partial Module WoSandScopus
             End If
             sLine = oReader.ReadLine
         End While
-        oReader.Close()
-        oWriter.Close()
+        Finally
+            oReader.Close()
+            oWriter.Close()
+        End Try
     End Sub
 
     Public Sub WriteOCLCCats(ByRef sLineStart As String, _
@@ -146,12 +149,17 @@ Partial Module WoSandScopus
                             "LCC_MostPopular_subfield_a" & _
                              " http://www.oclc.org/developer/documentation/classify/response-details")
         Else
-            Dim oWebClient As New System.Net.WebClient
-            ' One HTTP request is made per ISBN. Network errors are not caught in this method.
-            Dim oData As System.IO.Stream = oWebClient.OpenRead("http://classify.oclc.org/classify2/Classify?isbn=" & iISBN & "&summary=true")
-            Dim oReader As New System.IO.StreamReader(oData)
-            Dim sWholeFile As String = oReader.ReadToEnd
-            oData.Close()
+            Dim sWholeFile As String = ""
+            Using oWebClient As New System.Net.WebClient
+                ' One HTTP request is made per ISBN. Network errors are not caught in this method.
+                Dim oData As System.IO.Stream = oWebClient.OpenRead("http://classify.oclc.org/classify2/Classify?isbn=" & iISBN & "&summary=true")
+                Try
+                    Dim oReader As New System.IO.StreamReader(oData)
+                    sWholeFile = oReader.ReadToEnd
+                Finally
+                    oData.Close()
+                End Try
+            End Using
 
             'get DDC cat
             Dim iPos, iEnd As Integer

@@ -41,6 +41,15 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub IsbnRowsWithAnEmptyFirstColumnGetTheirClasses()
+        WriteStore("classify.oclc.org/books.tsv", "123456789" & vbTab & "025.04" & vbTab & "025.04" & vbTab & "Z699" & vbTab & "Z699.5")
+        Dim sIn As String = s_In("isbn2.txt", "Title" & vbTab & "ISBN", vbTab & "0123456789")
+        Dim sOut As String = Path.Combine(sFolder, "classes2.txt")
+        WoSandScopus.GetCategoriesForISBNFromOCLC(sIn, 2, sOut, New Search)
+        Assert.Equal(vbTab & "0123456789" & vbTab & "025.04" & vbTab & "025.04" & vbTab & "Z699" & vbTab & "Z699.5", File.ReadAllLines(sOut)(1))
+    End Sub
+
+    <Fact>
     Public Sub WorldCatBookInfoWritesTheMetadataOfEachIsbnAndEmptyFieldsWhenUnknown()
         WriteStore("xisbn.worldcat.org/books.tsv", "9780000000001" & vbTab & "123" & vbTab & "lc1" & vbTab & "BA" & vbTab & "2001" & vbTab & "eng" & vbTab & "2nd" & vbTab & "It's a Book" & vbTab & "Smith, J." & vbTab & "Pub Co" & vbTab & "Leeds" & vbTab & "http://www.worldcat.org/oclc/123")
         Dim sIn As String = s_In("isbns.txt", "ISBN", "978-0000000001", "", "9789999999999")
