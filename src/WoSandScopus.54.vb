@@ -506,6 +506,10 @@ Partial Module WoSandScopus
             If sAbstract.IndexOf(sFind) >= 0 Then
                 sAbstract = sAbstract.Replace(sFind, " ")
             End If
+            sFind = "Study Design/Methods"
+            If sAbstract.IndexOf(sFind) >= 0 Then
+                sAbstract = sAbstract.Replace(sFind, " ")
+            End If
             sFind = "Study Design"
             If sAbstract.IndexOf(sFind) >= 0 Then
                 sAbstract = sAbstract.Replace(sFind, " ")
@@ -904,10 +908,11 @@ Partial Module WoSandScopus
                 End If
                 If iStart < 2 Then
                     sAbstract = sAbstract.Substring(iEnd + 1).Trim
+                Else
+                    ' The kept prefix has its trailing spaces before "[" trimmed, and the text after
+                    ' "]" is trimmed. For example, "see [1]." becomes "see.".
+                    sAbstract = sAbstract.Substring(0, iStart).TrimEnd & sAbstract.Substring(iEnd + 1).Trim
                 End If
-                ' The kept prefix stops one character before "[", and the text after "]" is
-                ' trimmed. For example, "see [1]." becomes "see.".
-                sAbstract = sAbstract.Substring(0, iStart - 1) & sAbstract.Substring(iEnd + 1).Trim
             Catch ex As Exception
 
             End Try
