@@ -34,8 +34,9 @@ Partial Module WoSandScopus
                     End If
                     If BracketPos1 < 2 Then
                         sAbstract = sAbstract.Substring(BracketPos2 + 1).Trim
+                    Else
+                        sAbstract = sAbstract.Substring(0, BracketPos1).TrimEnd + sAbstract.Substring(BracketPos2 + 1).Trim
                     End If
-                    sAbstract = sAbstract.Substring(0, BracketPos1 - 1) + sAbstract.Substring(BracketPos2 + 1).Trim
                 Catch ex As Exception
 
                 End Try
@@ -68,8 +69,9 @@ Partial Module WoSandScopus
                 End If
                 If BracketPos1 < 2 Then
                     sAbstract = sAbstract.Substring(BracketPos2 + 1).Trim
+                Else
+                    sAbstract = sAbstract.Substring(0, BracketPos1).TrimEnd + sAbstract.Substring(BracketPos2 + 1).Trim
                 End If
-                sAbstract = sAbstract.Substring(0, BracketPos1 - 1) + sAbstract.Substring(BracketPos2 + 1).Trim
             Catch ex As Exception
 
             End Try
@@ -355,7 +357,9 @@ Partial Module WoSandScopus
         If sAbstract.IndexOf(".") = 0 Then sAbstract = sAbstract.TrimStart("."c)
         ' Only fires when the text starts with a space, and then trailing spaces are trimmed too.
         If sAbstract.IndexOf(" ") = 0 Then sAbstract = sAbstract.Trim(" "c)
-        If sAbstract.IndexOf("  ") >= 0 Then sAbstract = sAbstract.Replace("  ", " ")
+        Do While sAbstract.IndexOf("  ") >= 0
+            sAbstract = sAbstract.Replace("  ", " ")
+        Loop
 
     End Sub
 
@@ -368,9 +372,8 @@ Partial Module WoSandScopus
         ' The marker must lie in the second half, unless the abstract is under 100 characters. A
         ' marker at index 0 is never cut.
         If CopyPos > 0 AndAlso (CopyPos > sAbstract.Length / 2.0 OrElse sAbstract.Length < 100) Then
-            ' Also drops the character before the marker. For example, a marker at 250 leaves the
-            ' first 249 characters.
-            sAbstract = sAbstract.Substring(0, CopyPos - 1)
+            ' Spaces before the marker are dropped too, so "end. (PsycINFO" leaves "end.".
+            sAbstract = sAbstract.Substring(0, CopyPos).TrimEnd
         End If
 
     End Sub
