@@ -130,7 +130,7 @@ Partial Module WoSandScopus
                 iPos = sAbstract.LastIndexOf("Supplementary information")
             End If
         End If
-        If iPos < 0 Then
+        If iPos < sAbstract.Length / 2 Then
             iPos = sAbstract.LastIndexOf("Bibliography:")
         End If
         If iPos < 0 Then
@@ -617,8 +617,6 @@ Partial Module WoSandScopus
             If iPos1 > 0 AndAlso iPos1 < sAbstract.Length Then
                 sAbstract = sAbstract.Substring(iPos1 + 1).Trim
                 Return True
-            Else
-                sAbstract = ""
             End If
         End If
         '-----
@@ -870,8 +868,6 @@ Partial Module WoSandScopus
             If iPos1 > 0 AndAlso iPos1 < sAbstract.Length Then
                 sAbstract = sAbstract.Substring(iPos1 + 1)
                 Return True
-            Else
-                sAbstract = ""
             End If
             If sAbstract.IndexOf("All rights reserved.") >= 0 Then
                 sAbstract = sAbstract.Replace("All rights reserved.", "").Trim
