@@ -296,7 +296,7 @@ Partial Module WoSandScopus
         End If
 
         If sCountry.Length > 4 Then
-            If (sCountry.IndexOf(" ") = sCountry.Length - 2) Then
+            If (sCountry.IndexOf(" ") = sCountry.Length - 3) Then
                 Dim sState As String = sCountry.Substring(sCountry.Length - 2)
                 If (sState = sState.ToUpper) Then
                     If b_AddressIsUsStateCode(sState) Then
