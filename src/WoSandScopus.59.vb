@@ -22,7 +22,7 @@ Partial Module WoSandScopus
             Select Case sAddress
                 ' Exact match against this list, which also includes DC, PR and VI as well as
                 ' states.
-                Case "NY", "AL", "TX", "AK", "AZ", "AR", "MN", "VT", "CA", "CO", "CT", "DC", "DE", "FL", "GA", "HI", "ID", "IL", "IN", "IA", "KS", "KY", "LA", "ME", "MD", "MA", "MI", "MS", "MT", "MO", "NE", "NC", "NV", "NH", "NM", "ND", "OH", "OR", "PA", "PR", "RI", "SC", "SD", "TN", "UT", "VA", "VI", "WA", "WI", "WY"
+                Case "NY", "AL", "TX", "AK", "AZ", "AR", "MN", "VT", "CA", "CO", "CT", "DC", "DE", "FL", "GA", "HI", "ID", "IL", "IN", "IA", "KS", "KY", "LA", "ME", "MD", "MA", "MI", "MS", "MT", "MO", "NE", "NC", "NV", "NH", "NJ", "NM", "ND", "OH", "OK", "OR", "PA", "PR", "RI", "SC", "SD", "TN", "UT", "VA", "VI", "WA", "WV", "WI", "WY"
                     Return True
                 Case Else
                     Return False
@@ -124,7 +124,7 @@ Partial Module WoSandScopus
             Return True
         ElseIf sAddress.IndexOf("Kansas") >= 0 Then
             Return True
-        ElseIf sAddress.IndexOf("Kentucky[D]") >= 0 Then
+        ElseIf sAddress.IndexOf("Kentucky") >= 0 Then
             Return True
         ElseIf sAddress.IndexOf("Louisiana") >= 0 Then
             Return True
@@ -262,6 +262,7 @@ Partial Module WoSandScopus
         Dim sNotMenTAFile As String
         Dim sNotWomenTAFile As String
 
+        Try
         'set filenames and open output streams
         sWomenTAFile = s_ChopFileNameExtension(sSourceFile) & "_womenTA.txt"
         sWomenNotMenTAFile = s_ChopFileNameExtension(sSourceFile) & "_womenNotMenTA.txt"
@@ -390,19 +391,21 @@ Partial Module WoSandScopus
             sRecordLine = sw.ReadLine()
         Loop
 
+        Finally
         'close output files
-        swWomenTA.Close()
-        swMenTA.Close()
-        swPersonTalk.Close()
-        swNoPersonTalk.Close()
-        swWomenOrNoMenTA.Close()
-        swMenOrNoWomenTA.Close()
-        swNoTaButPerson.Close()
-        swNotMenTA.Close()
-        swNotWomenTA.Close()
-        swMenNotWomenTA.Close()
-        swWomenNotMenTA.Close()
+        If swWomenTA IsNot Nothing Then swWomenTA.Close()
+        If swMenTA IsNot Nothing Then swMenTA.Close()
+        If swPersonTalk IsNot Nothing Then swPersonTalk.Close()
+        If swNoPersonTalk IsNot Nothing Then swNoPersonTalk.Close()
+        If swWomenOrNoMenTA IsNot Nothing Then swWomenOrNoMenTA.Close()
+        If swMenOrNoWomenTA IsNot Nothing Then swMenOrNoWomenTA.Close()
+        If swNoTaButPerson IsNot Nothing Then swNoTaButPerson.Close()
+        If swNotMenTA IsNot Nothing Then swNotMenTA.Close()
+        If swNotWomenTA IsNot Nothing Then swNotWomenTA.Close()
+        If swMenNotWomenTA IsNot Nothing Then swMenNotWomenTA.Close()
+        If swWomenNotMenTA IsNot Nothing Then swWomenNotMenTA.Close()
         sw.Close()
+        End Try
     End Sub
 
 End Module

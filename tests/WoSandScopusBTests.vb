@@ -110,6 +110,13 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub PubMedAuthorCountriesGiveUsaForAUsStateName()
+        Dim sIn As String = s_In("pubmedus.nbib", "PMID- 333", "AD  - Dept, Lexington, Kentucky", "")
+        WoSandScopus.ConvertPubMedMetadataToTabDelimited(sIn, s_Out("pubmedus.txt"), New Search)
+        Assert.Equal("USA", File.ReadAllLines(s_Out("pubmedus.txt"))(1).Split(vbTab)(20))
+    End Sub
+
+    <Fact>
     Public Sub MendeleyReaderDataForDoisAfterSigningInWithTheTypedCode()
         WriteStore("api-oauth2.mendeley.com/documents.tsv", "m1" & vbTab & "10.1000/a.b" & vbTab & "11" & vbTab & "12" & vbTab & "Biology" & vbTab & "UK" & vbTab & "Student" & vbTab & "" & vbTab & "PMC1")
         dlg.Texts.Enqueue("http://redirect.example/?code=typed") : dlg.Texts.Enqueue("http://redirect.example/?code=typed")
@@ -508,6 +515,13 @@ Public Class WoSandScopusBTests
         Dim sLines() As String = File.ReadAllLines(s_Out("pmc.txt"))
         Assert.Equal(2, sLines.Length)
         Assert.StartsWith(s_Row("123", "10.1/x", "2019", "A title", "J X"), sLines(1))
+    End Sub
+
+    <Fact>
+    Public Sub PmcCorrespondingCountriesGiveUsaForAUsStateCodeAfterTheCity()
+        Dim sIn As String = s_In("pmcus.xml", "<articles>", "<article>", "<front>", "<aff>Dept, Newark NJ</aff>", "</front>", "</article>", "</articles>")
+        WoSandScopus.PmcExtractPublicationDatesFromXML(sIn, s_Out("pmcus.txt"), New Search)
+        Assert.Equal("USA", File.ReadAllLines(s_Out("pmcus.txt"))(1).Split(ChrW(9))(9))
     End Sub
 
     Private Shared Function s_RefRow(ByVal sUoA As String, ByVal sDoi As String, ByVal sYear As String, ByVal sScore As String) As String
