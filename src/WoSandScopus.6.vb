@@ -174,7 +174,7 @@ Partial Module WoSandScopus
 
         End Try
         ' This is a sum of what each runner returns. The page-number runner returns its request
-        ' count, or 0 when it leaves by Exit Function, so this is not a record count.
+        ' count, so this is not a record count.
         Return iResultsThisQueryCount
     End Function
     ''' <summary>
@@ -252,11 +252,11 @@ Partial Module WoSandScopus
             iSortedBy += 1
             If bGetDoubleResultsUsingSearchOrder Then
                 If iSortedBy = 1 Then
-                    ' End stops the whole application at once, so the rest of the batch does not
-                    ' run.
+                    ' Exit Function skips only this query, returning 0, so the rest of the batch
+                    ' still runs.
                     If sURLUptoStart.IndexOf("coverDate") > 0 Then
                         MsgBox("Can't process query using get double results option - has coverDate in URL " & sURLUptoStart)
-                        End
+                        Exit Function
                     End If
                     sURLUptoStart &= "&sort=-coverDate"
                 Else
@@ -278,11 +278,14 @@ Partial Module WoSandScopus
                     sGotURL = sURLUptoStart.Replace("&start=", "&start=" & iStartResultNum)
                     swLog.Write(sGotURL)
                     iQueriesWithThisBaseURL += 1
-                    Dim WebReq As New WebClient()
-                    Dim response As Stream = WebReq.OpenRead(sGotURL)
-                    Dim swResponse As New StreamReader(response)
-                    sResponse = swResponse.ReadToEnd()
-                    response.Close()
+                    i_ScopusRunQueryAndSaveResults_PageByNumbers = iQueriesWithThisBaseURL
+                    Using WebReq As New WebClient()
+                        Using response As Stream = WebReq.OpenRead(sGotURL)
+                            Dim swResponse As New StreamReader(response)
+                            sResponse = swResponse.ReadToEnd()
+                            response.Close()
+                        End Using
+                    End Using
                     swJson.WriteLine(sResponse)
                     ExtractScopusRecords(sResponse, swTable, iGotRecords, iTotalResultsPages, iExtractCount, sQuery, Nothing, 0, sExtractInfo)
                     iResultsThisQueryCount += iGotRecords
@@ -294,15 +297,15 @@ Partial Module WoSandScopus
                     ' The total comes from the first successful response and is kept for the
                     ' second sort pass.
                     If iTotalBlockResultsThisQuery = 0 Then iTotalBlockResultsThisQuery = iTotalResultsPages
-                    ' Exit Function leaves both sort passes and returns 0, since the function
-                    ' value is only assigned on a 403. The second pass is reached only when the
+                    ' Exit Function leaves both sort passes and returns the request count, which
+                    ' is assigned after each request. The second pass is reached only when the
                     ' inner loop ends through its Until conditions.
                     If iResultsThisQueryCount >= iTotalBlockResultsThisQuery Then Exit Function
                     If iTotalBlockResultsThisQuery > 0 Then iStartResultNum += 25
                     ' With a total of 50, after the page at 25 the start becomes 50, which is at
-                    ' least 49, so the query ends. A total of 0 has already ended it on the
+                    ' least 50, so the query ends. A total of 0 has already ended it on the
                     ' previous check.
-                    If iStartResultNum >= iTotalBlockResultsThisQuery - 1 Then Exit Function
+                    If iStartResultNum >= iTotalBlockResultsThisQuery Then Exit Function
                     ' An empty page counts as a failure towards the loop's error limits.
                     If iGotRecords = 0 Then  'End this series of results
                         iErrorCount += 1

@@ -699,6 +699,18 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub ScopusResultsOneRecordPastAPageAreFetchedByStart()
+        Dim sRows As New List(Of String) From {"dc:identifier" & T & "dc:title" & T & "prism:coverDate"}
+        For i As Integer = 1 To 26
+            sRows.Add("SCOPUS_ID:" & (600 + i) & T & "Paging study " & i & T & "2015-01-01")
+        Next
+        WriteStore("api.elsevier.com/scopus.tsv", sRows.ToArray())
+        Dim sMessage As String = ""
+        WoSandScopus.i_RunScopusQueriesAndSaveResults(W("q.txt", "TITLE(paging)"), "key", True, False, P("s.json"), P("s.txt"), False, False, New Search, sMessage)
+        Assert.Equal(27, R("s.txt").Length)
+    End Sub
+
+    <Fact>
     Public Sub ArticlesMatchedToTheirArchiveRecords()
         W("r/2010 in 2019/Scopus/1101 a_ScopusResults.txt", sSapiHeader, Sapi("SCOPUS_ID:1", "T1", "J", "2010-01-01", "3", "Smith J.", "John", "7", "United Kingdom"), Sapi("SCOPUS_ID:2", "T2", "J", "2010-02-01", "1", "Smith J.", "John", "7", "United Kingdom"))
         WoSandScopus.MatchArticlesWithScopusAPIFilesSaveLine(W("l.txt", "ID" & T & "Note", "2" & T & "x", "9" & T & "y"), 0, P("r"), 2010, 2010, False, P("o.txt"), New Search)
