@@ -574,6 +574,13 @@ Partial Module WoSandScopus
             ' Lines too short to hold the author-ID column are left out of both outputs.
             If UBound(sField) >= igScopusApiAuthorIdsCol Then
                 ' convert filename to field
+                If iJournalCount = iJournalMax Then
+                    iJournalMax *= 2
+                    ReDim Preserve sJournalName(iJournalMax)
+                    ReDim Preserve sJournal(iJournalMax)
+                    ReDim Preserve iJournalLessPtr(iJournalMax)
+                    ReDim Preserve iJournalMorePtr(iJournalMax)
+                End If
                 sField_NoInternalTab = sField(igScopusApiPublicationCol).Trim().ToLower()
                 j = i_GetTriePositionForString(sField_NoInternalTab, _
                                                sJournal, iJournalLessPtr, _
