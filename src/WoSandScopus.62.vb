@@ -141,7 +141,7 @@ Partial Module WoSandScopus
 
                 '3=log transformed number of institutions
                 iInstitutionCount = i_CountUniqueNonEmptyValuesInList(sFields(iInstitutionGramCol), "|")
-                If iAuthorCount < 0 Then iAuthorCount = 1
+                If iInstitutionCount < 0 Then iInstitutionCount = 1
                 sFields(iInstitutionGramCol) = Format(Math.Log(iInstitutionCount + 1), "0.000")
 
                 '4=Nlcs set to 1
@@ -573,6 +573,7 @@ Partial Module WoSandScopus
         File.Move(sSourceFile, sTempFile)
         ' The original data now lives at sSourceFile & "temp". File.Move throws if that name
         ' already exists.
+        Try
         sr = New StreamReader(sTempFile)
         sw = New StreamWriter(sSourceFile)
 
@@ -620,6 +621,14 @@ Partial Module WoSandScopus
             'read next line
             sLine = sr.ReadLine
         Loop
+        Catch
+            'close files and put the original data back under its own name
+            If sr IsNot Nothing Then sr.Close()
+            If sw IsNot Nothing Then sw.Close()
+            File.Delete(sSourceFile)
+            File.Move(sTempFile, sSourceFile)
+            Throw
+        End Try
 
         'save and delete temp file with original data
         sr.Close()
