@@ -274,9 +274,10 @@ Partial Module WoSandScopus
 
     Public Sub MatchPredictionsAndScopusIdsWithFullScopusOrRutraFile(ByRef sPredictionsWithIdsInputFile As String, ByRef sScopusResultsFullFile As String, ByRef sScopusFullFileWithPredictions As String)
         Dim iType As Integer = 0
-        If sPredictionsWithIdsInputFile.ToLower.IndexOf("scopusai") <> 0 Then iType = 1
-        ' This test runs second, so it decides the type whenever both tests set it.
-        If sPredictionsWithIdsInputFile.ToLower.IndexOf("rutra") <> 0 Then iType = 2
+        If sPredictionsWithIdsInputFile.ToLower.IndexOf("scopusai") >= 0 Then iType = 1
+        ' This test runs second, so it decides the type whenever both tests set it. A name with
+        ' neither takes the Rutra route.
+        If sPredictionsWithIdsInputFile.ToLower.IndexOf("rutra") >= 0 OrElse iType = 0 Then iType = 2
         ' Val of a cancelled or non-numeric answer is 0, which ends the application. Any value
         ' other than 1 takes the Rutra route.
         If iType = 0 Then iType = Val(InputBox("What type of files do you have? 1=Scopus, 2=Rutra, 0=cancel", , "2"))

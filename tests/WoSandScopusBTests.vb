@@ -873,6 +873,16 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub ScopusAiPredictionsAreJoinedInTheOrderOfTheFullScopusFile()
+        Dim sPred As String = Directory.CreateDirectory(s_Out("ScopusAI")).FullName, sIds As String = Directory.CreateDirectory(s_Out("s2")).FullName, sApi As String = Directory.CreateDirectory(s_Out("s3")).FullName
+        File.WriteAllLines(Path.Combine(sPred, "q_pred.txt"), {s_Row("DocID", "Actual", "Pred"), s_Row("1", "3", "2"), s_Row("2", "1", "1")})
+        File.WriteAllLines(Path.Combine(sIds, "q_ScopusResultsLibsvm_ScopusIDs.txt"), {"SCOPUS_ID:11", "SCOPUS_ID:12"})
+        File.WriteAllLines(Path.Combine(sApi, "q_ScopusResults.txt"), {s_ScopusApiLine("0", "ID", "1", "Title"), s_ScopusApiLine("0", "SCOPUS_ID:12", "1", "Twelve"), s_ScopusApiLine("0", "SCOPUS_ID:11", "1", "Eleven")})
+        WoSandScopus.MatchPredictionsWithScopusIdsAndFullScopusFiles_AllFiles(sPred, sIds, sApi, sPred, New Search)
+        Assert.Equal(s_ScopusApiLine("0", "SCOPUS_ID:12", "1", "Twelve") & vbTab & s_Row("SCOPUS_ID:12", "2", "1", "1"), File.ReadAllLines(Path.Combine(sPred, "q_predIdsScop.txt"))(1))
+    End Sub
+
+    <Fact>
     Public Sub ASecondConversionContinuesTheIdsAndJournalsOfTheFirstAndCanLeaveAbstractsOut()
         Dim sSave As String = Directory.CreateDirectory(s_Out("sqlrun")).FullName & "/"
         For Each iYear As Integer In {2020, 2021}
