@@ -333,15 +333,16 @@ Partial Module WoSandScopus
     ''' </summary>
     Private Sub PythonScopusAiLowestValueForDataSetAndMethod(ByRef fMad(,,,,) As Double, ByVal iDataset As Integer, ByVal iMethod As Integer, ByVal iYear As Integer, ByVal iFeatureMax As Integer, ByVal iTrainMax As Integer, _
                                                               ByRef iFeatureSet As Integer, ByRef iTrainSize As Integer)
-        ' Strict < keeps the first minimum met, scanning features outer and sizes inner. If no
-        ' cell is below 999, both outputs stay -1.
+        ' Strict < keeps the first minimum met, scanning features outer and sizes inner. Cells at
+        ' or below -999, such as unassigned ones, are skipped. If no other cell is below 999, both
+        ' outputs stay -1.
         Dim fTempMin As Double = 999
         Dim f, t As Integer
         iTrainSize = -1
         iFeatureSet = -1
         For f = 0 To iFeatureMax
             For t = 0 To iTrainMax
-                If fMad(iDataset, iMethod, iYear, f, t) < fTempMin Then
+                If fMad(iDataset, iMethod, iYear, f, t) > -999 AndAlso fMad(iDataset, iMethod, iYear, f, t) < fTempMin Then
                     iTrainSize = t
                     iFeatureSet = f
                     fTempMin = fMad(iDataset, iMethod, iYear, f, t)
