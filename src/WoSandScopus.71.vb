@@ -62,6 +62,7 @@ Partial Module WoSandScopus
 
         'Open this one file for reading
         Dim srFileAccuracyScores As StreamReader = New StreamReader(sFile)
+        Try
 
         ' The first row holds the feature-set name for each column and the second the train size.
         Dim line As String = srFileAccuracyScores.ReadLine()
@@ -170,7 +171,9 @@ Partial Module WoSandScopus
             End If
             line = srFileAccuracyScores.ReadLine()
         End While
-        srFileAccuracyScores.Close()
+        Finally
+            srFileAccuracyScores.Close()
+        End Try
     End Sub
 
     ''' <summary>
