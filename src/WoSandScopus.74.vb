@@ -33,7 +33,7 @@ Partial Module WoSandScopus
                     ' A record whose Scopus ID is not found still counts, with an NLCS of 1.
                     If iScopusId > 0 Then fAuthorNlcs = fScopusIdNlcs(iScopusId) Else fAuthorNlcs = 1
                     sAuthorIds = sLineSplit(igScopusApiAuthorIdsCol).Split("|")
-                    If UBound(sAuthorIds) > 2 Then
+                    If UBound(sAuthorIds) > 1 Then
                         Sort.QuickSortStrings(sAuthorIds, 0, UBound(sAuthorIds), 0)
                     End If
                     iAuthorCount = 0
@@ -429,8 +429,8 @@ Partial Module WoSandScopus
             ' falls outside the 27 writers and flag rows.
             iDivision = Val(s_FileNameOfFile(sFiles(j)).Substring(0, 2)) - 10
             sLine = stRead.ReadLine
-            sLineSplit = sLine.Split(vbTab)
-            If j = 0 Then
+            If sLine IsNot Nothing Then sLineSplit = sLine.Split(vbTab)
+            If j = 0 AndAlso sLine IsNot Nothing Then
                 For i = 0 To 26
                     WriteArrayColsToTabSeparatedFile(sLineSplit, iCardFields, stWrite(i))
                 Next i
