@@ -300,8 +300,8 @@ Partial Module WoSandScopus
     Private Sub MergeRutraWithScopusByTitleOneFile(ByRef sScopusFile As String, ByVal iScopusTitleCol As Integer, ByRef sRutraArticles() As String, ByRef iRutraArticleCount As Integer, ByRef sRutraTitles() As String, ByRef iRutraTitleLessPtr() As Integer, ByRef iRutraTitleMorePtr() As Integer, ByRef iRutraArticleMatchingTitle(,) As Integer, ByRef iRutraTitleCount As Integer, ByRef bRutraArticleSaved() As Boolean, ByRef iMatches As Integer, ByRef swCombined As StreamWriter)
 
         Dim iScopusDoiCol As Integer = igScopusApiPublicationCol
-        ' In title mode, column 12 of the assessment line is read as its DOI, whatever title
-        ' column is passed in.
+        ' In title mode, column 12 of the assessment line (its journal name) is checked against the
+        ' Scopus publication name, whatever title column is passed in.
         Dim iRutraDoiCol As Integer = 12
         Dim rScopus As StreamReader = New StreamReader(sScopusFile)
         Dim sScopusLine As String = rScopus.ReadLine ' skip header line
@@ -408,9 +408,9 @@ Partial Module WoSandScopus
                 ' can only land in the unmatched file.
                 If sParts(iRutraTitleCol).Length > 4 Then 'ignore DOI is NULL and blank titles
                     sParts(iRutraTitleCol) = s_StripNonAlphabetCharsAndConvertToLowercase(sParts(iRutraTitleCol))
-                    ' Length is not rechecked after stripping, so a title such as "12345" is
-                    ' indexed as an empty string. Scopus titles need over 4 letters, so it never
-                    ' matches.
+                    ' Length is rechecked after stripping, so a title such as "12345" is not
+                    ' indexed. Scopus titles need over 4 letters too, so it could never match.
+                    If sParts(iRutraTitleCol).Length > 4 Then
                     iTitlePosInTrie = i_GetTriePositionForString(sParts(iRutraTitleCol), sRutraTitles, iRutraTitleLessPtr, iRutraTitleMorePtr, iRutraTitleCount, False)
                     i = 0
                     ' Slots run from 0 to 100 and the match loop needs a zero to stop, so one
@@ -419,6 +419,7 @@ Partial Module WoSandScopus
                         i += 1 ' find free array element
                     End While
                     iRutraArticleMatchingTitle(iTitlePosInTrie, i) = iRutraArticleCount
+                    End If
                 End If
             End If
             sLine = r.ReadLine

@@ -711,6 +711,15 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub RefOutputsWhoseTitlesHaveNoLettersAreLeftUnmerged()
+        Dim sRows As New List(Of String) From {s_Row("UoA", "Title")}
+        For i As Integer = 1 To 102 : sRows.Add(s_Row("3", CStr(10000 + i))) : Next
+        Dim sRef As String = s_In("reftitle.txt", sRows.ToArray)
+        Assert.Equal(0, WoSandScopus.i_MergeRutraWithScopusByTitle(sRef, 1, Directory.CreateDirectory(s_Out("titleapi")).FullName, 1, New Search))
+        Assert.Equal(sRows.ToArray, File.ReadAllLines(s_Out("reftitleNoScopusT.txt")))
+    End Sub
+
+    <Fact>
     Public Sub FundedRecordsAreFlaggedWhenTheirFirstFunderIsAUniversity()
         Dim sUnis As String = s_In("unis list.txt", "University of Leeds", "Harvard University")
         Dim sIn As String = s_In("funded.txt", s_Row("ID", "Funder"), s_Row("1", "University of Leeds|Wellcome"), s_Row("2", "Wellcome|University of Leeds"), s_Row("3", ""), "4")
