@@ -215,7 +215,7 @@ Partial Module WoSandScopus
                                         iUoAGainDifferent(iArticleUoA(iNow(i2))) += 1
                                     End If
 
-                                    If iArticleHei(iNow(iArticle2)) <> iArticleHei(iNow(iArticle1)) Then
+                                    If iArticleHei(iNow(iArticle2)) <> iArticleHei(iNow(i2)) Then
                                         iHeiGainDifferent(iArticleHei(iNow(iArticle2))) += 1
                                         iHeiGainDifferent(iArticleHei(iNow(i2))) += 1
                                         If iArticleScore(iNow(iArticle2)) > iArticleScore(iNow(i2)) Then
