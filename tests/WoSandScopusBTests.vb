@@ -1020,6 +1020,16 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub JournalAgreementOfEachUnitIsHeadedAndCountedUnderItsOwnUnit()
+        Dim sIn As String = s_In("agree3.txt", "header", s_RefLine("1", "3", "4", "Uni A", "12", "J A", "18", "1234-5678", "19", "10.1/a", "47", "4"), s_RefLine("1", "3", "4", "Uni B", "12", "J A", "18", "1234-5678", "19", "10.1/b", "47", "3"))
+        WoSandScopus.RutraCheckJournalAndArticleScoreAgreement(sIn, True, False, s_Out("agree3 journals.txt"), s_Out("agree3 articles.txt"), New Search)
+        Dim sLines() As String = File.ReadAllLines(s_Out("agree3 journals.txt"))
+        Assert.Contains("UoA 3", sLines)
+        Assert.DoesNotContain("UoA 1", sLines)
+        Assert.Equal(New String() {"2", "0", "0"}, {"3", "1", "34"}.Select(Function(u) sLines.Last(Function(x) x.StartsWith(u & vbTab)).Split(vbTab)(2)))
+    End Sub
+
+    <Fact>
     Public Sub CareersAreFilteredByTheirLastYearAndCountry()
         Dim sIn As String = s_In("careers.txt", s_Cols(11, "0", "ID"), s_Cols(11, "0", "a1", "8", "UK", "11", "2012"), s_Cols(11, "0", "a2", "8", "UK", "11", "2005"), s_Cols(11, "0", "a3", "8", "FR", "11", "2015"), "a4")
         Assert.Equal(1, WoSandScopus.i_CreateAuthorSampleFromCareerFileFilter(sIn, 2010, "UK", s_Out("careers uk.txt"), New Search))
