@@ -119,6 +119,7 @@ Partial Module WoSandScopus
 
         Dim sSourceActiveLearningFiles() As String
         Dim sSourceActiveLearningFile, sSaveActiveLearningSummaryFile As String
+        Dim sSaveActiveLearningSummaryFiles() As String
         Dim i, L As Integer
 
 
@@ -128,11 +129,18 @@ Partial Module WoSandScopus
             MsgBox("Files should be named Active learning*.txt in " & sSourceFolder)
             Exit Sub
         End If
+        ReDim sSaveActiveLearningSummaryFiles(VB.UBound(sSourceActiveLearningFiles))
+        For L = 0 To VB.UBound(sSourceActiveLearningFiles)
+            sSaveActiveLearningSummaryFiles(L) = modSiteNameExtractionAndSiteADMs.s_FilenameNewEnding(sSourceActiveLearningFiles(L), "sum.txt")
+        Next L
         For i = 0 To VB.UBound(sSourceActiveLearningFiles)
             sSourceActiveLearningFile = sSourceActiveLearningFiles(i)
             ' Each input gets its own summary with the ending "sum.txt".
-            sSaveActiveLearningSummaryFile = modSiteNameExtractionAndSiteADMs.s_FilenameNewEnding(sSourceActiveLearningFiles(i), "sum.txt")
-            Call ActiveLearningResultsSummariseFile(sSourceActiveLearningFile, sSaveActiveLearningSummaryFile)
+            sSaveActiveLearningSummaryFile = sSaveActiveLearningSummaryFiles(i)
+            ' A file that is the summary of another input in the folder is not summarised.
+            If Array.IndexOf(sSaveActiveLearningSummaryFiles, sSourceActiveLearningFile) < 0 Then
+                Call ActiveLearningResultsSummariseFile(sSourceActiveLearningFile, sSaveActiveLearningSummaryFile)
+            End If
             modBasicFileOperations.LookBusyDoingArray(i, sSourceActiveLearningFiles, frmSearch)
         Next i
 
@@ -279,9 +287,10 @@ Partial Module WoSandScopus
         For L = 1 To iLoop
 
             ' OrElse skips the L + 1 lookups on the last row, where iOrder(L + 1) would lie past
-            ' the end of iOrder. A group closes when the features value changes between adjacent
-            ' sorted rows.
-            If L = iLoop OrElse iFeatures(iOrder(L)) <> iFeatures(iOrder(L + 1)) Then
+            ' the end of iOrder. A group closes when the features value or the year changes between
+            ' adjacent sorted rows.
+            If L = iLoop OrElse iFeatures(iOrder(L)) <> iFeatures(iOrder(L + 1)) _
+                OrElse sYear(iOrder(L)) <> sYear(iOrder(L + 1)) Then
                 ' The features value is used as an index into arrays sized iTrains, so it must lie
                 ' in 0 to iTrains. Each group's results land in the slot for its features value.
                 iFeaturesCurrent = iFeatures(iOrder(L))
@@ -636,10 +645,10 @@ Partial Module WoSandScopus
 
 
             swOut.Write(sValueName)
-            For i = 1 To iWrite
+            For i = 1 To iWrite - 1
                 swOut.Write(Chr(9) & Format(fValueAv(i), "0.000"))
             Next i
-            swOut.WriteLine(Chr(9) & "+")
+            swOut.WriteLine(Chr(9) & Format(fValueAv(iWrite), "0.000") & "+")
             swOut.Write("Mean " & sScoreName & " truncated at first below " & iMinN)
             For i = 1 To iWrite - 1
                 swOut.Write(Chr(9) & Format(fScoreAv(i) / iTempFreq(i), "0.000"))
