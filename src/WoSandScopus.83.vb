@@ -13,6 +13,7 @@ Partial Module WoSandScopus
 
         For x = 0 To UBound(sFiles)
             LookBusyDoingArray(x, sFiles, frmSearch)
+            If sFiles(x).EndsWith("Sum.txt") Then Continue For
             ' GetFiles returns paths that start with the folder, so a name match is never at
             ' position 0 and > 0 acts as "contains".
             If sFiles(x).IndexOf("HeiDiffPredictions") > 0 Or sFiles(x).IndexOf("EcrDiffPredictions") > 0 Or sFiles(x).IndexOf("AuthorContribDiffPredictions") > 0 Or sFiles(x).IndexOf("InterdiscDiffPredictions") > 0 Then
