@@ -236,7 +236,7 @@ Partial Module WoSandScopus
         ElseIf sFunder = "Department for Children Schools and Families" Then
             sFunder = "Department for Children, Schools and Families"
         ElseIf sFunder = "Direction Générale de lâ" & ChrW(128) & ChrW(153) & "Armement" Then
-            sFunder = "Direction Générale de l’Armement"
+            sFunder = "Direction Générale de l'Armement"
         ElseIf sFunder.IndexOf("FP7 ") = 0 Then
             sFunder = "FP7/H2020"
         ElseIf sFunder.IndexOf("H2020 ") = 0 Then
@@ -340,7 +340,7 @@ Partial Module WoSandScopus
                         End If
                     End If
                     If sLine.IndexOf("<article-title>") >= 0 OrElse bSingleLineTitle Then
-                        sTitle &= sLine.Replace("<article-title>", "").Replace("</article-title>", "").Trim
+                        sTitle = (sTitle & " " & sLine.Replace("<article-title>", "").Replace("</article-title>", "").Trim).Trim
                         If sLine.IndexOf("</article-title>") >= 0 Then
                             bSingleLineTitle = False
                         Else
@@ -395,7 +395,7 @@ Partial Module WoSandScopus
                     ' an id is used.
                     If bsinglelineaff OrElse (sCorrespAffiliation = "" AndAlso sLine.IndexOf("<aff>") >= 0) Then
                         sCorrespAffiliation &= sLine.Trim
-                        If sLine.IndexOf("</aff>") > 0 Then
+                        If sLine.IndexOf("</aff>") >= 0 Then
                             bsinglelineaff = False
                         Else
                             bsinglelineaff = True
