@@ -30,10 +30,22 @@ Partial Module WoSandScopus
             If UBound(sField) >= iQueryCol Then
                 ' The query is added before the year is checked, so a query whose rows all fall
                 ' outside the year range is still listed, with zero counts.
+                If iQueryCountsTree = iMax Then
+                    iMax = iMax + iBlock
+                    ReDim Preserve sQuery(iMax), iLesser(iMax), iMore(iMax)
+                    Dim iNewQueryCount(iMax, iYearMax) As Int32
+                    For i = 0 To iQueryCountsTree
+                        For ii = 0 To iYearMax
+                            iNewQueryCount(i, ii) = iQueryCount(i, ii)
+                        Next
+                    Next
+                    iQueryCount = iNewQueryCount
+                End If
                 iQuery = Trie.i_GetTriePositionForString(sField(iQueryCol), sQuery, iLesser, iMore, iQueryCountsTree, False)
                 ' The year is stored as an offset from 2010, so 2013 becomes column 3. Offsets 0
                 ' to 20 cover 2010 to 2030, and other years are not counted.
-                iYear = i_YearofScopusDate(sField(iDateCol)) - iYearStart
+                iYear = -1
+                If UBound(sField) >= iDateCol Then iYear = i_YearofScopusDate(sField(iDateCol)) - iYearStart
                 If iYear >= 0 AndAlso iYear <= iYearMax Then
                     iQueryCount(iQuery, iYear) += 1
                     If iYear > iYearMaxHere Then iYearMaxHere = iYear

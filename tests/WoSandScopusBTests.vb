@@ -153,6 +153,16 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub MoreThanTwoHundredQueriesAreAllCounted()
+        Dim sRows As New List(Of String) From {"Date" & vbTab & "Query"}
+        For i As Integer = 1 To 201 : sRows.Add("2011-05-01" & vbTab & "q" & i) : Next
+        WoSandScopus.CountScopusArticlesByQueryAndYear(s_In("scopus201.txt", sRows.ToArray), 0, 1, s_Out("years201.txt"))
+        Dim sLines() As String = File.ReadAllLines(s_Out("years201.txt"))
+        Assert.Equal(202, sLines.Length)
+        Assert.Contains("q201" & vbTab & "0" & vbTab & "1", sLines)
+    End Sub
+
+    <Fact>
     Public Sub CitedReferencesContainingATextAreCopiedOneLineEach()
         Dim sIn As String = s_In("refs.txt", "Smith J, ""Web"" Metrics, 2001; Jones K, Biology, 2002", "", "Brown A, WEBOMETRICS, 2003")
         Dim sOut As String = Path.Combine(sFolder, "matches.txt")
