@@ -221,7 +221,6 @@ Partial Module WoSandScopus
         Dim sFieldScopusFiles() As String = Directory.GetFiles(sScopusFolder, sgScopusApiFilenamePattern)
         Dim bMatchOne As Boolean
         Dim sFile As String
-        Dim iFile As Integer
         Dim sAuthorFields(iAuthorIdCount) As String
         Dim iAuthorWithFields As Integer
         Dim sFieldFromFile As String
@@ -235,8 +234,7 @@ Partial Module WoSandScopus
                 If sFile.IndexOf(sFields(iField)) = 0 Then
                     bMatchOne = True
                     sFieldFromFile = sFields(iField)
-                    LookBusyDoingArray(iFile, sFields, frmSearch)
-                    iFile += 1
+                    LookBusyDoingArray(iScopusFile, sFieldScopusFiles, frmSearch)
                     Exit For
                 End If
             Next iField

@@ -1047,6 +1047,16 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub CareerAuthorsAreSubsampledFromEveryScopusFileOfTheirField()
+        Dim sApi As String = Directory.CreateDirectory(s_Out("subsample api")).FullName
+        For Each sName As String In {"1000a", "1000b"}
+            File.WriteAllLines(Path.Combine(sApi, sName & "_ScopusResults.txt"), {"header", s_ScopusApiLine("16", "a1|a9")})
+        Next
+        Assert.Equal(1, WoSandScopus.i_CreateSubsampleOfCareerFileAuthors(s_In("subsample careers.txt", "ID", "a1", "a2"), sApi, {"1000"}, s_Out("subsample.txt"), New Search))
+        Assert.Equal(New String() {s_Row("a1", "1000|1000")}, File.ReadAllLines(s_Out("subsample.txt")).Skip(1))
+    End Sub
+
+    <Fact>
     Public Sub MendeleyQueryResultsAreComparedOverTheFilesDates()
         Dim sQ As String = Directory.CreateDirectory(s_Out("mq time")).FullName
         Dim sHead As String = s_Row("Query", "ID", "Title", "Outlet", "Year", "Vol", "Part", "Type", "URL", "Readers")
