@@ -32,9 +32,9 @@ Module WoSandScopus
 
         'Now add variants to the list of these original items
         'Set the last non-null name, "z" and at the same time set the UBound
-        i_UniversityNameListFullMax = 50
-        ' Indices 0 to 50 give 51 slots. Originals and every variant added below share this space,
-        ' and neither this procedure nor AddUniNameVariantIfUnique resizes it.
+        i_UniversityNameListFullMax = System.Math.Max(50, Microsoft.VisualBasic.UBound(sUniversityNameListFull))
+        ' At least 51 slots, enough for all originals. Originals and every variant added below share
+        ' this space, and AddUniNameVariantIfUnique doubles it when it is full.
         Dim sUniversityNameListFullCopy(i_UniversityNameListFullMax) As String
 
         ' i_Last is the index of the last filled slot, and -1 means the copy is empty.
@@ -603,7 +603,7 @@ Module WoSandScopus
     ''' <summary>
     ''' Appends sNameVariant at iUniNameFullLast + 1 unless an exact, case-sensitive match already
     ''' exists in slots 0 to iUniNameFullLast. The ByRef index is how callers learn the new end. The
-    ''' array is never resized.
+    ''' array is doubled in size when full.
     ''' </summary>
     Private Sub AddUniNameVariantIfUnique(ByRef sNameVariant As String, ByRef sUniNameFull() As String, ByRef iUniNameFullLast As Integer)
         'This procedure adds the new variant if it is not already on the list
@@ -614,6 +614,10 @@ Module WoSandScopus
                 Exit Sub
             End If
         Next
+
+        If iUniNameFullLast = UBound(sUniNameFull) Then
+            ReDim Preserve sUniNameFull(2 * UBound(sUniNameFull) + 1)
+        End If
 
         iUniNameFullLast = iUniNameFullLast + 1
 
@@ -646,6 +650,7 @@ Module WoSandScopus
 
         'Open the institution file
         sr_IdNameAndCountryFile = New StreamReader(sIdNameAndCountryFile)
+        Try
 
         'Load headers of institution file
         s_FileContentsAsString = sr_IdNameAndCountryFile.ReadLine()
@@ -684,7 +689,9 @@ Module WoSandScopus
 
         End While
 
-        sr_IdNameAndCountryFile.Close()
+        Finally
+            sr_IdNameAndCountryFile.Close()
+        End Try
 
     End Sub
 
@@ -736,6 +743,7 @@ Module WoSandScopus
 
         'Open file with raw Scopus downloads
         sr_ScopusFile = New StreamReader(sScopusFile)
+        Try
 
         'Load headers of Scopus file
         sScopusFileContentsAsString = sr_ScopusFile.ReadLine()
@@ -803,7 +811,9 @@ Module WoSandScopus
 
         End While
 
-        sr_ScopusFile.Close()
+        Finally
+            sr_ScopusFile.Close()
+        End Try
 
     End Sub
 
