@@ -267,6 +267,7 @@ Partial Module WoSandScopus
             End If
         Next
 
+        If iLastNameCount = 0 Then Exit Sub
         If iLastNameCount > 1 Then
             'If more than one finding, also search on first name
             iFirstNameCount = 0
@@ -314,6 +315,7 @@ Partial Module WoSandScopus
                     If sPiEmail.IndexOf(";") > 0 Then sPiEmail = sPiEmail.Substring(0, sPiEmail.IndexOf(";"))
                     If sPiEmail.IndexOf(" ") > 0 OrElse sPiEmail.IndexOf(";") >= 0 Then sPiEmail = ""
                     If sPiEmail.ToLower.IndexOf(sPiLastName.ToLower) >= 0 Then Exit Do
+                    sPiEmail = ""
                     iAddressEmailPos = sScopusAuthorCorrespondanceAddress.IndexOf("email: ", iAddressEmailPos + 6)
                 Loop
             End If
@@ -392,6 +394,7 @@ Partial Module WoSandScopus
         If iEligibleArticlesTotal <= iArticlesToSelect Then
             For iJournal = 1 To iJournalCount
                 iArticlesToSelectEachYear(iJournal) = iEligibleArticlesOverall(iJournal)
+                If iArticlesPerJournalMax > 0 And iArticlesToSelectEachYear(iJournal) > iArticlesPerJournalMax Then iArticlesToSelectEachYear(iJournal) = iArticlesPerJournalMax
             Next
         Else
             Dim fArticleSelectionProportion As Double = iArticlesToSelect / iEligibleArticlesTotal
@@ -553,13 +556,11 @@ Partial Module WoSandScopus
                                               ByRef iEligibleTotal As Integer)
 
         Dim iJournal As Integer
-        Dim iYears As Integer
 
-        iYears = UBound(sFiles) + 1
         If iArticlesPerJournalMin > 0 Then
             For iJournal = 1 To iJournalCount
                 If iEligibleArticlesOverall(iJournal) < iArticlesPerJournalMin Then
-                    iEligibleTotal -= iEligibleArticlesOverall(iJournal) * iYears
+                    iEligibleTotal -= iEligibleArticlesOverall(iJournal)
                     iEligibleArticlesOverall(iJournal) = 0
                 End If
             Next iJournal
@@ -568,7 +569,7 @@ Partial Module WoSandScopus
         If iArticlesPerJournalMax > 0 Then
             For iJournal = 1 To iJournalCount
                 If iEligibleArticlesOverall(iJournal) > iArticlesPerJournalMax Then
-                    iEligibleTotal -= (iEligibleArticlesOverall(iJournal) - iArticlesPerJournalMax) * iYears
+                    iEligibleTotal -= (iEligibleArticlesOverall(iJournal) - iArticlesPerJournalMax)
                 End If
             Next iJournal
         End If

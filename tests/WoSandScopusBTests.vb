@@ -364,6 +364,16 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub APrincipalInvestigatorGetsNoOtherAuthorsIdOrEmail()
+        Dim sIn As String = s_In("pi other.txt", s_Row("First", "Last", "Orcid", "Authors", "Info", "Address"), s_Row("Dan", "Brown", "", "", "Smith, Ann (111)", "Uni"), _
+            s_Row("Ann", "Smith", "", "", "Smith, Ann (111)", "Uni; email: bob@x.org; email: cy@y.org"))
+        WoSandScopus.MatchPiNameWithScopusAuthorInCombinedFile(sIn, 0, 1, 2, 3, 4, 5, s_Out("pi other out.txt"))
+        Dim sLines() As String = File.ReadAllLines(s_Out("pi other out.txt"))
+        Assert.EndsWith(s_Row("Uni", "", "", ""), sLines(1))
+        Assert.EndsWith(s_Row("Smith, Ann", "111", ""), sLines(2))
+    End Sub
+
+    <Fact>
     Public Sub AffiliationIdsAreListedWithTheirNamesAndCountries()
         Dim sIn As String = s_In("aff_ScopusResults.txt", "header", s_ScopusApiLine("17", "60001|60002", "19", "Uni A|Uni B", "20", "UK|FR"), s_ScopusApiLine("17", "60001", "19", "Uni A", "20", "UK"), s_ScopusApiLine("17", "", "20", "UK"))
         Assert.Equal("2 institutions found", WoSandScopus.s_ListScopusAffiliationIDs(sIn, s_Out("inst.txt")))
