@@ -71,6 +71,13 @@ Partial Module WoSandScopus
                 fX(iM) = Math.Log(1 + fCount(iCol1, iFirst + i))
             End If
         Next i
+        If iM < 0 Then
+            fGeoMean = 0
+            fLower95 = 0
+            fUpper95 = 0
+            Exit Sub
+        End If
+        iNN = iM + 1
         fMean = f_SampleMean(fX, 0, iM)
         fStDev = f_SampleStandardDeviation(fX, fMean, 0, iM)
 
@@ -611,9 +618,12 @@ Partial Module WoSandScopus
         Dim bCats As Boolean
         Dim sTemp As String
 
-        ' Only the last altmetric column enters iMaxCol, so rows are checked against that column
-        ' alone.
+        ' Every altmetric column enters iMaxCol, so rows are checked against each of those
+        ' columns.
         iMaxCol = Math.Max(Math.Max(Math.Max(iAltmetricCols(UBound(iAltmetricCols)), iJournalCol), iDateCol), iTypeCol)
+        For j = 0 To UBound(iAltmetricCols)
+            iMaxCol = Math.Max(iMaxCol, iAltmetricCols(j))
+        Next j
 
         If sArticleType = "" Then iTypeCol = -1
         If iTypeCol >= 0 AndAlso sArticleType <> "" Then
@@ -625,6 +635,7 @@ Partial Module WoSandScopus
         End If
 
         SR = New StreamReader(sSourceFile)
+        Try
         sLine = SR.ReadLine
         If Not sLine Is Nothing Then
             ' The header row supplies the name of each altmetric column.
@@ -654,7 +665,7 @@ Partial Module WoSandScopus
                     End If
                     If bCats Then
                         ' Rows with an empty date cell are dropped before they are counted.
-                        If sItem(iDateCol) <> "" Then
+                        If iDateCol < 0 OrElse sItem(iDateCol) <> "" Then
                             iDocumentCount += 1
                             For j = 0 To UBound(iAltmetricCols)
                                 If iAltmetricCols(j) >= 0 Then
@@ -697,7 +708,9 @@ Partial Module WoSandScopus
             End If
             sLine = SR.ReadLine
         Loop
+        Finally
         SR.Close()
+        End Try
 
     End Sub
 

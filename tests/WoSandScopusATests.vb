@@ -862,7 +862,7 @@ Public Class WoSandScopusATests
     Public Sub CitationCountsByReferencePosition()
         W("ext.txt", String.Join(T, Enumerable.Range(0, 14).Select(Function(i) "h" & i)), String.Join(T, {"a", "b", "c", "2010", "d", "e", "10.9/x", "3", "0", "0", "0", "0", "0", "0"}), String.Join(T, {"a", "b", "c", "2011", "d", "e", "10.9/y", "1", "0", "0", "0", "0", "0", "0"}))
         WoSandScopus.PmcAverageCitationCountByReferencePosition(W("r.txt", "P" & T & "D" & T & "Section" & T & "Refs", "P1" & T & "D1" & T & "Introduction" & T & "10.9/x 10.9/y", "P2" & T & "D2" & T & "Introduction" & T & "10.9/y 10.9/x"), P("ext.txt"), "Introduction", P("o.txt"))
-        Assert.StartsWith("ext" & T & "Introduction" & T & "1.828" & T & "1.828" & T & "NaN" & T, R("o.txt")(1))
+        Assert.StartsWith("ext" & T & "Introduction" & T & "1.828" & T & "1.828" & T & "0.000" & T, R("o.txt")(1))
     End Sub
 
     <Fact>
