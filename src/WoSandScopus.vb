@@ -142,6 +142,14 @@ Partial Module WoSandScopus
                     s1List(iYear1Col) = s1List(iYear1Col).Substring(s1List(iYear1Col).Length - 4)
                 End If
                 iRecCount = iRecCount + 1
+                If iSourceYearCount = iSourceYearMax Then
+                    iSourceYearMax *= 2
+                    ReDim Preserve sSourceYear(iSourceYearMax)
+                    ReDim Preserve iSourceYearLessPtr(iSourceYearMax)
+                    ReDim Preserve iSourceYearMorePtr(iSourceYearMax)
+                    ReDim Preserve iSourceYearFirstIndexedPub(iSourceYearMax)
+                    ReDim Preserve iSourceYearLastIndexedPub(iSourceYearMax)
+                End If
                 ' Key example: year "2015" followed by the standardised journal name. False is
                 ' passed when building the index; the lookups in MatchPublicationsByJournal pass
                 ' True and treat 0 or less as not found.
@@ -231,7 +239,7 @@ Partial Module WoSandScopus
                 If iDoiMatchTo <= 0 Then
                     iTitleMatchTo = i_GetTriePositionForString(s2List(iYear2Col) & s2List(iJournal2Col), sSourceYear, iSourceYearLessPtr, iSourceYearMorePtr, iSourceYearCount, True)
                     If iTitleMatchTo > 0 Then
-                        sTitle = s2List(iTitle2Col).ToLower
+                        sTitle = s2List(iTitle2Col).Trim("."c).Trim("?"c).ToLower
                         ' Titles compare case-insensitively and must otherwise be identical. The
                         ' first equal title in the year-journal range wins.
                         For j = iSourceYearFirstIndexedPub(iTitleMatchTo) To iSourceYearLastIndexedPub(iTitleMatchTo)

@@ -127,6 +127,15 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub RecordsMatchedByTitleAcrossMoreThanAThousandJournalYears()
+        Dim iRecords, iUnmatched, iDoi, iTitle As Integer
+        W("1.txt", {"DOI" & T & "Title" & T & "Author" & T & "Year" & T & "Journal"}.Concat(Enumerable.Range(1, 1001).Select(Function(i) "" & T & "Paper " & i & "." & T & "A" & T & "2010" & T & "J" & i)).ToArray())
+        W("2.txt", "DOI" & T & "Title" & T & "Author" & T & "Year" & T & "Journal", "" & T & "Paper 1001." & T & "A" & T & "2010" & T & "J1001")
+        WoSandScopus.MatchTitleAuthorYearJournalBetweenFiles(P("1.txt"), 1, 2, 3, 4, 5, P("2.txt"), 1, 2, 3, 4, 5, P("o.txt"), iRecords, iUnmatched, iDoi, iTitle)
+        Assert.Equal({1, 0, 0, 1}, {iRecords, iUnmatched, iDoi, iTitle})
+    End Sub
+
+    <Fact>
     Public Sub DistinctEmailsWithTheirFirstRow()
         WoSandScopus.ExtractEmailsFromFile(W("w.txt", "TI" & T & "EM", "P1" & T & "a@x.ac.uk; b@y.edu", "P2" & T & "a@x.ac.uk"), 2, P("o.txt"))
         Assert.Equal({"a@x.ac.uk" & T & "P1" & T & "a@x.ac.uk; b@y.edu", "b@y.edu" & T & "P1" & T & "a@x.ac.uk; b@y.edu"}, R("o.txt"))
