@@ -167,10 +167,11 @@ Module WorldCat
         For iTries As Integer = 1 To 3
             Try
                 Dim myWebRequest As WebRequest = WebRequest.Create(sURL)
-                Dim myWebResponse As WebResponse = myWebRequest.GetResponse
-                Dim srH As StreamReader = New StreamReader(myWebResponse.GetResponseStream)
-                sText = srH.ReadToEnd
-                srH.Close()
+                Using myWebResponse As WebResponse = myWebRequest.GetResponse
+                    Using srH As StreamReader = New StreamReader(myWebResponse.GetResponseStream)
+                        sText = srH.ReadToEnd
+                    End Using
+                End Using
             Catch ex As Exception
                 frmSearch.sbrStatusBar.Text = ex.Message
                 ' 404, 414 and 400 give up at once and return an empty page. 403 waits a day and
