@@ -316,12 +316,12 @@ Public Class YouTubeComments
 
     Private Function i_CommenterVideoCount(ByVal iComment As Integer) As Integer
         CountVideosPerUserIgnoringSelfVideos()
-        Return igUserVideoCount(iComment)
+        Return igUserVideoCount(igCommentCommenter(iComment))
     End Function
 
     Private Function i_CommenterChannelCount(ByVal iComment As Integer) As Integer
         CountChannelsPerUserIgnoringSelfChannels()
-        Return igUserChannelCount(iComment)
+        Return igUserChannelCount(igCommentCommenter(iComment))
     End Function
 
     Private Function i_CommenterVideoDelayDays(ByVal iComment As Integer) As Integer
@@ -347,7 +347,7 @@ Public Class YouTubeComments
 
     Private Sub CountCommentsPerUserIgnoringSelfcommentsAndMultiples_Reset()
         For i As Integer = 1 To igUserCount
-            igUserVideoCount(i) = 0
+            igUserCommentCount(i) = 0
         Next
     End Sub
 
@@ -478,7 +478,7 @@ Public Class YouTubeComments
         iBurstLength = 1
         ' Walks the comments in user-then-date order. A burst grows while successive comments by
         ' the same user, on different videos, are at most iMaxBurstLengthHours apart. A burst is
-        ' written out when it breaks, so one still open when the loop ends is not recorded.
+        ' written out when it breaks, and the one still open when the loop ends is written after it.
         iPreviousComment = igCommentUserDateSortIndex(1)
         For iUserDateSortIndex As Integer = 2 To igCommentCount
             iCurrentComment = igCommentUserDateSortIndex(iUserDateSortIndex)
@@ -505,6 +505,7 @@ Public Class YouTubeComments
             End If
             iPreviousComment = iCurrentComment
         Next
+        If igCommentCount > 0 Then RecordBurstLengthFrequency(iBurstLength, iMaxBin, iBurstLengthFrequency, iLongestBurst)
     End Sub
 
     Private Sub RecordBurstLengthFrequency(ByVal iBurstLength As Integer, ByVal iMaxFreq As Integer, ByRef iBurstLengthFrequency() As Integer, ByRef iLongestBurst As Integer)

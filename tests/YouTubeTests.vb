@@ -234,6 +234,8 @@ Public Class YouTubeTests
         Assert.Equal({"0|2", "2|1"}, File.ReadAllLines(Path.Combine(sFolder, "chans.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
         clsComments.SaveCommentListPlusInfo(Path.Combine(sFolder, "list.txt"))
         Assert.Equal("nice one|UCAnn|Ann|aaaaaaaaaaa|UCCat|Cat", File.ReadAllLines(Path.Combine(sFolder, "list.txt"))(1).Replace(vbTab, "|"))
+        clsComments.SaveWatchBurstFrequencies(Path.Combine(sFolder, "bursts.txt"))
+        Assert.Equal({"1|3|1|3|3", "2|0|1|0|0"}, File.ReadAllLines(Path.Combine(sFolder, "bursts.txt")).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
     End Sub
 
     <Fact>
