@@ -189,6 +189,7 @@ Partial Module YouTubeV3
         '
         'Output comments to comment file.
         PrintAllCommentsToCommentFile(sVideoID, sRowStart, swCommentFile)
+        iNewComments = igCommentCount
         '
         frmSearchClass.Text = iNewComments.ToString & "/" & igCommentCount.ToString & " comments for video " & sOldStatusText
         System.Windows.Forms.Application.DoEvents()
@@ -322,11 +323,11 @@ Partial Module YouTubeV3
             Exit Sub
         End If
 
-        ' The literal six-character escape, as it appears in the text, is cut by length. A match
-        ' only at position 0 is left in place.
+        ' The literal six-character escape, as it appears in the text, is removed at its
+        ' position. A match only at position 0 is left in place.
         iPos = sYouTubeComment.LastIndexOf("\ufeff")
         If iPos > 0 Then
-            sYouTubeComment = sYouTubeComment.Substring(0, sYouTubeComment.Length - 6)
+            sYouTubeComment = sYouTubeComment.Remove(iPos, 6)
         End If
         iPos = sYouTubeComment.LastIndexOf("\n")
         If iPos > 0 Then
