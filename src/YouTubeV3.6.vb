@@ -38,7 +38,7 @@ Partial Module YouTubeV3
             If iVideoAgeDaysMin = 0 OrElse (DateDiff(DateInterval.Day, dVideoDate(i), Now) >= iVideoAgeDaysMin AndAlso DateDiff(DateInterval.Year, dVideoDate(i), Now) < 20) Then
                 ' Videos below the non-trivial minimum are left out of the channel's figures but
                 ' still close their group at the boundary check below.
-                If iVideoNonTrivialComments(i) >= iNonTrivialCommentsMin Then
+                If iVideoNonTrivialComments(i) >= iNonTrivialCommentsMin AndAlso iVideoNonTrivialComments(i) > 0 Then
                     iComC += 1
                     daVidNonTrivComs(iComC) = iVideoNonTrivialComments(i)
                     ' Each proportion is the category count over the video's non-trivial comments,
