@@ -498,6 +498,8 @@ Partial Module YouTubeV3
             If bSaveJson = True Then swOutLog = New StreamWriter(s_ChopFileNameExtension(sOutputYouTubeVideoIDClosedCaptionsFile) & "_CCJson.txt", True)
         Catch e As Exception
             MsgBox("Can't open results files!", , e.Message)
+            srIn.Close()
+            If swOut IsNot Nothing Then swOut.Close()
             Exit Sub
         End Try
 
@@ -505,8 +507,8 @@ Partial Module YouTubeV3
 
         While sVideoIDOrLine IsNot Nothing
 
-            ' Here the column is a zero-based index, and 0 means the whole line is the ID.
-            If iIDColumn > 0 Then
+            ' Here the column is a zero-based index, and a negative value means the whole line is the ID.
+            If iIDColumn >= 0 Then
                 asColumns = sVideoIDOrLine.Split(vbTab)
                 If asColumns.Length > iIDColumn Then
                     sVideoIDOrLine = asColumns(iIDColumn)
@@ -550,7 +552,7 @@ Partial Module YouTubeV3
         Dim sInFileNameNoExt As String = s_FileNameOfFileWithoutExtension(sInputYouTubeVideoIDFile)
         Dim iNumVideosInAll As Integer
 
-        ' The column is given 1-based. After this, 0 means the whole line is taken as the ID
+        ' The column is given 1-based. After this, a negative value means the whole line is taken as the ID
         ' without splitting.
         iIDColumn -= 1 'so 0 not used; first field is 1
         iNumVideosInAll = i_CountLinesInFile(sInputYouTubeVideoIDFile, False)
@@ -567,6 +569,8 @@ Partial Module YouTubeV3
             If bSaveJson = True Then swOutLog = New StreamWriter(s_ChopFileNameExtension(sOutputYouTubeVideoIDandInfoFile) & "_VideoJson.txt", True)
         Catch e As Exception
             MsgBox("Can't open results files!", , e.Message)
+            srIn.Close()
+            If swOut IsNot Nothing Then swOut.Close()
             Exit Sub
         End Try
 
@@ -580,7 +584,7 @@ Partial Module YouTubeV3
             ' This optional pause comes before every line, including ones skipped below. The 500
             ' ms sleep further down applies on top of it for each video looked up.
             If iPauseMillisecs > 0 Then ResponsiveSleep(iPauseMillisecs)
-            If iIDColumn > 0 Then
+            If iIDColumn >= 0 Then
                 asColumns = sVideoIDOrLine.Split(vbTab)
                 If asColumns.Length > iIDColumn Then
                     sVideoIDOrLine = asColumns(iIDColumn)
@@ -621,7 +625,10 @@ Partial Module YouTubeV3
             srIn = New StreamReader(sInputYouTubeChannelIdFile)
             sChannelOrLine = srIn.ReadLine()
             ' An empty input file ends here, before any output file is opened.
-            If sChannelOrLine Is Nothing Then Exit Sub
+            If sChannelOrLine Is Nothing Then
+                srIn.Close()
+                Exit Sub
+            End If
         Catch e As Exception
             MsgBox("Error, can't open file " & sInputYouTubeChannelIdFile & vbCrLf & e.Message)
             Exit Sub
@@ -636,6 +643,8 @@ Partial Module YouTubeV3
             If bSaveJson = True Then swOutLog = New StreamWriter(s_ChopFileNameExtension(sOutputYouTubeChannelSubscriptionsFile) & "_ChannelJson.txt", True)
         Catch e As Exception
             MsgBox("Can't open results files!", , e.Message)
+            srIn.Close()
+            If swOut IsNot Nothing Then swOut.Close()
             Exit Sub
         End Try
 

@@ -103,6 +103,14 @@ Public Class YouTubeTests
     End Sub
 
     <Fact>
+    Public Sub ClosedCaptionsForTheIDsOfTheFirstColumn()
+        Dim sIn As String = s_In("cc1.txt", "aaaaaaaaaaa|Cats at home")
+        Dim sOut As String = Path.Combine(sFolder, "captions1.txt")
+        YouTubeV3.GetYouTubeClosedCaptionsAllIDsInFile(sIn, 0, False, False, 0, sOut, New Search)
+        Assert.Equal({"VideoID|Closed captions", "aaaaaaaaaaa|Hello cats bye"}, File.ReadAllLines(sOut).Select(Function(l) l.Replace(vbTab, "|")))
+    End Sub
+
+    <Fact>
     Public Sub OnlyCommentsOfListedVideosAreKept()
         Dim sIDs As String = s_In("keep.txt", "aaaaaaaaaaa")
         Dim sIn As String = s_In("all.txt", s_Com("aaaaaaaaaaa", "Ann", "2020"), s_Com("bbbbbbbbbbb", "Bob", "2020"))
