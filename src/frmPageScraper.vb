@@ -62,6 +62,8 @@ Public Class frmPageScraper
         Dim sURL As String
         Dim sSnippet As String
         Dim iTimes As Integer
+        Dim iLoopStartStrPos As Integer
+        iResultsGot = 0
         Try
             srInputText = New System.IO.StreamReader(sSearchFilePage)
             sHTML = srInputText.ReadToEnd
@@ -72,7 +74,6 @@ Public Class frmPageScraper
         End Try
         ' Scanning starts here, so the first search begins at character 2.
         iStrPos = 1
-        iResultsGot = 0
         'first find the query term
         If b_FindStringPosition(sHTML, Me.txtBefore1.Text, iStrPos) = False Then
             iExitPosition = 1
@@ -120,6 +121,7 @@ Public Class frmPageScraper
         End If
         ' find loop to find rest of results
         Do
+            iLoopStartStrPos = iStrPos
             'find fields in file without requiring each row to have them in the same order
             For iTimes = 1 To 2
                 ' Each pass of the For runs both branches once, one in each order. When the box is
@@ -182,6 +184,10 @@ Public Class frmPageScraper
                     sSnippet = Mid(sHTML, iStartSnippetStrPos, iEndSnippetStrPos - iStartSnippetStrPos)
                 End If
             Next
+            If iStrPos = iLoopStartStrPos Then
+                iExitPosition = 0
+                Exit Sub
+            End If
             ' Row layout is URL, snippet, query. The query found at the top of the page is
             ' repeated on every row.
             swOutputResults.WriteLine(sURL & vbTab & zPARSEURL.s_ConvertWhiteSpaceToSpace(sSnippet) & vbTab & sQuery)
