@@ -40,6 +40,8 @@ Public Class frmWideInputBox
         'Split sText into individual words
         Dim words As String() = sTextToAdd.Split(" "c)
 
+        ' One bold and one regular font for all words; the text box goes on drawing with them, so they are not disposed here
+        Dim fntBold As New Font(rtbMessage.Font, FontStyle.Bold), fntRegular As New Font(rtbMessage.Font, FontStyle.Regular)
         'Loop through each word
         For Each word As String In words
 
@@ -56,17 +58,17 @@ Public Class frmWideInputBox
 
             ' Add word with formatting
             If bFoundBoldTerm Then
-                rtbMessage.SelectionFont = New Font(rtbMessage.Font, FontStyle.Bold)
+                rtbMessage.SelectionFont = fntBold
                 rtbMessage.AppendText(word)                            ' Add bold part
             Else
-                rtbMessage.SelectionFont = New Font(rtbMessage.Font, FontStyle.Regular)
+                rtbMessage.SelectionFont = fntRegular
                 rtbMessage.AppendText(word)  ' Add plain text
             End If
             rtbMessage.AppendText(" ")
         Next
 
         'Return to non-bold text
-        rtbMessage.SelectionFont = New Font(rtbMessage.Font, FontStyle.Regular)
+        rtbMessage.SelectionFont = fntRegular
     End Sub
 
     Private Sub frmWideInputBox_Load(sender As Object, e As EventArgs) Handles MyBase.Load
