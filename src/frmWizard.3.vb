@@ -111,7 +111,7 @@ Partial Public Class frmWizard
                 If chkShowAdvancedOptions.Checked = True Then
                     sgMainSiteNameForWen = InputBox("Enter the name of your web site IN QUOTES to run a title mention search for it - leave blank if it is not unique to the site.")
                 End If
-                ' An empty domain stops here without running anything. A cancelled InputBox gives
+                ' An empty domain returns to step 1 without running anything. A cancelled InputBox gives
                 ' an empty domain too.
                 If sgMainURLForWen <> "" Then
                     If chkShowAdvancedOptions.Checked = True Then
@@ -119,10 +119,13 @@ Partial Public Class frmWizard
                     Else
                         ProcessData()
                     End If
+                Else
+                    AlignFormToPanel(pnlSelectReportType)
                 End If
             Else
                 'Restore as this variable is global; and could use other filters.
                 sfdSaveFile.Filter = origFilter
+                AlignFormToPanel(pnlSelectReportType)
             End If
         End If
 
