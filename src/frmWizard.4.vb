@@ -43,9 +43,10 @@ Partial Public Class frmWizard
         End If
 
         If chkShowAdvancedOptions.Checked = True Then
-            ' Cancelling the InputBox returns an empty string, and that empty string is then
-            ' written as the query. Queries separated by | stay on one line of the template.
+            ' Cancelling the InputBox returns an empty string, and the run then stops before any
+            ' search. Queries separated by | stay on one line of the template.
             s_SiteLookup = InputBox("Modify the search here if necessary - e.g., by adding a keyword. Separate multiple queries with |", , s_SiteLookup)
+            If s_SiteLookup = "" Then Exit Sub
         End If
 
         Try
@@ -305,12 +306,12 @@ Partial Public Class frmWizard
     End Sub
 
     Private Sub llblLireInfo_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles llblLireInfo.LinkClicked
-        ClickLink(llblWIRE, "http://webtool.example/searcher/FAQ.html#Whatexactlyisalinkimpactreport")
+        ClickLink(llblLireInfo, "http://webtool.example/searcher/FAQ.html#Whatexactlyisalinkimpactreport")
     End Sub
 
     Private Sub llblNetworkInfo_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles llblNetworkInfo.LinkClicked
 
-        ClickLink(llblWIRE, "http://webtool.example/searcher/FAQ.html#Whatexactlyisanetworkdiagram")
+        ClickLink(llblNetworkInfo, "http://webtool.example/searcher/FAQ.html#Whatexactlyisanetworkdiagram")
     End Sub
 
     Private Sub txtWindowsAzureKey_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtGoogleKey.Click
