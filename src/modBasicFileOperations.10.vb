@@ -324,14 +324,14 @@ Partial Module modBasicFileOperations
         Select Case iNgramLength
             Case 2
                 ' Each n-gram adds at most one trie term, and there are at most iWordCount
-                ' n-grams. So the arrays double once when the current count plus that bound
-                ' exceeds iTermMax.
-                If iTermCount + iWordCount > iTermMax Then
+                ' n-grams. So the arrays double until the current count plus that bound
+                ' no longer exceeds iTermMax.
+                Do While iTermCount + iWordCount > iTermMax
                     iTermMax = iTermMax * 2
                     ReDim Preserve sTerm(iTermMax)
                     ReDim Preserve iTermLessPtr(iTermMax)
                     ReDim Preserve iTermMorePtr(iTermMax)
-                End If
+                Loop
                 ' Each iWordNow is the last word of an n-gram. For words a, b, c, iWordNow runs
                 ' from 2 to 3 and gives "a_b" and "b_c", so iWordCount - 1 ids.
                 For iWordNow = iNgramLength To iWordCount
@@ -348,12 +348,12 @@ Partial Module modBasicFileOperations
                 Next iWordNow
 
             Case 3
-                If iTermCount + iWordCount > iTermMax Then
+                Do While iTermCount + iWordCount > iTermMax
                     iTermMax = iTermMax * 2
                     ReDim Preserve sTerm(iTermMax)
                     ReDim Preserve iTermLessPtr(iTermMax)
                     ReDim Preserve iTermMorePtr(iTermMax)
-                End If
+                Loop
                 For iWordNow = iNgramLength To iWordCount
                     sTermNgram = sWordList(iWordNow - 2) &
                         "_" &
@@ -370,12 +370,12 @@ Partial Module modBasicFileOperations
                 Next iWordNow
 
             Case 4
-                If iTermCount + iWordCount > iTermMax Then
+                Do While iTermCount + iWordCount > iTermMax
                     iTermMax = iTermMax * 2
                     ReDim Preserve sTerm(iTermMax)
                     ReDim Preserve iTermLessPtr(iTermMax)
                     ReDim Preserve iTermMorePtr(iTermMax)
-                End If
+                Loop
                 For iWordNow = iNgramLength To iWordCount
                     sTermNgram = sWordList(iWordNow - 3) &
                         "_" &
@@ -394,12 +394,12 @@ Partial Module modBasicFileOperations
                 Next iWordNow
 
             Case Else
-                If iTermCount + iWordCount > iTermMax Then
+                Do While iTermCount + iWordCount > iTermMax
                     iTermMax = iTermMax * 2
                     ReDim Preserve sTerm(iTermMax)
                     ReDim Preserve iTermLessPtr(iTermMax)
                     ReDim Preserve iTermMorePtr(iTermMax)
-                End If
+                Loop
 
                 For iWordNow = iNgramLength To iWordCount
                     sTermNgram = sWordList(iWordNow - 3) &
@@ -409,7 +409,7 @@ Partial Module modBasicFileOperations
                         sWordList(iWordNow - 1) &
                         "_" &
                         sWordList(iWordNow)
-                    For iNextInIteration = 4 To iNgramLength
+                    For iNextInIteration = 4 To iNgramLength - 1
                         sTermNgram = sWordList(iWordNow - iNextInIteration) &
                             "_" &
                             sTermNgram

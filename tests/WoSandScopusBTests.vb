@@ -651,6 +651,14 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub AFiveGramTermIndexJoinsFiveWordsInEachTerm()
+        Dim sIdx As String = Directory.CreateDirectory(s_Out("idx5")).FullName
+        File.WriteAllLines(Path.Combine(sIdx, "1000 Multi_ScopusResults.txt"), {"header", s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "Cells grow very fast every day", "2", "J A", "11", "Stars shine.")})
+        Call New ScopusApiIndex().InitialiseClassWithFolderAndAllSubfolders(sIdx, False, False, False, 5, s_Out("index5"), New Search)
+        Assert.Contains(File.ReadAllLines(s_Out("index5_terms.txt")), Function(x) x.Contains(vbTab & "cells_grow_very_fast_every" & vbTab))
+    End Sub
+
+    <Fact>
     Public Sub MaleAndFemaleRegressionFilesAreJoinedIntoTheBothFile()
         Dim sM As String = s_In("setM2015_cov.txt", s_Row("ID", "ln(1+c)/MLCS (NLCS: average for MNLCS)"), s_Row("1", "0.5"))
         s_In("setF2015_cov.txt", s_Row("ID", "ln(1+c)/MLCS (NLCS: average for MNLCS)"), s_Row("2", "1.5"))
