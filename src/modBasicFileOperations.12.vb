@@ -1,5 +1,5 @@
 Partial Module modBasicFileOperations
-    Public Sub ReadNamePairsTabSeparatedFile(ByRef sNameIDListFile As String, ByRef sNameWithoutIDLC() As String, sNameWithoutID() As String, _
+    Public Sub ReadNamePairsTabSeparatedFile(ByRef sNameIDListFile As String, ByRef sNameWithoutIDLC() As String, ByRef sNameWithoutID() As String, _
       ByRef sNameWithID() As String, ByRef iNameWithoutIDLCLessPtr() As Int32, _
       ByRef iNameWithoutIDLCMorePtr() As Int32, ByRef iNameCount As Int32, ByRef iMaxPairs As Int32, ByRef swLog As System.IO.StreamWriter)
         'Read in NameID list of names with assigned IDs & check
@@ -31,7 +31,7 @@ Partial Module modBasicFileOperations
         Loop
         srNameIDList.Close()
     End Sub
-    Public Sub ReadNamePairsListFile(ByRef sNameIDListFile As String, ByRef sNameWithoutIDLC() As String, sNameWithoutID() As String, _
+    Public Sub ReadNamePairsListFile(ByRef sNameIDListFile As String, ByRef sNameWithoutIDLC() As String, ByRef sNameWithoutID() As String, _
          ByRef sNameWithID() As String, ByRef iNameWithoutIDLCLessPtr() As Int32, _
          ByRef iNameWithoutIDLCMorePtr() As Int32, ByRef iNameCount As Int32, ByRef iMaxPairs As Int32, ByRef swLog As System.IO.StreamWriter)
         'Read in name/ID list of names with assigned IDs & check consecutive lines are the same (with incomplete name in 1st)
@@ -53,6 +53,11 @@ Partial Module modBasicFileOperations
                     ' A line containing "]" pairs only with the bare name on the line just before
                     ' it, and only if it starts with that name, ignoring case.
                     If sAddress.ToLower.IndexOf(sPrevName.ToLower) = 0 Then
+                        If iMaxPairs = iNameCount Then
+                            iMaxPairs = iMaxPairs * 2
+                            ReDim Preserve sNameWithoutIDLC(iMaxPairs), sNameWithoutID(iMaxPairs), sNameWithID(iMaxPairs)
+                            ReDim Preserve iNameWithoutIDLCLessPtr(iMaxPairs), iNameWithoutIDLCMorePtr(iMaxPairs)
+                        End If
                         iPos = iNameCount
                         i_GetTriePositionForString(sPrevName.ToLower, sNameWithoutIDLC, iNameWithoutIDLCLessPtr, iNameWithoutIDLCMorePtr, iNameCount, False)
                         ' The count does not grow when the name is already in the trie. That
@@ -99,9 +104,14 @@ Partial Module modBasicFileOperations
         Dim sTabSepLine() As String
 
         swLog = New System.IO.StreamWriter(sLogFileName, False, System.Text.Encoding.UTF8)
-        ReadNamePairsFile(sNameIDListFile, sNameWithoutIDLC, sNameWithoutID, sNameWithID, iNameWithoutIDLCLessPtr, iNameWithoutIDLCMorePtr, iNameCount, iNameIDMaxPairs, swLog)
+        Try
+            ReadNamePairsFile(sNameIDListFile, sNameWithoutIDLC, sNameWithoutID, sNameWithID, iNameWithoutIDLCLessPtr, iNameWithoutIDLCMorePtr, iNameCount, iNameIDMaxPairs, swLog)
 
-        srTabSepFile = New System.IO.StreamReader(sTabSepFile)
+            srTabSepFile = New System.IO.StreamReader(sTabSepFile)
+        Catch
+            swLog.Close()
+            Throw
+        End Try
         swResultsFile = New System.IO.StreamWriter(sResultsFileName, False, System.Text.Encoding.UTF8)
         iLine = 0
         sLine = srTabSepFile.ReadLine
@@ -274,8 +284,8 @@ Partial Module modBasicFileOperations
         For iFileCount = 0 To UBound(sFilenames)
             srTxtFile = New System.IO.StreamReader(sFilenames(iFileCount))
             sInLine = srTxtFile.ReadLine
-            ' Every file needs a header line. An empty file gives Nothing here and Split throws.
-            sCol = sInLine.Split(vbTab)
+            ' An empty file gives Nothing here and adds no headings.
+            If sInLine Is Nothing Then sCol = New String() {} Else sCol = sInLine.Split(vbTab)
 
             HeadingsAppendEarlierHeadingsWhenNecessary(sCol, sHeadersToAppendEarlier)
 

@@ -145,6 +145,14 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub MergeByKeyPassesOverAnEmptyFile()
+        W("f/a.txt", "key|va", "k1|x")
+        File.WriteAllText(P("f/b.txt"), "")
+        modBasicFileOperations.MergeAllFilesInFolderByCol(P("f"), "*.txt", 0, "", False, P("bycol.txt"))
+        Assert.Contains(R(P("bycol.txt")), Function(s) s.StartsWith("k1|") AndAlso s.Contains("x"))
+    End Sub
+
+    <Fact>
     Public Sub MergeFilesIgnoringDuplicatesAndHtmlBodies()
         Dim sFiles() As String = {W("a.txt", "h", "x", "y"), W("b.txt", "h", "y", "z")}
         modBasicFileOperations.i_MergeTextFilesIgnoringDuplicates(sFiles, 0, 1, True, P("m.txt"), frm)
