@@ -93,19 +93,23 @@ Partial Module modBasicFileOperations
         Do While (Not sSourceFileLine Is Nothing)
             If bProcessing Then
                 sArray = sSourceFileLine.Split(vbTab)
-                iKeyFound = i_GetTriePositionForString(sArray(iRef2Col), sKey, iKeyLessPtr, iKeyMorePtr, iKeyCount, True)
-                If iKeyFound < 0 Then
-                    If Not bNoMoreWarn Then
-                        If MsgBox("Can't find key match for key <" & sArray(iRef2Col) & "> in " & sFile & vbCr & vbCrLf & "Stop processing files after this one?", MsgBoxStyle.YesNo) = vbYes Then
-                            bNoMoreAsk = True
-                        End If
-                        bNoMoreWarn = True
-                    End If
-                    ' Unmatched rows still get the trailing tab so every row keeps the column
-                    ' count of the new header. Only the first miss in each file prompts.
+                If UBound(sArray) < iRef2Col Then
                     srOutputFile.WriteLine(sSourceFileLine & vbTab)
                 Else
-                    srOutputFile.WriteLine(sSourceFileLine & vbTab & sIsEcr(iKeyFound))
+                    iKeyFound = i_GetTriePositionForString(sArray(iRef2Col), sKey, iKeyLessPtr, iKeyMorePtr, iKeyCount, True)
+                    If iKeyFound < 0 Then
+                        If Not bNoMoreWarn Then
+                            If MsgBox("Can't find key match for key <" & sArray(iRef2Col) & "> in " & sFile & vbCr & vbCrLf & "Stop processing files after this one?", MsgBoxStyle.YesNo) = vbYes Then
+                                bNoMoreAsk = True
+                            End If
+                            bNoMoreWarn = True
+                        End If
+                        ' Unmatched rows still get the trailing tab so every row keeps the column
+                        ' count of the new header. Only the first miss in each file prompts.
+                        srOutputFile.WriteLine(sSourceFileLine & vbTab)
+                    Else
+                        srOutputFile.WriteLine(sSourceFileLine & vbTab & sIsEcr(iKeyFound))
+                    End If
                 End If
             End If
             sSourceFileLine = swTargetFile.ReadLine()
@@ -529,6 +533,7 @@ Partial Module modBasicFileOperations
         Dim sSearchText() As String = sSearchTexts.Split("|"c)
         Dim sFiles() As String = Directory.GetFiles(sSourceFolder, sFilenamePattern)
         Dim sAnswer As String, sFile As String, sLinesWith As String, iSearchTextsPtr As Integer
+        Dim iReported As Integer
         For Each sFile In sFiles
             sLinesWith = ""
             For iSearchTextsPtr = 0 To UBound(sSearchText)
@@ -541,12 +546,14 @@ Partial Module modBasicFileOperations
             Next
             If bReportWhenStringNotInText Then
                 If sLinesWith = "" Then
+                    iReported += 1
                     If MsgBox(sFile & vbCrLf & " does not contain text(s): " & sSearchTexts & vbCrLf & "Quit?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
                         Exit Sub
                     End If
                 End If
             Else
                 If Not sLinesWith = "" Then
+                    iReported += 1
                     If MsgBox(sFile & vbCrLf & "contains text(s) in line(s) " & vbCrLf & sLinesWith & vbCrLf & "Quit?", MsgBoxStyle.YesNo, sSearchTexts) = MsgBoxResult.Yes Then
                         Exit Sub
                     End If
@@ -555,9 +562,9 @@ Partial Module modBasicFileOperations
         Next
         If bReportWhenStringNotInText Then
             ' sLinesWith here holds the lines from the last file searched.
-            MsgBox(sSearchTexts & " found in all " & UBound(sFiles) + 1 & " files" & vbCrLf & "E.g.," & vbCrLf & sLinesWith)
+            MsgBox(sSearchTexts & " found in " & UBound(sFiles) + 1 - iReported & " of " & UBound(sFiles) + 1 & " files" & vbCrLf & "E.g.," & vbCrLf & sLinesWith)
         Else
-            MsgBox(sSearchTexts & " not found in " & UBound(sFiles) + 1 & " files")
+            MsgBox(sSearchTexts & " not found in " & UBound(sFiles) + 1 - iReported & " of " & UBound(sFiles) + 1 & " files")
         End If
     End Sub
     Public Function i_MaxColInfiles(ByRef sFiles() As String, ByVal iCol As Integer, Optional ByRef frmSearch As Search = Nothing) As Integer

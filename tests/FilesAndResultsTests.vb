@@ -200,6 +200,14 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub EcrStatusColumnGoesOnPastRowsWithoutTheKeyColumn()
+        Dim sKey As String = W("key.txt", "ref|ecr", "r1|Yes")
+        Dim sData As String = W("s/a.txt", "title|id", "t3", "t1|r1")
+        modBasicFileOperations.RutraAddEcrStatusToScopusRutraFiles(sKey, 0, 1, P("s"), "*.txt", 1, True, frm)
+        Assert.Equal({"title|id|IsEcr", "t3|", "t1|r1|Yes"}, R(sData))
+    End Sub
+
+    <Fact>
     Public Sub ColumnTransformsMedianForZerosAndLogColumns()
         W("c/a.txt", "h|v", "a|0", "b|4", "c|6")
         Directory.CreateDirectory(P("m"))
