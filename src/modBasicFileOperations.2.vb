@@ -564,7 +564,7 @@ Partial Module modBasicFileOperations
         Else
             Dim iEndSpacePos As Integer = sText.IndexOf(" ", iLastHttpPos2)
             Dim iEndQuotePos As Integer = sText.IndexOf("""", iLastHttpPos2)
-            If iEndQuotePos > 0 And iEndQuotePos < iEndSpacePos Then iEndSpacePos = iEndQuotePos
+            If iEndQuotePos > 0 AndAlso (iEndQuotePos < iEndSpacePos Or iEndSpacePos < 0) Then iEndSpacePos = iEndQuotePos
             ' With URLs on both sides, the gap from the end of the previous URL to iPos is weighed
             ' against the gap from iPos to the next URL start. For example, if the previous URL
             ' ends at 40, iPos is 50 and the next starts at 55, then 5 < 10 and the next URL is
@@ -635,7 +635,7 @@ Partial Module modBasicFileOperations
         Dim iCurrentLineBeginsAt As Integer
         Dim iLine As Integer
 
-        Dim sr As New System.IO.StreamReader(sSourceFile)
+        Try
         Using reader As System.IO.StreamReader = New System.IO.StreamReader(sSourceFile)
             Do While Not reader.EndOfStream
                 Dim buffer(1) As Char
@@ -660,7 +660,9 @@ Partial Module modBasicFileOperations
             Loop
         End Using
 
+        Finally
         objStreamWriter.Close()
+        End Try
         Return iLine
     End Function
 
@@ -679,14 +681,20 @@ Partial Module modBasicFileOperations
         ' copied through unchanged further down.
         If bIgnoreInputFileFirstLine And Not EOF(iFileNumber) Then sInputFileLine = LineInput(iFileNumber)
         Try
-            ' If the rename fails, for example because the .bak already exists, the user must
-            ' agree to overwrite the .bak. Any other answer ends the whole application through
-            ' End.
+            ' If the rename fails while the output file exists, for example because the .bak
+            ' already exists, the user must agree to overwrite the .bak. Any other answer ends
+            ' the whole application through End.
             Rename(sOutputFile, sOutputFile & ".bak")
         Catch pException As Exception
-            If MsgBox("Overwrite file " & sOutputFile & ".bak? Unless you say yes, this program will terminate!", MsgBoxStyle.YesNoCancel) <> MsgBoxResult.Yes Then End
-            IO.File.Delete(sOutputFile & ".bak")
-            IO.File.Move(sOutputFile, sOutputFile & ".bak")
+            If Not IO.File.Exists(sOutputFile) Then FileClose(iFileNumber) : Throw
+            If MsgBox("Overwrite file " & sOutputFile & ".bak? Unless you say yes, this program will terminate!", MsgBoxStyle.YesNoCancel) <> MsgBoxResult.Yes Then FileClose(iFileNumber) : End
+            Try
+                IO.File.Delete(sOutputFile & ".bak")
+                IO.File.Move(sOutputFile, sOutputFile & ".bak")
+            Catch
+                FileClose(iFileNumber)
+                Throw
+            End Try
         End Try
 
         Dim iOutputFileBakFileNumber As Integer = FreeFile()
@@ -713,14 +721,21 @@ Partial Module modBasicFileOperations
                         If UBound(sLineData) + 1 >= iOutputFileColumn Then
                             sLineData(iOutputFileColumn - 1) = sItemToCopyFromInputFile
                             PrintLine(iOutputFileNumber, Join(sLineData, vbTab))
+                        Else
+                            PrintLine(iOutputFileNumber, sInputFileLine)
                         End If
                     Else
-                        If sInputFileLine <> "" Then MsgBox("Warning! Only the input file had a non-zero line! " & Join(sLineData, vbTab))
+                        MsgBox("Warning! Only the input file had a non-zero line! " & Join(sLineData, vbTab))
+                        PrintLine(iOutputFileNumber, sInputFileLine)
                     End If
+                Else
+                    sInputFileLine = LineInput(iOutputFileBakFileNumber)
+                    PrintLine(iOutputFileNumber, sInputFileLine)
                 End If
             Else
                 sInputFileLine = LineInput(iOutputFileBakFileNumber)
                 If sInputFileLine <> "" Then MsgBox("Warning! Only the output file had a non-zero line!" & sInputFileLine)
+                PrintLine(iOutputFileNumber, sInputFileLine)
             End If
         Loop
         FileClose(iFileNumber, iOutputFileBakFileNumber, iOutputFileNumber)

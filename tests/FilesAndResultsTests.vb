@@ -319,6 +319,13 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub CopyColumnKeepsLinesInStepPastShortLines()
+        Dim sOut As String = W("b.txt", "x|y", "p|q", "r")
+        modBasicFileOperations.CopyFile1ColumnToFile2(W("a.txt", "1|A", "2", "3|C"), 2, False, sOut, 2, False)
+        Assert.Equal({"x|A", "p|q", "r"}, R(sOut))
+    End Sub
+
+    <Fact>
     Public Sub ListFilesOfAFolder()
         W("l/a.txt", "x")
         W("l/s/b.txt", "y")
