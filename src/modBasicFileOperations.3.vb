@@ -43,7 +43,7 @@ Partial Module modBasicFileOperations
     Public Function s_FirstLineOfText(ByVal sText As String) As String
         If sText Is Nothing Then
             Return ""
-        ElseIf sText.Length <= 2 Then
+        ElseIf sText.Length = 0 Then
             Return ""
         End If
 
@@ -80,12 +80,15 @@ Partial Module modBasicFileOperations
         '' reads each line from a file, writes out diff to another file
 
 
-        Dim sr As StreamReader
+        Dim sr As StreamReader = Nothing
         Dim sw As StreamWriter
         Try
             sr = New StreamReader(sSourceFile)
             sw = New StreamWriter(sTargetFile)
         Catch ex As Exception
+            If sr IsNot Nothing Then
+                sr.Close()
+            End If
             MsgBox("Sorry, can't open files" & vbCrLf & ex.Message)
             Return
         End Try
@@ -790,7 +793,7 @@ Partial Module modBasicFileOperations
         If bDealWithEscapedQuotes AndAlso sLine.IndexOf("\'") >= 0 Then
             ' The placeholder stands in for the escaped quote while parsing, so input text must
             ' never contain it.
-            sLine = sLine.Replace("'\", QUOTE_PLACEHOLDER)
+            sLine = sLine.Replace("\'", QUOTE_PLACEHOLDER)
         Else
             bDealWithEscapedQuotes = False
         End If
@@ -870,7 +873,7 @@ Partial Module modBasicFileOperations
 
         If bDealWithEscapedQuotes Then
             sOutputLine = sOutputLine.Replace(QUOTE_PLACEHOLDER, "'")
-            sLine = sLine.Replace(QUOTE_PLACEHOLDER, "'\")
+            sLine = sLine.Replace(QUOTE_PLACEHOLDER, "\'")
         End If
         ' For an empty line no loop pass runs, so Nothing is returned.
         Return sOutputLine
