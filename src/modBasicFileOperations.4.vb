@@ -405,6 +405,7 @@ Partial Module modBasicFileOperations
             sOutFile.Close()
         Catch ex As Exception 'out of memory error
             'try again with slower lookup process but less memory
+            ReDim iTextFreqByCol(UBound(sTextByCol))
             WriteFrequencyOfTextsInColumnNbyColM(sSourceFile, iCountByCol, iCountCol, sTruncate, _
                                         sTextByCol, iTextLessPtrByCol, iTextMorePtrByCol, iTextFreqByCol, iTextCount, _
                                         sTargetFile)
@@ -437,7 +438,7 @@ Partial Module modBasicFileOperations
         sLine = objInFile.ReadLine
         If Not sLine Is Nothing Then sLine = objInFile.ReadLine 'skip the header line
         Do While Not sLine Is Nothing
-            If sLine <> "" Then
+            If sLine <> "" AndAlso UBound(sLine.Split(vbTab)) >= iMax Then
                 sLines = sLine.Split(vbTab)
                 If sTruncate <> "" Then
                     iPos = sLines(iCountByCol).IndexOf(sTruncate) 'only looks once for one candidate
