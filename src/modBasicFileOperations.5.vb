@@ -49,7 +49,12 @@ Partial Module modBasicFileOperations
         Dim SaveFile As StreamWriter
         SourceFile = New StreamReader(sSourceFile)
         ' An existing save file is overwritten.
-        SaveFile = New StreamWriter(sSaveFile)
+        Try
+            SaveFile = New StreamWriter(sSaveFile)
+        Catch
+            SourceFile.Close()
+            Throw
+        End Try
 
         sLine = SourceFile.ReadLine()
         While sLine IsNot Nothing
@@ -82,7 +87,7 @@ Partial Module modBasicFileOperations
             If sInsertName1 <> "" Then
                 sSaveFileName = s_FilenameNewEnding(sFileName, sInsertName1 & ".txt")
             Else
-                sSaveFileName = s_ChopFileNameExtension(sFileName) & sReplaceText & sFileName.Substring(sFileName.LastIndexOf("."))
+                sSaveFileName = s_ChopFileNameExtension(sFileName) & sReplaceText & System.IO.Path.GetExtension(sFileName)
             End If
             FindReplaceTextInFile(sFileName, sFindText, sReplaceText, sSaveFileName)
         Next

@@ -365,6 +365,13 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub FindReplaceInAFolderHoldingAFileWithoutExtension()
+        W("f.r/notes", "red apple")
+        modBasicFileOperations.FindReplaceAllTextInAllFiles(P("f.r"), "red", "green", "")
+        Assert.Equal({"green apple"}, R(P("f.r/notesgreen")))
+    End Sub
+
+    <Fact>
     Public Sub SortAndMergeQueriesOfALongFile()
         Dim sIn As String = W("in.txt", "u1|t|zeta", "u2|t|alpha|s")
         modBasicFileOperations.SortLongFile(sIn, P("sorted.txt"))
