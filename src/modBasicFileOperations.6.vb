@@ -128,6 +128,7 @@ Partial Module modBasicFileOperations
         ' while the log file uses the StreamWriter default encoding.
         Dim ResultsFile As StreamWriter = New StreamWriter(sSaveFile, False, System.Text.Encoding.UTF8)    'Make the results file
         Dim ResultsFileLog As StreamWriter = New StreamWriter(sSaveFile & ".log")    'Make the log file
+        Try
         '
         'Now compare the lines in the Compare File with the Pattern File
         If bGoodForUse Then
@@ -149,10 +150,13 @@ Partial Module modBasicFileOperations
         End If
         Do Until sMatchFileLine Is Nothing                              'Loop through the rest of the input file
             sMatchFileLineCol = sMatchFileLine.Split(Chr(9))            'Split each input file line into dimensioned array sLine()
-            ' File2 lines without column iFile2Col2 are left out of the results file entirely;
+            ' File2 lines without every column in use are left out of the results file entirely;
             ' they are not written with a count of 0.
-            If Not UBound(sMatchFileLineCol) < iFile2Col2 Then          'Check the MatchFile has the column required
+            If Not UBound(sMatchFileLineCol) < Math.Max(iFile2Col1, Math.Max(iFile2Col2, iFile2Col3)) Then          'Check the MatchFile has the column required
                 'File2 has the relevant column so do the string matching
+                sMatchFileLineCol(iFile2Col1) = sMatchFileLineCol(iFile2Col1).Replace("’", "'")
+                If iFile2Col2 >= 0 Then sMatchFileLineCol(iFile2Col2) = sMatchFileLineCol(iFile2Col2).Replace("’", "'")
+                If iFile2Col3 >= 0 Then sMatchFileLineCol(iFile2Col3) = sMatchFileLineCol(iFile2Col3).Replace("’", "'")
                 If Not sCol1MatchCharsToRemove = "" Then                                'Remove the selected characters if any selected
                     For iTerm = 0 To sCol1MatchCharsToRemove.Length - 1
                         If Not sMatchFileLineCol(iFile2Col1).IndexOf(sCol1TermsToDelete(iTerm)) < 0 Then    'See if the current term appears in the match line
@@ -244,11 +248,13 @@ Partial Module modBasicFileOperations
             sMatchFileLine = MatchFile.ReadLine                             'Read the next line in the input file
         Loop
         '
-        MatchFile.Close()                                                'Close the compare input file
+        Finally
+        If MatchFile IsNot Nothing Then MatchFile.Close()                                                'Close the compare input file
         ' Closing flushes the buffered writers; output written before this point may not be on
         ' disk yet.
         ResultsFile.Close()                                                'Close the compare output file
         ResultsFileLog.Close()                                                'Close the compare log
+        End Try
 
     End Sub
 

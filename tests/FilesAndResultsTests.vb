@@ -861,6 +861,14 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub CountsMatchCurlyApostrophesAndSkipFile2LinesWithoutTheColumn()
+        Dim sIts As String = "it" & ChrW(8217) & "s"
+        Dim sIn2 As String = W("t.txt", "kind|term", "a|" & sIts, "b")
+        modBasicFileOperations.CountContentOfColInFile1With2ColsInFile2(W("c.txt", sIts & " good", "bad"), 1, sIn2, 2, "", 0, "", -1, "", False, False, P("n.txt"))
+        Assert.Equal({"kind|term|Matches", "a|" & sIts & "|1"}, R(P("n.txt")))
+    End Sub
+
+    <Fact>
     Public Sub StructuredIndicatorNeedsTxtFilesAndAGroupFileForEachWorldFile()
         Directory.CreateDirectory(P("e"))
         ResultsFilesProcessing.CalculategMNCSForColumnInFilesInFolderStructuredFilenames(PW("e"), 2, "*-world.txt", "*.txt", P("d.txt"), P("r.txt"), frm)
