@@ -355,17 +355,19 @@ Partial Module modBasicFileOperations
 
     Public Function s_FileEncoding(ByVal sFilePath As String) As String
         Dim eEncoding As Encoding = e_FileEncoding(sFilePath)
-        ' Is compares object identity, so only the shared Encoding instances match. Any other
-        ' instance returns "Unknown".
-        If eEncoding Is Encoding.ASCII Then
+        ' Code pages are compared, so any instance of a listed encoding matches. Any other
+        ' encoding returns "Unknown".
+        If eEncoding.CodePage = Encoding.ASCII.CodePage Then
             Return "ASCII"
-        ElseIf eEncoding Is Encoding.BigEndianUnicode Then
+        ElseIf eEncoding.CodePage = Encoding.BigEndianUnicode.CodePage Then
             Return "BigEndianUnicode"
-        ElseIf eEncoding Is Encoding.UTF32 Then
+        ElseIf eEncoding.CodePage = Encoding.Unicode.CodePage Then
+            Return "Unicode"
+        ElseIf eEncoding.CodePage = Encoding.UTF32.CodePage Then
             Return "UTF32"
-        ElseIf eEncoding Is Encoding.UTF7 Then
+        ElseIf eEncoding.CodePage = Encoding.UTF7.CodePage Then
             Return "UTF7"
-        ElseIf eEncoding Is Encoding.UTF8 Then
+        ElseIf eEncoding.CodePage = Encoding.UTF8.CodePage Then
             Return "UTF8"
         Else
             Return "Unknown"
@@ -619,6 +621,7 @@ Partial Module modBasicFileOperations
         End If
         Try
             Dim fSecondsPerItem As Double
+            If iDoneSoFar = 0 Then Return 0
             fSecondsPerItem = iSecondsSoFar / iDoneSoFar
             ' seconds per item * items left / (seconds in a minute * minutes in an hour) = hours left
             f_HoursLeft = (fSecondsPerItem * (iTotalToDo - iDoneSoFar) / 3600)
