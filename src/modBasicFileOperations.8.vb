@@ -329,7 +329,7 @@ Partial Module modBasicFileOperations
     End Function
 
     Public Function s_CopyLinesWithColnValueNew(ByRef sSourceFile() As String, iCol As Integer, ByRef sTargetFile As String, ByRef frmSearch As Search) As String
-        Dim trOrig As System.IO.StreamReader
+        Dim trOrig As System.IO.StreamReader = Nothing
         Dim swOut As System.IO.StreamWriter
         Dim sLine As String 'One line in the USPTO file
         Dim psfTriePosition As Integer 'Return value from GetTriePositionForString; searching in trie for each value of the field
@@ -350,6 +350,7 @@ Partial Module modBasicFileOperations
         Dim iRightBranch(lLineCount) As Integer
 
         swOut = New System.IO.StreamWriter(sTargetFile)
+        Try
         ' One trie spans all files, so a value first seen in an earlier file is skipped in every
         ' later one. There is no header handling: a header line whose column repeats across files
         ' is copied once, from the first file.
@@ -380,7 +381,10 @@ Partial Module modBasicFileOperations
             trOrig.Close()
             System.Windows.Forms.Application.DoEvents()
         Next iFile
-        swOut.Close()
+        Finally
+            If trOrig IsNot Nothing Then trOrig.Close()
+            swOut.Close()
+        End Try
 
         Return "Copied " & psfNextTriePosition & " out of " & lDestinationFileLineCount & " lines to " & sTargetFile
     End Function
@@ -631,12 +635,15 @@ Partial Module modBasicFileOperations
         ' The header comes from the first file only, with an Ngram column added for the matched
         ' n-gram.
         swOut.WriteLine(sHeader & vbTab & "Ngram")
+        Try
         For lFileNumber = 0 To UBound(sInputFiles)
             CopyScopusFileMatchingNgrams(sInputFiles(lFileNumber), sNgrams, iColToUse, bConvertToLowerCase, bFirstLineIsHeader, swOut)
             frmSearch.Text = lFileNumber + 1 & "/" & UBound(sInputFiles) + 1 & " " & sInputFiles(lFileNumber)
             Application.DoEvents()
         Next
-        swOut.Close()
+        Finally
+            swOut.Close()
+        End Try
     End Sub
     Private Sub CopyScopusFileMatchingNgrams(ByRef sInputFile As String, ByRef sNgrams() As String, iColToUse As Integer,
                                         bConvertToLowerCase As Boolean, bFirstLineIsHeader As Boolean,
