@@ -630,7 +630,7 @@ Partial Module modBasicFileOperations
 
         Do While iIn >= 0
             iOut = sb.ToString().IndexOf(">", iIn)
-            If iOut < iIn Then Exit Sub
+            If iOut < iIn Then Exit Do
             If iPos > iIn Then iPos -= (iOut - iIn + 1)
             If iPos < 0 Then iPos = 0
 
