@@ -277,9 +277,6 @@ Module modFind
 
         Dim iMiddle As Integer
 
-        iUpper = iArrayIndex(iUpper)
-        iLower = iArrayIndex(iLower)
-
         Do While iUpper - iLower > 2
 
             iMiddle = (iLower + iUpper) / 2
