@@ -681,6 +681,7 @@ L4:         s_GetSLDFromDomainName = Mid(sDomainName, SeperatorLocations(1) + 1)
         FileClose(1, 2)
         Exit Sub
 L0:     MsgBox("[LoadLinkStructureFileAndSaveOnlyListedSitesAndListedLinks] Error!" & vbNewLine & Err.Description)
+        FileClose(1, 2)
     End Sub
 
     ''' <summary>
@@ -850,7 +851,7 @@ L0:     MsgBox("[LoadLinkStructureFileAndSaveOnlyListedSitesAndListedLinks] Erro
         FileOpen(1, sUrlListFileName, OpenMode.Input)
         Do While Not EOF(1)
             Line = LineInput(1)
-            TabPtr = InStrRev(Line, vbTab)
+            TabPtr = InStr(Line, vbTab)
             If TabPtr > 0 Then Line = Left(Line, TabPtr - 1)
             If Line <> "" Then
                 iPages = iPages + 1
@@ -2144,8 +2145,8 @@ L0:     MsgBox("File not found! " & sFileName)
 
         Do While sLine IsNot Nothing
             ' Links are held until their page line arrives, then the kept ones are written before
-            ' it, so the links-first layout is kept. Every line not starting with a tab, blank
-            ' ones included, is taken as a page line and must contain a tab.
+            ' it, so the links-first layout is kept. Every other non-blank line is taken as a page
+            ' line and must contain a tab; blank lines are skipped.
             If sLine.IndexOf(vbTab) = 0 Then
                 iSourceLinkCount += 1
                 If iSourceLinkCount = iLinkArraySize Then
@@ -2153,7 +2154,7 @@ L0:     MsgBox("File not found! " & sFileName)
                     ReDim Preserve sLinkArray(iLinkArraySize)
                 End If
                 sLinkArray(iSourceLinkCount) = sLine.Substring(1)
-            Else
+            ElseIf sLine <> "" Then
                 If bRemoveSiteSelfLinksToo Then
                     sSelf = s_SiteofURL(sLine.Substring(0, sLine.IndexOf(vbTab)))
                     For i = 1 To iSourceLinkCount
@@ -2201,7 +2202,7 @@ L0:     MsgBox("File not found! " & sFileName)
                 End If
                 sSourcePage = Line.Substring(1)
                 Trie.i_GetTriePositionForStringAndRecordCount(sSourcePage, 1, sTargetPages, iTargetFreq, iTargetLessPtr, iTargetMorePtr, iTargetPagesTotal)
-            Else
+            ElseIf Line <> "" Then
                 If iSourcePagesTotal = iSourceDimension Then
                     iSourceDimension = iSourceDimension * 2
                     ReDim Preserve sSourcePages(iSourceDimension), iSourceLessPtr(iSourceDimension), iSourceMorePtr(iSourceDimension)
@@ -2268,9 +2269,11 @@ L0:     MsgBox("File not found! " & sFileName)
         Dim swOutputFile As New System.IO.StreamWriter(sResultsFolder & "\" & "searches.txt")
 
         For Each sResultsFile In aFilesInFolder
-            srInputFile = New System.IO.StreamReader(sResultsFile)
-            SelectDomainAtRandomForEachSearchAndMakeDomainInlinkSearch(srInputFile, swOutputFile)
-            srInputFile.Close()
+            If String.Compare(System.IO.Path.GetFileName(sResultsFile), "searches.txt", True) <> 0 Then
+                srInputFile = New System.IO.StreamReader(sResultsFile)
+                SelectDomainAtRandomForEachSearchAndMakeDomainInlinkSearch(srInputFile, swOutputFile)
+                srInputFile.Close()
+            End If
         Next
         swOutputFile.Close()
     End Sub

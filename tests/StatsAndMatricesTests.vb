@@ -224,6 +224,12 @@ Public Class StatsAndMatricesTests
     End Sub
 
     <Fact>
+    Public Sub SourcesAndTargetsOfALinkFileEndingInABlankLine()
+        modSiteNameExtractionAndSiteADMs.CountSourcesAndTargetsOfLinksFromLinkStructureFile(W("in.txt", "|http://c.com/", "http://a.com/|1", ""), P("sources.txt"), P("targets.txt"))
+        Assert.Equal({"Freq|Link Source", "1|http://a.com/"}, R(P("sources.txt")))
+    End Sub
+
+    <Fact>
     Public Sub ColinkSearchesForEachPairOfDomains()
         modSiteNameExtractionAndSiteADMs.MakeColinkSearchFileFromLinkList(W("in.txt", "a.com", "b.com", "c.com"), P("out.txt"))
         Assert.Equal({"linkdomain:a.com linkdomain:b.com -site:a.com -site:b.com", "linkdomain:a.com linkdomain:c.com -site:a.com -site:c.com",
@@ -351,6 +357,12 @@ Public Class StatsAndMatricesTests
         modSiteNameExtractionAndSiteADMs.SummariseSitesAndTLDFrequenciesFromURLList(W("urls.txt", "http://www.a.com/1", "http://www.a.com/1", "http://b.a.com/2", "http://c.org/"), P("urls"))
         Assert.Equal({"3|2|2|a.com", "1|1|1|c.org"}, R(P("urls.sites.txt")).Skip(2).ToArray())
         Assert.Equal({"3|2|2|1|com", "1|1|1|1|org"}, R(P("urls.TLDs.txt")).Skip(2).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub UrlListWithMoreColumnsIsRankedBySiteOfItsFirstColumn()
+        modSiteNameExtractionAndSiteADMs.SummariseSitesAndTLDFrequenciesFromURLList(W("urls.txt", "http://c.org|x|y", "http://c.org/2|x|y"), P("urls"))
+        Assert.Equal({"2|2|1|c.org"}, R(P("urls.sites.txt")).Skip(2).ToArray())
     End Sub
 
     <Fact>
