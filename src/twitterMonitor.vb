@@ -294,6 +294,8 @@ Module twitterMonitor
         bgTwitterSilentMode = True
         If igTwitterURLCount = 0 Then
             MsgBox("No URLs in Twitter query file! Lines in file must contain complete query URLs, not just queries. See ""E.g."" links above button for examples" & vbCrLf & sURLListFile)
+            srOutputWriter.Close()
+            srLogWriter.Close()
             Exit Sub
         End If
         Dim dgTwitterURLScheduledForNextFetch(igTwitterURLCount) As Date
@@ -506,8 +508,8 @@ Module twitterMonitor
                     Return Convert.ToUInt64(s)
             End Select
         Next i
-        'every digit was a 9, so return the original number
-        Return iuUnsigned
+        'every digit was a 9, so put a 1 in front of the zeros
+        Return Convert.ToUInt64("1" & s)
     End Function
 
     ''' <summary>
@@ -1110,7 +1112,7 @@ Module twitterMonitor
         If slabel = "" Then iLabelCol = -1
 
         srSourceTwitterDataFile = New System.IO.StreamReader(sSourceTwitterDataFile)
-        srTargetTwitterDataFile = New System.IO.StreamWriter(sTargetTwitterDataFile, True, System.Text.Encoding.UTF8)
+        srTargetTwitterDataFile = New System.IO.StreamWriter(sTargetTwitterDataFile, False, System.Text.Encoding.UTF8)
         sLine = srSourceTwitterDataFile.ReadLine
         ' The heading line is copied as it is and takes no part in duplicate checking.
         If Not sLine Is Nothing Then
@@ -1239,7 +1241,7 @@ Module twitterMonitor
         ReDim iaTrieEnd(iNumberOfLinesInSourceFile)
         If iTweetCol > iTweeterCol Then iEnoughColumns = iTweetCol Else iEnoughColumns = iTweeterCol
         srSourceTwitterDataFile = New System.IO.StreamReader(sSourceTwitterDataFile)
-        srTargetTwitterDataFile = New System.IO.StreamWriter(sTargetTwitterDataFile, True, System.Text.Encoding.UTF8)
+        srTargetTwitterDataFile = New System.IO.StreamWriter(sTargetTwitterDataFile, False, System.Text.Encoding.UTF8)
         sLine = srSourceTwitterDataFile.ReadLine
         If Not sLine Is Nothing Then
             srTargetTwitterDataFile.WriteLine(sLine)
@@ -1263,7 +1265,7 @@ Module twitterMonitor
                 ' Rows without both the text and tweeter columns are left out of the copy.
                 If UBound(sData) >= iEnoughColumns Then
                     'found columns containing the tweet text and the tweeter name
-                    If bRemoveAtsBeforeDuplicateCheck Or bRemoveHashtagsBeforeDuplicateCheck Then RemoveHashTagsAtsLinksFromTweet(sData(iTweetCol), bRemoveAtsBeforeDuplicateCheck, bRemoveHashtagsBeforeDuplicateCheck, bRemoveLinksBeforeDuplicateCheck)
+                    If bRemoveAtsBeforeDuplicateCheck Or bRemoveHashtagsBeforeDuplicateCheck Or bRemoveLinksBeforeDuplicateCheck Then RemoveHashTagsAtsLinksFromTweet(sData(iTweetCol), bRemoveAtsBeforeDuplicateCheck, bRemoveHashtagsBeforeDuplicateCheck, bRemoveLinksBeforeDuplicateCheck)
                     i_GetTriePositionForString(sData(iTweetCol) & sData(iTweeterCol), saTweetText, iaPositionInTrie, iaTrieEnd, iuniqueItems, False)
                     If iuniqueItems > iLastUniqueTweetPos Then
                         iLastUniqueTweetPos = iuniqueItems
@@ -1546,7 +1548,6 @@ Module twitterMonitor
         QuickSortStrings(sTwitterFiles, 0, UBound(sTwitterFiles), 0)
 
         For iItemCounter = 0 To UBound(sTwitterFiles)
-            iLineNumber = 0
             If iURLCount = 0 Then
                 'first sheet in collection of sheets
                 If iLineCount < 1 Then iLineCount = i_CountLinesInFile(sTwitterFiles(iItemCounter), False)
@@ -1585,7 +1586,7 @@ Module twitterMonitor
                             ReDim Preserve sAuthor(iURLCount)
                         End If
                         If sLabel = "" OrElse sLabel = sData(iLabelCol) Then
-                            'make the URL unique with the line number, then add it to the trie
+                            'make the URL unique with the line number, counted on across files, then add it to the trie
                             sData(iURLCol) = sData(iURLCol) & "#" & iLineNumber
                             iURLpos = i_GetTriePositionForString(sData(iURLCol), sURL, iURLPositionInTrie, iURLTrieEnd, iLoadedURLCount, False)
                             If iURLpos = iLoadedURLCount AndAlso sTitle(iURLpos) = "" Then
@@ -1624,7 +1625,7 @@ Module twitterMonitor
 
                                     ' -1 means no citation count, so the Cites tag is left out.
                                     iCitations = -1
-                                    If iCitedByCol > 0 AndAlso iCitedByCol < UBound(sData) Then
+                                    If iCitedByCol >= 0 AndAlso iCitedByCol <= UBound(sData) Then
                                         Try
                                             iCitations = Val(sData(iCitedByCol))
                                         Catch
@@ -1654,7 +1655,7 @@ Module twitterMonitor
             srTimeSeriesFile.Close()
             System.Windows.Forms.Application.DoEvents()
         End If
-        MakeRssIndex(sURL, sTitle, sURL, iLoadedURLCount, bTruncateLabelAtFirstAmpersand, sTargetFolder)
+        MakeRssIndex(sURL, sTitle, sAuthor, iLoadedURLCount, bTruncateLabelAtFirstAmpersand, sTargetFolder)
         If iErrCount > 0 Then
             MsgBox(CStr(iErrCount) & " errors processing file - the first error was" & vbCrLf & sErrTarget, , "ConvertTwitterFilesToMozdehFormat")
         End If
@@ -1832,12 +1833,14 @@ Module twitterMonitor
                 Return sResults(2) & "-01-01"
             ElseIf iAggregationLevel = 1 Then 'month
                 If UBound(sResults) >= 1 Then
-                    Return sResults(2) & "-" & sResults(1) & "-01"
+                    Return sResults(2) & "-" & sResults(0) & "-01"
                 End If
             End If
         ElseIf iPos >= 0 Then
             'May 30, 2014
             sResults = sDate.Split(" ")
+            If iAggregationLevel = 0 Then Return sResults(UBound(sResults)) & "-01-01"
+            If iAggregationLevel = 1 Then Return sResults(UBound(sResults)) & "-" & sResults(0) & "-01"
         ElseIf sDate.IndexOf("/") >= 0 Then
             'dd/mm/yyyy
             sResults = sDate.Split("/")
@@ -1849,7 +1852,7 @@ Module twitterMonitor
                 End If
             End If
         Else
-            Return sDate.Substring(0, 3)
+            Return sDate.Substring(0, 4) & "-01-01"
         End If
         If iAggregationLevel = 0 Then 'year
             Return sResults(0) & "-01-01"
@@ -1937,6 +1940,8 @@ Module twitterMonitor
         bgTwitterSilentMode = True
         If igTwitterURLCount = 0 Then
             MsgBox("No URLs in Twitter user file! Lines in file must contain usernames." & vbCrLf & sURLListFile)
+            srOutputWriter.Close()
+            srLogWriter.Close()
         Else
             AuthorizeUser(oauth_consumer_key, oauth_consumer_secret, oauth_token, oauth_token_secret, user_id, screen_name)
             Dim dScheduledForNextFetch(igTwitterURLCount) As Date
@@ -1995,9 +2000,9 @@ Module twitterMonitor
             If sLine <> "" Then
                 sData = sLine.Split(vbTab)
                 If UBound(sData) >= iMaxCol Then
-                    i_GetTriePositionForString(sData(iMatchCol1), sMatch, iTriePosition, iTrieEnd, iCount, False)
-                    sngValue1(iCount) = CSng(Val(sData(iMinCol1)))
-                    sLines(iCount) = sLine
+                    iPos = i_GetTriePositionForString(sData(iMatchCol1), sMatch, iTriePosition, iTrieEnd, iCount, False)
+                    sngValue1(iPos) = CSng(Val(sData(iMinCol1)))
+                    sLines(iPos) = sLine
                 End If
             End If
             sLine = srReader.ReadLine

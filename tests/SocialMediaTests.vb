@@ -236,6 +236,19 @@ Public Class SocialMediaTests
     End Sub
 
     <Fact>
+    Public Sub ConvertsBibliometricFilesByMonthWithTheAuthorAndTheCitesOfTheLastColumn()
+        Dim sIn As String = Directory.CreateDirectory(Path.Combine(sFolder, "bibm")).FullName
+        File.WriteAllLines(Path.Combine(sIn, "wos.txt"), {"ID" & vbTab & "Label" & vbTab & "Author" & vbTab & "Title" & vbTab & "Date" & vbTab & "Cites",
+            "x1" & vbTab & "bio" & vbTab & "Ann" & vbTab & "Cells divide" & vbTab & "05/22/2013 10:39:21 PM" & vbTab & "7"})
+        File.WriteAllLines(Path.Combine(sIn, "wos2.txt"), {"ID", "x1" & vbTab & "bio" & vbTab & "Bo" & vbTab & "Genes copy" & vbTab & "May 30, 2014" & vbTab & "2"})
+        Dim sOut As String = Directory.CreateDirectory(Path.Combine(sFolder, "bibmout")).FullName
+        twitterMonitor.ConvertBibliometricFilesToMozdehFormatUTF8(sIn, "", 0, 1, 2, "4", "4", 4, 5, 1, sOut, False, False, False, False, False, False, 0, False, New Search)
+        Assert.Equal({"<!--itemstart 1 1 " & twitterMonitor.s_MozdehDateTime(New DateTime(2013, 5, 1)) & "--><--Cites 7-->", "Cells divide"}, File.ReadAllLines(Path.Combine(sOut, "time series", "2013.5.1.xml")))
+        Assert.Equal({"<!--itemstart 2 2 " & twitterMonitor.s_MozdehDateTime(New DateTime(2014, 5, 1)) & "--><--Cites 2-->", "Genes copy"}, File.ReadAllLines(Path.Combine(sOut, "time series", "2014.5.1.xml")))
+        Assert.Equal({"1" & vbTab & "x1#1" & vbTab & "60" & vbTab & "bio" & vbTab & "Ann", "2" & vbTab & "x1#2" & vbTab & "60" & vbTab & "bio" & vbTab & "Bo"}, File.ReadAllLines(Path.Combine(sOut, "rssindex.txt")))
+    End Sub
+
+    <Fact>
     Public Sub MergesCowordFilesOfTheSameNameKeepingTheSmallerValue()
         Dim sA As String = Directory.CreateDirectory(Path.Combine(sFolder, "a")).FullName
         Dim sB As String = Directory.CreateDirectory(Path.Combine(sFolder, "b")).FullName
