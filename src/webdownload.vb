@@ -112,9 +112,9 @@ Public Class WebDownload
         Do Until iEnd <= 0
             sArgument = zPARSEURL.s_GetTagArgument(iEnd, sHTML)
             If sArgument = sName Or sArgument = "DC." & sName Then
-                ' CONTENT is searched from iStart, not from iEnd, so a CONTENT attribute written
-                ' before NAME in the same tag still lies inside the searched range.
-                Return zPARSEURL.s_FindTagArgument(sHTML, iStart, "META", "CONTENT")
+                ' CONTENT is searched from the start of this META tag, not from iEnd, so a CONTENT
+                ' attribute written before NAME in the same tag still lies inside the searched range.
+                Return zPARSEURL.s_FindTagArgument(sHTML, InStrRev(sHTML, "<", iEnd), "META", "CONTENT")
             End If
             iStart = iEnd + 1
             iEnd = zPARSEURL.i_FindTagArgumentNameEnd(sHTML, iEnd + 1, "META", "NAME")
@@ -231,8 +231,9 @@ Public Class WebDownload
         If i > 0 Then ' Found it
             s_Header = Mid(sHTML, 1, i - 1)
             sHTML = Mid(sHTML, i + 4)
+        Else
+            s_Header = ""
         End If
-        s_Header = ""
     End Function
 
 
@@ -360,6 +361,7 @@ Public Class WebDownload
         Dim sHTMLChar, sTagName, sTagArgument As String
         Dim bScriptActive As Boolean
         Dim sAnchor As String
+        Dim iTerm As Integer
 
         igCharPos = 0
         igPageUsesHTMLBaseCommand = 0
@@ -408,8 +410,9 @@ Public Class WebDownload
                                 AnchorEndChar = sHTML.IndexOf("</", igCharPos) ' Find pointer to end of current anchor tag
                                 If AnchorEndChar > 0 Then
                                     ' Found end of match anchor text
-                                    For Each sAnchor In sAnchorText
-                                        If sHTML.IndexOf(sAnchor, igCharPos, AnchorEndChar - igCharPos) > 0 Then
+                                    For iTerm = 1 To UBound(sAnchorText)
+                                        sAnchor = sAnchorText(iTerm)
+                                        If sHTML.IndexOf(sAnchor, igCharPos, AnchorEndChar - igCharPos, StringComparison.OrdinalIgnoreCase) > 0 Then
                                             Return sTagArgument
                                         End If
                                     Next
