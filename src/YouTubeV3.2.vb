@@ -214,6 +214,8 @@ Partial Module YouTubeV3
     Catch ex As Exception
 
       MsgBox("Can't open results files!", , ex.Message)
+      sr.Close()
+      If swOut IsNot Nothing Then swOut.Close()
       Return
 
     End Try
@@ -224,9 +226,9 @@ Partial Module YouTubeV3
 
     Do While Not sLine Is Nothing
 
-      ' A column setting of 1 becomes 0 and uses the whole line. A line with too few columns also
+      ' A column setting of 0 or less uses the whole line. A line with too few columns also
       ' keeps the whole line as the ID.
-      If iIDColumn > 0 Then
+      If iIDColumn >= 0 Then
 
         'Expect tab-delimited file
         sValues = sLine.Split(vbTab)
