@@ -468,7 +468,7 @@ Partial Module WoSandScopus
                 ElseIf sAddress.IndexOf("India") >= 0 AndAlso sAddress.IndexOf("India") >= sAddress.Length - 6 Then
                     sAddress = "India"
                 Else
-                    If sAddress.Length > 4 AndAlso sAddress.IndexOf(" ") = sAddress.Length - 2 Then
+                    If sAddress.Length > 4 AndAlso sAddress.IndexOf(" ") = sAddress.Length - 3 Then
                         sCountry = sAddress.Substring(sAddress.Length - 2)
                         If sCountry = sCountry.ToUpper Then
                             If b_AddressIsUsStateCode(sCountry) Then
