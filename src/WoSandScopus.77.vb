@@ -81,10 +81,11 @@ Partial Module WoSandScopus
         ' Sorting by UoA and then ISSN makes a journal that appears in two UoAs form a separate
         ' group in each.
         Call QuickSortNumbersWithNumbersViaIndex(iArticleUoA, iArticleIssn, iSort, 1, iArticleCount)
-        swJournalResults.WriteLine() : swJournalResults.WriteLine("UoA " & If(iArticleCount > 0, iArticleUoA(iSort(1)), 1))
+        Dim iFirstUoA As Integer = If(iArticleCount > 0, iArticleUoA(iSort(1)), 1)
+        swJournalResults.WriteLine() : swJournalResults.WriteLine("UoA " & iFirstUoA)
         swJournalResults.WriteLine("Journal" & vbTab & "Issn" & vbTab & "0" & vbTab & "1" & vbTab & "2" & vbTab & "3" & vbTab & "4" & vbTab & "Agree")
         ' The totals from the all-articles pass are cleared here so that they now collect per UoA.
-        iStart = 1 : iTopicStart(If(iArticleCount > 0, iArticleUoA(iSort(1)), 1)) = 1 : iTopicStart(35) = iArticleCount + 1 : iSameTotal = 0 : dSameProbability = 0 : iTotal = 0
+        iStart = 1 : iTopicStart(iFirstUoA) = 1 : iTopicStart(35) = iArticleCount + 1 : iSameTotal = 0 : dSameProbability = 0 : iTotal = 0
         For i = 1 To iArticleCount
             ' A group also ends when the UoA changes, even if the next article has the same ISSN.
             If i = iArticleCount OrElse iArticleIssn(iSort(i)) <> iArticleIssn(iSort(i + 1)) OrElse _
