@@ -67,15 +67,15 @@ Partial Module TextProcessing
                             If i >= 0 Then
                                 If i = 0 Then
                                     sQuery(iQueryCount) = sQuery(iQueryCount).Substring(1)
-                                    iQueryType(iQueryCount) = 1
+                                    iQueryType(iQueryCount) = igQueryTypeNonAlphabeticBeforeStart
                                 End If
                                 ' Tested on the term after any leading "$" has been removed.
                                 If sQuery(iQueryCount).LastIndexOf("$") = sQuery(iQueryCount).Length - 1 Then
                                     sQuery(iQueryCount) = sQuery(iQueryCount).Substring(0, sQuery(iQueryCount).Length - 1)
-                                    If iQueryType(iQueryCount) = 1 Then
-                                        iQueryType(iQueryCount) = 3
+                                    If iQueryType(iQueryCount) = igQueryTypeNonAlphabeticBeforeStart Then
+                                        iQueryType(iQueryCount) = igQueryTypeNonAlphabeticBeforeStartAndAfterEnd
                                     Else
-                                        iQueryType(iQueryCount) = 2
+                                        iQueryType(iQueryCount) = igQueryTypeNonAlphabeticAfterEnd
                                     End If
                                 End If
                             End If
@@ -238,7 +238,7 @@ Partial Module TextProcessing
         Dim bBoundaryAfter As Boolean
 
         ' Type 0 is a plain case-sensitive search with no boundary check.
-        If iQueryType = 0 Then Return sText.IndexOf(sQuery)
+        If iQueryType = igQueryTypeNormal Then Return sText.IndexOf(sQuery)
 
         iMatchStart = -1
         ' Type 1 checks only the character before, type 2 only the one after, and type 3 both.
@@ -251,7 +251,7 @@ Partial Module TextProcessing
             If iMatchStart < 0 Then Return -1
 
             ' Check before
-            If iQueryType = 2 OrElse iMatchStart = 0 Then
+            If iQueryType = igQueryTypeNonAlphabeticAfterEnd OrElse iMatchStart = 0 Then
                 bBoundaryBefore = True
             Else
                 sChar = sText.Substring(iMatchStart - 1, 1)
@@ -259,7 +259,7 @@ Partial Module TextProcessing
             End If
             If bBoundaryBefore Then
                 ' Check after
-                If iQueryType = 1 OrElse iMatchStart + sQuery.Length = sText.Length Then
+                If iQueryType = igQueryTypeNonAlphabeticBeforeStart OrElse iMatchStart + sQuery.Length = sText.Length Then
                     bBoundaryAfter = True
                 Else
                     sChar = sText.Substring(iMatchStart + sQuery.Length, 1)
