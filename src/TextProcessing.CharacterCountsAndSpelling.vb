@@ -586,7 +586,7 @@ Partial Module TextProcessing
         'Create header line and subsequent lines
         sLine = oReader.ReadLine
         ' Skips lines shorter than two characters or starting with a tab, up to the header line.
-        Do While sLine IsNot Nothing AndAlso (sLine.Length < 2 OrElse sLine.IndexOf(CStr(vbTab)) = 0) : sLine = oReader.ReadLine : Loop
+        Do While sLine IsNot Nothing AndAlso (sLine.Length < 2 OrElse sLine.IndexOf(vbTab) = 0) : sLine = oReader.ReadLine : Loop
         If sLine Is Nothing Then oReader.Close() : Exit Sub
         sSplit = sLine.Split(CChar(vbTab))
         ' The header's first cell becomes the title of the output's first column.

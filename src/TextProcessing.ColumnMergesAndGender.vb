@@ -195,7 +195,7 @@ Partial Module TextProcessing
 
     Public Sub RecordIfOneColNonEmpty(ByRef sTabSepFilename As String, ByVal iSkipCol As Integer, ByRef bOneColNonEmptyInRow() As Boolean)
         'Set the number of lines as an integer variable
-        Dim iLines As Integer = CInt(i_CountLinesInFile(sTabSepFilename, False))
+        Dim iLines As Integer = i_CountLinesInFile(sTabSepFilename, False)
         ' One flag per file line, header included, so index k matches line k counted from 0.
         ReDim bOneColNonEmptyInRow(iLines)
         Dim iRow As Integer

@@ -269,7 +269,7 @@ Partial Module TextProcessing
     Public Function s_StripMultipleSpaces(ByRef sText As String) As String
         ' Returns the input unchanged when there is nothing to collapse. Otherwise it works on a
         ' copy, so the caller's variable is not changed.
-        If sText.IndexOf("  ") < 0 AndAlso sText.IndexOf(CStr(vbTab)) < 0 Then
+        If sText.IndexOf("  ") < 0 AndAlso sText.IndexOf(vbTab) < 0 Then
             Return sText
         Else
             Dim sOut As String = sText
