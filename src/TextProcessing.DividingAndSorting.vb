@@ -573,7 +573,7 @@ Search:
         Dim sLineEntries() As String
         Dim srIn As New StreamReader(sFile2)
         Dim iEntryIndex As Integer
-        Dim iLeaputput As Integer
+        Dim iTriePosition As Integer
 
         sLine = srIn.ReadLine
         Do While Not sLine Is Nothing
@@ -595,17 +595,17 @@ Search:
         Do While Not sLine Is Nothing
             If sLine <> "" Then
                 sLineEntries = sLine.Split(vbTab)
-                iLeaputput = i_GetTriePositionForString(sLineEntries(0), sFile1Entries, iTrieBranch, iTrieLeaf, iEntryIndex, True)
+                iTriePosition = i_GetTriePositionForString(sLineEntries(0), sFile1Entries, iTrieBranch, iTrieLeaf, iEntryIndex, True)
                 ' A result above 0 is treated as a match; the matched file 2 line, key column
                 ' included, is appended after the file 1 line.
-                If iLeaputput > 0 Then
-                    swMerge.WriteLine(sLine & vbTab & sFile1List(iLeaputput))
-                    If bFile1EntryHasBeenMatched(iLeaputput) = True Then
+                If iTriePosition > 0 Then
+                    swMerge.WriteLine(sLine & vbTab & sFile1List(iTriePosition))
+                    If bFile1EntryHasBeenMatched(iTriePosition) = True Then
                         ' A repeat match is still written; the message only flags that a file 2
                         ' line was used twice.
-                        MsgBox("Duplicate File 2 line first tab matched twice" & vbCrLf & sFile1List(iLeaputput))
+                        MsgBox("Duplicate File 2 line first tab matched twice" & vbCrLf & sFile1List(iTriePosition))
                     Else
-                        bFile1EntryHasBeenMatched(iLeaputput) = True
+                        bFile1EntryHasBeenMatched(iTriePosition) = True
                     End If
 
                 Else
@@ -736,16 +736,16 @@ Search:
             swOut.WriteLine(sLine)
             sLine = srIn.ReadLine
         End If
-        Dim iLeaputput As Integer
+        Dim iTriePosition As Integer
         Do While Not sLine Is Nothing
             sSplitLine = sLine.Split(vbTab)
             ' Columns are 0-based here, and lines too short to hold iCol1 are dropped.
             If UBound(sSplitLine) >= iCol1 Then
                 ' The file 1 key is lowercased before lookup; only lines whose key is not found
                 ' are copied.
-                iLeaputput = i_GetTriePositionForString(sSplitLine(iCol1).ToLower,
+                iTriePosition = i_GetTriePositionForString(sSplitLine(iCol1).ToLower,
                     sFile2Entries, iFile2TrieBranch, iFile2TrieLeaf, iFile2Index, True)
-                If iLeaputput <= 0 Then swOut.WriteLine(sLine)
+                If iTriePosition <= 0 Then swOut.WriteLine(sLine)
             End If
             sLine = srIn.ReadLine
         Loop
