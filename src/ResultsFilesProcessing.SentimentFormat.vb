@@ -17,7 +17,7 @@ Partial Module ResultsFilesProcessing
         sLine = swInFile.ReadLine
         Do Until sLine Is Nothing
             sLine = sLine.Replace("""", "")
-            Dim sA() As String = sLine.Split(CChar(CStr(vbTab)))
+            Dim sA() As String = sLine.Split(CChar(vbTab))
             Dim iRecNum As Integer
             Try
                 ' Val gives 0 for text that does not start with digits, so such lines are joined
