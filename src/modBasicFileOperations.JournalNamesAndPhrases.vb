@@ -556,11 +556,11 @@ Partial Module modBasicFileOperations
         End If
 
         If iLastHttpPos2 < 0 And iNextHttpPos2 < 0 Then Return ""
-        Dim iUettPos As Integer
+        Dim iHttpPos As Integer
         If iLastHttpPos2 < 0 Then
-            iUettPos = iNextHttpPos2
+            iHttpPos = iNextHttpPos2
         ElseIf iNextHttpPos2 < 0 Then
-            iUettPos = iLastHttpPos2
+            iHttpPos = iLastHttpPos2
         Else
             Dim iEndSpacePos As Integer = sText.IndexOf(" ", iLastHttpPos2)
             Dim iEndQuotePos As Integer = sText.IndexOf("""", iLastHttpPos2)
@@ -570,33 +570,33 @@ Partial Module modBasicFileOperations
             ' ends at 40, iPos is 50 and the next starts at 55, then 5 < 10 and the next URL is
             ' chosen. With no space or quote after the previous URL, its end counts as -1.
             If iNextHttpPos2 - iPos < iPos - iEndSpacePos Then
-                iUettPos = iNextHttpPos2
+                iHttpPos = iNextHttpPos2
             Else
-                iUettPos = iLastHttpPos2
+                iHttpPos = iLastHttpPos2
             End If
         End If
-        If iUettPos < 0 Then 'redundant, but done for clarity
+        If iHttpPos < 0 Then 'redundant, but done for clarity
             Return ""
         Else
             ' The URL ends at the earliest space, double quote, line break, tab or "</" after its
             ' start. With none of these, it runs to the end of the text.
-            Dim iEndSpacePos As Integer = sText.IndexOf(" ", iUettPos)
-            Dim iEndQuotePos As Integer = sText.IndexOf("""", iUettPos)
+            Dim iEndSpacePos As Integer = sText.IndexOf(" ", iHttpPos)
+            Dim iEndQuotePos As Integer = sText.IndexOf("""", iHttpPos)
             If iEndQuotePos > 0 AndAlso (iEndQuotePos < iEndSpacePos Or iEndSpacePos < 0) Then iEndSpacePos = iEndQuotePos
-            iEndQuotePos = sText.IndexOf(vbCrLf, iUettPos)
+            iEndQuotePos = sText.IndexOf(vbCrLf, iHttpPos)
             If iEndQuotePos > 0 AndAlso (iEndQuotePos < iEndSpacePos Or iEndSpacePos < 0) Then iEndSpacePos = iEndQuotePos
-            iEndQuotePos = sText.IndexOf(vbLf, iUettPos)
+            iEndQuotePos = sText.IndexOf(vbLf, iHttpPos)
             If iEndQuotePos > 0 AndAlso (iEndQuotePos < iEndSpacePos Or iEndSpacePos < 0) Then iEndSpacePos = iEndQuotePos
-            iEndQuotePos = sText.IndexOf(vbCr, iUettPos)
+            iEndQuotePos = sText.IndexOf(vbCr, iHttpPos)
             If iEndQuotePos > 0 AndAlso (iEndQuotePos < iEndSpacePos Or iEndSpacePos < 0) Then iEndSpacePos = iEndQuotePos
-            iEndQuotePos = sText.IndexOf(vbTab, iUettPos)
+            iEndQuotePos = sText.IndexOf(vbTab, iHttpPos)
             If iEndQuotePos > 0 AndAlso (iEndQuotePos < iEndSpacePos Or iEndSpacePos < 0) Then iEndSpacePos = iEndQuotePos
-            iEndQuotePos = sText.IndexOf("</", iUettPos)
+            iEndQuotePos = sText.IndexOf("</", iHttpPos)
             If iEndQuotePos > 0 AndAlso (iEndQuotePos < iEndSpacePos Or iEndSpacePos < 0) Then iEndSpacePos = iEndQuotePos
-            If iEndSpacePos < iUettPos Then
-                Return sText.Substring(iUettPos)
+            If iEndSpacePos < iHttpPos Then
+                Return sText.Substring(iHttpPos)
             Else
-                Return sText.Substring(iUettPos, iEndSpacePos - iUettPos)
+                Return sText.Substring(iHttpPos, iEndSpacePos - iHttpPos)
             End If
         End If
     End Function
