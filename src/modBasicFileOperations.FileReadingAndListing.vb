@@ -490,8 +490,7 @@ Partial Module modBasicFileOperations
         ReadFileLines(sInputFile, sDoi, iDoiCount, True)
         Dim i As Integer
         ' Entries are 1-based, matching ReadFileLines.
-        Dim iMax As Integer = iDoiCount
-        For i = 1 To iMax
+        For i = 1 To iDoiCount
             sDoi(i) = s_CleanDoi(sDoi(i))
         Next
     End Sub
