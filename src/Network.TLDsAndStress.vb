@@ -735,7 +735,7 @@ Partial Public Class Network
                     iXdiff = Me.igNodeX(iSource) - Me.igNodeX(iTarget)
                     iYdiff = Me.igNodeY(iSource) - Me.igNodeY(iTarget)
 
-                    fActualLen = CDbl(Sqrt(iXdiff * iXdiff + iYdiff * iYdiff))
+                    fActualLen = Sqrt(iXdiff * iXdiff + iYdiff * iYdiff)
 
                     If bUseArrowWidths = True Then
                         Try
@@ -780,7 +780,7 @@ Partial Public Class Network
             ' Example: an 800 by 600 area with 48 nodes gives Sqrt(10000) = 100 pixels per node,
             ' and a factor of 0.5 in txtFRvalue makes 50. The Integer return rounds the result,
             ' and text with no leading number gives a factor of 0.
-            Return Sqrt(CDbl(iScreenArea / igNodeCount)) * Val(Me.txtFRvalue.Text)
+            Return Sqrt(iScreenArea / igNodeCount) * Val(Me.txtFRvalue.Text)
         Else
             Return 0
         End If
