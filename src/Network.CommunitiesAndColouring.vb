@@ -223,7 +223,7 @@ Partial Public Class Network
 
     End Sub
 
-    Private Sub mnu_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuDeleteSelectedNodes.Click
+    Private Sub mnuDeleteSelectedNodes_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuDeleteSelectedNodes.Click
         DeleteSelectedNodes()
     End Sub
 
