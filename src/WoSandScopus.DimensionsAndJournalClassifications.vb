@@ -5,7 +5,7 @@ Imports Microsoft.VisualBasic.FileIO
 Imports System.Math
 
 Partial Module WoSandScopus
-    Dim jk, jl, jm, jn As Integer
+    Dim iDimensionsRequestCount, iCrossrefReplySteps, iCrossrefRateLimit, iCrossrefHeader As Integer
 
     ''' <summary>
     ''' Runs one Dimensions DSL query a page at a time, appending limit and skip, and converts each
@@ -34,10 +34,10 @@ Partial Module WoSandScopus
                     sPercentageDone = ""
                 End If
                 LookBusyAgain(sTextToShow & " " & iPageIndex * iPageSize & "/" & iHitsAvailable & sPercentageDone & " hits from query " & sQuery, frmSearch, 0, 0)
-                jk += 1
-                ' jk is module-level and never reset, so every request except the first since the
+                iDimensionsRequestCount += 1
+                ' iDimensionsRequestCount is module-level and never reset, so every request except the first since the
                 ' program started waits about 2 s. This includes the first page of later queries.
-                If jk > 1 Then ResponsiveSleep(2001)
+                If iDimensionsRequestCount > 1 Then ResponsiveSleep(2001)
                 sQueryToRun = sQuery & " limit " & iPageSize
                 If iPageIndex > 0 Then
                     sQueryToRun &= " skip " & (iPageIndex * iPageSize)
@@ -515,12 +515,12 @@ Partial Module WoSandScopus
         Try
             Dim sReply As String
             Dim wstm As System.IO.Stream = wClient.OpenRead(sURL)
-            jl += 1
+            iCrossrefReplySteps += 1
             Dim ostreamreader As New System.IO.StreamReader(wstm)
             sReply = ostreamreader.ReadToEnd
             Dim sResultHeaders As System.Net.WebHeaderCollection = wClient.ResponseHeaders
             wstm.Close()
-            jl += 1
+            iCrossrefReplySteps += 1
 
             CrossrefParseDoiInfo(sReply, swOut)
 
@@ -528,12 +528,12 @@ Partial Module WoSandScopus
             ' 50 gives 1200 ms. A missing header or a zero value means no wait.
             Dim theHeaders As String() = sResultHeaders.AllKeys
             Dim count As Integer = theHeaders.Length
-            For jn = 0 To count - 1
-                If theHeaders(jn) = "X-Rate-Limit-Limit" Then
-                    Dim values As String() = sResultHeaders.GetValues(jn)
-                    jm = CInt(Val(values(0)))
-                    If jm > 0 Then
-                        ResponsiveSleep(CInt(60000 / jm))
+            For iCrossrefHeader = 0 To count - 1
+                If theHeaders(iCrossrefHeader) = "X-Rate-Limit-Limit" Then
+                    Dim values As String() = sResultHeaders.GetValues(iCrossrefHeader)
+                    iCrossrefRateLimit = CInt(Val(values(0)))
+                    If iCrossrefRateLimit > 0 Then
+                        ResponsiveSleep(CInt(60000 / iCrossrefRateLimit))
                         Exit For
                     End If
                 End If
