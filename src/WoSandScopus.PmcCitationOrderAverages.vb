@@ -1,8 +1,8 @@
 Imports System.IO
 Partial Module WoSandScopus
 
-    Private ju, jv As Integer
-    Private jw As String
+    Private iPmcSubfoldersDone, iPmcSubfoldersFound As Integer
+    Private sPmcTypesFileXml As String
 
     Private Sub PmcCountFrequencyOfTextsInArticleBodiesSummariseByYearFile(ByRef sQueryResultsFile As String, iFirstColumn As Integer, iLastColumn As Integer, _
                                                                            iStartYear As Integer, iEndYear As Integer, swOut As StreamWriter)
@@ -572,10 +572,10 @@ Partial Module WoSandScopus
         swOut = New StreamWriter(sTargetFile)
         Try
             swOut.WriteLine("SourceFolder" & Chr(9) & "SourceJournal" & Chr(9) & "Articles" & Chr(9) & "blank" & Chr(9) & "TypesList")
-            ' ju and jv are module-level and are reset here, so each call starts its progress
+            ' iPmcSubfoldersDone and iPmcSubfoldersFound are module-level and are reset here, so each call starts its progress
             ' afresh.
-            ju = 0
-            jv = 0
+            iPmcSubfoldersDone = 0
+            iPmcSubfoldersFound = 0
             PmcSummariseTypesByJournalFolderAndSubfolders(sFolder, swOut, frmSearch)
         Finally
             swOut.Close()
@@ -599,9 +599,9 @@ Partial Module WoSandScopus
             ReDim sTypes(iTypesCount), iTypesLess(iTypesCount), iTypesMore(iTypesCount), iTypesFreq(iTypesCount)
             'Compile list for the folder.
             For iFile = 0 To UBound(sFilesList)
-                jw = modBasicFileOperations.s_ReadFile(sFilesList(iFile))
+                sPmcTypesFileXml = modBasicFileOperations.s_ReadFile(sFilesList(iFile))
                 ' The journal title written out is the one from the last file read in the folder.
-                PmcExtractMetaData(jw, sJournalTitle, sDOI, sYear, sTitle, sOther, sType)
+                PmcExtractMetaData(sPmcTypesFileXml, sJournalTitle, sDOI, sYear, sTitle, sOther, sType)
                 Trie.i_GetTriePositionForStringAndRecordCount(sType, 1, sTypes, iTypesFreq, iTypesLess, iTypesMore, iTriePos)
             Next
             'Sort by order freq
@@ -623,14 +623,14 @@ Partial Module WoSandScopus
         End If
 
         sFolderList = Directory.GetDirectories(sFolder, "*.*")
-        ' jv grows as subfolders are found, so the total shown in the title rises during the run.
-        If UBound(sFolderList) >= 0 Then jv += (1 + UBound(sFolderList))
+        ' iPmcSubfoldersFound grows as subfolders are found, so the total shown in the title rises during the run.
+        If UBound(sFolderList) >= 0 Then iPmcSubfoldersFound += (1 + UBound(sFolderList))
         For iIndividual = 0 To UBound(sFolderList)
             'Recurse
             PmcSummariseTypesByJournalFolderAndSubfolders(sFolderList(iIndividual), swOut, frmSearch)
-            ' ju counts subfolders finished, and the title shows the parent folder.
-            ju += 1
-            frmSearch.Text = CStr(ju) & "/" & CStr(jv) & ": " & sFolder
+            ' iPmcSubfoldersDone counts subfolders finished, and the title shows the parent folder.
+            iPmcSubfoldersDone += 1
+            frmSearch.Text = CStr(iPmcSubfoldersDone) & "/" & CStr(iPmcSubfoldersFound) & ": " & sFolder
             System.Windows.Forms.Application.DoEvents()
         Next
 
