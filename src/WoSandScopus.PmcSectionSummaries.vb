@@ -85,12 +85,12 @@ Partial Module WoSandScopus
         ' file.
         Dim sFilesXML As String() = Directory.GetFiles(sFolder, "*.nxml")
         If sFilesXML.Length = 0 Then sFilesXML = Directory.GetFiles(sFolder, "*.xml")
-        ' Static counters keep their values for the life of the process. jx counts folders visited
-        ' and jy the subfolders found so far, so the caption shows "1/0" at the root and "2/3" on
+        ' Static counters keep their values for the life of the process. iFoldersVisited counts folders visited
+        ' and iSubfoldersFound the subfolders found so far, so the caption shows "1/0" at the root and "2/3" on
         ' entering the first of three subfolders. They are not reset between runs.
-        Static jx, jy As Integer
-        jx = jx + 1
-        frmSearch.Text = CStr(jx) & "/" & jy & ": " & sFolder
+        Static iFoldersVisited, iSubfoldersFound As Integer
+        iFoldersVisited = iFoldersVisited + 1
+        frmSearch.Text = CStr(iFoldersVisited) & "/" & iSubfoldersFound & ": " & sFolder
         Application.DoEvents()
         Dim a, iNrOfFiles As Integer
         Dim sSubfolders As String()
@@ -101,7 +101,7 @@ Partial Module WoSandScopus
                         sSearchStrings, sTypesToProcess, bReportTitleIfNoTypeTag, iWhereToSearch, swOut)
         Next
         sSubfolders = Directory.GetDirectories(sFolder, "*.*")
-        If UBound(sSubfolders) >= 0 Then jy = jy + (1 + UBound(sSubfolders))
+        If UBound(sSubfolders) >= 0 Then iSubfoldersFound = iSubfoldersFound + (1 + UBound(sSubfolders))
         For a = 0 To UBound(sSubfolders)
             PmcExtractSpecifiedInfoFromAllXmlFilesInFolderAndSubfoldersInternal(sSubfolders(a), iSpecifiedInformation,
                         sSearchStrings, sTypesToProcess, bReportTitleIfNoTypeTag, iWhereToSearch, swOut, frmSearch)
