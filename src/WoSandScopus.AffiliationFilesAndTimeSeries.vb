@@ -649,7 +649,7 @@ Partial Module WoSandScopus
         For iArrayElement = 1 To iRowCount
             ' The last space separates name from year, so names may contain spaces: "Journal of
             ' Informetrics 2010" gives "Journal of Informetrics" and 2010.
-            iSpacePos = sRowNames(iArrayElement).LastIndexOf(CStr(" "))
+            iSpacePos = sRowNames(iArrayElement).LastIndexOf(" ")
             If iSpacePos > 0 Then
                 ' Val reads only leading digits and gives 0 for text, so a non-numeric suffix
                 ' yields year 0.
@@ -702,7 +702,7 @@ Partial Module WoSandScopus
                 ' after a tab guarantees at least two parts.
                 If sLine.IndexOf(vbTab) < 0 Then Exit Do                'Stop reading at the first row without a tab, such as a footer row
                 ' "World" is matched case-sensitively anywhere in the row type column.
-                If bIgnoreWorldRows = False OrElse sBits(1).IndexOf(CStr("World")) < 0 Then
+                If bIgnoreWorldRows = False OrElse sBits(1).IndexOf("World") < 0 Then
                     iRow += 1
                     ' sRowNames was sized from the count made with the same bIgnoreWorldRows;
                     ' keeping more rows than were counted would run past its end.
