@@ -146,9 +146,7 @@ Partial Module WoSandScopus
             ' The reference file is read again in full for every section of every file.
             For iSection = 0 To UBound(sSectionsSplit)
                 'Now parse that file and record the info.
-                Dim l_sFilename As String = modBasicFileOperations.s_FileNameOfFile(sFilesList(iFile))
-                Dim s_Filename As String = modSiteNameExtractionAndSiteADMs.s_ChopFileNameExtension(l_sFilename)
-                PmcCountAverageCitationsByOrder(s_Filename, sPmcDoiReferencesBySectionFile, sSectionsSplit(iSection), sDOI, iDOI, iDOIMore, iDOICount, iDOIYear, fDOICitations, swOut)
+                PmcCountAverageCitationsByOrder(modSiteNameExtractionAndSiteADMs.s_ChopFileNameExtension(modBasicFileOperations.s_FileNameOfFile(sFilesList(iFile))), sPmcDoiReferencesBySectionFile, sSectionsSplit(iSection), sDOI, iDOI, iDOIMore, iDOICount, iDOIYear, fDOICitations, swOut)
             Next
         Next
         Finally
