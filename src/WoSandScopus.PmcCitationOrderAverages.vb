@@ -430,19 +430,19 @@ Partial Module WoSandScopus
         Select Case iSection
             Case 0
                 Return "All"
-            Case 1
+            Case igPmcSection_Intro
                 Return "Intro"
-            Case 2
+            Case igPmcSection_Background
                 Return "Backgrd"
-            Case 3
+            Case igPmcSection_Methods
                 Return "Methods"
-            Case 4
+            Case igPmcSection_Results
                 Return "Results"
-            Case 5
+            Case igPmcSection_Discussion
                 Return "Discuss"
-            Case 6
+            Case igPmcSection_Conclusion
                 Return "Concl"
-            ' Codes outside 0 to 6 return an empty string.
+            ' Codes outside 0 to igPmcSectionCount return an empty string.
             Case Else
                 Return ""
         End Select

@@ -247,16 +247,16 @@ Partial Module WoSandScopus
         If iLineCount < 2 Then Exit Sub
         ' Seven section columns by article rows, sized by the line count, which covers every data
         ' row after the header.
-        Dim fArticleCitationsRaw(6, iLineCount) As Double
+        Dim fArticleCitationsRaw(igPmcSectionCount, iLineCount) As Double
         Dim iArticleCountRaw As Integer
         Call PmcReadExtendedFile(sFile, 1, fArticleCitationsRaw, iArticleCountRaw)
         ' Sized by the raw count so that the selection can keep every article.
-        Dim fArticleCitationsSelected(6, iArticleCountRaw) As Double
+        Dim fArticleCitationsSelected(igPmcSectionCount, iArticleCountRaw) As Double
         Dim iArticleCountSelected As Integer
         Call PmcSelectArticleCitations(fArticleCitationsRaw, iArticleCountRaw, 0, bSectionMustBeMax, iArticleCitationsSectionMin, fArticleCitationsSelected, iArticleCountSelected)
         Dim i As Integer
         ' Each of the seven sections is correlated against all seven, giving seven rows per file.
-        For i = 0 To 6
+        For i = 0 To igPmcSectionCount
             Call PmcCorrelateCitationCounts(modBasicFileOperations.s_FileNameOfFile(sFile), i, bSectionMustBeMax, iArticleCitationsSectionMin, fArticleCitationsSelected, iArticleCountSelected, swOut)
         Next i
 
@@ -347,15 +347,15 @@ Partial Module WoSandScopus
         Dim iLineCount As Integer = i_CountLinesInFile(sFile)
         Application.DoEvents()
         If iLineCount < 2 Then Exit Sub
-        Dim fArticleCitationsRaw(6, iLineCount) As Double
+        Dim fArticleCitationsRaw(igPmcSectionCount, iLineCount) As Double
         Dim iArticleCountRaw As Integer
         Call PmcReadExtendedFile(sFile, 0, fArticleCitationsRaw, iArticleCountRaw)
-        Dim fArticleCitationsSelected(6, iArticleCountRaw) As Double
+        Dim fArticleCitationsSelected(igPmcSectionCount, iArticleCountRaw) As Double
         Dim iArticleCountSelected As Integer
         Dim i As Integer
         ' The selection is redone for each section with that section as the criterion, overwriting
         ' the previous selection before it is averaged.
-        For i = 0 To 6
+        For i = 0 To igPmcSectionCount
             Call PmcSelectArticleCitations(fArticleCitationsRaw, iArticleCountRaw, i, bSectionMustBeMax, iArticleCitationsSectionMin, fArticleCitationsSelected, iArticleCountSelected)
             Call PmcAverageCitationCounts(modBasicFileOperations.s_FileNameOfFile(sFile), i, bSectionMustBeMax, iArticleCitationsSectionMin, fArticleCitationsSelected, iArticleCountSelected, swOut)
         Next i
@@ -365,14 +365,14 @@ Partial Module WoSandScopus
 
     Private Sub PmcCorrelateCitationCounts(ByRef sFile As String, ByVal iSection As Integer, ByVal bSectionMustBeMax As Boolean, ByVal iArticleCitationsSectionMin As Integer, ByRef fArticleCitationsSelected(,) As Double, ByRef iArticleCitationsSelectedCount As Integer, ByRef swOut As StreamWriter)
         Dim j As Integer
-        Dim fCorrel(6) As Double
-        Dim fProductSum(6) As Double
-        Dim fDiffSq(6) As Double
+        Dim fCorrel(igPmcSectionCount) As Double
+        Dim fProductSum(igPmcSectionCount) As Double
+        Dim fDiffSq(igPmcSectionCount) As Double
 
         ' Row layout: name, section, minimum, flag and sample size, then one correlation for each
         ' section 0 to 6. This matches the header written by PmcCorrelateCitationCountsBySection.
         swOut.Write(modSiteNameExtractionAndSiteADMs.s_ChopFileNameExtension(sFile) & vbTab & s_PmcSectionName(iSection) & vbTab & CStr(iArticleCitationsSectionMin) & vbTab & CStr(bSectionMustBeMax) & vbTab & CStr(iArticleCitationsSelectedCount))
-        For j = 0 To 6
+        For j = 0 To igPmcSectionCount
             fCorrel(j) = Stats.f_SpearmanCorrelation(fArticleCitationsSelected, iSection, fArticleCitationsSelected, j, iArticleCitationsSelectedCount, -1)
             swOut.Write(vbTab & Format(fCorrel(j), "0.000"))
         Next j
