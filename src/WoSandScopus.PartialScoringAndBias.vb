@@ -3,7 +3,7 @@ Partial Module WoSandScopus
     Private Sub SimulateRandomPartialScoringForOneUoa(iSelectedUoA As Integer, ByRef iUoA() As Integer, ByRef iScore() As Integer, ByRef iInstitutionId() As Integer, ByRef iArticleCount As Integer, ByRef sInstitution() As String, ByRef iInstitutionLessPtr() As Integer, ByRef iInstitutionMorePtr() As Integer, ByRef iInstitutionCount As Integer, iPercentageSample As Integer, ByRef sSaveFile As String)
         'Simulates prediction of scores for one UoA based on randomly selecting articles and calculating average Rutra score on the partial file
 
-        Dim ski As Integer, sai As Integer, iSimulation As Integer, bRecorded() As Boolean
+        Dim iInstitution As Integer, iArticle As Integer, iSimulation As Integer, bRecorded() As Boolean
         Dim iInstitutionArticles() As Integer, iSampleInstitutionArticles() As Integer, iInstitutionSampleSize() As Integer, fInstitutionScore() As Double, fSampleInstitutionSum() As Double
         Dim fSimAvMin() As Double, fSimAvMax() As Double
         Dim fInstitutionFinancialScorePercentage() As Double, fRandom() As Single, iSampleIndex() As Integer
@@ -14,23 +14,23 @@ Partial Module WoSandScopus
         ' Indexed by article, and filled only for articles in the selected UoA.
         ReDim fInstitutionFinancialScorePercentage(iArticleCount)
 
-        For sai = 1 To iArticleCount
-            If iSelectedUoA = iUoA(sai) Then
-                fInstitutionFinancialScorePercentage(sai) = f_RutraFinancialScorePercentage(iScore(sai))
-                iInstitutionArticles(iInstitutionId(sai)) += 1
-                fInstitutionScore(iInstitutionId(sai)) += fInstitutionFinancialScorePercentage(sai)
+        For iArticle = 1 To iArticleCount
+            If iSelectedUoA = iUoA(iArticle) Then
+                fInstitutionFinancialScorePercentage(iArticle) = f_RutraFinancialScorePercentage(iScore(iArticle))
+                iInstitutionArticles(iInstitutionId(iArticle)) += 1
+                fInstitutionScore(iInstitutionId(iArticle)) += fInstitutionFinancialScorePercentage(iArticle)
             End If
-        Next sai
+        Next iArticle
         ' Institutions with no articles in this UoA keep a score of 0.
-        For ski = 1 To iInstitutionCount
-            If iInstitutionArticles(ski) > 0 Then
-                fInstitutionScore(ski) = fInstitutionScore(ski) / iInstitutionArticles(ski)
+        For iInstitution = 1 To iInstitutionCount
+            If iInstitutionArticles(iInstitution) > 0 Then
+                fInstitutionScore(iInstitution) = fInstitutionScore(iInstitution) / iInstitutionArticles(iInstitution)
             End If
             ' The "/" operator divides as floating point and the Integer assignment rounds half to
             ' even. For example, 25% of 10 articles gives 2.5, which rounds to 2, and 30% of 5
             ' gives 1.5, which rounds to 2. An institution whose sample size rounds to 0 is never
             ' sampled and is left out of the output.
-            iInstitutionSampleSize(ski) = iPercentageSample / 100 * iInstitutionArticles(ski)
+            iInstitutionSampleSize(iInstitution) = iPercentageSample / 100 * iInstitutionArticles(iInstitution)
         Next
 
         'Simulate iSimulationCount times
@@ -39,48 +39,48 @@ Partial Module WoSandScopus
         ReDim fRandom(iArticleCount), iSampleIndex(iArticleCount)
         For iSimulation = 1 To iSimulationCount
             'Empty current sample score averages
-            For ski = 1 To iInstitutionCount
+            For iInstitution = 1 To iInstitutionCount
                 ' The counts must be reset each run. Otherwise institutions would stay at their
                 ' sample size and take no new articles after the first run.
-                iSampleInstitutionArticles(ski) = 0
-                fSampleInstitutionSum(ski) = 0#
+                iSampleInstitutionArticles(iInstitution) = 0
+                fSampleInstitutionSum(iInstitution) = 0#
             Next
             'Sort articles by random number
-            For sai = 1 To iArticleCount
+            For iArticle = 1 To iArticleCount
                 ' Giving each article a fresh random key and sorting by it yields a random order.
                 ' Taking the first sample-size articles per institution then draws a sample
                 ' without replacement.
-                fRandom(sai) = Rnd()
-                iSampleIndex(sai) = sai
+                fRandom(iArticle) = Rnd()
+                iSampleIndex(iArticle) = iArticle
             Next
             iSorting = 1
             Sort.QuickSortSingleViaIndex(fRandom, iSampleIndex, iSorting, iArticleCount)
             ' Articles are visited in the shuffled order, and each institution takes its earliest
             ' ones until its sample size is reached.
-            For sai = 1 To iArticleCount 'Only retain the specified proportion for the simulation run and accumulate their total score
-                If iSelectedUoA = iUoA(iSampleIndex(sai)) Then
-                    ski = iInstitutionId(iSampleIndex(sai))
-                    If iSampleInstitutionArticles(ski) < iInstitutionSampleSize(ski) Then
-                        iSampleInstitutionArticles(ski) += 1
-                        fSampleInstitutionSum(ski) += fInstitutionFinancialScorePercentage(iSampleIndex(sai))
+            For iArticle = 1 To iArticleCount 'Only retain the specified proportion for the simulation run and accumulate their total score
+                If iSelectedUoA = iUoA(iSampleIndex(iArticle)) Then
+                    iInstitution = iInstitutionId(iSampleIndex(iArticle))
+                    If iSampleInstitutionArticles(iInstitution) < iInstitutionSampleSize(iInstitution) Then
+                        iSampleInstitutionArticles(iInstitution) += 1
+                        fSampleInstitutionSum(iInstitution) += fInstitutionFinancialScorePercentage(iSampleIndex(iArticle))
                     End If
                 End If
-            Next sai
+            Next iArticle
             'Accumulate highest and lowest means
-            For ski = 1 To iInstitutionCount
-                If iSampleInstitutionArticles(ski) > 0 Then
+            For iInstitution = 1 To iInstitutionCount
+                If iSampleInstitutionArticles(iInstitution) > 0 Then
                     ' The sum is overwritten with the mean, so after the last simulation this
                     ' array holds that run's mean. That value is written as SimScore1.
-                    fSampleInstitutionSum(ski) = fSampleInstitutionSum(ski) / iSampleInstitutionArticles(ski)
+                    fSampleInstitutionSum(iInstitution) = fSampleInstitutionSum(iInstitution) / iSampleInstitutionArticles(iInstitution)
                     ' bRecorded makes the first recorded mean set both Min and Max. Comparing
                     ' against the zero left by ReDim would instead keep 0 as the minimum.
-                    If Not bRecorded(ski) OrElse fSampleInstitutionSum(ski) < fSimAvMin(ski) Then
-                        fSimAvMin(ski) = fSampleInstitutionSum(ski)
+                    If Not bRecorded(iInstitution) OrElse fSampleInstitutionSum(iInstitution) < fSimAvMin(iInstitution) Then
+                        fSimAvMin(iInstitution) = fSampleInstitutionSum(iInstitution)
                     End If
-                    If Not bRecorded(ski) OrElse fSampleInstitutionSum(ski) > fSimAvMax(ski) Then
-                        fSimAvMax(ski) = fSampleInstitutionSum(ski)
+                    If Not bRecorded(iInstitution) OrElse fSampleInstitutionSum(iInstitution) > fSimAvMax(iInstitution) Then
+                        fSimAvMax(iInstitution) = fSampleInstitutionSum(iInstitution)
                     End If
-                    bRecorded(ski) = True
+                    bRecorded(iInstitution) = True
                 End If
             Next
         Next iSimulation
@@ -88,12 +88,12 @@ Partial Module WoSandScopus
         ' Any existing file at this path is overwritten.
         swOut = New IO.StreamWriter(sSaveFile)
         swOut.WriteLine("HEI" & vbTab & "Articles" & vbTab & "AvScore" & vbTab & "SimScore1" & vbTab & "SimScoreLowestOf" & CStr(iSimulationCount) & vbTab & "SimScoreHighestOf" & CStr(iSimulationCount))
-        For ski = 1 To iInstitutionCount
-            If iInstitutionSampleSize(ski) > 0 Then
+        For iInstitution = 1 To iInstitutionCount
+            If iInstitutionSampleSize(iInstitution) > 0 Then
                 ' SimScore1 is the mean from the final simulation run only.
-                swOut.WriteLine(sInstitution(ski) & vbTab & CStr(iInstitutionArticles(ski)) & vbTab & Format(fInstitutionScore(ski), "0.000") & vbTab & Format(fSampleInstitutionSum(ski), "0.000") & vbTab & Format(fSimAvMin(ski), "0.000") & vbTab & Format(fSimAvMax(ski), "0.000"))
+                swOut.WriteLine(sInstitution(iInstitution) & vbTab & CStr(iInstitutionArticles(iInstitution)) & vbTab & Format(fInstitutionScore(iInstitution), "0.000") & vbTab & Format(fSampleInstitutionSum(iInstitution), "0.000") & vbTab & Format(fSimAvMin(iInstitution), "0.000") & vbTab & Format(fSimAvMax(iInstitution), "0.000"))
             End If
-        Next ski
+        Next iInstitution
         swOut.Close()
     End Sub
 
