@@ -140,7 +140,7 @@ Partial Module WoSandScopus
         Dim iUoAComparisons(34, 34), iUoAScoreDifferences(34, 34), iUoAScoreGains(34, 34) As Integer
         Dim iScoreDifferences(), iUoATally(), iUoADifferenceTally(), iUoAGainDifferent(), iTotalGainDifferentHei(), iHeiGainDifferent(), iHeiScoreGainDifferent() As Integer
         Dim sw As System.IO.StreamWriter
-        Dim fBitter, fAverage As Double
+        Dim fAverageGain, fAverage As Double
 
         ' These per-UoA and per-HEI totals cover every article before any grouping, including
         ' articles with a unique DOI. UoA indices must lie from 0 to 34 and HEI indices from 0 to
@@ -250,19 +250,19 @@ Partial Module WoSandScopus
         sw.WriteLine("UoA" & vbTab & "Articles" & vbTab & "Average Score" & vbTab & "Comparisons" & vbTab & "ScoreDifferences" & vbTab & "Gain" & vbTab & "Average Gain")
         For iArticle1 = 1 To 34
             If iUoAGainDifferent(iArticle1) = 0 Then
-                fBitter = 0
+                fAverageGain = 0
             Else
                 ' A nonzero gain means at least one difference was tallied for this UoA, because
                 ' both values change together. Testing the gain alone therefore keeps the divisor
                 ' above zero. The result lies between -1 and 1.
-                fBitter = iUoAGainDifferent(iArticle1) / iUoADifferenceTally(iArticle1)
+                fAverageGain = iUoAGainDifferent(iArticle1) / iUoADifferenceTally(iArticle1)
             End If
             If iUoAArticles(iArticle1) = 0 Then
                 fAverage = 0
             Else
                 fAverage = iUoATotalScore(iArticle1) / iUoAArticles(iArticle1)
             End If
-            sw.WriteLine(s_RefUoaOrPanel(iArticle1) & vbTab & iUoAArticles(iArticle1) & vbTab & Format(fAverage, "0.000000") & vbTab & iUoATally(iArticle1) & vbTab & iUoADifferenceTally(iArticle1) & vbTab & iUoAGainDifferent(iArticle1) & vbTab & Format(fBitter, "0.000000"))
+            sw.WriteLine(s_RefUoaOrPanel(iArticle1) & vbTab & iUoAArticles(iArticle1) & vbTab & Format(fAverage, "0.000000") & vbTab & iUoATally(iArticle1) & vbTab & iUoADifferenceTally(iArticle1) & vbTab & iUoAGainDifferent(iArticle1) & vbTab & Format(fAverageGain, "0.000000"))
 
         Next iArticle1
         sw.WriteLine()
@@ -270,11 +270,11 @@ Partial Module WoSandScopus
 
         For iHei = 1 To iHeiCount
             If iHeiScoreGainDifferent(iHei) = 0 Then
-                fBitter = 0
+                fAverageGain = 0
             Else
                 ' Same reasoning as for UoAs: the gain only moves alongside iHeiGainDifferent,
                 ' which only increases.
-                fBitter = iHeiScoreGainDifferent(iHei) / iHeiGainDifferent(iHei)
+                fAverageGain = iHeiScoreGainDifferent(iHei) / iHeiGainDifferent(iHei)
             End If
             If iHeiArticles1(iHei) = 0 Then
                 fAverage = 0
@@ -282,7 +282,7 @@ Partial Module WoSandScopus
                 fAverage = iHeiTotalScore(iHei) / iHeiArticles1(iHei)
             End If
 
-            sw.WriteLine(sHei(iHei) & vbTab & iHeiArticles1(iHei) & vbTab & Format(fAverage, "0.000000") & vbTab & iTotalGainDifferentHei(iHei) & vbTab & iHeiGainDifferent(iHei) & vbTab & iHeiScoreGainDifferent(iHei) & vbTab & Format(fBitter, "0.000000"))
+            sw.WriteLine(sHei(iHei) & vbTab & iHeiArticles1(iHei) & vbTab & Format(fAverage, "0.000000") & vbTab & iTotalGainDifferentHei(iHei) & vbTab & iHeiGainDifferent(iHei) & vbTab & iHeiScoreGainDifferent(iHei) & vbTab & Format(fAverageGain, "0.000000"))
         Next iHei
         sw.WriteLine()
         ' Each pair of directions is folded into one cell, because which UoA lands first in a
@@ -362,14 +362,14 @@ Partial Module WoSandScopus
 
             For iArticle2 = 1 To 34
                 If iUoAScoreDifferences(iArticle1, iArticle2) = 0 Then
-                    fBitter = 0
+                    fAverageGain = 0
                 Else
                     ' After the fold the gain in an off-diagonal cell is never negative. Each such
                     ' cell reads as how much higher "to" scored than "from", per disagreeing pair.
-                    fBitter = iUoAScoreGains(iArticle1, iArticle2) / iUoAScoreDifferences(iArticle1, iArticle2)
+                    fAverageGain = iUoAScoreGains(iArticle1, iArticle2) / iUoAScoreDifferences(iArticle1, iArticle2)
                 End If
 
-                sw.Write(vbTab & Format(fBitter, "0.000000"))
+                sw.Write(vbTab & Format(fAverageGain, "0.000000"))
             Next iArticle2
             sw.WriteLine()
         Next iArticle1
@@ -382,11 +382,11 @@ Partial Module WoSandScopus
                 ' pair appears once. In between-UoA mode the diagonal stays zero.
                 If iUoAComparisons(iArticle1, iArticle2) > 0 Then
                     If iUoAScoreDifferences(iArticle1, iArticle2) = 0 Then
-                        fBitter = 0
+                        fAverageGain = 0
                     Else
-                        fBitter = iUoAScoreGains(iArticle1, iArticle2) / iUoAScoreDifferences(iArticle1, iArticle2)
+                        fAverageGain = iUoAScoreGains(iArticle1, iArticle2) / iUoAScoreDifferences(iArticle1, iArticle2)
                     End If
-                    sw.WriteLine(iArticle1 & vbTab & iArticle2 & vbTab & s_RefUoaOrPanel(iArticle1) & vbTab & s_RefUoaOrPanel(iArticle2) & vbTab & iUoAComparisons(iArticle1, iArticle2) & vbTab & iUoAScoreDifferences(iArticle1, iArticle2) & vbTab & Format(fBitter, "0.000000"))
+                    sw.WriteLine(iArticle1 & vbTab & iArticle2 & vbTab & s_RefUoaOrPanel(iArticle1) & vbTab & s_RefUoaOrPanel(iArticle2) & vbTab & iUoAComparisons(iArticle1, iArticle2) & vbTab & iUoAScoreDifferences(iArticle1, iArticle2) & vbTab & Format(fAverageGain, "0.000000"))
                 End If
             Next iArticle2
         Next iArticle1
@@ -394,16 +394,16 @@ Partial Module WoSandScopus
         sw.WriteLine("Hei" & vbTab & "HeiArticles" & vbTab & "AverageScore" & vbTab & "HeiTally" & vbTab & "HeiDifferenceTally" & vbTab & "HeiGain" & vbTab & "AverageGain")
         For iHei = 1 To iHeiCount
             If iHeiScoreGainDifferent(iHei) = 0 Then
-                fBitter = 0
+                fAverageGain = 0
             Else
-                fBitter = iHeiScoreGainDifferent(iHei) / iHeiGainDifferent(iHei)
+                fAverageGain = iHeiScoreGainDifferent(iHei) / iHeiGainDifferent(iHei)
             End If
             If iHeiArticles1(iHei) = 0 Then
                 fAverage = 0
             Else
                 fAverage = iHeiTotalScore(iHei) / iHeiArticles1(iHei)
             End If
-            sw.WriteLine(sHei(iHei) & vbTab & iHeiArticles1(iHei) & vbTab & Format(fAverage, "0.000000") & vbTab & iTotalGainDifferentHei(iHei) & vbTab & iHeiGainDifferent(iHei) & vbTab & iHeiScoreGainDifferent(iHei) & vbTab & Format(fBitter, "0.000000"))
+            sw.WriteLine(sHei(iHei) & vbTab & iHeiArticles1(iHei) & vbTab & Format(fAverage, "0.000000") & vbTab & iTotalGainDifferentHei(iHei) & vbTab & iHeiGainDifferent(iHei) & vbTab & iHeiScoreGainDifferent(iHei) & vbTab & Format(fAverageGain, "0.000000"))
         Next iHei
         sw.WriteLine()
         sw.WriteLine("Articles checked:" & vbTab & iArticleCount)
@@ -422,7 +422,7 @@ Partial Module WoSandScopus
         Dim iMatches As Integer
         Dim fAgreeTotal As Double
         Dim sw As System.IO.StreamWriter
-        Dim iBitter() As Integer
+        Dim iScoreCount() As Integer
 
         ReDim iNow(iArticleCount)
         For iArticle1 = 1 To iArticleCount
@@ -433,23 +433,23 @@ Partial Module WoSandScopus
         Else
             Call Sort.QuickSortNumbersViaIndex(iArticleDoi, iNow, 1, iArticleCount)
         End If
-        ReDim iBitter(4)
+        ReDim iScoreCount(4)
         sw = New StreamWriter(sArticleResults)
         sw.WriteLine("Issn" & vbTab & "Journal" & vbTab & "UoA(any)" & vbTab & "Doi" & vbTab & "0" & vbTab & "1" & vbTab & "2" & vbTab & "3" & vbTab & "4" & vbTab & "Agree")
         iDoiStartArticle = 1
         For iArticle1 = 1 To iArticleCount
             If iArticle1 = iArticleCount OrElse iArticleDoi(iNow(iArticle1)) <> iArticleDoi(iNow(iArticle1 + 1)) Then
                 If iArticle1 > iDoiStartArticle AndAlso sDoi(iArticleDoi(iNow(iArticle1))).Length > 4 Then
-                    iBitter(0) = 0
-                    iBitter(1) = 0
-                    iBitter(2) = 0
-                    iBitter(3) = 0
-                    iBitter(4) = 0
+                    iScoreCount(0) = 0
+                    iScoreCount(1) = 0
+                    iScoreCount(2) = 0
+                    iScoreCount(3) = 0
+                    iScoreCount(4) = 0
                     iMatches = iArticle1 - iDoiStartArticle + 1
                     iScoreDiff = 0
                     iUnmatch = 0
                     For iArticle2 = iDoiStartArticle To iArticle1 - 1
-                        iBitter(iArticleScore(iNow(iArticle2))) += 1
+                        iScoreCount(iArticleScore(iNow(iArticle2))) += 1
                         For i2 = iArticle2 + 1 To iArticle1
                             If bCheckBetweenUoAsOnly = False OrElse iArticleUoA(iNow(iArticle2)) <> iArticleUoA(iNow(i2)) Then
                                 '   Calculate difference
@@ -463,12 +463,12 @@ Partial Module WoSandScopus
                     ' iUnmatch is 0 when a between-UoA run has all its copies in one UoA. Such
                     ' runs get no row and add nothing to the totals.
                     If iUnmatch > 0 Then
-                        iBitter(iArticleScore(iNow(iArticle1))) += 1
+                        iScoreCount(iArticleScore(iNow(iArticle1))) += 1
                         iNonUnique += iMatches
                         fAgreeTotal += iScoreDiff / iUnmatch * iMatches
                         ' One row is written per kept run. The ISSN, journal and UoA come from the
                         ' last entry in the run, which is why the header marks the UoA as "any".
-                        sw.WriteLine(sIssn(iArticleIssn(iNow(iArticle1))) & vbTab & sIssnName(iArticleIssn(iNow(iArticle1))) & vbTab & iArticleUoA(iNow(iArticle1)) & vbTab & sDoi(iArticleDoi(iNow(iArticle1))) & vbTab & iBitter(0) & vbTab & iBitter(1) & vbTab & iBitter(2) & vbTab & iBitter(3) & vbTab & iBitter(4) & vbTab & Format(iScoreDiff / iUnmatch, "0.000000"))
+                        sw.WriteLine(sIssn(iArticleIssn(iNow(iArticle1))) & vbTab & sIssnName(iArticleIssn(iNow(iArticle1))) & vbTab & iArticleUoA(iNow(iArticle1)) & vbTab & sDoi(iArticleDoi(iNow(iArticle1))) & vbTab & iScoreCount(0) & vbTab & iScoreCount(1) & vbTab & iScoreCount(2) & vbTab & iScoreCount(3) & vbTab & iScoreCount(4) & vbTab & Format(iScoreDiff / iUnmatch, "0.000000"))
                     End If
                 End If
                 iDoiStartArticle = iArticle1 + 1
