@@ -206,8 +206,7 @@ Partial Module WoSandScopus
     Function s_AiMethodOfFile(ByRef sFilename As String) As String
         'prediction files called __ai_Method_.filename
 
-        Dim sFileName1 As String = s_FileNameOfFile(sFilename)
-        s_AiMethodOfFile = s_TextInMiddle(sFileName1, "_", " ")
+        s_AiMethodOfFile = s_TextInMiddle(s_FileNameOfFile(sFilename), "_", " ")
 
     End Function
 

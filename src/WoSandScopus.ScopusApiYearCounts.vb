@@ -70,8 +70,7 @@ Partial Module WoSandScopus
                             swOutCumulative.WriteLine(sHeading)
                         End If
                         lCumulativeYear = lYear
-                        Dim sLookBusy As String = lYear.ToString + " in " + s_FileNameOfFile(sScopusMergedFile)
-                        LookBusyAgain(sLookBusy, frmsearch, 0, 0)
+                        LookBusyAgain(lYear.ToString + " in " + s_FileNameOfFile(sScopusMergedFile), frmsearch, 0, 0)
                     End If
                     swOutCumulative.WriteLine(sLine)
                 Else
