@@ -71,11 +71,11 @@ Partial Module WoSandScopus
     Public Sub ScopusApiConvertToAiFriendlyFile(ByRef sSourceScopusApiFile As String, bAsciiOnly As Boolean, ByRef sTargetFile As String)
 
         '   Convert the records in a Scopus API file to an AI-friendly format
-        Dim iAuthorGramCol As Integer = 7, iScopusApiAuthorsCol As Integer = 16, iCountryGramCol As Integer = 8
-        Dim iScopusApiCountryCol As Integer = 20, iInstitutionGramCol As Integer = 17, iNlcsGramCol As Integer = 18
-        Dim iScopusApiAbstractCol As Integer = 11
+        Dim iAuthorGramCol As Integer = 7, iScopusApiAuthorsCol As Integer = igScopusApiAuthorIdsCol, iCountryGramCol As Integer = 8
+        Dim iScopusApiCountryCol As Integer = igScopusApiCountryCol, iInstitutionGramCol As Integer = 17, iNlcsGramCol As Integer = 18
+        Dim iScopusApiAbstractCol As Integer = igScopusApiAbstractCol
         Dim iCountryCount As Integer, iAuthorCount As Integer, iInstitutionCount As Integer
-        Dim iTitleCol As Integer = 1, iKeywordsCol As Integer = 12
+        Dim iTitleCol As Integer = igScopusApiTitleCol, iKeywordsCol As Integer = igScopusApiKeywordsCol
 
         Dim sr As StreamReader
         Dim sw As StreamWriter

@@ -147,9 +147,9 @@ Partial Module WoSandScopus
     ''' </summary>
     Private Sub ScopusApiListUniqueIdsAndCitationCountsInFile(ByRef sScopusFile As String, ByRef iScopusID() As Long, ByRef iScopusIDLessPtr() As Integer, ByRef iScopusIDMorePtr() As Integer, ByRef iScopusIDCount As Integer, ByRef iScopusIDCountMax As Integer, ByRef swOut As StreamWriter)
 
-        Dim i_ScopusIDField As Integer = 0
-        Dim i_CitationCountField As Integer = 13
-        Dim i_DomainNameField As Integer = 11
+        Dim i_ScopusIDField As Integer = igScopusApiIdCol
+        Dim i_CitationCountField As Integer = igScopusApiCitedByCol
+        Dim i_DomainNameField As Integer = igScopusApiAbstractCol
         Dim iScopusIDPreviousFileLine As Integer = iScopusIDCount
         Dim iScopusIDLine As Long
         Dim iScopusIDLinePosn As Integer
@@ -517,8 +517,8 @@ Partial Module WoSandScopus
     ''' </summary>
     Public Sub CountArticlesByFirstAuthorCountryInFile(ByRef sScopusFile As String, ByRef sScopusIdRev() As String, ByRef iScopusIdRevLessPtr() As Integer, ByRef iScopusIdRevMorePtr() As Integer, ByRef iScopusIdRevCount As Integer, ByRef iScopusIdRevMax As Integer, ByVal iYear As Integer, ByVal iMinCharsAbstract As Integer, ByRef sCountry() As String, ByRef iCountryLessPtr() As Integer, ByRef iCountryMorePtr() As Integer, ByRef iCountryCount As Integer, ByRef iCountryMax As Integer, ByRef iYearCountryFreq(,) As Integer, ByRef fYearCountryFractionalFreq(,) As Double)
 
-        Dim i_C1_ScopusIDPosn As Integer = 20
-        Dim i_AbstractPosn As Integer = 11
+        Dim i_C1_ScopusIDPosn As Integer = igScopusApiCountryCol
+        Dim i_AbstractPosn As Integer = igScopusApiAbstractCol
 
         Dim sRecords() As String
         Dim sScopusId As String
