@@ -149,7 +149,7 @@ Partial Module WoSandScopus
 
         Dim i_ScopusIDField As Integer = igScopusApiIdCol
         Dim i_CitationCountField As Integer = igScopusApiCitedByCol
-        Dim i_DomainNameField As Integer = igScopusApiAbstractCol
+        Dim i_AbstractField As Integer = igScopusApiAbstractCol
         Dim iScopusIDPreviousFileLine As Integer = iScopusIDCount
         Dim iScopusIDLine As Long
         Dim iScopusIDLinePosn As Integer
@@ -208,7 +208,7 @@ Partial Module WoSandScopus
                             InputBox("Invalid citation count in" + vbCrLf + sScopusFile + vbCrLf + "Value below.", , sRecord(i_CitationCountField))
                         End Try
                         ' Output ID, citation, abstract # chars, abstract # words (as proxy for anonymity factor)
-                        swOut.WriteLine(iScopusIDLine.ToString + vbTab + sRecord(i_CitationCountField) + vbTab + sRecord(i_DomainNameField).Length.ToString + vbTab + i_WordsInText(sRecord(i_DomainNameField)).ToString)
+                        swOut.WriteLine(iScopusIDLine.ToString + vbTab + sRecord(i_CitationCountField) + vbTab + sRecord(i_AbstractField).Length.ToString + vbTab + i_WordsInText(sRecord(i_AbstractField)).ToString)
                         iScopusIDPreviousFileLine = iScopusIDCount
                     End If
                 End If
@@ -517,7 +517,7 @@ Partial Module WoSandScopus
     ''' </summary>
     Public Sub CountArticlesByFirstAuthorCountryInFile(ByRef sScopusFile As String, ByRef sScopusIdRev() As String, ByRef iScopusIdRevLessPtr() As Integer, ByRef iScopusIdRevMorePtr() As Integer, ByRef iScopusIdRevCount As Integer, ByRef iScopusIdRevMax As Integer, ByVal iYear As Integer, ByVal iMinCharsAbstract As Integer, ByRef sCountry() As String, ByRef iCountryLessPtr() As Integer, ByRef iCountryMorePtr() As Integer, ByRef iCountryCount As Integer, ByRef iCountryMax As Integer, ByRef iYearCountryFreq(,) As Integer, ByRef fYearCountryFractionalFreq(,) As Double)
 
-        Dim i_C1_ScopusIDPosn As Integer = igScopusApiCountryCol
+        Dim i_CountriesPosn As Integer = igScopusApiCountryCol
         Dim i_AbstractPosn As Integer = igScopusApiAbstractCol
 
         Dim sRecords() As String
@@ -538,7 +538,7 @@ Partial Module WoSandScopus
         While Not sLine Is Nothing
 
             sRecords = sLine.Split(vbTab)
-            If UBound(sRecords) >= i_C1_ScopusIDPosn Then
+            If UBound(sRecords) >= i_CountriesPosn Then
 
                 If iScopusIdRevCount = iScopusIdRevMax Then
                     iScopusIdRevMax *= 2
@@ -558,9 +558,9 @@ Partial Module WoSandScopus
                     ' Split C7 field into countries
                     iCountriesInLine = 0
 
-                    If sRecords(i_C1_ScopusIDPosn) <> "" Then
+                    If sRecords(i_CountriesPosn) <> "" Then
                         ' Countries in the field are separated by "|".
-                        sCountriesInCurrentLine = sRecords(i_C1_ScopusIDPosn).Split("|")
+                        sCountriesInCurrentLine = sRecords(i_CountriesPosn).Split("|")
                         iCountriesInLine = sCountriesInCurrentLine.Length
 
                         ' The size check runs before each lookup so that an insertion always has
