@@ -1,5 +1,6 @@
 ''' <summary>
-''' Handlers of the bibliometrics menu: each asks for what its WoSandScopus job needs, runs it with
+''' Handlers of the bibliometrics menu (record files, the Scopus API archive, countries, authors,
+''' gender and careers): each asks for what its WoSandScopus job needs, runs it with
 ''' this form as frmSearch and says when it has finished.
 ''' </summary>
 Partial Public Class Search

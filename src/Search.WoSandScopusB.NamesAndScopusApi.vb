@@ -1,5 +1,6 @@
 ''' <summary>
-''' Handlers of the "Scopus, REF and Mendeley" menu (Search.WoSandScopusB.vb).
+''' Handlers of the "Names, MeSH, e-mails and articles" and "Scopus API files" menus
+''' (Search.WoSandScopusB.vb).
 ''' </summary>
 Partial Public Class Search
 
