@@ -357,10 +357,10 @@ Partial Module Stats
         Dim fData(0 To UBound(iColList), 0 To iDataCount) As Double
         Dim fLogData(0 To UBound(iColList), 0 To iDataCount) As Double
         Dim bFlagMissingDataBlankInOptionalSplitColumn(0 To iDataCount) As Boolean
-        Dim iFraggleArraysMaxIndex As Integer = 100
-        Dim sFraggles(0 To iFraggleArraysMaxIndex) As String
-        Dim iFraggleCount(0 To iFraggleArraysMaxIndex) As Integer
-        Dim iFraggleKey(0 To iFraggleArraysMaxIndex) As Integer
+        Dim iSplitTextMax As Integer = 100
+        Dim sSplitText(0 To iSplitTextMax) As String
+        Dim iSplitTextLessPtr(0 To iSplitTextMax) As Integer
+        Dim iSplitTextMorePtr(0 To iSplitTextMax) As Integer
         Dim iTrieNext As Integer
         Dim iTriePosition(0 To iDataCount) As Integer
         Dim s As String
@@ -422,7 +422,7 @@ Partial Module Stats
                     Else
                         sSplitSource = StringArray(iSplitCol)
                     End If
-                    iTriePosition(iBlankCount) = Trie.i_GetTriePositionForString(sSplitSource, sFraggles, iFraggleCount, iFraggleKey, iTrieNext, False)
+                    iTriePosition(iBlankCount) = Trie.i_GetTriePositionForString(sSplitSource, sSplitText, iSplitTextLessPtr, iSplitTextMorePtr, iTrieNext, False)
                 End If
             End If
             s = sr.ReadLine
@@ -436,7 +436,7 @@ Partial Module Stats
         End If
         'Without a split column, all cases go into a single split
         If iSplitCol < 0 Then
-            ' The trie is never filled in this case, so sFraggles(1) is empty and the Split column
+            ' The trie is never filled in this case, so sSplitText(1) is empty and the Split column
             ' is written blank.
             iTrieNext = 1
             For i = 1 To iBlankCount
@@ -547,7 +547,7 @@ Partial Module Stats
                 End If
                 ' Nonblank columns are written before Blank columns, in the same order as the
                 ' header lines above.
-                sSave.Write(sFraggles(i) & vbTab & iCount2 & vbTab & Format(fArithMeanSplitNonblank, "0.000000") & vbTab & Format(fArithL95SplitNonblank, "0.000000") & vbTab & Format(fArithU95SplitNonblank, "0.000000") & vbTab & Format(fSDSplitNonblank, "0.000000") & vbTab & Format(fGeomMeanSplitNonblank, "0.000000") & vbTab & Format(fGeomL95SplitNonblank, "0.000000") & vbTab & Format(fGeomU95SplitNonblank, "0.000000") & vbTab & Format(fLogSDSplitNonblank, "0.000000"))
+                sSave.Write(sSplitText(i) & vbTab & iCount2 & vbTab & Format(fArithMeanSplitNonblank, "0.000000") & vbTab & Format(fArithL95SplitNonblank, "0.000000") & vbTab & Format(fArithU95SplitNonblank, "0.000000") & vbTab & Format(fSDSplitNonblank, "0.000000") & vbTab & Format(fGeomMeanSplitNonblank, "0.000000") & vbTab & Format(fGeomL95SplitNonblank, "0.000000") & vbTab & Format(fGeomU95SplitNonblank, "0.000000") & vbTab & Format(fLogSDSplitNonblank, "0.000000"))
                 sSave.WriteLine(vbTab & iCount1 & vbTab & Format(fArithMeanSplitBlank, "0.000000") & vbTab & Format(fArithL95SplitBlank, "0.000000") & vbTab & Format(fArithU95SplitBlank, "0.000000") & vbTab & Format(fSDSplitBlank, "0.000000") & vbTab & Format(fGeomMeanSplitBlank, "0.000000") & vbTab & Format(fGeomL95SplitBlank, "0.000000") & vbTab & Format(fGeomU95SplitBlank, "0.000000") & vbTab & Format(fLogSDSplitBlank, "0.000000"))
             Next i
             sSave.WriteLine()
