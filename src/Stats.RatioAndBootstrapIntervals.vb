@@ -368,7 +368,7 @@ Partial Module Stats
         Dim sSplitSource As String
         Dim iSplitPosition As Integer
         Dim i As Integer, j As Integer
-        Dim iBlankCount As Integer
+        Dim iRowCount As Integer
         Dim sSave As System.IO.StreamWriter
         Dim sr As New System.IO.StreamReader(sInputFile)
         Try
@@ -380,34 +380,34 @@ Partial Module Stats
         While Not s Is Nothing
             ' Lines without any tab are skipped entirely and get no row number.
             If s.IndexOf(vbTab) >= 0 Then
-                iBlankCount += 1
+                iRowCount += 1
                 StringArray = s.Split(vbTab)
                 For i = 0 To UBound(iColList)
                     If UBound(StringArray) >= iColList(i) AndAlso StringArray(iColList(i)) <> "" Then
                         Try
-                            fData(i, iBlankCount) = Val(StringArray(iColList(i)))
+                            fData(i, iRowCount) = Val(StringArray(iColList(i)))
                         Catch Exp As Exception
-                            fData(i, iBlankCount) = iNonSelectionCodeBlank
+                            fData(i, iRowCount) = iNonSelectionCodeBlank
                         End Try
                     Else
-                        fData(i, iBlankCount) = iNonSelectionCodeBlank
+                        fData(i, iRowCount) = iNonSelectionCodeBlank
                     End If
                     ' Missing or blank cells are stored as -1 in both arrays. A literal -1 in the
                     ' file ends up the same as missing, including in the log array.
-                    If fData(i, iBlankCount) = iNonSelectionCodeBlank Then
-                        fLogData(i, iBlankCount) = iNonSelectionCodeBlank
+                    If fData(i, iRowCount) = iNonSelectionCodeBlank Then
+                        fLogData(i, iRowCount) = iNonSelectionCodeBlank
                     Else
                         ' Ln(x + 1) keeps zero counts finite: 0 maps to 0, and 2 maps to 1.0986.
-                        fLogData(i, iBlankCount) = Math.Log(fData(i, iBlankCount) + 1)
+                        fLogData(i, iRowCount) = Math.Log(fData(i, iRowCount) + 1)
                     End If
                 Next i
                 ' When no non-blank column is given (iNonBlankCol < 0), every row is flagged True.
                 ' All rows then go to the Nonblank set, and the Blank columns report an empty
                 ' group.
                 If iNonBlankCol < 0 OrElse (iNonBlankCol <= UBound(StringArray) AndAlso StringArray(iNonBlankCol) <> "") Then
-                    bFlagMissingDataBlankInOptionalSplitColumn(iBlankCount) = True
+                    bFlagMissingDataBlankInOptionalSplitColumn(iRowCount) = True
                 Else
-                    bFlagMissingDataBlankInOptionalSplitColumn(iBlankCount) = False
+                    bFlagMissingDataBlankInOptionalSplitColumn(iRowCount) = False
                 End If
                 If iSplitCol >= 0 Then
                     'Populate the Split description array
@@ -422,7 +422,7 @@ Partial Module Stats
                     Else
                         sSplitSource = StringArray(iSplitCol)
                     End If
-                    iTriePosition(iBlankCount) = Trie.i_GetTriePositionForString(sSplitSource, sSplitText, iSplitTextLessPtr, iSplitTextMorePtr, iTrieNext, False)
+                    iTriePosition(iRowCount) = Trie.i_GetTriePositionForString(sSplitSource, sSplitText, iSplitTextLessPtr, iSplitTextMorePtr, iTrieNext, False)
                 End If
             End If
             s = sr.ReadLine
@@ -431,7 +431,7 @@ Partial Module Stats
         sr.Close()
         End Try
         Application.DoEvents()
-        If iBlankCount = 0 Then
+        If iRowCount = 0 Then
             Exit Sub
         End If
         'Without a split column, all cases go into a single split
@@ -439,14 +439,14 @@ Partial Module Stats
             ' The trie is never filled in this case, so sSplitText(1) is empty and the Split column
             ' is written blank.
             iTrieNext = 1
-            For i = 1 To iBlankCount
+            For i = 1 To iRowCount
                 iTriePosition(i) = 1
             Next i
         End If
-        Dim fData1(0 To iBlankCount) As Double
-        Dim fData2(0 To iBlankCount) As Double
-        Dim fData3(0 To iBlankCount) As Double
-        Dim fData4(0 To iBlankCount) As Double
+        Dim fData1(0 To iRowCount) As Double
+        Dim fData2(0 To iRowCount) As Double
+        Dim fData3(0 To iRowCount) As Double
+        Dim fData4(0 To iRowCount) As Double
         Dim iCount1 As Integer
         Dim iCount2 As Integer
         Dim fArithMeanSplitNonblank As Double, fArithL95SplitNonblank As Double, fArithU95SplitNonblank As Double, fSDSplitNonblank As Double
@@ -467,7 +467,7 @@ Partial Module Stats
                 iCount2 = 0
                 ' fData1 to fData4 are reused for every split and column. Only the first iCount1
                 ' or iCount2 entries belong to the current split. Missing cells (-1) are left out.
-                For k = 1 To iBlankCount
+                For k = 1 To iRowCount
                     If iTriePosition(k) = i AndAlso fData(j, k) <> iNonSelectionCodeBlank Then
                         ' Flagged rows go to the Nonblank set (fData2/fData4, iCount2), and the
                         ' rest go to the Blank set (fData1/fData3, iCount1).
