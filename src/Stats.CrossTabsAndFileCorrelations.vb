@@ -407,7 +407,7 @@ Partial Module Stats
                         For i As Integer = 0 To UBound(iColIds)
                             ' Val turns blank or non-numeric cells into 0, so they are read as
                             ' zeros rather than as missing values.
-                            fData(iRowCount, i) = CDbl(Val(fields(iColIds(i))))
+                            fData(iRowCount, i) = Val(fields(iColIds(i)))
                         Next i
                     End If
 
