@@ -504,8 +504,8 @@ TidyUpAndExit:
     Private Sub GenderVideosByCommenters(ByRef sSourceFile As String, ByVal iCommenterNameCol As Integer, ByVal iVideoIdCol As Integer, ByRef sMaleNamesSortedLc() As String, ByVal iMaleNamesCount As Integer, ByRef sFemaleNamesSortedLc() As String, ByVal iFemaleNamesCount As Integer, ByRef sTargetFile As String, ByRef frmSearch As Search)
 
         Dim i_MaxCommentersPerVideo As Integer = 10000
-        Dim sChannelName(i_MaxCommentersPerVideo) As String
-        Dim iNextPosition(i_MaxCommentersPerVideo), iChannelCount(i_MaxCommentersPerVideo) As Integer
+        Dim sCommenterName(i_MaxCommentersPerVideo) As String
+        Dim iCommenterNameLessPtr(i_MaxCommentersPerVideo), iCommenterNameMorePtr(i_MaxCommentersPerVideo) As Integer
         Dim iCommenterNameCount As Integer
         Dim iReqColCount As Integer = Max(iCommenterNameCol, iVideoIdCol)
         Dim sLine As String
@@ -534,10 +534,10 @@ TidyUpAndExit:
                 'New video
                 If sLastVideoID <> "" Then
                     'Process previous video
-                    YouTubeWriteVideoCommenterGenders(sLastVideoID, sChannelName, iCommenterNameCount, sMaleNamesSortedLc, iMaleNamesCount, sFemaleNamesSortedLc, iFemaleNamesCount, W)
+                    YouTubeWriteVideoCommenterGenders(sLastVideoID, sCommenterName, iCommenterNameCount, sMaleNamesSortedLc, iMaleNamesCount, sFemaleNamesSortedLc, iFemaleNamesCount, W)
                     ' The previous video is written before this reset, so its names are still
                     ' present when it is counted.
-                    SetTrieToZero(iNextPosition, iChannelCount, iCommenterNameCount)
+                    SetTrieToZero(iCommenterNameLessPtr, iCommenterNameMorePtr, iCommenterNameCount)
 
                 End If
                 sLastVideoID = sLineParts(iVideoIdCol)
@@ -545,9 +545,9 @@ TidyUpAndExit:
             ' Storage doubles whenever it is full, so a video can have any number of commenters.
             If iCommenterNameCount = i_MaxCommentersPerVideo Then
                 i_MaxCommentersPerVideo = i_MaxCommentersPerVideo * 2
-                ReDim Preserve sChannelName(i_MaxCommentersPerVideo), iNextPosition(i_MaxCommentersPerVideo), iChannelCount(i_MaxCommentersPerVideo)
+                ReDim Preserve sCommenterName(i_MaxCommentersPerVideo), iCommenterNameLessPtr(i_MaxCommentersPerVideo), iCommenterNameMorePtr(i_MaxCommentersPerVideo)
             End If
-            i_GetTriePositionForString(sLineParts(iCommenterNameCol), sChannelName, iNextPosition, iChannelCount, iCommenterNameCount, False)
+            i_GetTriePositionForString(sLineParts(iCommenterNameCol), sCommenterName, iCommenterNameLessPtr, iCommenterNameMorePtr, iCommenterNameCount, False)
 
 NextLine:
             sLine = R.ReadLine
@@ -556,7 +556,7 @@ NextLine:
         ' The last video has no following ID change to trigger it, so it is written here.
         If sLastVideoID <> "" Then
             'Process previous video
-            YouTubeWriteVideoCommenterGenders(sLastVideoID, sChannelName, iCommenterNameCount, sMaleNamesSortedLc, iMaleNamesCount, sFemaleNamesSortedLc, iFemaleNamesCount, W)
+            YouTubeWriteVideoCommenterGenders(sLastVideoID, sCommenterName, iCommenterNameCount, sMaleNamesSortedLc, iMaleNamesCount, sFemaleNamesSortedLc, iFemaleNamesCount, W)
         End If
 
 
