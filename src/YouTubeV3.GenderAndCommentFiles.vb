@@ -734,17 +734,17 @@ TidyUpAndExit:
                                                                                ByRef frmSearch As Search)
 
         'Does not use arrays as key positions for trie as this does not scale
-        Dim S0(), S1(), S2() As String, C0(), C1() As Integer
+        Dim sVideoID(), sVideoChannelID(), sVideoChannelName() As String, iVideoIDLessPtr(), iVideoIDMorePtr() As Integer
 
         'Array sizes
-        Dim i0, i1 As Integer
+        Dim iVideoIDCount, iVideoIDMax As Integer
 
         frmSearch.Text = "Reading channels"
         Application.DoEvents()
 
-        ' The trie built here is searched below using S0, C0, C1 and i0. S1 and S2 are read at the
-        ' positions that search returns.
-        ReadTextIntoTriePlusTwoExtraColumns(sVideosAndChannelsFile, iVidVideoIDCol, iVidChanIDCol, iVidChanNameCol, S0, C0, C1, i0, i1, S1, S2)
+        ' The video ID trie built here is searched below, and sVideoChannelID and sVideoChannelName
+        ' are read at the positions that search returns.
+        ReadTextIntoTriePlusTwoExtraColumns(sVideosAndChannelsFile, iVidVideoIDCol, iVidChanIDCol, iVidChanNameCol, sVideoID, iVideoIDLessPtr, iVideoIDMorePtr, iVideoIDCount, iVideoIDMax, sVideoChannelID, sVideoChannelName)
 
         Dim sLine As String
         Dim sLineParts() As String
@@ -776,15 +776,15 @@ TidyUpAndExit:
             'Only do if there are enough values on the line
             If UBound(sLineParts) >= iComVideoIDCol Then
                 'Get trie position from video ID column
-                iCounter = i_GetTriePositionForString(sLineParts(iComVideoIDCol), S0, C0, C1, i0, True)
+                iCounter = i_GetTriePositionForString(sLineParts(iComVideoIDCol), sVideoID, iVideoIDLessPtr, iVideoIDMorePtr, iVideoIDCount, True)
 
 
-                ' A position above 0 indexes S1 and S2 for this video. Unmatched lines are still
-                ' written, with their first two columns unchanged.
+                ' A position above 0 indexes sVideoChannelID and sVideoChannelName for this video.
+                ' Unmatched lines are still written, with their first two columns unchanged.
                 If iCounter > 0 Then
                     'Copy channel ID and name into first two cols of file and write to the new file
-                    sLineParts(0) = S1(iCounter)
-                    sLineParts(1) = S2(iCounter)
+                    sLineParts(0) = sVideoChannelID(iCounter)
+                    sLineParts(1) = sVideoChannelName(iCounter)
                 Else
                     'New and not yet in the trie
                     iCounter2 = iCounter2 + 1
