@@ -1,8 +1,8 @@
 ''' <summary>
 ''' The classic interface's menu of the Web of Science, Scopus, PubMed and related bibliometric jobs
-''' (module WoSandScopus, pieces WoSandScopus.vb to WoSandScopus.44.vb); the handlers are in
-''' Search.WoSandScopusA.RecordsArchiveAndAuthors.vb and Search.WoSandScopusA.IndicatorsDoisAndPmc.vb. Columns are asked as 1 for the first column and handed on in
-''' the count that each job uses.
+''' (module WoSandScopus); the handlers are in Search.WoSandScopusA.RecordsArchiveAndAuthors.vb and
+''' Search.WoSandScopusA.IndicatorsDoisAndPmc.vb. Columns are asked as 1 for the first column and
+''' handed on in the count that each job uses.
 ''' </summary>
 Partial Public Class Search
 

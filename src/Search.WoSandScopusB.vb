@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The classic interface's menu of the Scopus API, REF, PubMed, Mendeley, CrossRef, WorldCat and
-''' database-file jobs (WoSandScopus.45 to .88, ScopusApiIndex, Mendeley, CrossRef, WorldCat,
+''' database-file jobs (WoSandScopus, ScopusApiIndex, Mendeley, CrossRef, WorldCat,
 ''' ConvertToMySql). Each handler asks for what its job needs, runs it with this form as frmSearch
 ''' and says when it has finished. Columns are asked in the count that each job uses, as the prompt says.
 ''' </summary>

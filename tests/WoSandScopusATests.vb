@@ -1,7 +1,7 @@
 Imports PelneRel
 
 ''' <summary>
-''' The Web of Science, Scopus and PubMed jobs of WoSandScopus.vb to .44: each test writes its input
+''' The Web of Science, Scopus and PubMed jobs of WoSandScopus: each test writes its input
 ''' in a temp folder (and the web jobs' data stores under PELNEREL_WEB_ROOT/&lt;host&gt;/) and runs the
 ''' job's Sub with a real Search form.
 ''' </summary>

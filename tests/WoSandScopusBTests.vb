@@ -1,7 +1,7 @@
 Imports PelneRel
 
 ''' <summary>
-''' The Scopus, PubMed, CrossRef and WorldCat jobs of WoSandScopus.45 to .88, CrossRef and WorldCat:
+''' The Scopus, PubMed, CrossRef and WorldCat jobs of WoSandScopus, CrossRef and WorldCat:
 ''' each test writes its input in a temp folder (and the web jobs' data stores under
 ''' PELNEREL_WEB_ROOT/&lt;host&gt;/) and runs the job's Sub with a real Search form.
 ''' </summary>
