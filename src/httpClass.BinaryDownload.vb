@@ -2,7 +2,7 @@ Option Strict Off
 Option Explicit On
 
 ''' <summary>
-''' httpClass's binary download, which is FileDownload's (it compiles with FileDownload.vb).
+''' httpClass's binary download, which is FileDownload's.
 ''' </summary>
 Partial Public Module httpClass
     ''' <summary>
