@@ -711,7 +711,7 @@ Partial Module WoSandScopus
                     For iColumn = 2 To UBound(sBits)                        'First is the keyword total title, rest are the values
                         ' Val gives 0 for blank or non-numeric cells, so missing values read as 0
                         ' and look the same as real zeros.
-                        fData(iRow, iColumn - 1) = CDbl(Val(sBits(iColumn)))
+                        fData(iRow, iColumn - 1) = Val(sBits(iColumn))
                     Next iColumn
                 End If
 

@@ -536,7 +536,7 @@ Partial Module modBasicFileOperations
                     ' Val reads leading numeric text with a point as decimal separator, e.g.
                     ' "12abc" gives 12 and "abc" gives 0.
                     iCol1(iRowCount) = CInt(Val(sBits(1)))
-                    fCol2(iRowCount) = CDbl(Val(sBits(2)))
+                    fCol2(iRowCount) = Val(sBits(2))
                     iCol3(iRowCount) = CInt(Val(sBits(3)))
                 End If
             End If
@@ -577,7 +577,7 @@ Partial Module modBasicFileOperations
                     iRowCount = iRowCount + 1
                     sCol0(iRowCount) = sBits(0)
                     iCol1(iRowCount) = CInt(Val(sBits(1)))
-                    fCol2(iRowCount) = CDbl(Val(sBits(2)))
+                    fCol2(iRowCount) = Val(sBits(2))
                 End If
             End If
             sLine = sr.ReadLine
