@@ -9,11 +9,11 @@ Partial Module WoSandScopus
     ''' Counts files read, across every folder, for the progress text. It is never reset here, so a
     ''' second run starts from the previous total.
     ''' </summary>
-    Private kc As Integer
+    Private g_CareersFileCounter As Integer
     ''' <summary>
     ''' Counts folders that held at least one results file. It is never reset here either.
     ''' </summary>
-    Private kd As Integer
+    Private g_CareersFolderCounter As Integer
     ''' <summary>
     ''' Builds one career row per distinct author ID from one file, every results file in the same
     ''' folder, or a folder tree, then writes the rows to sSaveFile. Returns the number of distinct
@@ -147,9 +147,9 @@ Partial Module WoSandScopus
         If UBound(sScopusResultsFiles) >= 0 Then
 
             For iFile = 0 To UBound(sScopusResultsFiles)
-                frmSearch.Text = kd & " folders, " & kc & " files, " & iAuthorIDCount & " authors: " & _
+                frmSearch.Text = g_CareersFolderCounter & " folders, " & g_CareersFileCounter & " files, " & iAuthorIDCount & " authors: " & _
                                     modBasicFileOperations.s_FileNameOfFile(sScopusResultsFiles(iFile))
-                kc = kc + 1
+                g_CareersFileCounter = g_CareersFileCounter + 1
                 Application.DoEvents()
                 SummariseCareers(sScopusResultsFiles(iFile), iScopusIDCol, iAuthorIDCol, iAuthorFirstNameCol, _
                                  iAuthorFullNameCol, iAuthorAffiliationCountryCol, iDateCol, iQueryCol, bFirstAuthorsOnly, _
@@ -159,7 +159,7 @@ Partial Module WoSandScopus
                                  iAuthorLastYear, iAuthorOtherYear, iAuthorFewestCoauthors, iAuthorMostCoauthors, iScopusID, _
                                  iScopusIDLessPtr, iScopusIDMorePtr, iScopusIDCount, iScopusIdMax, frmSearch)
             Next iFile
-            kd = kd + 1
+            g_CareersFolderCounter = g_CareersFolderCounter + 1
         End If
         ' The recursion has no depth limit, so it follows every subfolder beneath the starting
         ' folder.

@@ -1,7 +1,7 @@
 Imports System.IO
 
 Partial Module WoSandScopus
-    Private kb As Integer
+    Private g_UnmatchedPubCounter As Integer
 
     ''' <summary>
     ''' Loads publication ID and NLCS pairs from a tab-separated file with one header row. Column 0
@@ -235,10 +235,10 @@ Partial Module WoSandScopus
                             If iScopusArrayPos > 0 Then
                                 fScopusNlcs = fNlcs(iScopusArrayPos)
                             Else
-                                ' kb is module-level and is not reset here, so the status bar
+                                ' g_UnmatchedPubCounter is module-level and is not reset here, so the status bar
                                 ' total runs on across files and calls.
-                                kb = kb + 1
-                                frmSearch.sbrStatusBar.Text = kb & " pubs not matched"
+                                g_UnmatchedPubCounter = g_UnmatchedPubCounter + 1
+                                frmSearch.sbrStatusBar.Text = g_UnmatchedPubCounter & " pubs not matched"
                                 Application.DoEvents()
                             End If
                         End If
