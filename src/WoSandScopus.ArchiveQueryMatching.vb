@@ -23,7 +23,7 @@ Partial Module WoSandScopus
         Dim bAddThis As Boolean, i As Int32, sGenderCurrent As String
         Dim sKeywordsList() As String, iField As Int32, bKeywordMatch As Boolean
         Dim sJournalList() As String, sJournalString As String
-        Dim sScopusFirstAuthorAffiliation As String
+        Dim sPubID As String
 
         ' A zero iScopusIdMax means first use, so the arrays are allocated and the count is reset.
         ' A nonzero value keeps the existing entries and count, so repeated calls add to the same
@@ -37,7 +37,7 @@ Partial Module WoSandScopus
         ' These are fixed zero-based tab columns of the archive files. Each must stay at or below
         ' iCountryCitySetCol (20), because that is the only column count checked before a line is
         ' read.
-        Dim iScopusIdScopusCol As Int32 = 15
+        Dim iFirstNamesScopusCol As Int32 = 15
         Dim iPubIDScopusCol As Int32 = 0
         Dim iCountryCitySetCol As Int32 = 20
         Dim iTitleScopusCol As Int32 = 1
@@ -134,11 +134,11 @@ Partial Module WoSandScopus
                                 ' Only the first name in the author column counts: "Maria
                                 ' Lopez|John Smith" becomes "maria". A blank column, or one
                                 ' starting with "|", is rejected.
-                                iGenderBar = sLineContents(iScopusIdScopusCol).IndexOf("|")
-                                If sLineContents(iScopusIdScopusCol) <> "" AndAlso iGenderBar <> 0 Then
-                                    If iGenderBar > 0 Then sLineContents(iScopusIdScopusCol) = sLineContents(iScopusIdScopusCol).Substring(0, iGenderBar)
+                                iGenderBar = sLineContents(iFirstNamesScopusCol).IndexOf("|")
+                                If sLineContents(iFirstNamesScopusCol) <> "" AndAlso iGenderBar <> 0 Then
+                                    If iGenderBar > 0 Then sLineContents(iFirstNamesScopusCol) = sLineContents(iFirstNamesScopusCol).Substring(0, iGenderBar)
 
-                                    sGenderCurrent = sLineContents(iScopusIdScopusCol).ToLower.Trim
+                                    sGenderCurrent = sLineContents(iFirstNamesScopusCol).ToLower.Trim
                                     Dim iBarPtr As Int32 = sGenderCurrent.IndexOf(" ")
                                     If iBarPtr > 0 Then sGenderCurrent = sGenderCurrent.Substring(0, iBarPtr)
                                     ' The sorted name lists are searched from index 1, and a
@@ -203,8 +203,8 @@ Partial Module WoSandScopus
                                     ReDim Preserve sScopusId(iScopusIdMax), iScopusIdLessPtr(iScopusIdMax), iScopusIdMorePtr(iScopusIdMax)
                                 End If
                                 ' The value stored is column 0 (iPubIDScopusCol), lowercased.
-                                sScopusFirstAuthorAffiliation = sLineContents(iPubIDScopusCol).ToLower
-                                i_GetTriePositionForString(sScopusFirstAuthorAffiliation, sScopusId, iScopusIdLessPtr, iScopusIdMorePtr, iScopusIdCount, False)
+                                sPubID = sLineContents(iPubIDScopusCol).ToLower
+                                i_GetTriePositionForString(sPubID, sScopusId, iScopusIdLessPtr, iScopusIdMorePtr, iScopusIdCount, False)
                             End If
 
                         End If

@@ -182,7 +182,7 @@ Partial Module WoSandScopus
                                                   ByRef frmSearch As Search)
 
         'declarations
-        Const iScopusEidCol As Integer = 16
+        Const iAuthorIdsCol As Integer = 16
         Const iHeaderRowCount As Integer = 0
         Dim srInFile As StreamReader
         Dim sLine As String
@@ -209,10 +209,10 @@ Partial Module WoSandScopus
             sVariable = sLine.Split(vbTab) 'split line into individual variables
 
             'only retains publication if has that number of variables
-            If UBound(sVariable) >= iScopusEidCol Then
+            If UBound(sVariable) >= iAuthorIdsCol Then
 
                 'extract unique author ids
-                Call ScopusExtractUniqueAuthorIdsFromList(sVariable(iScopusEidCol), iUniqueAuthor, iScopusUniqueAuthorCount)
+                Call ScopusExtractUniqueAuthorIdsFromList(sVariable(iAuthorIdsCol), iUniqueAuthor, iScopusUniqueAuthorCount)
                 ' bGoodPub is reset for every row, so the NLCS lookup below reruns for each row
                 ' with a selected author. iScopusArrayPos and fScopusNlcs from an earlier row are
                 ' never used for it.

@@ -365,8 +365,8 @@ Partial Module WoSandScopus
         'the lower case first name of the first author of each match in sFirstNamesFile, one name to a line after a header.
         Dim sText As String, iPos, iFieldCode As Integer
         ' These are fixed tab-separated field positions within each archive line. The author name
-        ' field is the one held in iAuthorCountry.
-        Dim iAuthorCountry As Integer = 15, iAuthorFirstNames As Integer = 0, iAddress As Integer = 20, iTitle As Integer = 1, iKeywords As Integer = 11, iAbstract As Integer = 12
+        ' field is the one held in iAuthorFirstNames.
+        Dim iAuthorFirstNames As Integer = 15, iScopusId As Integer = 0, iAddress As Integer = 20, iTitle As Integer = 1, iAbstract As Integer = 11, iKeywords As Integer = 12
         Dim iCount As Integer, sQueryKeywordList() As String
         Dim sFemaleNames(), sMaleNames() As String, iFemaleNameMax, iMaleNameMax As Integer
 
@@ -438,10 +438,10 @@ Partial Module WoSandScopus
                         If Not sQueryGender = "" Then
                             ' Only the first author's entry before "|" is checked. An empty field,
                             ' or one starting with "|", rejects the row.
-                            iPos = sContent(iAuthorCountry).IndexOf("|")
-                            If Not sContent(iAuthorCountry) = "" AndAlso Not iPos = 0 Then
-                                If iPos > 0 Then sContent(iAuthorCountry) = sContent(iAuthorCountry).Substring(0, iPos)
-                                sNameWorking = sContent(iAuthorCountry).ToLower.Trim
+                            iPos = sContent(iAuthorFirstNames).IndexOf("|")
+                            If Not sContent(iAuthorFirstNames) = "" AndAlso Not iPos = 0 Then
+                                If iPos > 0 Then sContent(iAuthorFirstNames) = sContent(iAuthorFirstNames).Substring(0, iPos)
+                                sNameWorking = sContent(iAuthorFirstNames).ToLower.Trim
                                 iAt = sNameWorking.IndexOf(" ")
                                 ' The gender lookup uses the lower-case first word, and the sorted
                                 ' lists are searched from position 1. A gender code other than "M"
@@ -468,10 +468,10 @@ Partial Module WoSandScopus
                                 If sContent(iTitle).IndexOf(sQueryKeywordList(iGen)) >= 0 Then
                                     bMatchingKeyword = True
                                     Exit For
-                                ElseIf sContent(iKeywords).IndexOf(sQueryKeywordList(iGen)) >= 0 Then
+                                ElseIf sContent(iAbstract).IndexOf(sQueryKeywordList(iGen)) >= 0 Then
                                     bMatchingKeyword = True
                                     Exit For
-                                ElseIf sContent(iAbstract).IndexOf(sQueryKeywordList(iGen)) >= 0 Then
+                                ElseIf sContent(iKeywords).IndexOf(sQueryKeywordList(iGen)) >= 0 Then
                                     bMatchingKeyword = True
                                     Exit For
                                 End If
@@ -479,11 +479,11 @@ Partial Module WoSandScopus
                             If Not bMatchingKeyword Then bCopy = False
                         End If
                         If bCopy Then
-                            If sContent(iAuthorCountry).Length > 0 Then
+                            If sContent(iAuthorFirstNames).Length > 0 Then
                                 'We have a match
-                                iPos = sContent(iAuthorCountry).IndexOf("|")
-                                If iPos > 0 Then sContent(iAuthorCountry) = sContent(iAuthorCountry).Substring(0, iPos)
-                                sName = sContent(iAuthorCountry).ToLower
+                                iPos = sContent(iAuthorFirstNames).IndexOf("|")
+                                If iPos > 0 Then sContent(iAuthorFirstNames) = sContent(iAuthorFirstNames).Substring(0, iPos)
+                                sName = sContent(iAuthorFirstNames).ToLower
                                 iAt = sName.IndexOf(" ")
                                 If iAt > 0 Then
                                     sName = sName.Substring(0, iAt)
