@@ -37,13 +37,13 @@ Partial Module WoSandScopus
         ' These are fixed zero-based tab columns of the archive files. Each must stay at or below
         ' iCountryCitySetCol (20), because that is the only column count checked before a line is
         ' read.
-        Dim iFirstNamesScopusCol As Int32 = 15
-        Dim iPubIDScopusCol As Int32 = 0
-        Dim iCountryCitySetCol As Int32 = 20
-        Dim iTitleScopusCol As Int32 = 1
-        Dim iAbstractScopusCol As Int32 = 11
-        Dim iKeywordsScopusCol As Int32 = 12
-        Dim iJournalCol As Int32 = 2
+        Dim iFirstNamesScopusCol As Int32 = igScopusApiAuthorFirstNamesCol
+        Dim iPubIDScopusCol As Int32 = igScopusApiIdCol
+        Dim iCountryCitySetCol As Int32 = igScopusApiCountryCol
+        Dim iTitleScopusCol As Int32 = igScopusApiTitleCol
+        Dim iAbstractScopusCol As Int32 = igScopusApiAbstractCol
+        Dim iKeywordsScopusCol As Int32 = igScopusApiKeywordsCol
+        Dim iJournalCol As Int32 = igScopusApiPublicationCol
 
         Dim bQueryTitle As Boolean, bQueryAbstract As Boolean, bQueryKeywords As Boolean
 
@@ -518,8 +518,8 @@ Partial Module WoSandScopus
                             iSampleYear(iSampleScopusIDPtr, iSampleFieldYearCount(iSampleScopusIDPtr)) = iYear
                             iSampleField(iSampleScopusIDPtr, iSampleFieldYearCount(iSampleScopusIDPtr)) = iSampleFileScopusYear
                             Try
-                                If UBound(sScopusFileLineCols) >= 13 Then
-                                    iScopusIdCitations(iSampleScopusIDPtr) = CInt(Val(sScopusFileLineCols(13)))
+                                If UBound(sScopusFileLineCols) >= igScopusApiCitedByCol Then
+                                    iScopusIdCitations(iSampleScopusIDPtr) = CInt(Val(sScopusFileLineCols(igScopusApiCitedByCol)))
                                 Else
                                     iScopusIdCitations(iSampleScopusIDPtr) = -1     'indicates no value avializable in file
                                 End If

@@ -88,7 +88,7 @@ Partial Module WoSandScopus
         Dim sScopusFileLine As String
         Dim sScopusFileFields() As String
         Dim srScopusFile As StreamReader
-        Dim iScopusApiDoiCol As Integer = 9
+        Dim iScopusApiDoiCol As Integer = igScopusApiDoiCol
 
         For iYear = iFirstYear To iLastYear
             sFolders = Directory.GetDirectories(s_ScopusApiFolderMatchingYear(sScopusArchiveRootFolder, iYear), "*.*")

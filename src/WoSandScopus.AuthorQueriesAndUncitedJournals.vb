@@ -499,8 +499,8 @@ Public Sub CountFrequencyAndUncitedArticlesForEachJournal(ByRef sScopusFile As S
   If iJournalNameCount > 0 Then Array.Clear(iJournalArticleCount, 0, iJournalNameCount + 1) : Array.Clear(iJournalUncitedCount, 0, iJournalNameCount + 1) : SetTrieToZero(iJournalNameLessPtr, iJournalNameMorePtr, iJournalNameCount) : iJournalNameCount = 0
   Dim vLine() As String
   Dim p, iJournalNameCol, iUncitedCountCol As Int32
-  iJournalNameCol = 2
-  iUncitedCountCol = 13
+  iJournalNameCol = igScopusApiPublicationCol
+  iUncitedCountCol = igScopusApiCitedByCol
   Dim sr As New StreamReader(sScopusFile)
   Dim sLine As String = sr.ReadLine
   If sLine IsNot Nothing Then 'skip the header
@@ -552,7 +552,7 @@ Public Sub CopyArticlesInJournalsToKeep(ByRef sScopusFile As String, ByRef sJour
         ByRef iJournalNameLessPtr() As Int32, ByRef iJournalNameMorePtr() As Int32, ByRef bJournalKeep() As Boolean, _
         ByRef iJournalNameCount As Int32, ByRef sTargetFile As String)
   'Read the tab separated file from ScopusAPI and write the articles in the journals to keep
-  Dim iJournalNameCol As Int32 = 2
+  Dim iJournalNameCol As Int32 = igScopusApiPublicationCol
   Dim sr As New StreamReader(sScopusFile)
   ' The header is always copied, so a file whose journals are all excluded still holds its header
   ' line.

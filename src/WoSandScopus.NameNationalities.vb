@@ -366,7 +366,7 @@ Partial Module WoSandScopus
         Dim sText As String, iPos, iFieldCode As Integer
         ' These are fixed tab-separated field positions within each archive line. The author name
         ' field is the one held in iAuthorFirstNames.
-        Dim iAuthorFirstNames As Integer = 15, iScopusId As Integer = 0, iAddress As Integer = 20, iTitle As Integer = 1, iAbstract As Integer = 11, iKeywords As Integer = 12
+        Dim iAuthorFirstNames As Integer = igScopusApiAuthorFirstNamesCol, iScopusId As Integer = igScopusApiIdCol, iAddress As Integer = igScopusApiCountryCol, iTitle As Integer = igScopusApiTitleCol, iAbstract As Integer = igScopusApiAbstractCol, iKeywords As Integer = igScopusApiKeywordsCol
         Dim iCount As Integer, sQueryKeywordList() As String
         Dim sFemaleNames(), sMaleNames() As String, iFemaleNameMax, iMaleNameMax As Integer
 

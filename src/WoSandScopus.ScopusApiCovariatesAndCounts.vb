@@ -344,7 +344,7 @@ Partial Module WoSandScopus
         Dim fArticleNlcsForOutputByArticle() As Single
         Dim sArticleId() As String
         Dim bCountFields(,), bFieldPresent(,) As Boolean
-        Dim ArticleIdCol As Integer = 0, AbstractCol As Integer = 11, ArticleCitationsCol As Integer = 13, ArticleAuthorsCol As Integer = 16, ArticleInstitutionsCol As Integer = 18, ArticleCountriesCol As Integer = 20
+        Dim ArticleIdCol As Integer = igScopusApiIdCol, AbstractCol As Integer = igScopusApiAbstractCol, ArticleCitationsCol As Integer = igScopusApiCitedByCol, ArticleAuthorsCol As Integer = igScopusApiAuthorIdsCol, ArticleInstitutionsCol As Integer = 18, ArticleCountriesCol As Integer = igScopusApiCountryCol
         Dim srIn As StreamReader
         Dim sRecord As String
         Dim sRecordFields() As String
