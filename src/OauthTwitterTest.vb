@@ -323,21 +323,21 @@ Public Class OauthTwitterTest
     Private Sub WriteSearchResultsToFileWithUserAccessToken(ByRef sSearchURL As String, ByRef oauth_consumer_key As String, ByRef oauth_consumer_secret As String, ByRef sAccess_oauth_token As String, ByRef sAccess_oauth_token_secret As String, ByRef swOut As StreamWriter, ByRef swLog As StreamWriter, ByRef iQueriesLeft As Integer, ByRef iRateLimitResetSecs As Integer, ByRef iMinID As ULong, ByRef iMaxID As ULong)
 
         Dim sJSON As String
-        Dim iRateLimitError As Boolean
+        Dim bRateLimitError As Boolean
         Dim iTweet As Integer
 
-        iRateLimitError = False
+        bRateLimitError = False
         ' The same request is repeated every 5 minutes for as long as a 429 is reported, and each
         ' attempt builds a new nonce, timestamp and signature. Other failures return "" once,
         ' which adds no tweets.
         Do
-            sJSON = s_RunTwitterQueryWithUserAccessToken(sSearchURL, sAccess_oauth_token, sAccess_oauth_token_secret, oauth_consumer_key, oauth_consumer_secret, iQueriesLeft, iRateLimitResetSecs, iRateLimitError)
-            If iRateLimitError Then
+            sJSON = s_RunTwitterQueryWithUserAccessToken(sSearchURL, sAccess_oauth_token, sAccess_oauth_token_secret, oauth_consumer_key, oauth_consumer_secret, iQueriesLeft, iRateLimitResetSecs, bRateLimitError)
+            If bRateLimitError Then
                 System.Windows.Forms.Application.DoEvents()
                 Thread.Sleep(300000)
                 System.Windows.Forms.Application.DoEvents()
             End If
-        Loop While iRateLimitError ' no point carrying on and getting access error
+        Loop While bRateLimitError ' no point carrying on and getting access error
         b_ExtractTweetsFromTwitterSearchJSON(sJSON)
 
         ' When the page is empty, iMinID and iMaxID keep their previous values. The paging loop
