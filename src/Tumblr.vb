@@ -307,7 +307,7 @@ Module Tumblr
 
         ' Static keeps this flag for the rest of the run, so after answering No the 401 warning is
         ' never shown again.
-        Static hw As Boolean = True
+        Static bShowAuthorisationWarning As Boolean = True
         Dim sHTML As String
         Dim bRateLimitError As Boolean = False 'suppressed reporting for 408 timeout error
         Dim hwRequest As System.Net.HttpWebRequest
@@ -341,11 +341,11 @@ Module Tumblr
             If excpN.Message.IndexOf("429") >= 0 Then bRateLimitError = True
 
             If excpN.Message.IndexOf("401") >= 0 Then ' authentication error
-                If hw = True Then
+                If bShowAuthorisationWarning = True Then
                     Select Case MsgBox("Warning! This search was not authorised - perhaps you entered the wrong pincode, it has expired or the query is not properly URL-encoded" & vbCrLf & vbCrLf & _
                                        "Report this warning again next time it happens? [click cancel to give up searching and quit without analyising the data]", _
                                        MsgBoxStyle.YesNoCancel)
-                        Case MsgBoxResult.No : hw = False
+                        Case MsgBoxResult.No : bShowAuthorisationWarning = False
                         ' Cancel ends the whole program at once.
                         Case MsgBoxResult.Cancel : End
                     End Select
