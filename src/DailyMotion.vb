@@ -26,7 +26,7 @@ Module DailyMotion
                                                        ByVal iListType As Integer, _
                                                        ByRef sDailyMotionVideoInfoFile As String, _
                                                        ByRef frmForm As Form)
-        Dim iVideoIDCount As Integer = i_CountLinesInFile(sDailyMotionIDsFile, False)
+        Dim iLineCount As Integer = i_CountLinesInFile(sDailyMotionIDsFile, False)
         Application.DoEvents()
 
         Dim swUrls As New System.IO.StreamWriter(sDailyMotionVideoInfoFile)
@@ -52,7 +52,7 @@ Module DailyMotion
                 End If
 
                 iCurrentRecord = iCurrentRecord + 1
-                frmForm.Text = CStr(iCurrentRecord) & " / " & CStr(iVideoIDCount) & " " & sChannelOrGroupName
+                frmForm.Text = CStr(iCurrentRecord) & " / " & CStr(iLineCount) & " " & sChannelOrGroupName
                 Application.DoEvents()
                 ' The 100 ms pause spaces out API requests between names.
                 Threading.Thread.Sleep(100)
@@ -165,24 +165,24 @@ Module DailyMotion
         Dim srUrls As New System.IO.StreamReader(sDailyMotionIDsFile)
 
         Dim sLine As String = srUrls.ReadLine
-        Dim sChannelOrGroupName As String
+        Dim sVideoID As String
         Dim iCurrentRecord As Integer
 
         Do While Not sLine Is Nothing
             If sLine <> "" Then
                 If sLine.IndexOf(vbTab) > 0 Then
                     Dim sParts As String() = sLine.Split(CChar(vbTab))
-                    sChannelOrGroupName = sParts(0)
+                    sVideoID = sParts(0)
                 Else
-                    sChannelOrGroupName = sLine
+                    sVideoID = sLine
                 End If
 
-                If sChannelOrGroupName <> "" Then
-                    SaveInfoForDmVideo(sChannelOrGroupName, swUrls)
+                If sVideoID <> "" Then
+                    SaveInfoForDmVideo(sVideoID, swUrls)
                 End If
 
                 iCurrentRecord = iCurrentRecord + 1
-                frmForm.Text = CStr(iCurrentRecord) & " / " & CStr(iLineCount) & " " & sChannelOrGroupName
+                frmForm.Text = CStr(iCurrentRecord) & " / " & CStr(iLineCount) & " " & sVideoID
                 Application.DoEvents()
                 Threading.Thread.Sleep(100)
                 Application.DoEvents()
