@@ -610,12 +610,12 @@ Public Class MonitorStatsInPages
         Dim iTotalMatched As Int32
         Dim i As Integer
         Dim bTemp As Boolean = False
-        Dim sTitle(2000) As String
-        Dim sURLs(2000) As String
+        Dim sResultURLs(2000) As String
+        Dim sResultTitles(2000) As String
         Dim sSummaries(2000) As String
         Dim sQuery As String
-        Dim iReturnStartAt(2000) As Int32
-        Dim iResultIDmatchq(2000) As Int32
+        Dim iResultURLLeftPtr(2000) As Int32
+        Dim iResultURLRightPtr(2000) As Int32
         Dim iResultCount As Int32
         Dim j As Integer
         Dim iXMLCount As Int32
@@ -624,7 +624,7 @@ Public Class MonitorStatsInPages
             bTemp = True
         End If
         sQuery = sgPageHTMLBeforeStat(iPage, 1)
-        BingSearch.GetMatchesForAzureBingWebQuery(sQuery, iResults, iTotalMatched, 50, sgBingUserCode, sTitle, iReturnStartAt, iResultIDmatchq, iResultCount, sURLs, sSummaries, iXMLCount)
+        BingSearch.GetMatchesForAzureBingWebQuery(sQuery, iResults, iTotalMatched, 50, sgBingUserCode, sResultURLs, iResultURLLeftPtr, iResultURLRightPtr, iResultCount, sResultTitles, sSummaries, iXMLCount)
         igMonitorValue(iPage, igCurrentMonitorPoint) = iResults(1)
         If igMonitorValue(iPage, igCurrentMonitorPoint) = 0 Then lstErrorList.Items.Add(sgPageName(iPage) & " 0 results")
         dgMonitorDate(iPage, igCurrentMonitorPoint) = dgCurrentMonitorDate
@@ -634,7 +634,7 @@ Public Class MonitorStatsInPages
             sw.Close()
             Dim sw2 As New StreamWriter(sgHTMLFolder & "\" & sgPageName(iPage) & igCurrentMonitorPoint & " long results.txt")
             For j = 1 To iResultCount
-                sw2.WriteLine(sTitle(j) & vbTab & sURLs(j) & vbTab & sQuery & vbTab & sSummaries(j))
+                sw2.WriteLine(sResultURLs(j) & vbTab & sResultTitles(j) & vbTab & sQuery & vbTab & sSummaries(j))
             Next j
             sw2.Close()
         Catch ex As Exception
