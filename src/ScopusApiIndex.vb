@@ -2592,13 +2592,13 @@ Public Class ScopusApiIndex
         Dim sMergedIndexFieldTermChisquareFile As String
 
         Dim iIndex2TermOffset As Integer
-        Dim iiIndex2TermOffset As Integer = -1
+        Dim iColToSortIfAny As Integer = -1
 
         ' Column 4 is Chisq in both chi-square layouts (Journal or Field, TermID, Term, Freq,
         ' Chisq), and -1 tells MergeTwoFilesWithTermOffset not to sort. In a chain of merges, only
         ' the final merge sorts these files.
         If bSortFilesIfNecessary Then
-            iiIndex2TermOffset = 4
+            iColToSortIfAny = 4
         End If
 
 
@@ -2645,7 +2645,7 @@ Public Class ScopusApiIndex
         sIndex1JournalTermChisquareFile = sIndex1BaseFilename & "_journal_term_chisq.txt"
         sIndex2JournalTermChisquareFile = sIndex2BaseFilename & "_journal_term_chisq.txt"
         sMergedIndexJournalTermChisquareFile = sMergedIndexBaseFilename & "_journal_term_chisq.txt"
-        MergeTwoFilesWithTermOffset(sIndex1JournalTermChisquareFile, sIndex2JournalTermChisquareFile, 1, iIndex2TermOffset, iiIndex2TermOffset, sMergedIndexJournalTermChisquareFile)
+        MergeTwoFilesWithTermOffset(sIndex1JournalTermChisquareFile, sIndex2JournalTermChisquareFile, 1, iIndex2TermOffset, iColToSortIfAny, sMergedIndexJournalTermChisquareFile)
 
         'merge field-term frequencies
         sIndex1FieldTermFrequenciesFile = sIndex1BaseFilename & "_field_term_freq.txt"
@@ -2659,7 +2659,7 @@ Public Class ScopusApiIndex
         sIndex1FieldTermChisquareFile = sIndex1BaseFilename & "_field_term_chisq.txt"
         sIndex2FieldTermChisquareFile = sIndex2BaseFilename & "_field_term_chisq.txt"
         sMergedIndexFieldTermChisquareFile = sMergedIndexBaseFilename & "_field_term_chisq.txt"
-        MergeTwoFilesWithTermOffset(sIndex1FieldTermChisquareFile, sIndex2FieldTermChisquareFile, 1, iIndex2TermOffset, iiIndex2TermOffset, sMergedIndexFieldTermChisquareFile)
+        MergeTwoFilesWithTermOffset(sIndex1FieldTermChisquareFile, sIndex2FieldTermChisquareFile, 1, iIndex2TermOffset, iColToSortIfAny, sMergedIndexFieldTermChisquareFile)
 
     End Sub
 
