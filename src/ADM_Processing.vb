@@ -4,7 +4,7 @@ Module ADM_Processing
 
     Public Sub MakePajekCoInlinkFileFromLinkStructureFile(ByVal sLinkStructureFile As String, ByVal iLinksToUse As Integer, ByVal sPajekColinksFile As String, ByVal iMaxNodeSize As Integer, ByVal iMaxArcWidth As Integer, Optional ByVal bIgnoreBigSites As Boolean = False, Optional ByVal iBigSiteMinInlinks As Integer = 100000)
 
-        Dim sOutLinks(), sSelectedLink(), sCleanedLinkStructureFile, sColinkCount_sCleanedLinkStructureFile As String
+        Dim sOutLinks(), sSelectedLink(), sCleanedLinkStructureFile, sSelectedLinkStructureFile As String
         Dim iOutLinkLessPtr(), iOutLinkMorePtr(), iSelectedLinkCount(), iSelectedLessPtr(), iSelectedMorePtr(), iOutLinkCount(), iTotalOutLinks, iLinksSelected, iColinkCount(,) As Integer
         Dim iArrayElement As Integer
         Dim bOutLinkSelected() As Boolean
@@ -36,8 +36,8 @@ Module ADM_Processing
         Call MakeTrieForSelectedElementsFromArray(sOutLinks, iOutLinkCount, bOutLinkSelected, iTotalOutLinks, iLinksToUse, sSelectedLink, iSelectedLinkCount, iSelectedLessPtr, iSelectedMorePtr)
         ' This file is written from the selected targets and then read back on the next step. Both
         ' steps must use the same sPajekColinksFile & ".txt" path.
-        sColinkCount_sCleanedLinkStructureFile = sPajekColinksFile & ".txt"
-        Call PrintLinkStructureFileForSelectedOutlinks(sCleanedLinkStructureFile, sSelectedLink, iSelectedLessPtr, iSelectedMorePtr, iLinksToUse, sColinkCount_sCleanedLinkStructureFile)
+        sSelectedLinkStructureFile = sPajekColinksFile & ".txt"
+        Call PrintLinkStructureFileForSelectedOutlinks(sCleanedLinkStructureFile, sSelectedLink, iSelectedLessPtr, iSelectedMorePtr, iLinksToUse, sSelectedLinkStructureFile)
         Call CountColinksForSelectedLinks(sPajekColinksFile & ".txt", sSelectedLink, iSelectedLessPtr, iSelectedMorePtr, iLinksToUse, iColinkCount)
         Call SavePajekColinkFile(sSelectedLink, iSelectedLinkCount, iLinksToUse, iColinkCount, sPajekColinksFile, iMaxNodeSize, iMaxArcWidth)
         sinLinkStructureFile.Close()
@@ -483,7 +483,7 @@ Module ADM_Processing
         Dim sop As StreamWriter
         Dim sinputLine, sinput() As String
         Dim sTruncatedURL, sURLTable() As String
-        Dim iTruncateArraySize As Integer
+        Dim iTruncateArrayElement As Integer
         Dim siftin As StreamReader
         Dim iTableCount() As Integer
         Dim iTableLessPtr() As Integer
@@ -520,8 +520,8 @@ Module ADM_Processing
                         If iMatchLocation >= 0 Then
                             If sTruncate <> "" Then
                                 iMinMatchLoc = sinput(iMatchElement).IndexOf(sTruncateArr(0), iMatchLocation + iMatchLen)
-                                For iTruncateArraySize = 1 To UBound(sTruncateArr)
-                                    iTableElement = sinput(iMatchElement).IndexOf(sTruncateArr(iTruncateArraySize), iMatchLocation + iMatchLen)
+                                For iTruncateArrayElement = 1 To UBound(sTruncateArr)
+                                    iTableElement = sinput(iMatchElement).IndexOf(sTruncateArr(iTruncateArrayElement), iMatchLocation + iMatchLen)
                                     ' A later delimiter replaces the current choice only if no
                                     ' delimiter has been found yet or it occurs earlier. The "> 0"
                                     ' test stops a missing delimiter (-1) from replacing one that
