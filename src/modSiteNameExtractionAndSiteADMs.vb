@@ -555,7 +555,7 @@ L4:         s_GetSLDFromDomainName = Mid(sDomainName, SeperatorLocations(1) + 1)
         Dim Line As String
         Dim iTabLoc As Integer, i As Integer, iPageCountPtr As Integer, iPage As Integer, iInternal As Integer
         Dim sTopSite(iSiteCount + 1) As String
-        Dim iLessPtr(iSiteCount + 1) As Integer, iMorePtr(iSiteCount + 1) As Integer, iPageNotUsed() As Integer, iPageCount As Integer
+        Dim iLessPtr(iSiteCount + 1) As Integer, iMorePtr(iSiteCount + 1) As Integer, iPageUsed() As Integer, iPageCount As Integer
         Dim iFirstTime As Integer
 
         'Load Best Sites into trie
@@ -571,7 +571,7 @@ L4:         s_GetSLDFromDomainName = Mid(sDomainName, SeperatorLocations(1) + 1)
 
         'Identify all pages that need to be loaded.
         iFirstTime = 1
-        ReDim iPageNotUsed(50000)
+        ReDim iPageUsed(50000)
         iPageCount = 50000
 
         'Identify all the source pages that are in the best site list.
@@ -584,12 +584,12 @@ L4:         s_GetSLDFromDomainName = Mid(sDomainName, SeperatorLocations(1) + 1)
                     iInternal = iInternal + 1
                     If iInternal > iPageCount Then
                         iPageCount = iPageCount * 2
-                        ReDim Preserve iPageNotUsed(iPageCount)
+                        ReDim Preserve iPageUsed(iPageCount)
                     End If
-                    ' -1 marks a listed page. Entries default to 0, so iPageNotUsed acts as a
+                    ' -1 marks a listed page. Entries default to 0, so iPageUsed acts as a
                     ' per-page boolean.
                     If Trie.i_GetTriePositionForString(Left(Line, iTabLoc - 1), sTopSite, iLessPtr, iMorePtr, iPageCountPtr, True) > 0 Then
-                        iPageNotUsed(iInternal) = -1
+                        iPageUsed(iInternal) = -1
                         Debug.WriteLine("[" & Left(Line, iTabLoc - 1) & "] in list of top 50 targets")
                     Else
                         Debug.WriteLine("[" & Left(Line, iTabLoc - 1) & "] not in list of top 50 targets")
@@ -613,11 +613,11 @@ L4:         s_GetSLDFromDomainName = Mid(sDomainName, SeperatorLocations(1) + 1)
             If Line <> "" Then
                 iTabLoc = InStr(Line, vbTab)
                 If iTabLoc > 1 Then
-                    If iPageNotUsed(iInternal) Then PrintLine(2, Line)
+                    If iPageUsed(iInternal) Then PrintLine(2, Line)
                     iInternal = iInternal + 1
                 Else
                     'Only save links from listed source pages if they link to listed sites.
-                    If iPageNotUsed(iInternal) Then
+                    If iPageUsed(iInternal) Then
                         If Trie.i_GetTriePositionForString(Mid(Line, 2), sTopSite, iLessPtr, iMorePtr, iPageCountPtr, True) Then
                             PrintLine(2, Line)
                         End If
@@ -640,10 +640,10 @@ L4:         s_GetSLDFromDomainName = Mid(sDomainName, SeperatorLocations(1) + 1)
             If Line <> "" Then
                 iTabLoc = InStr(Line, vbTab)
                 If iTabLoc > 1 Then
-                    If iPageNotUsed(iInternal) Then PrintLine(2, Line)
+                    If iPageUsed(iInternal) Then PrintLine(2, Line)
                     iInternal = iInternal + 1
                 Else
-                    If iPageNotUsed(iInternal) Then
+                    If iPageUsed(iInternal) Then
                         PrintLine(2, Line)
                     End If
                 End If
