@@ -1808,15 +1808,15 @@ L0:     MsgBox("File not found! " & sFileName)
     Public Function s_GetDirectoryFromURL(ByRef sURL As String, Optional ByVal bRemoveInitialDot As Boolean = False, Optional ByVal bChopWWW As Boolean = False) As String
         'Gets the directory name from a URL. Optionally removes the initial dot.
         'Used to replace s_SiteOfUrl as it returned just the domain name of a URL and not its directory
-        Dim iDirectoryName As Integer
+        Dim iPos As Integer
         Dim sDomainName As String
         Dim iSlash As Integer
 
-        iDirectoryName = InStr(sURL, "//")
+        iPos = InStr(sURL, "//")
         ' A "//" within the first eight characters is taken as the protocol separator; one further
         ' on is part of the path and kept.
-        If iDirectoryName > 0 AndAlso iDirectoryName <= 8 Then
-            sDomainName = Mid(sURL, iDirectoryName + 2)
+        If iPos > 0 AndAlso iPos <= 8 Then
+            sDomainName = Mid(sURL, iPos + 2)
         Else
             sDomainName = sURL
         End If
@@ -1831,11 +1831,11 @@ L0:     MsgBox("File not found! " & sFileName)
         End If
 
         ' Text up to the first @ is removed, and so is everything from the first colon onwards.
-        iDirectoryName = InStr(sDomainName, "@")
-        If iDirectoryName > 0 Then sDomainName = Mid(sDomainName, iDirectoryName + 1)
+        iPos = InStr(sDomainName, "@")
+        If iPos > 0 Then sDomainName = Mid(sDomainName, iPos + 1)
 
-        iDirectoryName = InStr(sDomainName, ":")
-        If iDirectoryName > 0 Then sDomainName = Left(sDomainName, iDirectoryName - 1)
+        iPos = InStr(sDomainName, ":")
+        If iPos > 0 Then sDomainName = Left(sDomainName, iPos - 1)
 
         ' The two options exclude each other: with both set, a name starting with a dot loses only
         ' the dot.
@@ -2573,12 +2573,12 @@ L0:     MsgBox("File not found! " & sFileName)
 
     Public Sub ReadListOfDomainNamesFromFile(sURLListFileName As String, ByRef sURLList() As String, ByRef iURLListCount As Integer)
 
-        Dim sInLine As String, iSlash As Integer, iInFileCount As Integer
-        iInFileCount = FreeFile()
+        Dim sInLine As String, iSlash As Integer, iInFile As Integer
+        iInFile = FreeFile()
         ' Read list of domains into array
-        FileOpen(iInFileCount, sURLListFileName, OpenMode.Input)
-        Do Until EOF(iInFileCount)
-            sInLine = LineInput(iInFileCount)
+        FileOpen(iInFile, sURLListFileName, OpenMode.Input)
+        Do Until EOF(iInFile)
+            sInLine = LineInput(iInFile)
             If Len(sInLine) > 7 Then If Mid(sInLine, 1, 7) = "http://" Then sInLine = Mid(sInLine, 8)
             iSlash = InStr(sInLine, "/")
             If iSlash > 0 Then
@@ -2599,7 +2599,7 @@ L0:     MsgBox("File not found! " & sFileName)
                 End If
             End If
         Loop
-        FileClose(iInFileCount)
+        FileClose(iInFile)
     End Sub
 
     ''' <summary>
@@ -2682,7 +2682,7 @@ L0:     MsgBox("File not found! " & sFileName)
         'Reads in a URL frequency file, converts to the ADM and saves to disk
         'This is needed to analyse a URL list as an ADM
         Dim i As Integer, iDimension As Integer = i_CountLinesInFile(sSourceFile, False) + 1
-        Dim sPage() As String, iPageLess() As Integer, iPageMore() As Integer, iCount() As Integer, iNext As Integer, iPage As Integer
+        Dim sPage() As String, iPageLess() As Integer, iPageMore() As Integer, iCount() As Integer, iNext As Integer, iFrequency As Integer
         ReDim sPage(iDimension)
         ReDim iPageLess(iDimension)
         ReDim iPageMore(iDimension)
@@ -2696,7 +2696,7 @@ L0:     MsgBox("File not found! " & sFileName)
             If sLine <> "" Then
                 sTab = sLine.Split(CChar(vbTab))
                 If UBound(sTab) > 0 Then
-                    iPage = Val(sTab(1))
+                    iFrequency = Val(sTab(1))
                     If iNext = iDimension Then
                         iDimension = iDimension * 2
                         ReDim Preserve sPage(iDimension)
@@ -2705,7 +2705,7 @@ L0:     MsgBox("File not found! " & sFileName)
                         ReDim Preserve iCount(iDimension)
                     End If
                     'Converts the page into the ADM and counts the frequency
-                    Call Trie.i_GetTriePositionForStringAndRecordCount(ResultsFilesProcessing.s_UrlADM(sTab(0), iADM), iPage, sPage, iCount, iPageLess, iPageMore, iNext)
+                    Call Trie.i_GetTriePositionForStringAndRecordCount(ResultsFilesProcessing.s_UrlADM(sTab(0), iADM), iFrequency, sPage, iCount, iPageLess, iPageMore, iNext)
                 End If
             End If
             sLine = sr.ReadLine
