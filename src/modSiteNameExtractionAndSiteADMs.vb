@@ -1086,17 +1086,17 @@ L0:     MsgBox("[LoadLinkStructureFileAndSaveOnlyListedSitesAndListedLinks] Erro
 
         FileOpen(2, sTargetFile, OpenMode.Output)
 
-        Print(2, "Rank1" & vbTab & iF1(0) & vbTab & iF1(1) & vbTab & "%" & vbTab)
+        Print(2, "Rank1" & vbTab & iF1(TLD_NAME) & vbTab & iF1(COUNT_NAME) & vbTab & "%" & vbTab)
         ' An unset heading slot compares equal to "" in Visual Basic, so a two-column frequency
         ' file adds no weight column anywhere.
-        If iF1(3) <> "" Then Print(2, iF1(3) & vbTab)
+        If iF1(WEIGHT_NAME) <> "" Then Print(2, iF1(WEIGHT_NAME) & vbTab)
 
         'Merge the data from the two sources
         '===================================
-        If iF2(3) <> "" Then
-            PrintLine(2, "Rank2" & vbTab & iF2(1) & vbTab & "%" & vbTab & iF2(3))
+        If iF2(WEIGHT_NAME) <> "" Then
+            PrintLine(2, "Rank2" & vbTab & iF2(COUNT_NAME) & vbTab & "%" & vbTab & iF2(WEIGHT_NAME))
         Else
-            PrintLine(2, "Rank2" & vbTab & iF2(1) & vbTab & "%")
+            PrintLine(2, "Rank2" & vbTab & iF2(COUNT_NAME) & vbTab & "%")
         End If
 
         For iF1Ptr = 1 To iF1DataRows
@@ -1113,10 +1113,10 @@ L0:     MsgBox("[LoadLinkStructureFileAndSaveOnlyListedSitesAndListedLinks] Erro
                 ' The share column is frequency over the file total: 25 out of 200 prints
                 ' 0.125000.
                 Print(2, Format(iF1WeightRankX(iF1IndexX(iF1Ptr)), "#.000") & vbTab & iF1LabelsX(iF1IndexX(iF1Ptr)) & vbTab & Format(iF1FrequencyX(iF1IndexX(iF1Ptr)), "") & vbTab & Format(iF1FrequencyX(iF1IndexX(iF1Ptr)) / iF1Total, "0.000000") & vbTab)
-                If iF1(3) <> "" Then Print(2, Format(iF1WeightX(iF1IndexX(iF1Ptr)), "#.0") & vbTab)
+                If iF1(WEIGHT_NAME) <> "" Then Print(2, Format(iF1WeightX(iF1IndexX(iF1Ptr)), "#.0") & vbTab)
 
                 If iF2Ptr < 1 Then
-                    If iF2(3) <> "" Then
+                    If iF2(WEIGHT_NAME) <> "" Then
                         PrintLine(2, vbTab & vbTab & vbTab)
                     Else
                         PrintLine(2, vbTab & vbTab)
@@ -1124,7 +1124,7 @@ L0:     MsgBox("[LoadLinkStructureFileAndSaveOnlyListedSitesAndListedLinks] Erro
                 Else
                     Print(2, Format(iF2WeightRankX(iF2StringIndex(iF2Ptr)), "#.000") & vbTab & Format(iF2FrequencyX(iF2StringIndex(iF2Ptr)), "") & vbTab _
                             & Format(iF2FrequencyX(iF2StringIndex(iF2Ptr)) / iF2Total, "0.000000"))
-                    If iF2(3) <> "" Then
+                    If iF2(WEIGHT_NAME) <> "" Then
                         PrintLine(2, vbTab & Format(iF2WeightX(iF2StringIndex(iF2Ptr)), "#.0"))
                     Else
                         PrintLine(2)
@@ -1143,11 +1143,11 @@ L0:     MsgBox("[LoadLinkStructureFileAndSaveOnlyListedSitesAndListedLinks] Erro
                 ' Rank, frequency and share of the first file are left blank so that the second
                 ' file's values line up under their own headings.
                 Print(2, vbTab & iF2LabelsX(iF2IndexX(iF2Ptr)) & vbTab & vbTab & vbTab)
-                If iF1(3) <> "" Then Print(2, vbTab)
+                If iF1(WEIGHT_NAME) <> "" Then Print(2, vbTab)
 
                 Print(2, Format(iF2WeightRankX(iF2IndexX(iF2Ptr)), "#.000") & vbTab & Format(iF2FrequencyX(iF2IndexX(iF2Ptr)), "") & vbTab _
                         & Format(iF2FrequencyX(iF2IndexX(iF2Ptr)) / iF2Total, "0.000000"))
-                If iF2(3) <> "" Then
+                If iF2(WEIGHT_NAME) <> "" Then
                     PrintLine(2, vbTab & Format(iF2WeightX(iF2IndexX(iF2Ptr)), "#.0"))
                 Else
                     PrintLine(2)
@@ -1179,11 +1179,11 @@ L0:     MsgBox("[LoadLinkStructureFileAndSaveOnlyListedSitesAndListedLinks] Erro
         FileOpen(1, sSummaryFile, OpenMode.Input)
         sFrequencyLine = LineInput(1)
         sFrequencyLabels = Split(sFrequencyLine, vbTab)
-        sHeadings(1) = sFrequencyLabels(0)
+        sHeadings(COUNT_NAME) = sFrequencyLabels(0)
 
         'Only read in the two columns of interest
         If UBound(sFrequencyLabels) = 1 Then
-            sHeadings(0) = sFrequencyLabels(1)
+            sHeadings(TLD_NAME) = sFrequencyLabels(1)
             Do Until EOF(1)
                 sFrequencyLine = LineInput(1)
                 If sFrequencyLine <> "" Then
@@ -1195,8 +1195,8 @@ L0:     MsgBox("[LoadLinkStructureFileAndSaveOnlyListedSitesAndListedLinks] Erro
             Loop
         ElseIf UBound(sFrequencyLabels) = 2 Then
             'Read in frequency and weight and name
-            sHeadings(3) = sFrequencyLabels(1)
-            sHeadings(0) = sFrequencyLabels(2)
+            sHeadings(WEIGHT_NAME) = sFrequencyLabels(1)
+            sHeadings(TLD_NAME) = sFrequencyLabels(2)
             Do Until EOF(1)
                 sFrequencyLine = LineInput(1)
                 If sFrequencyLine <> "" Then
