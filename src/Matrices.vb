@@ -1715,7 +1715,7 @@ Module Matrices
         If fMaxSize > 0 Then
             For ptr = 1 To iNodeCount
                 ' The largest node becomes 10. Example: 40 against a maximum of 80 gives 5.0.
-                fNodeSize(ptr) = fNodeSize(ptr) / fMaxSize * 10
+                fNodeSize(ptr) = fNodeSize(ptr) / fMaxSize * igMaxPajekVertexSize
             Next ptr
         End If
     End Sub
