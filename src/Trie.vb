@@ -1192,7 +1192,7 @@ Module Trie
 	''' Rows of sTabSepDataFile with fewer entries than iNameCol + 1
 	''' are ignored.</remarks>
 	Public Sub ReadTrieOfColumnValuesAndLinesAndHeader(ByRef sTabSepDataFile As String, ByRef iNameCol As Integer, ByRef sHeader As String, _
-		 ByRef sName() As String, ByRef iNameLessPtr() As Integer, ByRef sNameMorePtr() As Integer, ByRef sNameLine() As String, _
+		 ByRef sName() As String, ByRef iNameLessPtr() As Integer, ByRef iNameMorePtr() As Integer, ByRef sNameLine() As String, _
 		ByRef iNameCount As Integer, ByRef iNameMax As Integer)
 		Dim sInputLine As String
 		Dim sLine() As String
@@ -1207,7 +1207,7 @@ Module Trie
 			iNameMax = 1000
 			ReDim sName(iNameMax)
 			ReDim iNameLessPtr(iNameMax)
-			ReDim sNameMorePtr(iNameMax)
+			ReDim iNameMorePtr(iNameMax)
 			ReDim sNameLine(iNameMax)
 			iNameCount = 0
 		End If
@@ -1235,12 +1235,12 @@ Module Trie
 					iNameMax = iNameMax * 2
 					ReDim Preserve sName(iNameMax)
 					ReDim Preserve iNameLessPtr(iNameMax)
-					ReDim Preserve sNameMorePtr(iNameMax)
+					ReDim Preserve iNameMorePtr(iNameMax)
 					ReDim Preserve sNameLine(iNameMax)
 				End If
 
 				'add value to trie
-				i = i_GetTriePositionForString(sLine(iNameCol), sName, iNameLessPtr, sNameMorePtr, iNameCount)
+				i = i_GetTriePositionForString(sLine(iNameCol), sName, iNameLessPtr, iNameMorePtr, iNameCount)
 				' A repeated key overwrites the stored line, so the last row for each key is kept.
 				sNameLine(i) = sInputLine
 			End If
@@ -1877,14 +1877,14 @@ Module Trie
 	''' Each unique value in iNameCol of sTabSepDataFile is placed in a trie
 	''' whose sorted string list is sName; pointers for the less and more
 	''' branches of the trie are held in the parallel array iNameLessPtr and
-	''' sNameMorePtr. The value in column iValueCol of each row is recorded
+	''' iNameMorePtr. The value in column iValueCol of each row is recorded
 	''' in iNameValue(iNameValueRow, pos), where pos is the position in the
 	''' trie of the value in column iNameCol of that row. If the header is stated
 	''' to be in the first row, this is ignored when reading the file.
 	''' If bBlockNewValuesFromTrie is true, values not already in the trie
 	''' are skipped.
 	''' </summary>
-	Public Sub ReadTrieOfColumnValueFrequenciesMultipleValues(ByRef sTabSepDataFile As String, ByRef bFirstLineIsHeader As Boolean, ByVal bBlockNewValuesFromTrie As Boolean, ByRef iNameCol As Integer, ByRef iValueCol As Integer, ByRef sName() As String, ByRef iNameLessPtr() As Integer, ByRef sNameMorePtr() As Integer, ByRef iNameCount As Integer, ByRef iNameValue(,) As Integer, ByRef iNameValueRow As Integer)
+	Public Sub ReadTrieOfColumnValueFrequenciesMultipleValues(ByRef sTabSepDataFile As String, ByRef bFirstLineIsHeader As Boolean, ByVal bBlockNewValuesFromTrie As Boolean, ByRef iNameCol As Integer, ByRef iValueCol As Integer, ByRef sName() As String, ByRef iNameLessPtr() As Integer, ByRef iNameMorePtr() As Integer, ByRef iNameCount As Integer, ByRef iNameValue(,) As Integer, ByRef iNameValueRow As Integer)
 		' Nothing here enlarges any array. The second dimension of iNameValue must cover every
 		' index the trie can return. Without blocking, sName and the pointer arrays must already
 		' have room for the new keys.
@@ -1906,7 +1906,7 @@ Module Trie
 			If Not UBound(sLine) < iNameCol Then
 
 				'if bBlockNewValuesFromTrie = true, then i = 0 upon return and item not in trie
-				i = i_GetTriePositionForString(sLine(iNameCol), sName, iNameLessPtr, sNameMorePtr, iNameCount, bBlockNewValuesFromTrie)
+				i = i_GetTriePositionForString(sLine(iNameCol), sName, iNameLessPtr, iNameMorePtr, iNameCount, bBlockNewValuesFromTrie)
 				' In blocked mode 0 means the key is not in the trie.
 				If i > 0 Then
 					' The row check covers only iNameCol, so a missing iValueCol, a value outside
@@ -1929,14 +1929,14 @@ Module Trie
 	''' Each unique value in iNameCol of sTabSepDataFile is placed in a trie
 	''' whose sorted string list is sName; pointers for the less and more
 	''' branches of the trie are held in the parallel array iNameLessPtr and
-	''' sNameMorePtr. The value in column iValueCol of each row is recorded
+	''' iNameMorePtr. The value in column iValueCol of each row is recorded
 	''' in iFreq at the position in the trie of the value in column iNameCol
 	''' of that row. If the header is stated to be in the first row, this is
 	''' ignored when reading the file. If bBlockNewValuesFromTrie is true,
 	''' values not already in the trie are skipped; otherwise the arrays are
 	''' enlarged as needed.
 	''' </summary>
-	Public Sub ReadTrieOfColumnValueFrequencies(ByRef sTabSepDataFile As String, ByRef bFirstLineIsHeader As Boolean, ByVal bBlockNewValuesFromTrie As Boolean, ByRef iNameCol As Integer, ByRef iValueCol As Integer, ByRef sName() As String, ByRef iNameLessPtr() As Integer, ByRef sNameMorePtr() As Integer, ByRef iNameCount As Integer, ByRef iNameMax As Integer, ByRef iFreq() As Integer)
+	Public Sub ReadTrieOfColumnValueFrequencies(ByRef sTabSepDataFile As String, ByRef bFirstLineIsHeader As Boolean, ByVal bBlockNewValuesFromTrie As Boolean, ByRef iNameCol As Integer, ByRef iValueCol As Integer, ByRef sName() As String, ByRef iNameLessPtr() As Integer, ByRef iNameMorePtr() As Integer, ByRef iNameCount As Integer, ByRef iNameMax As Integer, ByRef iFreq() As Integer)
 		Dim sInputLine As String
 		Dim sLine() As String
 		Dim i As Integer
@@ -1961,13 +1961,13 @@ Module Trie
 					iNameMax = iNameMax * 2
 					ReDim Preserve sName(iNameMax)
 					ReDim Preserve iNameLessPtr(iNameMax)
-					ReDim Preserve sNameMorePtr(iNameMax)
+					ReDim Preserve iNameMorePtr(iNameMax)
 					ReDim Preserve iFreq(iNameMax)
 
 				End If
 
 				'if bBlockNewValuesFromTrie = true, then i = 0 upon return and item not in trie
-				i = i_GetTriePositionForString(sLine(iNameCol), sName, iNameLessPtr, sNameMorePtr, iNameCount, bBlockNewValuesFromTrie)
+				i = i_GetTriePositionForString(sLine(iNameCol), sName, iNameLessPtr, iNameMorePtr, iNameCount, bBlockNewValuesFromTrie)
 				' In blocked mode 0 means the key is not in the trie.
 				If i > 0 Then
 					' The row check covers only iNameCol, so a missing iValueCol or a value
