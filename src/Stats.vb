@@ -117,13 +117,13 @@ Partial Module Stats
         Dim i As Integer
         If iArrLast <= iArrFirst Then Return 0
         If fStandardDeviation <= 0 Then Return Double.NaN
-        Dim m4 As Integer = iArrLast - iArrFirst + 1
+        Dim n As Integer = iArrLast - iArrFirst + 1
         Dim Sum As Double = Math.Pow((fArr(iArrFirst) - fMean), 4)
         For i = iArrFirst + 1 To iArrLast
             Sum += Math.Pow((fArr(i) - fMean), 4)
         Next i
-        Sum /= m4
-        Return Sum / Math.Pow(fStandardDeviation * (m4 - 1) / m4, 4)
+        Sum /= n
+        Return Sum / Math.Pow(fStandardDeviation * (n - 1) / n, 4)
     End Function
     Public Function f_SampleKurtosisExcess(ByRef fArr() As Double, ByRef fMean As Double, ByRef fStandardDeviation As Double, iArrFirst As Integer, iArrLast As Integer) As Double
         ' Fewer than two values return -3, matching the kurtosis of 0 minus 3.
