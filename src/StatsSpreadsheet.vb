@@ -350,26 +350,26 @@ Partial Module Stats
 
         Dim FileIn As System.IO.StreamReader
         Dim strline As String
-        Dim iArray() As String
-        Dim iFile As Integer
+        Dim sArray() As String
+        Dim iField As Integer
         Dim name As String
         Dim sGroupName As String
-        Dim Season As Integer
+        Dim iUnderscorePos As Integer
         Dim Year As Integer
-        Dim iMale As Integer
+        Dim iGender As Integer
         Dim iGroupIndex As Integer
         name = s_FileNameOfFileWithoutExtension(sSourceFile)
-        Season = name.IndexOf("_")
-        name = name.Substring(0, Season)
+        iUnderscorePos = name.IndexOf("_")
+        name = name.Substring(0, iUnderscorePos)
         ' Only the part before the first underscore is used. A name without an underscore makes
         ' Substring throw. Its last two characters give the field, e.g. 12 gives index 2.
-        iFile = Val(name.Substring(name.Length - 2)) - 10
+        iField = Val(name.Substring(name.Length - 2)) - 10
         Select Case name.Substring(name.Length - 3, 1)
             Case "M"
-                iMale = 0
+                iGender = 0
 
             Case "F"
-                iMale = 1
+                iGender = 1
 
             ' Any other letter skips the whole file without reading it.
             Case Else
@@ -388,23 +388,23 @@ Partial Module Stats
             strline = FileIn.ReadLine()
         End If
         Do Until strline Is Nothing
-            iArray = strline.Split(vbTab)
+            sArray = strline.Split(vbTab)
             ' Rows need at least seven columns, because indexes 0 to 6 are read.
-            If UBound(iArray) >= 6 Then
+            If UBound(sArray) >= 6 Then
                 ' The year comes from characters 7 to 10 of the first column, offset by iYearMin.
                 ' With 1996, a year of 2005 gives index 9. A first column shorter than 10
                 ' characters throws.
-                Year = Val(iArray(0).Substring(6, 4)) - iYearMin
+                Year = Val(sArray(0).Substring(6, 4)) - iYearMin
                 ' Years outside iYearMin to iYearMin + iYearMax are dropped, so the year index
                 ' stays within the arrays.
                 If Year >= 0 AndAlso Year <= iYearMax Then
                     ' Column 3 is not read. A later file with the same group, gender, field and
                     ' year overwrites this slot.
-                    iSampleSize(iGroupIndex, iMale, iFile, Year) = Val(iArray(1))
-                    fMean(iGroupIndex, iMale, iFile, Year) = Val(iArray(2))
-                    fSD(iGroupIndex, iMale, iFile, Year) = Val(iArray(4))
-                    fSkew(iGroupIndex, iMale, iFile, Year) = Val(iArray(5))
-                    fKurtosis(iGroupIndex, iMale, iFile, Year) = Val(iArray(6))
+                    iSampleSize(iGroupIndex, iGender, iField, Year) = Val(sArray(1))
+                    fMean(iGroupIndex, iGender, iField, Year) = Val(sArray(2))
+                    fSD(iGroupIndex, iGender, iField, Year) = Val(sArray(4))
+                    fSkew(iGroupIndex, iGender, iField, Year) = Val(sArray(5))
+                    fKurtosis(iGroupIndex, iGender, iField, Year) = Val(sArray(6))
                 End If
             End If
             strline = FileIn.ReadLine()
