@@ -157,8 +157,8 @@ Partial Module Stats
             MsgBox("No data in " & sSourceFile)
             Exit Sub
         End If
-        Dim sSourceData1(iGroupCount) As Double
-        Dim sSourceData2(iGroupCount) As Double
+        Dim fSourceData1(iGroupCount) As Double
+        Dim fSourceData2(iGroupCount) As Double
         Dim iDataGroups(iGroupCount) As Integer
         Dim dtDates(iGroupCount) As Date
         Dim iYears(iGroupCount) As Integer
@@ -166,7 +166,7 @@ Partial Module Stats
 
         ' The per-group arrays below are sized from iTargetRowCount as set by this call, so it
         ' must run first.
-        ReadDataAndDate(sSourceFile, iData1Col, iData2Col, iDatesCol, iDateType, bTreatMinus1AsZero, dtDates, iYears, iMonths, iTargetRowCount, sSourceData1, sSourceData2, iDataGroups, iSourceRowCount)
+        ReadDataAndDate(sSourceFile, iData1Col, iData2Col, iDatesCol, iDateType, bTreatMinus1AsZero, dtDates, iYears, iMonths, iTargetRowCount, fSourceData1, fSourceData2, iDataGroups, iSourceRowCount)
 
         Dim fMeans1(iTargetRowCount) As Double
         Dim fMeans2(iTargetRowCount) As Double
@@ -174,7 +174,7 @@ Partial Module Stats
         Dim fSpearman(iTargetRowCount) As Double
         Dim iGroupCounts(iTargetRowCount) As Integer
 
-        CorrelateDataByInteger(sSourceData1, sSourceData2, iDataGroups, iSourceRowCount, iTargetRowCount, iGroupCounts, fMeans1, fMeans2, fPearson, fSpearman)
+        CorrelateDataByInteger(fSourceData1, fSourceData2, iDataGroups, iSourceRowCount, iTargetRowCount, iGroupCounts, fMeans1, fMeans2, fPearson, fSpearman)
 
         FileOut = New System.IO.StreamWriter(sTargetFile)
         FileOut.WriteLine("Date" & vbTab & "SampleSize" & vbTab & "mean1" & vbTab & "mean2" & vbTab & "Pearson" & vbTab & "Spearman")
@@ -196,8 +196,8 @@ Partial Module Stats
             MsgBox("No data in " & sSourceFile)
             Exit Sub
         End If
-        Dim sSourceData1(iGroupCount) As Double
-        Dim sSourceData2(iGroupCount) As Double
+        Dim fSourceData1(iGroupCount) As Double
+        Dim fSourceData2(iGroupCount) As Double
         Dim iDataGroups(iGroupCount) As Integer
         Dim sGroups(iGroupCount) As String
         Dim iOrder(iGroupCount) As Integer
@@ -205,7 +205,7 @@ Partial Module Stats
 
         ' The per-group arrays below are sized from iTargetRowCount as set by this call, so it
         ' must run first.
-        ReadDoublesWithStringTrie(sSourceFile, iData1Col, iData2Col, iTextCol, bTreatMinus1AsZero, sGroups, iOrder, iOrderPtr, iTargetRowCount, sSourceData1, sSourceData2, iDataGroups, iSourceRowCount)
+        ReadDoublesWithStringTrie(sSourceFile, iData1Col, iData2Col, iTextCol, bTreatMinus1AsZero, sGroups, iOrder, iOrderPtr, iTargetRowCount, fSourceData1, fSourceData2, iDataGroups, iSourceRowCount)
 
         Dim fMeans1(iTargetRowCount) As Double
         Dim fMeans2(iTargetRowCount) As Double
@@ -213,7 +213,7 @@ Partial Module Stats
         Dim fSpearman(iTargetRowCount) As Double
         Dim iGroupCounts(iTargetRowCount) As Integer
 
-        CorrelateDataByInteger(sSourceData1, sSourceData2, iDataGroups, iSourceRowCount, iTargetRowCount, iGroupCounts, fMeans1, fMeans2, fPearson, fSpearman)
+        CorrelateDataByInteger(fSourceData1, fSourceData2, iDataGroups, iSourceRowCount, iTargetRowCount, iGroupCounts, fMeans1, fMeans2, fPearson, fSpearman)
 
         FileOut = New System.IO.StreamWriter(sTargetFile)
         FileOut.WriteLine("Group" & vbTab & "SampleSize" & vbTab & "mean1" & vbTab & "mean2" & vbTab & "Pearson" & vbTab & "Spearman")
