@@ -236,7 +236,7 @@ ByRef iArticleCount As Integer, ByRef iArticleMax As Integer, ByRef swOut As Str
         ' Assumes one line of header which is ignored in processing
         ' Finds first field in Affiliation(s)
         Dim j As Integer
-        Dim sWordnessString As String
+        Dim sFirstAuthorCountry As String
 								Dim srIn As New StreamReader(sInfile)
 								Dim sLine As String = srIn.ReadLine
 								If sLine IsNot Nothing Then sLine = srIn.ReadLine
@@ -247,11 +247,11 @@ ByRef iArticleCount As Integer, ByRef iArticleMax As Integer, ByRef swOut As Str
                     ' Log is the natural log, so iLen = 1000 gives 6.907755. An empty title and
                     ' abstract give Log(0), which is negative infinity.
                     swOut.Write(i_ScopusID(sLineList(igScopusApiIdCol)) & vbTab & iLen & vbTab & Format(Log(iLen), "0.000000") & vbTab & s_GetYearOrScopusYear(sLineList(igScopusApiDateCol)))
-                    sWordnessString = s_ScopusFirstAuthorCountryAffiliation(sLineList(igScopusApiCountryCol))
+                    sFirstAuthorCountry = s_ScopusFirstAuthorCountryAffiliation(sLineList(igScopusApiCountryCol))
                     ' One column per country, in the same order as the header. This order must
                     ' stay in step with MakeRegressionOutputForScopusApiWithChatGptScores_Header.
                     For j = 0 To UBound(sCountryName)
-                        swOut.Write(vbTab & i_TextEqual(sCountryName(j), sWordnessString))
+                        swOut.Write(vbTab & i_TextEqual(sCountryName(j), sFirstAuthorCountry))
                     Next j
                     swOut.WriteLine(vbTab & sLineList(iChatGptCol))
                 End If
