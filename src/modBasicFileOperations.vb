@@ -675,7 +675,7 @@ Partial Module modBasicFileOperations
     Public Sub RemoveTagsFromHTMLSegmentAndUpdatePositionSlow(ByRef sHTML As String, ByRef iPos As Integer)
         'Removes tags from HTML until none are left
 
-        Dim iIn, iOut, iNewLength As Integer
+        Dim iIn, iOut, iPrevLength As Integer
         iIn = sHTML.IndexOf("<")
 
         Do While iIn >= 0
@@ -684,7 +684,7 @@ Partial Module modBasicFileOperations
             If iPos > iIn Then iPos -= (iOut - iIn + 1)
             If iPos < 0 Then iPos = 0
 
-            iNewLength = sHTML.Length
+            iPrevLength = sHTML.Length
 
             If iIn = 0 Then
                 If iOut = sHTML.Length - 1 Then
@@ -704,7 +704,7 @@ Partial Module modBasicFileOperations
             End If
 
             'Clean up when last sub-chunk is removed, or just return file if nothing was cut out
-            If sHTML.Length < 3 OrElse sHTML.Length >= iNewLength Then Exit Sub
+            If sHTML.Length < 3 OrElse sHTML.Length >= iPrevLength Then Exit Sub
 
             'Just start scanning at current iIn location
             iIn = sHTML.IndexOf("<", iIn)
