@@ -1696,7 +1696,7 @@ Public Class ConvertToMySql
                                          ByRef bKeywordArticleWritten As Boolean)
 
         ' Keywords are lower-cased, trimmed, escaped, stripped of accents and cut to
-        ' igKeywordLengthMax, then sorted through iAuthorPos so that equal neighbours can be
+        ' igKeywordLengthMax, then sorted through iKeywordOrder so that equal neighbours can be
         ' dropped. Example: "Fish|fish |Cod" writes cod and fish. The comparison uses the final,
         ' truncated text, so two keywords that differ only past the cap count as one.
         Static iKeywordArticleInsertCount As Int32
@@ -1704,7 +1704,7 @@ Public Class ConvertToMySql
         If sData(WoSandScopus.igScopusApiKeywordsCol) = "" Then Exit Sub 'skip articles without keywords
 
         Dim dataKeywords() As String = Split(sData(WoSandScopus.igScopusApiKeywordsCol), "|")
-        Dim iAuthorPos(UBound(dataKeywords)) As Int32 'used for QuickSortViaIndex routine as sorting function
+        Dim iKeywordOrder(UBound(dataKeywords)) As Int32 'used for QuickSortViaIndex routine as sorting function
         For iKeyword As Int32 = 0 To UBound(dataKeywords)
             dataKeywords(iKeyword) = dataKeywords(iKeyword).ToLower.Trim
             ' Empty entries stay in the list for the sort but are never written.
@@ -1713,31 +1713,31 @@ Public Class ConvertToMySql
                 dataKeywords(iKeyword) = s_StripAccentMarks(dataKeywords(iKeyword))
                 If dataKeywords(iKeyword).Length > igKeywordLengthMax Then Call TextProcessing.TruncateBeforeCharacter(dataKeywords(iKeyword), igKeywordLengthMax, " ")
             End If
-            iAuthorPos(iKeyword) = iKeyword
+            iKeywordOrder(iKeyword) = iKeyword
         Next
-        ' A single keyword needs no sort, and iAuthorPos keeps the identity order.
-        If UBound(dataKeywords) > 0 Then Sort.QuickSortStringsViaIndex(dataKeywords, iAuthorPos, 0, UBound(dataKeywords)) 'sort the list alphabetically
+        ' A single keyword needs no sort, and iKeywordOrder keeps the identity order.
+        If UBound(dataKeywords) > 0 Then Sort.QuickSortStringsViaIndex(dataKeywords, iKeywordOrder, 0, UBound(dataKeywords)) 'sort the list alphabetically
         For i As Int32 = 0 To UBound(dataKeywords)
-            If dataKeywords(iAuthorPos(i)).Length > 0 Then
-                If i = 0 OrElse dataKeywords(iAuthorPos(i)) <> dataKeywords(iAuthorPos(i - 1)) Then
+            If dataKeywords(iKeywordOrder(i)).Length > 0 Then
+                If i = 0 OrElse dataKeywords(iKeywordOrder(i)) <> dataKeywords(iKeywordOrder(i - 1)) Then
                     iKeywordArticleInsertCount += 1
                     'write the Keyword article table if not the same key word as the last word
                     If bgSaveAsSQL = True Then
                         If bKeywordArticleWritten = True And iKeywordArticleInsertCount Mod 1000 <> 0 Then
-                            swKeywordArticleTable.WriteLine(",(NULL,'" & dataKeywords(iAuthorPos(i)) & "'," & iArticleId & ")")
+                            swKeywordArticleTable.WriteLine(",(NULL,'" & dataKeywords(iKeywordOrder(i)) & "'," & iArticleId & ")")
                         Else
                             swKeywordArticleTable.WriteLine(";")
                             iKeywordArticleInsertCount = 0
                             swKeywordArticleTable.WriteLine("INSERT INTO `keyword_article` VALUES")
-                            swKeywordArticleTable.WriteLine("(NULL,'" & dataKeywords(iAuthorPos(i)) & "'," & iArticleId & ")")
+                            swKeywordArticleTable.WriteLine("(NULL,'" & dataKeywords(iKeywordOrder(i)) & "'," & iArticleId & ")")
                             bKeywordArticleWritten = True
                         End If
                     Else
                         If bgTabDelimited = True Then
-                            swKeywordArticleTable.WriteLine(dataKeywords(iAuthorPos(i)) & vbTab & iArticleId)
+                            swKeywordArticleTable.WriteLine(dataKeywords(iKeywordOrder(i)) & vbTab & iArticleId)
                             bKeywordArticleWritten = True
                         Else
-                            swKeywordArticleTable.WriteLine("NULL,'" & dataKeywords(iAuthorPos(i)) & "'," & iArticleId)
+                            swKeywordArticleTable.WriteLine("NULL,'" & dataKeywords(iKeywordOrder(i)) & "'," & iArticleId)
                             bKeywordArticleWritten = True
                         End If
                     End If
