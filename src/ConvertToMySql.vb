@@ -832,8 +832,8 @@ Public Class ConvertToMySql
         Dim bJournalWritten As Boolean = False, bIssnWritten As Boolean = False
         Dim bJournalFieldWritten As Boolean = False, bKeywordArticleWritten As Boolean = False
         Dim sScopusApiFiles() As String = System.IO.Directory.GetFiles(sSourceFolder, WoSandScopus.sgScopusApiFilenamePattern)
-        Dim iTopArticleCounter As Int32 = UBound(sScopusApiFiles)
-        For iFileLoop As Int32 = 0 To iTopArticleCounter
+        Dim iTopFile As Int32 = UBound(sScopusApiFiles)
+        For iFileLoop As Int32 = 0 To iTopFile
             bArticleWritten = False     'resetting flag for each file
             LookBusyDoingArray(iFileLoop, sScopusApiFiles, frmSearch)
             ConvertScopusApiFileToMySQL(sScopusApiFiles(iFileLoop), bEraseAbstract, bCleanAbstract, iDataYear, swArticleTable, swAuthorTable, swAuthorArticleTable, swInstitutionTable, swInstitutionArticleTable, swYearCitesTable, swJournalTable, swIssnTable, swJournalFieldTable, swKeywordArticleTable, bArticleWritten, bAuthorWritten, bAuthorArticleWritten, bInstitutionWritten, bInstitutionArticleWritten, bYearCitesWritten, bJournalWritten, bIssnWritten, bJournalFieldWritten, bKeywordArticleWritten, frmSearch) 'pass the datafile StreamReader and the file for the relational bridge table
