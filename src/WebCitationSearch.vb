@@ -1653,13 +1653,13 @@ Partial Module WebCitationSearch
 
         If sAddressField Is Nothing OrElse sAddressField = "" Then Exit Sub
 
-        Dim sContainsInstitutionLevelDivision As Boolean
+        Dim bContainsInstitutionLevelDivision As Boolean
 
         'make institution list and primary (institutional address) country list
         i = i_CountMatchingCharsInString(sAddressField, "]") + 1
         ReDim sCountries(i)
         ReDim sInstitutions(i)
-        sContainsInstitutionLevelDivision = False
+        bContainsInstitutionLevelDivision = False
 
         iAuthorsFound = i_CountAuthorsInAddressField(sAddressField)
 
@@ -1668,8 +1668,8 @@ Partial Module WebCitationSearch
         sDepartments = Split(sAddressField, ";")
         iDepartments = UBound(sDepartments) + 1
         For iDepartment = 0 To iDepartments - 1
-            Call ExtractInstitutionAndCountryFromDepartmentAddress(sDepartments(iDepartment), sCurrentCountry, sCurrentInstitution, sContainsInstitutionLevelDivision)
-            If sContainsInstitutionLevelDivision Then bError = True
+            Call ExtractInstitutionAndCountryFromDepartmentAddress(sDepartments(iDepartment), sCurrentCountry, sCurrentInstitution, bContainsInstitutionLevelDivision)
+            If bContainsInstitutionLevelDivision Then bError = True
 
             For iCountry = 0 To iCountries - 1
                 If sCountries(iCountry) = sCurrentCountry Then Exit For
