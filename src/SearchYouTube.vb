@@ -2150,11 +2150,11 @@ Module SearchYouTube
         Dim sInRow As String
         Dim dVideoDate As Date
         Dim tsVideoAge As TimeSpan
-        Dim iViewCount(10000) As Integer 'Count of videos by age in days
-        Dim iViewAtPublicationCount(2000) As Integer '= age of uploaders at upload
-        Dim iVideoWatchCount(10000) As Integer 'Count of videos by location
-        Dim iSubscriberCount(1000) As Integer 'Count of videos by relationship
-        Dim iVideoPublicationYear, iVideoAgeYear, i, iSubscriberCountParamAtPublicationDate, j As Integer
+        Dim iVideoAgeDaysCount(10000) As Integer 'Count of videos by age in days
+        Dim iPublisherAgeCount(2000) As Integer '= age of uploaders at upload
+        Dim iLocationVideoCount(10000) As Integer 'Count of videos by location
+        Dim iRelationshipVideoCount(1000) As Integer 'Count of videos by relationship
+        Dim iCommaPos, iVideoAgeYear, i, iPublisherAgeAtPublication, j As Integer
         Dim iLocationCount As Integer
         Dim iRelITemCount As Integer
         Dim sLocText(10000) As String
@@ -2193,16 +2193,16 @@ Module SearchYouTube
                     iVideoAgeYear = CInt(Int((tsVideoAge.Days + 183) / 365))
                     ' Only ages from 0 to 10000 days are binned. Others still count as videos and
                     ' appear later as "Unknown".
-                    If tsVideoAge.Days >= 0 AndAlso tsVideoAge.Days <= 10000 Then iViewCount(tsVideoAge.Days) += 1
-                    iSubscriberCountParamAtPublicationDate = CInt(Val(sVideoArray(24)))
+                    If tsVideoAge.Days >= 0 AndAlso tsVideoAge.Days <= 10000 Then iVideoAgeDaysCount(tsVideoAge.Days) += 1
+                    iPublisherAgeAtPublication = CInt(Val(sVideoArray(24)))
                     ' Values of 0 or less are left as they are. Positive values are reduced by the
                     ' video's age in years and floored at 0, so 30 for a 2-year-old video becomes
                     ' 28. Bin 0 is never printed because the output loop starts at 1.
-                    If iSubscriberCountParamAtPublicationDate > 0 Then
-                        iSubscriberCountParamAtPublicationDate -= iVideoAgeYear
-                        If iSubscriberCountParamAtPublicationDate < 0 Then iSubscriberCountParamAtPublicationDate = 0
+                    If iPublisherAgeAtPublication > 0 Then
+                        iPublisherAgeAtPublication -= iVideoAgeYear
+                        If iPublisherAgeAtPublication < 0 Then iPublisherAgeAtPublication = 0
                     End If
-                    iViewAtPublicationCount(iSubscriberCountParamAtPublicationDate) += 1
+                    iPublisherAgeCount(iPublisherAgeAtPublication) += 1
                     Select Case sVideoArray(27)
                         Case "m"
                             iMale += 1
@@ -2211,19 +2211,18 @@ Module SearchYouTube
                     End Select
                     If sVideoArray(31) <> "" Then
                         'Location
-                        iVideoPublicationYear = sVideoArray(31).LastIndexOf(", ") 'for address detail location is after the last comma
-                        ' iVideoPublicationYear holds a comma position here. "A, B, UK" becomes
-                        ' "UK", and "Paris,FR" becomes "FR".
-                        If iVideoPublicationYear > 0 Then sVideoArray(31) = sVideoArray(31).Substring(iVideoPublicationYear + 2)
-                        iVideoPublicationYear = sVideoArray(31).LastIndexOf(",")
-                        If iVideoPublicationYear > 0 Then sVideoArray(31) = sVideoArray(31).Substring(iVideoPublicationYear + 1)
+                        iCommaPos = sVideoArray(31).LastIndexOf(", ") 'for address detail location is after the last comma
+                        ' "A, B, UK" becomes "UK", and "Paris,FR" becomes "FR".
+                        If iCommaPos > 0 Then sVideoArray(31) = sVideoArray(31).Substring(iCommaPos + 2)
+                        iCommaPos = sVideoArray(31).LastIndexOf(",")
+                        If iCommaPos > 0 Then sVideoArray(31) = sVideoArray(31).Substring(iCommaPos + 1)
                         If sVideoArray(31).IndexOf(" ") >= 0 Then sVideoArray(31) = sVideoArray(31).Trim
                         'Find the location if it has already been logged or log it if it has not
                         For i = 1 To iLocationCount
                             If sVideoArray(31) = sLocText(i) Then
-                                ' iVideoWatchCount is reused here as the count per location, with
+                                ' iLocationVideoCount counts the videos per location, with
                                 ' sLocText holding the matching names.
-                                iVideoWatchCount(i) += 1
+                                iLocationVideoCount(i) += 1
                                 Exit For
                             End If
                         Next
@@ -2232,23 +2231,23 @@ Module SearchYouTube
                         If i = iLocationCount + 1 AndAlso iLocationCount < 10000 Then 'Not yet got this one logged
                             iLocationCount += 1
                             sLocText(iLocationCount) = sVideoArray(31)
-                            iVideoWatchCount(iLocationCount) = 1
+                            iLocationVideoCount(iLocationCount) = 1
                         End If
                     End If
                     If sVideoArray(34) <> "" Then
                         'Relationship
                         For i = 1 To iRelITemCount
                             If sVideoArray(34) = sRelText(i) Then
-                                ' iSubscriberCount is reused here as the count per relationship
+                                ' iRelationshipVideoCount counts the videos per relationship
                                 ' value, with sRelText holding the values.
-                                iSubscriberCount(i) += 1
+                                iRelationshipVideoCount(i) += 1
                                 Exit For
                             End If
                         Next
                         If i = iRelITemCount + 1 AndAlso iRelITemCount < 10000 Then 'Not yet got this one logged
                             iRelITemCount += 1
                             sRelText(iRelITemCount) = sVideoArray(34)
-                            iSubscriberCount(iRelITemCount) = 1
+                            iRelationshipVideoCount(iRelITemCount) = 1
                         End If
                     End If
                     'Save the view count statistics
@@ -2286,26 +2285,26 @@ Module SearchYouTube
         swSummary.WriteLine()
         swSummary.WriteLine("Location" & vbTab & "Count")
         For i = 1 To iLocationCount
-            swSummary.WriteLine(sLocText(i) & vbTab & CStr(iVideoWatchCount(i)))
+            swSummary.WriteLine(sLocText(i) & vbTab & CStr(iLocationVideoCount(i)))
         Next
         swSummary.WriteLine()
         swSummary.WriteLine("Relationship" & vbTab & "Count")
         For i = 1 To iRelITemCount
-            swSummary.WriteLine(sRelText(i) & vbTab & CStr(iSubscriberCount(i)))
+            swSummary.WriteLine(sRelText(i) & vbTab & CStr(iRelationshipVideoCount(i)))
         Next
         swSummary.WriteLine()
         swSummary.WriteLine("Publisher age at publication" & vbTab & "Count")
         For i = 1 To 2000
-            If iViewAtPublicationCount(i) > 0 Then swSummary.WriteLine(CStr(i) & vbTab & CStr(iViewAtPublicationCount(i)))
+            If iPublisherAgeCount(i) > 0 Then swSummary.WriteLine(CStr(i) & vbTab & CStr(iPublisherAgeCount(i)))
         Next
         swSummary.WriteLine()
         swSummary.WriteLine("Video age (days)" & vbTab & "Count")
         ' j ends as the number of videos whose age fell outside 0 to 10000 days.
         j = iVideoCount
         For i = 0 To 10000
-            If iViewCount(i) > 0 Then
-                swSummary.WriteLine(CStr(i) & vbTab & CStr(iViewCount(i)))
-                j -= iViewCount(i)
+            If iVideoAgeDaysCount(i) > 0 Then
+                swSummary.WriteLine(CStr(i) & vbTab & CStr(iVideoAgeDaysCount(i)))
+                j -= iVideoAgeDaysCount(i)
             End If
         Next
         If j > 0 Then swSummary.WriteLine("Unknown" & vbTab & CStr(j))
