@@ -1892,12 +1892,12 @@ Module SearchYouTube
                     sURL = "http://gdata.youtube.com/feeds/api/users/" & sUserNameOrURI
                 End If
                 If bArchiveData Then
-                    Dim ip As Integer = igStoredRowCount
+                    Dim iStoredRowCountBefore As Integer = igStoredRowCount
                     ' The key is the string exactly as given, so a user's name and URI are cached
                     ' as separate entries. A new entry is detected by igStoredRowCount changing;
                     ' if the count is unchanged, the name was already stored at iPos.
                     iPos = i_GetTriePositionForString(sUserNameOrURI, sgStoredUserName, igUserSortIndex, igUserTriePtr, igStoredRowCount, False)
-                    If ip = igStoredRowCount Then
+                    If iStoredRowCountBefore = igStoredRowCount Then
                         'Already stored
                         sUserInfoTabSeparated = sgStoredUserInfo(iPos)
                         Exit Sub
