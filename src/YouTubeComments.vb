@@ -451,17 +451,17 @@ Public Class YouTubeComments
     End Sub
 
     Private Sub TotalUserVideoCounts(ByRef iVideoCountFrequency() As Integer, ByRef iLargestVideoCountFound As Integer)
-        Dim iDelayDays As Integer
+        Dim iUserVideoCount As Integer
         Dim iMaxBin As Integer
         CountVideosPerUserIgnoringSelfVideos()
         ' Values from 0 to UBound-2 get their own bin, and everything else shares the last slot.
         ' With UBound 50000, counts of 49,999 and over, and any negatives, go to bin 50000.
         iMaxBin = UBound(iVideoCountFrequency) - 1
         For iUser As Integer = 1 To igUserCount
-            iDelayDays = igUserVideoCount(iUser)
-            If iDelayDays < iMaxBin AndAlso iDelayDays >= 0 Then
-                iVideoCountFrequency(iDelayDays) += 1
-                If iDelayDays > iLargestVideoCountFound Then iLargestVideoCountFound = iDelayDays
+            iUserVideoCount = igUserVideoCount(iUser)
+            If iUserVideoCount < iMaxBin AndAlso iUserVideoCount >= 0 Then
+                iVideoCountFrequency(iUserVideoCount) += 1
+                If iUserVideoCount > iLargestVideoCountFound Then iLargestVideoCountFound = iUserVideoCount
             Else
                 iVideoCountFrequency(UBound(iVideoCountFrequency)) += 1
             End If
@@ -520,15 +520,15 @@ Public Class YouTubeComments
     End Sub
 
     Private Sub TotalUserChannelCounts(ByRef iChannelCountFrequency() As Integer, ByRef iLargestChannelCountFound As Integer)
-        Dim iDelayDays As Integer
+        Dim iUserChannelCount As Integer
         Dim iMaxBin As Integer
         CountChannelsPerUserIgnoringSelfChannels()
         iMaxBin = UBound(iChannelCountFrequency) - 1
         For iUser As Integer = 1 To igUserCount
-            iDelayDays = igUserChannelCount(iUser)
-            If iDelayDays < iMaxBin AndAlso iDelayDays >= 0 Then
-                iChannelCountFrequency(iDelayDays) += 1
-                If iDelayDays > iLargestChannelCountFound Then iLargestChannelCountFound = iDelayDays
+            iUserChannelCount = igUserChannelCount(iUser)
+            If iUserChannelCount < iMaxBin AndAlso iUserChannelCount >= 0 Then
+                iChannelCountFrequency(iUserChannelCount) += 1
+                If iUserChannelCount > iLargestChannelCountFound Then iLargestChannelCountFound = iUserChannelCount
             Else
                 iChannelCountFrequency(UBound(iChannelCountFrequency)) += 1
             End If
