@@ -72,13 +72,13 @@ Module SearchYouTube
         Dim i1, i2 As Integer
         Dim iReplyCount As Integer
         For i1 = 1 To igCommentCount
-            ' CStr turns an unset (Nothing) slot into "", so unfilled entries are skipped.
-            If CStr(sgCommentInReplyTo(i1)) <> "" Then
+            ' An unset (Nothing) slot compares equal to "", so unfilled entries are skipped.
+            If sgCommentInReplyTo(i1) <> "" Then
                 'This was a comment in reply to a video
                 If bCheckRepliesAreToCommentsInNetwork Then
                     'The comment must be a reply to a comment in the network for it to be counted
                     For i2 = 1 To igCommentCount
-                        If CStr(sgCommentInReplyTo(i1)) = CStr(sgCommentID(i2)) Then
+                        If sgCommentInReplyTo(i1) = sgCommentID(i2) Then
                             iReplyCount += 1
                             ' Stops at the first match, so one reply is never counted twice even
                             ' if IDs repeat.
@@ -272,7 +272,7 @@ Module SearchYouTube
             For iIndex = 1 To igCommentCount
                 ' The poster-info array is not cleared when igCommentCount is reset, so any text
                 ' left in this slot from an earlier video is removed first.
-                If CStr(sgCommentPosterInfo(iIndex)) <> "" Then sgCommentPosterInfo(iIndex) = ""
+                If sgCommentPosterInfo(iIndex) <> "" Then sgCommentPosterInfo(iIndex) = ""
                 If bGetCommenterInfo Then
                     ' Archiving is on, so each distinct author URI is fetched once per session and
                     ' repeat commenters are served from the cache in GetYouTubeUserInfo.
@@ -2344,7 +2344,7 @@ Module SearchYouTube
                         sTitle, iSubscriberIDCount, iMaxDocCount)
         While iSubscriberIDCount <> 0 And iSubscriberIDCount <> iOldDocCount And iSubscriberIDCount < iMaxDocCount
             sXMLResults = JSON.s_GetPageWaitAndTryAgainIfCantGetSimple(sURL & "&start-index=" & (25 * iStartIndex + 1), frmSearchClass.Text)
-            frmSearchClass.Text = CStr(sUserID) & " " & CStr(iSubscriberIDCount) & "/" & CStr(iMaxDocCount)
+            frmSearchClass.Text = sUserID & " " & CStr(iSubscriberIDCount) & "/" & CStr(iMaxDocCount)
             System.Threading.Thread.Sleep(iPause)
             Application.DoEvents()
             iOldDocCount = iSubscriberIDCount
@@ -2374,7 +2374,7 @@ Module SearchYouTube
                         sStatus, iFriendIDCount, iMaxDocCount)
         While iFriendIDCount <> 0 And iFriendIDCount <> iOldDocCount And iFriendIDCount < iMaxDocCount
             sXMLResults = JSON.s_GetPageWaitAndTryAgainIfCantGetSimple(sURL & "&start-index=" & (25 * iStartIndex + 1), frmSearchClass.Text)
-            frmSearchClass.Text = CStr(sUserID) & " " & CStr(iFriendIDCount) & "/" & CStr(iMaxDocCount)
+            frmSearchClass.Text = sUserID & " " & CStr(iFriendIDCount) & "/" & CStr(iMaxDocCount)
             System.Threading.Thread.Sleep(iPause)
             Application.DoEvents()
             iOldDocCount = iFriendIDCount
