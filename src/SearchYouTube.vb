@@ -605,7 +605,7 @@ Module SearchYouTube
             Else
                 ' The root is the feed element. Entries, paging links and totals are its direct
                 ' children, so nothing deeper is visited.
-                xeEntry = CType(xmlDoc.DocumentElement, XmlElement)
+                xeEntry = xmlDoc.DocumentElement
                 For Each xndNode In xeEntry.ChildNodes
                     Select Case xndNode.Name.ToLower
                         Case "entry"
@@ -686,7 +686,7 @@ Module SearchYouTube
             Exit Sub
         End If
 
-        xeEntry = CType(xmlDoc.DocumentElement, XmlElement)
+        xeEntry = xmlDoc.DocumentElement
 
         'get the gender attribute value of each matching node
         xnlNodeList = xeEntry.SelectNodes("*/id")
@@ -1617,7 +1617,7 @@ Module SearchYouTube
             If xmlDoc Is Nothing Then
                 MsgBox("No xmldoc loaded")
             Else
-                xeEntry = CType(xmlDoc.DocumentElement, XmlElement)
+                xeEntry = xmlDoc.DocumentElement
                 For Each xndNode In xeEntry.ChildNodes
                     Select Case xndNode.Name.ToLower
                         Case "entry"
@@ -2036,7 +2036,7 @@ Module SearchYouTube
         If xmlDoc Is Nothing Then
             MsgBox("No xmldoc loaded")
         Else
-            xeEntry = CType(xmlDoc.DocumentElement, XmlElement)
+            xeEntry = xmlDoc.DocumentElement
             For Each xn As XmlNode In xeEntry.ChildNodes
                 sValue = xn.InnerText
                 If sValue <> "" Then
@@ -2410,7 +2410,7 @@ Module SearchYouTube
             If xmlDoc Is Nothing Then
                 MsgBox("No xmldoc loaded")
             Else
-                xeEntry = CType(xmlDoc.DocumentElement, XmlElement)
+                xeEntry = xmlDoc.DocumentElement
                 For Each xndNode In xeEntry.ChildNodes
                     If xndNode.Name.ToLower = "entry" Then
                         iEntryIndex = iFriendIDCount + 1
@@ -2469,7 +2469,7 @@ Module SearchYouTube
             If xmlDoc Is Nothing Then
                 MsgBox("No xmldoc loaded")
             Else
-                xeEntry = CType(xmlDoc.DocumentElement, XmlElement)
+                xeEntry = xmlDoc.DocumentElement
                 For Each xndNode In xeEntry.ChildNodes
                     If xndNode.Name.ToLower = "entry" Then
                         iEntryIndex = iSubscriberIDCount + 1
