@@ -3181,16 +3181,16 @@ Module SearchYouTube
     ''' left unchanged when nothing is found.
     ''' </summary>
     Public Sub ExtractTextAndValue(ByRef sInput As String, ByRef sStartText As String, ByRef sEndText As String, ByRef sExtractedText As String, ByRef iExtractedTextValue As Integer)
-        Dim iTotal, iLength, iStartPos As Integer
+        Dim iEndPos, iLength, iStartPos As Integer
 
         iExtractedTextValue = -1
         Try
             iStartPos = sInput.IndexOf(sStartText)
             If iStartPos > 0 Then
                 iStartPos += sStartText.Length
-                iTotal = sInput.IndexOf(sEndText, iStartPos + 1)
-                If iTotal > 0 Then
-                    iLength = iTotal - iStartPos
+                iEndPos = sInput.IndexOf(sEndText, iStartPos + 1)
+                If iEndPos > 0 Then
+                    iLength = iEndPos - iStartPos
                     sExtractedText = sInput.Substring(iStartPos, iLength)
                     iExtractedTextValue = CInt(Val(sExtractedText))
                 End If
@@ -3205,15 +3205,15 @@ Module SearchYouTube
     ''' unchanged when the markers are not found, so callers must preset it.
     ''' </summary>
     Public Sub ExtractText(ByRef sInput As String, ByRef sStartText As String, ByRef sEndText As String, ByRef sExtractedText As String)
-        Dim iTotal, iLength, iStartPos As Integer
+        Dim iEndPos, iLength, iStartPos As Integer
 
         Try
             iStartPos = sInput.IndexOf(sStartText)
             If iStartPos > 0 Then
                 iStartPos += sStartText.Length
-                iTotal = sInput.IndexOf(sEndText, iStartPos + 1)
-                If iTotal > 0 Then
-                    iLength = iTotal - iStartPos
+                iEndPos = sInput.IndexOf(sEndText, iStartPos + 1)
+                If iEndPos > 0 Then
+                    iLength = iEndPos - iStartPos
                     sExtractedText = sInput.Substring(iStartPos, iLength)
                 End If
             End If
@@ -3227,7 +3227,7 @@ Module SearchYouTube
     ''' markers were not found, and an empty value counts as 0.
     ''' </summary>
     Private Sub ExtractTextAndCountWords(ByRef sInput As String, ByRef sStartText As String, ByRef sEndText As String, ByRef sExtractedText As String, ByRef iExtractedTextWords As Integer)
-        Dim iTotal, iLength, iStartPos As Integer
+        Dim iEndPos, iLength, iStartPos As Integer
         Dim sText() As String
 
         iExtractedTextWords = -1
@@ -3235,9 +3235,9 @@ Module SearchYouTube
             iStartPos = sInput.IndexOf(sStartText)
             If iStartPos > 0 Then
                 iStartPos += sStartText.Length
-                iTotal = sInput.IndexOf(sEndText, iStartPos + 1)
-                If iTotal > 0 Then
-                    iLength = iTotal - iStartPos
+                iEndPos = sInput.IndexOf(sEndText, iStartPos + 1)
+                If iEndPos > 0 Then
+                    iLength = iEndPos - iStartPos
                     sExtractedText = sInput.Substring(iStartPos, iLength)
                     If sExtractedText = "" Then
                         iExtractedTextWords = 0
