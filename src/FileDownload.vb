@@ -1654,9 +1654,9 @@ Partial Module FileDownload
 
         Dim sURL(iCount + 1) As String
         Dim iCount2(iCount + 1) As Integer
-        Dim sResult(iCount + 1) As Integer
+        Dim iPointers(iCount + 1) As Integer
         Dim iTotal As Integer
-        Dim iPos As Integer
+        Dim iTotalBefore As Integer
 
         Application.DoEvents()
 
@@ -1675,13 +1675,13 @@ Partial Module FileDownload
             If sNextLine <> "" Then
 
                 iFileIDNumber += 1
-                iPos = iTotal
+                iTotalBefore = iTotal
                 sSplitLine = sNextLine.Split(Chr(9))
                 ' The growth of iTotal marks a URL not seen before, as in
                 ' DownloadHTMLFromLongResultsFile.
-                i_GetTriePositionForString(sSplitLine(0), sURL, iCount2, sResult, iTotal, False)
+                i_GetTriePositionForString(sSplitLine(0), sURL, iCount2, iPointers, iTotal, False)
 
-                If iTotal > iPos Then
+                If iTotal > iTotalBefore Then
 
                     frmSearch.Text = iFileIDNumber & "/" & iCount & " " & Format(iFileIDNumber / iCount, "0.0%") & " " & Format(f_HoursLeft(dtTimeStarted, iFileIDNumber, iCount), "0.0") & " hours left. Started " & Format(dtTimeStarted, "General Date") & " " & sSplitLine(0)
                     Application.DoEvents()
