@@ -1418,7 +1418,7 @@ Partial Module FileDownload
 
         'v6.0.8452
 
-        Static iBinDLSinceLastText As Integer = 6
+        Static iDialogResponse As Integer = 6
         Dim binaryReader As Byte()
         Dim sUserName As String = ""
         Dim sPassword As String = ""
@@ -1438,9 +1438,9 @@ Partial Module FileDownload
 
         Catch e As System.Exception
             If bSilent = False Then
-                If iBinDLSinceLastText <> 7 Then
-                    iBinDLSinceLastText = MsgBox("[b_DownloadBinaryDocument] Can't save file - Show this message next time?" & vbCrLf & sURL, vbYesNoCancel, e.Message)
-                    If iBinDLSinceLastText = 2 Then
+                If iDialogResponse <> 7 Then
+                    iDialogResponse = MsgBox("[b_DownloadBinaryDocument] Can't save file - Show this message next time?" & vbCrLf & sURL, vbYesNoCancel, e.Message)
+                    If iDialogResponse = 2 Then
                         If MsgBox("Are you sure you want to stop and quit?", vbYesNo) = vbYes Then End
                     End If
                 End If
