@@ -108,8 +108,8 @@ Public Class WebPageAndLinks
             igHttpResponseType = HttpPermanentDownloadError
             Exit Sub
         End Try
-        ' 1 is HTTP_SocSciBot, which sends sgUserAgent.
-        ConfigureSocket(1, False, hrqRequest)
+        ' HTTP_SocSciBot sends sgUserAgent.
+        ConfigureSocket(HTTP_SocSciBot, False, hrqRequest)
         ' 3xx responses come back as they are, so FlagResponseStatus can record their Location.
         hrqRequest.AllowAutoRedirect = False
         hrqRequest.Accept = "text/html"
