@@ -337,7 +337,7 @@ Public Class WebPageAndLinks
         Dim sstring As String
         Dim iTestMatchPos As Integer
         'Locate given attribute in tag like this <attrib="whatever">
-        Dim sLcase As String = ""
+        Dim sValue As String = ""
         Dim schar As String = Mid(sArgumentLcase, 1, 1)
         Dim iPtr As Integer = 1
         Do While igCharPos < igPageSize And Not bAtEndOfTag
@@ -389,11 +389,11 @@ Public Class WebPageAndLinks
             igCharPos += 1
             sstring = Mid(sHTML, igCharPos, 1)
             If bAtEndOfTag Then
-                If sstring = vbCr OrElse sstring = vbLf OrElse sstring = vbTab OrElse sstring = sqMyQuote Then Return sLcase
+                If sstring = vbCr OrElse sstring = vbLf OrElse sstring = vbTab OrElse sstring = sqMyQuote Then Return sValue
             Else
-                If sstring = vbCr OrElse sstring = vbLf OrElse sstring = " " OrElse sstring = vbTab OrElse sstring = ">" Then Return sLcase
+                If sstring = vbCr OrElse sstring = vbLf OrElse sstring = " " OrElse sstring = vbTab OrElse sstring = ">" Then Return sValue
             End If
-            sLcase = sLcase & sstring
+            sValue = sValue & sstring
         Loop
         ' A value that runs to the end of the page without a terminator is discarded.
         Return ("")
