@@ -2,8 +2,8 @@ Option Strict Off
 Option Explicit On
 
 ''' <summary>
-''' The window that searches whose pages need a browser open them in. Mono has no browser engine,
-''' so the page is fetched through the download layer (a plain request) and shown as text.
+''' The window that searches whose pages need a browser open them in. The page is fetched with a
+''' plain request and shown as text.
 ''' </summary>
 Public Class WebBrowser
     Inherits System.Windows.Forms.Form
