@@ -71,7 +71,7 @@ Partial Module WoSandScopus
         '        search all records for that year in the journal for a matching title (need to allow for different cases in titles!). 
         '        If that fails, then search by the first author's last name (could extract initials. which would first need to be standardised between the files)
         '        if still not found, then record the paper in the Save File as being Unmatched. 
-        Dim sJournalAbbreviation As String
+        Dim sFile1HeaderLine As String
         Dim iMissingCount As Integer
         ' Column numbers arrive 1-based and are made 0-based here for Split arrays.
         ' MatchDOIsOfPapersWithDOIsOfReferences does no such shift, so its columns must already be
@@ -112,11 +112,11 @@ Partial Module WoSandScopus
         Dim sRecRecord(iPublicationMax) As String
         Dim iRecIndex(iPublicationMax) As Integer
         Dim iRecCount As Integer
-        ' The last argument receives the File1 header line, not a journal abbreviation. It is
-        ' later written as the File1 half of the save file's header.
-        IndexPublicationsByJournal(sFile1, iDoi1Col, iTitle1Col, iAuthor1Col, iYear1Col, iJournal1Col, sSourceYear, iSourceYearLessPtr, iSourceYearMorePtr, iSourceYearFirstPub, iSourceYearLastPub, iSourceYearCount, iSourceYearMax, iRecSourceYearID, sRecTitle, sRecAuthors, sRecDoi, sRecRecord, iRecIndex, iRecCount, iPublicationMax, sJournalAbbreviation)
+        ' The last argument receives the File1 header line. It is later written as the File1
+        ' half of the save file's header.
+        IndexPublicationsByJournal(sFile1, iDoi1Col, iTitle1Col, iAuthor1Col, iYear1Col, iJournal1Col, sSourceYear, iSourceYearLessPtr, iSourceYearMorePtr, iSourceYearFirstPub, iSourceYearLastPub, iSourceYearCount, iSourceYearMax, iRecSourceYearID, sRecTitle, sRecAuthors, sRecDoi, sRecRecord, iRecIndex, iRecCount, iPublicationMax, sFile1HeaderLine)
 
-        MatchPublicationsByJournal(sFile2, iDoi2Col, iTitle2Col, iAuthor2Col, iYear2Col, iJournal2Col, sSourceDoi, sSourceRecord, iSourceDoiLessPtr, iSourceDoiMorePtr, iSourceDoiCount, sSourceYear, iSourceYearLessPtr, iSourceYearMorePtr, iSourceYearFirstPub, iSourceYearLastPub, iSourceYearCount, iSourceYearMax, iRecSourceYearID, sRecTitle, sRecAuthors, sRecDoi, sRecRecord, iRecIndex, iRecCount, iPublicationMax, sJournalAbbreviation, sSaveFile, iRecords, iUnmatched, iDoiMatch, iTitleMatch)
+        MatchPublicationsByJournal(sFile2, iDoi2Col, iTitle2Col, iAuthor2Col, iYear2Col, iJournal2Col, sSourceDoi, sSourceRecord, iSourceDoiLessPtr, iSourceDoiMorePtr, iSourceDoiCount, sSourceYear, iSourceYearLessPtr, iSourceYearMorePtr, iSourceYearFirstPub, iSourceYearLastPub, iSourceYearCount, iSourceYearMax, iRecSourceYearID, sRecTitle, sRecAuthors, sRecDoi, sRecRecord, iRecIndex, iRecCount, iPublicationMax, sFile1HeaderLine, sSaveFile, iRecords, iUnmatched, iDoiMatch, iTitleMatch)
     End Sub
     ''' <summary>
     ''' Groups File1 records by a year-plus-journal key so that a File2 record only has to scan
