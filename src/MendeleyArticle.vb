@@ -417,13 +417,13 @@ Public Class MendeleyArticle
     Public Sub CalculateSearchMatchProbability(ByRef sQuery As String, ByRef sSearchTitle As String, ByRef sSearchAuthors As String, ByVal iMinYear As Integer, ByVal iMaxYear As Integer, ByRef sSearchDoi As String, ByRef sSearchScopus As String, ByRef sSearchPubMed As String, ByRef sSearchSourceNoPointUsing As String)
         Dim sDOI As String
         Dim sDOIentered As String
-        Dim sSearchTruncatedDoi As String
-        Dim sTruncatedDoi As String
+        Dim sSearchScopusID As String
+        Dim sScopusID As String
         Dim sSearchPmid As String
         Dim sPubmed As String
         Dim asAuthors() As String
-        Dim sAffiliation As String
-        Dim sAffiliationLowCase As String
+        Dim sFirstSearchAuthor As String
+        Dim sAuthorsLowCase As String
         Dim asSearchTitle() As String
         Dim iIndexOf As Integer
 
@@ -446,10 +446,10 @@ Public Class MendeleyArticle
         End If
 
         If sSearchScopus <> "" AndAlso sgScopus <> "" Then
-            sSearchTruncatedDoi = s_StandardiseScopus(sSearchScopus)
-            sTruncatedDoi = s_StandardiseScopus(sgScopus)
-            If sSearchTruncatedDoi = sTruncatedDoi AndAlso sTruncatedDoi <> "" Then Exit Sub 'Scopus ID will determine whether the result will be included or not
-            If sSearchTruncatedDoi <> "" AndAlso sTruncatedDoi <> "" Then fgCorrectSearchMatchProbability *= 0.1 'wrong Scopus ID - unlikely to process this article
+            sSearchScopusID = s_StandardiseScopus(sSearchScopus)
+            sScopusID = s_StandardiseScopus(sgScopus)
+            If sSearchScopusID = sScopusID AndAlso sScopusID <> "" Then Exit Sub 'Scopus ID will determine whether the result will be included or not
+            If sSearchScopusID <> "" AndAlso sScopusID <> "" Then fgCorrectSearchMatchProbability *= 0.1 'wrong Scopus ID - unlikely to process this article
         End If
 
         If sSearchPubMed <> "" AndAlso sgPmid <> "" Then
@@ -494,13 +494,13 @@ Public Class MendeleyArticle
                     asAuthors(0) = asAuthors(0).Substring(0, iIndexOf)
                 End If
             End If
-            sAffiliation = s_StripAccentMarks(asAuthors(0).Replace(" ", "").Replace("-", "").Replace(";", "").Replace(".", "").ToLower)
-            If sAffiliation <> "" Then
+            sFirstSearchAuthor = s_StripAccentMarks(asAuthors(0).Replace(" ", "").Replace("-", "").Replace(";", "").Replace(".", "").ToLower)
+            If sFirstSearchAuthor <> "" Then
                 ' This is a substring test against the record's whole author list, with hyphens
                 ' and spaces removed on both sides so a hyphenated or spaced surname still
                 ' matches. If the name is absent, the probability is halved.
-                sAffiliationLowCase = s_StripAccentMarks(sgAuthors.Replace("-", "").Replace(" ", "").ToLower)
-                If sAffiliationLowCase.IndexOf(sAffiliation) < 0 Then
+                sAuthorsLowCase = s_StripAccentMarks(sgAuthors.Replace("-", "").Replace(" ", "").ToLower)
+                If sAuthorsLowCase.IndexOf(sFirstSearchAuthor) < 0 Then
                     fgCorrectSearchMatchProbability *= 0.5
                 End If
             End If
