@@ -873,7 +873,7 @@ Module Mendeley
     Private Sub DownloadMendeleyPage(ByRef sURL As String, ByVal iIDType As Integer)
         Oauth2AuthoriseOrReauthoriseIfNecessary()
 
-        Static iPageDownloadTypes As Integer = 7
+        Static iShowRepeatedFailureDialog As Integer = 7
         Dim wcWebClient As System.Net.WebClient
         Dim iRetries As Integer = 0
         Dim bReported As Boolean = False
@@ -938,10 +938,10 @@ Module Mendeley
                         System.Threading.Thread.Sleep(30000)
                         System.Windows.Forms.Application.DoEvents()
                     Else
-                        If iPageDownloadTypes <> 2 Then
+                        If iShowRepeatedFailureDialog <> 2 Then
                             Select Case MsgBox("Despite 2 x 30 sec pauses, failed to get results from URL" & vbCrLf & sURL & vbCrLf & ex.Message & vbCrLf & "Give up? Click cancel to avoid seeing this message again.", MsgBoxStyle.YesNoCancel)
                                 Case MsgBoxResult.Yes : End
-                                Case MsgBoxResult.Cancel : iPageDownloadTypes = 2
+                                Case MsgBoxResult.Cancel : iShowRepeatedFailureDialog = 2
                             End Select
                         End If
                     End If

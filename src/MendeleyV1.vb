@@ -1104,8 +1104,8 @@ Public Class MendeleyV1
 
         ' These are Static so the user's choices last for the whole run. While iShow404ErrorDialog
         ' is 6 the 404 dialog appears; answering No sets it to 7 and hides it. Setting
-        ' iPreviousDebugLevel22 to 2 hides the repeated-failure dialog.
-        Static iPreviousDebugLevel22 As Integer = 7
+        ' iShowRepeatedFailureDialog to 2 hides the repeated-failure dialog.
+        Static iShowRepeatedFailureDialog As Integer = 7
         Static iShow404ErrorDialog As Integer = 6
 
         Dim header, sAll As String
@@ -1264,14 +1264,14 @@ Public Class MendeleyV1
                         ResponsiveSleep(60000)
                         Application.DoEvents()
                     Else
-                        If iPreviousDebugLevel22 <> 2 Then
+                        If iShowRepeatedFailureDialog <> 2 Then
 
                             'mainly for 500: Internal Server Error – We had a problem with our server. Try again later.
                             Dim result1 As Integer = MsgBox("Despite 2 x 1 min pauses, failed to get results from URL" & vbCrLf & sURL & vbCrLf & ex.Message & vbCrLf & "Give up collecting all Mendeley data and discard all data? Click cancel to avoid seeing this message again, or No to continue with the next URL.", MsgBoxStyle.YesNoCancel)
                             If result1 = MsgBoxResult.Yes Then
                                 End
                             ElseIf result1 = MsgBoxResult.Cancel Then
-                                iPreviousDebugLevel22 = 2
+                                iShowRepeatedFailureDialog = 2
                             End If
                         End If
                     End If
