@@ -91,7 +91,7 @@ Module WorldCat
         ' Static values keep their state across calls, so dtQueryTime and the call count are not
         ' reset between runs.
         Static dtQueryTime As Date = Now
-        Static iMaxOclcCallsPer24Hours As Integer
+        Static iOclcCallCount As Integer
 
         Dim sLogFile As String = modSiteNameExtractionAndSiteADMs.s_ChopFileNameExtension(sResultFile) & "_log.txt"
         Dim srISBNs As New StreamReader(sISBNFile)
@@ -127,7 +127,7 @@ Module WorldCat
                     ' Every request is counted in a static counter and paced from dtQueryTime.
                     ' Every 50000th request also waits with 86400. The counter spans all calls of
                     ' this sub while the module is loaded.
-                    iMaxOclcCallsPer24Hours += 1 : ResponsiveSleep(dtQueryTime, 0, Nothing) : If iMaxOclcCallsPer24Hours Mod 50000 = 0 Then ResponsiveSleep(dtQueryTime, 86400, Nothing)
+                    iOclcCallCount += 1 : ResponsiveSleep(dtQueryTime, 0, Nothing) : If iOclcCallCount Mod 50000 = 0 Then ResponsiveSleep(dtQueryTime, 86400, Nothing)
                     If iStartLibrary = 1 Then
                         sHTML = s_GetOclcPageWaitAndTryAgainIfCantGet(sURLStart, swResults, swLog, sResultFile, sLogFile, frmSearch)
                     Else
