@@ -56,17 +56,17 @@ Public Class IndicatorDataTable
 
         ''Get the set and group
         Dim sName As String
-        Dim iDo As Integer
+        Dim iHyphenPos As Integer
         Dim sRawDataName As String
 
         sRawDataName = modBasicFileOperations.s_FileNameOfFile(sRawDataFilename)
 
         sName = modSiteNameExtractionAndSiteADMs.s_ChopFileNameExtension(sRawDataName)
 
-        iDo = sName.LastIndexOf("-")
-        If iDo > 0 Then
-            scSetName = sName.Substring(0, iDo)
-            scGroupName = sName.Substring(iDo + 1)
+        iHyphenPos = sName.LastIndexOf("-")
+        If iHyphenPos > 0 Then
+            scSetName = sName.Substring(0, iHyphenPos)
+            scGroupName = sName.Substring(iHyphenPos + 1)
         Else
             scSetName = sName
             scGroupName = ""
