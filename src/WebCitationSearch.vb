@@ -276,12 +276,12 @@ Partial Module WebCitationSearch
                                     ByRef iSearchEngine As Integer, ByRef sUserCode As String,
                                     ByRef iSearchesMade As Integer, ByRef iMaxSearches As Integer, ByRef iMaxChars As Integer,
                                     ByRef swSaveFileSpecialLong As StreamWriter, ByRef swArticleEstimates As StreamWriter)
-        Dim iResultsURLList(100) As Integer
+        Dim iWebResultsPagesHitCounts(100) As Integer
+        Dim sResultsURLList(1000) As String
+        Dim iResultsURLListLeftPtr(1000) As Integer
+        Dim iResultsURLListRightPtr(1000) As Integer
         Dim sResultsTitleList(1000) As String
-        Dim iResultPublicationYearList(1000) As Integer
-        Dim iResultClustersList(1000) As Integer
         Dim sResultsDescriptionList(1000) As String
-        Dim sResultsMatchLevelList(1000) As String
 
         Dim iResultURLsFound As Integer
         Dim iResultURLsTotal As Integer
@@ -293,48 +293,48 @@ Partial Module WebCitationSearch
         sQuery = s_MakeSearch(sBasicQuery, sAU, sTI, sAnySO, iPY, sBP, iRecord, iMaxChars)
 
         Select Case iSearchEngine
-            Case 1 : BingSearch.GetMatchesForAzureBingWebQuery(sQuery, iResultsURLList, iResultURLsFound, iMaxSearches, sUserCode,
-                                                      sResultsTitleList, iResultPublicationYearList, iResultClustersList, iResultURLsTotal,
-                                                      sResultsDescriptionList, sResultsMatchLevelList, iSearchesMade)
+            Case 1 : BingSearch.GetMatchesForAzureBingWebQuery(sQuery, iWebResultsPagesHitCounts, iResultURLsFound, iMaxSearches, sUserCode,
+                                                      sResultsURLList, iResultsURLListLeftPtr, iResultsURLListRightPtr, iResultURLsTotal,
+                                                      sResultsTitleList, sResultsDescriptionList, iSearchesMade)
 
             Case Else
                 MsgBox("ListAllSearchMatches ERROR! Unknown search engine! " & iSearchEngine)
 
         End Select
 
-        swArticleEstimates.WriteLine(Format(iResultsURLList(1)) & vbTab & sQuery)
+        swArticleEstimates.WriteLine(Format(iWebResultsPagesHitCounts(1)) & vbTab & sQuery)
 
         For iSearch = 1 To iResultURLsTotal
             ' ReadCitationSearchLongResultsToArrays accepts only lines with exactly three tab
             ' fields. It takes the number after the last "[" as the record number and the text
             ' before "</query>" as the query, so the record tag must stay last.
-            Call swSaveFileSpecialLong.WriteLine(sResultsTitleList(iSearch) & vbTab & sResultsDescriptionList(iSearch) & vbTab &
+            Call swSaveFileSpecialLong.WriteLine(sResultsURLList(iSearch) & vbTab & sResultsTitleList(iSearch) & vbTab &
                                                   sQuery & "</query> " &
                                                  "<info>" & sTI(iRecord) & " """ & sAnySO(iRecord) & """ [" & Format(iRecord) & "]")
         Next
     End Sub
     ''' <summary>
-    ''' Returns the hit estimate from element 1 of the URL list. Nothing is written when swSaveFile
+    ''' Returns the hit estimate from element 1 of the hit counts. Nothing is written when swSaveFile
     ''' is Nothing.
     ''' </summary>
     Private Function i_Matches(ByRef sQuery As String, ByRef iSearchEngine As Integer, ByRef sUserCode As String,
                                  ByRef iSearchesMade As Integer, ByRef iMaxSearches As Integer, Optional ByVal swSaveFile As StreamWriter = Nothing) As Integer
 
-        Dim iResultsURLList(100) As Integer
+        Dim iWebResultsPagesHitCounts(100) As Integer
+        Dim sResultsURLList(1000) As String
+        Dim iResultsURLListLeftPtr(1000) As Integer
+        Dim iResultsURLListRightPtr(1000) As Integer
         Dim sResultsTitleList(1000) As String
-        Dim iResultPublicationYearList(1000) As Integer
-        Dim iResultClustersList(1000) As Integer
         Dim sResultsDescriptionList(1000) As String
-        Dim sResultsMatchLevelList(1000) As String
 
         Dim iResultURLsFound As Integer
         Dim iResultURLsTotal As Integer
 
 
         Select Case iSearchEngine
-            Case 1 : BingSearch.GetMatchesForAzureBingWebQuery(sQuery, iResultsURLList, iResultURLsFound, iMaxSearches, sUserCode,
-                                                      sResultsTitleList, iResultPublicationYearList, iResultClustersList, iResultURLsTotal,
-                                                      sResultsDescriptionList, sResultsMatchLevelList, iSearchesMade)
+            Case 1 : BingSearch.GetMatchesForAzureBingWebQuery(sQuery, iWebResultsPagesHitCounts, iResultURLsFound, iMaxSearches, sUserCode,
+                                                      sResultsURLList, iResultsURLListLeftPtr, iResultsURLListRightPtr, iResultURLsTotal,
+                                                      sResultsTitleList, sResultsDescriptionList, iSearchesMade)
 
 
             Case Else
@@ -342,11 +342,11 @@ Partial Module WebCitationSearch
 
         End Select
 
-        ' Passes title, description and match level, which the writer prints in that order under
-        ' its own parameter names.
-        WriteLongFormatResults(sResultsTitleList, sResultsDescriptionList, sResultsMatchLevelList, iResultURLsTotal, swSaveFile)
+        ' Passes the URLs, titles and descriptions that the search filled in, which the writer
+        ' prints in that order.
+        WriteLongFormatResults(sResultsURLList, sResultsTitleList, sResultsDescriptionList, iResultURLsTotal, swSaveFile)
 
-        i_Matches = iResultsURLList(1)
+        i_Matches = iWebResultsPagesHitCounts(1)
     End Function
 
 
