@@ -152,23 +152,23 @@ Partial Module GenericSearch
         Dim iResultURLs(2000) As Integer
         Dim iResultTextLength(2000) As Integer
 
-        Dim iResultURLsTotal, iResultQueryFrequency As Integer
+        Dim iResultURLsTotal, iDownloadURLCountBefore As Integer
         Dim sFullQueryDescriptionLine As String
-        Dim iCharPosnMin10Query, i, iPtr, iLineFeedAt As Integer
+        Dim iPageCountColumns, i, iPtr, iTabAt As Integer
 
         Dim sQuerySplit1 As String
         Dim sQuerySplit2 As String
         Dim iTempHoldResultsFound As Integer
-        Dim bCommentariesProcessed As Boolean
+        Dim bWebServiceFatalError As Boolean
         Dim iPageCountsDownloadRequested As Integer = 50
 
         Dim iResultsFound1, iResultsFound2 As Integer
 
         ' This holds the position of the first tab. Only the text before it is used as the
         ' description.
-        iLineFeedAt = sQueryDescriptionLine.IndexOf(vbTab)
-        If iLineFeedAt >= 0 Then
-            sFullQueryDescriptionLine = sQueryDescriptionLine.Substring(0, iLineFeedAt)
+        iTabAt = sQueryDescriptionLine.IndexOf(vbTab)
+        If iTabAt >= 0 Then
+            sFullQueryDescriptionLine = sQueryDescriptionLine.Substring(0, iTabAt)
         Else
             sFullQueryDescriptionLine = sQueryDescriptionLine
         End If
@@ -200,7 +200,7 @@ Partial Module GenericSearch
         End Select
 
         ' 1000 / 50 gives 20, the number of page-count columns written per query below.
-        iCharPosnMin10Query = 1000 / iPageCountsDownloadRequested
+        iPageCountColumns = 1000 / iPageCountsDownloadRequested
         For i = 1 To iResultURLsTotal
             If bReportSnippets Then
                 swOutLong.WriteLine(sResultURLs(i) & vbTab & sResultText(i) & vbTab & sFullQueryDescriptionLine & vbTab & sResultTitle(i).Replace(Chr(34), "'"))
@@ -222,14 +222,14 @@ Partial Module GenericSearch
                     ReDim Preserve igDownloadURLLessPtr(igDownloadURLMax)
                     ReDim Preserve igDownloadURLMorePtr(igDownloadURLMax)
                 End If
-                ' iResultQueryFrequency holds the count from before the insert. The page is
+                ' iDownloadURLCountBefore holds the count from before the insert. The page is
                 ' downloaded only if the call raised the count, so a URL stored earlier in the run
                 ' is not fetched again. The store is module level, so it lasts across calls and
                 ' queries.
-                iResultQueryFrequency = igDownloadURLCount
+                iDownloadURLCountBefore = igDownloadURLCount
                 Trie.i_GetTriePositionForString(sResultURLs(i), sgDownloadURL, igDownloadURLLessPtr, igDownloadURLMorePtr,
                                                igDownloadURLCount, False)
-                If igDownloadURLCount > iResultQueryFrequency Then
+                If igDownloadURLCount > iDownloadURLCountBefore Then
                     ' Failures to download or parse a page are ignored, so one bad page does not
                     ' stop the result loop.
                     Try
@@ -250,7 +250,7 @@ Partial Module GenericSearch
             If bgUsePageCounts Then
                 ' Each query row has exactly 20 columns. A column past the counts returned, or
                 ' with a zero count, is written as -9.
-                For iPtr = 1 To iCharPosnMin10Query
+                For iPtr = 1 To iPageCountColumns
                     If iPtr <= iPageCountsCount And iPageCounts(iPtr) > 0 Then
                         ' This is overwritten on each positive column, so it ends as the last
                         ' positive count in the row, not the first.
@@ -271,7 +271,7 @@ Partial Module GenericSearch
         ' URLs actually returned.
         swOutShort.WriteLine(CStr(iPageCounts(1)) & vbTab & sFullQueryDescriptionLine & vbTab & CStr(iResultURLsTotal))
         'and if there are enough matches & allowed by the user or search engine, subdivide the query & search again at the maximum recursion level
-        If bCommentariesProcessed AndAlso MsgBox("Give up due to fatal error getting data from web service? (Sets queries=999999)", MsgBoxStyle.YesNo, "GenericSearch.GetAndPrintMatches") = MsgBoxResult.Yes Then
+        If bWebServiceFatalError AndAlso MsgBox("Give up due to fatal error getting data from web service? (Sets queries=999999)", MsgBoxStyle.YesNo, "GenericSearch.GetAndPrintMatches") = MsgBoxResult.Yes Then
             iSearchesMade = 999999
         ElseIf iQuerySplittingLevel > 0 And iQuerySplittingLevel <= igMaxQuerySplittingLevel And i_CountSpacesInString(sQuery) + 1 < igMaxQueryLengthWords And (iTempHoldResultsFound >= iMinResultsToSplitQuery Or iResultURLsTotal >= iMinResultsToSplitQuery) Then
             ' The two subqueries are built from this query's snippets and titles. If none can be
