@@ -70,8 +70,8 @@ Partial Module GenericSearch
         Dim sResultText(1000) As String
         Dim sResultTitle(1000) As String
 
-        Dim iResultURLs(1000) As Integer
-        Dim iResultTextLength(1000) As Integer
+        Dim iResultURLsLessPtr(1000) As Integer
+        Dim iResultURLsMorePtr(1000) As Integer
 
         Dim sQuery As String
         Dim iPtr As Integer
@@ -88,7 +88,7 @@ Partial Module GenericSearch
         System.Windows.Forms.Application.DoEvents()
         ' The first search has no -site: exclusions.
         GetMatchesForAzureBingWebQuery(sQuery, iPageCounts, iPageCountsCount, iSearchesMax, sUserCode, sResultURLs, _
-            iResultURLs, iResultTextLength, iResultURLsTotal, sResultText, sResultTitle, iSearchesMade)
+            iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultText, sResultTitle, iSearchesMade)
         AddDomainsOfURLsToList(sResultURLs, iResultURLsTotal, sSubdomainList, iSubdomainListLessPtr, iSubdomainListMorePtr, iSubdomainListTotal)
         ' Cleared after each batch is added, so an old total is not carried into the next call.
         iResultURLsTotal = 0
@@ -105,7 +105,7 @@ Partial Module GenericSearch
             frmSearch.Text = CStr(iPtr) & "/" & CStr(iSubdomainListTotal) & ": " & sQuery
             System.Windows.Forms.Application.DoEvents()
             GetMatchesForAzureBingWebQuery(sQuery, iPageCounts, iPageCountsCount, iSearchesMax, sUserCode, sResultURLs, _
-                iResultURLs, iResultTextLength, iResultURLsTotal, sResultText, sResultTitle, iSearchesMade)
+                iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultText, sResultTitle, iSearchesMade)
             AddDomainsOfURLsToList(sResultURLs, iResultURLsTotal, sSubdomainList, iSubdomainListLessPtr, iSubdomainListMorePtr, iSubdomainListTotal)
             iResultURLsTotal = 0
         Loop
@@ -149,8 +149,8 @@ Partial Module GenericSearch
         Dim sResultText(2000) As String
         Dim sResultTitle(2000) As String
 
-        Dim iResultURLs(2000) As Integer
-        Dim iResultTextLength(2000) As Integer
+        Dim iResultURLsLessPtr(2000) As Integer
+        Dim iResultURLsMorePtr(2000) As Integer
 
         Dim iResultURLsTotal, iDownloadURLCountBefore As Integer
         Dim sFullQueryDescriptionLine As String
@@ -178,20 +178,20 @@ Partial Module GenericSearch
             Case Bing_SEARCH
                 GetMatchesForAzureBingWebQuery(sQuery, _
                     iPageCounts, iPageCountsCount, iMaxSearches, _
-                    sUserCode, sResultURLs, iResultURLs, _
-                    iResultTextLength, iResultURLsTotal, _
+                    sUserCode, sResultURLs, iResultURLsLessPtr, _
+                    iResultURLsMorePtr, iResultURLsTotal, _
                     sResultText, sResultTitle, iSearchesMade)
             Case BingV5_SEARCH
                 GetMatchesForBingCognitiveServicesWebQuery(sQuery, _
                         iPageCounts, iPageCountsCount, iMaxSearches, _
-                        sUserCode, sResultURLs, iResultURLs, _
-                        iResultTextLength, iResultURLsTotal, _
+                        sUserCode, sResultURLs, iResultURLsLessPtr, _
+                        iResultURLsMorePtr, iResultURLsTotal, _
                         sResultText, sResultTitle, iSearchesMade)
             Case Google_CUSTOM_SEARCH
-                GoogleCustomSearch.GetMatchesForGoogleCustomSearchWebQuery(sQuery, iMaxSearches, iPageCounts, iPageCountsCount, sResultURLs, iResultURLs, iResultTextLength, iResultURLsTotal, sResultText, _
+                GoogleCustomSearch.GetMatchesForGoogleCustomSearchWebQuery(sQuery, iMaxSearches, iPageCounts, iPageCountsCount, sResultURLs, iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultText, _
                         sResultTitle, iSearchesMade, objgFrmSearchWindow)
             Case Gigablast_SEARCH
-                Gigablast.GetMatchesForGigablastWebQuery(sQuery, iMaxSearches, iPageCounts, iPageCountsCount, sResultURLs, iResultURLs, iResultTextLength, iResultURLsTotal, sResultText, _
+                Gigablast.GetMatchesForGigablastWebQuery(sQuery, iMaxSearches, iPageCounts, iPageCountsCount, sResultURLs, iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultText, _
                         sResultTitle, iSearchesMade, objgFrmSearchWindow)
             ' Unknown codes, YAHOO_SEARCH among them, show a message and leave the result total at
             ' 0. Only a summary line of zeros follows.
