@@ -67,8 +67,8 @@ Partial Module GenericSearch
         Dim iPageCountsCount As Integer
 
         Dim sResultURLs(1000) As String
-        Dim sResultText(1000) As String
-        Dim sResultTitle(1000) As String
+        Dim sResultTitles(1000) As String
+        Dim sResultSnippets(1000) As String
 
         Dim iResultURLsLessPtr(1000) As Integer
         Dim iResultURLsMorePtr(1000) As Integer
@@ -88,7 +88,7 @@ Partial Module GenericSearch
         System.Windows.Forms.Application.DoEvents()
         ' The first search has no -site: exclusions.
         GetMatchesForAzureBingWebQuery(sQuery, iPageCounts, iPageCountsCount, iSearchesMax, sUserCode, sResultURLs, _
-            iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultText, sResultTitle, iSearchesMade)
+            iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultTitles, sResultSnippets, iSearchesMade)
         AddDomainsOfURLsToList(sResultURLs, iResultURLsTotal, sSubdomainList, iSubdomainListLessPtr, iSubdomainListMorePtr, iSubdomainListTotal)
         ' Cleared after each batch is added, so an old total is not carried into the next call.
         iResultURLsTotal = 0
@@ -105,7 +105,7 @@ Partial Module GenericSearch
             frmSearch.Text = CStr(iPtr) & "/" & CStr(iSubdomainListTotal) & ": " & sQuery
             System.Windows.Forms.Application.DoEvents()
             GetMatchesForAzureBingWebQuery(sQuery, iPageCounts, iPageCountsCount, iSearchesMax, sUserCode, sResultURLs, _
-                iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultText, sResultTitle, iSearchesMade)
+                iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultTitles, sResultSnippets, iSearchesMade)
             AddDomainsOfURLsToList(sResultURLs, iResultURLsTotal, sSubdomainList, iSubdomainListLessPtr, iSubdomainListMorePtr, iSubdomainListTotal)
             iResultURLsTotal = 0
         Loop
@@ -146,8 +146,8 @@ Partial Module GenericSearch
         Dim iPageCountsCount As Integer
 
         Dim sResultURLs(2000) As String
-        Dim sResultText(2000) As String
-        Dim sResultTitle(2000) As String
+        Dim sResultTitles(2000) As String
+        Dim sResultSnippets(2000) As String
 
         Dim iResultURLsLessPtr(2000) As Integer
         Dim iResultURLsMorePtr(2000) As Integer
@@ -180,19 +180,19 @@ Partial Module GenericSearch
                     iPageCounts, iPageCountsCount, iMaxSearches, _
                     sUserCode, sResultURLs, iResultURLsLessPtr, _
                     iResultURLsMorePtr, iResultURLsTotal, _
-                    sResultText, sResultTitle, iSearchesMade)
+                    sResultTitles, sResultSnippets, iSearchesMade)
             Case BingV5_SEARCH
                 GetMatchesForBingCognitiveServicesWebQuery(sQuery, _
                         iPageCounts, iPageCountsCount, iMaxSearches, _
                         sUserCode, sResultURLs, iResultURLsLessPtr, _
                         iResultURLsMorePtr, iResultURLsTotal, _
-                        sResultText, sResultTitle, iSearchesMade)
+                        sResultTitles, sResultSnippets, iSearchesMade)
             Case Google_CUSTOM_SEARCH
-                GoogleCustomSearch.GetMatchesForGoogleCustomSearchWebQuery(sQuery, iMaxSearches, iPageCounts, iPageCountsCount, sResultURLs, iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultText, _
-                        sResultTitle, iSearchesMade, objgFrmSearchWindow)
+                GoogleCustomSearch.GetMatchesForGoogleCustomSearchWebQuery(sQuery, iMaxSearches, iPageCounts, iPageCountsCount, sResultURLs, iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultTitles, _
+                        sResultSnippets, iSearchesMade, objgFrmSearchWindow)
             Case Gigablast_SEARCH
-                Gigablast.GetMatchesForGigablastWebQuery(sQuery, iMaxSearches, iPageCounts, iPageCountsCount, sResultURLs, iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultText, _
-                        sResultTitle, iSearchesMade, objgFrmSearchWindow)
+                Gigablast.GetMatchesForGigablastWebQuery(sQuery, iMaxSearches, iPageCounts, iPageCountsCount, sResultURLs, iResultURLsLessPtr, iResultURLsMorePtr, iResultURLsTotal, sResultTitles, _
+                        sResultSnippets, iSearchesMade, objgFrmSearchWindow)
             ' Unknown codes, YAHOO_SEARCH among them, show a message and leave the result total at
             ' 0. Only a summary line of zeros follows.
             Case Else
@@ -203,9 +203,9 @@ Partial Module GenericSearch
         iPageCountColumns = 1000 / iPageCountsDownloadRequested
         For i = 1 To iResultURLsTotal
             If bReportSnippets Then
-                swOutLong.WriteLine(sResultURLs(i) & vbTab & sResultText(i) & vbTab & sFullQueryDescriptionLine & vbTab & sResultTitle(i).Replace(Chr(34), "'"))
+                swOutLong.WriteLine(sResultURLs(i) & vbTab & sResultTitles(i) & vbTab & sFullQueryDescriptionLine & vbTab & sResultSnippets(i).Replace(Chr(34), "'"))
             Else
-                swOutLong.WriteLine(sResultURLs(i) & vbTab & sResultText(i) & vbTab & sFullQueryDescriptionLine)
+                swOutLong.WriteLine(sResultURLs(i) & vbTab & sResultTitles(i) & vbTab & sFullQueryDescriptionLine)
             End If
             If bDownloadURLs Then
                 ' The first URL to download allocates 50000 slots. When full, the three arrays
@@ -277,7 +277,7 @@ Partial Module GenericSearch
             ' The two subqueries are built from this query's snippets and titles. If none can be
             ' built, nothing is searched and the consolidated total below becomes 0 + 0 = 0, not
             ' this query's own count.
-            If SubQueryGenerator.b_GenerateTwoSubQueries(sQuery, sResultText, sResultTitle, iResultURLsTotal, fProportionOfResultsToSplitQuery, sRootFileName, bSaveVocabularies, sQuerySplit1, sQuerySplit2) = True Then
+            If SubQueryGenerator.b_GenerateTwoSubQueries(sQuery, sResultTitles, sResultSnippets, iResultURLsTotal, fProportionOfResultsToSplitQuery, sRootFileName, bSaveVocabularies, sQuerySplit1, sQuerySplit2) = True Then
                 ' The budget is checked before each subquery, keeping a margin of 20 searches in
                 ' hand.
                 If iSearchesMade > iMaxSearches - 20 Then PauseOrEndSearches(iMaxSearches, iMaxMonthlySearches, bgAutoPause24Hours)
