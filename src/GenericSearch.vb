@@ -1277,7 +1277,7 @@ Partial Module GenericSearch
         'the second makes direct URL citation requests using the website URLs
         Dim iWebSiteCount As Integer
         Dim iWebSiteNames(), iWebSiteDomains() As Integer
-        Dim bIncludesTitles, bIconLimitedWip As Boolean
+        Dim bIncludesTitles, bIncludeEntireSites As Boolean
         Dim sWebSiteNames(,) As String
         Dim sWebSiteDomains(,) As String
         Dim sOriginalWebSiteURL() As String
@@ -1285,10 +1285,10 @@ Partial Module GenericSearch
         sSearchExtra = " " & sSearchExtra.Trim
         ' Level 0 turns into the title-search inclusion flag, and the URLs are then read at level
         ' 3, full URLs.
-        If iLevelOfURLToWorkWith = 0 Then bIconLimitedWip = True Else bIconLimitedWip = False
+        If iLevelOfURLToWorkWith = 0 Then bIncludeEntireSites = True Else bIncludeEntireSites = False
         If iLevelOfURLToWorkWith = 0 Then iLevelOfURLToWorkWith = 3
         ReadNamesAndSites(sInputWebSiteFile, bAddQuotes, iLevelOfURLToWorkWith, sWebSiteNames, sWebSiteDomains, sOriginalWebSiteURL, iWebSiteCount, iWebSiteNames, iWebSiteDomains, bIncludesTitles)
-        If bIncludesTitles Then MakeDirectTitleSearches(sSearchExtra, bIconLimitedWip, sWebSiteNames, sWebSiteDomains, sOriginalWebSiteURL, iWebSiteCount, iWebSiteNames, iWebSiteDomains, sDirectTitleSearchFile)
+        If bIncludesTitles Then MakeDirectTitleSearches(sSearchExtra, bIncludeEntireSites, sWebSiteNames, sWebSiteDomains, sOriginalWebSiteURL, iWebSiteCount, iWebSiteNames, iWebSiteDomains, sDirectTitleSearchFile)
         ' URL-citation searches always pass False for the entire-sites option.
         MakeDirectURLCitationSearches(sSearchExtra, False, sWebSiteDomains, iWebSiteCount, iWebSiteDomains, sDirectUrlCiteSearchFile)
 
