@@ -1770,26 +1770,26 @@ Partial Module GenericSearch
         Next
     End Sub
     Private Sub MakeTitleSearches(ByRef sSearchExtra As String, ByVal bExcludeEntireSites As Boolean, ByVal bExcludeSourceSites As Boolean, ByRef sWebSiteNames(,) As String, ByRef sWebSiteDomains(,) As String, ByRef sWebSiteOriginalURLs() As String, ByRef iWebSiteCount As Integer, ByRef iWebSiteNames() As Integer, ByRef iWebSiteDomains() As Integer, ByRef sOutputFile As String)
-        Dim iWebSiteName, iDomain As Integer
+        Dim iWebSiteName, iWebSite As Integer
         Dim swTitleSearchFile As System.IO.StreamWriter
         Dim sExclusionSearches, sSearchString As String
 
         swTitleSearchFile = New System.IO.StreamWriter(sOutputFile)
-        For iDomain = 1 To iWebSiteCount
+        For iWebSite = 1 To iWebSiteCount
             If bExcludeSourceSites Then
-                sExclusionSearches = s_MakeSiteExclusionSearches(sWebSiteDomains, iWebSiteDomains, iDomain, bExcludeEntireSites) & sSearchExtra
-                sSearchString = sWebSiteNames(iDomain, 1) & " " & sExclusionSearches
-                For iWebSiteName = 2 To iWebSiteNames(iDomain)
-                    sSearchString &= "|" & sWebSiteNames(iDomain, iWebSiteName) & " " & sExclusionSearches
+                sExclusionSearches = s_MakeSiteExclusionSearches(sWebSiteDomains, iWebSiteDomains, iWebSite, bExcludeEntireSites) & sSearchExtra
+                sSearchString = sWebSiteNames(iWebSite, 1) & " " & sExclusionSearches
+                For iWebSiteName = 2 To iWebSiteNames(iWebSite)
+                    sSearchString &= "|" & sWebSiteNames(iWebSite, iWebSiteName) & " " & sExclusionSearches
                 Next
             Else
-                sSearchString = sWebSiteNames(iDomain, 1) & " " & sSearchExtra
-                For iWebSiteName = 2 To iWebSiteNames(iDomain)
-                    sSearchString &= "|" & sWebSiteNames(iDomain, iWebSiteName) & " " & sSearchExtra
+                sSearchString = sWebSiteNames(iWebSite, 1) & " " & sSearchExtra
+                For iWebSiteName = 2 To iWebSiteNames(iWebSite)
+                    sSearchString &= "|" & sWebSiteNames(iWebSite, iWebSiteName) & " " & sSearchExtra
                 Next
             End If
-            If sWebSiteOriginalURLs(iDomain) <> "" Then
-                swTitleSearchFile.WriteLine(sSearchString.Trim & vbTab & sWebSiteOriginalURLs(iDomain))
+            If sWebSiteOriginalURLs(iWebSite) <> "" Then
+                swTitleSearchFile.WriteLine(sSearchString.Trim & vbTab & sWebSiteOriginalURLs(iWebSite))
             Else
                 swTitleSearchFile.WriteLine(sSearchString.Trim)
             End If
