@@ -1756,13 +1756,13 @@ Partial Module GenericSearch
     Private Sub WriteMentionSearches(ByRef sMentionsOrWebSiteNames(,) As String, ByRef iMentionsOrWebSiteNames() As Integer, ByRef iMentionOrWebSiteCount As Integer, ByRef sSearchExtra As String, ByRef swOut As System.IO.StreamWriter)
         'This section includes the doubling of the links and co-links searches with just the term in to avoid the problem where two synonyms are not cooccurring but both near to the list of other searches. This happens for example with the main synonyms summarising the Chinese espionage campaigns discussed at http://www.darkreading.com/advanced-threats/ongoing-chinese-espionage-campaign-linked/240142460. Adding single keyword variants in both cases reveals most of the key information sources, in this case for example the crowdstrike report.
         'It adds in dummy lines so the links file can be processed.
-        Dim iMentionsOrWebSiteCount, iBaseMentionPtr As Integer
+        Dim iMentionNamePtr, iBaseMentionPtr As Integer
         Dim sBaseMention As String
 
         For iBaseMentionPtr = 1 To iMentionOrWebSiteCount
             sBaseMention = ""
-            For iMentionsOrWebSiteCount = 1 To iMentionsOrWebSiteNames(iBaseMentionPtr) 'can enclose term in quotes ("") if variations occur
-                sBaseMention &= "|" & sMentionsOrWebSiteNames(iBaseMentionPtr, iMentionsOrWebSiteCount) & sSearchExtra
+            For iMentionNamePtr = 1 To iMentionsOrWebSiteNames(iBaseMentionPtr) 'can enclose term in quotes ("") if variations occur
+                sBaseMention &= "|" & sMentionsOrWebSiteNames(iBaseMentionPtr, iMentionNamePtr) & sSearchExtra
             Next
             ' The second column marks these lines as dummy searches for the later network
             ' conversion.
