@@ -668,8 +668,8 @@ Module BingSearch
         Dim iMaxSearchesForPelneRel As Integer
         Dim sSearchID As String
         Dim sResultsURLList(2000) As String
-        Dim sResultsURLListLeftPtr(2000) As Integer
-        Dim sResultsURLListRightPtr(2000) As Integer
+        Dim iResultsURLListLeftPtr(2000) As Integer
+        Dim iResultsURLListRightPtr(2000) As Integer
         Dim iMasterListCount As Integer
         Dim sResultsTitleList(2000) As String
         Dim sResultsDescriptionList(2000) As String
@@ -684,8 +684,8 @@ Module BingSearch
                                             iMaxSearchesForPelneRel, _
                                             sSearchID, _
                                             sResultsURLList, _
-                                            sResultsURLListLeftPtr, _
-                                            sResultsURLListRightPtr, _
+                                            iResultsURLListLeftPtr, _
+                                            iResultsURLListRightPtr, _
                                             iMasterListCount, _
                                             sResultsTitleList, _
                                             sResultsDescriptionList, _
