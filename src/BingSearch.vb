@@ -663,7 +663,7 @@ Module BingSearch
         ) As Boolean
         Dim iResultsPagesHitCounts(100) As Integer
         Dim iResultsPagesCount As Integer
-        ' This limit and iMasterPointer both stay 0. After the first request the search count is
+        ' This limit and iTotalSearchesMade both start at 0. After the first request the search count is
         ' 1, which is not below 0, so the loop stops after one request.
         Dim iMaxSearchesForPelneRel As Integer
         Dim sSearchID As String
@@ -673,7 +673,7 @@ Module BingSearch
         Dim iMasterListCount As Integer
         Dim sResultsTitleList(2000) As String
         Dim sResultsDescriptionList(2000) As String
-        Dim iMasterPointer As Integer
+        Dim iTotalSearchesMade As Integer
         ' Forced to False so that only the first page is fetched. The saved value is restored
         ' straight after the call.
         Dim bTempFullGet As Boolean = GenericSearch.bgGetAllSearchEngineMatches
@@ -689,7 +689,7 @@ Module BingSearch
                                             iMasterListCount, _
                                             sResultsTitleList, _
                                             sResultsDescriptionList, _
-                                            iMasterPointer)
+                                            iTotalSearchesMade)
         GenericSearch.bgGetAllSearchEngineMatches = bTempFullGet
         If iMasterListCount > 0 Then
             Dim iTemp As Integer
