@@ -195,7 +195,7 @@ Module BingCognitiveServices
         'Jump through the defined pages to get the search results
         'Also beware that new results seem to be being added all the time, because people add files to the web and these are indexed. This may mean that there are more search results than previously, then later, despite having gone past the earlier number
         'Debug stuff
-        Dim syellowpages As String
+        Dim sNewKey As String
         Dim bTestRun As Boolean = False
         Dim bRemoveEscapeSlashesFromJson As Boolean = True
 
@@ -358,8 +358,8 @@ Module BingCognitiveServices
                         Case MsgBoxResult.Yes
                             End
                         Case MsgBoxResult.No
-                            syellowpages = InputBox(sWindowsCognitiveServicesNewKeyPrompt)
-                            b_RegisterBingSearchV7Key(syellowpages)
+                            sNewKey = InputBox(sWindowsCognitiveServicesNewKeyPrompt)
+                            b_RegisterBingSearchV7Key(sNewKey)
                         Case MsgBoxResult.Cancel
                             ' Cancel returns with the URLs gathered so far.
                             Exit Sub
@@ -373,8 +373,8 @@ Module BingCognitiveServices
                         Case MsgBoxResult.Yes
                             End
                         Case MsgBoxResult.No
-                            syellowpages = InputBox(sWindowsCognitiveServicesNewKeyPrompt)
-                            b_RegisterBingSearchV7Key(syellowpages)
+                            sNewKey = InputBox(sWindowsCognitiveServicesNewKeyPrompt)
+                            b_RegisterBingSearchV7Key(sNewKey)
                         Case MsgBoxResult.Cancel
                             Exit Sub
                     End Select
@@ -387,8 +387,8 @@ Module BingCognitiveServices
                         Case MsgBoxResult.Yes
                             End
                         Case MsgBoxResult.No
-                            syellowpages = InputBox(sWindowsCognitiveServicesNewKeyPrompt)
-                            b_RegisterBingSearchV7Key(syellowpages)
+                            sNewKey = InputBox(sWindowsCognitiveServicesNewKeyPrompt)
+                            b_RegisterBingSearchV7Key(sNewKey)
                         Case MsgBoxResult.Cancel
                             Exit Sub
                     End Select
