@@ -200,8 +200,8 @@ Module BingCognitiveServices
         Dim bRemoveEscapeSlashesFromJson As Boolean = True
 
         'Run query
-        Dim iDoNotProcessIfLessThanXURLsAndScriptContentRemovedToLessThanThis As Integer = 20
-        Dim iTitleAndDescriptionWordCountMin As Integer = 40
+        Dim iMinNewURLsPerPage As Integer = 20
+        Dim iMinRowsPerPage As Integer = 40
         Dim iResultsPerPage As Integer = 50
         Dim bDuplicatesOnly As Boolean
         Dim bNoMoresult As Boolean
@@ -403,8 +403,8 @@ Module BingCognitiveServices
                 End If
             End Try
         Loop Until (Not bNoMoresult And Not bgGetAllSearchEngineMatches) _
-            OrElse (Not bNoMoresult And iTempTotalCount < iDoNotProcessIfLessThanXURLsAndScriptContentRemovedToLessThanThis) _
-            OrElse (Not bNoMoresult And iTempTotalCount + iUseDuplicates < iTitleAndDescriptionWordCountMin) _
+            OrElse (Not bNoMoresult And iTempTotalCount < iMinNewURLsPerPage) _
+            OrElse (Not bNoMoresult And iTempTotalCount + iUseDuplicates < iMinRowsPerPage) _
             OrElse iWebResultsPagesCount > igBingMaxPagesPerWebQuery _
             OrElse (iResultURLsTotal >= iWebResultsPagesHitCounts(iWebResultsPagesCount) And iWebResultsPagesHitCounts(iWebResultsPagesCount) > 0) _
             OrElse iTotalSearchesMadeByPelneRel >= iMaxWebSearchesForPelneRel _
