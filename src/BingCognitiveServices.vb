@@ -207,7 +207,7 @@ Module BingCognitiveServices
         Dim bNoMoresult As Boolean
         Dim iTempTotalCount As Integer
         Dim iIncomingReducedToPhraseMaxLength As Integer = iResultsPerPage * (igBingMaxPagesPerWebQuery + 1)
-        Dim iNewTotal As Integer
+        Dim iPreviousTotal As Integer
         Dim iQueryRounds As Integer
         Dim iEndJSONPtr As Integer
         Dim iNextStartJSONPtr As Integer
@@ -304,13 +304,13 @@ Module BingCognitiveServices
                         ' The trie count rises only when the URL was not yet held. An unchanged
                         ' count marks a repeat from an earlier page, which is counted but gets no
                         ' title or snippet.
-                        iNewTotal = iResultURLsTotal
+                        iPreviousTotal = iResultURLsTotal
                         i_GetTriePositionForString(sValue, sResultsURLList, iResultsURLListLeftPtr, iResultsURLListRightPtr, iResultURLsTotal, False)
-                        If iNewTotal = iResultURLsTotal Then
+                        If iPreviousTotal = iResultURLsTotal Then
                             bDuplicatesOnly = True
                         Else
                             bDuplicatesOnly = False
-                        End If    'iNewTotal=iResultURLsTotal
+                        End If    'iPreviousTotal=iResultURLsTotal
 
                         If Not bDuplicatesOnly Then
                             ' Title and snippet go into the slot numbered by the new total, so the
