@@ -209,9 +209,9 @@ Module BingCognitiveServices
         Dim iIncomingReducedToPhraseMaxLength As Integer = iResultsPerPage * (igBingMaxPagesPerWebQuery + 1)
         Dim iPreviousTotal As Integer
         Dim iQueryRounds As Integer
-        Dim iEndJSONPtr As Integer
+        Dim iStartJSONPtr As Integer
         Dim iNextStartJSONPtr As Integer
-        Dim jPtr As Integer
+        Dim iEndJSONPtr As Integer
         Dim iUseDuplicates As Integer
         Dim kPtr As Integer
         Dim sQueryFull As String
@@ -274,29 +274,29 @@ Module BingCognitiveServices
                 iWebResultsPagesCount += 1
                 iTempTotalCount = 0
                 'Find webPages property, extract the total and then the urls etc.
-                iEndJSONPtr = sJson.IndexOf("""webPages"":")
+                iStartJSONPtr = sJson.IndexOf("""webPages"":")
                 Try
                     ' If the total cannot be read, the slot keeps its earlier value (0 for a fresh
                     ' array), which disables the reached-total stop.
-                    If iEndJSONPtr > 0 Then iWebResultsPagesHitCounts(iWebResultsPagesCount) = CInt(s_GetJsonValue(sJson, "totalEstimatedMatches", iEndJSONPtr, sJson.Length))
+                    If iStartJSONPtr > 0 Then iWebResultsPagesHitCounts(iWebResultsPagesCount) = CInt(s_GetJsonValue(sJson, "totalEstimatedMatches", iStartJSONPtr, sJson.Length))
                 Catch ex As Exception
                     'ignore
                 End Try
-                If iEndJSONPtr > 0 Then iEndJSONPtr = sJson.IndexOf("""id"":", iEndJSONPtr)
+                If iStartJSONPtr > 0 Then iStartJSONPtr = sJson.IndexOf("""id"":", iStartJSONPtr)
                 'cycle through the rows, extract the url, title and snippet
-                Do While iEndJSONPtr > 0
+                Do While iStartJSONPtr > 0
                     'sjson = ..."resultscount":100,"value":[...{"id":"https://api.bing.microsoft.com/api/v7/#WebPages.0",...}]}
 
                     ' Get info for this row
-                    jPtr = sJson.Length
+                    iEndJSONPtr = sJson.Length
                     ' Each result row runs from its "id": key to the next one, or to the end of
                     ' the text, so url, name and snippet are read only within that row. Starting 4
                     ' characters past the current key skips it.
-                    iNextStartJSONPtr = sJson.IndexOf("""id"":", iEndJSONPtr + 4)
-                    If iNextStartJSONPtr > iEndJSONPtr Then jPtr = iNextStartJSONPtr
+                    iNextStartJSONPtr = sJson.IndexOf("""id"":", iStartJSONPtr + 4)
+                    If iNextStartJSONPtr > iStartJSONPtr Then iEndJSONPtr = iNextStartJSONPtr
 
                     ' Get URL
-                    sValue = s_GetJsonValue(sJson, "url", iEndJSONPtr, jPtr)
+                    sValue = s_GetJsonValue(sJson, "url", iStartJSONPtr, iEndJSONPtr)
                     sValue = s_GetURLFromBingCodedURL(sValue)
                     If bRemoveEscapeSlashesFromJson Then RemoveEscapeSlashesFromJson(sValue)
                     If Not sValue = "" Then
@@ -315,8 +315,8 @@ Module BingCognitiveServices
                         If Not bDuplicatesOnly Then
                             ' Title and snippet go into the slot numbered by the new total, so the
                             ' URL, title and description lists stay parallel by index.
-                            sResultsTitleList(iResultURLsTotal) = s_GetJsonValue(sJson, "name", iEndJSONPtr, jPtr)
-                            sResultsDescriptionList(iResultURLsTotal) = s_GetJsonValue(sJson, "snippet", iEndJSONPtr, jPtr)
+                            sResultsTitleList(iResultURLsTotal) = s_GetJsonValue(sJson, "name", iStartJSONPtr, iEndJSONPtr)
+                            sResultsDescriptionList(iResultURLsTotal) = s_GetJsonValue(sJson, "snippet", iStartJSONPtr, iEndJSONPtr)
                             If bRemoveEscapeSlashesFromJson Then RemoveEscapeSlashesFromJson(sResultsTitleList(iResultURLsTotal))
                             If bRemoveEscapeSlashesFromJson Then RemoveEscapeSlashesFromJson(sResultsDescriptionList(iResultURLsTotal))
                             iTempTotalCount += 1
@@ -324,7 +324,7 @@ Module BingCognitiveServices
                             iUseDuplicates += 1
                         End If           'Not bDuplicatesOnly
                     End If
-                    iEndJSONPtr = sJson.IndexOf("""id"":", iEndJSONPtr + 4)
+                    iStartJSONPtr = sJson.IndexOf("""id"":", iStartJSONPtr + 4)
                 Loop
 
                 ' Slot 0 is otherwise unused. When no URL at all is found, the raw response is
