@@ -212,8 +212,8 @@ Module BingCognitiveServices
         Dim iStartJSONPtr As Integer
         Dim iNextStartJSONPtr As Integer
         Dim iEndJSONPtr As Integer
-        Dim iUseDuplicates As Integer
-        Dim kPtr As Integer
+        Dim iDuplicatesThisPage As Integer
+        Dim iDuplicatesTotal As Integer
         Dim sQueryFull As String
         Dim sValue As String
         Dim sJson As String
@@ -246,7 +246,7 @@ Module BingCognitiveServices
             iTotalSearchesMadeByPelneRel += 1
             Try
                 sQueryFull = s_BuildInitialWebQueryURLWithOptions(sQuery, iResultsPerPage, iOffset)
-                iUseDuplicates = 0
+                iDuplicatesThisPage = 0
                 If bTestRun Then
                     'Take from file
                     sJson = s_ContentsOfFile("E:\CognitiveServicesJson\SaveSearch26 page2.json")
@@ -321,7 +321,7 @@ Module BingCognitiveServices
                             If bRemoveEscapeSlashesFromJson Then RemoveEscapeSlashesFromJson(sResultsDescriptionList(iResultURLsTotal))
                             iTempTotalCount += 1
                         Else
-                            iUseDuplicates += 1
+                            iDuplicatesThisPage += 1
                         End If           'Not bDuplicatesOnly
                     End If
                     iStartJSONPtr = sJson.IndexOf("""id"":", iStartJSONPtr + 4)
@@ -336,7 +336,7 @@ Module BingCognitiveServices
                 ' The offset moves on only after a page has been parsed, so answering No in an
                 ' error prompt requests the same page again.
                 iOffset = iOffset + iResultsPerPage
-                kPtr = kPtr + iUseDuplicates
+                iDuplicatesTotal = iDuplicatesTotal + iDuplicatesThisPage
 
             Catch ex As SystemException
                 If bgVerbose Then
@@ -404,7 +404,7 @@ Module BingCognitiveServices
             End Try
         Loop Until (Not bNoMoresult And Not bgGetAllSearchEngineMatches) _
             OrElse (Not bNoMoresult And iTempTotalCount < iMinNewURLsPerPage) _
-            OrElse (Not bNoMoresult And iTempTotalCount + iUseDuplicates < iMinRowsPerPage) _
+            OrElse (Not bNoMoresult And iTempTotalCount + iDuplicatesThisPage < iMinRowsPerPage) _
             OrElse iWebResultsPagesCount > igBingMaxPagesPerWebQuery _
             OrElse (iResultURLsTotal >= iWebResultsPagesHitCounts(iWebResultsPagesCount) And iWebResultsPagesHitCounts(iWebResultsPagesCount) > 0) _
             OrElse iTotalSearchesMadeByPelneRel >= iMaxWebSearchesForPelneRel _
