@@ -1227,7 +1227,7 @@ Module BingCognitiveServices
         Dim iReadCount As Integer
         Dim iTagPtr As Integer
         Dim iAuthorsAdded As Integer
-        Dim iKey As Integer
+        Dim iClauseCount As Integer
 
         If sScopusAuthorList = "" OrElse iMaxAuthors <= 0 Then GoTo FinishedAuthorList
         Select Case iAuthorListType
@@ -1242,7 +1242,7 @@ Module BingCognitiveServices
                         ' One-letter surnames are left out and do not count toward iMaxAuthors.
                         If sFirstSurname.Length > 1 Then            'One letter is just too inaccurate
                             sQuery = sQuery & "Composite(AA.AuN='" & sFirstInitial & " " & sFirstSurname & "')" & ","
-                            iKey += 1
+                            iClauseCount += 1
                             iAuthorsAdded += 1
                             If iAuthorsAdded = iMaxAuthors Then
                                 Exit For
@@ -1262,7 +1262,7 @@ Module BingCognitiveServices
                             sFirstInitial = s_StripNonAlphaNumeric(asScopusSource(iReadCount).Substring(iTagPtr + 1)).Trim.ToLower
                             sFirstSurname = s_StripNonAlphaNumeric(asScopusSource(iReadCount).Substring(0, iTagPtr)).Trim.ToLower
                             sQuery = sQuery & "Composite(AA.AuN='" & sFirstInitial & " " & sFirstSurname & "')" & ","
-                            iKey += 1
+                            iClauseCount += 1
                         Catch ex As Exception
                             'Ignore error
                         End Try
@@ -1273,25 +1273,25 @@ FinishedAuthorList:
 
         If Not sJournalName = "" Then
             sQuery = sQuery & "Composite(J.JN='" & s_NormalisedMicrosoftAcademicJournalName(sJournalName) & "'), "
-            iKey += 1
+            iClauseCount += 1
         End If
         If Not sTitle = "" Then
             ReplaceMathsTags(sTitle)
             ReplaceAFewEscapedCharacters(sTitle)
             sQuery = sQuery & "Ti='" & s_StripNonAlphaNumeric(sTitle).ToLower & "', "
-            iKey += 1
+            iClauseCount += 1
         End If
         If Not sDate = "" Then
             sQuery = sQuery & "Y=" & s_GetYearOrScopusYear(sDate)
-            iKey += 1
+            iClauseCount += 1
         End If
         ' Accents and Greek letters are replaced across the whole composed expression.
         UnAccent(sQuery)
         ReplaceGreekLettersWithWords(sQuery)
         ' Every clause except the year ends with a comma, so the trailing comma is trimmed only
-        ' when there is no date. iKey counts clauses, and a single clause is returned without
+        ' when there is no date. iClauseCount counts clauses, and a single clause is returned without
         ' And().
-        If iKey = 1 Then
+        If iClauseCount = 1 Then
             If sDate = "" Then
                 Return sQuery.Trim.Trim(","c)
             Else
