@@ -724,10 +724,10 @@ Public Class BingQueriesAndResults
 
         'This function takes an array of search result URLs for one query, and calculates the number of unique domains, sites, SLDs and TLDs
         Dim iCount As Integer
-        Dim sDomain() As String, saDomainLessPtr() As Integer, saDomainMorePtr() As Integer
-        Dim sSite() As String, saSiteLessPtr() As Integer, saSiteMorePtr() As Integer
-        Dim sSLD() As String, saSLDLessPtr() As Integer, saSLDMorePtr() As Integer
-        Dim sTLD() As String, saTLDLessPtr() As Integer, saTLDMorePtr() As Integer
+        Dim sDomain() As String, iaDomainLessPtr() As Integer, iaDomainMorePtr() As Integer
+        Dim sSite() As String, iaSiteLessPtr() As Integer, iaSiteMorePtr() As Integer
+        Dim sSLD() As String, iaSLDLessPtr() As Integer, iaSLDMorePtr() As Integer
+        Dim sTLD() As String, iaTLDLessPtr() As Integer, iaTLDMorePtr() As Integer
 
 
         iUniqueDomainCount = 0
@@ -746,12 +746,12 @@ Public Class BingQueriesAndResults
             iUniqueTLDCount = 1
         Else
 
-            ReDim sDomain(iURLCount), saDomainLessPtr(iURLCount), saDomainMorePtr(iURLCount)
+            ReDim sDomain(iURLCount), iaDomainLessPtr(iURLCount), iaDomainMorePtr(iURLCount)
 
 
             For iCount = 1 To iURLCount
                 Trie.i_GetTriePositionForString(s_DomainNameOfURL(sURL(iCount), False, False), _
-                            sDomain, saDomainLessPtr, saDomainMorePtr, iUniqueDomainCount, False)
+                            sDomain, iaDomainLessPtr, iaDomainMorePtr, iUniqueDomainCount, False)
             Next iCount
 
             If iUniqueDomainCount = 1 Then
@@ -761,10 +761,10 @@ Public Class BingQueriesAndResults
                 iUniqueTLDCount = 1
             Else
 
-                ReDim sSite(iUniqueDomainCount), saSiteLessPtr(iUniqueDomainCount), saSiteMorePtr(iUniqueDomainCount)
+                ReDim sSite(iUniqueDomainCount), iaSiteLessPtr(iUniqueDomainCount), iaSiteMorePtr(iUniqueDomainCount)
                 For iCount = 1 To iUniqueDomainCount
                     Trie.i_GetTriePositionForString(s_GetSiteNameFromDomainName(sDomain(iCount), False), _
-                        sSite, saSiteLessPtr, saSiteMorePtr, iUniqueSiteCount, False)
+                        sSite, iaSiteLessPtr, iaSiteMorePtr, iUniqueSiteCount, False)
                 Next iCount
 
                 If iUniqueSiteCount = 1 Then
@@ -773,10 +773,10 @@ Public Class BingQueriesAndResults
                     iUniqueTLDCount = 1
                 Else
 
-                    ReDim sSLD(iUniqueSiteCount), saSLDLessPtr(iUniqueSiteCount), saSLDMorePtr(iUniqueSiteCount)
+                    ReDim sSLD(iUniqueSiteCount), iaSLDLessPtr(iUniqueSiteCount), iaSLDMorePtr(iUniqueSiteCount)
                     For iCount = 1 To iUniqueSiteCount
                         Trie.i_GetTriePositionForString(s_GetSLDFromDomainName(sSite(iCount)), _
-                        sSLD, saSLDLessPtr, saSLDMorePtr, iUniqueSLDCount, False)
+                        sSLD, iaSLDLessPtr, iaSLDMorePtr, iUniqueSLDCount, False)
                     Next iCount
 
                     If iUniqueSLDCount = 1 Then
@@ -784,10 +784,10 @@ Public Class BingQueriesAndResults
                         iUniqueTLDCount = 1
                     Else
 
-                        ReDim sTLD(iUniqueSLDCount), saTLDLessPtr(iUniqueSLDCount), saTLDMorePtr(iUniqueSLDCount)
+                        ReDim sTLD(iUniqueSLDCount), iaTLDLessPtr(iUniqueSLDCount), iaTLDMorePtr(iUniqueSLDCount)
                         For iCount = 1 To iUniqueSLDCount
                             Trie.i_GetTriePositionForString(s_GetTLDFromDomainName(sSLD(iCount)), _
-                            sTLD, saTLDLessPtr, saTLDMorePtr, iUniqueTLDCount, False)
+                            sTLD, iaTLDLessPtr, iaTLDMorePtr, iUniqueTLDCount, False)
                         Next iCount
 
                     End If
