@@ -616,7 +616,7 @@ Public Class BingQueriesAndResults
     Private Function b_ReadLongResultsFile(ByRef sLongResultsFilename As String) As Boolean
         ' Static, so the choice survives between calls on this object. True means the message is
         ' still shown; answering No silences it.
-        Static bDecideNotToShowAgain As Boolean = True
+        Static bShowMessageAgain As Boolean = True
 
         Dim iCount As Integer, iCountMax As Integer
         Dim sURL() As String
@@ -665,7 +665,7 @@ Public Class BingQueriesAndResults
                             ' line is skipped without counting.
                             iQueryPosition = Trie.i_GetTriePositionForString(saLine(2), scQueryList, icQueryListLessPtr, icQueryListMorePtr, icQueryListCount, True)
                             If iQueryPosition <= 0 Then
-                                If bDecideNotToShowAgain = True Then
+                                If bShowMessageAgain = True Then
                                     If MsgBox("Text reading error - query" & vbNewLine _
                                             & saLine(2) & vbNewLine _
                                             & "in long results file" & vbNewLine _
@@ -673,7 +673,7 @@ Public Class BingQueriesAndResults
                                             & "could not be found in short results file." & vbNewLine _
                                             & "Show this error message again next time it happens?", MsgBoxStyle.YesNo) _
                                             = MsgBoxResult.No Then
-                                        bDecideNotToShowAgain = False
+                                        bShowMessageAgain = False
                                     End If
                                 End If
                             Else
