@@ -618,10 +618,10 @@ Public Class BingQueriesAndResults
         ' still shown; answering No silences it.
         Static bShowMessageAgain As Boolean = True
 
-        Dim iCount As Integer, iCountMax As Integer
+        Dim iBracketPos As Integer, iCountMax As Integer
         Dim sURL() As String
         Dim iaLessPtr() As Integer, iaMorePtr() As Integer
-        Dim iMax As Integer, iCountOld As Integer
+        Dim iMax As Integer, iPreviousQueryPosition As Integer
         Dim sr As IO.StreamReader
         Dim scLine As String, saLine() As String
         Dim iQueryPosition As Integer
@@ -650,10 +650,10 @@ Public Class BingQueriesAndResults
                     ' three the query.
                     If UBound(saLine) >= 3 Then
                         'remove the square bracket query text from column 3: first, find the square bracket
-                        iCount = saLine(2).LastIndexOf("[")
-                        If iCount > 0 Then
-                            If saLine(2).LastIndexOf("]") > iCount Then
-                                saLine(2) = saLine(2).Substring(0, iCount)
+                        iBracketPos = saLine(2).LastIndexOf("[")
+                        If iBracketPos > 0 Then
+                            If saLine(2).LastIndexOf("]") > iBracketPos Then
+                                saLine(2) = saLine(2).Substring(0, iBracketPos)
                             End If
                         End If
                         saLine(2) = saLine(2).Trim
@@ -682,13 +682,13 @@ Public Class BingQueriesAndResults
                                 ' is flushed only when the query changes, and MakeADMs overwrites
                                 ' the counts rather than adding to them, so a second block for the
                                 ' same query replaces its earlier counts.
-                                If iQueryPosition <> iCountOld Then
+                                If iQueryPosition <> iPreviousQueryPosition Then
                                     If iMax > 0 Then
                                         'create ADMs for the previous query, then reset trie
-                                        MakeADMs(sURL, iMax, icQueryUniqueURLCount(iCountOld), icQueryUniqueDomainCount(iCountOld), icQueryUniqueSiteCount(iCountOld), icQueryUniqueSLDCount(iCountOld), icQueryUniqueTLDCount(iCountOld))
+                                        MakeADMs(sURL, iMax, icQueryUniqueURLCount(iPreviousQueryPosition), icQueryUniqueDomainCount(iPreviousQueryPosition), icQueryUniqueSiteCount(iPreviousQueryPosition), icQueryUniqueSLDCount(iPreviousQueryPosition), icQueryUniqueTLDCount(iPreviousQueryPosition))
                                         Trie.SetTrieToZero(iaLessPtr, iaMorePtr, iMax)
                                     End If
-                                    iCountOld = iQueryPosition
+                                    iPreviousQueryPosition = iQueryPosition
                                 End If
                                 'and store the URL
                                 Trie.i_GetTriePositionForString(saLine(0), sURL, iaLessPtr, iaMorePtr, iMax, False)
@@ -704,7 +704,7 @@ Public Class BingQueriesAndResults
         ' The last query has no later change of query to trigger its flush, so it is counted here
         ' after the loop.
         If iMax > 0 Then
-            MakeADMs(sURL, iMax, icQueryUniqueURLCount(iCountOld), icQueryUniqueDomainCount(iCountOld), icQueryUniqueSiteCount(iCountOld), icQueryUniqueSLDCount(iCountOld), icQueryUniqueTLDCount(iCountOld))
+            MakeADMs(sURL, iMax, icQueryUniqueURLCount(iPreviousQueryPosition), icQueryUniqueDomainCount(iPreviousQueryPosition), icQueryUniqueSiteCount(iPreviousQueryPosition), icQueryUniqueSLDCount(iPreviousQueryPosition), icQueryUniqueTLDCount(iPreviousQueryPosition))
         End If
 
         Return True
