@@ -33,7 +33,7 @@ Module Gigablast
     Dim sTitles(igGigablastMaxURLsPerPage) As String
     Dim sDescriptions(igGigablastMaxURLsPerPage) As String
 
-    Dim iPageNumber, iResultsTotal As Integer
+    Dim iURLsThisPage, iResultsTotal As Integer
     Dim sJson As String = Nothing
     Dim bMoreResultsFollow As Boolean = False
 
@@ -53,10 +53,10 @@ Module Gigablast
       iWebResultsPagesCount += 1
       ' Capping at 100 keeps the index into iWebResultsPagesHitCounts at 100 or below.
       If iWebResultsPagesCount > 100 Then iWebResultsPagesCount = 100
-      ParseGigablastJson(sJson, sURLs, sTitles, sDescriptions, iPageNumber, iResultsTotal, bMoreResultsFollow)
-      If iPageNumber > 0 Then
+      ParseGigablastJson(sJson, sURLs, sTitles, sDescriptions, iURLsThisPage, iResultsTotal, bMoreResultsFollow)
+      If iURLsThisPage > 0 Then
         iWebResultsPagesHitCounts(iWebResultsPagesCount) = iResultsTotal
-        For i = 1 To iPageNumber
+        For i = 1 To iURLsThisPage
           ' The trie raises iResultURLsTotal only for a new URL, so an unchanged total means a
           ' duplicate.
           j = iResultURLsTotal
