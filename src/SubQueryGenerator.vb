@@ -25,7 +25,7 @@ Module SubQueryGenerator
         '     (3) If the flag bSaveVocabularies is true then this sub saves the vocabularies for the two files to files named
         '     "<root file directory for query set>.<main query>.<vocab text array ID>.vcb" Note that these are defined in binary compare mode.
 
-        Static rs As Boolean
+        Static bVocabSaveTried As Boolean
 
         Dim iText As Integer
         Dim i As Integer
@@ -37,10 +37,10 @@ Module SubQueryGenerator
             Try
                 FileSystem.MkDir(sRootFileName & " vocab")
             Catch e As System.Exception
-                ' rs is Static and is set after the first save attempt. The warning can therefore
+                ' bVocabSaveTried is Static and is set after the first save attempt. The warning can therefore
                 ' appear only once per run, and later MkDir errors, such as the folder already
                 ' existing, are ignored.
-                If Not rs Then
+                If Not bVocabSaveTried Then
                     ' Any answer other than Yes ends the whole program.
                     If MsgBox("Warning! Can't save the vocabularies for query splitting! Do you want to continue anyway?", MsgBoxStyle.YesNoCancel) <> MsgBoxResult.Yes Then
                         End
@@ -48,7 +48,7 @@ Module SubQueryGenerator
                 End If
             End Try
 
-            rs = True
+            bVocabSaveTried = True
         End If
 
         'Note: folder names are specific to each query set (as are general filenames), whilst for query names we are slowly moving
