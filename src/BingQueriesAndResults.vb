@@ -207,7 +207,7 @@ Public Class BingQueriesAndResults
 
         'now apply the formula
         dblTempN = CDbl(icQueryListCount)
-        dblTempP = CDbl(fSampleProportion)
+        dblTempP = fSampleProportion
 
         ' Wilson score interval: unlike p plus or minus z times sqrt(p(1 - p)/n), it stays within
         ' 0 to 1 and is not zero-width at p = 0 or 1. E.g. n = 10, p = 0.5 and z = 1.96 give 0.237

@@ -136,7 +136,7 @@ Module LinkedTitleMentions
 
         sLineText = objReader.ReadLine
         Do Until sLineText Is Nothing
-            If CBool(sLineText <> "") Then
+            If sLineText <> "" Then
                 sLineElements = sLineText.Split(ControlChars.Tab)
                 If UBound(sLineElements) >= 1 Then
 
