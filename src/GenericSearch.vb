@@ -685,12 +685,10 @@ Partial Module GenericSearch
     ''' </summary>
     Public Function s_InsertTextIntoURLOrPutAtEnd(ByRef sURL As String, ByRef sPartToInsert As String, ByVal sPartToInsertBefore As String) As String
         Dim iPosition As Integer
-        Dim sNewName As String
 
         iPosition = sURL.IndexOf(sPartToInsertBefore)
         If iPosition > 0 Then
-            sNewName = sURL.Substring(0, iPosition) & "_" & sPartToInsert & "_" & sURL.Substring(iPosition)
-            Return sNewName
+            Return sURL.Substring(0, iPosition) & "_" & sPartToInsert & "_" & sURL.Substring(iPosition)
         Else
             Return s_ChopFileNameExtension(sURL) & "_" & sPartToInsert & ".txt"
         End If

@@ -398,8 +398,6 @@ Module LinkedTitleMentions
         Dim sLineText As String = objReader.ReadLine
         Dim sLineElements() As String
 
-        Dim iUrlPosition As Integer
-
 
         igTitleMentionsLineCount = 0
 
@@ -411,8 +409,7 @@ Module LinkedTitleMentions
                     igTitleMentionsLineCount += 1
                     ' Each distinct URL gets one trie position. Repeated URLs share that ID, which
                     ' is what groups their lines later.
-                    iUrlPosition = Trie.i_GetTriePositionForString(sLineElements(0), sgTitleMentionsUrl, igTitleMentionsUrlLessPtr, igTitleMentionsUrlMorePtr, igTitleMentionsUrlCount, False)
-                    igTitleMentionsUrlID(igTitleMentionsLineCount) = iUrlPosition
+                    igTitleMentionsUrlID(igTitleMentionsLineCount) = Trie.i_GetTriePositionForString(sLineElements(0), sgTitleMentionsUrl, igTitleMentionsUrlLessPtr, igTitleMentionsUrlMorePtr, igTitleMentionsUrlCount, False)
                     ' The query is kept per line because one URL can appear under several queries.
                     sgTitleMentionsQuery(igTitleMentionsLineCount) = sLineElements(2)
 
