@@ -1353,7 +1353,7 @@ Partial Module GenericSearch
         Dim swDirectUrlCiteSearchFile As System.IO.StreamWriter
         Dim sSearches() As String
         Dim sS1, sEndSearches As String
-        Dim bSearchesPrinted As Boolean
+        Dim bFirstInLine As Boolean
 
         swDirectUrlCiteSearchFile = New System.IO.StreamWriter(sOutputFile)
         For iWebSite1 = 1 To iWebSiteCount
@@ -1379,12 +1379,12 @@ Partial Module GenericSearch
                                 sS1 = sSearchStringS2.Substring(1)
                                 ' True only before the first group, so "|" goes between groups and
                                 ' never at the start of the line.
-                                bSearchesPrinted = True
+                                bFirstInLine = True
                                 For Each sEndSearches In sSearches
-                                    If Not bSearchesPrinted Then
+                                    If Not bFirstInLine Then
                                         swDirectUrlCiteSearchFile.Write("|")
                                     Else
-                                        bSearchesPrinted = False
+                                        bFirstInLine = False
                                     End If
                                     swDirectUrlCiteSearchFile.Write(sS1.Replace("SITE_INCLUSION_SEARCH_HERE", sEndSearches))
                                 Next
@@ -1545,7 +1545,7 @@ Partial Module GenericSearch
         Dim swDirectTitleSearchFile As System.IO.StreamWriter
         Dim sSearches() As String
         Dim sS1, sEndSearches As String
-        Dim bSearchesPrinted As Boolean
+        Dim bFirstInLine As Boolean
 
         swDirectTitleSearchFile = New System.IO.StreamWriter(sOutputFile)
         For iWebsite1 = 1 To iWebSiteCount
@@ -1569,12 +1569,12 @@ Partial Module GenericSearch
                         Else 'A test to see if this solves the problem of incomplete searches for different sites on websites with multiple aliases by switching to the append versions rather than write versions.
                             sSearches = sIncludeSite1.Split(Chr(124))
                             sS1 = sDirectLinkSearchString.Substring(1)
-                            bSearchesPrinted = True
+                            bFirstInLine = True
                             For Each sEndSearches In sSearches
-                                If Not bSearchesPrinted Then
+                                If Not bFirstInLine Then
                                     swDirectTitleSearchFile.Write("|")
                                 Else
-                                    bSearchesPrinted = False
+                                    bFirstInLine = False
                                 End If
                                 swDirectTitleSearchFile.Write(sS1.Replace("SITE_INCLUSION_SEARCH_HERE", sEndSearches))
                             Next
