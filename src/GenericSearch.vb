@@ -2251,15 +2251,15 @@ Partial Module GenericSearch
         SaveMatrixToPajekFile2("comention", sBaseQueries, iQuerySize, iCountMatrix, iMentionCount, sOutputBaseFileName & "_URLCounts_Normalised.net", False, False, True, False, True)
         SaveMatrixToPajekFile2("comention", sBaseQueries, iQuerySize, iCountMatrix, iMentionCount, sOutputBaseFileName & "_URLCounts_Log.net", True, False, True, False, True)
     End Sub
-    Public Sub ConvertBaseQueriesToLegalTitles(ByRef sOriginalQueriesFile() As String, ByVal iMentionCount As Integer)
+    Public Sub ConvertBaseQueriesToLegalTitles(ByRef sBaseQueries() As String, ByVal iMentionCount As Integer)
         Dim iMention, iPosn As Integer
 
         For iMention = 1 To iMentionCount
-            iPosn = sOriginalQueriesFile(iMention).IndexOf("|")
+            iPosn = sBaseQueries(iMention).IndexOf("|")
             ' This cuts one character before the "|", following the same format rule as the
             ' reader, where a space sits before "|".
-            If iPosn > 0 Then sOriginalQueriesFile(iMention) = sOriginalQueriesFile(iMention).Substring(0, iPosn - 1)
-            If sOriginalQueriesFile(iMention).IndexOf(Chr(34)) >= 0 Then sOriginalQueriesFile(iMention) = sOriginalQueriesFile(iMention).Replace(Chr(34), "'")
+            If iPosn > 0 Then sBaseQueries(iMention) = sBaseQueries(iMention).Substring(0, iPosn - 1)
+            If sBaseQueries(iMention).IndexOf(Chr(34)) >= 0 Then sBaseQueries(iMention) = sBaseQueries(iMention).Replace(Chr(34), "'")
         Next
     End Sub
 
