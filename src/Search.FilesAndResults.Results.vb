@@ -40,7 +40,7 @@ Partial Public Class Search
     Private Sub mnuFrHtmlReport_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuFrHtmlReport.Click
         Dim sIn As String = s_FrOpen("Long results file or URL list (the report goes in its folder)") : If sIn = "" Then Exit Sub
         Dim iType As Integer = i_FrSearchType()
-        ResultsFilesProcessing.PrintADMSummaryOfURLList(sIn, iType, True, b_FrYes("Include page titles?"), b_FrYes("Include snippets?"), False, If(mnuBing.Checked, 6, 0), Me)
+        ResultsFilesProcessing.PrintADMSummaryOfURLList(sIn, iType, True, b_FrYes("Include page titles?"), b_FrYes("Include snippets?"), False, If(mnuBing.Checked, BingV5_SEARCH, 0), Me)
         FrFinished("Report made: index.html in the folder of " & sIn)
     End Sub
 

@@ -181,8 +181,8 @@ Partial Public Class Search
         ' The report finds its folder from the last backslash of the name it is given.
         Dim sReportCopy As String = (sReportFolder & "\" & sLongFile.Substring(Math.Max(sLongFile.LastIndexOf("\"), sLongFile.LastIndexOf("/")) + 1)).Replace("/", "\")
         Dim sMarketsFile As String = s_GetSearchMarketFileNameFromShortResultsFileName(sLongFile.Replace("long results.txt", "short results.txt"))
-        ' Split queries carry " [subquery]" on their lines, which type 5 takes off.
-        Dim iTypeOfSearch As Integer = If(iQuerySplittingLevel > 0, 5, 1)
+        ' Split queries carry " [subquery]" on their lines, which SEARCH_TYPE_MAIN_WITHOUT_SQUARE_BRACKETS takes off.
+        Dim iTypeOfSearch As Integer = If(iQuerySplittingLevel > 0, SEARCH_TYPE_MAIN_WITHOUT_SQUARE_BRACKETS, SEARCH_TYPE_UNIQUE)
 
         IO.Directory.CreateDirectory(sReportFolder)
         IO.File.Copy(sLongFile, sReportCopy, True)

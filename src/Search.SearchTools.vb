@@ -120,7 +120,7 @@ Partial Public Class Search
         Dim sBase() As String = InputBox("Base queries (e.g. review), separated by |").Split("|"c) ' the job skips empty ones
         Dim iMade As Integer = 0, iMax As Integer = CInt(Val(InputBox("Most searches to make", , "1000")))
         Dim iChars As Integer = CInt(Val(InputBox("Longest query (characters)", , "2000")))
-        WebCitationSearch.ProcessAllPublicationSearches(Me, sIn, sBase, "Bing", 1, "", iMade, iMax, iChars)
+        WebCitationSearch.ProcessAllPublicationSearches(Me, sIn, sBase, "Bing", Bing_SEARCH, "", iMade, iMax, iChars)
         FrFinished(iMade & " searches made; results saved beside " & sIn)
     End Sub
 
