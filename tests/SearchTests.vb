@@ -80,7 +80,7 @@ Public Class SearchTests
                                    "http://b.rep.example/2.html" & vbTab & "Two" & vbTab & "cats" & vbTab & "snippet"})
         File.WriteAllText(Path.Combine(sTemp, "notes.txt"), "mine")
         Dim frmSearch As New Search
-        frmSearch.PrintADMcountSummariesofURListorLongResultsFile(6, True, sLong, True, True, False)
+        frmSearch.PrintADMcountSummariesofURListorLongResultsFile(BingV5_SEARCH, True, sLong, True, True, False)
         Dim sReport As String = Path.Combine(sTemp, "q. Bing long results report")
         Assert.Contains("cats", File.ReadAllText(Path.Combine(sReport, "index.html")))
         Assert.Contains("a.rep.example", File.ReadAllText(Path.Combine(sReport, "urls1.htm")))

@@ -188,7 +188,7 @@ Public Class SearchToolsTests
         BingSearch.sgWindowsAzureAccountKey = "k"
         Dim iMade As Integer = 0, iMax As Integer = 100, iChars As Integer = 200
         WebCitationSearch.ProcessAllPublicationSearches(frm, W("pubs.txt", "AU^TI^SO^J9^JI^PY^VL^IS^BP^EP", "Smith, J^Gear wheels^Zqjournal of Things^ZQ THINGS^Zq. Things^2010^3^1^5^9"),
-            {"", "review"}, "Bing", 1, "", iMade, iMax, iChars)
+            {"", "review"}, "Bing", Bing_SEARCH, "", iMade, iMax, iChars)
         Assert.Equal({"Zqjournal of Things^review ""Zqjournal of Things"" 2010^1^ZQ THINGS^review ""ZQ THINGS"" 2010^0^"}, R(P("pubsBingresults journal estimates.txt")))
         Assert.StartsWith("http://zqpub.example/a.html^", R(P("pubsBingresults.txt")).Single())
         Assert.Equal(5, iMade) ' each test search is counted by the job and by the engine call, the article search by the engine
