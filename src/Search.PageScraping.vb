@@ -413,8 +413,8 @@ Partial Public Class Search
             Exit Sub
         End If
         Dim sLR As String = s_TpOpen("Long results file") : If sLR = "" Then Exit Sub
-        Dim sMarkers() As String = ("" & InputBox("Texts that end the useful part of a page, separated by |", , "")).Split("|"c)
-        Dim sCountries() As String = ("" & InputBox("Country names to look for, separated by |", , "UK|USA")).Split("|"c)
+        Dim sMarkers() As String = InputBox("Texts that end the useful part of a page, separated by |", , "").Split("|"c)
+        Dim sCountries() As String = InputBox("Country names to look for, separated by |", , "UK|USA").Split("|"c)
         Dim sEndMarker(sMarkers.Length) As String, sCountry(sCountries.Length) As String
         Dim iMarkers As Integer = 0, iCountries As Integer = 0
         For Each s As String In sMarkers
