@@ -261,8 +261,8 @@ Public Class FilesAndResultsTests
         W("fl/s1/b.txt", "x")
         W("fl/s2/c.txt", "y")
         W("fl/s2/d.txt", "z")
-        Dim iFl As Integer = modBasicFileOperations.i_ExtractFilesFromSubfoldersAndDeleteSubfolders(PW("fl"), "*.txt", 1)
-        Assert.True(iFl = 1, String.Join(";", dlg.Messages))
+        Dim iExtracted As Integer = modBasicFileOperations.i_ExtractFilesFromSubfoldersAndDeleteSubfolders(PW("fl"), "*.txt", 1)
+        Assert.True(iExtracted = 1, String.Join(";", dlg.Messages))
         Assert.True(File.Exists(P("fl/b.txt")) AndAlso Not Directory.Exists(P("fl/s1")) AndAlso File.Exists(P("fl/s2/d.txt")))
     End Sub
 
