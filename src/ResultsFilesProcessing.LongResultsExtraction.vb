@@ -500,8 +500,8 @@ Partial Module ResultsFilesProcessing
             "<h1>_title_</h1>" & vbCrLf & _
             "<p>_info_</p>" & vbCrLf & _
             "<table  border=""1"" cellpadding=""1"" cellspacing=""0"" >"
-        ' 6 selects the Bing disclaimer, and every other value gets the Google one.
-        If iSearchEngine = 6 Then
+        ' BingV5_SEARCH selects the Bing disclaimer, and every other value gets the Google one.
+        If iSearchEngine = BingV5_SEARCH Then
             sHTMLEndTemplate = "</table>" & vbCrLf & sgBingBottomPageDisclaimer & "</body>" & vbCrLf & "</html>"
         Else
             sHTMLEndTemplate = "</table>" & vbCrLf & sgGoogleBottomPageDisclaimer & "</body>" & vbCrLf & "</html>"
