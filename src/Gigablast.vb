@@ -154,11 +154,12 @@ Module Gigablast
             End
           End If
         ElseIf ex.Message.IndexOf("403") >= 0 OrElse ex.Message.IndexOf("429") >= 0 Then
-          ' A 403 or 429 reply pauses for one minute before the retry. Other errors retry at once.
+          ' A 403 or 429 reply pauses for one minute before the retry. Other errors give up this
+          ' page, leaving sJson empty.
           frmSearch.Text = "Pausing 1 min from " & Format(Now, "General date") & "..."
           ResponsiveSleep(60000)
+          bSuccess = False
         End If
-        bSuccess = False
       End Try
     Loop Until bSuccess = True
 

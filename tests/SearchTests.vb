@@ -74,6 +74,41 @@ Public Class SearchTests
     End Sub
 
     <Fact>
+    Public Sub GigablastGivesUpAPageThatKeepsFailingAfterThe412WarningIsDeclined()
+        Dim sWeb As String = Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT")
+        Directory.CreateDirectory(Path.Combine(sWeb, "gb412.example"))
+        File.WriteAllText(Path.Combine(sWeb, "gb412.example", "_redirects.txt"), "/search" & vbTab & "http://gb412.example/" & vbTab & "412" & vbLf)
+        Dim fiRoot As FieldInfo = GetType(Search).Assembly.GetType("PelneRel.Gigablast").GetField("sgGigablastRootURL", BindingFlags.Static Or BindingFlags.NonPublic)
+        Dim sRealRoot As String = CStr(fiRoot.GetValue(Nothing))
+        Dim frmSearch As New Search
+        Try
+            Using dlg As New DialogAnswers
+                dlg.Replies.Enqueue("No") ' do not report the 412 warning again
+                ' A 412 host, then one with no such page (404): each keeps failing however often it is asked.
+                For Each sRoot As String In {"http://gb412.example/search?q=", "http://gbnone.example/search?q="}
+                    Dim bStuck As Boolean = False
+                    fiRoot.SetValue(Nothing, sRoot)
+                    ' If the page is still being asked for after 20 s, the real engine is put back so the run ends.
+                    Using tmrWatch As New System.Threading.Timer(Sub()
+                                                                     bStuck = True
+                                                                     fiRoot.SetValue(Nothing, sRealRoot)
+                                                                 End Sub, Nothing, 20000, System.Threading.Timeout.Infinite)
+                        Dim iHits(100) As Integer, iPages As Integer, iTotal As Integer, iMade As Integer
+                        Dim sURLs(2000) As String, iLeft(2000) As Integer, iRight(2000) As Integer, sTitles(2000) As String, sSnippets(2000) As String
+                        Gigablast.GetMatchesForGigablastWebQuery("zqgiveup", 10, iHits, iPages, sURLs, iLeft, iRight, iTotal, sTitles, sSnippets, iMade, frmSearch)
+                        Assert.False(bStuck, sRoot & " was asked for again and again")
+                        Assert.Equal(0, iTotal)
+                    End Using
+                Next
+                Assert.Single(dlg.Messages, Function(s) s.Contains("precondition failed"))
+            End Using
+        Finally
+            fiRoot.SetValue(Nothing, sRealRoot)
+            frmSearch.Close()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TheReportIsMadeInItsOwnFolderAndDeletesNothingOfTheUsers()
         Dim sLong As String = Path.Combine(sTemp, "q. Bing long results.txt")
         File.WriteAllLines(sLong, {"http://a.rep.example/1.html" & vbTab & "One" & vbTab & "cats" & vbTab & "snippet",
