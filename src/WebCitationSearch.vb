@@ -534,7 +534,7 @@ Partial Module WebCitationSearch
     ''' iResultCount + 1.
     ''' </summary>
     Public Sub ReadCitationSearchLongResultsToArrays(ByRef sCitationLongFile As String,
-                                                     ByVal sURL() As String, ByVal sTitle() As String, ByVal sSearch() As String,
+                                                     ByRef sURL() As String, ByRef sTitle() As String, ByRef sSearch() As String,
                                                      ByRef iResultCount As Integer, ByRef iResultMax As Integer)
         Dim strLine As String
         Dim strHolds() As String

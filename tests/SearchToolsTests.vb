@@ -195,6 +195,19 @@ Public Class SearchToolsTests
     End Sub
 
     <Fact>
+    Public Sub CitationSearchLongResultsGrowTheCallersArraysAndAreWrittenByRecord()
+        Dim sLong As String = W("long.txt", "http://a.example/1^A^q1</query> <info>T ""S"" [2]", "http://b.example/2^B^q2</query> <info>T ""S"" [1]",
+                                "http://c.example/3^C^q3</query> <info>T ""S"" [2]")
+        Dim sURL(1) As String, sTitle(1) As String, sSearch(1) As String
+        Dim iCount As Integer = 0, iMax As Integer = 1
+        WebCitationSearch.ReadCitationSearchLongResultsToArrays(sLong, sURL, sTitle, sSearch, iCount, iMax)
+        Assert.Equal(3, iCount)
+        Assert.Equal({"http://c.example/3", "C", "[00002] q3"}, {sURL(3), sTitle(3), sSearch(3)})
+        WebCitationSearch.WriteCitationSearchLongResultsToArrays(sURL, sTitle, sSearch, iCount, P("sorted.txt"))
+        Assert.Equal({"http://b.example/2^B^[00001] q2", "http://a.example/1^A^[00002] q1", "http://c.example/3^C^[00002] q1"}, R(P("sorted.txt")))
+    End Sub
+
+    <Fact>
     Public Sub NewsSearchKeepsUrlTitleSnippetSourceAndDate()
         Web("zqnews.example/n.html", "<html><head><title>Zqblizzard warning</title></head><body>A zqblizzard is coming.</body></html>")
         File.SetLastWriteTimeUtc(Path.Combine(Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT"), "zqnews.example/n.html"), New Date(2020, 5, 1, 8, 30, 0))
