@@ -544,6 +544,13 @@ Public Class WoSandScopusBTests
         Assert.Equal("USA", File.ReadAllLines(s_Out("pmcus.txt"))(1).Split(ChrW(9))(9))
     End Sub
 
+    <Fact>
+    Public Sub PmcCorrespondingCountriesGiveUkForAnEnglishCountyAfterTheCity()
+        Dim sIn As String = s_In("pmcuk.xml", "<articles>", "<article>", "<front>", "<aff>Dept, Durham, County Durham</aff>", "</front>", "</article>", "</articles>")
+        WoSandScopus.PmcExtractPublicationDatesFromXML(sIn, s_Out("pmcuk.txt"), New Search)
+        Assert.Equal("UK", File.ReadAllLines(s_Out("pmcuk.txt"))(1).Split(ChrW(9))(9))
+    End Sub
+
     Private Shared Function s_RefRow(ByVal sUoA As String, ByVal sDoi As String, ByVal sYear As String, ByVal sScore As String) As String
         Dim sCols(47) As String
         For i As Integer = 0 To 47 : sCols(i) = "x" : Next
