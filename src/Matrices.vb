@@ -271,8 +271,6 @@ Module Matrices
         Dim iCount As Integer                            ' The total number of links found in the linked list
         Dim iLinkedListPtr As Integer                    ' Pointer to which element of the list is being considered
 
-        ' /// Kludge in testing: Ignored the request to find the log # of links ///
-
         ' --- Handle special case of no links
         If iLinkCount = 0 Then
             f_MaxLinkCountInSortedLinkedList = 0
@@ -302,7 +300,13 @@ Module Matrices
             f_MaxLinkCountInSortedLinkedList = 0
             Exit Function
         End If
-        f_MaxLinkCountInSortedLinkedList = CSng(System.Math.Log(iMaxLinkCount))
+        ' On the log scale the maximum is ln(1 + count), as WritePajekSourceTargetCountLink scales
+        ' each link's ln(1 + count) against it. Otherwise it is the count itself.
+        If bLogFile Then
+            f_MaxLinkCountInSortedLinkedList = CSng(System.Math.Log(1 + iMaxLinkCount))
+        Else
+            f_MaxLinkCountInSortedLinkedList = iMaxLinkCount
+        End If
 
     End Function
 

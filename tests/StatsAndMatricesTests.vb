@@ -121,6 +121,14 @@ Public Class StatsAndMatricesTests
     End Sub
 
     <Fact>
+    Public Sub LinkListToPajekWithWidthsScaledToTheMostRepeatedLink()
+        Matrices.SaveLinkListToPajekFile2("links", {"", "a", "b", "c"}, {0, 1, 1, 1}, 3, {0, 1, 2, 1, 1}, {0, 2, 3, 2, 2}, 4, P("raw.net"), False, False, True)
+        Assert.Equal({"*arcs", " 1 2 10.0 ic Black", " 2 3 3.3 ic Black"}, R(P("raw.net")).Skip(4))
+        Matrices.SaveLinkListToPajekFile2("links", {"", "a", "b", "c"}, {0, 1, 1, 1}, 3, {0, 1, 2, 1, 1}, {0, 2, 3, 2, 2}, 4, P("log.net"), True, False, True)
+        Assert.Equal({"*arcs", " 1 2 10.0 ic Black", " 2 3 5.0 ic Black"}, R(P("log.net")).Skip(4))
+    End Sub
+
+    <Fact>
     Public Sub UnconnectedNodesAreRemovedAndListed()
         Matrices.RemoveUnconnectedNodesFromPajek(W("in.net", "*Vertices 3", "1 ""a""", "2 ""b""", "3 ""c""", "*Arcs", "1 3 1"), P("out.net"), P("removed.txt"))
         Assert.Equal({"*Vertices 2", "1 ""a""", "2 ""c""", "*Arcs", "1 2  1"}, R(P("out.net")))
