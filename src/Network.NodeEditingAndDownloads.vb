@@ -613,8 +613,18 @@ google:
 		Next iNode
 		
 		If Not bNodeAlreadyDefined Then
-			' At the node limit the link is dropped silently.
-			If igNodeCount >= MAX_NODES Then Exit Sub
+			' At the node limit the link is dropped silently. Informational nodes count towards
+			' the limit because they are shifted up by one slot to free slot igNodeCount + 1.
+			If igNodeCount + igInformationalNodes >= MAX_NODES Then Exit Sub
+			For iNode = igNodeCount + igInformationalNodes To igNodeCount + 1 Step -1
+				sgNodeName(iNode + 1) = sgNodeName(iNode)
+				igNodeX(iNode + 1) = igNodeX(iNode)
+				igNodeY(iNode + 1) = igNodeY(iNode)
+				fgNodeSize(iNode + 1) = fgNodeSize(iNode)
+				cgNodeFill(iNode + 1) = cgNodeFill(iNode)
+				igNodeBorderWidth(iNode + 1) = igNodeBorderWidth(iNode)
+				cgNodeBoundary(iNode + 1) = cgNodeBoundary(iNode)
+			Next iNode
 			igNodeCount = igNodeCount + 1
 			sgNodeName(igNodeCount) = sNodeName
 			fgNodeSize(igNodeCount) = 50

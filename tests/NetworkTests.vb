@@ -266,6 +266,22 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
+    Public Sub CrawlingASelectedNodeAddsItsLinkedPagesBeforeTheTitle()
+        Dim sWeb As String = Path.Combine(Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT"), "www.netcrawl.org")
+        Directory.CreateDirectory(sWeb)
+        File.WriteAllText(Path.Combine(sWeb, "index.html"), "<html><body><a href=""http://www.netcrawled.net/page.html"">p</a></body></html>")
+        Dim sPajek As String = Path.Combine(sFolder, "crawl.net")
+        File.WriteAllText(sPajek, "*Vertices 2" & vbCrLf & "1 ""http://www.netcrawl.org/""" & vbCrLf & "2 ""b.com""" & vbCrLf & "*Arcs" & vbCrLf & "2 1 1" & vbCrLf)
+        Dim frmNetwork As Network = frm_LoadNetwork(sPajek)
+        s_Click(frmNetwork.mnuAddTitle, "Crawl title")
+        frmNetwork.bgNodeSelected(1) = True
+        frmNetwork.mnuDownloadSelectedNode.PerformClick()
+        Assert.Equal(3, frmNetwork.igNodeCount)
+        Assert.Contains("netcrawled.net", frmNetwork.sgNodeName(3))
+        Assert.Equal("Crawl title", frmNetwork.sgNodeName(4))
+    End Sub
+
+    <Fact>
     Public Sub TheStressOfTheLayoutIsShown()
         Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
         Assert.Matches("[0-9]", s_Click(frmNetwork.mnuCalculateNetworkStress))
