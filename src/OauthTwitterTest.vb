@@ -539,7 +539,7 @@ Public Class OauthTwitterTest
             ' appears in a nested object earlier in the tweet returns that earlier value.
             sgTwitterEntryGeo(igTwitterEntries) = s_GetJsonValue(sJson, "coordinates", iIndex, iFullIndex)
 
-            iugTwitterEntryID(igTwitterEntries) = Val(s_GetJsonValue(sJson, "id_str", iIndex, iFullIndex))
+            ULong.TryParse(s_GetJsonValue(sJson, "id_str", iIndex, iFullIndex), iugTwitterEntryID(igTwitterEntries)) ' not Val: a Double keeps only about 16 of the 19 digits
 
             sgTwitterEntryPublished(igTwitterEntries) = s_GetJsonValue(sJson, "created_at", iIndex, iFullIndex)
 
