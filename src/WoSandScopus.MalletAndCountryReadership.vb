@@ -50,9 +50,8 @@ Partial Module WoSandScopus
         sLine = soReader.ReadLine
         Do Until sLine Is Nothing
             sa = sLine.Split(vbTab)
-            ' Only the ID and date columns are read, but lines with fewer than three columns are
-            ' skipped.
-            If UBound(sa) >= 2 Then
+            ' Only the ID and date columns are read; lines too short to hold both are skipped.
+            If UBound(sa) >= Math.Max(iSourceIDCol, iSourceDateCol) Then
                 bResult = False
                 ' bResult is False here, as in the preload subs that place names in the list.
                 iDocNum = i_GetTriePositionForString(sa(iSourceIDCol), sDocYrIDs, piDocYrLessPtrs, piDocYrMorePtrs, I_count, bResult)

@@ -368,6 +368,12 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub MalletTopicsByYearFromATwoColumnIdAndDateFile()
+        WoSandScopus.ConvertMalletTopicModelIntoTimeSeries(W("d.txt", "doc1" & T & "2010", "doc2" & T & "2011"), 1, 2, W("m.txt", "0" & T & "doc1" & T & "0" & T & "0.7" & T & "1" & T & "0.3"), P("o.txt"))
+        Assert.Equal({"Year" & T & "DocsInYear" & T & "0" & T & "1", "2010" & T & "1" & T & "0.700" & T & "0.300", "2011" & T & "0" & T & "0.000" & T & "0.000", "AllYears" & T & "1" & T & "0.700" & T & "0.300"}, R("o.txt"))
+    End Sub
+
+    <Fact>
     Public Sub NameTableSplitBySubject()
         WoSandScopus.ReadNameSubjectPairsSplitFileBySubject(W("l.txt", "Alice" & T & "Physics", "Bob" & T & "Chemistry"), W("t.txt", "alice" & T & "Carl", "Bob"))
         Assert.Equal({"Alice"}, R("t-physics.txt"))
