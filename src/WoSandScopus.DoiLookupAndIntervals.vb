@@ -231,7 +231,7 @@ Partial Module WoSandScopus
                 ' Rows too short to hold every used column are counted in iRowCount but produce no
                 ' query.
                 If iMaxCol <= UBound(sLineArray) Then
-                    If sCurrentTitle = sLineArray(iTitleCol) AndAlso sCurrentYear = sLineArray(iPubYearCol) AndAlso sCurrentSource = sLineArray(iSourceCol) Then 'add to the group
+                    If sCurrentTitle = sLineArray(iTitleCol) AndAlso sCurrentYear = sLineArray(iPubYearCol) AndAlso (iSourceCol < 0 OrElse sCurrentSource = sLineArray(iSourceCol)) Then 'add to the group
                         ' Further co-authors are put in front of the query only while the group
                         ' counter is below 4, so long author lists add just a few names.
                         If iCurrentRowInGroup < 4 Then
@@ -259,7 +259,7 @@ Partial Module WoSandScopus
                         End If
                         sCurrentTitle = sLineArray(iTitleCol)
                         sCurrentYear = sLineArray(iPubYearCol)
-                        sCurrentSource = sLineArray(iSourceCol)
+                        If Not iSourceCol < 0 Then sCurrentSource = sLineArray(iSourceCol)
 
                         If sLineArray(iAuthorCol).IndexOf("""") >= 0 Then
                             sLineArray(iAuthorCol) = sLineArray(iAuthorCol).Replace("""", "") ' remove quotes from author name

@@ -418,6 +418,13 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub DoiQueriesMadeWithoutASourceColumn()
+        Dim sSummary As String = WoSandScopus.s_MakeDoiLookupSearches(W("r.txt", "Author" & T & "Title" & T & "Year", "Smith" & T & "Citation analysis" & T & "2010", "Jones" & T & "Citation analysis" & T & "2010"), 1, 2, 0, 3, 10, P("o.txt"))
+        Assert.Equal("1 queries made from 2", sSummary)
+        Assert.Equal({"Jones Smith ""Citation analysis"" 2010" & T & "Smith" & T & "Citation analysis" & T & "2010"}, R("o.txt").Skip(1).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub ArXivRecordsHarvestedFromTheStandIn()
         WriteStore("export.arxiv.org/records.tsv", "id" & T & "datestamp" & T & "setSpec" & T & "submitter" & T & "title" & T & "authors", "0704.0001" & T & "2008-11-13" & T & "physics" & T & "Pavel" & T & "Prompt diphoton" & T & "C. Balazs")
         WoSandScopus.DownloadArXiV("http://export.arxiv.org/oai2?verb=ListRecords&metadataPrefix=arXivRaw", "", P("a.txt"), P("x"), New Search)
