@@ -1552,7 +1552,7 @@ Public Class ScopusApiIndex
         Loop
 
         inf.Close()
-        outf.Close()
+        If Not outf Is Nothing Then outf.Close()
 
     End Sub
 

@@ -796,6 +796,15 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub AJournalChisquareFileSplitForAFieldWithoutJournalsWritesNoFile()
+        Dim sIx As String = Directory.CreateDirectory(Path.Combine(sFolder, "ix")).FullName
+        File.WriteAllLines(Path.Combine(sIx, "1000 Multidisciplinary_ScopusResults.txt"), {s_ScopusApiLine("0", "ScopusId"), s_ScopusApiLine("0", "SCOPUS_ID:1", "2", "J A", "11", "growth rates"), s_ScopusApiLine("0", "SCOPUS_ID:2", "2", "J B", "11", "growth data")})
+        Call New ScopusApiIndex().InitialiseClassWithFolderAndAllSubfolders(sIx, False, False, False, 1, Path.Combine(sIx, "index"), New Search)
+        ScopusApiIndex.SplitJournalChisquareFileIntoJournalFiles(Path.Combine(sIx, "index_journal_term_chisq.txt"), 1102, New Search)
+        Assert.Empty(Directory.GetFiles(sIx, "index_journal_term_chisq1102*"))
+    End Sub
+
+    <Fact>
     Public Sub AFieldChisquareFileIsSplitIntoOneFileForEachField()
         Dim sIn As String = s_In("ix_field_term_chisq.txt", s_Row("Field", "TermId", "Term", "Freq", "Chisq", "Field-terms count", "3"), s_Row("1000", "4", "growth", "1.000", "0.500"), s_Row("1000", "2", "grow", "1.000", "0.250"), s_Row("1102", "4", "growth", "2.000", "0.100"), "")
         ScopusApiIndex.SplitFieldChisquareFileIntoFieldFiles(sIn, New Search)
