@@ -321,7 +321,7 @@ Partial Module Stats
             sMean = sItem(4)
             sLowerBound = ""
             sUpperBound = ""
-          ElseIf UBound(sItem) >= 2 AndAlso sItem(1) <> "" Then
+          ElseIf UBound(sItem) >= 4 AndAlso sItem(1) <> "" Then
             sContinuousVar = sItem(1)
             sMean = sItem(4)
           End If

@@ -187,6 +187,13 @@ Public Class StatsAndMatricesTests
     End Sub
 
     <Fact>
+    Public Sub SpssDescriptivesSkipAShortRowNamingAVariable()
+        Stats.ExtractSPSSDescriptives(W("in.txt", "Descriptives", "Gender|Score|Mean||12.5", "||95% Confidence Interval for Mean|Lower Bound|10.1", "|||Upper Bound|14.9",
+                                                  "|Age|Mean", "|Height|Mean||170", "||95% Confidence Interval for Mean|Lower Bound|165", "|||Upper Bound|175"), P("out.txt"))
+        Assert.Equal({"FirstVar|SecondVar|Mean|Lower95|Upper95|All", "Gender|Score|12.5|10.1|14.9|12.5 (10.1, 14.9)", "Gender|Height|170|165|175|170 (165, 175)"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
     Public Sub GeometricMeansOfAColumnInEachFile()
         Stats.GeometricMeanAllFiles({W("a.txt", "id|n", "a|0", "b|3"), W("b.txt", "id|n", "a|1", "b|-1")}, "2", P("out.txt"))
         ' exp(mean ln(1 + x)) - 1: (ln 1 + ln 4) / 2 = ln 2; a negative counts as zero.
