@@ -205,7 +205,7 @@ Partial Module Stats
             iPercentRank = CInt((iDataCount / iQuantiles) * i + 0.5)
             fQuantile(i) = fData(iPercentRank)
         Next i
-        fQuantile(0) = fData(0)
+        fQuantile(0) = fData(1)
         ' The top threshold is the largest value. fQuantile needs room for indices 0 to
         ' iQuantiles.
         fQuantile(iQuantiles) = fData(iDataCount)

@@ -1195,6 +1195,14 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub QuantileThresholdsRunFromTheSmallestToTheLargestValue()
+        Dim fData() As Double = {0, 5, 3, 9, 1}
+        Dim fQuantile(2) As Double
+        Stats.QuantileThresholdsAndSortData(fData, 4, fQuantile, 2)
+        Assert.Equal(New Double() {1, 3, 9}, fQuantile)
+    End Sub
+
+    <Fact>
     Public Sub CovFilePapersAreCountedByAuthorNumbersWithTheGeometricMeanOfAuthors()
         Dim sCov As String = s_In("x1102_cov.txt", "Head", s_Cols(12, "0", "2-s2.0-000A", "2", "1", "3", "2015", "8", "1"), s_Cols(12, "0", "2-s2.0-000B", "2", "3", "3", "2015", "8", "1"), _
             s_Cols(12, "0", "2-s2.0-000C", "2", "2", "3", "2015", "8", "3"), s_Cols(12, "0", "2-s2.0-000D", "2", "2", "3", "2016", "8", "1"), s_Cols(12, "0", "short", "3", "2015", "8", "1"))
