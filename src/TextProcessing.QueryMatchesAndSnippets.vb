@@ -127,6 +127,7 @@ Partial Module TextProcessing
         Dim iSnippetEnd As Integer
         Dim sFileToSearchLineBits() As String
         Dim sFileToSearchLineSegments() As String
+        Dim iQueryLineCount As Integer
 
         ' The arrays filled here are 1-based; index 0 is unused throughout.
         ReadTextFromFileColSeparatingMultiple_WithSpecialChars(sQueryFile, "|", iQueryCol, sQuery, iQueryRow, iQueryType, iQueryCount)
@@ -218,11 +219,14 @@ Partial Module TextProcessing
         Loop
         sr.Close()
 
-        ReDim iMatchesPerQueryLine(iQueryCount)
-        ReDim iMatchesPerQueryLineKeyCols(iQueryCount)
-        ReDim iMatchesPerQueryLineByCol(iLastAnalysisCol - iFirstAnalysisCol, iQueryCount)
-        ReDim sCaseStudiesPerQueryLine(iQueryCount)
-        ReDim sSnippetsPerQueryLine(iQueryCount)
+        ' The per-line arrays are indexed by query file line, so they are sized by its line count,
+        ' which can differ from the term count either way.
+        iQueryLineCount = i_CountLinesInFile(sQueryFile)
+        ReDim iMatchesPerQueryLine(iQueryLineCount)
+        ReDim iMatchesPerQueryLineKeyCols(iQueryLineCount)
+        ReDim iMatchesPerQueryLineByCol(iLastAnalysisCol - iFirstAnalysisCol, iQueryLineCount)
+        ReDim sCaseStudiesPerQueryLine(iQueryLineCount)
+        ReDim sSnippetsPerQueryLine(iQueryLineCount)
 
         ConvertResultsFromPerQueryToPerLineFromCountQueryMatchesInFile2(sCaseStudiesPerQueryLine, sSnippetsPerQueryLine, iQueryMatches, iMatchesPerQueryLine, iQueryMatchesKeyCols, iMatchesPerQueryLineKeyCols, iQueryRow, sLineMatches, sSnippetMatches, iLastAnalysisCol, iFirstAnalysisCol, iQueryMatchesByCol, iMatchesPerQueryLineByCol, iQueryCount)
         SaveResultsFromCountQueryMatchesInFile2(sQueryFile, iFirstAnalysisCol, iLastAnalysisCol, sFileToSearchLineBits, iMatchesPerQueryLine, iMatchesPerQueryLineKeyCols, iMatchesPerQueryLineByCol, sCaseStudiesPerQueryLine, sSnippetsPerQueryLine, sSaveFile)
@@ -293,9 +297,11 @@ Partial Module TextProcessing
 
         ' Empty strings replace Nothing so the Replace and Trim calls when saving never meet
         ' Nothing.
-        For i = 1 To iQueryCount
+        For i = 1 To UBound(sCaseStudyNumbersPerQueryLine)
             If sCaseStudyNumbersPerQueryLine(i) Is Nothing Then sCaseStudyNumbersPerQueryLine(i) = ""
             If sCaseStudySnippetsPerQueryLine(i) Is Nothing Then sCaseStudySnippetsPerQueryLine(i) = ""
+        Next
+        For i = 1 To iQueryCount
             If iQueryMatches(i) > 0 Then
                 iMatchesPerQueryLine(iQueryLine(i)) += iQueryMatches(i)
                 iMatchesPerQueryLineKeyCols(iQueryLine(i)) += iQueryMatchesKeyCols(i)

@@ -129,6 +129,14 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub QueryMatchesAreSavedForQueryLinesWithoutTerms()
+        W("q.txt", "id|queries", "1|cat", "2|", "3", "4|dog")
+        W("s.txt", "id|text", "a|a cat", "b|one dog")
+        Assert.Equal(2, TextProcessing.i_CountQueryMatchesInFile2(P("q.txt"), 1, 1, 1, P("s.txt"), P("m.txt"), frmSearch))
+        Assert.Equal({"2||0|0|||0", "3|0|0|||0", "4|dog|1|1|2|one do|1"}, R("m.txt").Skip(2))
+    End Sub
+
+    <Fact>
     Public Sub AColumnIsAnnotatedWithSnippetsAroundTheTerms()
         W("a.txt", "id|text", "1|The Cat sat", "2|nothing here", "3")
         Assert.Equal(1, TextProcessing.i_AnnotateColumnWithExtractsMatchingTerms(P("a.txt"), "cat | dog", 1, P("b.txt"), frmSearch))
