@@ -375,7 +375,7 @@ Partial Module TextProcessing
                 ' Replace runs on the full path before the file name is taken, so text matching
                 ' part of a folder name is removed too.
                 oSaveWriter.Write(modSiteNameExtractionAndSiteADMs.s_ChopFileNameExtension(modBasicFileOperations.s_FileNameOfFile(sFilenameList(iCount3) _
-                    .Replace(sTextToRemoveFromFilenames, "")) & "_" & sColListArray(iCount4) & ControlChars.Tab))
+                    .Replace(sTextToRemoveFromFilenames, ""))) & "_" & sColListArray(iCount4) & ControlChars.Tab)
             Next
         Next
         oSaveWriter.WriteLine()

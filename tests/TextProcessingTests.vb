@@ -479,6 +479,13 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub ColumnsWithGivenHeadersAreNamedByFileNamesWithoutTheirExtension()
+        W("a.txt", "x|y", "1|2")
+        TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFile({P("a.txt")}, "x;y", "old ", P("c.txt"), frmSearch)
+        Assert.Equal({"a_x|a_y|", "1|2|"}, R("c.txt").Take(2))
+    End Sub
+
+    <Fact>
     Public Sub RowsAreSortedWithinGroupsOfAConstantColumn()
         W("a.txt", "g|v", "1|5", "1|2", "2|9", "2|1", "x")
         TextProcessing.SortFileOnColumnKeepingColConstant(P("a.txt"), 2, 1, True, True, P("b.txt"))
@@ -913,6 +920,13 @@ Public Class TextProcessingTests
         W("a.txt", "k|y", "cat|1", "dog|2", "wildcat|3")
         TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFileTextMatch({P("a.txt")}, "k", "cat", "y; k", ".txt", P("c.txt"), frmSearch)
         Assert.Equal({"a_y|a_k|", "1|cat|", "3|wildcat|"}, R("c.txt").Take(3))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnsFromRowsContainingATextAreNamedByFileNamesWithoutTheirExtension()
+        W("a.txt", "k|y", "cat|1")
+        TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFileTextMatch({P("a.txt")}, "k", "cat", "y; k", "old ", P("c.txt"), frmSearch)
+        Assert.Equal({"a_y|a_k|", "1|cat|"}, R("c.txt").Take(2))
     End Sub
 
     <Fact>
