@@ -703,6 +703,8 @@ Partial Module TextProcessing
                     swStream.WriteLine(sLine)
                 End If
 
+            Else
+                swStream.WriteLine(sLine)
             End If
 
             sLine = srStream.ReadLine

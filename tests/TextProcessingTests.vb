@@ -883,8 +883,18 @@ Public Class TextProcessingTests
         Directory.CreateDirectory(P("out"))
         Dim iChecks, iChanges As Integer
         TextProcessing.ReplaceTextInColNAllFilesWithFileLookup(P("a.txt"), False, 1, P("l.txt"), 0, 1, True, True, """", iChecks, iChanges, P("out"))
-        Assert.Equal({"h|t", "1|feline", "2|dog", "3|emu"}, R("out\a.txt"))
+        Assert.Equal({"h|t", "1|feline", "2|dog", "3|emu", "4"}, R("out\a.txt"))
         Assert.Equal({3, 2}, {iChecks, iChanges})
+    End Sub
+
+    <Fact>
+    Public Sub RowsWithoutTheColumnAreKeptWhenReplacingFromALookupFile()
+        W("a.txt", "h|t", "1", "2|cat")
+        W("l.txt", "find|replace", "cat|feline")
+        Directory.CreateDirectory(P("out"))
+        Dim iChecks, iChanges As Integer
+        TextProcessing.ReplaceTextInColNAllFilesWithFileLookup(P("a.txt"), False, 1, P("l.txt"), 0, 1, False, False, """", iChecks, iChanges, P("out"))
+        Assert.Equal({"h|t", "1", "2|feline"}, R("out\a.txt"))
     End Sub
 
     <Fact>
