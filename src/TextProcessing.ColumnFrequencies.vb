@@ -374,8 +374,8 @@ Partial Module TextProcessing
             For iCount4 = 0 To UBound(sColListArray)
                 ' Replace runs on the full path before the file name is taken, so text matching
                 ' part of a folder name is removed too.
-                oSaveWriter.Write(modSiteNameExtractionAndSiteADMs.s_ChopFileNameExtension(modBasicFileOperations.s_FileNameOfFile(sFilenameList(iCount3) _
-                    .Replace(sTextToRemoveFromFilenames, ""))) & "_" & sColListArray(iCount4) & ControlChars.Tab)
+                oSaveWriter.Write(modSiteNameExtractionAndSiteADMs.s_ChopFileNameExtension(modBasicFileOperations.s_FileNameOfFile( _
+                    Replace(sFilenameList(iCount3), sTextToRemoveFromFilenames, ""))) & "_" & sColListArray(iCount4) & ControlChars.Tab)
             Next
         Next
         oSaveWriter.WriteLine()

@@ -424,7 +424,7 @@ Partial Module TextProcessing
         For iFile = 0 To UBound(sFilenameList)
             For iCol = 0 To UBound(sColNames)
                 'the filename without the removed text, followed by the colname
-                swStreamOut.Write(s_ChopFileNameExtension(s_FileNameOfFile(sFilenameList(iFile).Replace(sTextToRemoveFromFilenames, ""))) & "_" & sColNames(iCol) & Chr(9))
+                swStreamOut.Write(s_ChopFileNameExtension(s_FileNameOfFile(Replace(sFilenameList(iFile), sTextToRemoveFromFilenames, ""))) & "_" & sColNames(iCol) & Chr(9))
             Next
         Next
         swStreamOut.WriteLine()

@@ -486,6 +486,13 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub ColumnsWithGivenHeadersAreTakenWithNoTextToRemoveFromFileNames()
+        W("a.txt", "x|y", "1|2")
+        TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFile({P("a.txt")}, "y", "", P("c.txt"), frmSearch)
+        Assert.Equal({"a_y|", "2|"}, R("c.txt").Take(2))
+    End Sub
+
+    <Fact>
     Public Sub RowsAreSortedWithinGroupsOfAConstantColumn()
         W("a.txt", "g|v", "1|5", "1|2", "2|9", "2|1", "x")
         TextProcessing.SortFileOnColumnKeepingColConstant(P("a.txt"), 2, 1, True, True, P("b.txt"))
@@ -937,6 +944,13 @@ Public Class TextProcessingTests
         W("a.txt", "k|y", "cat|1")
         TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFileTextMatch({P("a.txt")}, "k", "cat", "y; k", "old ", P("c.txt"), frmSearch)
         Assert.Equal({"a_y|a_k|", "1|cat|"}, R("c.txt").Take(2))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnsFromRowsContainingATextAreTakenWithNoTextToRemoveFromFileNames()
+        W("a.txt", "k|y", "cat|1")
+        TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFileTextMatch({P("a.txt")}, "k", "cat", "y", "", P("c.txt"), frmSearch)
+        Assert.Equal({"a_y|", "1|"}, R("c.txt").Take(2))
     End Sub
 
     <Fact>
