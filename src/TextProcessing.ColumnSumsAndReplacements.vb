@@ -663,7 +663,7 @@ Partial Module TextProcessing
                 'e.g., chemical names from a descriptors file
 
                 'remove unwanted chars 
-                If sColItems(iCol).IndexOf(sCharToRemoveFromSourceCol) >= 0 Then
+                If sCharToRemoveFromSourceCol <> "" AndAlso sColItems(iCol).IndexOf(sCharToRemoveFromSourceCol) >= 0 Then
                     sColItems(iCol) = sColItems(iCol).Replace(sCharToRemoveFromSourceCol, "")
                     bTrigger = True
                 End If

@@ -905,6 +905,17 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub TextsAreReplacedFromALookupFileWithNoCharacterToRemove()
+        W("a.txt", "h|t", "1|cat", "2|dog")
+        W("l.txt", "find|replace", "cat|feline")
+        Directory.CreateDirectory(P("out"))
+        Dim iChecks, iChanges As Integer
+        TextProcessing.ReplaceTextInColNAllFilesWithFileLookup(P("a.txt"), False, 1, P("l.txt"), 0, 1, False, False, "", iChecks, iChanges, P("out"))
+        Assert.Equal({"h|t", "1|feline", "2|dog"}, R("out\a.txt"))
+        Assert.Equal({2, 1}, {iChecks, iChanges})
+    End Sub
+
+    <Fact>
     Public Sub NumbersOutsideARangeAreReplacedInAllFilesOfTheFolder()
         W("y\a.txt", "h|year", "1|1999", "2|2050", "3|x", "4")
         W("y\b.txt", "h|year", "5|1800")
