@@ -192,9 +192,8 @@ Partial Module TextProcessing
                             ' Each analysis column counts at most once per query line per data
                             ' line. The key-column count and the case-study list take only the
                             ' first column that matches.
-                            If iLastLineColMatched(iColCounter) <> iQueryRow(i) Then ' don't need to track more than one match in each case study 
-                                ' Every data line must have at least iLastAnalysisCol + 1 columns,
-                                ' or this index is out of range.
+                            ' Columns missing from a short data line are skipped.
+                            If iLastLineColMatched(iColCounter) <> iQueryRow(i) AndAlso iFirstAnalysisCol + iColCounter <= UBound(sFileToSearchLineSegments) Then ' don't need to track more than one match in each case study 
                                 iSnippetStart = i_TextMatchWithQueryBoundaries(sFileToSearchLineSegments(iFirstAnalysisCol + iColCounter), sQuery(i), iQueryType(i))
                                 If iSnippetStart >= 0 Then
                                     iQueryMatchesByCol(iColCounter, i) += 1

@@ -137,6 +137,14 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub QueryMatchesSkipTheMissingColumnsOfShortLines()
+        W("q.txt", "id|queries", "1|cat")
+        W("s.txt", "id|text|notes", "a|a cat|x", "cat", "b|one cat")
+        Assert.Equal(3, TextProcessing.i_CountQueryMatchesInFile2(P("q.txt"), 1, 1, 2, P("s.txt"), P("m.txt"), frmSearch))
+        Assert.Equal("1|cat|3|2|1|3|a ca  |  one ca|2|0", R("m.txt")(1))
+    End Sub
+
+    <Fact>
     Public Sub AColumnIsAnnotatedWithSnippetsAroundTheTerms()
         W("a.txt", "id|text", "1|The Cat sat", "2|nothing here", "3")
         Assert.Equal(1, TextProcessing.i_AnnotateColumnWithExtractsMatchingTerms(P("a.txt"), "cat | dog", 1, P("b.txt"), frmSearch))
