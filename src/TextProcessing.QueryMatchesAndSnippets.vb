@@ -279,12 +279,12 @@ Partial Module TextProcessing
         Dim iMatchEnd As Integer
 
         ' The end is measured from the shifted start, not from the match. With a match at 100, 40
-        ' before and 45 after, the snippet is characters 60 to 104. The end is capped at Length -
-        ' 1, so the text's final character is never included.
+        ' before and 45 after, the snippet is characters 60 to 104. The end is capped at Length,
+        ' so a term ending the text is kept whole.
         iMatchStart = iMatchStart - iCharsBefore
         If iMatchStart < 0 Then iMatchStart = 0
         iMatchEnd = iMatchStart + iCharsAfter
-        If iMatchEnd >= sText.Length Then iMatchEnd = sText.Length - 1
+        If iMatchEnd > sText.Length Then iMatchEnd = sText.Length
 
         Return sText.Substring(iMatchStart, iMatchEnd - iMatchStart)
     End Function

@@ -133,7 +133,7 @@ Public Class TextProcessingTests
         W("q.txt", "id|queries", "1|cat", "2|", "3", "4|dog")
         W("s.txt", "id|text", "a|a cat", "b|one dog")
         Assert.Equal(2, TextProcessing.i_CountQueryMatchesInFile2(P("q.txt"), 1, 1, 1, P("s.txt"), P("m.txt"), frmSearch))
-        Assert.Equal({"2||0|0|||0", "3|0|0|||0", "4|dog|1|1|2|one do|1"}, R("m.txt").Skip(2))
+        Assert.Equal({"2||0|0|||0", "3|0|0|||0", "4|dog|1|1|2|one dog|1"}, R("m.txt").Skip(2))
     End Sub
 
     <Fact>
@@ -141,7 +141,7 @@ Public Class TextProcessingTests
         W("q.txt", "id|queries", "1|cat")
         W("s.txt", "id|text|notes", "a|a cat|x", "cat", "b|one cat")
         Assert.Equal(3, TextProcessing.i_CountQueryMatchesInFile2(P("q.txt"), 1, 1, 2, P("s.txt"), P("m.txt"), frmSearch))
-        Assert.Equal("1|cat|3|2|1|3|a ca  |  one ca|2|0", R("m.txt")(1))
+        Assert.Equal("1|cat|3|2|1|3|a cat  |  one cat|2|0", R("m.txt")(1))
     End Sub
 
     <Fact>
