@@ -385,9 +385,11 @@ Search:
                 sLineContents = sLine.Split(vbTab)
                 For i = 0 To iLastCol
                     ' Val gives 0 for non-numeric text, and the Integer assignment rounds, so
-                    ' "3.7" adds 4.
-                    iVal = Val(sLineContents(iCols(i)))
-                    If bOnlySumIfPositive = False OrElse iVal > 0 Then iTotal = iTotal + iVal
+                    ' "3.7" adds 4. A column the line lacks adds nothing.
+                    If iCols(i) <= UBound(sLineContents) Then
+                        iVal = Val(sLineContents(iCols(i)))
+                        If bOnlySumIfPositive = False OrElse iVal > 0 Then iTotal = iTotal + iVal
+                    End If
                 Next
                 swNonNullLines.WriteLine(iTotal)
                 iNonNullLineCount = iNonNullLineCount + 1

@@ -754,6 +754,13 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub ARowSumCountsMissingColumnsAsZero()
+        W("a.txt", "h|x|y", "a|5", "b|3|4")
+        Assert.Equal("2 lines saved out of 2", TextProcessing.s_SumSpecifiedColsInFile(P("a.txt"), "2 3", False, P("s.txt")))
+        Assert.Equal({"Sum Of cols: 2 3", "5", "7"}, R("s.txt"))
+    End Sub
+
+    <Fact>
     Public Sub TwoColumnsAreSubtractedFromAMainColumnInEachBlock()
         W("a.txt", "m|s1|s2", "10|3|x", "|1|1", "-1|0|0")
         TextProcessing.SubtractCols(P("a.txt"), 1, {2, 3}, 3, P("d.txt"))
