@@ -362,7 +362,7 @@ Search:
         Dim sLineContents() As String
         Dim sSeparateCols() As String
         ' Columns are space-separated and 1-based, so "2 5" sums indexes 1 and 4.
-        sSeparateCols = sColList.Trim.Split(" ")
+        sSeparateCols = sColList.Trim.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
         Dim iLinesRead As Integer, iNonNullLineCount As Integer, i As Integer, j As Integer, iTotal As Integer, iVal As Integer
         Dim iCols(UBound(sSeparateCols)) As Integer
         For i = 0 To UBound(sSeparateCols)

@@ -761,6 +761,13 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub RowSumColumnsMayBeSeparatedByTwoSpaces()
+        W("a.txt", "h|x|y", "a|1|2")
+        Assert.Equal("1 lines saved out of 1", TextProcessing.s_SumSpecifiedColsInFile(P("a.txt"), "2  3", False, P("s.txt")))
+        Assert.Equal({"Sum Of cols: 2  3", "3"}, R("s.txt"))
+    End Sub
+
+    <Fact>
     Public Sub TwoColumnsAreSubtractedFromAMainColumnInEachBlock()
         W("a.txt", "m|s1|s2", "10|3|x", "|1|1", "-1|0|0")
         TextProcessing.SubtractCols(P("a.txt"), 1, {2, 3}, 3, P("d.txt"))
