@@ -14,9 +14,9 @@ Partial Module TextProcessing
         Dim sLine As String
         Dim i As Integer, iLineCountFile1 As Integer, iLineCountFile2 As Integer
         Dim iLineCount As Integer = i_CountLinesInFile(sSourceFile, True)
-        ' When the header is kept as data, the count grows by one so that line also gets a random
-        ' rank.
-        If bIgnoreHeader = False Then iLineCount = iLineCount + 1
+        ' The count holds the first line, so an ignored header is taken off to leave one random
+        ' rank per data line.
+        If bIgnoreHeader = True Then iLineCount = iLineCount - 1
         Dim fRND() As Single
         ReDim fRND(iLineCount)
         Dim iIndexOne() As Integer

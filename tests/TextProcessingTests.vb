@@ -817,6 +817,19 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub ARandomSplitInTwoGivesEachFileHalfTheLines()
+        W("a.txt", "h", "1", "2")
+        W("b.txt", "1", "2")
+        For i As Integer = 1 To 30
+            TextProcessing.s_SplitFileInTwoRandomly(P("a.txt"), True, P("x.txt"), P("y.txt"))
+            Assert.Equal(1, R("x.txt").Length)
+            Assert.Equal({"1", "2"}, R("x.txt").Concat(R("y.txt")).OrderBy(Function(s) s))
+            TextProcessing.s_SplitFileInTwoRandomly(P("b.txt"), False, P("x.txt"), P("y.txt"))
+            Assert.Equal(1, R("x.txt").Length)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub RowsAreKeptWhenSomeColumnsAddUpToAMinimum()
         W("a.txt", "h|x|y", "a|1|2", "b|0|1", "c|5", "d|x|3")
         TextProcessing.CopyLinesOfFileWhenColumnSumExceedsMinimum(P("a.txt"), 1, 2, 3, P("b.txt"))
