@@ -195,6 +195,7 @@ Partial Module TextProcessing
         Dim sLines(iMaxLines) As String
         Dim iLineIndex As Integer
         Dim iFiles As Integer = 0
+        Dim bHeaderWritten As Boolean = False
         Call Randomize()
         For iFiles = 1 To iLinesToSelect
             ' Output file k collects the k-th sampled line of every source file, each prefixed
@@ -207,17 +208,15 @@ Partial Module TextProcessing
             frmSearch.Text = sFile
             System.Windows.Forms.Application.DoEvents()
             srIn = New StreamReader(sFile)
-            ' The first line of every file is consumed here, so it is never sampled, even when
-            ' bUseHeader is False.
-            sLine = srIn.ReadLine
+            ' With headers, the first line of every file is consumed here, so it is never sampled.
+            If bUseHeader = True Then sLine = srIn.ReadLine Else sLine = Nothing
             If Not sLine Is Nothing Then
-                If bUseHeader = True Then
+                If bHeaderWritten = False Then
                     For iFiles = 1 To iLinesToSelect
                         swFiles(iFiles).WriteLine("Filename" & vbTab & sLine)
                     Next
-                    ' bUseHeader is ByVal, so clearing it only stops later files adding the header
-                    ' again; the caller's value is unchanged.
-                    bUseHeader = False
+                    ' Only the first header read is written, so later files do not add it again.
+                    bHeaderWritten = True
                 End If
             End If
             ' Markers left from the previous file cannot leak into this one, because every slot

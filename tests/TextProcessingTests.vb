@@ -231,6 +231,14 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub RandomLinesOfFilesWithoutHeadersIncludeTheFirstLine()
+        W("r\a.txt", "1", "2")
+        TextProcessing.RandomSelectLinesFromFilesInFolder(P("r"), "*.txt", 2, False, P("s.txt"), frmSearch)
+        Assert.Single(R("s 1.txt"), Function(s) s.EndsWith("a.txt|1"))
+        Assert.Single(R("s 2.txt"), Function(s) s.EndsWith("a.txt|2"))
+    End Sub
+
+    <Fact>
     Public Sub RandomLinesAreTakenForChosenValuesOfAColumn()
         W("a.txt", "k|n", "x|1", "x|2", "x|3", "y|4", "z|5")
         TextProcessing.CopyRandomLinesForEachColValue(P("a.txt"), {"x", "2", "z", "5"}, 0, P("s.txt"), frmSearch)
