@@ -378,6 +378,14 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub DuplicateKeyRunsMayHaveManyColumns()
+        Dim sRest As String = String.Join("|", Enumerable.Range(3, 27))
+        W("a.txt", "k1|1|9|" & sRest, "k1|4|2|" & sRest)
+        TextProcessing.MaxColsInDuplicateRows(P("a.txt"), 0, 1, 2, P("b.txt"))
+        Assert.Equal({"k1|4|9|" & sRest}, R("b.txt"))
+    End Sub
+
+    <Fact>
     Public Sub RowsOfFile1AreKeptWhenTheirKeyIsInFile2()
         W("a.txt", "k|v", "x|1", "y|2", "z")
         W("b.txt", "key", "y", "k")
