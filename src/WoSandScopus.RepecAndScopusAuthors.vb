@@ -287,7 +287,7 @@ Partial Module WoSandScopus
                     sHandle = sHandle.Substring(6).Trim
                 End If
                 iCitations(i_GetTriePositionForString(sHandle, sID, iIDLessPtr, iIDMorePtr, iIDCount, False)) = 0
-            Else
+            ElseIf iTabPtr >= 0 Then
                 sHandle = sLine.Substring(0, iTabPtr).ToLower.Trim
                 If sHandle.IndexOf("repec:") = 0 Then
                     sHandle = sHandle.Substring(6).Trim

@@ -677,6 +677,16 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub RePEcCitationFileWithAnEmptyLineIsReadToTheEnd()
+        W("iscited.txt", "repec:abc:wpaper:1 repec:x:y:2#repec:x:y:3", "", "repec:abc:wpaper:9 repec:x:y:4")
+        W("rdf/s/a.rdf", "Template-Type: ReDIF-Paper 1.0", "Title: Money, C+ and banks", "Year: 2010", "Handle: RePEc:abc:wpaper:1", "", "Template-Type: ReDIF-Paper 1.0", "Title: Cited once", "Handle: RePEc:abc:wpaper:9", "")
+        WoSandScopus.RePEcMatchPubAndCitationInformation(P("iscited.txt"), P("rdf"), P("o.txt"), New Search)
+        Dim sOut() As String = R("o.txt")
+        Assert.Contains(T & "ReDIF-Paper 1.0" & T & "2" & T, sOut(1))
+        Assert.Contains(T & "ReDIF-Paper 1.0" & T & "1" & T, sOut(2))
+    End Sub
+
+    <Fact>
     Public Sub CitationIndexDocumentsToYears()
         W("ci/CitationIndex.txt", "ID" & T & "Doi" & T & "Title" & T & "Year", "1" & T & "10.1/a" & T & "A" & T & "2001" & New String(ChrW(9), 9) & "k1" & T & "1" & T & "1", "2" & T & "10.1/b" & T & "B" & T & "2005" & New String(ChrW(9), 9) & "k2" & T & "1" & T & "2")
         WoSandScopus.PmcCitationIndexConvertDocumentsToYears(P("ci/CitationIndex.txt"), W("r.txt", "P" & T & "D" & T & "S" & T & "X" & T & "IDs", "P1" & T & "D1" & T & "Intro" & T & "x" & T & "1 2 9", "P1" & T & "D1" & T & "Methods" & T & "x" & T & "2"), False, P("o.txt"), New Search)
