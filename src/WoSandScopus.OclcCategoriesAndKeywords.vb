@@ -96,7 +96,7 @@ Partial Module WoSandScopus
         Dim sLine As String = oReader.ReadLine
         If sLine Is Nothing = False Then
             ' -1 makes WriteOCLCCats write the column headings after the input header.
-            WriteOCLCCats(sLine, -1, oWriter)
+            WriteOCLCCats(sLine, "-1", oWriter)
             sLine = oReader.ReadLine
         End If
         Dim iISBN As Long
@@ -117,14 +117,16 @@ Partial Module WoSandScopus
                 If iISBNCol = 0 Then sCurISBN = sLine
             End If
             If Not (sCurISBN = "") Then
+                ' The ISBN is sent as written, less hyphens and spaces, so leading zeros and an X
+                ' check digit are kept; Val only tells whether the cell starts with a number.
+                sCurISBN = System.Text.RegularExpressions.Regex.Match(sCurISBN.Replace("-", "").Replace(" ", ""), "^[0-9]+[Xx]?").Value
                 Try
-                    ' Val returns a Double; a Long holds an ISBN-13.
                     iISBN = Val(sCurISBN)
                 Catch ex As Exception
                 End Try
             End If
             If iISBN > 0 Then
-                WriteOCLCCats(sLine, iISBN, oWriter)
+                WriteOCLCCats(sLine, sCurISBN, oWriter)
                 ' There is a 100 ms pause between service requests. DoEvents keeps the form
                 ' responsive and lets the title repaint.
                 Threading.Thread.Sleep(100)
@@ -139,9 +141,9 @@ Partial Module WoSandScopus
     End Sub
 
     Public Sub WriteOCLCCats(ByRef sLineStart As String, _
-                             ByVal iISBN As Long, _
+                             ByVal sISBN As String, _
                              ByRef swOut As System.IO.StreamWriter)
-        If iISBN = -1 Then
+        If sISBN = "-1" Then
             swOut.WriteLine(sLineStart & Chr(9) & _
                             "DDC_MostPopular_a" & Chr(9) & _
                             "DDC_MostPopular_a_norm" & Chr(9) & _
@@ -152,7 +154,7 @@ Partial Module WoSandScopus
             Dim sWholeFile As String = ""
             Using oWebClient As New System.Net.WebClient
                 ' One HTTP request is made per ISBN. Network errors are not caught in this method.
-                Dim oData As System.IO.Stream = oWebClient.OpenRead("http://classify.oclc.org/classify2/Classify?isbn=" & iISBN & "&summary=true")
+                Dim oData As System.IO.Stream = oWebClient.OpenRead("http://classify.oclc.org/classify2/Classify?isbn=" & sISBN & "&summary=true")
                 Try
                     Dim oReader As New System.IO.StreamReader(oData)
                     sWholeFile = oReader.ReadToEnd

@@ -50,6 +50,15 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub HyphenatedIsbnsAreSentWhole()
+        WriteStore("classify.oclc.org/books.tsv", "9780141439518" & vbTab & "823.7" & vbTab & "823" & vbTab & "PR4034" & vbTab & "PR4034 .P7")
+        Dim sIn As String = s_In("isbn3.txt", "Title" & vbTab & "ISBN", "Pride and Prejudice" & vbTab & "978-0-14-143951-8")
+        Dim sOut As String = Path.Combine(sFolder, "classes3.txt")
+        WoSandScopus.GetCategoriesForISBNFromOCLC(sIn, 2, sOut, New Search)
+        Assert.Equal("Pride and Prejudice" & vbTab & "978-0-14-143951-8" & vbTab & "823.7" & vbTab & "823" & vbTab & "PR4034" & vbTab & "PR4034 .P7", File.ReadAllLines(sOut)(1))
+    End Sub
+
+    <Fact>
     Public Sub WorldCatBookInfoWritesTheMetadataOfEachIsbnAndEmptyFieldsWhenUnknown()
         WriteStore("xisbn.worldcat.org/books.tsv", "9780000000001" & vbTab & "123" & vbTab & "lc1" & vbTab & "BA" & vbTab & "2001" & vbTab & "eng" & vbTab & "2nd" & vbTab & "It's a Book" & vbTab & "Smith, J." & vbTab & "Pub Co" & vbTab & "Leeds" & vbTab & "http://www.worldcat.org/oclc/123")
         Dim sIn As String = s_In("isbns.txt", "ISBN", "978-0000000001", "", "9789999999999")
