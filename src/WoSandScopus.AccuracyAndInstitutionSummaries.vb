@@ -58,7 +58,7 @@ Partial Module WoSandScopus
         Next iFile
         resultsfile_stream.WriteLine()
         resultsfile_stream.Write("Documents\File")
-        For iFile = 0 To UBound(sFiles)
+        For iFile = iFirstFile To iLastFile
             If iFileDocCount(iFileIndex(iFile)) >= iDocCountMinToInclude Then resultsfile_stream.Write(Chr(9) & sFiles(iFileIndex(iFile)))
         Next iFile
         resultsfile_stream.WriteLine()
