@@ -277,10 +277,10 @@ Partial Module WoSandScopus
         ' extra columns appended. When bDeleteAfter is set, both the .bak and the extra-columns
         ' file are deleted afterwards.
         Dim sScopusFileWithoutExcelRowLimitSolution As String = sScopusFile & ".bak"
-        File.Move(sScopusFile, sScopusFileWithoutExcelRowLimitSolution)
-        Application.DoEvents()
         Dim iLine As Integer = i_CountLinesInFile(sExtraColumnsFile, False)
         If iLine < 2 Then Exit Sub
+        File.Move(sScopusFile, sScopusFileWithoutExcelRowLimitSolution)
+        Application.DoEvents()
         ' Both arrays are filled from index 1. Lines with no tab, or with a tab first, are skipped
         ' in both files and do not advance the counters.
         Dim sKeyExtra(iLine), sCountry(iLine) As String

@@ -969,6 +969,15 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub ScopusFileKeepsItsNameWhenTheExtraColumnFileHasOnlyItsHeader()
+        Dim sAi As String = Directory.CreateDirectory(Path.Combine(sFolder, "extra1")).FullName
+        File.WriteAllLines(Path.Combine(sAi, "q_ScopusResults.txt"), {s_Row("ID", "T")})
+        File.WriteAllLines(Path.Combine(sAi, "q_ScopusResults.txt.extra"), {s_Row("ID", "Readability")})
+        WoSandScopus.ScopusApiAddExtraColumnsToScopusAiFilesInFolderAndSubfolder(sAi, "*.extra", New Search)
+        Assert.Equal(New String() {s_Row("ID", "T")}, File.ReadAllLines(Path.Combine(sAi, "q_ScopusResults.txt")))
+    End Sub
+
+    <Fact>
     Public Sub FirstNamesAreAnnotatedWithTheGenderOfTheirNameInTheirCountry()
         Dim sGenders As String = Directory.CreateDirectory(s_Out("genders")).FullName
         File.WriteAllLines(Path.Combine(sGenders, "Female names UK.txt"), {"Ann"})
