@@ -224,11 +224,11 @@ Partial Module WoSandScopus
                 RutraActualPredictedFilesList(sScopusRutraComboFolder, "*_predIdsScopByEcr.txt", lUoA, 0, sAiMethod(lMethod), sActualVsPredictedFiles)
                 sAggregateFile = sScopusRutraComboFolder & "\SummaryEcr UoA" & lUoA & ".txt"
                 LookBusyAgain(sAggregateFile, frmSearch, 0, 0)
-                ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
+                If sActualVsPredictedFiles IsNot Nothing Then ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
                 RutraActualPredictedFilesList(sScopusRutraComboFolder, "*_predIdsScopByI.txt", lUoA, 0, sAiMethod(lMethod), sActualVsPredictedFiles)
                 sAggregateFile = sScopusRutraComboFolder & "\SummaryInstitution UoA" & lUoA & ".txt"
                 LookBusyAgain(sAggregateFile, frmSearch, 0, 0)
-                ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
+                If sActualVsPredictedFiles IsNot Nothing Then ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
             Next
         Next
 
@@ -237,11 +237,11 @@ Partial Module WoSandScopus
                 RutraActualPredictedFilesList(sScopusRutraComboFolder, "*_predIdsScopByEcr.txt", 0, lPanel, sAiMethod(lMethod), sActualVsPredictedFiles)
                 sAggregateFile = sScopusRutraComboFolder & "\SummaryEcr Panel" & s_RefPanel(lPanel) & ".txt"
                 LookBusyAgain(sAggregateFile, frmSearch, 0, 0)
-                ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
+                If sActualVsPredictedFiles IsNot Nothing Then ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
                 RutraActualPredictedFilesList(sScopusRutraComboFolder, "*_predIdsScopByI.txt", 0, lPanel, sAiMethod(lMethod), sActualVsPredictedFiles)
                 sAggregateFile = sScopusRutraComboFolder & "\SummaryInistitution Panel" & s_RefPanel(lPanel) & ".txt"
                 LookBusyAgain(sAggregateFile, frmSearch, 0, 0)
-                ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
+                If sActualVsPredictedFiles IsNot Nothing Then ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
             Next
         Next
     End Sub

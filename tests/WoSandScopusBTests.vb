@@ -1190,6 +1190,17 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub OldLayoutSummariesSkipUoasWithoutFiles()
+        Dim sAi As String = Directory.CreateDirectory(s_Out("setsold")).FullName
+        File.WriteAllLines(Path.Combine(sAi, "x DoiOrTitle-5-2019_2020_RF ft2 tr100 it0@x_predIdsScopByEcr.txt"), {"Head", s_Row("Early", "", "2", "3", "4")})
+        File.WriteAllLines(Path.Combine(sAi, "x DoiOrTitle-5-2019_2020_RF ft2 tr100 it0@x_predIdsScopByI.txt"), {"Head", s_Row("Uni A", "", "2", "2", "3")})
+        WoSandScopus.ScopusRutraAiSummariseEcrInstitutionActualVsPredictedAcrossSetsOfFiles_OLD(sAi, New Search)
+        Assert.Equal(s_Row("Early", "2", "1.500000", "2.000000", "0.500000"), File.ReadAllLines(Path.Combine(sAi, "SummaryEcr UoA5.txt"))(1))
+        Assert.Equal(s_Row("Uni A", "2", "1.000000", "1.500000", "0.500000"), File.ReadAllLines(Path.Combine(sAi, "SummaryInstitution UoA5.txt"))(1))
+        Assert.False(File.Exists(Path.Combine(sAi, "SummaryEcr UoA4.txt")))
+    End Sub
+
+    <Fact>
     Public Sub ArticlesAboveEachAccuracyAreAveragedOverTheIterationsOfOneSetting()
         Dim sProb As String = Directory.CreateDirectory(s_Out("probs")).FullName
         ' Predicted class 1 throughout, documents in falling order of confidence; sTrue holds the true classes.
