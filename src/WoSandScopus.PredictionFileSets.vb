@@ -222,11 +222,11 @@ Partial Module WoSandScopus
         For lUoA = 1 To 34
             For lMethod As Integer = 0 To UBound(sAiMethod)
                 RutraActualPredictedFilesList(sScopusRutraComboFolder, "*_predIdsScopByEcr.txt", lUoA, 0, sAiMethod(lMethod), sActualVsPredictedFiles)
-                sAggregateFile = sScopusRutraComboFolder & "\SummaryEcr UoA" & lUoA & ".txt"
+                sAggregateFile = sScopusRutraComboFolder & "\SummaryEcr UoA" & lUoA & " method-" & sAiMethod(lMethod) & ".txt"
                 LookBusyAgain(sAggregateFile, frmSearch, 0, 0)
                 If sActualVsPredictedFiles IsNot Nothing Then ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
                 RutraActualPredictedFilesList(sScopusRutraComboFolder, "*_predIdsScopByI.txt", lUoA, 0, sAiMethod(lMethod), sActualVsPredictedFiles)
-                sAggregateFile = sScopusRutraComboFolder & "\SummaryInstitution UoA" & lUoA & ".txt"
+                sAggregateFile = sScopusRutraComboFolder & "\SummaryInstitution UoA" & lUoA & " method-" & sAiMethod(lMethod) & ".txt"
                 LookBusyAgain(sAggregateFile, frmSearch, 0, 0)
                 If sActualVsPredictedFiles IsNot Nothing Then ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
             Next
@@ -235,11 +235,11 @@ Partial Module WoSandScopus
         For lPanel = 1 To 4
             For lMethod As Integer = 0 To UBound(sAiMethod)
                 RutraActualPredictedFilesList(sScopusRutraComboFolder, "*_predIdsScopByEcr.txt", 0, lPanel, sAiMethod(lMethod), sActualVsPredictedFiles)
-                sAggregateFile = sScopusRutraComboFolder & "\SummaryEcr Panel" & s_RefPanel(lPanel) & ".txt"
+                sAggregateFile = sScopusRutraComboFolder & "\SummaryEcr Panel" & s_RefPanel(lPanel) & " method-" & sAiMethod(lMethod) & ".txt"
                 LookBusyAgain(sAggregateFile, frmSearch, 0, 0)
                 If sActualVsPredictedFiles IsNot Nothing Then ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
                 RutraActualPredictedFilesList(sScopusRutraComboFolder, "*_predIdsScopByI.txt", 0, lPanel, sAiMethod(lMethod), sActualVsPredictedFiles)
-                sAggregateFile = sScopusRutraComboFolder & "\SummaryInistitution Panel" & s_RefPanel(lPanel) & ".txt"
+                sAggregateFile = sScopusRutraComboFolder & "\SummaryInistitution Panel" & s_RefPanel(lPanel) & " method-" & sAiMethod(lMethod) & ".txt"
                 LookBusyAgain(sAggregateFile, frmSearch, 0, 0)
                 If sActualVsPredictedFiles IsNot Nothing Then ScopusAiActualVsPredictedFileAggregate(sActualVsPredictedFiles, bUseFiles, sAggregateFile)
             Next

@@ -1195,9 +1195,19 @@ Public Class WoSandScopusBTests
         File.WriteAllLines(Path.Combine(sAi, "x DoiOrTitle-5-2019_2020_RF ft2 tr100 it0@x_predIdsScopByEcr.txt"), {"Head", s_Row("Early", "", "2", "3", "4")})
         File.WriteAllLines(Path.Combine(sAi, "x DoiOrTitle-5-2019_2020_RF ft2 tr100 it0@x_predIdsScopByI.txt"), {"Head", s_Row("Uni A", "", "2", "2", "3")})
         WoSandScopus.ScopusRutraAiSummariseEcrInstitutionActualVsPredictedAcrossSetsOfFiles_OLD(sAi, New Search)
-        Assert.Equal(s_Row("Early", "2", "1.500000", "2.000000", "0.500000"), File.ReadAllLines(Path.Combine(sAi, "SummaryEcr UoA5.txt"))(1))
-        Assert.Equal(s_Row("Uni A", "2", "1.000000", "1.500000", "0.500000"), File.ReadAllLines(Path.Combine(sAi, "SummaryInstitution UoA5.txt"))(1))
-        Assert.False(File.Exists(Path.Combine(sAi, "SummaryEcr UoA4.txt")))
+        Assert.Equal(s_Row("Early", "2", "1.500000", "2.000000", "0.500000"), File.ReadAllLines(Path.Combine(sAi, "SummaryEcr UoA5 method-RF.txt"))(1))
+        Assert.Equal(s_Row("Uni A", "2", "1.000000", "1.500000", "0.500000"), File.ReadAllLines(Path.Combine(sAi, "SummaryInstitution UoA5 method-RF.txt"))(1))
+        Assert.False(File.Exists(Path.Combine(sAi, "SummaryEcr UoA4 method-RF.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub OldLayoutSummariesKeepEachMethodApart()
+        Dim sAi As String = Directory.CreateDirectory(s_Out("setsold2")).FullName
+        File.WriteAllLines(Path.Combine(sAi, "x DoiOrTitle-5-2019_2020_RF ft2 tr100 it0@x_predIdsScopByEcr.txt"), {"Head", s_Row("Early", "", "2", "3", "4")})
+        File.WriteAllLines(Path.Combine(sAi, "x DoiOrTitle-5-2019_2020_NB ft2 tr100 it0@x_predIdsScopByEcr.txt"), {"Head", s_Row("Early", "", "1", "1", "3")})
+        WoSandScopus.ScopusRutraAiSummariseEcrInstitutionActualVsPredictedAcrossSetsOfFiles_OLD(sAi, New Search)
+        Assert.Equal(s_Row("Early", "2", "1.500000", "2.000000", "0.500000"), File.ReadAllLines(Path.Combine(sAi, "SummaryEcr UoA5 method-RF.txt"))(1))
+        Assert.Equal(s_Row("Early", "1", "1.000000", "3.000000", "2.000000"), File.ReadAllLines(Path.Combine(sAi, "SummaryEcr UoA5 method-NB.txt"))(1))
     End Sub
 
     <Fact>
