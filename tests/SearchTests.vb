@@ -81,6 +81,7 @@ Public Class SearchTests
         Dim fiRoot As FieldInfo = GetType(Search).Assembly.GetType("PelneRel.Gigablast").GetField("sgGigablastRootURL", BindingFlags.Static Or BindingFlags.NonPublic)
         Dim sRealRoot As String = CStr(fiRoot.GetValue(Nothing))
         Dim frmSearch As New Search
+        Gigablast.frmgWebBrowser = Nothing ' a window of its own, as a window left by another test may be closed
         Try
             Using dlg As New DialogAnswers
                 dlg.Replies.Enqueue("No") ' do not report the 412 warning again
@@ -104,6 +105,8 @@ Public Class SearchTests
             End Using
         Finally
             fiRoot.SetValue(Nothing, sRealRoot)
+            If Gigablast.frmgWebBrowser IsNot Nothing Then Gigablast.frmgWebBrowser.Close()
+            Gigablast.frmgWebBrowser = Nothing
             frmSearch.Close()
         End Try
     End Sub
