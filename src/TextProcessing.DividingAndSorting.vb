@@ -638,9 +638,9 @@ Search:
         Dim srIn As New StreamReader(sFile)
         Dim swOut As New StreamWriter(sOut)
         Dim sLineEntries() As String
-        ' Holds up to 51 rows per group, and columns for the widest row of the file as well as
-        ' iLastCol.
-        Dim sLineContents(50, i_CountColumnsInFile(sFile) + iLastCol + 20) As String
+        ' Holds up to 51 rows per group, and iLastCol + 21 columns per row or more for a wider
+        ' file.
+        Dim sLineContents(50, Math.Max(i_CountColumnsInFile(sFile), iLastCol + 20)) As String
         Dim iContentsCount(50) As Integer
 
         sLine = srIn.ReadLine

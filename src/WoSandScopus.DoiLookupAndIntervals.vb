@@ -259,7 +259,7 @@ Partial Module WoSandScopus
                         End If
                         sCurrentTitle = sLineArray(iTitleCol)
                         sCurrentYear = sLineArray(iPubYearCol)
-                        If Not iSourceCol < 0 Then sCurrentSource = sLineArray(iSourceCol)
+                        If iSourceCol >= 0 Then sCurrentSource = sLineArray(iSourceCol)
 
                         If sLineArray(iAuthorCol).IndexOf("""") >= 0 Then
                             sLineArray(iAuthorCol) = sLineArray(iAuthorCol).Replace("""", "") ' remove quotes from author name
