@@ -276,7 +276,7 @@ Partial Module Stats
     End Sub
 
     Public Sub ConfidenceIntervalAndTTestAndEffectSizeForDifferenceBetweenTwoSampleMeans(ByRef fMean1Add As Double, ByRef fMean2Subtract As Double, _
-    ByRef fSD1 As Double, ByRef fSD2 As Double, ByVal iSampleN1 As Integer, ByVal iSampleN2 As Integer, ByVal fAlpha As Integer, _
+    ByRef fSD1 As Double, ByRef fSD2 As Double, ByVal iSampleN1 As Integer, ByVal iSampleN2 As Integer, ByVal fAlpha As Double, _
     ByRef fLower95 As Double, ByRef fUpper95 As Double, ByRef fEffectSize As Double, ByRef iPtestStars As Integer)
         'Delivers CI 95%, Cohen's effect size and p < 0.05 significance.
         'iPtestStars indicates that vivible difference: 3, 2 or 1 stars; could be adaped for any number.

@@ -266,7 +266,7 @@ Partial Module Stats
             ' Only fields 0 to 26 are used, although the arrays allow up to 27.
             For f = 0 To 26 'fields
                 For yr = 0 To iYearMax
-                    ConfidenceIntervalAndTTestAndEffectSizeForDifferenceBetweenTwoSampleMeans(fMean(g, iMale, f, yr), fMean(g, iFemale, f, yr), fSD(g, iMale, f, yr), fSD(g, iFemale, f, yr), iSampleSize(g, iMale, f, yr), iSampleSize(g, iFemale, f, yr), 0, fL95(g, f, yr), fU95(g, f, yr), fEffectSizeD(g, f, yr), iStars(g, f, yr))
+                    ConfidenceIntervalAndTTestAndEffectSizeForDifferenceBetweenTwoSampleMeans(fMean(g, iMale, f, yr), fMean(g, iFemale, f, yr), fSD(g, iMale, f, yr), fSD(g, iFemale, f, yr), iSampleSize(g, iMale, f, yr), iSampleSize(g, iFemale, f, yr), 0.05, fL95(g, f, yr), fU95(g, f, yr), fEffectSizeD(g, f, yr), iStars(g, f, yr))
                 Next
             Next
         Next

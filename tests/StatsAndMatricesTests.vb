@@ -343,6 +343,14 @@ Public Class StatsAndMatricesTests
     End Sub
 
     <Fact>
+    Public Sub DifferenceOfTwoMeansHasItsTwoSided95Interval()
+        Dim fL95, fU95, fD As Double, iStars As Integer
+        ' t(18) = 2.10 times the pooled SD 1 times √(1/10 + 1/10) is 0.939 either side of 6 - 5.
+        Stats.ConfidenceIntervalAndTTestAndEffectSizeForDifferenceBetweenTwoSampleMeans(6, 5, 1, 1, 10, 10, 0.05, fL95, fU95, fD, iStars)
+        Assert.Equal({0.061, 1.939}, {Math.Round(fL95, 3), Math.Round(fU95, 3)})
+    End Sub
+
+    <Fact>
     Public Sub IndicatorRankedAcrossFilesForEachYear()
         Dim sFiles() As String = {W("a.txt", "id|score|year", "x|3|2019", "y|1|2019"), W("b.txt", "id|score|year", "z|3|2019", "w|2|2019")}
         Stats.RankIndicatorInMultipleFilesAndReportPercentilesByYear(sFiles, 1, 2, P("ranks.txt"), frm)
