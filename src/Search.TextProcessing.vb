@@ -498,7 +498,7 @@ Partial Public Class Search
         Dim sFile As String = s_TpOpen("Tab-separated file") : If sFile = "" Then Exit Sub
         If bSplit Then
             Dim iCol As Integer, sMatch As String = "", bUTF8, bHeader, bLower, bWhole As Boolean
-            TextProcessing.SetSplitFileBasedOnColNOptions(sFile, iCol, sMatch, bUTF8, bHeader, bLower, bWhole)
+            TextProcessing.SetSplitFileBasedOnColNOptions(sFile, iCol, sMatch, bUTF8, bHeader, bLower, bWhole) : If iCol < 0 Then Exit Sub
             Dim sMatchFile As String = s_TpSave("Matching rows", s_TpStem(sFile) & "_match.txt") : If sMatchFile = "" Then Exit Sub
             Dim sNoMatch As String = s_TpSave("Other rows", s_TpStem(sFile) & "_nomatch.txt") : If sNoMatch = "" Then Exit Sub
             TextProcessing.SplitFileBasedOnColSearch(sFile, sMatch, iCol, bUTF8, bHeader, bLower, bWhole, sMatchFile, sNoMatch, Me)

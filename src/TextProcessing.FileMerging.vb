@@ -197,14 +197,15 @@ Partial Module TextProcessing
    End Sub
 
    ''' <summary>
-   ''' CInt raises an error when the column reply isn't numeric, e.g. the empty string InputBox
-   ''' returns on Cancel.
+   ''' Cancel, or a column reply that isn't a number from 1 up, returns iCheckCol as -1 without
+   ''' asking the rest.
    ''' </summary>
    Public Sub SetSplitFileBasedOnColNOptions(ByRef sFilename As String, ByRef iCheckCol As Integer, ByRef sMatchText As String, ByRef bSaveAsUTF8 As Boolean, _
          ByRef bCopyHeader As Boolean, ByRef bToLower As Boolean, ByRef bMatchWholeColumn As Boolean)
       '6.5.07
 
-      iCheckCol = CInt(InputBox("Column to check" & vbCrLf & s_ColumnHeaders(sFilename, 0, 13, 150), , "1"))
+      iCheckCol = CInt(Val(InputBox("Column to check" & vbCrLf & s_ColumnHeaders(sFilename, 0, 13, 150), , "1")))
+      If iCheckCol < 1 Then iCheckCol = -1 : Exit Sub
       ' The default reply is a single space, not empty.
       sMatchText = InputBox("Text to match all or part of column " & iCheckCol & vbCrLf & "Can include multiple queries, separated by |", , " ")
       bMatchWholeColumn = False

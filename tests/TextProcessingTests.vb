@@ -320,6 +320,15 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub CancellingTheColumnOfATextSplitStopsIt()
+        W("a.txt", "h|t", "1|red")
+        AnswerFileDialogs("a.txt", "m.txt", "n.txt")
+        dlg.Replies.Enqueue("Yes")
+        frmSearch.mnuTpSplitByText.PerformClick()
+        Assert.False(File.Exists(P("m.txt")))
+    End Sub
+
+    <Fact>
     Public Sub RowsMatchingASetOfTextsInSeveralColumnsAreCopied()
         W("a.txt", "h|x|y", "1|Ann|b", "2|c|ANN", "3|d|e")
         TextProcessing.CopyFileWhenColMatchesSetOfTexts(P("a.txt"), "ann|zed", {1, 2}, False, True, True, P("m.txt"))
