@@ -81,7 +81,7 @@ Partial Module WoSandScopus
                 End If
                 Do While sLine IsNot Nothing
                     sLineSplit = sLine.Split(Chr(9))
-                    If UBound(sLineSplit) >= 1 Then
+                    If UBound(sLineSplit) >= 4 Then
                         ' When the count reaches the array bound, all six parallel arrays double
                         ' together, e.g. 1000 to 2000, so they keep the same length.
                         If iFileTerms = iTerm Then

@@ -1181,7 +1181,7 @@ Public Class WoSandScopusBTests
     <Fact>
     Public Sub PredictionSummariesOfOneUoaMethodAndSettingArePooled()
         Dim sAi As String = Directory.CreateDirectory(s_Out("sets")).FullName
-        File.WriteAllLines(Path.Combine(sAi, "aa DoiOrTitle-5-2019_2020_RF ft2 tr500 it0@x_predIdsScopByG.txt"), {"Head", s_Row("F", "", "1", "1", "0")})
+        File.WriteAllLines(Path.Combine(sAi, "aa DoiOrTitle-5-2019_2020_RF ft2 tr500 it0@x_predIdsScopByG.txt"), {"Head", s_Row("F", "", "1", "1", "0"), s_Row("M", "", "1")})
         File.WriteAllLines(Path.Combine(sAi, "x DoiOrTitle-5-2019_2020_RF ft2 tr100 it0@x_predIdsScopByG.txt"), {"Head", s_Row("F", "", "2", "1.5", "2.5"), s_Row("F", "", "2", "0.5", "0.5")})
         WoSandScopus.ScopusRutraAiSummariseEcrInstitutionActualVsPredictedAcrossSetsOfFiles(sAi, "G", New Search)
         Assert.Equal(s_Row("F", "4", "0.500000", "0.750000", "0.250000"), File.ReadAllLines(Path.Combine(sAi, "SummaryG UoA5 method-RF ft-2 trainSize-1.txt"))(1))
