@@ -222,7 +222,7 @@ Partial Module modBasicFileOperations
         Dim I As Integer = sHTMLFile.IndexOf(sStartText)
         While I >= 0
             I = I + sStartText.Length
-            Dim I2 As Integer = sHTMLFile.IndexOf(sEndText, I + 1)
+            Dim I2 As Integer = sHTMLFile.IndexOf(sEndText, I)
             If I2 < 0 Then Return s_TextInMiddleMultiple2
             sFind = sHTMLFile.Substring(I, I2 - I)
             If s_TextInMiddleMultiple2 = "" Then

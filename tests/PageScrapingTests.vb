@@ -211,7 +211,7 @@ Public Class PageScrapingTests
     <Fact>
     Public Sub WhoPublicationMetadataAndReferencesAreTabled()
         Pg("c\a.htm", "http://who.example/p/1", "<meta name=""citation_title"" content=""Malaria report"">",
-           "<meta name=""citation_author"" content=""WHO""><meta name=""citation_author"" content=""Ann Ash""><meta name=""citation_date"" content=""2015"">",
+           "<meta name=""citation_author"" content=""""><meta name=""citation_author"" content=""WHO""><meta name=""citation_author"" content=""Ann Ash""><meta name=""citation_date"" content=""2015"">",
            "<p>References</p><p>[1] Ash A (2010). Bees. Nature 1:2.</p><p>[2] Oak B (2011). Ants. Science 3:4.</p>")
         PageScraping.WHOExtractPublicationMetadata(P("c"), P("m.txt"))
         PageScraping.WHOExtractReferences(P("c"), P("r.txt"))
