@@ -36,7 +36,7 @@ Partial Module modBasicFileOperations
          ByRef iNameWithoutIDLCMorePtr() As Int32, ByRef iNameCount As Int32, ByRef iMaxPairs As Int32, ByRef swLog As System.IO.StreamWriter)
         'Read in name/ID list of names with assigned IDs & check consecutive lines are the same (with incomplete name in 1st)
         Dim srNameIDList As New System.IO.StreamReader(sNameIDListFile)
-        Dim sAddress, sName, sPrevName As String, iPos, iLinesCount As Int32
+        Dim sAddress, sName, sPrevName As String, iPos, iFound, iLinesCount As Int32
 
         sAddress = srNameIDList.ReadLine
         sPrevName = ""
@@ -59,17 +59,22 @@ Partial Module modBasicFileOperations
                             ReDim Preserve iNameWithoutIDLCLessPtr(iMaxPairs), iNameWithoutIDLCMorePtr(iMaxPairs)
                         End If
                         iPos = iNameCount
-                        i_GetTriePositionForString(sPrevName.ToLower, sNameWithoutIDLC, iNameWithoutIDLCLessPtr, iNameWithoutIDLCMorePtr, iNameCount, False)
+                        iFound = i_GetTriePositionForString(sPrevName.ToLower, sNameWithoutIDLC, iNameWithoutIDLCLessPtr, iNameWithoutIDLCMorePtr, iNameCount, False)
                         ' The count does not grow when the name is already in the trie. That
                         ' happens when a second tagged line follows the same bare name, because
-                        ' sPrevName is kept after a pairing. The name is then ambiguous.
+                        ' sPrevName is kept after a pairing, or when the name is paired again
+                        ' later in the file. The name is then ambiguous.
                         If iPos = iNameCount Then
-                            swLog.WriteLine(sPrevName & " removed from matches as there is more than one match, e.g., " & sNameWithID(iNameCount) & ", " & sAddress)
-                            iNameCount -= 1
+                            swLog.WriteLine(sPrevName & " removed from matches as there is more than one match, e.g., " & sNameWithID(iFound) & ", " & sAddress)
                             sPrevName = ""
-                            ' Nothing is inserted between a pairing and its second match, so the
-                            ' last trie element is this name, and dropping it removes the pair.
-                            RemoveLastElementFromTrie(iNameWithoutIDLCLessPtr, iNameWithoutIDLCMorePtr, iNameCount)
+                            ' A name that is the last trie element is dropped from the trie. One
+                            ' paired earlier stays in the trie with its tagged form cleared, which
+                            ' lookups treat as no match.
+                            If iFound = iNameCount Then
+                                RemoveLastElementFromTrie(iNameWithoutIDLCLessPtr, iNameWithoutIDLCMorePtr, iNameCount)
+                            Else
+                                sNameWithID(iFound) = Nothing
+                            End If
                         Else 'Name not already there
                             swLog.WriteLine(sPrevName & vbTab & sAddress)
                             ' The trie put the new name at iNameCount, so the display and tagged
@@ -123,8 +128,9 @@ Partial Module modBasicFileOperations
                     sKey = sTabSepLine(iCol).ToLower
                     bExactMatch = True
                     iPos = i_GetTriePositionForString(sKey, sNameWithoutIDLC, iNameWithoutIDLCLessPtr, iNameWithoutIDLCMorePtr, iNameCount, bExactMatch)
-                    ' Position 0 is never a trie slot, so it signals no match.
-                    If iPos > 0 Then
+                    ' Position 0 is never a trie slot, so it signals no match, as does a name
+                    ' whose tagged form was cleared for being paired more than once.
+                    If iPos > 0 AndAlso sNameWithID(iPos) IsNot Nothing Then
                         swLog.WriteLine("Replaced " & sTabSepLine(iCol) & " with " & sNameWithID(iPos))
                         'Replace sTabSepLine(iCol) with sNameWithID(iPos)
                         sTabSepLine(iCol) = sNameWithID(iPos)

@@ -132,6 +132,13 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub ReplaceTabSeparatedListItemsDropsOnlyNamesPairedTwice()
+        modBasicFileOperations.ReplaceTabSeparatedListItems(W("ids.txt", "Smith", "Smith[1]", "Jones", "Jones[2]", "Lee", "Lee[5]", "Lee[6]", "smith", "smith[3]"),
+                                                            W("in.txt", "Smith|Jones|Lee"), False, P("out.txt"), P("log.txt"))
+        Assert.Equal({"Smith|Jones[2]|Lee"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
     Public Sub MergeFolderStackedByKeyAndSideBySide()
         W("f/a.txt", "key|va", "k1|x", "k2|y")
         W("f/b.txt", "key|vb", "k2|z")
