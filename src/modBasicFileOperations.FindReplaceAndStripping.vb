@@ -87,7 +87,8 @@ Partial Module modBasicFileOperations
             If sInsertName1 <> "" Then
                 sSaveFileName = s_FilenameNewEnding(sFileName, sInsertName1 & ".txt")
             Else
-                sSaveFileName = s_ChopFileNameExtension(sFileName) & sReplaceText & System.IO.Path.GetExtension(sFileName)
+                ' With no replacement text either, "_new" keeps the new name apart from the file read.
+                sSaveFileName = s_ChopFileNameExtension(sFileName) & If(sReplaceText = "", "_new", sReplaceText) & System.IO.Path.GetExtension(sFileName)
             End If
             FindReplaceTextInFile(sFileName, sFindText, sReplaceText, sSaveFileName)
         Next

@@ -379,6 +379,14 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub FindReplaceInAFolderDeletingTextWithNoNameGiven()
+        W("fd/a.txt", "red apple")
+        modBasicFileOperations.FindReplaceAllTextInAllFiles(P("fd"), "red ", "", "")
+        Assert.Equal({"red apple"}, R(P("fd/a.txt")))
+        Assert.Equal({"apple"}, R(P("fd/a_new.txt")))
+    End Sub
+
+    <Fact>
     Public Sub SortAndMergeQueriesOfALongFile()
         Dim sIn As String = W("in.txt", "u1|t|zeta", "u2|t|alpha|s")
         modBasicFileOperations.SortLongFile(sIn, P("sorted.txt"))
