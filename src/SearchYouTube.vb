@@ -1208,10 +1208,11 @@ Module SearchYouTube
     End Function
 
     ''' <summary>
-    ''' Rows are keyed by CommentID (column 1). For each row, column 7 goes into sReplyers, column 6
-    ''' into sUsers and column 5 into sComments. Every stored row with a non-empty column 7 gets one
-    ''' CommentsAndReplies line, and its second field is filled only when the lookup below finds a
-    ''' match.
+    ''' Rows are keyed by CommentID (column 1). For each row, column 7 goes into sReplyers and column
+    ''' 5 into sComments; sUsers gets the in-reply-to CommentID of the rows among the comments that
+    ''' GetAllCommentsForYouTubeVideo last gathered into the module arrays. Every stored row with a
+    ''' non-empty column 7 gets one CommentsAndReplies line, and its second field is filled only when
+    ''' the lookup below finds a match.
     ''' </summary>
     Private Sub MakeReplyListForYouTubeCommenters(ByRef sCommentsFile As String, ByVal sReplyToFile As String, ByVal sCommentsAndRepliesFile As String)
         'Makes a file of commenters and who they replied to, and a file of all comments with any reply recipient
@@ -1248,13 +1249,17 @@ Module SearchYouTube
                     If sSplitLine(7) <> "" Then
                         sReplyers(iCommentBlockUserCount) = sSplitLine(7)
                     End If
-                    sUsers(iCommentBlockUserCount) = sSplitLine(6)
                     sComments(iCommentBlockUserCount) = sSplitLine(5)
                 End If
             End If
             sInLine = srCommentsFile.ReadLine
         End While
         srCommentsFile.Close()
+        'Each comment's reply target is the CommentID named by its in-reply-to link in the comments last gathered
+        For iReplier = 1 To igCommentCount
+            iReplyTo = i_GetTriePositionForString(sgCommentID(iReplier), sCommentBlockers, iUserPtrLess, iUserPtrMore, iReplieeUserCount, True)
+            If iReplyTo > 0 Then sUsers(iReplyTo) = sgCommentInReplyTo(iReplier)
+        Next iReplier
         Dim srSwReplyTo As New StreamWriter(sReplyToFile)
         Dim srSwCommentsAndReplies As New StreamWriter(sCommentsAndRepliesFile)
         For iReplier = 1 To iReplieeUserCount

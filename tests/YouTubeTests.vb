@@ -315,6 +315,7 @@ Public Class YouTubeTests
         Assert.Equal("aaaaaaaaaaa|" & sBase & "|1|2", File.ReadAllLines(sBase & "UserCountAndLog.txt").Last().Replace(vbTab, "|"))
         Assert.Equal({"Bob|cattv", "Ann|cattv"}, File.ReadAllLines(sBase & "1Subscriptions.txt").Skip(1).Select(Function(l) String.Join("|", l.Split(vbTab).Take(2))))
         Assert.Contains(" 1 2 10.0 ic Black", File.ReadAllLines(sBase & "1SubscriptionsInCommon.net"))
+        Assert.Contains("users/Bob|http://gdata.youtube.com/feeds/api/users/Ann|Agreed", File.ReadAllText(sBase & "1CommentsAndReplies.txt").Replace(vbTab, "|"))
     End Sub
 
     <Fact>
