@@ -246,9 +246,10 @@ Partial Module YouTubeV3
         sLine = sLine.Trim
 
         ' Channel IDs are expected to be 24 characters with no inner space. Shorter or spaced
-        ' values are never requested. Lines containing "channel" or "chanel" in any case, such as
-        ' a header row, are skipped without a prompt. Answering No skips just that line.
-        If sLine.IndexOf(" ") > 0 OrElse sLine.Length < 24 Then
+        ' values are never requested as IDs, and such lines containing "channel" or "chanel" in any
+        ' case, such as a header row, are skipped without a prompt. Answering No skips just that
+        ' line. Usernames are requested as they stand.
+        If Not bIDsAreUsernames AndAlso (sLine.IndexOf(" ") > 0 OrElse sLine.Length < 24) Then
 
           If sLine.ToLower.IndexOf("channel") < 0 AndAlso sLine.ToLower.IndexOf("chanel") < 0 AndAlso MsgBox("Warning! Expecting 24 character channel IDs, not usernames" & vbCrLf & sLine & vbCrLf & "Give up?", MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
 

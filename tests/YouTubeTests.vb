@@ -397,9 +397,11 @@ Public Class YouTubeTests
         Dim sIn As String = s_In("chv.txt", "Channel ID", "cattv", "UCaaaaaaaaaaaaaaaaaaaaaa")
         Dim sOut As String = Path.Combine(sFolder, "chv.out.txt")
         dlg.Replies.Enqueue("No")
-        YouTubeV3.GetYouTubeChannelInfoForAllUsernamesInFile(sIn, 1, True, False, 0, "statistics", sOut, New Search)
+        YouTubeV3.GetYouTubeChannelInfoForAllUsernamesInFile(sIn, 1, False, False, 0, "statistics", sOut, New Search)
         Assert.Contains(dlg.Messages, Function(m) m.Contains("Expecting 24 character channel IDs") AndAlso m.Contains("cattv"))
         Assert.Equal(2, File.ReadAllLines(sOut).Length)
+        YouTubeV3.GetYouTubeChannelInfoForAllUsernamesInFile(s_In("chu.txt", "cattv"), 1, True, False, 0, "statistics", sOut & "2", New Search)
+        Assert.StartsWith("cattv" & vbTab & "UCaaaaaaaaaaaaaaaaaaaaaa" & vbTab & "109", File.ReadAllLines(sOut & "2")(1))
     End Sub
 
     <Fact>
