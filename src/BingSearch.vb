@@ -60,7 +60,7 @@ Module BingSearch
     ''' </summary>
     Public igBingMaxPagesPerWebQuery As Integer = 20
 
-    Private sgWindowsAzureServiceRootNews As String = "https://api.datamarket.azure.com/Bing/SearchWeb/Web?Query="
+    Private sgWindowsAzureServiceRootNews As String = "https://api.datamarket.azure.com/Bing/Search/News?Query="
     'Ampersand in a filetype:doc & case is escaped as %26
     'Ampsersand within the query, as +, is also escaped as %26
     Public sgBingNewsLocationOverride As String = ""

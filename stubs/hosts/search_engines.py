@@ -2,7 +2,7 @@
 Search API v7 (api.cognitive.microsoft.com, Cognitive Services key), the Azure Datamarket Bing API
 (api.datamarket.azure.com, Atom feed, Basic authentication after a 401 challenge), the Google Custom Search
 JSON API (www.googleapis.com/customsearch/v1) and Gigablast (www.gigablast.com/search, JSON). An Azure
-request with News.Count is a news search: its entries hold Url, Title, Snippet, Source (the page's host)
+request to /Bing/Search/News is a news search: its entries hold Url, Title, Snippet, Source (the page's host)
 and Date (the page file's time), News.Count to a page.
 
 All four answer from one small search index over the stand-in web's pages: the files that the pages
@@ -174,7 +174,7 @@ def azure_bing(req):
     if not auth.startswith("Basic ") or not auth[6:].strip():
         return 401, {"WWW-Authenticate": 'Basic realm=""', "Content-Type": "text/plain"}, "The authorization type you provided is not supported."
     q = req.query.get("Query", [""])[0].strip("'")
-    news = "News.Count" in req.query
+    news = req.path.rstrip("/").lower() == "/bing/search/news"
     skip, top = _int(req.query, "$skip", 0), _int(req.query, "News.Count" if news else "$top", 15 if news else 50)
     hits = search(req, q)
     esc = html.escape
@@ -225,7 +225,7 @@ def handle(req):
         return google_cse(req)
     if host in ("www.gigablast.com", "gigablast.com") and path.rstrip("/") == "/search":
         return gigablast(req)
-    if host == "api.datamarket.azure.com" and path.rstrip("/").lower() == "/bing/searchweb/web":
+    if host == "api.datamarket.azure.com" and path.rstrip("/").lower() in ("/bing/searchweb/web", "/bing/search/news"):
         return azure_bing(req)
     import __main__  # other paths of these hosts are pages of the stand-in web
     if hasattr(__main__, "pages"):
