@@ -208,10 +208,10 @@ Public Class NetworkTests
     <Fact>
     Public Sub GenericSitesNamedAfterACountryGetItsTopLevelDomain()
         Dim sPajek As String = Path.Combine(sFolder, "countries.net")
-        File.WriteAllText(sPajek, "*Vertices 2" & vbCrLf & "1 ""germany.com""" & vbCrLf & "2 ""romania.com""" & vbCrLf & "*Arcs" & vbCrLf & "1 2 1" & vbCrLf)
+        File.WriteAllText(sPajek, "*Vertices 3" & vbCrLf & "1 ""germany.com""" & vbCrLf & "2 ""romania.com""" & vbCrLf & "3 ""china.com""" & vbCrLf & "*Arcs" & vbCrLf & "1 2 1" & vbCrLf)
         Dim frmNetwork As Network = frm_LoadNetwork(sPajek)
-        Assert.Equal("2 TLD replacements made.", s_Click(frmNetwork.mnuEstimateTLDsOfGenericNames))
-        Assert.Equal({"www.de/./germany.com" & vbTab & "germany.com", "www.ro/./romania.com" & vbTab & "romania.com"}, frmNetwork.sgNodeName.Skip(1).Take(2))
+        Assert.Equal("3 TLD replacements made.", s_Click(frmNetwork.mnuEstimateTLDsOfGenericNames))
+        Assert.Equal({"www.de/./germany.com" & vbTab & "germany.com", "www.ro/./romania.com" & vbTab & "romania.com", "www.cn/./china.com" & vbTab & "china.com"}, frmNetwork.sgNodeName.Skip(1).Take(3))
     End Sub
 
     <Fact>
