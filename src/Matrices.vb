@@ -1048,6 +1048,7 @@ Module Matrices
             sFrom = sSite(1)
             sTo = sLinkDomain(1)
         Else
+            iSearchType = SEARCH_OTHER
             Debug.Write("Error finding command matching " & sQuery)
         End If
     End Sub

@@ -773,13 +773,14 @@ Public Class FilesAndResultsTests
 
     <Fact>
     Public Sub ShortResultsToPajekDialogWritesTheNetwork()
-        Dim sIn As String = W("links short results.txt", "3|linkdomain:b.example site:a.example|2", "1|linkdomain:a.example site:b.example|1")
+        Dim sIn As String = W("links short results.txt", "3|linkdomain:b.example site:a.example|2", "1|linkdomain:a.example site:b.example|1", "7|zebra|7")
         dlg.Replies.Enqueue("No")
         Using frmToPajek As New frmShortResultsToPajek
             frmToPajek.ConvertLinkORColinkShortResultsFileIntoPajekMatrix(sIn, False, True, False, , True, False)
         End Using
         Dim sNet As String = File.ReadAllText(Directory.GetFiles(sDir, "*.net")(0))
         Assert.True(sNet.StartsWith("*Vertices 2") AndAlso sNet.Contains("a.example") AndAlso sNet.Contains("b.example"), sNet)
+        Assert.Equal({"*Matrix", " 0 1", " 2 0"}, R(Directory.GetFiles(sDir, "*.net")(0)).Skip(3)) ' the query naming no sites adds nothing
     End Sub
 
     <Fact>
