@@ -541,9 +541,10 @@ Partial Public Class Network
                         'OK, a new tab delimited text format used by PelneRel
                         sReadArrowLine = VB.Split(sLineRead, vbTab)
                     Else
-                        ' Repeated spaces produce empty fields. Val makes these 0, so no arrow is
-                        ' added, but they still shift later column positions.
-                        sReadArrowLine = VB.Split(sLineRead, " ")
+                        ' Leading and trailing spaces are trimmed first. Repeated spaces inside
+                        ' produce empty fields. Val makes these 0, so no arrow is added, but they
+                        ' still shift later column positions.
+                        sReadArrowLine = VB.Split(Trim(sLineRead), " ")
                     End If
 
                     ' Rows with a single field are not counted. iRunningSourceNode starts at 0, so
@@ -576,9 +577,8 @@ Partial Public Class Network
                                 End If
 
                                 iArrowSource(iArrowCount) = iRunningSourceNode
-                                ' The target stored is the field's position in the split row,
-                                ' counting from 0.
-                                iArrowTarget(iArrowCount) = iCombinedArraysArrowPosition
+                                ' The first field of the row is the arrow to node 1.
+                                iArrowTarget(iArrowCount) = iCombinedArraysArrowPosition + 1
                                 fArrowWidth(iArrowCount) = fWidth
 
                                 'Set arrow color

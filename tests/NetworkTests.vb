@@ -77,6 +77,19 @@ Public Class NetworkTests
         Assert.Equal(Enumerable.Range(1, 6).Select(Function(i) frmNetwork.igNodeX(i)), Enumerable.Range(1, 6).Select(Function(i) frmReloaded.igNodeX(i)))
     End Sub
 
+    <Theory>
+    <InlineData("", " ")>
+    <InlineData("", vbTab)>
+    <InlineData(" ", " ")>
+    Public Sub AMatrixRowsFirstColumnIsNodeOne(ByVal sRowStart As String, ByVal sSeparator As String)
+        Dim sPajek As String = Path.Combine(sFolder, "matrix.net")
+        File.WriteAllText(sPajek, "*Vertices 3" & vbCrLf & "1 ""a""" & vbCrLf & "2 ""b""" & vbCrLf & "3 ""c""" & vbCrLf & "*Matrix" & vbCrLf &
+                          String.Join(vbCrLf, {"0|0|1", "1|0|0", "0|0|0"}.Select(Function(s) sRowStart & s.Replace("|", sSeparator))) & vbCrLf)
+        Dim frmNetwork As Network = frm_LoadNetwork(sPajek)
+        Assert.Equal(2, frmNetwork.igArrowCount)
+        Assert.Equal({1, 3, 2, 1}, {frmNetwork.igArrowSource(1), frmNetwork.igArrowTarget(1), frmNetwork.igArrowSource(2), frmNetwork.igArrowTarget(2)})
+    End Sub
+
     <Fact>
     Public Sub NewmanCommunitiesAreTheTwoTrianglesAndTheirModularityIsShown()
         Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
