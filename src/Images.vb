@@ -1572,6 +1572,7 @@ Module Images
         Dim iNewRedPos As Integer
 
         For iVertical = 0 To bmBitmap.Height - 1
+            iNewRedPos = iVertical * bmdBitmapData.Stride
             For iHorizontal = 0 To bmBitmap.Width - 1
 
                 If i_ComparePixelToSurroundings(byOriginalPixels, bmBitmap.Height, bmBitmap.Width, iHorizontal, iVertical) < iMinDifferenceToKeep Then
@@ -1657,8 +1658,9 @@ Module Images
     Private Function i_PixelRedPosition(iWidth As Integer, X As Integer, Y As Integer) As Integer
 
         ' Given the dimentions of the image and an X Y return the bitmap Red Bit, Green bit is +1 and blue is +2
+        ' Each row of 3 bytes a pixel is padded to a multiple of 4 bytes.
 
-        i_PixelRedPosition = Y * 3 * iWidth + 1 + X * 3
+        i_PixelRedPosition = Y * ((3 * iWidth + 3) \ 4 * 4) + X * 3
 
     End Function
 
@@ -1674,6 +1676,7 @@ Module Images
         Dim iNewRedPos As Integer
 
         For iVertical = 0 To bmBitmap.Height - 1
+            iNewRedPos = iVertical * bmdBitmapData.Stride
             For iHorizontal = 0 To bmBitmap.Width - 1
 
                 For iCount = 0 To 2

@@ -299,9 +299,10 @@ Public Class StatsAndMatricesTests
 
     <Fact>
     Public Sub InvertedImage()
-        Using bmImage As New System.Drawing.Bitmap(2, 1)
+        Using bmImage As New System.Drawing.Bitmap(2, 2)
             bmImage.SetPixel(0, 0, System.Drawing.Color.FromArgb(8, 16, 24))
             bmImage.SetPixel(1, 0, System.Drawing.Color.Black)
+            bmImage.SetPixel(1, 1, System.Drawing.Color.FromArgb(8, 16, 24))
             ' A GIF is read back as an 8-bit indexed bitmap.
             bmImage.Save(P("in.gif"), System.Drawing.Imaging.ImageFormat.Gif)
         End Using
@@ -309,6 +310,7 @@ Public Class StatsAndMatricesTests
         Using bmInverted As New System.Drawing.Bitmap(P("out.png"))
             Assert.Equal(System.Drawing.Color.FromArgb(247, 239, 231).ToArgb(), bmInverted.GetPixel(0, 0).ToArgb())
             Assert.Equal(System.Drawing.Color.White.ToArgb(), bmInverted.GetPixel(1, 0).ToArgb())
+            Assert.Equal(System.Drawing.Color.FromArgb(247, 239, 231).ToArgb(), bmInverted.GetPixel(1, 1).ToArgb())
         End Using
     End Sub
 
@@ -598,6 +600,23 @@ Public Class StatsAndMatricesTests
             ' A pixel as dark as all its neighbours turns white; one beside the red column stays.
             Assert.Equal({System.Drawing.Color.White.ToArgb(), System.Drawing.Color.White.ToArgb(), System.Drawing.Color.Black.ToArgb(), System.Drawing.Color.Red.ToArgb()},
                          Enumerable.Range(0, 4).Select(Function(iX) bmEdges.GetPixel(iX, 0).ToArgb()).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EdgesAreFoundInAnImageThreePixelsWide()
+        Using bmImage As New System.Drawing.Bitmap(3, 2)
+            For iY As Integer = 0 To 1
+                bmImage.SetPixel(0, iY, System.Drawing.Color.Blue)
+                bmImage.SetPixel(1, iY, System.Drawing.Color.Black)
+                bmImage.SetPixel(2, iY, System.Drawing.Color.Black)
+            Next iY
+            bmImage.Save(P("in.bmp"), System.Drawing.Imaging.ImageFormat.Bmp)
+        End Using
+        Images.ImageEdgeDetection(P("in.bmp"), 100, P("edges.png"))
+        Using bmEdges As New System.Drawing.Bitmap(P("edges.png"))
+            Dim iExpected() As Integer = {System.Drawing.Color.Blue.ToArgb(), System.Drawing.Color.Black.ToArgb(), System.Drawing.Color.White.ToArgb()}
+            Assert.Equal(iExpected.Concat(iExpected), Enumerable.Range(0, 6).Select(Function(i) bmEdges.GetPixel(i Mod 3, i \ 3).ToArgb()))
         End Using
     End Sub
 
