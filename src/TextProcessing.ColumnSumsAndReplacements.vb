@@ -568,8 +568,8 @@ Partial Module TextProcessing
         ' in this call and any earlier value passed in.
         Call Stats.ReadTwoStringColumnsIndexedSortFirst(sMatchTextLookupFile, _
                                                   True, _
-                                                  0, _
-                                                  1, _
+                                                  iFindCol, _
+                                                  iReplaceCol, _
                                                   sFindText, _
                                                   iFindIndex, _
                                                   sReplaceText, _

@@ -965,6 +965,16 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
+    Public Sub TextsAreReplacedFromTheChosenColumnsOfALookupFile()
+        W("a.txt", "h|t", "1|cat", "2|dog")
+        W("l.txt", "id|replace|find", "1|feline|cat")
+        Directory.CreateDirectory(P("out"))
+        Dim iChecks, iChanges As Integer
+        TextProcessing.ReplaceTextInColNAllFilesWithFileLookup(P("a.txt"), False, 1, P("l.txt"), 2, 1, False, False, "", iChecks, iChanges, P("out"))
+        Assert.Equal({"h|t", "1|feline", "2|dog"}, R("out\a.txt"))
+    End Sub
+
+    <Fact>
     Public Sub TextsAreReplacedFromALookupFileWithNoCharacterToRemove()
         W("a.txt", "h|t", "1|cat", "2|dog")
         W("l.txt", "find|replace", "cat|feline")
