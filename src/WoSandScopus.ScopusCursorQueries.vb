@@ -227,16 +227,16 @@ Partial Module WoSandScopus
          Application.DoEvents()
 
          ' The loop stops when any of these holds: more than five errors in a row; the cursor is
-         ' exhausted after a successful page; the target is reached; or a short page arrives
-         ' within 25 of the target. For example, with a total of 1000, 980 extracted and a page of
-         ' 12, it stops.
+         ' exhausted after a successful page; the target is reached; or, once a total is known, a
+         ' short page arrives within 25 of the target. For example, with a total of 1000, 980
+         ' extracted and a page of 12, it stops.
          If iConsecErrors > 5 Then
             Exit Do
          ElseIf sCursor = "" And bProcessing25 = False Then
             Exit Do
          ElseIf iResultsExtracted >= iTotalAvailableResults AndAlso iTotalAvailableResults > 0 Then
             Exit Do
-         ElseIf iResultsExtracted >= iTotalAvailableResults - 25 AndAlso iResultsThisTime < 25 Then
+         ElseIf iResultsExtracted >= iTotalAvailableResults - 25 AndAlso iResultsThisTime < 25 AndAlso iTotalAvailableResults > 0 Then
             Exit Do
          End If
       Loop

@@ -723,6 +723,8 @@ Public Class WoSandScopusATests
             sRows.Add("SCOPUS_ID:" & (500 + i) & T & "Paging study " & i & T & "2015-01-01")
         Next
         WriteStore("api.elsevier.com/scopus.tsv", sRows.ToArray())
+        ' The first request fails with a 500: the cursor run waits a minute and tries it again.
+        WriteStore("api.elsevier.com/fail.txt", "500")
         Dim sMessage As String = ""
         WoSandScopus.i_RunScopusQueriesAndSaveResults(W("q.txt", "TITLE(paging)"), "key", True, False, P("c.json"), P("c.txt"), False, True, New Search, sMessage)
         Assert.Equal(28, R("c.txt").Length)

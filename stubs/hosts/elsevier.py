@@ -13,7 +13,8 @@ searched. A query is FIELD(value) clauses and bare words joined by AND (OR and A
 a clause matches when its value's words occur in the field's columns: TITLE-ABS-KEY and bare words in
 the title, description and keywords, SRCTITLE the publication name, AUTHLASTNAME the authors' surnames,
 YEAR/PUBYEAR the cover date's year, VOLUME, ISSUE, DOI their fields, any other the column of that name.
-Any non-empty API key is accepted; none gives 401.
+Any non-empty API key is accepted; none gives 401. A store file fail.txt of HTTP status codes, one a line,
+makes each request answer the first code left there, which it then takes off.
 """
 import json, os, re
 
@@ -92,6 +93,11 @@ def handle(req):
         return 404, {"Content-Type": "application/json"}, '{"service-error":{"status":{"statusCode":"RESOURCE_NOT_FOUND"}}}'
     if not (q.get("apikey") or req.headers.get("X-ELS-APIKey")):
         return 401, {"Content-Type": "application/json"}, '{"error-response":{"error-code":"AUTHENTICATION_ERROR"}}'
+    fail = os.path.join(req.store, "fail.txt")
+    codes = open(fail).read().split() if os.path.isfile(fail) else []
+    if codes:
+        open(fail, "w").write("\n".join(codes[1:]))
+        return int(codes[0]), {"Content-Type": "application/json"}, '{"service-error":{"status":{"statusCode":"GENERAL_SYSTEM_ERROR"}}}'
     path = os.path.join(req.store, "scopus.tsv")
     lines = open(path, encoding="utf-8").read().splitlines() if os.path.isfile(path) else []
     head = lines[0].split("\t") if lines else []
