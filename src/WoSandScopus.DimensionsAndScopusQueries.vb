@@ -481,6 +481,8 @@ Partial Module WoSandScopus
             ReqStream = HttpWResp.GetResponseStream()
             sr = New System.IO.StreamReader(ReqStream)
             Dim strResponse As String = sr.ReadToEnd()
+            ' The session id is the text of the reply's <return> element.
+            sSID = s_ExtractTextBetweenTwoStrings(strResponse, "<return>", "</return>")
 
             ReqStream.Close()
             sr.Close()

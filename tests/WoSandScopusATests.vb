@@ -103,6 +103,14 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub WosAuthenticationGivesTheSessionId()
+        WriteStore("search.webofknowledge.com/esti/wokmws/ws/WOKMWSAuthenticate", "<soap:Envelope xmlns:soap=""http://schemas.xmlsoap.org/soap/envelope/""><soap:Body><ns2:authenticateResponse xmlns:ns2=""http://auth.cxf.wokmws.thomsonreuters.com""><return>2Fab3SID</return></ns2:authenticateResponse></soap:Body></soap:Envelope>")
+        Dim sSID As String = ""
+        WoSandScopus.AuthenticateWosRequests("user", "pass", sSID)
+        Assert.Equal("2Fab3SID", sSID)
+    End Sub
+
+    <Fact>
     Public Sub AlphabeticalAuthorOrderRowOfAFile()
         Dim swOut As New StreamWriter(P("o.txt"))
         WoSandScopus.CountAuthorsPerPaperAndAlphabeticalFile(W("s.txt", "Authors", "Abel A., Brown B.", "Young Y., Adams A.", "Solo S."), 0, swOut)
