@@ -146,7 +146,7 @@ Partial Module PageScraping
         Dim sFile() As String = Directory.GetFiles(sFolder, "*.html")
         Dim i As Integer
 
-        If UBound(sFile) < 1 Then Exit Sub
+        If UBound(sFile) < 0 Then Exit Sub
         Dim swOut As New StreamWriter(sSaveFile)
         ' The column order must match the row written by ExtractReferencesFromNiceCKS.
         swOut.WriteLine("Filename" & vbTab & "Topic" & vbTab & "LastRevised" & vbTab & "Authors" & vbTab & "Year" & vbTab & "Title" & vbTab & "Journal" & vbTab & "Volume" & vbTab & "Part" & vbTab & "Pages" & vbTab & "AbstractURL" & vbTab & "FullTextURL" & vbTab & "Website" & vbTab & "Collection" & vbTab & "Doi")

@@ -342,6 +342,9 @@ Public Class PageScrapingTests
         PageScraping.ExtractReferencesFromNiceCKSs(P("n"), P("out.txt"))
         Assert.Equal({"Asthma a| May 2015|Ash, A.; Oak, B.|2010|Inhalers||||-|||||", "Asthma b| May 2015|Ash, A.; Oak, B.|2010|Inhalers||||-|||||"},
                      R("out.txt").Skip(1).Select(Function(x) x.Substring(x.IndexOf("|") + 1)).OrderBy(Function(x) x))
+        File.Delete(P("n\b.html"))
+        PageScraping.ExtractReferencesFromNiceCKSs(P("n"), P("one.txt"))
+        Assert.Equal(2, R("one.txt").Length)
     End Sub
 
     <Fact>
