@@ -312,12 +312,21 @@ Public Class MonitorStatsInPages
         iPage = clbPagesInSet.SelectedIndex + 1
         If iPage > igNumberOfPagesToMonitor Then igNumberOfPagesToMonitor = iPage
         If igNumberOfPagesToMonitor > igMaxPagesToMonitor Then
-            igMaxPagesToMonitor *= 2
-            ReDim Preserve sgPageHTMLBeforeStat(igMaxPagesToMonitor, 4)
+            igMaxPagesToMonitor = igNumberOfPagesToMonitor * 2
+            'ReDim Preserve grows only the last dimension, so each 2-D array is copied into a larger one (its second dimension is unchanged, so a flat copy keeps every row)
+            Dim sOldBeforeStat(,) As String = sgPageHTMLBeforeStat
+            ReDim sgPageHTMLBeforeStat(igMaxPagesToMonitor, 4)
+            Array.Copy(sOldBeforeStat, sgPageHTMLBeforeStat, sOldBeforeStat.Length)
             ReDim Preserve sgPageHTMLAfterStat(igMaxPagesToMonitor)
             ReDim Preserve bgPageMonitor(igMaxPagesToMonitor)
             ReDim Preserve sgPageName(igMaxPagesToMonitor)
             ReDim Preserve sgPageURLorType(igMaxPagesToMonitor)
+            Dim iOldMonitorValue(,) As Int32 = igMonitorValue
+            ReDim igMonitorValue(igMaxPagesToMonitor, UBound(iOldMonitorValue, 2))
+            Array.Copy(iOldMonitorValue, igMonitorValue, iOldMonitorValue.Length)
+            Dim dOldMonitorDate(,) As Date = dgMonitorDate
+            ReDim dgMonitorDate(igMaxPagesToMonitor, UBound(dOldMonitorDate, 2))
+            Array.Copy(dOldMonitorDate, dgMonitorDate, dOldMonitorDate.Length)
         End If
 
         sgPageName(iPage) = clbPagesInSet.SelectedItem.ToString
@@ -409,6 +418,8 @@ Public Class MonitorStatsInPages
             MsgBox("No currently selected page, can't show!")
             Exit Sub
         End If
+        'a page added past the arrays has nothing stored yet, like the unused entry 0
+        If iPage > igMaxPagesToMonitor Then iPage = 0
         txtURL.Text = sgPageURLorType(iPage)
         txtHtmlBeforeStat1.Text = sgPageHTMLBeforeStat(iPage, 1)
         txtHtmlBeforeStat2.Text = sgPageHTMLBeforeStat(iPage, 2)

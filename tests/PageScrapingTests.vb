@@ -645,6 +645,25 @@ Public Class PageScrapingTests
         Assert.Equal({Q("").TrimEnd("/"c), "Members|http://stats.example/p.html|Members: <b>||||</b>|False"}, R("pages.text"))
     End Sub
 
+    <Fact>
+    Public Sub MonitorAddsAPagePastTheFirst200AndShowsItsGraph()
+        W("pages.text", {Q("")}.Concat(Enumerable.Range(1, 199).Select(Function(i) "P" & i & "|http://x.example/" & i & "|a||||b|False")).ToArray)
+        W("P201.txt", "1|2020-01-01|5")
+        Using frmMonitor As New MonitorStatsInPages, dlg As New DialogAnswers
+            frmMonitor.Show()
+            frmMonitor.ofdOpenFileDialog.InitialDirectory = Q("") : dlg.FileNames.Enqueue(Q("pages.text"))
+            frmMonitor.mnuOpenPageList.PerformClick()
+            For Each sName As String In {"P200", "P201"}
+                dlg.Texts.Enqueue(sName)
+                frmMonitor.mnuMonitorNewPage.PerformClick()
+                frmMonitor.cmdSaveChanges.PerformClick()
+            Next
+            frmMonitor.clbPagesInSet.SelectedIndex = 0 : frmMonitor.clbPagesInSet.SelectedIndex = 200
+            Assert.DoesNotContain(frmMonitor.lstErrorList.Items.Cast(Of Object), Function(o) o.ToString.StartsWith("P201"))
+        End Using
+        Assert.Equal({"P199|http://x.example/199|a||||b|False", "P200|||||||False", "P201|||||||False"}, R("pages.text").Skip(199))
+    End Sub
+
     ' The rules, branches and error paths that the jobs rest on.
 
     <Fact>
