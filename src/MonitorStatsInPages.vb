@@ -34,6 +34,7 @@ Public Class MonitorStatsInPages
     Private igGraphMaxX As Integer = 820
     Private igGraphMinY As Integer = 200
     Private igGraphMaxY As Integer = 580
+    Private thrgMonitoringThread As Threading.Thread 'the running monitoring loop; Stop clears it, so that loop ends
 
     Public Sub New()
         MyBase.New()
@@ -464,6 +465,7 @@ Public Class MonitorStatsInPages
         Dim ThisThread As Threading.Thread
 
         ThisThread = New Threading.Thread(AddressOf SetUpMonitoring)
+        thrgMonitoringThread = ThisThread
         ThisThread.Start()
     End Sub
 
@@ -485,10 +487,11 @@ Public Class MonitorStatsInPages
             Exit Sub
         End If
         igCurrentMonitorPoint = iStartCount
-        While 1 = 1
+        While thrgMonitoringThread Is Thread.CurrentThread
             'limit the number of error messages on screen
             If lstErrorList.Items.Count > 400 Then lstErrorList.Items.Clear()
             iNewCount = i_MonitorAllPages()
+            If thrgMonitoringThread IsNot Thread.CurrentThread Then Exit While
             'send information about monitored items
             sStartURL = "http://jobs.example/jobrecorder.php?feed=" & zPARSEURL.s_URLEncode(sgPageListFilename) & "&date=" & zPARSEURL.s_URLEncode(Format(Now(), "General Date")) & "&info=monitored%20" & iNewCount.ToString
             WebDownload.Download(sStartURL)
@@ -553,6 +556,7 @@ Public Class MonitorStatsInPages
 
         'run through each place, extract page
         For iPage = 1 To igNumberOfPagesToMonitor
+            If thrgMonitoringThread IsNot Thread.CurrentThread Then Exit For
             prgProgress.Value = iPage
             Application.DoEvents()
             sType = sgPageURLorType(iPage)
@@ -658,8 +662,9 @@ Public Class MonitorStatsInPages
         mnuStopMonitoring.Enabled = False
         mnuStartMonitoring.Enabled = True
         Me.Text = "NOT CURRENTLY MONITORING"
+        thrgMonitoringThread = Nothing
 
-        MsgBox("Not quite working - need resume monitoring button - and pause button instead of stop??")
+        MsgBox("Monitoring stops after the current page - Start Monitoring continues from the last point saved")
 
     End Sub
 

@@ -646,6 +646,28 @@ Public Class PageScrapingTests
     End Sub
 
     <Fact>
+    Public Sub MonitorStopEndsTheLoopSoStartAgainRunsOnlyOne()
+        Store("stats.example", "p.html", "<html><p>Members: <b>7</b></p></html>")
+        W("pages.text", Q("").TrimEnd("/"c), "P1|http://stats.example/p.html|Members: <b>||||</b>|True", "P2|http://stats.example/p.html|Members: <b>||||</b>|True")
+        Using frmMonitor As New MonitorStatsInPages, dlg As New DialogAnswers
+            frmMonitor.Show()
+            frmMonitor.ofdOpenFileDialog.InitialDirectory = Q("") : dlg.FileNames.Enqueue(Q("pages.text"))
+            frmMonitor.mnuOpenPageList.PerformClick()
+            dlg.Texts.Enqueue("2000") : frmMonitor.mnuChangePause.PerformClick()
+            For Each sFile As String In {"P1.txt", "P2.txt"}
+                dlg.Texts.Enqueue("1") : frmMonitor.mnuStartMonitoring.PerformClick()
+                Dim dEnd As Date = Now.AddSeconds(20)
+                Do Until File.Exists(P(sFile)) OrElse Now > dEnd : Windows.Forms.Application.DoEvents() : Loop
+                frmMonitor.mnuStopMonitoring.PerformClick()
+            Next
+            Dim dWait As Date = Now.AddSeconds(3)
+            Do Until Now > dWait : Windows.Forms.Application.DoEvents() : Loop
+        End Using
+        Assert.Equal({"1", "2"}, R("P1.txt").Select(Function(x) x.Split("|"c)(0)))
+        Assert.Equal({"2"}, R("P2.txt").Select(Function(x) x.Split("|"c)(0)))
+    End Sub
+
+    <Fact>
     Public Sub MonitorAddsAPagePastTheFirst200AndShowsItsGraph()
         W("pages.text", {Q("")}.Concat(Enumerable.Range(1, 199).Select(Function(i) "P" & i & "|http://x.example/" & i & "|a||||b|False")).ToArray)
         W("P201.txt", "1|2020-01-01|5")
