@@ -330,7 +330,7 @@ Partial Module PageScraping
         Dim swOutBooks As New StreamWriter(
         s_ChopFileNameExtension(sSaveFile) & "_Books.txt")
         swOutMembers.WriteLine("MemberURL" & vbTab & "Name" & vbTab & "Comments" & vbTab &
-                               "Books" & vbTab & "Read")
+                               "Books" & vbTab & "Joined" & vbTab & "Read")
         swOutBooks.WriteLine("MemberID" & vbTab & "BookID" & vbTab & "BookTitle" & vbTab &
                              "Author" & vbTab & "DateRead" & vbTab & "DateAdded" & vbTab &
                              "AverageRating" & vbTab & "Rating" & vbTab & "BookDatePub")

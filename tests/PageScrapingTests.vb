@@ -485,7 +485,7 @@ Public Class PageScrapingTests
               "<tr id=""r2""><a title=""Emma"" href=""/book/show/8-emma"">Emma</a><a href=""/author/show/6-austen"">Austen</a></tr></tbody></html>")
         Store("www.goodreads.com", "review/list/2", "<html>Bo on Goodreads (0 books)</html>")
         PageScraping.GoodreadsExtractForumMemberInformation("https://www.goodreads.com/group/1-birders/members", P("m.txt"), frmSearch)
-        Assert.Equal({"https://www.goodreads.com/user/show/1-ann|Ann||12|Jan 2010|2", "https://www.goodreads.com/user/show/2-bo|Bo|||May 2012|0"}, R("m.txt").Skip(1))
+        Assert.Equal({"MemberURL|Name|Comments|Books|Joined|Read", "https://www.goodreads.com/user/show/1-ann|Ann||12|Jan 2010|2", "https://www.goodreads.com/user/show/2-bo|Bo|||May 2012|0"}, R("m.txt"))
         Assert.Equal({"1-ann|7-dune|Dune|5-herbert|Jan 01, 2010||||", "1-ann|8-emma|Emma|6-austen|||||"}, R("m_Books.txt").Skip(1))
     End Sub
 
