@@ -713,17 +713,20 @@ Partial Module modBasicFileOperations
 
         Do Until sBuffer Is Nothing
             sSplitText = sBuffer.Split(vbTab)
-            iCurrentHeadingNo = i_GetTriePositionForString _
-                (sSplitText(iHeadingsCol) _
-                , sHeadings_Arr, iLessThan_Arr, iMoreThan_Arr, iHeadingsCount, False)
-            iCurrentRowNo = i_GetTriePositionForString _
-                (sSplitText(iRowCol) _
-                , sRowStart_Arr, iRowLessThan_Arr, iRowMoreThan_Arr, lRowsCount, False)
+            ' Rows skipped in the first pass are skipped here too.
+            If Not UBound(sSplitText) < iDataCol Then
+                iCurrentHeadingNo = i_GetTriePositionForString _
+                    (sSplitText(iHeadingsCol) _
+                    , sHeadings_Arr, iLessThan_Arr, iMoreThan_Arr, iHeadingsCount, False)
+                iCurrentRowNo = i_GetTriePositionForString _
+                    (sSplitText(iRowCol) _
+                    , sRowStart_Arr, iRowLessThan_Arr, iRowMoreThan_Arr, lRowsCount, False)
 
-            ' Val reads only a leading number, so non-numeric text gives 0. A repeated row and
-            ' heading pair keeps the last value: "a x 3" then "a x 5" leaves 5.
-            iData_Arr(iCurrentRowNo, iCurrentHeadingNo) _
-            = CInt(Val(sSplitText(iDataCol)))
+                ' Val reads only a leading number, so non-numeric text gives 0. A repeated row and
+                ' heading pair keeps the last value: "a x 3" then "a x 5" leaves 5.
+                iData_Arr(iCurrentRowNo, iCurrentHeadingNo) _
+                = CInt(Val(sSplitText(iDataCol)))
+            End If
             sBuffer = pList.ReadLine
         Loop
         pList.Close()

@@ -359,6 +359,12 @@ Public Class FilesAndResultsTests
     End Sub
 
     <Fact>
+    Public Sub ListOfIntegersTabledPastABlankLine()
+        modBasicFileOperations.SaveListOfIntegersAsTable(W("in.txt", "r|h|n", "a|x|3", "a|y|5", ""), 0, 1, 2, P("out.txt"))
+        Assert.Equal({"r\h|x|y", "a|3|5"}, R(P("out.txt")))
+    End Sub
+
+    <Fact>
     Public Sub RemoveStopwordsFromAColumn()
         modBasicFileOperations.RemoveStopwordsFromCol(W("in.txt", "1|The cat and the hat"), 2, True, W("stop.txt", "the", "and"), P("out.txt"))
         Assert.Equal({"1| cat hat"}, R(P("out.txt")))
