@@ -2952,8 +2952,8 @@ Module SearchYouTube
 
     ''' <summary>
     ''' Reads the rows written by GetRandomCommentPerQuery: 0 search, 1 videos, 2 matches, 5
-    ''' comments got, 6 all comments, 7 replies, 8 matching replies, 9 comment text. The first line
-    ''' is skipped as a header.
+    ''' comments got, 6 all comments, 7 replies, 8 matching replies, 9 comment text, 10 to 21 the
+    ''' commenter's user info. The first line is skipped as a header.
     ''' </summary>
     Public Sub GetRandomCommentPerQuerySummarise(ByVal sInputFileName As String, ByVal sDiscussionSummaryFile As String, ByVal sCommenterSummaryFile As String)
         'Gives descriptive stats of the discussions and of the commenters
@@ -2986,19 +2986,11 @@ Module SearchYouTube
                     End If
                 End If
                 'GET THE COMMENTER INFO
-                If UBound(sLine) > 44 Then
+                If UBound(sLine) >= 21 Then
                     swCommenterFile.Write(sLine(0) & vbTab & sLine(1) & vbTab & sLine(2) & vbTab & sLine(5) & vbTab & sLine(6) & vbTab & sLine(7) & vbTab & sLine(8) & vbTab)
-                    ' A zero or non-numeric value is written as -1.
-                    Dim iStatisticsViewCount As Integer = CInt(Val(sLine(28)))
-                    If iStatisticsViewCount = 0 Then iStatisticsViewCount = -1
-                    ' Gender is coded as m = 0, f = 1 and anything else -1.
-                    Dim iGender As Integer = -1
-                    If sLine(31) = "m" Then
-                        iGender = 0
-                    ElseIf sLine(31) = "f" Then
-                        iGender = 1
-                    End If
-                    swCommenterFile.WriteLine(sLine(9).Length & vbTab & CStr(iStatisticsViewCount) & vbTab & CStr(iGender) & vbTab & sLine(42) & vbTab & sLine(44))
+                    ' The twelve user info columns (10 to 21) hold no age or gender, so both are
+                    ' written as -1 (unknown). The view count is column 17 and subscribers 19.
+                    swCommenterFile.WriteLine(sLine(9).Length & vbTab & "-1" & vbTab & "-1" & vbTab & sLine(17) & vbTab & sLine(19))
                 End If
             End If
             sRow = srInputFile.ReadLine

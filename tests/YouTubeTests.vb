@@ -345,10 +345,11 @@ Public Class YouTubeTests
 
     <Fact>
     Public Sub V2RandomCommentsSummarised()
-        Dim sIn As String = s_In("v2rs.txt", "h", "cats|2|5|vid|pub|4|10|2|1|text", "dogs|1|1|vid|pub|0|0|0|0|")
+        Dim sIn As String = s_In("v2rs.txt", "h", "cats|2|5|vid|pub|4|10|2|1|text|Ann|Ann|Lee|2010|2011|Ann TV|GB|40|9|3|2012|uri", "dogs|1|1|vid|pub|0|0|0|0|")
         Dim sOut As String = Path.Combine(sFolder, "v2rs.out.txt")
         SearchYouTube.GetRandomCommentPerQuerySummarise(sIn, sOut, sOut & ".commenters.txt")
         Assert.Equal({"cats|2|5|4|10|2|1|0.2500", "dogs|1|1|0|0|0|0|-1"}, File.ReadAllLines(sOut).Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
+        Assert.Equal({"cats|2|5|4|10|2|1|4|-1|-1|40|3"}, File.ReadAllLines(sOut & ".commenters.txt").Skip(1).Select(Function(l) l.Replace(vbTab, "|")))
     End Sub
 
     <Fact>
