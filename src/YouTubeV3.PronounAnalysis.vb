@@ -62,10 +62,10 @@ Partial Module YouTubeV3
     Private Sub YouTubeReadPronounResults(ByRef sPronounsByVideoFile As String, ByRef iVidCommentCount() As Integer, ByRef iVidCount As Integer, ByRef sVidChannelId() As String, ByRef sVidChannelName() As String, ByRef dPublished() As Date, ByRef fVidPronounProp() As Double)
         Dim iChannelIdColumn As Integer = 4
         Dim iChannelNameColumn As Integer = 5
-        Dim iNonTrivialCommentsColumn As Integer = 6
+        Dim iNonTrivialCommentsColumn As Integer = 15
         ' These are zero-based positions in the header written by YouTubeSavePronounsByVid: 1 is
-        ' Posted, 4 Channel, 5 ChannelName and 16 IProp. The time series therefore follows the
-        ' first-person singular share.
+        ' Posted, 4 Channel, 5 ChannelName, 15 NonTrivialComments and 16 IProp. The time series
+        ' therefore follows the first-person singular share.
         Dim iPronounPropColumn As Integer = 16
         Dim iPublishedColumn As Integer = 1
 

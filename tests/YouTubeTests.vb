@@ -192,6 +192,8 @@ Public Class YouTubeTests
         Assert.StartsWith("UCa" & vbTab & "Cat TV" & vbTab & "3" & vbTab, File.ReadAllLines(sBase & "ByChannel.txt")(1))
         YouTubeV3.YouTubePronounsTimeSeriesAnalysis(sBase & "ByVideo.txt", 1, sBase & "Series.txt")
         Assert.Equal("UCa" & vbTab & "Cat TV" & vbTab & "3" & vbTab & "-0.500000", File.ReadAllLines(sBase & "Series.txt")(1))
+        YouTubeV3.YouTubePronounsTimeSeriesAnalysis(sBase & "ByVideo.txt", 2, sBase & "Series2.txt")
+        Assert.StartsWith("UCa" & vbTab & "Cat TV" & vbTab & "1" & vbTab, File.ReadAllLines(sBase & "Series2.txt")(1))
         YouTubeV3.YouTubePronounAnalysis({sCom}, "", 1, sBase & "NoDates", New Search)
         Assert.Equal(4, File.ReadAllLines(sBase & "NoDatesByVideo1Months.txt").Length)
     End Sub
