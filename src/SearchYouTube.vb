@@ -1996,8 +1996,10 @@ Module SearchYouTube
 
         If sUserData = "" Then Return ""
         sUserInfo = sUserData.Split(vbTab)
-        If UBound(sUserInfo) > 12 Then
-            sReturn = sUserInfo(0) & vbTab & "Loc:" & sUserInfo(25) & ":" & sUserInfo(24) & " Age:" & sUserInfo(18)
+        ' The stored info has twelve fields, in the order of the "Header Row" text; 6 is the
+        ' location. It holds no hometown or age.
+        If UBound(sUserInfo) >= 11 Then
+            sReturn = sUserInfo(0) & vbTab & "Loc:" & sUserInfo(6)
         Else
             sReturn = ""
         End If

@@ -313,11 +313,14 @@ Public Class YouTubeTests
     Public Sub V2CommenterNetworksPerVideo()
         Dim sIn As String = s_In("v2net.txt", "aaaaaaaaaaa")
         Dim sBase As String = Path.Combine(sFolder, "v2net")
+        Dim sInfo As String = ""
+        SearchYouTube.GetYouTubeUserInfo("Ann", True, False, Nothing, 0, sInfo, "")
         SearchYouTube.GetAllCommenterNetworks(sIn, 0, sBase, New Search)
         Assert.Equal("aaaaaaaaaaa|" & sBase & "|1|2", File.ReadAllLines(sBase & "UserCountAndLog.txt").Last().Replace(vbTab, "|"))
         Assert.Equal({"Bob|cattv", "Ann|cattv"}, File.ReadAllLines(sBase & "1Subscriptions.txt").Skip(1).Select(Function(l) String.Join("|", l.Split(vbTab).Take(2))))
         Assert.Contains(" 1 2 10.0 ic Black", File.ReadAllLines(sBase & "1SubscriptionsInCommon.net"))
         Assert.Contains("users/Bob|http://gdata.youtube.com/feeds/api/users/Ann|Agreed", File.ReadAllText(sBase & "1CommentsAndReplies.txt").Replace(vbTab, "|"))
+        Assert.Contains("Ann|Loc:GB", File.ReadAllLines(sBase & "1Subscriptions.NodeInfo.txt").Select(Function(l) l.Replace(vbTab, "|")))
     End Sub
 
     <Fact>
