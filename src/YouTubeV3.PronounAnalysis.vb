@@ -208,7 +208,7 @@ Partial Module YouTubeV3
                 'store the attributes that we need
                 If iVideoIdCount = iVideoMax Then
                     'double the size of the relevant arrays
-                    iVideoIdCount = iVideoIdCount * 2
+                    iVideoMax = iVideoMax * 2
                     ReDim Preserve sVideoId(iVideoMax), iVideoIdLessPtr(iVideoMax), iVideoIdMorePtr(iVideoMax), sVideoTitle(iVideoMax), sVideoDescription(iVideoMax), sVideoChannel(iVideoMax), sVideoChannelName(iVideoMax), dVideoDate(iVideoMax)
                 End If
 
@@ -251,7 +251,7 @@ Partial Module YouTubeV3
                 'store the attributes that we need
                 If iVideoIdCount = iVideoMax Then
                     'double the size of the relevant arrays
-                    iVideoIdCount = iVideoIdCount * 2
+                    iVideoMax = iVideoMax * 2
                     ReDim Preserve sVideoId(iVideoMax), iVideoIdLessPtr(iVideoMax), iVideoIdMorePtr(iVideoMax), sVideoTitle(iVideoMax), sVideoDescription(iVideoMax), sVideoChannel(iVideoMax), sVideoChannelName(iVideoMax), sVideoDate(iVideoMax)
                 End If
 
