@@ -374,11 +374,10 @@ Module BingSearch
     End Sub
 
     ''' <summary>
-    ''' Both parameters are ByRef. sQuery comes back with any filetype: term removed and
-    ''' URL-encoded. In GetMatchesForAzureBingWebQuery it is a ByVal copy, so later error messages
-    ''' show the encoded form.
+    ''' sQuery is taken ByVal, so removing its filetype: term and URL-encoding it here leave the
+    ''' caller's query as it was, and a retried first page sends the same query again.
     ''' </summary>
-    Private Sub BuildInitialWebQueryURLWithOptions(ByRef sQueryURL As String, ByRef sQuery As String)
+    Private Sub BuildInitialWebQueryURLWithOptions(ByRef sQueryURL As String, ByVal sQuery As String)
         Dim sFileType As String
         ' The filetype: term must be split off before encoding. It is sent as the WebFileType
         ' parameter, not as query text.

@@ -222,6 +222,19 @@ Public Class SearchToolsTests
     End Sub
 
     <Fact>
+    Public Sub WebSearchSendsTheSameQueryAgainAfterAFailedFirstPage()
+        Web("zqretry.example/r.html", "<html><head><title>Zqretry</title></head><body>zqretry cats</body></html>")
+        Web("api.datamarket.azure.com/fail.txt", "503")
+        BingSearch.sgWindowsAzureAccountKey = "k"
+        dlg.Replies.Enqueue("No") ' try again with the same key
+        Dim iHits(100) As Integer, iPages As Integer, iTotal As Integer, iMade As Integer, sID As String = ""
+        Dim sURLs(20) As String, iLeft(20) As Integer, iRight(20) As Integer, sTitles(20) As String, sDescriptions(20) As String
+        BingSearch.GetMatchesForAzureBingWebQuery("zqretry cats", iHits, iPages, 10, sID, sURLs, iLeft, iRight, iTotal, sTitles, sDescriptions, iMade)
+        Assert.Equal(1, iTotal)
+        Assert.Equal("http://zqretry.example/r.html", sURLs(1))
+    End Sub
+
+    <Fact>
     Public Sub MicrosoftAcademicQueriesSaveEachMatchingPaperAfterTheQueryLine()
         Web("api.labs.cognitive.microsoft.com/papers.json", "[{""Id"":11,""Ti"":""web links"",""Y"":2015,""CC"":4,""AA"":[{""AuN"":""j smith"",""AuId"":21,""AfN"":""wolv uni"",""AfId"":31}]," &
             """F"":[{""FN"":""webometrics"",""FId"":41}],""J"":{""JN"":""scientometrics"",""JId"":51},""E"":{""ANF"":[{""FN"":""John"",""LN"":""Smith""}]," &

@@ -3,7 +3,8 @@ Search API v7 (api.cognitive.microsoft.com, Cognitive Services key), the Azure D
 (api.datamarket.azure.com, Atom feed, Basic authentication after a 401 challenge), the Google Custom Search
 JSON API (www.googleapis.com/customsearch/v1) and Gigablast (www.gigablast.com/search, JSON). An Azure
 request to /Bing/Search/News is a news search: its entries hold Url, Title, Snippet, Source (the page's host)
-and Date (the page file's time), News.Count to a page.
+and Date (the page file's time), News.Count to a page. A store file fail.txt of HTTP status codes, one a
+line, fails the next Azure requests with them in turn, taking off each code as it is used.
 
 All four answer from one small search index over the stand-in web's pages: the files that the pages
 handler serves, DIR/<host>/<path> (.html, .htm, .txt), each page known as http://<host>/<path>. A query's
@@ -173,6 +174,11 @@ def azure_bing(req):
     auth = req.headers.get("Authorization") or req.headers.get("authorization") or ""
     if not auth.startswith("Basic ") or not auth[6:].strip():
         return 401, {"WWW-Authenticate": 'Basic realm=""', "Content-Type": "text/plain"}, "The authorization type you provided is not supported."
+    fail = os.path.join(req.store, "fail.txt")
+    codes = open(fail).read().split() if os.path.isfile(fail) else []
+    if codes:
+        open(fail, "w").write("\n".join(codes[1:]))
+        return int(codes[0]), {"Content-Type": "text/plain"}, "Service Unavailable"
     q = req.query.get("Query", [""])[0].strip("'")
     news = req.path.rstrip("/").lower() == "/bing/search/news"
     skip, top = _int(req.query, "$skip", 0), _int(req.query, "News.Count" if news else "$top", 15 if news else 50)
