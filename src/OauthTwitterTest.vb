@@ -1241,10 +1241,6 @@ Public Class OauthTwitterTest
 
         WriteSearchResultsToFileWithUserAccessToken(searchURL, sTackOauthConsumerKey, sTackOauthConsumerSecret, oauth_token, oauth_token_secret, swOut, swLog, iQueriesLeft, iRateLimitResetSecs, iMinID, iMaxID)
 
-        Dim sLabel As String
-        sLabel = "Test"
-        PrintTwitterResults(sLabel, swOut)
-
         swOut.Close()
         swLog.Close()
 

@@ -290,6 +290,15 @@ Public Class SocialMediaTests
     End Sub
 
     <Fact>
+    Public Sub TheTwitterWindowSavesEachTweetOfOneSearchPageOnce()
+        WriteStore("api.twitter.com/tweets.json", Tweets)
+        For Each sText As String In {"x", "1234567", "https://api.twitter.com/1.1/search/tweets.json?q=cats&lang=en&count=100"} : dlg.Texts.Enqueue(sText) : Next
+        ClickTwitterButtonInFolderF(Function(frmTwitter) frmTwitter.Button6)
+        Assert.StartsWith("Saved 2 records", dlg.Messages.Last)
+        Assert.Equal(3, File.ReadAllLines(Path.Combine(sFolder, "F:", "twitterstreamingsearchbearerdemo.txt")).Length)
+    End Sub
+
+    <Fact>
     Public Sub TheTwitterWindowSavesTheWholeIDOfTweetsWithNineteenDigitIDs()
         WriteStore("api.twitter.com/tweets.json", "[{'id':1234567890123456789,'created_at':'Mon Jan 06 10:00:00 +0000 2014','text':'cats are great','screen_name':'ann','name':'Ann'}]")
         For Each sText As String In {"x", "1234567", "https://api.twitter.com/1.1/search/tweets.json?q=cats&lang=en&count=100"} : dlg.Texts.Enqueue(sText) : Next
