@@ -233,6 +233,7 @@ Public Class OauthTwitterTest
         sBearerToken = "YOUR_BEARER_TOKEN"
 
 
+        igTwitterEntries = 0
         WriteSearchResultsToFile(ssearchURL, sBearerToken, swOut, swLog)
 
         swOut.Close()
@@ -1239,6 +1240,7 @@ Public Class OauthTwitterTest
         Dim iMinID As ULong
         Dim iMaxID As ULong
 
+        igTwitterEntries = 0
         WriteSearchResultsToFileWithUserAccessToken(searchURL, sTackOauthConsumerKey, sTackOauthConsumerSecret, oauth_token, oauth_token_secret, swOut, swLog, iQueriesLeft, iRateLimitResetSecs, iMinID, iMaxID)
 
         swOut.Close()

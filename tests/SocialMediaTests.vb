@@ -259,13 +259,13 @@ Public Class SocialMediaTests
             "eel" & vbTab & "-0.5" & vbTab & "eel" & vbTab & "-0.2" & vbTab & "-0.20"}, File.ReadAllLines(Path.Combine(sA, "w_merged.txt")))
     End Sub
 
-    ''' <summary>Clicks a button of the Twitter window with the working folder holding the folder "F:" that its demonstrations write to.</summary>
-    Private Sub ClickTwitterButtonInFolderF(ByVal fnButton As Func(Of OauthTwitterTest, System.Windows.Forms.Button))
+    ''' <summary>Clicks a button of the Twitter window (iClicks times) with the working folder holding the folder "F:" that its demonstrations write to.</summary>
+    Private Sub ClickTwitterButtonInFolderF(ByVal fnButton As Func(Of OauthTwitterTest, System.Windows.Forms.Button), Optional ByVal iClicks As Integer = 1)
         Dim sFolderBefore As String = Environment.CurrentDirectory
         Environment.CurrentDirectory = Directory.CreateDirectory(Path.Combine(sFolder, "F:")).Parent.FullName
         Using frmTwitter As New OauthTwitterTest
             frmTwitter.Show()
-            fnButton(frmTwitter).PerformClick()
+            For iClick As Integer = 1 To iClicks : fnButton(frmTwitter).PerformClick() : Next
         End Using
         Environment.CurrentDirectory = sFolderBefore
     End Sub
@@ -273,7 +273,7 @@ Public Class SocialMediaTests
     <Fact>
     Public Sub TheTwitterWindowSavesTheTweetsOfItsDemonstrationSearch()
         WriteStore("api.twitter.com/tweets.json", "[{'id':7,'created_at':'Mon Jan 06 10:00:00 +0000 2014','text':'dalrito news','screen_name':'ann','name':'Ann'},{'id':8,'text':'other'}]")
-        ClickTwitterButtonInFolderF(Function(frmTwitter) frmTwitter.Button4)
+        ClickTwitterButtonInFolderF(Function(frmTwitter) frmTwitter.Button4, 2) ' a second click saves the same tweet once again
         Assert.Equal("Saved 1 records", dlg.Messages.Last)
         Dim sLines() As String = File.ReadAllLines(Path.Combine(sFolder, "F:", "twittersearchbearerdemo.txt"))
         Assert.Equal(2, sLines.Length)
@@ -292,8 +292,10 @@ Public Class SocialMediaTests
     <Fact>
     Public Sub TheTwitterWindowSavesEachTweetOfOneSearchPageOnce()
         WriteStore("api.twitter.com/tweets.json", Tweets)
-        For Each sText As String In {"x", "1234567", "https://api.twitter.com/1.1/search/tweets.json?q=cats&lang=en&count=100"} : dlg.Texts.Enqueue(sText) : Next
-        ClickTwitterButtonInFolderF(Function(frmTwitter) frmTwitter.Button6)
+        For iClick As Integer = 1 To 2
+            For Each sText As String In {"x", "1234567", "https://api.twitter.com/1.1/search/tweets.json?q=cats&lang=en&count=100"} : dlg.Texts.Enqueue(sText) : Next
+        Next
+        ClickTwitterButtonInFolderF(Function(frmTwitter) frmTwitter.Button6, 2) ' a second click saves the same page once again
         Assert.StartsWith("Saved 2 records", dlg.Messages.Last)
         Assert.Equal(3, File.ReadAllLines(Path.Combine(sFolder, "F:", "twitterstreamingsearchbearerdemo.txt")).Length)
     End Sub
