@@ -1343,7 +1343,7 @@ Public Class OauthTwitterTest
     ''' <summary>
     ''' Parses the log written by Button6 or Button8 into the global arrays without writing anything
     ''' out. The log holds one JSON line per page, and the whole file is parsed as one string,
-    ''' adding to igTwitterEntries as it stands.
+    ''' counting its tweets from 0 at each click.
     ''' </summary>
     Private Sub Button9_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button9.Click
 
@@ -1357,6 +1357,7 @@ Public Class OauthTwitterTest
 
         sr2.Close()
 
+        igTwitterEntries = 0
         b_ExtractTweetsFromTwitterSearchJSON(sJson)
 
 

@@ -301,6 +301,18 @@ Public Class SocialMediaTests
     End Sub
 
     <Fact>
+    Public Sub TheTwitterWindowReadsTheTweetsOfItsSearchLogAfreshAtEachClick()
+        File.WriteAllText(Path.Combine(Directory.CreateDirectory(Path.Combine(sFolder, "F:")).FullName, "twitterstreamingsearchbearerdemolog.txt"),
+                          "{""statuses"":[{""metadata"":{},""id_str"":""5""},{""metadata"":{},""id_str"":""6""}]}")
+        Dim frmUsed As OauthTwitterTest = Nothing
+        ClickTwitterButtonInFolderF(Function(frmTwitter)
+                                        frmUsed = frmTwitter
+                                        Return frmTwitter.Button9
+                                    End Function, 2)
+        Assert.Equal(2, frmUsed.igTwitterEntries)
+    End Sub
+
+    <Fact>
     Public Sub TheTwitterWindowSavesTheWholeIDOfTweetsWithNineteenDigitIDs()
         WriteStore("api.twitter.com/tweets.json", "[{'id':1234567890123456789,'created_at':'Mon Jan 06 10:00:00 +0000 2014','text':'cats are great','screen_name':'ann','name':'Ann'}]")
         For Each sText As String In {"x", "1234567", "https://api.twitter.com/1.1/search/tweets.json?q=cats&lang=en&count=100"} : dlg.Texts.Enqueue(sText) : Next
