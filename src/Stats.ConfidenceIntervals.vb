@@ -764,7 +764,7 @@ ByVal fAlpha As Double, ByRef fLowerLimit As Double, ByRef fUpperLimit As Double
             Dim fTemp As Double = fP * fN2
             Dim fPart1 As Double = fTemp * (1 - (fCrit ^ 2 / (fN2 + fN1))) + fN2 * fCrit ^ 2 / (2 * fN1)
             Dim fPart2 As Double = fCrit * Sqrt(fTemp * (fN2 - fTemp) * (1 / fN2 + 1 / fN1) + fN2 ^ 2 * fCrit ^ 2 / (4 * fN1 ^ 2))
-            Dim fPart3 As Double = 1 + fN2 * fCrit ^ 2 / (fN1 * (fN2 * fN1))
+            Dim fPart3 As Double = 1 + fN2 * fCrit ^ 2 / (fN1 * (fN2 + fN1))
 
             fLowerLimit = ((fPart1 - fPart2) / fPart3 / fN2)
             fUpperLimit = ((fPart1 + fPart2) / fPart3 / fN2)
