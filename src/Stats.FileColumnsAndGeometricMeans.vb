@@ -586,7 +586,7 @@ Partial Module Stats
         '*** collect the number-by-date data
         '! NB possibility that journal issues appear more than once in the scopus file
         '*** Look for Issus + Year|Issue data in the tab-sep table
-        For i_d2 = 1 To UBound(sItem)
+        For i_d2 = 1 To Math.Min(UBound(sItem), UBound(bIsADateCol))
           If bIsADateCol(i_d2) Then
             i_c2 += 1
             ' Date values are packed into columns 1 to iDatesCount in header order, and other

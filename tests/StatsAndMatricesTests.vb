@@ -280,6 +280,9 @@ Public Class StatsAndMatricesTests
         Stats.CorrelateJournalIssuesByDate(sMendeley, P("scopus.txt"))
         ' Feb-16 has ties on both sides: ranks 1, 2.5, 2.5, 4 against 3, 1.5, 1.5, 4 give 1.5 / 4.5.
         Assert.Equal({"Journal/Issue/Part correlation|SampleSize|Jan-16|Feb-16", "j|2015|1|1|4|0.800|0.333"}, R(P("mendeleyScopusCor.txt")))
+        ' A trailing tab gives a row one field more than the header.
+        Stats.CorrelateJournalIssuesByDate(sMendeley, W("scopus.txt", sHead, "1|||J|2015|1|1|10|1|", "2|||J|2015|1|1|20|2", "3|||J|2015|1|1|40|2", "4|||J|2015|1|1|30|4"))
+        Assert.Equal({"Journal/Issue/Part correlation|SampleSize|Jan-16|Feb-16", "j|2015|1|1|4|0.800|0.333"}, R(P("mendeleyScopusCor.txt")))
     End Sub
 
     <Fact>
