@@ -28,7 +28,7 @@ Partial Module Stats
         While Not sLine Is Nothing
 
             fields = sLine.Split(CChar(vbTab))
-            If UBound(fields) >= iDataCol Then
+            If UBound(fields) >= Math.Max(iDataCol, Math.Max(iRowCol, iColCol)) Then
 
                 iRow = Trie.i_GetTriePositionForString(fields(iRowCol), sDataRows, iLessPtrRow, iMorePtrRow, iRowCount, False)
                 iCol = Trie.i_GetTriePositionForString(fields(iColCol), sData, iLessPtr, iMorePtr, iColCount, False)

@@ -87,6 +87,9 @@ Public Class StatsAndMatricesTests
     Public Sub CrossTabulationPutsEachValueAtItsRowAndColumn()
         Stats.CrossTabulateThreeCols(W("in.txt", "r|c|d", "r1|c1|5", "r1|c2|6", "r2|c1|7"), 0, 1, 2, P("out.txt"))
         Assert.Equal({"|c1|c2", "r1|5|6", "r2|7|"}, R(P("out.txt")))
+        ' With the row key right of the data, a short row lacking it is left out.
+        Stats.CrossTabulateThreeCols(W("in2.txt", "d|c|r", "5|c1|r1", "6|c2|r1", "8|c1", "7|c1|r2"), 2, 1, 0, P("out2.txt"))
+        Assert.Equal({"|c1|c2", "r1|5|6", "r2|7|"}, R(P("out2.txt")))
     End Sub
 
     <Fact>
