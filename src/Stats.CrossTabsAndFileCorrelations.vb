@@ -388,6 +388,7 @@ Partial Module Stats
         ReDim fData(iLines, UBound(iColIds))
         Dim fields() As String, iMaxCol As Integer
         iMaxCol = Math.Max(i_MaxIntegers(iColIds, 0, UBound(iColIds)), iScopusDateOrYearCol)
+        If iAbstractCharsMin > 0 Then iMaxCol = Math.Max(iMaxCol, iAbstractCol)
 
         Dim iYear As Integer, iRow As Integer
         Dim srInput As New IO.StreamReader(sFile)

@@ -70,6 +70,10 @@ Public Class StatsAndMatricesTests
         W("folder/a.txt", "id|year|x|y", "1|2019|1|2", "2|2019|2|2", "3|2020|3|5", "4|2020|4|4")
         Assert.Equal(1, Stats.i_CorrelateFileColumnsAllFiles(P("folder"), "*.txt", 1, 0, 0, "3,4", 0, 0, False, P("out.txt"), frm))
         Assert.Equal({"File|Rows|x y Spearman|x y Pearson", P("folder/a.txt") & "|4|0.737865|0.774597"}, R(P("out.txt")))
+        ' With an abstract minimum, a short row lacking the abstract column is left out.
+        W("abs/a.txt", "id|year|x|y|abstract", "1|2019|1|2|abc", "2|2019|2|2|abc", "3|2020|3|5|abc", "5|2020|9|1", "4|2020|4|4|abc")
+        Stats.i_CorrelateFileColumnsAllFiles(P("abs"), "*.txt", 1, 0, 0, "3,4", 4, 3, False, P("out2.txt"), frm)
+        Assert.Equal(P("abs/a.txt") & "|4|0.737865|0.774597", R(P("out2.txt"))(1))
     End Sub
 
     <Fact>
