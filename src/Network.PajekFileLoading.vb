@@ -570,7 +570,10 @@ Partial Public Class Network
 
                                 'Checks if more arrows have been found than the current maximum array size
                                 'allows
+                                'The count is put back first, so the window drawn behind the message
+                                'shows only the arrows stored.
                                 If iArrowCount > MAX_ARROWS Then
+                                    iArrowCount -= 1
                                     VB.MsgBox("Sorry, too many arrows, aborting " & iArrowCount)
                                     Flocal.Close()
                                     Exit Sub

@@ -91,6 +91,17 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
+    Public Sub AMatrixWithMoreArrowsThanTheLimitKeepsTheArrowsStored()
+        Dim sPajek As String = Path.Combine(sFolder, "big.net")
+        Dim sRow As String = String.Join(vbTab, Enumerable.Repeat("1", 448))
+        File.WriteAllText(sPajek, "*Vertices 448" & vbCrLf & String.Join(vbCrLf, Enumerable.Range(1, 448).Select(Function(i) i & " ""n" & i & """")) & vbCrLf &
+                          "*Matrix" & vbCrLf & String.Join(vbCrLf, Enumerable.Repeat(sRow, 448)) & vbCrLf)
+        Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
+        s_Click(frmNetwork.mnuLoadPajekOrWebNetwork, "file:" & sPajek, "reply:No")
+        Assert.Equal(200000, frmNetwork.igArrowCount)
+    End Sub
+
+    <Fact>
     Public Sub NewmanCommunitiesAreTheTwoTrianglesAndTheirModularityIsShown()
         Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
         frmNetwork.mnuNewman2.PerformClick()
