@@ -538,6 +538,7 @@ google:
 		Dim iLink As Integer
 		Dim iSourceNode() As Integer
 		Dim iURL As Integer
+		Dim sNodeName As String
 		
 		ReDim iSourceNode(0 To iURLsMax)
 		
@@ -568,10 +569,11 @@ google:
 							If iNewCount <> iURLsCount Then
 								iURLsLevel(iURLsCount) = iURLsLevel(iURL) + 1
 								iSourceNode(iURLsCount) = iURLsNodeID(iURL)
-								Call AddLinkedNode(iURLsNodeID(iURL), s_MakeCanonicalURL(zPARSEURL.s_PartialURL(WebDownload.sgLink(iLink))))
-								' AddLinkedNode appends new nodes at the end, so the last node is
-								' taken as this URL's node.
-								iURLsNodeID(iURLsCount) = igNodeCount
+								sNodeName = s_MakeCanonicalURL(zPARSEURL.s_PartialURL(WebDownload.sgLink(iLink)))
+								Call AddLinkedNode(iURLsNodeID(iURL), sNodeName)
+								' This URL's node is the one of its name, new or already in the
+								' network; at the node limit there is none (0).
+								iURLsNodeID(iURLsCount) = Math.Max(0, Array.IndexOf(sgNodeName, sNodeName, 1, igNodeCount))
 							End If
 						Next iLink
 						Me.Invalidate()

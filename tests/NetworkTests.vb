@@ -306,6 +306,23 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
+    Public Sub ACrawledLinkToAnExistingNodeHasItsLinksDrawnFromThatNode()
+        Dim sWebRoot As String = Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT")
+        Directory.CreateDirectory(Path.Combine(sWebRoot, "www.netdeep.org"))
+        File.WriteAllText(Path.Combine(sWebRoot, "www.netdeep.org", "index.html"), "<html><body><a href=""http://www.netknown.org/index.html"">k</a></body></html>")
+        Directory.CreateDirectory(Path.Combine(sWebRoot, "www.netknown.org"))
+        File.WriteAllText(Path.Combine(sWebRoot, "www.netknown.org", "index.html"), "<html><body><a href=""http://www.netchild.org/"">c</a></body></html>")
+        Dim sPajek As String = Path.Combine(sFolder, "deep.net")
+        File.WriteAllText(sPajek, "*Vertices 2" & vbCrLf & "1 ""www.netknown.org""" & vbCrLf & "2 ""http://www.netdeep.org/""" & vbCrLf & "*Arcs" & vbCrLf)
+        Dim frmNetwork As Network = frm_LoadNetwork(sPajek)
+        frmNetwork.bgNodeSelected(1) = False
+        frmNetwork.bgNodeSelected(2) = True
+        s_Click(frmNetwork.mnuDownloadSelectedNodes, "2", "", "")
+        Assert.Equal("www.netchild.org", frmNetwork.sgNodeName(3))
+        Assert.Equal({2, 1, 1, 3}, {frmNetwork.igArrowSource(1), frmNetwork.igArrowTarget(1), frmNetwork.igArrowSource(2), frmNetwork.igArrowTarget(2)})
+    End Sub
+
+    <Fact>
     Public Sub TheStressOfTheLayoutIsShown()
         Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
         Assert.Matches("[0-9]", s_Click(frmNetwork.mnuCalculateNetworkStress))
