@@ -479,8 +479,8 @@ google:
 		Dim iPtrValue As Integer
 		
 		iURLsMax = 1000
-		' The URL store holds 1000 entries, or ten per node for larger networks. For example, 1500
-		' nodes gives 15000 entries.
+		' The URL store starts with 1000 entries, or ten per node for larger networks. For example,
+		' 1500 nodes gives 15000 entries.
 		If iURLsMax < igNodeCount Then iURLsMax = igNodeCount * 10
 		ReDim sURLs(0 To iURLsMax)
 		ReDim iURLsLessPtr(0 To iURLsMax)
@@ -565,6 +565,16 @@ google:
 							' A link counts as new only if the trie grows when it is added, so
 							' each URL becomes a node at most once.
 							iNewCount = iURLsCount
+							' The trie needs a free slot after its last entry, so a full store is doubled.
+							If iURLsCount >= iURLsMax Then
+								iURLsMax = iURLsMax * 2
+								ReDim Preserve sURLs(iURLsMax)
+								ReDim Preserve iURLsLessPtr(iURLsMax)
+								ReDim Preserve iURLsMorePtr(iURLsMax)
+								ReDim Preserve iURLsLevel(iURLsMax)
+								ReDim Preserve iURLsNodeID(iURLsMax)
+								ReDim Preserve iSourceNode(iURLsMax)
+							End If
 							Call Trie.i_GetTriePositionForString(WebDownload.sgLink(iLink), sURLs, iURLsLessPtr, iURLsMorePtr, iURLsCount, False)
 							If iNewCount <> iURLsCount Then
 								iURLsLevel(iURLsCount) = iURLsLevel(iURL) + 1

@@ -323,6 +323,19 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
+    Public Sub CrawlingAPageWithAThousandLinksAddsThemAll()
+        Dim sWeb As String = Path.Combine(Environment.GetEnvironmentVariable("PELNEREL_WEB_ROOT"), "www.netmany.org")
+        Directory.CreateDirectory(sWeb)
+        File.WriteAllText(Path.Combine(sWeb, "index.html"), "<html><body>" & String.Concat(Enumerable.Range(1, 1000).Select(Function(i) "<a href=""http://www.netmany" & i & ".net/"">p</a>")) & "</body></html>")
+        Dim sPajek As String = Path.Combine(sFolder, "many.net")
+        File.WriteAllText(sPajek, "*Vertices 1" & vbCrLf & "1 ""http://www.netmany.org/""" & vbCrLf & "*Arcs" & vbCrLf)
+        Dim frmNetwork As Network = frm_LoadNetwork(sPajek)
+        frmNetwork.bgNodeSelected(1) = True
+        frmNetwork.mnuDownloadSelectedNode.PerformClick()
+        Assert.Equal(1001, frmNetwork.igNodeCount)
+    End Sub
+
+    <Fact>
     Public Sub TheStressOfTheLayoutIsShown()
         Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
         Assert.Matches("[0-9]", s_Click(frmNetwork.mnuCalculateNetworkStress))
