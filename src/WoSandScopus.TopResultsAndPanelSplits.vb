@@ -73,8 +73,8 @@ Partial Module WoSandScopus
                     If sSaveType.StartsWith("mad") AndAlso iMadTrainSize >= 0 AndAlso iMadFeature >= 0 AndAlso fMad(iDataSet, iMethod, iYear, iMadFeature, iMadTrainSize) < fBestMad Then fBestMad = fMad(iDataSet, iMethod, iYear, iMadFeature, iMadTrainSize) : iTopMethod = iMethod : iTopFeature = iMadFeature : iTopTrainSize = iMadTrainSize
                     ' A blank cell is written when no accuracy cell was found or the accuracy is
                     ' negative. This accuracy test also decides whether the MAD columns get a
-                    ' value.
-                    If iMatrixTrainSize >= 0 AndAlso iMatrixFeature >= 0 AndAlso fAccuracy(iDataSet, iMethod, iYear, iMatrixFeature, iMatrixTrainSize) >= 0 Then
+                    ' value, and they also need a MAD cell to have been found.
+                    If iMatrixTrainSize >= 0 AndAlso iMatrixFeature >= 0 AndAlso fAccuracy(iDataSet, iMethod, iYear, iMatrixFeature, iMatrixTrainSize) >= 0 AndAlso (sSaveType.StartsWith("accuracy") OrElse (iMadTrainSize >= 0 AndAlso iMadFeature >= 0)) Then
                         Select Case sSaveType
                             Case "accuracy"
                                 swFile.Write(vbTab & Format(fAccuracy(iDataSet, iMethod, iYear, iMatrixFeature, iMatrixTrainSize), "0.000000"))

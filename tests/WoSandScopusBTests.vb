@@ -1342,11 +1342,12 @@ Public Class WoSandScopusBTests
     <Fact>
     Public Sub PythonTopAccuracyAndTopMadComeFromTheirOwnSearches()
         Dim sAcc As String = Directory.CreateDirectory(s_Out("pytop")).FullName
-        File.WriteAllLines(Path.Combine(sAcc, "All files and methods accuracy 2019.txt"), {s_Row("Features", "", "", "", "", "F1"), s_Row("Method", "Articles", "x", "Baseline", "Dataset", "50"), s_Row("RF", "50", "x", "0.4", "Bio_2019", "0.7"), s_Row("SVM", "50", "x", "0.4", "Bio_2019", "0.6")})
+        File.WriteAllLines(Path.Combine(sAcc, "All files and methods accuracy 2019.txt"), {s_Row("Features", "", "", "", "", "F1"), s_Row("Method", "Articles", "x", "Baseline", "Dataset", "50"), s_Row("RF", "50", "x", "0.4", "Bio_2019", "0.7"), s_Row("SVM", "50", "x", "0.4", "Bio_2019", "0.6"), s_Row("RF", "30", "x", "0.4", "Eco_2019", "0.5")})
         File.WriteAllLines(Path.Combine(sAcc, "All files and methods mad 2019.txt"), {s_Row("Features", "", "", "", "", "F1"), s_Row("Method", "Articles", "x", "Baseline", "Dataset", "50"), s_Row("RF", "50", "x", "0.8", "Bio_2019", "0.5"), s_Row("SVM", "50", "x", "0.8", "Bio_2019", "0.4")})
         WoSandScopus.PythonScopusAiAccuracyFindTopByDataSetAndMethodFromFilesInFolderAndSubfolders(sAcc, False, True, New Search)
         Assert.Contains(s_Row("Bio", "50", "0.400000", "0.700000", "0.600000", "0.700000", "RF", "F1", "50"), File.ReadAllLines(Path.Combine(sAcc, "top features and trainset sizes accuracy.txt")))
         Assert.Contains(s_Row("Bio", "50", "0.800000", "0.500000", "0.400000", "0.400000", "SVM", "F1", "50"), File.ReadAllLines(Path.Combine(sAcc, "top features and trainset sizes mad.txt")))
+        Assert.Contains(File.ReadAllLines(Path.Combine(sAcc, "top features and trainset sizes mad.txt")), Function(x) x.StartsWith(s_Row("Eco", "30", "0.000000", "", "") & vbTab))
     End Sub
 
 End Class
