@@ -189,14 +189,14 @@ Partial Module Stats
         Dim ii As Integer
         If bInvert Then
             For ii = 1 To iSampleN1
-                If Not bSelected(ii) Then
+                If Not bSelected(ii) AndAlso Not Double.IsNaN(fData1(ii)) Then
                     iSampleSize = iSampleSize + 1
                     fData(iSampleSize) = Log(1 + fData1(ii))
                 End If
             Next
         Else
             For ii = 1 To iSampleN1
-                If bSelected(ii) Then
+                If bSelected(ii) AndAlso Not Double.IsNaN(fData1(ii)) Then
                     iSampleSize = iSampleSize + 1
                     fData(iSampleSize) = Log(1 + fData1(ii))
                 End If

@@ -358,6 +358,12 @@ Public Class WoSandScopusATests
     End Sub
 
     <Fact>
+    Public Sub GmncsWithAYearOfUncitedArticles()
+        WoSandScopus.CalculateMeanNormalisedCitationArticles(W("s.txt", "Date" & T & "Cited" & T & "Sel", "2010" & T & "3" & T & "x", "2010" & T & "0" & T & "", "2011" & T & "0" & T & "x", "2011" & T & "0" & T & ""), 1, 2, 3, P("o.txt"), New Search)
+        Assert.StartsWith("All" & T & "3.000", R("o.txt")(3))
+    End Sub
+
+    <Fact>
     Public Sub MncsOfAnAllDataFile()
         WoSandScopus.AddMNCSValuesToAllDataFile(W("a.txt", "Set" & T & "Group" & T & "Value", "S1" & T & "world" & T & "2", "S1" & T & "world" & T & "4", "S1" & T & "UK" & T & "6"), P("o.txt"))
         Assert.Equal({"S1" & T & "world" & T & "2" & T & "0.666667", "S1" & T & "world" & T & "4" & T & "1.333333", "S1" & T & "UK" & T & "6" & T & "2.000000"}, R("o.txt").Skip(1).ToArray())
