@@ -2639,7 +2639,7 @@ Public Class ScopusApiIndex
         ' Merged first into ".unsorted", then sorted by journal and term into the .txt file. The
         ' .unsorted file is not deleted.
         MergeTwoFilesWithTermOffset(sIndex1JournalTermFrequenciesFile, sIndex2JournalTermFrequenciesFile, 1, iIndex2TermOffset, -1, sMergedIndexJournalTermFrequenciesFile)
-        Sort.SortFileOnColumns2Integers(sMergedIndexBaseFilename & "_journal_term_freq.unsorted", 0, 1, True, True, sMergedIndexBaseFilename & "_journal_term_freq.txt")
+        Sort.SortFileOnColumns2Integers(sMergedIndexBaseFilename & "_journal_term_freq.unsorted", 1, 2, True, True, sMergedIndexBaseFilename & "_journal_term_freq.txt")
 
         'merge journal-term chisquares
         sIndex1JournalTermChisquareFile = sIndex1BaseFilename & "_journal_term_chisq.txt"
