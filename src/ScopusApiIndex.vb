@@ -2795,8 +2795,8 @@ Public Class ScopusApiIndex
     End Sub
 
     ''' <summary>
-    ''' Copies index 1 with its header unchanged, then appends index 2 without its header, with ids
-    ''' shifted. iIndex2TermOffset is returned to the caller.
+    ''' Copies index 1 with its header, the term count made that of both, then appends index 2
+    ''' without its header, with ids shifted. iIndex2TermOffset is returned to the caller.
     ''' </summary>
     Private Shared Sub MergeTwoTermFiles(ByRef sIndex1TermFilename As String, ByRef sIndex2TermFilename As String, ByRef sMergedIndexTermFilename As String, ByRef iIndex2TermOffset As Integer)
         'renumbers the terms of the second file after those of the first
@@ -2811,7 +2811,11 @@ Public Class ScopusApiIndex
         outf = New IO.StreamWriter(sMergedIndexTermFilename)
         sData = inf.ReadLine
         If Not sData Is Nothing Then
-            outf.WriteLine(sData)
+            ' The term count in column 5 becomes that of both indexes, since index 2's ids follow
+            ' index 1's and the loader sizes its term array by it.
+            sAr = sData.Split(vbTab)
+            sAr(5) = Val(sAr(5)) + Val(modBasicFileOperations.s_FirstLineOfFileAsArray(sIndex2TermFilename, vbTab)(5))
+            TextProcessing.WriteArrayToTabSeparatedFile(sAr, outf)
             sData = inf.ReadLine
         End If
         Do While Not sData Is Nothing
