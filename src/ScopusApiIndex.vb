@@ -2692,10 +2692,11 @@ Public Class ScopusApiIndex
 
         inf = New IO.StreamReader(sIndex2Filename)
         sData = inf.ReadLine 'make sure does not have title line for larger files?
-        ' Index 2 always loses its first line, plus a count line when one follows.
-        If Not sData Is Nothing Then sData = inf.ReadLine
+        ' Index 2 always loses its first line, plus the column-name line when the first is a
+        ' count line.
         If Not sData Is Nothing AndAlso sData.IndexOf("Field-terms count") = 0 Then sData = inf.ReadLine
         If Not sData Is Nothing AndAlso sData.IndexOf("Journal-term pairs") = 0 Then sData = inf.ReadLine
+        If Not sData Is Nothing Then sData = inf.ReadLine
         Do While Not sData Is Nothing
             sAr = sData.Split(vbTab)
             ' Rows too short to have a term column are dropped.
