@@ -2637,7 +2637,8 @@ Public Class ScopusApiIndex
         sIndex2JournalTermFrequenciesFile = sIndex2BaseFilename & "_journal_term_freq.txt"
         sMergedIndexJournalTermFrequenciesFile = sMergedIndexBaseFilename & "_journal_term_freq.unsorted"
         ' Merged first into ".unsorted", then sorted by journal and term into the .txt file. The
-        ' .unsorted file is not deleted.
+        ' .unsorted file is not deleted. The column-name line reads as journal 0 and term 0, so it
+        ' stays next to the count line kept as the header.
         MergeTwoFilesWithTermOffset(sIndex1JournalTermFrequenciesFile, sIndex2JournalTermFrequenciesFile, 1, iIndex2TermOffset, -1, sMergedIndexJournalTermFrequenciesFile)
         Sort.SortFileOnColumns2Integers(sMergedIndexBaseFilename & "_journal_term_freq.unsorted", 1, 2, True, True, sMergedIndexBaseFilename & "_journal_term_freq.txt")
 
@@ -2679,10 +2680,14 @@ Public Class ScopusApiIndex
         inf = New IO.StreamReader(sIndex1Filename)
         outf = New IO.StreamWriter(sMergedIndexFilename)
         sData = inf.ReadLine 'make sure not title line for larger files?
-        ' Only a count line is skipped, so index 1's column-name line becomes the merged header.
-        ' Blank lines are dropped.
-        If Not sData Is Nothing AndAlso sData.IndexOf("Field-terms count") = 0 Then sData = inf.ReadLine
-        If Not sData Is Nothing AndAlso sData.IndexOf("Journal-term pairs") = 0 Then sData = inf.ReadLine
+        ' A count line is kept with the count of both files, since the loaders size their arrays
+        ' by it, and index 1's column-name line follows it. Blank lines are dropped.
+        If Not sData Is Nothing AndAlso (sData.IndexOf("Field-terms count") = 0 OrElse sData.IndexOf("Journal-term pairs") = 0) Then
+            sAr = sData.Split(vbTab)
+            sAr(1) = Val(sAr(1)) + Val(modBasicFileOperations.s_FirstLineOfFileAsArray(sIndex2Filename, vbTab)(1))
+            TextProcessing.WriteArrayToTabSeparatedFile(sAr, outf)
+            sData = inf.ReadLine
+        End If
         Do While Not sData Is Nothing
             If Not sData = "" Then outf.WriteLine(sData)
             sData = inf.ReadLine

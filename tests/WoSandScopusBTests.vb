@@ -667,6 +667,20 @@ Public Class WoSandScopusBTests
     End Sub
 
     <Fact>
+    Public Sub TheOneAndTwoGramIndexesOfAFolderAreMergedIntoAnIndexThatReloadsToRemakeItsFieldTables()
+        Dim sIdx As String = Directory.CreateDirectory(s_Out("idxm")).FullName
+        File.WriteAllLines(Path.Combine(sIdx, "1000 Multi_ScopusResults.txt"), {"header", s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "Cell growth", "2", "J A", "11", "Cells grow fast."), s_ScopusApiLine("0", "SCOPUS_ID:2", "1", "Cell growth", "2", "J B", "11", "Stars shine.")})
+        Dim sSaved As String = Directory.CreateDirectory(s_Out("saved")).FullName
+        Call New ScopusApiIndex().InitialiseClassWithFolderAndAllSubfolders(sIdx, False, False, False, 1, Path.Combine(sSaved, "a"), New Search)
+        Call New ScopusApiIndex().InitialiseClassWithFolderAndAllSubfolders(sIdx, False, False, False, 2, Path.Combine(sSaved, "b"), New Search)
+        ScopusApiIndex.MergeIndexes(sSaved, s_Out("merged"), New Search)
+        Dim oMerged As New ScopusApiIndex
+        oMerged.InitialiseClassWithSavedData(s_Out("merged"), New Search, False)
+        oMerged.MakeFieldTermFrequencyTableAgain(s_Out("merged_journal_term_freq.txt"), s_Out("again_field_term_freq.txt"), s_Out("again_field_term_chisq.txt"), New Search)
+        Assert.Equal(File.ReadAllLines(s_Out("merged_field_term_freq.txt")), File.ReadAllLines(s_Out("again_field_term_freq.txt")))
+    End Sub
+
+    <Fact>
     Public Sub AFiveGramTermIndexJoinsFiveWordsInEachTerm()
         Dim sIdx As String = Directory.CreateDirectory(s_Out("idx5")).FullName
         File.WriteAllLines(Path.Combine(sIdx, "1000 Multi_ScopusResults.txt"), {"header", s_ScopusApiLine("0", "SCOPUS_ID:1", "1", "Cells grow very fast every day", "2", "J A", "11", "Stars shine.")})
