@@ -12,7 +12,8 @@ must not share one.
 
 Each request goes to the handler of its host: stubs/hosts/<name>.py holds HOSTS = ["host", ...] and
 def handle(req) returning (status, headers_dict, body). req has method, url, scheme, host, path, query
-(urllib.parse.parse_qs), headers (dict), body (bytes) and store (the folder DIR/<host>/).
+(urllib.parse.parse_qs), headers (dict), body (bytes) and store (the folder DIR/<host>/); req.fail_code()
+takes the first HTTP status code off the store's fail.txt (codes one a line) and gives it, None if none.
 
 A host with no handler gets the pages handler, which serves the files of DIR/<host>/:
 - DIR/<host>/<path>?<query> (a file named with the request's query) is sent when it exists, else
@@ -30,7 +31,12 @@ import tempfile, traceback, urllib.parse
 
 
 class Req:
-    pass
+    def fail_code(self):
+        fail = os.path.join(self.store, "fail.txt")
+        codes = open(fail).read().split() if os.path.isfile(fail) else []
+        if codes:
+            open(fail, "w").write("\n".join(codes[1:]))
+            return int(codes[0])
 
 
 def pages(req):

@@ -93,11 +93,9 @@ def handle(req):
         return 404, {"Content-Type": "application/json"}, '{"service-error":{"status":{"statusCode":"RESOURCE_NOT_FOUND"}}}'
     if not (q.get("apikey") or req.headers.get("X-ELS-APIKey")):
         return 401, {"Content-Type": "application/json"}, '{"error-response":{"error-code":"AUTHENTICATION_ERROR"}}'
-    fail = os.path.join(req.store, "fail.txt")
-    codes = open(fail).read().split() if os.path.isfile(fail) else []
-    if codes:
-        open(fail, "w").write("\n".join(codes[1:]))
-        return int(codes[0]), {"Content-Type": "application/json"}, '{"service-error":{"status":{"statusCode":"GENERAL_SYSTEM_ERROR"}}}'
+    code = req.fail_code()
+    if code:
+        return code, {"Content-Type": "application/json"}, '{"service-error":{"status":{"statusCode":"GENERAL_SYSTEM_ERROR"}}}'
     path = os.path.join(req.store, "scopus.tsv")
     lines = open(path, encoding="utf-8").read().splitlines() if os.path.isfile(path) else []
     head = lines[0].split("\t") if lines else []

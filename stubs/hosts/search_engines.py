@@ -174,11 +174,9 @@ def azure_bing(req):
     auth = req.headers.get("Authorization") or req.headers.get("authorization") or ""
     if not auth.startswith("Basic ") or not auth[6:].strip():
         return 401, {"WWW-Authenticate": 'Basic realm=""', "Content-Type": "text/plain"}, "The authorization type you provided is not supported."
-    fail = os.path.join(req.store, "fail.txt")
-    codes = open(fail).read().split() if os.path.isfile(fail) else []
-    if codes:
-        open(fail, "w").write("\n".join(codes[1:]))
-        return int(codes[0]), {"Content-Type": "text/plain"}, "Service Unavailable"
+    code = req.fail_code()
+    if code:
+        return code, {"Content-Type": "text/plain"}, "Service Unavailable"
     q = req.query.get("Query", [""])[0].strip("'")
     news = req.path.rstrip("/").lower() == "/bing/search/news"
     skip, top = _int(req.query, "$skip", 0), _int(req.query, "News.Count" if news else "$top", 15 if news else 50)
