@@ -965,17 +965,7 @@ Public Class TextProcessingTests
     End Sub
 
     <Fact>
-    Public Sub TextsAreReplacedFromTheChosenColumnsOfALookupFile()
-        W("a.txt", "h|t", "1|cat", "2|dog")
-        W("l.txt", "id|replace|find", "1|feline|cat")
-        Directory.CreateDirectory(P("out"))
-        Dim iChecks, iChanges As Integer
-        TextProcessing.ReplaceTextInColNAllFilesWithFileLookup(P("a.txt"), False, 1, P("l.txt"), 2, 1, False, False, "", iChecks, iChanges, P("out"))
-        Assert.Equal({"h|t", "1|feline", "2|dog"}, R("out\a.txt"))
-    End Sub
-
-    <Fact>
-    Public Sub TextsAreReplacedFromALookupFileWithNoCharacterToRemove()
+    Public Sub TextsAreReplacedFromTheChosenColumnsOfALookupFileWithNoCharacterToRemove()
         W("a.txt", "h|t", "1|cat", "2|dog")
         W("l.txt", "find|replace", "cat|feline")
         Directory.CreateDirectory(P("out"))
@@ -983,6 +973,11 @@ Public Class TextProcessingTests
         TextProcessing.ReplaceTextInColNAllFilesWithFileLookup(P("a.txt"), False, 1, P("l.txt"), 0, 1, False, False, "", iChecks, iChanges, P("out"))
         Assert.Equal({"h|t", "1|feline", "2|dog"}, R("out\a.txt"))
         Assert.Equal({2, 1}, {iChecks, iChanges})
+        ' The find and replace columns are the ones chosen, here 2 and 1.
+        W("l2.txt", "id|replace|find", "1|feline|cat")
+        Directory.CreateDirectory(P("out2"))
+        TextProcessing.ReplaceTextInColNAllFilesWithFileLookup(P("a.txt"), False, 1, P("l2.txt"), 2, 1, False, False, "", iChecks, iChanges, P("out2"))
+        Assert.Equal({"h|t", "1|feline", "2|dog"}, R("out2\a.txt"))
     End Sub
 
     <Fact>
