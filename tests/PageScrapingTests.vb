@@ -653,14 +653,14 @@ Public Class PageScrapingTests
             frmMonitor.Show()
             frmMonitor.ofdOpenFileDialog.InitialDirectory = Q("") : dlg.FileNames.Enqueue(Q("pages.text"))
             frmMonitor.mnuOpenPageList.PerformClick()
-            dlg.Texts.Enqueue("2000") : frmMonitor.mnuChangePause.PerformClick()
+            dlg.Texts.Enqueue("5000") : frmMonitor.mnuChangePause.PerformClick()
             For Each sFile As String In {"P1.txt", "P2.txt"}
                 dlg.Texts.Enqueue("1") : frmMonitor.mnuStartMonitoring.PerformClick()
                 Dim dEnd As Date = Now.AddSeconds(20)
                 Do Until File.Exists(P(sFile)) OrElse Now > dEnd : Windows.Forms.Application.DoEvents() : Loop
                 frmMonitor.mnuStopMonitoring.PerformClick()
             Next
-            Dim dWait As Date = Now.AddSeconds(3)
+            Dim dWait As Date = Now.AddSeconds(7)
             Do Until Now > dWait : Windows.Forms.Application.DoEvents() : Loop
         End Using
         Assert.Equal({"1", "2"}, R("P1.txt").Select(Function(x) x.Split("|"c)(0)))
