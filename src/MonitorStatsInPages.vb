@@ -840,7 +840,8 @@ Public Class MonitorStatsInPages
         Dim iMembers() As Int32
         Dim sDates() As String
 
-        saFiles = Directory.GetFiles(sResultsFolder, "*.txt")
+        'the combined file of an earlier merge is not a results file
+        saFiles = Array.FindAll(Directory.GetFiles(sResultsFolder, "*.txt"), Function(sName) Not Path.GetFileName(sName).Equals("monitoringresults.txt", StringComparison.OrdinalIgnoreCase))
         'Check for, and correct the start and end
         For Each sFile In saFiles
             SetFirstAndLastID(sFile, iFirstID, iLastID)
@@ -848,7 +849,7 @@ Public Class MonitorStatsInPages
             If i > iLastID Then iLastID = i
         Next sFile
         'open a new file, with the filename of "MonitoringResults", in the same place as the original
-        sw = New StreamWriter(sResultsFolder & "\monitoringresults.txt", True)
+        sw = New StreamWriter(sResultsFolder & "\monitoringresults.txt", False)
         'write the headers for the entire set
         sw.Write("Filename")
         For i = iFirstID To iLastID

@@ -621,6 +621,8 @@ Public Class PageScrapingTests
             frmMonitor.fbdFolderBrowser.SelectedPath = Q("res")
             dlg.FileNames.Enqueue(Q("res"))
             frmMonitor.mnuMergeResultsFiles.PerformClick()
+            dlg.FileNames.Enqueue(Q("res"))
+            frmMonitor.mnuMergeResultsFiles.PerformClick()
         End Using
         Assert.Equal({"Filename|3|4", Q("res/ants") & "|0|7", Q("res/bees") & "|40|42", "Date|2020-01-01|2020-01-02"}, R("res\monitoringresults.txt").OrderBy(Function(x) Not x.StartsWith("F")).ThenBy(Function(x) x.StartsWith("D")))
     End Sub
