@@ -878,9 +878,9 @@ Partial Module WebCitationSearch
             If Not sLine = "" Then
                 sHolds = sLine.Split(vbTab)
                 sHolds(0) = sHolds(0).Trim(Chr(34))
-                sHolds(iCorrespondenceCol) = sHolds(iCorrespondenceCol).Trim(Chr(34))
 
                 If Not UBound(sHolds) < iCorrespondenceCol Then
+                    sHolds(iCorrespondenceCol) = sHolds(iCorrespondenceCol).Trim(Chr(34))
                     MakeAuthorListFromScopus(sHolds(0), sAuthors)
 
                     Try

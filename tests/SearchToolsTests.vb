@@ -401,7 +401,8 @@ Public Class SearchToolsTests
     <Fact>
     Public Sub ScopusCorrespondenceGivesAuthorEmailCountryInstitutionAndPosition()
         WebCitationSearch.ExtractInfoFromScopus(W("s.txt", "Authors^Correspondence Address^c^d^e^f^g^h^i^j^Cited by",
-            "Smith J., Lee A.^Lee A.; School of Maths, University of Wolverhampton, Wolverhampton, United Kingdom; email: a.lee@wlv.ac.uk^^^^^^^^^7"), 2, P("out.txt"))
+            "Smith J., Lee A.^Lee A.; School of Maths, University of Wolverhampton, Wolverhampton, United Kingdom; email: a.lee@wlv.ac.uk^^^^^^^^^7", "Gee F."), 2, P("out.txt"))
+        ' The row without a correspondence column is skipped.
         Assert.Equal({"Lee A.^a.lee@wlv.ac.uk^uk^wlv.ac.uk^United Kingdom^University of Wolverhampton^Smith J., Lee A.^2^7"}, R(P("out.txt")).Skip(1))
     End Sub
 
