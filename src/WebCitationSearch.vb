@@ -1399,10 +1399,10 @@ Partial Module WebCitationSearch
                 If Not sLine = "" Then
                     sHolds = sLine.Split(vbTab)
                     sHolds(0) = sHolds(0).Trim(Chr(34))
-                    sHolds(iAuthorCol) = sHolds(iAuthorCol).Trim(Chr(34))
 
 
                     If Not UBound(sHolds) < iAuthorCol Then
+                        sHolds(iAuthorCol) = sHolds(iAuthorCol).Trim(Chr(34))
                         Try
                             ' The author count is the number of ";" plus one. A field containing
                             ' "nonymous" gets -1, which always sets the mismatch flag below,
@@ -1532,10 +1532,10 @@ Partial Module WebCitationSearch
             If Not sLine = "" Then
                 sHolds = sLine.Split(vbTab)
                 sHolds(0) = sHolds(0).Trim(Chr(34))
-                sHolds(iAuthorCol) = sHolds(iAuthorCol).Trim(Chr(34))
 
 
                 If Not UBound(sHolds) < iAuthorCol Then
+                    sHolds(iAuthorCol) = sHolds(iAuthorCol).Trim(Chr(34))
                     Try
                         iAuthorCount = i_CountMatchingCharsInString(sHolds(iAuthorCol), ";") + 1
                         If sHolds(iAuthorCol).IndexOf("nonymous") > 0 Then iAuthorCount = -1

@@ -418,6 +418,11 @@ Public Class SearchToolsTests
         WebCitationSearch.ExtractAuthorInfoFromWoS_US_UK_Only(sIn, 1, 2, 3, P("ukus.txt"))
         Assert.Equal({"0", "1", "0", "1", "0", "1"}, R(P("ukus.txt"))(1).Split("^"c).Skip(7).Take(6)) ' USA and UK: included, first author, reprint author
         Assert.Equal({"1", "0"}, R(P("ukus.txt")).Skip(1).Select(Function(s) s.Split("^"c)(16))) ' multiple affiliations
+        ' A row without the author column is skipped in both ways.
+        sIn = W("short.txt", "TI^AU^C1^RP", "Note", "Gears^Lee, A^[Lee, A] Univ Leeds, Leeds, England^Lee, A (reprint author), Univ Leeds, Leeds, England.")
+        WebCitationSearch.ExtractAuthorInfoFromWoS(sIn, 2, 3, 4, Nothing, 50, P("au.txt"))
+        WebCitationSearch.ExtractAuthorInfoFromWoS_US_UK_Only(sIn, 2, 3, 4, P("ukus.txt"))
+        Assert.Equal({"Gears", "Gears"}, {R(P("au.txt"))(1).Split("^"c)(0), R(P("ukus.txt"))(1).Split("^"c)(0)})
     End Sub
 
     <Fact>
