@@ -42,7 +42,7 @@ Partial Module TextProcessing
                 If UBound(sColItems) >= iCol Then
                     iRecordCount += 1
                     'remove all doubled spaces
-                    Do Until sColItems(iCol).IndexOf(sDoubleSpaces) <= 0
+                    Do Until sColItems(iCol).IndexOf(sDoubleSpaces) < 0
                         iPrevLen = sColItems(iCol).Length
                         ' Each Replace pass shortens runs of spaces. Five spaces become three,
                         ' then two, then one. The length check ends the loop once a pass removes

@@ -67,6 +67,11 @@ Public Class TextProcessingTests
             TextProcessing.CountWordsInColumnN(P("a.txt"), 1, True, swOut)
         End Using
         Assert.Equal(P("a.txt") & "|3|6|2.000|1.884|1.000", R("s.txt")(0))
+        W("b.txt", "1|  g  h")
+        Using swOut As New StreamWriter(P("s.txt"))
+            TextProcessing.CountWordsInColumnN(P("b.txt"), 1, False, swOut)
+        End Using
+        Assert.Equal(P("b.txt") & "|1|2|2.000|2.000|0.000", R("s.txt")(0))
     End Sub
 
     <Fact>
