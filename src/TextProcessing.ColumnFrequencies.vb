@@ -317,6 +317,8 @@ Partial Module TextProcessing
             Next
             oViewReader = New System.IO.StreamReader(sFilenameList(iCount3))
             sData = oViewReader.ReadLine
+            ' An empty file has no header line, so none of its columns is found.
+            If sData Is Nothing Then sData = ""
             sDummyArray = sData.Split(ControlChars.Tab)
 
             'find the column index of each variable

@@ -381,6 +381,8 @@ Partial Module TextProcessing
             Dim srStream As New System.IO.StreamReader(sFilenameList(iFile))
             'get header line from file
             sLine = srStream.ReadLine
+            ' An empty file has no header line, so none of its columns is found.
+            If sLine Is Nothing Then sLine = ""
             sColItems = sLine.Split(Chr(9))
 
             'find the indexes of the requested headers, store them in iColsList

@@ -514,6 +514,9 @@ Public Class TextProcessingTests
         W("b.txt", "y", "5")
         TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFile({P("a.txt"), P("b.txt")}, "y", ".txt", P("c.txt"), frmSearch)
         Assert.Equal({"a_y|b_y|", "2|5|", "4||"}, R("c.txt").Take(3))
+        W("e.txt")
+        TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFile({P("e.txt"), P("b.txt")}, "y", ".txt", P("c.txt"), frmSearch)
+        Assert.Equal({"e_y|b_y|", "|5|"}, R("c.txt").Take(2))
     End Sub
 
     <Fact>
@@ -1018,6 +1021,9 @@ Public Class TextProcessingTests
         W("a.txt", "k|y", "cat|1", "dog|2", "wildcat|3")
         TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFileTextMatch({P("a.txt")}, "k", "cat", "y; k", ".txt", P("c.txt"), frmSearch)
         Assert.Equal({"a_y|a_k|", "1|cat|", "3|wildcat|"}, R("c.txt").Take(3))
+        W("e.txt")
+        TextProcessing.ExtractColsFomFileAllFilesInFolderToOneFileTextMatch({P("e.txt"), P("a.txt")}, "", "", "y", ".txt", P("c.txt"), frmSearch)
+        Assert.Equal({"e_y|a_y|", "|1|", "|2|"}, R("c.txt").Take(3))
     End Sub
 
     <Fact>
