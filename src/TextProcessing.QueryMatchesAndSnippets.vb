@@ -644,7 +644,7 @@ Partial Module TextProcessing
             ' With 4 quantiles, a value at or above the third threshold gets 4, and reversing maps
             ' 1 to 4 and 4 to 1.
             iQuantile = iQuantiles
-            ' Rows lacking the data column are dropped from the output.
+            ' Rows lacking the data column are copied unchanged, without a quantile.
             If iDataCol <= UBound(sLineSplit) Then
                 ' Val reads the leading number, and non-numeric text gives 0.
                 dValue = Val(sLineSplit(iDataCol))
@@ -661,6 +661,8 @@ Partial Module TextProcessing
                     sLineSplit(iQuantileCol) = iQuantile
                     WriteArrayToTabSeparatedFile(sLineSplit, w)
                 End If
+            Else
+                w.WriteLine(sLineIn)
             End If
             sLineIn = r.ReadLine
         Loop

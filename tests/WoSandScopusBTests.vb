@@ -1242,9 +1242,9 @@ Public Class WoSandScopusBTests
     <Fact>
     Public Sub QuantilesAreRecalculatedInPlaceInTheFilesOfSubfolders()
         Dim sSub As String = Directory.CreateDirectory(s_Out("quant/sub")).FullName
-        File.WriteAllLines(Path.Combine(sSub, "a_AI.txt"), {s_Row("ID", "Nlcs", "Jif", "NlcsQ", "JifQ"), s_Row("1", "1", "4", "9", "9"), s_Row("2", "2", "3", "9", "9"), s_Row("3", "3", "2", "9", "9"), s_Row("4", "4", "1", "9", "9")})
+        File.WriteAllLines(Path.Combine(sSub, "a_AI.txt"), {s_Row("ID", "Nlcs", "Jif", "NlcsQ", "JifQ"), s_Row("1", "1", "4", "9", "9"), s_Row("2", "2", "3", "9", "9"), s_Row("3", "3", "2", "9", "9"), s_Row("4", "4", "1", "9", "9"), "5"})
         WoSandScopus.ScopusApiRecalculateQuantiles(s_Out("quant"), "*_AI.txt", 1, 2, 3, 4, 2, New Search)
-        Assert.Equal(New String() {s_Row("ID", "Nlcs", "Jif", "NlcsQ", "JifQ"), s_Row("1", "1", "4", "1", "2"), s_Row("2", "2", "3", "2", "2"), s_Row("3", "3", "2", "2", "2"), s_Row("4", "4", "1", "2", "1")}, File.ReadAllLines(Path.Combine(sSub, "a_AI.txt")))
+        Assert.Equal(New String() {s_Row("ID", "Nlcs", "Jif", "NlcsQ", "JifQ"), s_Row("1", "1", "4", "1", "2"), s_Row("2", "2", "3", "2", "2"), s_Row("3", "3", "2", "2", "2"), s_Row("4", "4", "1", "2", "1"), "5"}, File.ReadAllLines(Path.Combine(sSub, "a_AI.txt")))
     End Sub
 
     <Fact>
