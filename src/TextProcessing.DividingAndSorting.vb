@@ -638,7 +638,7 @@ Search:
         Dim srIn As New StreamReader(sFile)
         Dim swOut As New StreamWriter(sOut)
         Dim sLineEntries() As String
-        ' Holds up to 51 rows per group, and iLastCol + 21 columns per row or more for a wider
+        ' Holds 51 rows per group at first, and iLastCol + 21 columns per row or more for a wider
         ' file.
         Dim sLineContents(50, Math.Max(i_CountColumnsInFile(sFile), iLastCol + 20)) As String
         Dim iContentsCount(50) As Integer
@@ -686,6 +686,17 @@ Search:
                         swOut.WriteLine()
                     End If
                     iEmailAddress = 0
+                End If
+                ' A group longer than the buffer doubles its rows, keeping the rows held so far.
+                If iEmailAddress > UBound(iContentsCount) Then
+                    Dim sMoreContents(2 * iEmailAddress, UBound(sLineContents, 2)) As String
+                    For i = 0 To iEmailAddress - 1
+                        For j = 0 To UBound(sLineContents, 2)
+                            sMoreContents(i, j) = sLineContents(i, j)
+                        Next
+                    Next
+                    sLineContents = sMoreContents
+                    ReDim Preserve iContentsCount(2 * iEmailAddress)
                 End If
                 For j = 0 To UBound(sLineEntries)
                     sLineContents(iEmailAddress, j) = sLineEntries(j)

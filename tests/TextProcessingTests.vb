@@ -389,6 +389,9 @@ Public Class TextProcessingTests
         W("a.txt", "k1|1|9|x", "k1|4|2|y", "k2|3|3|z")
         TextProcessing.MaxColsInDuplicateRows(P("a.txt"), 0, 1, 2, P("b.txt"))
         Assert.Equal({"k1|4|9|x", "k2|3|3|z"}, R("b.txt"))
+        W("c.txt", Enumerable.Range(1, 60).Select(Function(i) "k|" & i & "|1").ToArray)
+        TextProcessing.MaxColsInDuplicateRows(P("c.txt"), 0, 1, 2, P("d.txt"))
+        Assert.Equal({"k|60|1"}, R("d.txt"))
     End Sub
 
     <Fact>
