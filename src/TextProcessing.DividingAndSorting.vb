@@ -701,6 +701,10 @@ Search:
                 For j = 0 To UBound(sLineEntries)
                     sLineContents(iEmailAddress, j) = sLineEntries(j)
                 Next
+                ' Cells a short row lacks are blanked, so no value of an earlier group's row remains.
+                For j = UBound(sLineEntries) + 1 To UBound(sLineContents, 2)
+                    sLineContents(iEmailAddress, j) = ""
+                Next
                 iContentsCount(iEmailAddress) = UBound(sLineEntries)
                 iEmailAddress += 1
 

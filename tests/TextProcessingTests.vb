@@ -386,9 +386,9 @@ Public Class TextProcessingTests
 
     <Fact>
     Public Sub EachRunOfADuplicateKeyKeepsTheLargestValues()
-        W("a.txt", "k1|1|9|x", "k1|4|2|y", "k2|3|3|z")
+        W("a.txt", "k1|1|9|x", "k1|4|2|y", "k2|3|3|z", "k3|5", "k3|1")
         TextProcessing.MaxColsInDuplicateRows(P("a.txt"), 0, 1, 2, P("b.txt"))
-        Assert.Equal({"k1|4|9|x", "k2|3|3|z"}, R("b.txt"))
+        Assert.Equal({"k1|4|9|x", "k2|3|3|z", "k3|5|0"}, R("b.txt"))
         W("c.txt", Enumerable.Range(1, 60).Select(Function(i) "k|" & i & "|1").ToArray)
         TextProcessing.MaxColsInDuplicateRows(P("c.txt"), 0, 1, 2, P("d.txt"))
         Assert.Equal({"k|60|1"}, R("d.txt"))
