@@ -452,9 +452,8 @@ google:
 		Dim sMatchTextURL As String
 		Dim sMatchTextPage As String
 		
-		' The value is assigned without Val, so text that is not a number raises a conversion
-		' error here.
-		iMaxDepth = InputBox("Enter maximum depth of crawl (1=follow just links from nodes, 2=also follow links from pages linked to by selected nodes, etc. Please don't try n>3!", , "1")
+		' Cancel or text that is not a number gives 0, so nothing is crawled.
+		iMaxDepth = Val(InputBox("Enter maximum depth of crawl (1=follow just links from nodes, 2=also follow links from pages linked to by selected nodes, etc. Please don't try n>3!", , "1"))
 		sMatchTextURL = InputBox("Enter string of text that *URLs* must match to be crawled, or leave blank to include all URLs")
 		sMatchTextPage = InputBox("Enter string of text that *PAGES* must match to be crawled, or leave blank to include all pages")
 		

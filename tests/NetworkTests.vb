@@ -320,6 +320,9 @@ Public Class NetworkTests
         s_Click(frmNetwork.mnuDownloadSelectedNodes, "2", "", "")
         Assert.Equal("www.netchild.org", frmNetwork.sgNodeName(3))
         Assert.Equal({2, 1, 1, 3}, {frmNetwork.igArrowSource(1), frmNetwork.igArrowTarget(1), frmNetwork.igArrowSource(2), frmNetwork.igArrowTarget(2)})
+        ' A cancelled depth crawls nothing.
+        s_Click(frmNetwork.mnuDownloadSelectedNodes, "", "", "")
+        Assert.Equal(3, frmNetwork.igNodeCount)
     End Sub
 
     <Fact>
