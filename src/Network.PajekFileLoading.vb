@@ -776,10 +776,10 @@ ErrDump:
         Dim iNewMax As Integer
 
         sText = VB.InputBox("Enter maximum node size - must be a whole number", , VB.Format(hsbNodeSize.Maximum))
-        ' Text that is not a number gives 0.
+        ' Cancel, or text that is not a number, gives 0 and leaves the maximum unchanged.
         iNewMax = VB.Val(sText)
 
-        hsbNodeSize.Maximum = iNewMax
+        If iNewMax > 0 Then hsbNodeSize.Maximum = iNewMax
     End Sub
 
     Private Sub hsbArrowWidth_Scroll(ByVal sender As System.Object, ByVal e As System.Windows.Forms.ScrollEventArgs) Handles hsbArrowWidth.Scroll

@@ -247,6 +247,15 @@ Public Class NetworkTests
     End Sub
 
     <Fact>
+    Public Sub CancellingTheMaximumNodeSizeKeepsTheNodeSizes()
+        Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
+        s_Click(frmNetwork.mnuSetMaximumNodeWidth, "50")
+        Dim iSize As Integer = frmNetwork.hsbNodeSize.Value
+        s_Click(frmNetwork.mnuSetMaximumNodeWidth, "")
+        Assert.Equal({50, iSize}, {frmNetwork.hsbNodeSize.Maximum, frmNetwork.hsbNodeSize.Value})
+    End Sub
+
+    <Fact>
     Public Sub TheColourKeyIsSavedWithTheNetwork()
         Dim frmNetwork As Network = frm_LoadNetwork(s_WriteTriangles("triangles.net"))
         frmNetwork.mnuNewman2.PerformClick()
