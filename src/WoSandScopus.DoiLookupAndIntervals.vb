@@ -647,7 +647,10 @@ Partial Module WoSandScopus
         Next
         srConfidenceIntervalsOut.Close()
         ' The raw rows are moved aside so the gap-filled version can take the _rows.txt name;
-        ' File.Move throws if a _rowsPossNo0s.txt file already exists.
+        ' File.Move throws if the target exists, so one left by an earlier run is deleted first.
+        If File.Exists(s_ChopFileNameExtension(sSaveFile) & "_rowsPossNo0s.txt") Then
+            File.Delete(s_ChopFileNameExtension(sSaveFile) & "_rowsPossNo0s.txt")
+        End If
         File.Move(sRowsSaveFile, s_ChopFileNameExtension(sSaveFile) & "_rowsPossNo0s.txt")
         Call InsertDummyMissingYearsIntoConfidenceIntervalTimeSeries(s_ChopFileNameExtension(sSaveFile) & "_rowsPossNo0s.txt", sRowsSaveFile)
         Call TestConfidenceIntervalsForTimeSeries(sRowsSaveFile, 1, 2, 3, 4, 5, 6, bTestWhenFirstProportionZero, sSaveFile)

@@ -925,6 +925,9 @@ Public Class WoSandScopusATests
         W("ad/a AllData.txt", "Set" & T & "Group" & T & "RawData", "JA 2014" & T & "world" & T & "0", "JA 2014" & T & "world" & T & "1", "JA 2014" & T & "UK" & T & "0")
         WoSandScopus.TestConfidenceIntervalInPublicationsTimeSeriesAllFiles(P("ad"), False, False, P("ad/st.log"), New Search)
         Assert.EndsWith(T & "0.5000" & T & "0.9055" & T & "1" & T & "2", R("ad/st_rows.txt")(1))
+        ' A second run with the same save file replaces the files of the first.
+        WoSandScopus.TestConfidenceIntervalInPublicationsTimeSeriesAllFiles(P("ad"), False, False, P("ad/st.log"), New Search)
+        Assert.EndsWith(T & "0.5000" & T & "0.9055" & T & "1" & T & "2", R("ad/st_rows.txt")(1))
         ' Prediction limits for 1 in 3: (2.2805 -/+ 2.9684) / (1 + 3 z² / (3 (3 + 3))) / 3.
         W("ap/a AllData.txt", "Set" & T & "Group" & T & "RawData", "JA 2014" & T & "world" & T & "0", "JA 2014" & T & "world" & T & "1", "JA 2014" & T & "world" & T & "2", "JA 2014" & T & "UK" & T & "0")
         WoSandScopus.TestConfidenceIntervalInPublicationsTimeSeriesAllFiles(P("ap"), False, True, P("ap/st.log"), New Search)
