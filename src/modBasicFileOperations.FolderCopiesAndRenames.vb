@@ -137,7 +137,7 @@ Partial Module modBasicFileOperations
     ''' </summary>
     Public Function i_MoveFilesInFolderToNewFolder _
         (ByRef sFromFolder As String, ByRef sPattern As String, ByRef sToFolder As String, _
-        ByVal bIncludeSubfolders As Boolean, ByVal bCopyInsteadOfMove As Boolean, ByRef frmSearch As Search) As Integer
+        ByVal bIncludeSubfolders As Boolean, ByVal bCopyInsteadOfMove As Boolean, ByRef frmSearch As Search, Optional ByRef bGaveUp As Boolean = False) As Integer
         'Moves all files in sFromFolder matching sPattern 
         'to the folder sToFolder, 
         'and if bIncludeSubfolders is true all files in its subfolders.
@@ -170,6 +170,7 @@ Partial Module modBasicFileOperations
                 ' on. Copy and Move here do not overwrite, so an existing target file ends up in
                 ' this handler.
                 If Not MsgBox("Can't" & sActionDescription & sFromFile & " to " & sToFile & vbCrLf & ex.Message & ". Give up?", MsgBoxStyle.YesNoCancel) = MsgBoxResult.No Then
+                    bGaveUp = True
                     Return iFilesMoved
                 End If
             End Try
@@ -186,9 +187,11 @@ Partial Module modBasicFileOperations
                 If Not Directory.Exists(sToSubFolder) Then
                     Directory.CreateDirectory(sToSubFolder)
                 End If
-                ' A give-up inside a subfolder ends only that call. This loop still goes on to the
-                ' next subfolder and adds its count.
-                iFilesMoved += i_MoveFilesInFolderToNewFolder(sFromSubFolders(i), sPattern, sToSubFolder, bIncludeSubfolders, bCopyInsteadOfMove, frmSearch)
+                ' A give-up inside a subfolder ends this loop too, after adding that subfolder's count.
+                iFilesMoved += i_MoveFilesInFolderToNewFolder(sFromSubFolders(i), sPattern, sToSubFolder, bIncludeSubfolders, bCopyInsteadOfMove, frmSearch, bGaveUp)
+                If bGaveUp Then
+                    Return iFilesMoved
+                End If
             Next i
         End If
         Return iFilesMoved

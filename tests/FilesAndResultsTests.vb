@@ -265,6 +265,11 @@ Public Class FilesAndResultsTests
         Dim iMoved As Integer = modBasicFileOperations.i_MoveFilesInFolderToNewFolder(PW("from\"), "*.txt", PW("to"), False, True, frm)
         Assert.True(iMoved = 1, String.Join(";", dlg.Messages))
         Assert.True(File.Exists(P("to/a.txt")) AndAlso File.Exists(P("from/a.txt")))
+        ' Both subfolders' files are already in the target: giving up at the first one asks no more.
+        W("mv/s1/a.txt", "x") : W("mv/s2/a.txt", "x") : W("mvto/s1/a.txt", "o") : W("mvto/s2/a.txt", "o")
+        Dim iAsked As Integer = dlg.Messages.Count
+        modBasicFileOperations.i_MoveFilesInFolderToNewFolder(PW("mv"), "*.txt", PW("mvto"), True, False, frm)
+        Assert.True(dlg.Messages.Count = iAsked + 1, String.Join(";", dlg.Messages))
         W("fl/s1/b.txt", "x")
         W("fl/s2/c.txt", "y")
         W("fl/s2/d.txt", "z")
