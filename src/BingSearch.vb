@@ -854,7 +854,7 @@ Module BingSearch
                 Return False 'invalid to begin with, too short
             End If
             iDomainNameRightPosition = sURL.IndexOf("/", iHTTPStringLeftPosition + 6)
-            If iDomainNameRightPosition < iAdjustedLastUseablePosition Then
+            If iDomainNameRightPosition > 0 AndAlso iDomainNameRightPosition < iAdjustedLastUseablePosition Then
                 Return True
             End If
         Else
