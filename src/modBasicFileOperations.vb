@@ -266,7 +266,7 @@ Partial Module modBasicFileOperations
                 sr = New StreamReader(sFileName)
                 Do
                     sLine = sr.ReadLine
-                    If Not bIgnoreEmptyLines OrElse sLine <> "" Then
+                    If sLine IsNot Nothing AndAlso (Not bIgnoreEmptyLines OrElse sLine <> "") Then
                         iCharCount = i_CountMatchingCharsInString(sLine, vbTab)
                         If iCharCount > iMaxCharCount Then
                             iMaxCharCount = iCharCount

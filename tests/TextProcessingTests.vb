@@ -392,6 +392,7 @@ Public Class TextProcessingTests
         W("c.txt", Enumerable.Range(1, 60).Select(Function(i) "k|" & i & "|1").ToArray)
         TextProcessing.MaxColsInDuplicateRows(P("c.txt"), 0, 1, 2, P("d.txt"))
         Assert.Equal({"k|60|1"}, R("d.txt"))
+        Assert.Empty(dlg.Messages) ' the whole-file column count reads to the end without an error
     End Sub
 
     <Fact>
